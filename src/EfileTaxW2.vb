@@ -1,0 +1,562 @@
+Imports LanraNix.Utilities
+Imports FireFormInterfaces
+Imports ImportExport.Efile
+Imports System.IO
+
+''' <summary>
+''' View model that turns the W-2 rows loaded into the shared Dt table into e-file form items,
+''' writes them to a spreadsheet and copies that file to the e-file folder.
+''' </summary>
+Public Class EfileTaxW2
+    Inherits BaseVm
+
+    Private ReadOnly _currMdiHostVm As MdiHostVm
+    Protected CurrFilerVm As FilerVm
+    Public Filers As New List(Of FilerVm)
+    Private _dataset1 As DataSet
+    Protected Dt2 As New DataTable
+    Protected DtListbox As New DataTable
+    ''' <summary>
+    ''' Dt is Shared, so every instance reads and clears the same table. EfileW2 empties it on
+    ''' both success and failure.
+    ''' </summary>
+    Public Shared Dt As New DataTable
+    Public StrWhere As String = "0"
+    ''' <summary>
+    ''' EfileW2 sets this to True when it fails, and nothing in this class resets it. Callers
+    ''' that read it must clear it themselves.
+    ''' </summary>
+    Public Shared BPrintError As Boolean = False
+    Public Sub New(currentMdiHostVm As MdiHostVm)
+        _currMdiHostVm = currentMdiHostVm
+
+    End Sub
+    Public Sub New(currentFilerVm As FilerVm)
+        CurrFilerVm = currentFilerVm
+
+    End Sub
+    Public Sub New()
+
+    End Sub
+
+    Public Overrides Function IsValid() As Dictionary(Of String, String)
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function CancelEdit() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Add() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Delete() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetData() As String
+        Throw New NotImplementedException()
+    End Function
+    Public Overrides Function GetData(id As Integer) As String
+        Throw New NotImplementedException()
+    End Function
+    Public Overrides Function GetPayerData(id As Integer) As String
+        Throw New NotImplementedException()
+    End Function
+    Public Overrides Function Update() As Dictionary(Of String, String)
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>
+    ''' Builds the SQL but does not run it. The inner joins list only filers with at least one
+    ''' W-2, and only when the business entity has AddressCountryCode 'US' and EntityType 'C'.
+    ''' An isEfiled of 0 or 1 filters on IsEFile; any other value applies no filter.
+    ''' </summary>
+    Public Function GetFilerByFormType(ByRef isEfiled As Integer) As String
+        Try
+            Dim sql As String
+            sql = "SELECT f.Id, bus.EntityName1 
+                    FROM Filer f 
+                    INNER JOIN Recipient r ON f.id = r.FilerId 
+                    INNER Join IrsFormDataW2 frm ON r.Id = frm.RecipientId 
+                    INNER JOIN BusinessEntity bus ON bus.Id = f.FilerEntityId 
+                    WHERE bus.AddressCountryCode = 'US' 
+                    AND bus.EntityType = 'C' "
+
+            If isEfiled = 0 Then
+                sql = sql & " And frm.IsEFile = 0 "
+            End If
+
+            If isEfiled = 1 Then
+                sql = sql & " And frm.IsEFile = 1 "
+            End If
+
+            ' The joins give one row per form, and grouping collapses them to one row per
+            ' filer.
+            sql = sql & " GROUP BY f.Id, bus.EntityName1;"
+
+            Return sql
+        Catch ex As Exception
+            MsgBox(ex.Message)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Appends to BaseExcelExport.RecipientsByForm, which must already select from Filer
+    ''' aliased f and Recipient aliased r, because the joins and the WHERE refer to those
+    ''' aliases. isEfiled follows the same rule as in GetFilerByFormType.
+    ''' </summary>
+    Public Function GetRecipientByFormType(ByRef filerId As Integer, ByRef isEfiled As Integer, ByRef sort As String) As String
+        Try
+            Dim sql As String = BaseExcelExport.RecipientsByForm & " INNER JOIN IrsFormDataW2 frm ON r.Id = frm.RecipientId "
+            sql = sql & " INNER JOIN BusinessEntity bus ON bus.Id = r.RecipientEntityId WHERE f.id = " & filerId
+
+            If isEfiled = 0 Then
+                sql = sql & " And frm.IsEFile = 0 "
+            End If
+
+            If isEfiled = 1 Then
+                sql = sql & " And frm.IsEFile = 1 "
+            End If
+
+            ' Sort text that matches none of these labels falls back to TaxId ordering.
+            If sort = "TIN" Then
+                sql = sql & " ORDER BY bus.TaxId"
+            ElseIf sort = "First Name" Then
+                sql = sql & " ORDER BY bus.PersNameFirst"
+            ElseIf sort = "Last Name" Then
+                sql = sql & " ORDER BY bus.PersNameLast"
+            ElseIf sort = "Company Name" Then
+                sql = sql & " ORDER BY bus.EntityName2"
+            Else
+                sql = sql & " ORDER BY bus.TaxId"
+            End If
+
+            Return sql
+        Catch ex As Exception
+            MsgBox(ex.Message)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Returns the SQL for one form row of viewFormW2PerRecipientPerFiler, matched on the
+    ''' view's Id column.
+    ''' </summary>
+    Public Function PrepareW2ByRecipients(ByRef formId As String) As String
+        Try
+            Dim sql As String
+            sql = "select viewIrs.* FROM viewFormW2PerRecipientPerFiler viewIrs WHERE viewIrs.Id = " & formId
+            Return sql
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' isEfiled is a String compared with numbers, so VB converts it numerically. Non-numeric
+    ''' text throws InvalidCastException, and the method then returns Nothing. Any value other
+    ''' than 0 or 1 leaves IsEFile unfiltered, and the trailing semicolon is added only with a
+    ''' filter.
+    ''' </summary>
+    Public Function PrepareW2ByFiler(ByRef filerId As String, ByRef isEfiled As String) As String
+        Try
+            Dim sql As String
+            sql = "select viewIrs.* FROM viewFormW2PerRecipientPerFiler viewIrs WHERE viewIrs.CompFedId = " & filerId
+            If isEfiled = 0 Then
+                sql = sql & " And viewIrs.IsEFile = 0;"
+            End If
+            If isEfiled = 1 Then
+                sql = sql & " And viewIrs.IsEFile = 1;"
+            End If
+            Return sql
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
+    Public Sub ClearDtTable()
+        Dt.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Decrypts the two tax ID columns of Dt in place. Call it once, after Dt is filled and
+    ''' before EfileW2. GetTaxData passes these columns to the form item unchanged, and a second
+    ''' call would run Decrypt on plain text.
+    ''' </summary>
+    Public Sub PrepareW2()
+        For i As Integer = 0 To Dt.Rows.Count - 1
+            Dt.Rows(i)("R_SSN") = DataEncryption.Decrypt(Dt.Rows(i)("R_SSN").ToString())
+            Dt.Rows(i)("FEDERALID") = DataEncryption.Decrypt(Dt.Rows(i)("FEDERALID").ToString())
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Works from a copy of Dt. Dt and DtListbox are cleared before the export, so a retry
+    ''' needs Dt to be reloaded. Returns the temp spreadsheet path on success, or String.Empty
+    ''' after the error has been shown and logged.
+    ''' </summary>
+    Public Function EfileW2() As String
+        Try
+            _dataset1 = New DataSet()
+            _dataset1.Tables.Clear()
+
+            Dim tbl As DataTable
+            tbl = Dt.Copy
+            _dataset1.Tables.Add(tbl)
+
+            DtListbox.Clear()
+            Dt.Clear()
+
+            MyMsg.FlushMemory()
+
+            Dim fileName As String = "W2_forEfile.xlsx"
+            ' The spreadsheet is first written under the user temp path, and only the copy
+            ' below lands in the e-file folder.
+            Dim excelSettingsFile As String = Path.Combine(UserTempPath, "W2-" & EfileSpreadsheet)
+            Dim newExcelExport As ExportExcelData = New ExportExcelData()
+
+            Dim efileDataList As New List(Of Object)
+            efileDataList = GetTaxData(_dataset1.Tables(0).Rows.Count)
+
+            If efileDataList Is Nothing Then
+                efileDataList = GetTaxData(_dataset1.Tables(0).Rows.Count)
+            End If
+
+            newExcelExport.Export(efileDataList, excelSettingsFile, Nothing, Nothing)
+            MyMsg.FlushMemory()
+
+            ' Overwrite is True, so each run replaces the W2_forEfile.xlsx left by the
+            ' previous run.
+            File.Copy(excelSettingsFile, Path.Combine(EfileFolderPath, fileName), True)
+            _dataset1.Tables(0).Clear()
+
+            Return excelSettingsFile
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Prepare Tax Data")
+            BPrintError = True
+            DtListbox.Clear()
+            Dt.Clear()
+            _dataset1.Tables(0).Clear()
+            MyMsg.FlushMemory()
+
+            BaseExcelExport.WriteLog("W-2 Create Data List", ex.Message, ex.StackTrace, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.Message))
+
+            Return String.Empty
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Builds one form item per row of _dataset1 table 0, so numberOfForms must not exceed its
+    ''' row count. An exception on any row is logged and the whole list is dropped by returning
+    ''' Nothing.
+    ''' </summary>
+    Private Function GetTaxData(ByVal numberOfForms As Integer) As List(Of Object)
+        Dim efileDataList As New List(Of Object)
+
+        Dim txtBox1_9 As String
+        Dim txtBox2 As String
+        Dim txtBox3 As String
+        Dim txtBox4 As String
+        Dim txtBox5 As String
+        Dim txtBox6 As String
+        Dim txtBox7 As String
+        Dim txtBox8 As String = String.Empty
+        Dim txtBox9 As String
+        Dim txtBox10_11 As String
+        Dim txtBox12 As String
+        Dim txtBox13 As String
+        Dim txtBox14 As String
+        Dim txtBox19 As String
+        Dim txtBox20 As String
+        Dim txtBox21 As String
+        Dim txtBox15 As String
+        Dim txtBox16 As String
+        Dim txtBox17 As String
+
+        Dim txtBox1_10 As String
+        Dim txtBox1_11 As String
+        Dim txtBox1_12 As String
+        Dim txtBox1_13 As String
+        Dim txtBox1_14 As String
+        Dim txtBox1_15 As String
+        Dim txtBox1_16 As String
+        Dim txtBox1_17 As String
+        Dim txtBox1_18 As String
+        Dim txtRecCountry As String = String.Empty
+        Dim txtBox1_1_6 As String
+        Dim txtBox1_6 As String
+        Dim txtBox1_7 As String
+        Dim txtBox1_8 As String
+        Dim txtAmtB As String
+
+        Dim chkVoidInd As Boolean
+        Dim txtBox16_1_7 As String
+        Dim txtBox16_1_8 As String
+        Dim txtBox16_1_9 As String
+        Dim txtBox16_1_10 As String
+        Dim txtBox16_1_11 As String
+        Dim txtBox16_1_12 As String
+        Dim txtBox16_1_13 As String
+        Dim txtBox16_1_15 As String
+        Dim txtBox16_1_17 As String
+        Dim txtBox16_1_14 As String
+        Dim txtBox16_1_16 As String
+        Dim txtBox16_1_18 As String
+
+        Dim chkstatutoryemployee As Boolean
+        Dim chkretirementplan As Boolean
+        Dim chkthirdpartysickpay As Boolean
+
+        Dim txtOtherBox12_1 As String
+        Dim txtOtherBox12_2 As String
+        Dim txtOtherBox12_3 As String
+        Dim TxtBox12Code1 As String
+        Dim TxtBox12Code2 As String
+        ' This line runs outside the Try. A SoftwareTaxYear that does not convert to Int16
+        ' therefore throws to EfileW2's handler instead of returning Nothing. The year chooses
+        ' which form class GetNewFromInterfaceName creates.
+        Dim year As Short = Convert.ToInt16(SoftwareTaxYear)
+
+        Try
+
+            For intRowCount As Int32 = 0 To numberOfForms - 1
+                ' formItemW2 is typed Object, so every property set below is late bound. A
+                ' misspelled property name still compiles but throws MissingMemberException at
+                ' run time.
+                Dim formItemW2 As Object = FireFormTypes.GetNewFromInterfaceName(year, "IW_2")
+
+                txtBox1_9 = _dataset1.Tables(0).Rows(intRowCount)("FEDERALID").ToString
+                txtBox2 = _dataset1.Tables(0).Rows(intRowCount)("P_NAME").ToString
+                txtBox3 = _dataset1.Tables(0).Rows(intRowCount)("P_ADDRLN1").ToString
+                txtBox4 = _dataset1.Tables(0).Rows(intRowCount)("P_ADDRLN2").ToString
+                txtBox5 = _dataset1.Tables(0).Rows(intRowCount)("FilerCity").ToString
+                txtBox6 = _dataset1.Tables(0).Rows(intRowCount)("FilerState").ToString
+                txtBox7 = _dataset1.Tables(0).Rows(intRowCount)("FilerZip").ToString
+                ' The first 4 characters of the zip column, with ", " removed, become the
+                ' country code, and the rest stays as the zip. For example, "US, 12345" gives
+                ' "US" and " 12345", which is trimmed to "12345" when assigned. A non-blank
+                ' value shorter than 4 characters makes Remove throw.
+                If Not String.IsNullOrEmpty(txtBox7.Trim) Then
+                    txtBox8 = StringUtil.GetLeft(txtBox7, 4)
+                    txtBox8 = Replace(txtBox8, ", ", "")
+                    txtBox7 = txtBox7.Remove(0, 4)
+                End If
+                txtBox9 = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfPayer").ToString
+                txtBox10_11 = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfEmployer").ToString
+                txtBox12 = _dataset1.Tables(0).Rows(intRowCount)("Phone").ToString
+                txtBox13 = _dataset1.Tables(0).Rows(intRowCount)("CompContactName").ToString
+                txtBox14 = _dataset1.Tables(0).Rows(intRowCount)("CompContactEmail").ToString
+
+                txtBox1_1_6 = _dataset1.Tables(0).Rows(intRowCount)("R_SSN").ToString
+                txtBox1_10 = _dataset1.Tables(0).Rows(intRowCount)("R_FNAME").ToString
+                txtBox1_11 = _dataset1.Tables(0).Rows(intRowCount)("R_MNAME").ToString
+                txtBox1_12 = _dataset1.Tables(0).Rows(intRowCount)("R_LNAME").ToString
+                txtBox1_13 = _dataset1.Tables(0).Rows(intRowCount)("R_SUFFIX").ToString
+                txtBox1_14 = _dataset1.Tables(0).Rows(intRowCount)("RecAddress1").ToString
+                txtBox1_15 = _dataset1.Tables(0).Rows(intRowCount)("RecAddress2").ToString
+                txtBox1_16 = _dataset1.Tables(0).Rows(intRowCount)("RecCity").ToString
+                txtBox1_17 = _dataset1.Tables(0).Rows(intRowCount)("RecState").ToString
+                txtBox1_18 = _dataset1.Tables(0).Rows(intRowCount)("RecZip").ToString
+                ' The employee zip is split the same way, and the 4-character prefix feeds
+                ' Employees_country_.
+                If Not String.IsNullOrEmpty(txtBox1_18.Trim) Then
+                    txtRecCountry = StringUtil.GetLeft(txtBox1_18, 4)
+                    txtRecCountry = Replace(txtRecCountry, ", ", "")
+                    txtBox1_18 = txtBox1_18.Remove(0, 4)
+                End If
+                If String.IsNullOrEmpty(txtBox1_17.Trim) Then
+                    txtBox1_17 = txtBox1_16
+                End If
+                txtBox1_6 = _dataset1.Tables(0).Rows(intRowCount)("RecPhone").ToString
+                txtBox1_7 = _dataset1.Tables(0).Rows(intRowCount)("RecEmail").ToString
+
+                ' Assigning a string to a Boolean uses VB conversion: "True" and "False"
+                ' convert, but a null column gives "", which throws InvalidCastException and
+                ' drops the whole list.
+                chkVoidInd = _dataset1.Tables(0).Rows(intRowCount)("IsVoid").ToString
+                chkstatutoryemployee = _dataset1.Tables(0).Rows(intRowCount)("IsStatutoryEmployee").ToString
+                chkretirementplan = _dataset1.Tables(0).Rows(intRowCount)("IsRetirementPlan").ToString
+                chkthirdpartysickpay = _dataset1.Tables(0).Rows(intRowCount)("IsThirdPartySickPay").ToString
+                txtBox16_1_7 = _dataset1.Tables(0).Rows(intRowCount)("ACCT_NO").ToString
+                txtBox16_1_8 = _dataset1.Tables(0).Rows(intRowCount)("Wages").ToString
+                txtBox16_1_9 = _dataset1.Tables(0).Rows(intRowCount)("FEDTX_WH").ToString
+                txtBox16_1_10 = _dataset1.Tables(0).Rows(intRowCount)("SS_WAGES").ToString
+                txtBox16_1_11 = _dataset1.Tables(0).Rows(intRowCount)("SSTX_WH").ToString
+                txtBox16_1_12 = _dataset1.Tables(0).Rows(intRowCount)("MED_WAGES").ToString
+                txtBox16_1_13 = _dataset1.Tables(0).Rows(intRowCount)("MEDTX_WH").ToString
+                txtBox16_1_15 = _dataset1.Tables(0).Rows(intRowCount)("SS_TIPS").ToString
+                txtBox16_1_17 = _dataset1.Tables(0).Rows(intRowCount)("ALLOC_TIPS").ToString
+                txtBox16_1_14 = _dataset1.Tables(0).Rows(intRowCount)("DEP_BENF").ToString
+                txtBox16_1_16 = _dataset1.Tables(0).Rows(intRowCount)("NON_PLAN").ToString
+                txtBox19 = _dataset1.Tables(0).Rows(intRowCount)("CodeA").ToString
+                txtBox1_8 = _dataset1.Tables(0).Rows(intRowCount)("AmtA").ToString
+                txtBox20 = _dataset1.Tables(0).Rows(intRowCount)("CodeB").ToString
+                txtAmtB = _dataset1.Tables(0).Rows(intRowCount)("AmtB").ToString
+                txtBox21 = _dataset1.Tables(0).Rows(intRowCount)("CodeC").ToString
+                txtBox16_1_18 = _dataset1.Tables(0).Rows(intRowCount)("AmtC").ToString
+                TxtBox12Code1 = _dataset1.Tables(0).Rows(intRowCount)("CodeD").ToString
+                TxtBox12Code2 = _dataset1.Tables(0).Rows(intRowCount)("AmtD").ToString
+
+                ' The numbering crosses over here. OtherLine1 reaches Other_a_ through
+                ' txtOtherBox12_3, and OtherLine3 reaches Other_c_. OtherAmtLine1 to 3 also
+                ' map to a to c, so each description stays paired with its amount.
+                txtOtherBox12_3 = _dataset1.Tables(0).Rows(intRowCount)("OtherLine1").ToString
+                txtOtherBox12_2 = _dataset1.Tables(0).Rows(intRowCount)("OtherLine2").ToString
+                txtOtherBox12_1 = _dataset1.Tables(0).Rows(intRowCount)("OtherLine3").ToString
+
+                txtBox15 = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine1").ToString
+                txtBox16 = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine2").ToString
+                txtBox17 = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine3").ToString
+
+                Dim TxtBox5TtocCheckbox As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC1").ToString
+                Dim TxtBox5TtocCheckbox1 As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC2").ToString
+
+                Dim TxtBox5State As String = _dataset1.Tables(0).Rows(intRowCount)("StateCode1").ToString
+                Dim TxtBox5StateEmplrId As String = _dataset1.Tables(0).Rows(intRowCount)("StateId1").ToString
+                ' The state filing flags follow the same string-to-Boolean rule, so a null
+                ' column throws.
+                Dim chkstatefiling1 As Boolean = _dataset1.Tables(0).Rows(intRowCount)("IsStateFiling1").ToString
+                Dim TxtBox15StateWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateWages1").ToString
+                Dim TxtBox16StateIncomeTax As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateIncome1").ToString
+                Dim TxtBox17LocalWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalWages1").ToString
+                Dim TxtBox18Local As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalIncome1").ToString
+                Dim TxtBox19Locality As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName1").ToString
+                Dim TxtBox19State As String = _dataset1.Tables(0).Rows(intRowCount)("StateCode2").ToString
+                Dim TxtBox19StateEmployerIdNum As String = _dataset1.Tables(0).Rows(intRowCount)("StateId2").ToString
+                Dim chkstatefiling2 As Boolean = _dataset1.Tables(0).Rows(intRowCount)("IsStateFiling2").ToString
+                Dim TxtBox2StateWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateWages2").ToString
+                Dim TxtBox3StateIncomeTax As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateIncome2").ToString
+                Dim TxtBox4LocalWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalWages2").ToString
+                Dim TxtBox5Local As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalIncome2").ToString
+                Dim TxtBox6Locality As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName2").ToString
+
+                formItemW2.VOID_ = chkVoidInd
+                formItemW2.Employer_ID_number_ = txtBox1_9
+                ' The employer name is trimmed first and then cut to at most 40 characters.
+                formItemW2.Employers_Name_ = StringUtil.GetLeft(txtBox2.Trim(), 40)
+                formItemW2.Employers_address_1_ = txtBox3.Trim
+                formItemW2.Employers_address_2_ = txtBox4.Trim
+                formItemW2.Employers_city_ = txtBox5.Trim
+                formItemW2.Employers_state_ = txtBox6.Trim
+                formItemW2.Employers_country_code_ = txtBox8.Trim
+                formItemW2.Employers_ZIP_code_ = txtBox7.Trim
+                formItemW2.Payers_phone_ = txtBox12.Trim
+                formItemW2.Employers_contact_name_ = txtBox13.Trim
+                formItemW2.Payer_email_ = txtBox14.Trim
+                ' The employer ID and SSN are not trimmed; they go out exactly as PrepareW2
+                ' decrypted them.
+                formItemW2.Employee_social_number_ = txtBox1_1_6
+                formItemW2.Employees_first_name_ = txtBox1_10.Trim
+                formItemW2.Employees_initial_ = txtBox1_11.Trim
+                formItemW2.Employees_last_name_ = txtBox1_12.Trim
+                formItemW2.Employees_suffix_ = txtBox1_13.Trim
+                formItemW2.Employees_address_1_ = txtBox1_14.Trim
+                formItemW2.Employees_address_2_ = txtBox1_15.Trim
+                formItemW2.Employees_city_ = txtBox1_16.Trim()
+                formItemW2.Employees_state_ = txtBox1_17.Trim()
+                formItemW2.Employees_ZIP_code_ = txtBox1_18.Trim
+                formItemW2.Employees_country_ = txtRecCountry.Trim
+                formItemW2.Recipient_phone_ = txtBox1_6.Trim
+                formItemW2.Recipient_email_ = txtBox1_7.Trim
+                formItemW2.Control_number_ = txtBox16_1_7.Trim()
+                formItemW2.Retirement_plan_ = chkretirementplan
+                formItemW2.Statutory_employee_ = chkstatutoryemployee
+                formItemW2.Thirdparty_sick_pay_ = chkthirdpartysickpay
+                ' An amount is set only when its column text is non-empty, so GetNumber never
+                ' sees empty text. An empty or null column leaves the property at whatever
+                ' value a new form item holds.
+                If Not String.IsNullOrEmpty(txtBox16_1_8) Then formItemW2.Wages_tips_other_ = PrintTaxForms.GetNumber(txtBox16_1_8)
+                If Not String.IsNullOrEmpty(txtBox16_1_9) Then formItemW2.Federal_tax_withheld_ = PrintTaxForms.GetNumber(txtBox16_1_9)
+                If Not String.IsNullOrEmpty(txtBox16_1_10) Then formItemW2.Social_security_wages_ = PrintTaxForms.GetNumber(txtBox16_1_10)
+                If Not String.IsNullOrEmpty(txtBox16_1_11) Then formItemW2.Social_security_withheld_ = PrintTaxForms.GetNumber(txtBox16_1_11)
+                If Not String.IsNullOrEmpty(txtBox16_1_12) Then formItemW2.Medicare_wages_tips_ = PrintTaxForms.GetNumber(txtBox16_1_12)
+                If Not String.IsNullOrEmpty(txtBox16_1_13) Then formItemW2.Medicare_tax_withheld_ = PrintTaxForms.GetNumber(txtBox16_1_13)
+                If Not String.IsNullOrEmpty(txtBox16_1_15) Then formItemW2.Social_security_tips_ = PrintTaxForms.GetNumber(txtBox16_1_15)
+                If Not String.IsNullOrEmpty(txtBox16_1_17) Then formItemW2.Allocated_tips_ = PrintTaxForms.GetNumber(txtBox16_1_17)
+                If Not String.IsNullOrEmpty(txtBox16_1_14) Then formItemW2.Dependent_care_benefits_ = PrintTaxForms.GetNumber(txtBox16_1_14)
+                If Not String.IsNullOrEmpty(txtBox16_1_16) Then formItemW2.Nonqualified_457_ = PrintTaxForms.GetNumber(txtBox16_1_16)
+                formItemW2._12_code_a_ = txtBox19.Trim()
+                If Not String.IsNullOrEmpty(txtBox1_8) Then formItemW2._12_amt_a_ = PrintTaxForms.GetNumber(txtBox1_8)
+                formItemW2._12_code_b_ = txtBox20.Trim()
+                If Not String.IsNullOrEmpty(txtAmtB) Then formItemW2._12_amt_b_ = PrintTaxForms.GetNumber(txtAmtB)
+                formItemW2._12_code_c_ = txtBox21.Trim()
+                If Not String.IsNullOrEmpty(txtBox16_1_18) Then formItemW2._12_amt_c_ = PrintTaxForms.GetNumber(txtBox16_1_18)
+                formItemW2._12_code_d_ = TxtBox12Code1.Trim()
+                If Not String.IsNullOrEmpty(TxtBox12Code2) Then formItemW2._12_amt_d_ = PrintTaxForms.GetNumber(TxtBox12Code2)
+                formItemW2.Other_a_ = txtOtherBox12_3.Trim()
+                formItemW2.Other_b_ = txtOtherBox12_2.Trim()
+                formItemW2.Other_c_ = txtOtherBox12_1.Trim()
+                If Not String.IsNullOrEmpty(txtBox15) Then formItemW2.Other_amt_a_ = PrintTaxForms.GetNumber(txtBox15)
+                If Not String.IsNullOrEmpty(txtBox16) Then formItemW2.Other_amt_b_ = PrintTaxForms.GetNumber(txtBox16)
+                If Not String.IsNullOrEmpty(txtBox17) Then formItemW2.Other_amt_c_ = PrintTaxForms.GetNumber(txtBox17)
+                formItemW2.TTOC_1_ = TxtBox5TtocCheckbox.Trim()
+                formItemW2.TTOC_2_ = TxtBox5TtocCheckbox1.Trim()
+                ' There are two state and local slots: columns ending in 1 fill the _a_
+                ' properties, and columns ending in 2 fill the _b_ properties.
+                formItemW2.State_filing_a_ = chkstatefiling1
+                formItemW2.StatePayers_state_a1_ = TxtBox5State.Trim()
+                formItemW2.Employers_state_ID_no_a_ = TxtBox5StateEmplrId.Trim()
+                If Not String.IsNullOrEmpty(TxtBox15StateWages) Then formItemW2.State_wages_tips_a_ = PrintTaxForms.GetNumber(TxtBox15StateWages)
+                If Not String.IsNullOrEmpty(TxtBox16StateIncomeTax) Then formItemW2.State_income_tax_a_ = PrintTaxForms.GetNumber(TxtBox16StateIncomeTax)
+                If Not String.IsNullOrEmpty(TxtBox17LocalWages) Then formItemW2.Local_wages_tips_a_ = PrintTaxForms.GetNumber(TxtBox17LocalWages)
+                If Not String.IsNullOrEmpty(TxtBox18Local) Then formItemW2.Local_income_tax_a_ = PrintTaxForms.GetNumber(TxtBox18Local)
+                formItemW2.Locality_name_a_ = TxtBox19Locality.Trim()
+                formItemW2.State_filing_b_ = chkstatefiling2
+                formItemW2.StatePayers_state_b1_ = TxtBox19State.Trim()
+                formItemW2.Employers_state_ID_no_b_ = TxtBox19StateEmployerIdNum.Trim()
+                If Not String.IsNullOrEmpty(TxtBox2StateWages) Then formItemW2.State_wages_tips_b_ = PrintTaxForms.GetNumber(TxtBox2StateWages)
+                If Not String.IsNullOrEmpty(TxtBox3StateIncomeTax) Then formItemW2.State_income_tax_b_ = PrintTaxForms.GetNumber(TxtBox3StateIncomeTax)
+                If Not String.IsNullOrEmpty(TxtBox4LocalWages) Then formItemW2.Local_wages_tips_b_ = PrintTaxForms.GetNumber(TxtBox4LocalWages)
+                If Not String.IsNullOrEmpty(TxtBox5Local) Then formItemW2.Local_income_tax_b_ = PrintTaxForms.GetNumber(TxtBox5Local)
+                formItemW2.Locality_name_b_ = TxtBox6Locality.Trim()
+
+                ' Any other text, including empty, leaves Kind_of_Payer_ at the new form
+                ' item's value.
+                If txtBox9 = "941 (Regular)" Then
+                    formItemW2.Kind_of_Payer_ = "R"
+                ElseIf txtBox9 = "943 (Agricultural)" Then
+                    formItemW2.Kind_of_Payer_ = "A"
+                ElseIf txtBox9 = "944 (Annual)" Then
+                    formItemW2.Kind_of_Payer_ = "F"
+                ElseIf txtBox9 = "Military" Then
+                    formItemW2.Kind_of_Payer_ = "M"
+                ElseIf txtBox9 = "Railroad (CT-1)" Then
+                    formItemW2.Kind_of_Payer_ = "X"
+                ElseIf txtBox9 = "Medicare Govt. Emp." Then
+                    formItemW2.Kind_of_Payer_ = "Q"
+                ElseIf txtBox9 = "Household Employer" Then
+                    formItemW2.Kind_of_Payer_ = "H"
+                End If
+
+                ' Any other text, including empty, leaves Kind_of_Employer_ at the new form
+                ' item's value.
+                If txtBox10_11 = "None Apply" Then
+                    formItemW2.Kind_of_Employer_ = "N"
+                ElseIf txtBox10_11 = "Federal govt." Then
+                    formItemW2.Kind_of_Employer_ = "F"
+                ElseIf txtBox10_11 = "State/local non-501c" Then
+                    formItemW2.Kind_of_Employer_ = "S"
+                ElseIf txtBox10_11 = "State/local 501c" Then
+                    formItemW2.Kind_of_Employer_ = "Y"
+                ElseIf txtBox10_11 = "501c non-govt." Then
+                    formItemW2.Kind_of_Employer_ = "T"
+                End If
+
+                efileDataList.Add(formItemW2)
+
+                MyMsg.FlushMemory()
+            Next
+
+            Return efileDataList
+
+        Catch ex As Exception
+            BaseExcelExport.WriteLog("W-2 Collect Data", ex.Message, ex.StackTrace, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.Message))
+
+            Return Nothing
+        End Try
+    End Function
+
+End Class
