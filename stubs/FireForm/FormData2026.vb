@@ -1,0 +1,475 @@
+' Stand-in for the FireForm form library (data objects), written from the callers in src; not the real library.
+' Tax year 2026 forms that are printed (and some also e-filed): each class carries exactly the properties the code sets.
+
+Namespace FireFormData.Forms2026
+
+    ' Form 1099-NEC: one object per form, printed (PrintTax*.vb) and e-filed (EfileTax*.vb, through FireFormTypes.GetNewFromInterfaceName); the properties are the boxes the callers fill.
+    Public Class _1099_NEC
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_firstname_ As String
+        Public Property PAYERS_name_1_ As String
+        Public Property PAYERS_street_address_1_ As String
+        Public Property PAYERS_street_address_2_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_state_ As String
+        Public Property PAYERS_country_ As String
+        Public Property PAYERS_ZIP_code_ As String
+        Public Property PAYERS_telephone_no_ As String
+        Public Property RECIPIENTS_TIN_ As String
+        Public Property RECIPIENTS_first_name_ As String
+        Public Property RECIPIENTS_businessname_ As String
+        Public Property RECIPIENTS_street_address_1_ As String
+        Public Property RECIPIENTS_street_address_2_ As String
+        Public Property RECIPIENTS_city_ As String
+        Public Property RECIPIENTS_state_ As String
+        Public Property RECIPIENTS_country_ As String
+        Public Property RECIPIENTS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property _2nd_TIN_not_ As Boolean
+        Public Property Account_number_ As String
+        Public Property Nonemployee_compensation_ As Decimal
+        Public Property Tip_amount_ As Decimal
+        Public Property TTOC_1_ As String
+        Public Property TTOC_2_ As String
+        Public Property Overtime_amount_ As Decimal
+        Public Property Payer_sales_5000_more As Boolean
+        Public Property Excess_goldenparachute_payments_ As Decimal
+        Public Property Federal_tax_withheld_ As Decimal
+        Public Property StatePayers_state_a1_ As String
+        Public Property StatePayers_state_no_A_ As String
+        Public Property State_income_A_ As Decimal
+        Public Property State_tax_withheld_A_ As Decimal
+        Public Property StatePayers_state_b1_ As String
+        Public Property StatePayers_state_no_B_ As String
+        Public Property State_income_B_ As Decimal
+        Public Property State_tax_withheld_B_ As Decimal
+        Public Property PAYERS_lastname_ As String
+        Public Property PAYERS_contact_name_ As String
+        Public Property Payer_email_ As String
+        Public Property RECIPIENTS_middle_ As String
+        Public Property RECIPIENTS_last_name_ As String
+        Public Property RECIPIENTS_suffix_ As String
+        Public Property Recipient_phone_ As String
+        Public Property Recipient_email_ As String
+        Public Property State_filing_a_ As Boolean
+        Public Property State_filing_b_ As Boolean
+    End Class
+
+    ' Form 1099-A: one object per form, printed (PrintTax*.vb); the properties are the boxes the callers fill.
+    Public Class _1099_A
+        Public Property LENDERS_TIN_ As String
+        Public Property LENDERS_Name1_ As String
+        Public Property LENDERS_address2_ As String
+        Public Property LENDERS_address1_ As String
+        Public Property LENDERS_city_ As String
+        Public Property LENDERS_state_ As String
+        Public Property LENDERS_country_ As String
+        Public Property LENDERS_postal_code_ As String
+        Public Property LENDERS_telephone_number_ As String
+        Public Property BORROWERS_TIN_ As String
+        Public Property BORROWERS_Name1_ As String
+        Public Property BORROWERS_Name2_ As String
+        Public Property BORROWERS_Address_ As String
+        Public Property BORROWERS_city_ As String
+        Public Property BORROWERS_state_ As String
+        Public Property BORROWERS_country_ As String
+        Public Property BORROWERS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property Account_number_ As String
+        Public Property borrower_liable_ As Boolean
+        Public Property Date_closing_ As Date
+        Public Property Balance_principal_ As Decimal
+        Public Property Gross_proceeds_ As Decimal
+        Public Property Description_property_ As String
+    End Class
+
+    ' Form 1099-B: one object per form, printed (PrintTax*.vb) and e-filed (EfileTax*.vb, through FireFormTypes.GetNewFromInterfaceName); the properties are the boxes the callers fill.
+    Public Class _1099_B
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_firstname_ As String
+        Public Property PAYERS_name1_ As String
+        Public Property PAYERS_address1_ As String
+        Public Property PAYERS_address2_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_state_ As String
+        Public Property PAYERS_country_ As String
+        Public Property PAYERS_zip_ As String
+        Public Property PAYERS_phone_ As String
+        Public Property RECIPIENTS_TIN_ As String
+        Public Property RECIPIENTS_businessname_ As String
+        Public Property RECIPIENTS_name1_ As String
+        Public Property RECIPIENTS_address1_ As String
+        Public Property RECIPIENTS_address2_ As String
+        Public Property RECIPIENTS_city_ As String
+        Public Property RECIPIENTS_state_ As String
+        Public Property RECIPIENTS_country_ As String
+        Public Property RECIPIENTS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property FATCA_filiing_requirement_ As Boolean
+        Public Property _2nd_TIN_not_ As Boolean
+        Public Property Account_number_ As String
+        Public Property CUSIP_number_ As String
+        Public Property Applicable_checkbox_ As String
+        Public Property Description_property_ As String
+        Public Property Date_acquired_ As Date
+        Public Property Date_sold_ As Date
+        Public Property Proceeds_ As Decimal
+        Public Property Cost_other_basis_ As Decimal
+        Public Property Accrued_market_discount_ As Decimal
+        Public Property Wash_loss_disallowed_ As Decimal
+        Public Property Federal_tax_withheld_ As Decimal
+        Public Property Short_term_gain_or_loss_ As Boolean
+        Public Property Long_term_gain_or_loss_ As Boolean
+        Public Property Ordinary_ As Boolean
+        Public Property Collectibles_ As Boolean
+        Public Property QOF_ As Boolean
+        Public Property noncovered_security_ As Boolean
+        Public Property Gross_proceeds_ As Boolean
+        Public Property Net_proceeds_ As Boolean
+        Public Property loss_not_allowed_1d_ As Boolean
+        Public Property basis_reported_toIRS_ As Boolean
+        Public Property Profit_loss_closed_contracts_ As Decimal
+        Public Property loss_open_contracts_17_ As Decimal
+        Public Property loss_open_contracts_18_ As Decimal
+        Public Property Aggregate_profit_loss_contracts_ As Decimal
+        Public Property Bartering_ As Decimal
+        Public Property State_name1_ As String
+        Public Property State_identification_a_ As String
+        Public Property State_tax_withheld_a_ As Decimal
+        Public Property State_name2_ As String
+        Public Property State_identification_b_ As String
+        Public Property State_tax_withheld_b_ As Decimal
+        Public Property PAYERS_lastname_ As String
+        Public Property PAYERS_contact_name_ As String
+        Public Property PAYERS_email_ As String
+        Public Property RECIPIENTS_middle_ As String
+        Public Property RECIPIENTS_name2_ As String
+        Public Property RECIPIENTS_suffix_ As String
+        Public Property RECIPIENTS_phone_ As String
+        Public Property RECIPIENTS_email_ As String
+    End Class
+
+    ' Form 1099-C: one object per form, printed (PrintTax*.vb) and e-filed (EfileTax*.vb, through FireFormTypes.GetNewFromInterfaceName); the properties are the boxes the callers fill.
+    Public Class _1099_C
+        Public Property CREDITORS_federal_ID_no_ As String
+        Public Property CREDITORS_Name1_ As String
+        Public Property CREDITORS_address2_ As String
+        Public Property CREDITORS_address1_ As String
+        Public Property CREDITORS_city_ As String
+        Public Property CREDITORS_state_ As String
+        Public Property CREDITORS_country_ As String
+        Public Property CREDITORS_ZIP_code_ As String
+        Public Property CREDITORS_telephone_number_ As String
+        Public Property DEBTORS_TIN_ As String
+        Public Property DEBTORS_Name1_ As String
+        Public Property DEBTORS_middle_ As String
+        Public Property DEBTORS_Name2_ As String
+        Public Property DEBTORS_suffix_ As String
+        Public Property DEBTORS_businessname_ As String
+        Public Property DEBTORS_Address1_ As String
+        Public Property DEBTORS_Address2_ As String
+        Public Property DEBTORS_city_ As String
+        Public Property DEBTORS_state_ As String
+        Public Property DEBTORS_country_ As String
+        Public Property DEBTORS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property Account_number_ As String
+        Public Property Debtor_liable_ As Boolean
+        Public Property Date_identifiable_ As Date
+        Public Property Amount_debt_discharged_ As Decimal
+        Public Property Interest_included_ As Decimal
+        Public Property Debt_description1_ As String
+        Public Property Identifiable_event_code_ As String
+        Public Property Fair_market_value_ As Decimal
+        Public Property CREDITORS_firstname_ As String
+        Public Property CREDITORS_lastname_ As String
+        Public Property CREDITORS_contact_name_ As String
+        Public Property Creditors_email_ As String
+        Public Property Recipient_phone_ As String
+        Public Property Recipient_email_ As String
+    End Class
+
+    ' Form 1099-DIV: one object per form, printed (PrintTax*.vb); the properties are the boxes the callers fill.
+    Public Class _1099_DIV
+        Public Property VOID_ As Boolean
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_firstname_ As String
+        Public Property PAYERS_name_1_ As String
+        Public Property PAYERS_street_address_2_ As String
+        Public Property PAYERS_street_address_1_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_state_ As String
+        Public Property PAYERS_country_ As String
+        Public Property PAYERS_postal_code_ As String
+        Public Property PAYERS_telephone_no_ As String
+        Public Property RECIPIENTS_TIN_ As String
+        Public Property RECIPIENTS_businessname_ As String
+        Public Property RECIPIENTS_name_1_ As String
+        Public Property RECIPIENTS_street_address_2_ As String
+        Public Property RECIPIENTS_street_address_1_ As String
+        Public Property RECIPIENTS_city_ As String
+        Public Property RECIPIENTS_state_ As String
+        Public Property RECIPIENTS_country_ As String
+        Public Property RECIPIENTS_postal_code_ As String
+        Public Property CORRECTED_ As Boolean
+        Public Property FATCA_filiing_requirement_ As Boolean
+        Public Property _2nd_TIN_not_ As Boolean
+        Public Property Account_number_ As String
+        Public Property Total_ordinary_dividends_ As Decimal
+        Public Property Qualified_dividends_ As Decimal
+        Public Property capital_gain_distr_ As Decimal
+        Public Property Urecap_Sec_1250_ As Decimal
+        Public Property Section_1202_gain_ As Decimal
+        Public Property Collectibles_gain_ As Decimal
+        Public Property Section_897_ordinary_dividends_ As Decimal
+        Public Property Section_897_capital_gain_ As Decimal
+        Public Property Nondividend_distributions_ As Decimal
+        Public Property Federal_tax_withheld_ As Decimal
+        Public Property Section_199A_dividends_ As Decimal
+        Public Property Investment_expenses_ As Decimal
+        Public Property Foreign_tax_paid_ As Decimal
+        Public Property Foreign_country_USPossession_ As String
+        Public Property Cash_liquidation_distributions_ As Decimal
+        Public Property Noncash_liquidation_distributions_ As Decimal
+        Public Property Exempt_Interest_dividends_ As Decimal
+        Public Property bond_Interest_dividends_ As Decimal
+        Public Property StatePayers_state_a1_ As String
+        Public Property StatePayers_state_no_A_ As String
+        Public Property State_tax_withheld_A_ As Decimal
+        Public Property StatePayers_state_b1_ As String
+        Public Property StatePayers_state_no_B_ As String
+        Public Property State_tax_withheld_B_ As Decimal
+    End Class
+
+    ' Form 1099-G: one object per form, printed (PrintTax*.vb) and e-filed (EfileTax*.vb, through FireFormTypes.GetNewFromInterfaceName); the properties are the boxes the callers fill.
+    Public Class _1099_G
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_Name1_ As String
+        Public Property PAYERS_address2_ As String
+        Public Property PAYERS_address1_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_state_ As String
+        Public Property PAYERS_country_code_ As String
+        Public Property PAYERS_postal_code_ As String
+        Public Property PAYERS_telephone_no_ As String
+        Public Property RECIPIENTS_TIN_ As String
+        Public Property RECIPIENTS_name_1_ As String
+        Public Property RECIPIENTS_address_1_ As String
+        Public Property RECIPIENTS_address_2_ As String
+        Public Property RECIPIENTS_businessname_ As String
+        Public Property RECIPIENTS_city_ As String
+        Public Property RECIPIENTS_state_ As String
+        Public Property RECIPIENTS_country_ As String
+        Public Property RECIPIENTS_postal_code_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property trade_business_income_ As Boolean
+        Public Property Account_number_ As String
+        Public Property _2nd_TIN_not_ As Boolean
+        Public Property Unemployment_compensation_ As Decimal
+        Public Property StateLocal_Tax_RefundsCredits_ As Decimal
+        Public Property Box2_amount_taxyear_ As Integer
+        Public Property Federal_tax_withheld_ As Decimal
+        Public Property RTAA_payments_ As Decimal
+        Public Property Taxable_grants_ As Decimal
+        Public Property Agriculture_payments_ As Decimal
+        Public Property Market_gain_ As Decimal
+        Public Property Family_leave_benefits_ As Decimal
+        Public Property State_a1_ As String
+        Public Property State_identification_a_ As String
+        Public Property State_tax_withheld_a_ As Decimal
+        Public Property State_b1_ As String
+        Public Property State_identification_b_ As String
+        Public Property State_tax_withheld_b_ As Decimal
+        Public Property PAYERS_email_ As String
+        Public Property PAYERS_contact_name_ As String
+        Public Property RECIPIENTS_middle_ As String
+        Public Property RECIPIENTS_name_2_ As String
+        Public Property RECIPIENTS_suffix_ As String
+        Public Property RECIPIENTS_phone_ As String
+        Public Property RECIPIENTS_email_ As String
+        Public Property State_filing_a_ As Boolean
+        Public Property State_filing_b_ As Boolean
+    End Class
+
+    ' Form 1099-INT: one object per form, printed (PrintTax*.vb) and e-filed (EfileTax*.vb, through FireFormTypes.GetNewFromInterfaceName); the properties are the boxes the callers fill.
+    Public Class _1099_INT
+        Public Property VOID_ As Boolean
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_firstname_ As String
+        Public Property PAYERS_name_1_ As String
+        Public Property PAYERS_street_address_2_ As String
+        Public Property PAYERS_street_address_1_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_state_ As String
+        Public Property PAYERS_country_ As String
+        Public Property PAYERS_postal_code_ As String
+        Public Property PAYERS_telephone_no_ As String
+        Public Property RECIPIENTS_TIN_ As String
+        Public Property RECIPIENTS_first_name_ As String
+        Public Property RECIPIENTS_businessname_ As String
+        Public Property RECIPIENTS_street_address_2_ As String
+        Public Property RECIPIENTS_street_address_1_ As String
+        Public Property RECIPIENTS_city_ As String
+        Public Property RECIPIENTS_state_ As String
+        Public Property RECIPIENTS_country_ As String
+        Public Property RECIPIENTS_postal_code_ As String
+        Public Property CORRECTED_ As Boolean
+        Public Property FATCA_filing_requirement_ As Boolean
+        Public Property _2nd_TIN_not_ As Boolean
+        Public Property Account_number_ As String
+        Public Property Payers_RTN_a_ As String
+        Public Property Interest_income_ As Decimal
+        Public Property Early_withdrawal_penalty_ As Decimal
+        Public Property Interest_US_Savings_ As Decimal
+        Public Property Federal_tax_withheld_ As Decimal
+        Public Property Investment_expenses_ As Decimal
+        Public Property Foreign_tax_paid_ As Decimal
+        Public Property Tax_exempt_interest_ As Decimal
+        Public Property Bond_interest_ As Decimal
+        Public Property Market_discount_ As Decimal
+        Public Property Bond_premium_ As Decimal
+        Public Property Foreign_country_USPossession_ As String
+        Public Property Bond_treasury_obligations_ As Decimal
+        Public Property Bond_tax_exempt_bond_ As Decimal
+        Public Property Tax_exempt_credit_CUSIP_ As String
+        Public Property StatePayers_state_a1_ As String
+        Public Property State_identification_a_ As String
+        Public Property State_tax_withheld_a_ As Decimal
+        Public Property StatePayers_state_b1_ As String
+        Public Property State_identification_b_ As String
+        Public Property State_tax_withheld_b_ As Decimal
+        Public Property PAYERS_lastname_ As String
+        Public Property PAYERS_contact_name_ As String
+        Public Property Payer_email_ As String
+        Public Property RECIPIENTS_middle_ As String
+        Public Property RECIPIENTS_last_name_ As String
+        Public Property RECIPIENTS_suffix_ As String
+        Public Property Recipient_phone_ As String
+        Public Property Recipient_email_ As String
+        Public Property State_filing_a_ As Boolean
+        Public Property State_filing_b_ As Boolean
+    End Class
+
+    ' Form 1099-PATR: one object per form, printed (PrintTax*.vb); the properties are the boxes the callers fill.
+    Public Class _1099_PATR
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_Name1_ As String
+        Public Property PAYERS_address2_ As String
+        Public Property PAYERS_address1_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_state_ As String
+        Public Property PAYERS_country_code_ As String
+        Public Property PAYERS_ZIP_code_ As String
+        Public Property PAYERS_telephone_number_ As String
+        Public Property RECIPIENTS_ As String
+        Public Property RECIPIENTS_Name1_ As String
+        Public Property RECIPIENTS_Name2_ As String
+        Public Property RECIPIENTS_Address1_ As String
+        Public Property RECIPIENTS_Address2_ As String
+        Public Property RECIPIENTS_city_ As String
+        Public Property RECIPIENTS_state_ As String
+        Public Property RECIPIENTS_country_ As String
+        Public Property RECIPIENTS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property _2nd_TIN_not_ As Boolean
+        Public Property Specified_Coop_ As Boolean
+        Public Property Account_number_ As String
+        Public Property Patronage_dividends_ As Decimal
+        Public Property Nonpatronage_distributions_ As Decimal
+        Public Property retain_allocations_ As Decimal
+        Public Property Fed_incometax_withheld_ As Decimal
+        Public Property Redemption_nonqualified_notices_ As Decimal
+        Public Property deduction_ As Decimal
+        Public Property Qualified_payments_ As Decimal
+        Public Property Qualified_items_ As Decimal
+        Public Property Investment_credit_ As Decimal
+        Public Property Work_credit_ As Decimal
+        Public Property SSTB_items_ As Decimal
+        Public Property _10a_Other_credits_ As Decimal
+    End Class
+
+    ' Form 1098-E: one object per form, printed (PrintTax*.vb) and e-filed (EfileTax*.vb, through FireFormTypes.GetNewFromInterfaceName); the properties are the boxes the callers fill.
+    Public Class _1098_E
+        Public Property LENDERS_TIN_ As String
+        Public Property LENDERS_name1_ As String
+        Public Property LENDERS_city_ As String
+        Public Property LENDERS_state_ As String
+        Public Property LENDERS_street_address2_ As String
+        Public Property LENDERS_street_address1_ As String
+        Public Property LENDERS_country_ As String
+        Public Property LENDERS_postal_code_ As String
+        Public Property LENDERS_telephone_number_ As String
+        Public Property BORROWERS_TIN_ As String
+        Public Property BORROWERS_name1_ As String
+        Public Property BORROWERS_businessname_ As String
+        Public Property BORROWERS_city_ As String
+        Public Property BORROWERS_state_ As String
+        Public Property BORROWERS_address2_ As String
+        Public Property BORROWERS_address1_ As String
+        Public Property BORROWERS_country_ As String
+        Public Property BORROWERS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property Account_number_ As String
+        Public Property loan_origination_fees_ As Boolean
+        Public Property Student_loan_interest_ As Decimal
+        Public Property LENDERS_firstname_ As String
+        Public Property LENDERS_lastname_ As String
+        Public Property LENDERS_contact_name_ As String
+        Public Property LENDERS_email_ As String
+        Public Property BORROWERS_middle_ As String
+        Public Property BORROWERS_name2_ As String
+        Public Property BORROWERS_suffix_ As String
+        Public Property BORROWERS_phone_ As String
+        Public Property BORROWERS_email_ As String
+    End Class
+
+    ' Form W-2G: one object per form, printed (PrintTax*.vb); the properties are the boxes the callers fill.
+    Public Class W_2G
+        Public Property PAYERS_TIN_ As String
+        Public Property PAYERS_name1_ As String
+        Public Property PAYERS_street_address1_ As String
+        Public Property PAYERS_street_address2_ As String
+        Public Property PAYERS_city_ As String
+        Public Property PAYERS_State_ As String
+        Public Property PAYERS_Country_ As String
+        Public Property PAYERS_ZIP_ As String
+        Public Property PAYERS_Telephone_number_ As String
+        Public Property Winners_TIN_ As String
+        Public Property WINNERS_name2_ As String
+        Public Property WINNERS_name1_ As String
+        Public Property WINNERS_street_address1_ As String
+        Public Property WINNERS_street_address2_ As String
+        Public Property WINNERS_City_ As String
+        Public Property WINNERS_State_ As String
+        Public Property WINNERS_Country_ As String
+        Public Property WINNERS_ZIP_ As String
+        Public Property VOID_ As Boolean
+        Public Property CORRECTED_ As Boolean
+        Public Property Reportable_winnings_ As Decimal
+        Public Property Date_won_ As Date
+        Public Property Type_of_wager_ As String
+        Public Property Federal_income_tax_withheld_ As Decimal
+        Public Property Transaction_ As String
+        Public Property Race_ As String
+        Public Property Winnings_identical_wagers_ As Decimal
+        Public Property Cashier_ As String
+        Public Property Window_ As String
+        Public Property First_ID_ As String
+        Public Property Second_ID_ As String
+        Public Property State_ As String
+        Public Property State_identification_no_ As String
+        Public Property State_winnings_ As Decimal
+        Public Property State_income_tax_withheld_ As Decimal
+        Public Property Local_winnings_ As Decimal
+        Public Property Local_income_tax_withheld_ As Decimal
+        Public Property Name_of_Locality_ As String
+    End Class
+
+End Namespace
