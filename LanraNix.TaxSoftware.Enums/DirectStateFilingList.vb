@@ -1,0 +1,67 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' States whose forms can be filed directly with the state. Each name, the postal code and the state's
+''' name in its several spellings, has the postal code as its description: the forms store postal codes.
+''' </summary>
+Public Enum DirectStateFilingList
+    <Description("AR")> AR
+    <Description("AR")> Arkansas
+    <Description("CO")> CO
+    <Description("CO")> Colorado
+    <Description("DC")> DC
+    <Description("DC")> DistrictOfColumbia
+    <Description("DC")> WASHINGTONDC
+    <Description("DE")> DE
+    <Description("DE")> Delaware
+    <Description("GA")> GA
+    <Description("GA")> Georgia
+    <Description("IA")> IA
+    <Description("IA")> Iowa
+    <Description("IL")> IL
+    <Description("IL")> Illinois
+    <Description("KS")> KS
+    <Description("KS")> Kansas
+    <Description("KY")> KY
+    <Description("KY")> Kentucky
+    <Description("LA")> LA
+    <Description("LA")> Louisiana
+    <Description("MA")> MA
+    <Description("MA")> Massachusetts
+    <Description("ME")> Maine
+    <Description("MI")> MI
+    <Description("MI")> Michigan
+    <Description("MN")> MN
+    <Description("MN")> Minnesota
+    <Description("MO")> MO
+    <Description("MO")> Missouri
+    <Description("MS")> MS
+    <Description("MS")> Mississippi
+    <Description("MT")> MT
+    <Description("MT")> Montana
+    <Description("NC")> NC
+    <Description("NC")> NorthCarolina
+    <Description("ND")> ND
+    <Description("ND")> NORTH_DAKOTA
+    <Description("ND")> NorthDakota
+    <Description("NE")> Nebraska
+    <Description("OK")> OK
+    <Description("OK")> Oklahoma
+    <Description("OR")> [Or]
+    <Description("OR")> OREGON
+    <Description("PA")> Pennsylvania
+    <Description("RI")> RI
+    <Description("RI")> RHODE_ISLAND
+    <Description("RI")> RhodeIsland
+    <Description("SC")> SC
+    <Description("SC")> SOUTH_CAROLINA
+    <Description("SC")> SouthCarolina
+    <Description("UT")> UT
+    <Description("UT")> Utah
+    <Description("VA")> VA
+    <Description("VA")> Virginia
+    <Description("VT")> VT
+    <Description("VT")> Vermont
+    <Description("WI")> WI
+    <Description("WI")> Wisconsin
+End Enum

@@ -1,0 +1,7 @@
+''' <summary>
+''' The kind of a phone number.
+''' </summary>
+Public Enum PhoneType
+    Phone
+    Fax
+End Enum
