@@ -278,9 +278,9 @@ Implements IRepository
     Public MustOverride Function GetData() As String Implements IRepository.GetData
 
     ''' <summary>
-    ''' This overload implements IRepository.GetPayeeData, even though its name here is GetData.
+    ''' This overload implements IRepository.GetData and IRepository.GetPayeeData.
     ''' </summary>
-    Public MustOverride Function GetData(ByVal id As Integer) As String Implements IRepository.GetPayeeData
+    Public MustOverride Function GetData(ByVal id As Integer) As String Implements IRepository.GetData, IRepository.GetPayeeData
 
     Public MustOverride Function GetPayerData(ByVal id As Integer) As String Implements IRepository.GetPayerData
 

@@ -10,7 +10,7 @@ Public Class DataListVm
     Inherits _BaseVM
 
     Private ReadOnly _currMdiHostVm As MdiHostVM
-    Property Filers As New ComponentModel.BindingList(Of FilerVm)
+    Property Filers As New System.ComponentModel.BindingList(Of FilerVm)
     Property SelectedIrsForm As IrsFormType
 
     Sub New(currentMdiHostVm As MdiHostVM, formType As IrsFormType)

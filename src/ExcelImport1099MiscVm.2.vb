@@ -32,7 +32,7 @@ Public Class ExcelImport1099MiscVm
     Public Shared Property Message As String
 
     Public Property CurrMdiHostVm As MdiHostVm
-    Public Property ListOfErrors As New List(Of ErrorExcel)
+    Public Property ListOfErrors As New List(Of LanraNix.TaxSoftware.Model.ErrorExcel)
     Sub New(currentFilerVm As FilerVm)
         MyBase.New(currentFilerVm)
     End Sub

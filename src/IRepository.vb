@@ -9,5 +9,9 @@ Public Interface IRepository
 	Function GetData(id As Integer) As String
 	Function Update() As Dictionary(Of String, String)
 	Function Delete() As String
+	Function IsValid() As Dictionary(Of String, String)
+	Function CancelEdit() As String
+	Function GetPayeeData(id As Integer) As String
+	Function GetPayerData(id As Integer) As String
 
 End Interface

@@ -54,6 +54,33 @@ Public Class PrintTax1099A
         Return New Dictionary(Of String, String)
         ' Not used yet for Print1099A
     End Function
+    Public Overrides Function CancelEdit() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Add() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Delete() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetData() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetData(ByVal id As Integer) As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetPayerData(ByVal id As Integer) As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Update() As Dictionary(Of String, String)
+        Throw New NotImplementedException()
+    End Function
 
     ''' <summary>
     ''' Fills the top list with unprinted recipients and the bottom list with printed ones for the

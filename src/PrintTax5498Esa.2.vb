@@ -53,6 +53,33 @@ Public Class PrintTax5498Esa
     Public Overrides Function IsValid() As Dictionary(Of String, String)
         Return New Dictionary(Of String, String)
     End Function
+    Public Overrides Function CancelEdit() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Add() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Delete() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetData() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetData(ByVal id As Integer) As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function GetPayerData(ByVal id As Integer) As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Function Update() As Dictionary(Of String, String)
+        Throw New NotImplementedException()
+    End Function
 
     ''' <summary>
     ''' Adds one FilerVm per filer Id; an empty result means success, otherwise it is the

@@ -214,7 +214,7 @@ Public MustInherit Class _BaseExcelImport
 
     Public MustOverride Function SaveData(ByRef excelDataTable As DataTable) As String
 
-    Public MustOverride Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
+    Public Overloads MustOverride Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
 
     Public MustOverride Function Modify(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
 

@@ -7,6 +7,7 @@ Namespace Validation
     ''' recipient keys, the text after the bar lists the field names that the message belongs to.
     ''' </summary>
     Public MustInherit Class ValidatorBase
+        Inherits ValidationStateID
 
         ''' <summary>
         ''' Entries are added with Dictionary.Add, which throws ArgumentException on a key already
@@ -461,6 +462,98 @@ Namespace Validation
             Return strReturn
         End Function
 
+        ' Date bounds, written as the messages show them and read with DateTime.Parse.
+        Protected ReadOnly FirstDayOf1800 As String = "1/1/1800"
+        Protected ReadOnly FirstDayOf1900 As String = "1/1/1900"
+        Protected ReadOnly LastDayOfTheYear As String = "12/31/" & BaseVm.SoftwareTaxYear
+        ''' <summary>
+        ''' The date a date of birth holds when none was entered.
+        ''' </summary>
+        Protected ReadOnly DefaultDate As String = "1/1/1900"
+        ''' <summary>
+        ''' The earliest year accepted in a year box.
+        ''' </summary>
+        Protected Const BeginningYear As Integer = 1900
+
+        ' Yearly limits for the tax year: the social security wage base and its 6.2% tax, the
+        ' household employee threshold and the code FF (QSEHRA, family) limit. The text forms go
+        ' into messages.
+        Protected Const SocialWagesAmount As Decimal = 184500D
+        Protected Const SocialWages As String = "$184,500.00"
+        Protected Const SocialTaxAmount As Decimal = 11439D
+        Protected Const SocialTax As String = "$11,439.00"
+        Protected Const HouseHoldWageCap As Decimal = 3000D
+        Protected Const HouseHoldWageMinimum As Decimal = 3000D
+        Protected Const Code12FfAmount As Decimal = 13100D
+
+        ''' <summary>
+        ''' Like CheckAmtField without formType: formType ("W2", "1099b", "1099q" or "") names the
+        ''' form and does not change the check.
+        ''' </summary>
+        Protected Function CheckAmtField(ByVal strValue As String, ByVal strField As String, ByVal isAllowZero As Boolean, ByVal formType As String) As String
+            Return CheckAmtField(strValue, strField, isAllowZero)
+        End Function
+
+        Protected Function CheckCityField(ByVal strValue As String, ByVal strField As String) As String
+            Return CheckLength(strValue, strField, 40, "city")
+        End Function
+
+        Protected Function CheckStringField35Chars(ByVal strValue As String, ByVal strField As String) As String
+            Return CheckLength(strValue, strField, 35, "string")
+        End Function
+
+        Protected Function CheckStringField1099A(ByVal strValue As String, ByVal strField As String) As String
+            Return CheckLength(strValue, strField, 36, "string")
+        End Function
+
+        Protected Function CheckStringField1099Cap(ByVal strValue As String, ByVal strField As String) As String
+            Return CheckLength(strValue, strField, 35, "string")
+        End Function
+
+        ''' <summary>
+        ''' The rule of the length helpers: a value longer than maxLength adds "Box N can not be
+        ''' more than maxLength characters." under "InValid kind value|strField". The value is
+        ''' returned unchanged.
+        ''' </summary>
+        Protected Function CheckLength(ByVal strValue As String, ByVal strField As String, ByVal maxLength As Integer, ByVal kind As String) As String
+            If strValue IsNot Nothing AndAlso strValue.Length > maxLength Then
+                RetErrors.Add("InValid " & kind & " value|" & strField, "Box " & Replace(Replace(strField, "f", ""), "BOX", "") & " can not be more than " & maxLength & " characters.")
+            End If
+            Return strValue
+        End Function
+
+        ''' <summary>
+        ''' True for name@domain.tld whose top-level domain is in the list of top-level domains
+        ''' (when that list can be read).
+        ''' </summary>
+        Protected Function ValidateEmail(ByVal email As String) As Boolean
+            If email Is Nothing OrElse Not Regex.IsMatch(email.Trim(), "^[A-Za-z0-9._%+'-]+@([A-Za-z0-9-]+\.)+[A-Za-z]{2,}$") Then Return False
+            Dim topLevelDomain As String = email.Trim().Substring(email.Trim().LastIndexOf("."c) + 1)
+            Dim domains As DataTable
+            Try
+                domains = LanraNix.Utilities.DbUtils.ExecuteSqLiteDataset(Base.DataConnString, LanraNix.Utilities.QueryBuilder.ChecktopDomainTable()).Tables(0)
+            Catch ex As Exception
+                Return True
+            End Try
+            Return domains.Rows.Count = 0 OrElse domains.AsEnumerable().Any(
+                Function(r) String.Equals(r("Domain").ToString().Trim().TrimStart("."c), topLevelDomain, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        Protected Sub ValidateEmailFormat(ByVal email As String)
+            If Not ValidateEmail(email) Then RetErrors.Add("Validation_Email", "The email is not valid.")
+        End Sub
+
+        ''' <summary>
+        ''' The lkupStateOrProvince rows of the state or province stateCode in country; none when
+        ''' the code is unknown there.
+        ''' </summary>
+        Protected Function ValidStateCode(ByVal country As String, ByVal stateCode As String) As DataTable
+            Dim parameters() As System.Data.SQLite.SQLiteParameter = {
+                New System.Data.SQLite.SQLiteParameter("@CountryCode", country),
+                New System.Data.SQLite.SQLiteParameter("@StateCode", stateCode)}
+            Return LanraNix.Utilities.DbUtils.ExecuteSqLiteDataset(Base.DataConnString,
+                "SELECT * FROM lkupStateOrProvince WHERE CountryCode = @CountryCode AND StateOrProvinceCode = @StateCode;", parameters).Tables(0)
+        End Function
 
     End Class
 End Namespace
