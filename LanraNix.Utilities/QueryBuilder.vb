@@ -116,7 +116,6 @@ Partial Public Class QueryBuilder
 
 #End Region
 
-
 #Region "   Start-up, schema upkeep and data clean-up"
 
    ''' <summary>
@@ -1109,8 +1108,6 @@ SELECT f.Id, p.Id, p.TaxId, p.EntityName1, p.EntityName2, p.AddressStreetLine1, 
    End Property
 
 #End Region
-
-
 
 #Region "   View and table text (the same text as src/Database/01-tables.sql and 03-views.sql)"
 
