@@ -14,6 +14,13 @@ Public Class BackupRestoreVm
 
 
     '******************************** "Backup and Restore Database Methods **********************************
+    ''' <summary>
+    ''' Copies the data file to backupFile, before a version update changes it.
+    ''' </summary>
+    Public Sub BackupDb(ByVal backupFile As String)
+        System.IO.File.Copy(BaseVm.CurrentDbPath, backupFile, True)
+    End Sub
+
     Public Function BackupLocalDb(ByRef backupDb As String) As String
          Dim strMsg As String = String.Empty
          Dim backupFile As String = backupDb

@@ -56,16 +56,28 @@ Public MustInherit Class BaseBusinessEntityVm
     Public Property PersonNameSuffix As String = String.Empty
     Public Property ParentCompany As String = String.Empty
 
-    Public Property AddressLine1 As AddressInfo = New AddressInfo
-    Public Property AddressLine2 As AddressInfo = New AddressInfo
-    Public Property City As AddressInfo = New AddressInfo
-    Public Property CountryCode As AddressInfo = New AddressInfo
-    Public Property StateOrProvince As AddressInfo = New AddressInfo
-    Public Property PostalCode As AddressInfo = New AddressInfo
+    Public Property AddressLine1 As String = String.Empty
+    Public Property AddressLine2 As String = String.Empty
+    Public Property City As String = String.Empty
+    Public Property CountryCode As String = String.Empty
+    Public Property StateOrProvince As String = String.Empty
+    Public Property PostalCode As String = String.Empty
 
+
+    Public ReadOnly Property AddressLines1And2 As String
+        Get
+            Return EntityAddress.AddressLines1and2
+        End Get
+    End Property
+
+    Public ReadOnly Property CityStateZip As String
+        Get
+            Return EntityAddress.CityStateZip
+        End Get
+    End Property
 
     Public Property ControlId As String = String.Empty
-    Public Property DictOfIrsForms As Dictionary(Of IrsFormType, IEnumerable(Of _BaseIrsFormVM)) = New Dictionary(Of IrsFormType, IEnumerable(Of _BaseIrsFormVM))
+    Public Property DictOfIrsForms As Dictionary(Of IrsFormType, IEnumerable(Of BaseIrsFormVm)) = New Dictionary(Of IrsFormType, IEnumerable(Of BaseIrsFormVm))
 
     Public ReadOnly Property TaxIdFormatted As String
         Get

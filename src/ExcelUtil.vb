@@ -55,7 +55,7 @@ Public Module ExcelUtil
             'Invalid Tax Id 
             strError = TaxIdType & " is not in proper format"
         ElseIf (strInput.Length = 11 AndAlso strInput <> "APPLIED FOR") Then
-            If Not ValidationTaxId.IsValidSocSecNum(objSSN:=strInput) Then
+            If Not ValidationTaxId.IsValidSocSecNum(strInput, False) Then
                 strError = TaxIdType & " is invalid"
             Else
                 strError = strInput

@@ -29,6 +29,12 @@ Public Class FilerVm
         End Get
     End Property
 
+    Public ReadOnly Property FullPayerName As String
+        Get
+            Return String.Format("{0} {1}", EntityName1, EntityName2).Trim()
+        End Get
+    End Property
+
     Public Sub New()
     End Sub
 
@@ -213,7 +219,7 @@ Public Class FilerVm
             ' check.
             IsTaxIdSsn = thisFiler.IsTaxIdSSN.Value
             TaxId = DataEncryption.Decrypt(thisFiler.TaxId)
-            CountryCode.CountryCode = thisFiler.AddressCountryCode
+            CountryCode = thisFiler.AddressCountryCode
             KindOfEmployer = thisFiler.CompKindOfEmployer
             KindOfPayer = thisFiler.CompKindOfPayer
             OfficeLocationCode = thisFiler.CompOfficeCode

@@ -710,7 +710,7 @@ Public Class MdiHostVm
          ' Every subfolder is deleted recursively, whatever it contains.
          Dim dirs As String() = Directory.GetDirectories(TempFolderPath)
 
-         For Each dir In dirs
+         For Each dir As String In dirs
             Directory.Delete(dir, True)
          Next
 

@@ -8,7 +8,7 @@ Public Module ValidationTaxId
     ''' hyphens are removed must be numeric. Trimmed length is limited to 11 for an SSN and 10 for
     ''' an EIN.
     ''' </summary>
-    Function IsValidTaxId(taxId As String, isTaxIdSsn As Boolean, isFormLink As Boolean)
+    Function IsValidTaxId(taxId As String, isTaxIdSsn As Boolean, Optional isFormLink As Boolean = False)
 
         ' Check against invalid values
         If {"Apply For", "Applied For", "AppliedFor"}.Any(Function(s) s.Equals(taxId, StringComparison.CurrentCultureIgnoreCase)) Then
