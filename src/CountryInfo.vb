@@ -10,6 +10,9 @@ Public Class CountryInfo
 
     Public Property Name() As String
 
+    Public Sub New()
+    End Sub
+
     ''' <summary>
     ''' A missing item raises an explicit exception with a message, before any field is read.
     ''' </summary>

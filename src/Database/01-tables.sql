@@ -152,8 +152,9 @@ CREATE TABLE FilingDeadlines (
 -- ----------------------------------------------------------------------
 
 -- countries, ISO 3166-1 two-letter codes
+-- Id is INT so that it maps onto the Integer property of CountryInfo (02-lookups.sql numbers the rows)
 CREATE TABLE lkupCountry (
-    Id   INTEGER PRIMARY KEY AUTOINCREMENT,
+    Id   INT PRIMARY KEY,
     Code TEXT,
     Name TEXT
 );

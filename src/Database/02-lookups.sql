@@ -88,6 +88,7 @@ INSERT INTO lkupCountry (Code, Name) VALUES
     ('VN', 'Vietnam'), ('VG', 'Virgin Islands, British'), ('VI', 'Virgin Islands, U.S.'),
     ('WF', 'Wallis and Futuna'), ('EH', 'Western Sahara'), ('YE', 'Yemen'),
     ('ZM', 'Zambia'), ('ZW', 'Zimbabwe'), ('AX', 'Åland Islands');
+UPDATE lkupCountry SET Id = rowid;
 
 -- Country codes accepted on ACA returns: the same two-letter list.
 INSERT INTO ACACountry (Code, Name) SELECT Code, Name FROM lkupCountry ORDER BY Id;
