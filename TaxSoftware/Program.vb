@@ -14,6 +14,7 @@ Module Program
         Dim version As Version = GetType(MdiHostVm).Assembly.GetName().Version
         Dim currentVersion As String = "v" & version.Major & "." & version.Minor & "." & version.Build & "." & version.Revision
         If host.IsDifferentVersion(currentVersion) Then
+            host.BackupDatabasePriorUpdate()
             Dim updater As New DbUpdateVm()
             updater.Update()
             Console.WriteLine("Data file updated to " & currentVersion)
