@@ -35,4 +35,5 @@ Public Enum IrsFormType
     W2
     W2C
     W2G
+    NEC
 End Enum

@@ -56,12 +56,55 @@ Public MustInherit Class BaseBusinessEntityVm
     Public Property PersonNameSuffix As String = String.Empty
     Public Property ParentCompany As String = String.Empty
 
-    Public Property AddressLine1 As String = String.Empty
-    Public Property AddressLine2 As String = String.Empty
-    Public Property City As String = String.Empty
-    Public Property CountryCode As String = String.Empty
-    Public Property StateOrProvince As String = String.Empty
-    Public Property PostalCode As String = String.Empty
+    ''' <summary>The address parts are those of EntityAddress, which the validators and the forms read.</summary>
+    Public Property AddressLine1 As String
+        Get
+            Return EntityAddress.AddressLine1
+        End Get
+        Set(value As String)
+            EntityAddress.AddressLine1 = value
+        End Set
+    End Property
+    Public Property AddressLine2 As String
+        Get
+            Return EntityAddress.AddressLine2
+        End Get
+        Set(value As String)
+            EntityAddress.AddressLine2 = value
+        End Set
+    End Property
+    Public Property City As String
+        Get
+            Return EntityAddress.City
+        End Get
+        Set(value As String)
+            EntityAddress.City = value
+        End Set
+    End Property
+    Public Property CountryCode As String
+        Get
+            Return EntityAddress.CountryCode
+        End Get
+        Set(value As String)
+            EntityAddress.CountryCode = value
+        End Set
+    End Property
+    Public Property StateOrProvince As String
+        Get
+            Return EntityAddress.StateOrProvince
+        End Get
+        Set(value As String)
+            EntityAddress.StateOrProvince = value
+        End Set
+    End Property
+    Public Property PostalCode As String
+        Get
+            Return EntityAddress.PostalCode
+        End Get
+        Set(value As String)
+            EntityAddress.PostalCode = value
+        End Set
+    End Property
 
 
     Public ReadOnly Property AddressLines1And2 As String

@@ -133,23 +133,23 @@ Public Class DataListVm
         ' IsTaxIdSSN set. Every branch ends with the order by clause, so it must stay the last
         ' clause appended.
         If Me.SelectedIrsForm = IrsFormType.W2 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.FormTuitionPayments Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.W2C Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.FormVariant5498ESA Then
             ssql &= " And bus.EntityName2 = '' order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.W2G Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.HealthCoverageTaxCredit3921 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.HealthCoverageTaxCredit3922 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.FormVariant5498SA Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf SelectedIrsForm = IrsFormType.FormVariant1098E Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         Else
             ssql &= " order by id desc"
         End If
@@ -199,29 +199,29 @@ Public Class DataListVm
         " And recip.FilerId = " & id
 
         If Me.SelectedIrsForm = IrsFormType.W2 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.FormTuitionPayments Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.FormVariant5498ESA Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.FormVariant1098E Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.HealthCoverageTaxCredit3921 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.W2C Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.HealthCoverageTaxCredit3922 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf Me.SelectedIrsForm = IrsFormType.W2G Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf SelectedIrsForm = IrsFormType.Variant5498 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf SelectedIrsForm = IrsFormType.FormVariant5498SA Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf SelectedIrsForm = IrsFormType.Employee1095 Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         ElseIf SelectedIrsForm = IrsFormType.FormVariant1095C Then
-            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 'True' order by id desc"
+            ssql &= " And bus.EntityName2 = '' And IsTaxIdSSN = 1 order by id desc"
         Else
             ssql &= " order by id desc"
         End If
@@ -293,7 +293,7 @@ Public Class DataListVm
         " from BusinessEntity bus, Recipient recip, " & GetFormTable() & " irs" &
         " where recip.RecipientEntityId = bus.Id" &
         " And irs.RecipientId = recip.Id" &
-        " And irs.IsFinished = 'True' " &
+        " And irs.IsFinished = 1 " &
         " and recip.FilerId = " & id
 
         ' For ACAFormW2, voided forms are hidden, and so is any form whose isEFile equals
@@ -328,7 +328,7 @@ Public Class DataListVm
         " from BusinessEntity bus, Recipient recip, " & GetFormTable() & " irs" &
         " where recip.RecipientEntityId = bus.Id" &
         " And irs.RecipientId = recip.Id" &
-        " And irs.IsFinished = 'True' and recip.FilerId = " & id
+        " And irs.IsFinished = 1 and recip.FilerId = " & id
         If SelectedIrsForm = IrsFormType.ACAFormW2C Then
             ssql = ssql & "and irs.isEFile <> " & notEfileFiling
         End If
@@ -363,7 +363,7 @@ Public Class DataListVm
         " from BusinessEntity bus, Recipient recip, " & GetFormTable() & " irs" &
         " where recip.RecipientEntityId = bus.Id" &
         " And irs.RecipientId = recip.Id" &
-        " And irs.IsFinished = 'True' and recip.FilerId = " & id
+        " And irs.IsFinished = 1 and recip.FilerId = " & id
 
         ' Voided forms are hidden for every form type except ACAFormW2C.
         If SelectedIrsForm <> IrsFormType.ACAFormW2C Then ssql &= " and irs.IsVoid=0"
@@ -418,7 +418,7 @@ Public Class DataListVm
         " from BusinessEntity bus, Recipient recip, " & GetFormTable() & " irs" &
         " where recip.RecipientEntityId = bus.Id" &
         " And irs.RecipientId = recip.Id" &
-        " And irs.IsFinished = 'True' and recip.FilerId = " & id
+        " And irs.IsFinished = 1 and recip.FilerId = " & id
 
         ' Voided forms are hidden unless the form is W2 or W2C.
         If SelectedIrsForm <> IrsFormType.W2 And SelectedIrsForm <> IrsFormType.W2C Then
@@ -467,6 +467,8 @@ Public Class DataListVm
         Select Case SelectedIrsForm
             Case IrsFormType.MISC
                 Return "IrsFormData1099Misc"
+            Case IrsFormType.NEC
+                Return "IrsFormData1099Nec"
             Case IrsFormType.W2G
                 Return "IrsFormDataW2G"
             Case IrsFormType.W2C

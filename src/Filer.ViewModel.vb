@@ -448,23 +448,23 @@ Public Class FilerVm
     End Sub
 
     Public Sub UpdateTaxForms(ByRef filerID As Integer)
-        Dim query As String = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormData1099b tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        Dim query As String = "update IrsFormData1099b as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.TaxYear = recip.FilerId from IrsFormData1099Div tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormData1099Div as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormData1099G tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormData1099G as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormData1099INT tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormData1099INT as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormData1099Misc tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormData1099Misc as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormData1099OID tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormData1099OID as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormData1099R tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormData1099R as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormDataW2 tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormDataW2 as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
-        query = "update tax SET tax.RecipientIrsFormDataId = recip.FilerId from IrsFormDataW2G tax inner join Recipient recip on tax.RecipientId = recip.Id"
+        query = "update IrsFormDataW2G as tax SET RecipientIrsFormDataId = recip.FilerId from Recipient recip where tax.RecipientId = recip.Id"
         DBUtils.ExecuteLongQuery(DBConnString, query)
     End Sub
 End Class
