@@ -8,7 +8,7 @@ Imports System.ComponentModel.DataAnnotations.Schema
 Public Class ErrorExcel
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
     Public Property Id As Integer
-    Public Property FilerId As Integer
+    Public Property FilerId As Long
     Public Property RecordCountPerFiler As Integer
     Public Property TaxId As String
     Public Property FirstName As String

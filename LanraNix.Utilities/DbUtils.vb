@@ -59,7 +59,13 @@ Public Module DbUtils
         Using conn As New SQLiteConnection(connectionString)
             conn.Open()
             Using cmd As SQLiteCommand = PrepareCommand(conn, commandType, commandText, commandParameters)
-                Return Fill(cmd)
+                Dim ds As DataSet = Fill(cmd)
+                ' A procedure with one SELECT per form table (RetrieveTaxData ...) answers with the table that has rows,
+                ' as the IF of the SQL Server procedure did: its callers read Tables(0).
+                For Each empty As DataTable In ds.Tables.Cast(Of DataTable)().Where(Function(t) t.Rows.Count = 0).ToList()
+                    If commandType = CommandType.StoredProcedure AndAlso ds.Tables.Count > 1 Then ds.Tables.Remove(empty)
+                Next
+                Return ds
             End Using
         End Using
     End Function

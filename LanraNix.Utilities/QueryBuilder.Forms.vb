@@ -1363,6 +1363,10 @@ Partial Public Class QueryBuilder
       End Get
    End Property
 
+   Public Shared Function Get1099CapDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled1099Cap", getFormType)
+   End Function
+
 #End Region
 
 #Region "   Form 1099Div (IrsFormData1099Div)"
@@ -1589,6 +1593,10 @@ Partial Public Class QueryBuilder
       End Get
    End Property
 
+   Public Shared Function Get1099LtcDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled1099Ltc", getFormType)
+   End Function
+
 #End Region
 
 #Region "   Form 1099Misc (IrsFormData1099Misc)"
@@ -1735,6 +1743,10 @@ Partial Public Class QueryBuilder
       End Get
    End Property
 
+   Public Shared Function Get1099OidDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled1099Oid", getFormType)
+   End Function
+
 #End Region
 
 #Region "   Form 1099Patr (IrsFormData1099Patr)"
@@ -1830,6 +1842,10 @@ Partial Public Class QueryBuilder
          Return CalculateTemp1096("IsFiled1099Q")
       End Get
    End Property
+
+   Public Shared Function Get1099QDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled1099Q", getFormType)
+   End Function
 
 #End Region
 
@@ -1995,6 +2011,10 @@ Partial Public Class QueryBuilder
       End Get
    End Property
 
+   Public Shared Function Get1099SaDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled1099Sa", getFormType)
+   End Function
+
 #End Region
 
 #Region "   Form 3921 (IrsFormData3921)"
@@ -2041,6 +2061,10 @@ Partial Public Class QueryBuilder
       End Get
    End Property
 
+   Public Shared Function Get3921DataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled3921", getFormType)
+   End Function
+
 #End Region
 
 #Region "   Form 3922 (IrsFormData3922)"
@@ -2086,6 +2110,10 @@ Partial Public Class QueryBuilder
          Return CalculateTemp1096("IsFiled3922")
       End Get
    End Property
+
+   Public Shared Function Get3922DataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled3922", getFormType)
+   End Function
 
 #End Region
 
@@ -2195,6 +2223,10 @@ Partial Public Class QueryBuilder
       End Get
    End Property
 
+   Public Shared Function Get5498EsaDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled5498Esa", getFormType)
+   End Function
+
 #End Region
 
 #Region "   Form 5498Sa (IrsFormData5498Sa)"
@@ -2234,6 +2266,10 @@ Partial Public Class QueryBuilder
          Return CalculateTemp1096("IsFiled5498Sa")
       End Get
    End Property
+
+   Public Shared Function Get5498SaDataForAll(ByVal getFormType As String) As String
+      Return DataForAll1096("IsFiled5498Sa", getFormType)
+   End Function
 
 #End Region
 

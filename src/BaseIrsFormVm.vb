@@ -30,6 +30,14 @@ Public Class BaseIrsFormVm
     Public Property CanDelete As Boolean
     Public Property CanCreateNew As Boolean
     Public Property CanSave As Boolean
+
+    ''' <summary>The data file as the program setting "TaxSoftwareConnection" and as the EF context see it.</summary>
+    Protected ReadOnly Property Context As New LanraNix.TaxSoftware.Model.TaxSoftwareDataEntities()
+    Protected ReadOnly Property DbConnString() As String
+        Get
+            Return Configuration.ConfigurationManager.ConnectionStrings("TaxSoftwareConnection").ToString
+        End Get
+    End Property
     'View Model Functions
     Public Overrides Function IsValid() As Dictionary(Of String, String)
         Throw New NotImplementedException()

@@ -386,8 +386,8 @@ Public Class CrystalViewerVM
 
 			If StrTaxForm = "1098e" Then
 
-				ReportData = PrintTax1098e.ReportRows.Copy
-				PrintTax1098e.ReportRows.Clear()
+				ReportData = PrintTax1098e.Dt.Copy
+				PrintTax1098e.Dt.Clear()
 
 			End If
 
@@ -400,22 +400,22 @@ Public Class CrystalViewerVM
 
 			If StrTaxForm = "1099a" Then
 
-				ReportData = PrintTax1099a.PrintRecords.Copy
-				PrintTax1099a.PrintRecords.Clear()
+				ReportData = PrintTax1099a.Dt.Copy
+				PrintTax1099a.Dt.Clear()
 
 			End If
 
 			If StrTaxForm = "1099b" Then
 
-				ReportData = PrintTax1099b.RecipientRows.Copy
-				PrintTax1099b.RecipientRows.Clear()
+				ReportData = PrintTax1099b.Dt.Copy
+				PrintTax1099b.Dt.Clear()
 
 			End If
 
 			If StrTaxForm = "1099c" Then
 
-				ReportData = PrintTax1099c.PrintRows.Copy
-				PrintTax1099c.PrintRows.Clear()
+				ReportData = PrintTax1099c.Dt.Copy
+				PrintTax1099c.Dt.Clear()
 
 			End If
 			If StrTaxForm = "1099cap" Then
@@ -432,14 +432,14 @@ Public Class CrystalViewerVM
 			End If
 			If StrTaxForm = "1099g" Then
 
-				ReportData = PrintTax1099g.PrintTable.Copy
-				PrintTax1099g.PrintTable.Clear()
+				ReportData = PrintTax1099g.Dt.Copy
+				PrintTax1099g.Dt.Clear()
 
 			End If
 			If StrTaxForm = "1099int" Then
 
-				ReportData = PrintTax1099int.ReportRows.Copy
-				PrintTax1099int.ReportRows.Clear()
+				ReportData = PrintTax1099int.Dt.Copy
+				PrintTax1099int.Dt.Clear()
 
 			End If
 			If StrTaxForm = "1099ltc" Then
@@ -468,8 +468,8 @@ Public Class CrystalViewerVM
 			End If
 			If StrTaxForm = "1099q" Then
 
-				ReportData = PrintTax1099q.PrintRows.Copy
-				PrintTax1099q.PrintRows.Clear()
+				ReportData = PrintTax1099q.Dt.Copy
+				PrintTax1099q.Dt.Clear()
 
 			End If
 			If StrTaxForm = "1099r" Then
@@ -516,14 +516,14 @@ Public Class CrystalViewerVM
 			End If
 			If StrTaxForm = "5498sa" Then
 
-				ReportData = PrintTax5498sa.PrintRows.Copy
-				PrintTax5498sa.PrintRows.Clear()
+				ReportData = PrintTax5498sa.Dt.Copy
+				PrintTax5498sa.Dt.Clear()
 
 			End If
 			If StrTaxForm = "w2g" Then
 
-				ReportData = PrintTaxW2g.PrintRows.Copy
-				PrintTaxW2g.PrintRows.Clear()
+				ReportData = PrintTaxW2g.Dt.Copy
+				PrintTaxW2g.Dt.Clear()
 
 			End If
 			If StrTaxForm = "w2" Then

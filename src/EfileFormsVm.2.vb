@@ -12,6 +12,13 @@ Partial Public Class EfileFormsVm
     ''' </summary>
     Private Shared _Result1095C As List(Of Object)
     Private Shared _Result1094C As List(Of Object)
+    Private _RecipientsEfiled As DataTable
+    Private _TableList As List(Of DataTable)
+    Private _TableListFor94C As List(Of DataTable)
+    Private _CdSoftware As String
+    Private _SelectedItem As String
+    Private _Oldpayer As String
+    Private _SelectedValue As String
     Property RecipientsEfiled As DataTable
         Get
             Return _RecipientsEfiled
@@ -272,7 +279,7 @@ Partial Public Class EfileFormsVm
         ' The worker runs Export or ExportFor9495C depending on Is1095C, and this thread only
         ' reports progress. The Params object passes the list references themselves, so the worker
         ' fills and reads the same TableList and TableListFor94C this instance holds.
-        Dim t As New Threading.Thread(If(Is1095C = False, New ParameterizedThreadStart(AddressOf Export), New ParameterizedThreadStart(AddressOf ExportFor9495C)))
+        Dim t As New Threading.Thread(If(Is1095C = False, New Threading.ParameterizedThreadStart(AddressOf Export), New Threading.ParameterizedThreadStart(AddressOf ExportFor9495C)))
         Dim p_EventArgs As ValueEventArgs = New ValueEventArgs 'CreateObject of ValueEventArgs Class
         Dim p_Params As New Params
         p_Params.TableListFor94C = TableListFor94C

@@ -2,6 +2,8 @@ Imports System.IO
 Imports LanraNix.Utilities
 Imports LanraNix.TaxSoftware.Enums
 Imports FireFormInterfaces
+Imports FireFormInterfaces.FireFormTypes
+Imports LanraNix.Utilities.MyMsg
 Imports ImportExport
 Imports ImportExport.Efile
 Imports TaxSoftware

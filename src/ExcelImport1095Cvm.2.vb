@@ -308,8 +308,8 @@ Public Class ExcelImport1095Cvm
                     ' Each validator key must be "name|col1,col2". A key without "|" makes
                     ' columns(1) throw, and the outer catch then ends validation for all later
                     ' rows.
-                    Dim columns As String() = kvp.Key.Split("|", StringSplitOptions.None)
-                    Dim columnList = columns(1).Split(",", StringSplitOptions.None)
+                    Dim columns As String() = kvp.Key.Split({"|"}, StringSplitOptions.None)
+                    Dim columnList = columns(1).Split({","}, StringSplitOptions.None)
                     For Each colName As String In columnList
                         '//Also use only the columns available in the import excel file
                         If DtImportedExcel.Columns.Contains(colName) Then

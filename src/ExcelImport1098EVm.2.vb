@@ -202,7 +202,7 @@ Public Class ExcelImport1098EVm
                 ' UpdateTaxForm see the BooleanCheck result instead of the raw cell.
                 DtImportedExcel.Rows(i).Item("BOX2") = ExcelUtil.BooleanCheck(cleaned1Box2)
                 Dim validationResults = ValidateFields(DtImportedExcel.Rows(i))
-                For Each validation In validationResults
+                For Each validation As Object In validationResults
                     ' Each validation key has the form "text|col1,col2", and the text before
                     ' the bar is ignored. The message is appended once for each listed column
                     ' present in the table, so a key naming two present columns adds its

@@ -123,12 +123,12 @@ ByRef excelDataTable As DataTable
                     excelDataTable = DeleteExtraNum(DtImportedExcel)
 
                 Else
-                    Return "Please get tax year " + BaseVm.SoftwareTaxYear +
+                    Return "Please get tax year " & BaseVm.SoftwareTaxYear &
                            " Excel template and try again."
 
                 End If
             Else
-                Return "Please get tax year " + BaseVm.SoftwareTaxYear +
+                Return "Please get tax year " & BaseVm.SoftwareTaxYear &
                        " Excel template and try again."
             End If
 

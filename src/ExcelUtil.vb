@@ -304,5 +304,28 @@ Public Module ExcelUtil
         Return CStr(strAmount)
     End Function
 
+    ''' <summary>
+    ''' A TIN cell with no digit (empty, spaces or only the dashes of the mask) is stored as an
+    ''' empty TIN; any other text is returned as it is.
+    ''' </summary>
+    Public Function BlankTinInput(ByVal strTin As String) As String
+        Return If(strTin.Any(Function(c) Char.IsDigit(c)), strTin, String.Empty)
+    End Function
+
+    ''' <summary>
+    ''' Box 13c of 5498 in the form the validator lists: upper case without spaces, so
+    ''' "eo 13239" gives "EO13239" and "pl 115-97" gives "PL115-97".
+    ''' </summary>
+    Public Function ArrangeCode13Of5498(ByVal strCode As String) As String
+        Return UCase(Replace(strCode, " ", String.Empty))
+    End Function
+
+    ''' <summary>
+    ''' Box 14b of 5498 in the form the validator lists: upper case without spaces ("q r" gives "QR").
+    ''' </summary>
+    Public Function ArrangeCode14Of5498(ByVal strCode As String) As String
+        Return UCase(Replace(strCode, " ", String.Empty))
+    End Function
+
 
 End Module

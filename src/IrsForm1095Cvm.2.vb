@@ -489,6 +489,7 @@ Public Class IrsForm1095Cvm
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
             If DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.DeleteTaxForm1095C, sqlParameters) > 0 Then
                 MsgBox(QueryBuilder.TaxformDeleted, MsgBoxStyle.ApplicationModal, "1095-C")
+                UpdateTax1094C()
             End If
 
         Catch ex As Exception

@@ -138,8 +138,6 @@ Public Class IrsForm1096Vm
             Dim query As String = String.Empty
                 Dim alternateQuery As String = String.Empty
                 ' Each name must match exactly, case included (for example "IrsFormData1098t").
-                ' This list is shorter than the one in UpdateTaxData, so types such as 1099Oid get
-                ' no totals here.
                 Select Case formType
                 Case "IrsFormData1098"
                     query = Get1098DataForAll(getFormType)
@@ -153,24 +151,42 @@ Public Class IrsForm1096Vm
                     query = Get1099BDataForAll(getFormType)
                 Case "IrsFormData1099c"
                     query = Get1099CDataForAll(getFormType)
+                Case "IrsFormData1099Cap"
+                    query = Get1099CapDataForAll(getFormType)
                 Case "IrsFormData1099Div"
                     query = Get1099DivDataForAll(getFormType)
                 Case "IrsFormData1099G"
                     query = Get1099GDataForAll(getFormType)
                 Case "IrsFormData1099Int"
                     query = Get1099IntDataForAll(getFormType)
+                Case "IrsFormData1099Ltc"
+                    query = Get1099LtcDataForAll(getFormType)
                 Case "IrsFormData1099Misc"
                     query = Get1099MiscDataForAll(getFormType)
                 Case "IrsFormData1099Nec"
                     query = Get1099NecDataForAll(getFormType)
+                Case "IrsFormData1099Oid"
+                    query = Get1099OidDataForAll(getFormType)
                 Case "IrsFormData1099Patr"
                     query = Get1099PatrDataForAll(getFormType)
+                Case "IrsFormData1099Q"
+                    query = Get1099QDataForAll(getFormType)
                 Case "IrsFormData1099R"
                     query = Get1099RDataForAll(getFormType)
                 Case "IrsFormData1099S"
                     query = Get1099SDataForAll(getFormType)
+                Case "IrsFormData1099Sa"
+                    query = Get1099SaDataForAll(getFormType)
+                Case "IrsFormData3921"
+                    query = Get3921DataForAll(getFormType)
+                Case "IrsFormData3922"
+                    query = Get3922DataForAll(getFormType)
                 Case "IrsFormData5498"
                     query = Get5498DataForAll(getFormType)
+                Case "IrsFormData5498Esa"
+                    query = Get5498EsaDataForAll(getFormType)
+                Case "IrsFormData5498Sa"
+                    query = Get5498SaDataForAll(getFormType)
                 Case "IrsFormDataW2g"
                     query = GetW2GDataForAll(getFormType)
                 Case Else

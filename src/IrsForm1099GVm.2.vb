@@ -153,7 +153,7 @@ Public Class IrsForm1099GVm
         ' The next ClientId is the recipient's highest transaction plus one. For example, a
         ' max of "4" gives 5, and no forms gives 1. This runs outside the Try, so a
         ' non-numeric max is thrown to the caller rather than returned in the dictionary.
-        Dim transaction = DataAccess.GetMaxTransaction(NameOf(IrsFormData1099G), RecipientId)
+        Dim transaction = DataAccess.GetMaxTransaction(NameOf(LanraNix.TaxSoftware.Model.IrsFormData1099G), RecipientId)
         If String.IsNullOrWhiteSpace(transaction) Then
             transaction = 1
         Else

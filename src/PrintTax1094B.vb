@@ -102,11 +102,11 @@ Public Class PrintTax1094B
             ' isCorrected is concatenated as the text True or False, which SQL Server converts
             ' for the bit comparison. A methodFiling other than Paper or E-File adds no
             ' IsEfile filter.
-            strQuery = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & strChar & "' + " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 2017 And " & sTable & ".IsPrinted = 'True' and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = '" & isCorrected & "' "
+            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 2017 And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
             If methodFiling = "Paper" Then
-                strQuery &= " AND IsEfile = 'False'"
+                strQuery &= " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                strQuery &= " AND IsEfile = 'True'"
+                strQuery &= " AND IsEfile = 1"
             End If
             strQuery &= " " & sOrder
 
@@ -138,12 +138,12 @@ Public Class PrintTax1094B
             ' Clears the selection so no recipient is preselected after rebinding.
             lstTop.SelectedIndex = -1
 
-            strQuery = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & strChar & "' + " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And  " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 94 And " & sTable & ".IsPrinted = 'True' and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = '" & isCorrected & "' "
+            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And  " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 94 And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
 
             If methodFiling = "Paper" Then
-                strQuery &= " AND IsEfile = 'False'"
+                strQuery &= " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                strQuery &= " AND IsEfile = 'True'"
+                strQuery &= " AND IsEfile = 1"
             End If
             strQuery &= " " & sOrder
             DtPrintedRecipients = _currMdiHostVm.GetDetails(strQuery)

@@ -102,16 +102,16 @@ Public Class PrintTax1094C
             ' Rows still to print are those with TaxYear 2017; SetNotPrinted1094C writes that
             ' value back. The 100 spaces push ClientId past the visible width of the list
             ' text.
-            sqlCommand = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & strspace & "' + " & formnames & ".ClientId as TaxIdAndEntityName " _
-                   & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = 2017 And " & formnames & ".IsPrinted = 'True' and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = '" & isCorrected & "' "
+            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formnames & ".ClientId as TaxIdAndEntityName " _
+                   & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = 2017 And " & formnames & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = " & -isCorrected & " "
 
 
 
             ' Any other filing method adds no IsEfile condition, so both kinds are listed.
             If methodFiling = "Paper" Then
-                sqlCommand = sqlCommand + " AND IsEfile = 'False'"
+                sqlCommand = sqlCommand + " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                sqlCommand = sqlCommand + " AND IsEfile = 'True'"
+                sqlCommand = sqlCommand + " AND IsEfile = 1"
             End If
 
             sqlCommand = sqlCommand & " " & sqlOrderClause
@@ -147,13 +147,13 @@ Public Class PrintTax1094C
             ' Printed rows are those whose TaxYear was set to 94 by SetPrinted1094C. Apart
             ' from that, this query matches the one above, so each row appears in only one
             ' list.
-            sqlCommand = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & strspace & "' + " & formnames & ".ClientId as TaxIdAndEntityName " _
-                & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And  " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = 94 And " & formnames & ".IsPrinted = 'True' and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = '" & isCorrected & "' "
+            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formnames & ".ClientId as TaxIdAndEntityName " _
+                & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And  " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = 94 And " & formnames & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = " & -isCorrected & " "
 
             If methodFiling = "Paper" Then
-                sqlCommand = sqlCommand + " AND IsEfile = 'False'"
+                sqlCommand = sqlCommand + " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                sqlCommand = sqlCommand + " AND IsEfile = 'True'"
+                sqlCommand = sqlCommand + " AND IsEfile = 1"
             End If
 
             sqlCommand = sqlCommand + " " + sqlOrderClause

@@ -125,11 +125,11 @@ Public Class PrintTax1095B
             ' The display text is TaxId, names, 100 spaces, then ClientId. ClientId stays part
             ' of the text the search filter matches, and the padding keeps it apart from the
             ' name.
-            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & spaces & "' + " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 'False'" & " and recip.FilerId = " & id
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 0" & " and recip.FilerId = " & id
 
             ' Only an isCorrected of True narrows the list to corrected records. False shows
             ' corrected and uncorrected records alike.
-            If isCorrected = True Then strSql = strSql & " And " & strIrsFormData & ".IsCorrected = 'True' "
+            If isCorrected = True Then strSql = strSql & " And " & strIrsFormData & ".IsCorrected = 1 "
             ' An isEfiled of 2 adds no IsEfile condition, and any other value is compared as
             ' given. ORDER BY has to stay last, so any new condition must be appended before
             ' this point.
@@ -189,9 +189,9 @@ Public Class PrintTax1095B
 
             '======================== Printed Records =========================================================
 
-            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & spaces & "' + " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 'True'" & " and recip.FilerId = " & id
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 1" & " and recip.FilerId = " & id
 
-            If isCorrected = True Then strSql = strSql & " And " & strIrsFormData & ".IsCorrected = 'True' "
+            If isCorrected = True Then strSql = strSql & " And " & strIrsFormData & ".IsCorrected = 1 "
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort
             Else
@@ -281,7 +281,7 @@ Public Class PrintTax1095B
             ' Here isCorrected always filters, because VB writes it as 'True' or 'False', so
             ' False selects only uncorrected records. Only records with a non-empty
             ' L29_LastName are listed, and a NULL there also fails the <> '' test.
-            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & spaces & "' + " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 'False'" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 0" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
 
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort
@@ -326,7 +326,7 @@ Public Class PrintTax1095B
 
             '======================== Printed Records =========================================================
 
-            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & spaces & "' + " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 'True'" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 1" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
 
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort
@@ -388,7 +388,7 @@ Public Class PrintTax1095B
         Try
             Dim strSql As String
 
-            strSql = "UPDATE IrsFormData1095B SET IsPrinted = 'True' "
+            strSql = "UPDATE IrsFormData1095B SET IsPrinted = 1 "
             ' A non-numeric id or trans becomes "= NULL", so the update touches no row.
             strSql = strSql & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans)
 
@@ -412,7 +412,7 @@ Public Class PrintTax1095B
         Try
             Dim strSql As String
 
-            strSql = "UPDATE IrsFormData1095B SET IsPrinted = 'False' "
+            strSql = "UPDATE IrsFormData1095B SET IsPrinted = 0 "
 
             strSql = strSql & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans)
 

@@ -102,19 +102,19 @@ Public Class PrintTax1095C
 
             'Display all recipients for the filer who's not yet printed
             sqlRead = "Select recip.Id as Id," &
-                      " bus.TaxId + ' - ' + bus.PersNameLast" & " " & "+" & " " & "' '" & " " & "+" & " " & "bus.PersNameFirst" & " " &
-                      "+" & " " & "' '" & " " & "+" & "  " & "bus.PersNameMiddle" &
-                      " " & "+" & " " & "'  '" & " " & "+" & " " & "bus.EntityName2" & " " & "+" & " " & "'" & spcName & "'" & " " & "+" & " " & strTaxForm & ".ClientId" &
+                      " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
+                      "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
+                      " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" &
                       " " & "as TaxIdAndEntityName " &
                       " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id" & " " & "And" & " " & strTaxForm & ".RecipientId = recip.Id  " &
                       "And" &
-                      " " & strTaxForm & ".IsPrinted = 'False'" & " " & "and recip.FilerId = " & id
+                      " " & strTaxForm & ".IsPrinted = 0" & " " & "and recip.FilerId = " & id
 
             'Add this one to display only the corrected Forms 
             If isCorrected = True Then
                 ' Only True narrows the list to corrected forms; False shows corrected and
                 ' uncorrected forms alike.
-                sqlRead = sqlRead & " " & "And" & " " & strTaxForm & ".IsCorrected = 'True' "
+                sqlRead = sqlRead & " " & "And" & " " & strTaxForm & ".IsCorrected = 1 "
             End If
 
             'Add this one to display particular form
@@ -171,16 +171,16 @@ Public Class PrintTax1095C
 
             'Display all recipients for the filer who's already printed
             sqlRead = "Select recip.Id as Id," &
-                     " bus.TaxId + ' - ' + bus.PersNameLast" & " " & "+" & " " & "' '" & " " & "+" & " " & "bus.PersNameFirst" & " " &
-                     "+" & " " & "' '" & " " & "+" & "  " & "bus.PersNameMiddle" &
-                     " " & "+" & " " & "'  '" & " " & "+" & " " & "bus.EntityName2" & " " & "+" & " " & "'" & spcName & "'" & " " & "+" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
+                     " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
+                     "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
+                     " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
                      " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id And " & " " & strTaxForm & ".RecipientId = recip.Id  " &
                      "And" &
-                     " " & strTaxForm & ".IsPrinted = 'True'" & " " & "and recip.FilerId = " & id
+                     " " & strTaxForm & ".IsPrinted = 1" & " " & "and recip.FilerId = " & id
 
             'Add this one to display only the corrected Forms 
             If isCorrected = True Then
-                sqlRead = sqlRead & " " & "And" & " " & strTaxForm & ".IsCorrected = 'True' "
+                sqlRead = sqlRead & " " & "And" & " " & strTaxForm & ".IsCorrected = 1 "
             End If
 
             'Add this one to display particular form
@@ -264,13 +264,13 @@ Public Class PrintTax1095C
             'Display all recipients for the filer who's not yet printed
 
             sqlRead = "Select recip.Id as Id," &
-                      " bus.TaxId + ' - ' + bus.PersNameLast" & " " & "+" & " " & "' '" & " " & "+" & " " & "bus.PersNameFirst" & " " &
-                      "+" & " " & "' '" & " " & "+" & "  " & "bus.PersNameMiddle" &
-                      " " & "+" & " " & "'  '" & " " & "+" & " " & "bus.EntityName2" & " " & "+" & " " & "'" & spcName & "'" & " " & "+" & " " & strTaxForm & ".ClientId" &
+                      " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
+                      "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
+                      " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" &
                       " " & "as TaxIdAndEntityName " &
                       " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id" & " " & "And" & " " & strTaxForm & ".RecipientId = recip.Id  " &
                       "And" &
-                      " " & strTaxForm & ".IsPrinted = 'False'" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
+                      " " & strTaxForm & ".IsPrinted = 0" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
 
             'Add this one to display particular form
             If isEfiled <> 2 Then
@@ -312,12 +312,12 @@ Public Class PrintTax1095C
             'Display all recipients for the filer who's already printed
 
             sqlRead = "Select recip.Id as Id," &
-                     " bus.TaxId + ' - ' + bus.PersNameLast" & " " & "+" & " " & "' '" & " " & "+" & " " & "bus.PersNameFirst" & " " &
-                     "+" & " " & "' '" & " " & "+" & "  " & "bus.PersNameMiddle" &
-                     " " & "+" & " " & "'  '" & " " & "+" & " " & "bus.EntityName2" & " " & "+" & " " & "'" & spcName & "'" & " " & "+" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
+                     " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
+                     "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
+                     " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
                      " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id And " & " " & strTaxForm & ".RecipientId = recip.Id  " &
                      "And" &
-                     " " & strTaxForm & ".IsPrinted = 'True'" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
+                     " " & strTaxForm & ".IsPrinted = 1" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
 
             'Add this one to display particular form
             If isEfiled <> 2 Then
@@ -365,7 +365,7 @@ Public Class PrintTax1095C
     Public Function SetPrinted1095C(ByRef id As String, ByRef trans As String) As String
         Try
             Dim SqlUpdate As String
-            SqlUpdate = "UPDATE IrsFormData1095C" & " " & "SET IsPrinted = 'True' "
+            SqlUpdate = "UPDATE IrsFormData1095C" & " " & "SET IsPrinted = 1 "
             SqlUpdate = SqlUpdate & "WHERE RecipientId = " & Val(id) & " " & "And ClientId = " & Val(trans)
 
             _currMdiHostVm.UpdateDetails(SqlUpdate)
@@ -380,7 +380,7 @@ Public Class PrintTax1095C
     Public Function SetNotPrinted1095C(ByRef id As String, ByRef trans As String) As String
         Try
             Dim SqlUpdate As String
-            SqlUpdate = "UPDATE IrsFormData1095C" & " " & "SET IsPrinted = 'False' "
+            SqlUpdate = "UPDATE IrsFormData1095C" & " " & "SET IsPrinted = 0 "
             SqlUpdate = SqlUpdate & "WHERE RecipientId = " & Val(id) & " " & "And ClientId = " & Val(trans)
 
             _currMdiHostVm.UpdateDetails(SqlUpdate)

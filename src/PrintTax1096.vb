@@ -109,9 +109,9 @@ Public Class PrintTax1096
             ' Between the name parts and ClientId the query inserts a literal of 100 spaces,
             ' giving display text such as "<TaxId> - Doe John A" followed by 100 spaces and
             ' then the ClientId.
-            strSql1 = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" + EntityName + "' +" +
+            strSql1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + EntityName + "' ||" +
                    " " & strTaxform & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strTaxform & " where recip.RecipientEntityId = bus.Id And " & strTaxform & ".RecipientId = " +
-                   "recip.Id " & " And " & strTaxform & ".IsPrinted = 'False' and recip.FilerId = " & id
+                   "recip.Id " & " And " & strTaxform & ".IsPrinted = 0 and recip.FilerId = " & id
 
 
             ' An empty statecode, "State" or "X" means no state filter. Any other code must
@@ -128,10 +128,10 @@ Public Class PrintTax1096
             End If
             ' Any methodFiling other than "Paper" or "E-File" leaves IsEfile unfiltered.
             If methodFiling = "Paper" Then
-                strSql1 = strSql1 + " AND IsEfile = 'False'"
+                strSql1 = strSql1 + " AND IsEfile = 0"
             Else
                 If methodFiling = "E-File" Then
-                    strSql1 = strSql1 + " AND IsEfile = 'True'"
+                    strSql1 = strSql1 + " AND IsEfile = 1"
                 End If
             End If
             strSql1 = strSql1 & " " & strSorting
@@ -158,9 +158,9 @@ Public Class PrintTax1096
             lstTop.SelectedIndex = -1
 
             Dim strSqlx As String
-            strSqlx = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" + EntityName + "' +" +
+            strSqlx = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + EntityName + "' ||" +
                       " " & strTaxform & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strTaxform & " where recip.RecipientEntityId = bus.Id And  " & strTaxform & ".RecipientId = " +
-                      "recip.Id " & " And " & strTaxform & ".IsPrinted = 'True' and recip.FilerId = " & id
+                      "recip.Id " & " And " & strTaxform & ".IsPrinted = 1 and recip.FilerId = " & id
 
 
             If statecode <> String.Empty Then
@@ -171,10 +171,10 @@ Public Class PrintTax1096
                 End If
             End If
             If methodFiling = "Paper" Then
-                strSqlx = strSqlx + " AND IsEfile = 'False'"
+                strSqlx = strSqlx + " AND IsEfile = 0"
             Else
                 If methodFiling = "E-File" Then
-                    strSqlx = strSqlx + " AND IsEfile = 'True'"
+                    strSqlx = strSqlx + " AND IsEfile = 1"
                 End If
             End If
             strSqlx = strSqlx & " " & strSorting
@@ -212,7 +212,7 @@ Public Class PrintTax1096
         Dim strSql As String
         Try
 
-            strSql = "Update " & taxform & " SET IsVoid = 'True'"
+            strSql = "Update " & taxform & " SET IsVoid = 1"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
         End Try
@@ -225,7 +225,7 @@ Public Class PrintTax1096
     Public Sub ConvertListOfFinishedTaxForm(ByRef taxform As String, ByRef recipientId As String, ByRef transId As String)
         Dim strSql As String
         Try
-            strSql = "Update " & taxform & " SET IsVoid = 'False' WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
+            strSql = "Update " & taxform & " SET IsVoid = 0 WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
         End Try
@@ -234,7 +234,7 @@ Public Class PrintTax1096
     Public Sub ConvertAllToFinished(ByRef taxform As String)
         Dim strSql As String
         Try
-            strSql = "Update " & taxform & " SET IsVoid = 'False'"
+            strSql = "Update " & taxform & " SET IsVoid = 0"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
         End Try

@@ -82,12 +82,12 @@ Public Class PrintTax1098
             If strnames = String.Empty Then Exit Function
 
             Sql = "Select recip.Id as Id, " & _
-                    "bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & tempstr & "' + " & _
+                    "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & tempstr & "' || " & _
                     strnames & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strnames & " where recip.RecipientEntityId = bus.Id " & _
                     "And " & strnames & ".RecipientId = recip.Id  " & _
-                    "And " & strnames & ".IsPrinted = 'False' and recip.FilerId = " & id
+                    "And " & strnames & ".IsPrinted = 0 and recip.FilerId = " & id
 
-            If isCorrected Then Sql = Sql & " And " & strnames & ".IsCorrected = 'True' "
+            If isCorrected Then Sql = Sql & " And " & strnames & ".IsCorrected = 1 "
 
             ' The value 2 means no IsEfile filter. Any other value must match IsEfile exactly.
             If isEfiled <> 2 Then
@@ -139,12 +139,12 @@ Public Class PrintTax1098
             'printed
 
             Sql = "Select recip.Id as Id, " & _
-                   "bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & tempstr & "' + " & _
+                   "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & tempstr & "' || " & _
                    strnames & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strnames & " where recip.RecipientEntityId = bus.Id " & _
                    "And  " & strnames & ".RecipientId = recip.Id  " & _
-                   "And " & strnames & ".IsPrinted = 'True' and recip.FilerId = " & id
+                   "And " & strnames & ".IsPrinted = 1 and recip.FilerId = " & id
 
-            If isCorrected Then Sql = Sql & " And " & strnames & ".IsCorrected = 'True' "
+            If isCorrected Then Sql = Sql & " And " & strnames & ".IsCorrected = 1 "
 
             If isEfiled <> 2 Then
                 Sql = Sql & " And " & strnames & ".IsEfile = " & isEfiled & " " & orderby
@@ -190,7 +190,7 @@ Public Class PrintTax1098
         Try
 
             Dim sqlFormat As String = "UPDATE IrsFormData1098 " & _
-                                      "SET IsPrinted = 'True' "
+                                      "SET IsPrinted = 1 "
 
             ' CLng throws on a non-numeric id or trans. The Catch drops the error, so no row
             ' changes and the caller is not told.
@@ -209,7 +209,7 @@ Public Class PrintTax1098
         Try
 
             Dim sqlFormat As String = "UPDATE IrsFormData1098 " & _
-                                      "SET IsPrinted = 'False' "
+                                      "SET IsPrinted = 0 "
 
             ' CLng throws on a non-numeric id or trans. The Catch drops the error, so no row
             ' changes and the caller is not told.

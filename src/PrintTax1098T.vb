@@ -107,20 +107,20 @@ Public Class PrintTax1098T
             ' Corrected mode lists only corrected forms. Otherwise corrected and uncorrected forms
             ' are listed together.
             If isCorrected = True Then
-                sqlstr = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
                              strSpace +
-                             "' + " + tablename + ".ClientId as TaxIdAndEntityName " +
+                             "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
                              "BusinessEntity bus, Recipient recip, " + tablename + " where recip.RecipientEntityId = bus.Id And " +
-                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 'False' and recip.FilerId = " +
-                             CStr(id) + " And " + tablename + ".IsCorrected = 'True' "
+                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 0 and recip.FilerId = " +
+                             CStr(id) + " And " + tablename + ".IsCorrected = 1 "
             Else
-                sqlstr = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
                              strSpace +
-                             "' + " + tablename + ".ClientId as TaxIdAndEntityName " +
+                             "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
                              "BusinessEntity bus, Recipient recip, " + tablename + " where recip.RecipientEntityId = bus.Id And " +
-                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 'False' and recip.FilerId = " +
+                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 0 and recip.FilerId = " +
                              CStr(id)
             End If
 
@@ -175,20 +175,20 @@ Public Class PrintTax1098T
             End If
 
             If isCorrected = True Then
-                sqlstr = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
                              strSpace +
-                             "' + " + tablename + ".ClientId as TaxIdAndEntityName " +
+                             "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
                              "BusinessEntity bus, Recipient recip, " + tablename + " where recip.RecipientEntityId = bus.Id And  " +
-                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 'True' and recip.FilerId = " +
-                             CStr(id) + " And " + tablename + ".IsCorrected = 'True' "
+                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 1 and recip.FilerId = " +
+                             CStr(id) + " And " + tablename + ".IsCorrected = 1 "
             Else
-                sqlstr = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
                              strSpace +
-                             "' + " + tablename + ".ClientId as TaxIdAndEntityName " +
+                             "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
                              "BusinessEntity bus, Recipient recip, " + tablename + " where recip.RecipientEntityId = bus.Id And  " +
-                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 'True' and recip.FilerId = " +
+                             tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 1 and recip.FilerId = " +
                              CStr(id)
             End If
 
@@ -243,7 +243,7 @@ Public Class PrintTax1098T
     Public Function SetPrinted1098T(ByRef id As String, ByRef trans As String) As String
         Try
             Dim sqlstr As String
-            sqlstr = "UPDATE IrsFormData1098t SET IsPrinted = 'True' "
+            sqlstr = "UPDATE IrsFormData1098t SET IsPrinted = 1 "
             sqlstr = sqlstr + "WHERE RecipientId = " + ToSqlNumber(id) + " And ClientId = " + ToSqlNumber(trans)
             _currMdiHostVm.UpdateDetails(sqlstr)
         Catch ex As Exception
@@ -256,7 +256,7 @@ Public Class PrintTax1098T
     Public Function SetNotPrinted1098T(ByRef id As String, ByRef trans As String) As String
         Try
             Dim sqlstr As String
-            sqlstr = "UPDATE IrsFormData1098t SET IsPrinted = 'False' "
+            sqlstr = "UPDATE IrsFormData1098t SET IsPrinted = 0 "
             sqlstr = sqlstr + "WHERE RecipientId = " + ToSqlNumber(id) + " And ClientId = " + ToSqlNumber(trans)
             _currMdiHostVm.UpdateDetails(sqlstr)
         Catch ex As Exception

@@ -14,6 +14,7 @@ Imports System.Drawing
 ''' </summary>
 Public Class PrintTax1099Cap : Inherits BaseVm
     Private ReadOnly _currMdiHostVm As MdiHostVm
+    Private ReadOnly Property Context As New LanraNix.TaxSoftware.Model.TaxSoftwareDataEntities()
     Protected CurrFilerVm As FilerVm
     Public Filers As New List(Of FilerVm)
     ''' <summary>

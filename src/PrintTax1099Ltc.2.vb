@@ -17,6 +17,7 @@ Public Class PrintTax1099Ltc
 
 	Public Shared Dt As New DataTable
 	Private ReadOnly _currMdiHostVm As MdiHostVm
+	Private ReadOnly Property Context As New LanraNix.TaxSoftware.Model.TaxSoftwareDataEntities()
 	Protected CurrFilerVm As FilerVm
 	Public Filers As New List(Of FilerVm)
 	Private _dataset1 As DataSet

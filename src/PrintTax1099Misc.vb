@@ -80,10 +80,10 @@ Public Class PrintTax1099Misc
             'Unprinted recipients
             If strFrom = String.Empty Then Return Nothing
 
-            sql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & lineAdd & "' + " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
-                  "Recipient recip, " & strFrom & " where recip.RecipientEntityId = bus.Id And " & strFrom & ".RecipientId = recip.Id  And " & strFrom & ".IsPrinted = 'False' and recip.FilerId = " & id
+            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & lineAdd & "' || " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
+                  "Recipient recip, " & strFrom & " where recip.RecipientEntityId = bus.Id And " & strFrom & ".RecipientId = recip.Id  And " & strFrom & ".IsPrinted = 0 and recip.FilerId = " & id
             If isCorrected Then
-                sql = sql & " And " & strFrom & ".IsCorrected = 'True' "
+                sql = sql & " And " & strFrom & ".IsCorrected = 1 "
             End If
 
             ' An isEfiled value of 2 means no IsEfile condition; any other value must match the
@@ -91,7 +91,7 @@ Public Class PrintTax1099Misc
             If isEfiled <> 2 Then
                 sql = sql & " And " & strFrom & ".IsEfile = " & isEfiled & " " & orders
             Else
-                sql = sql & orders
+                sql = sql & " " & orders
             End If
 
 
@@ -131,18 +131,18 @@ Public Class PrintTax1099Misc
                 bs.Sort = "TaxIdAndEntityName ASC"
             End If
 
-            sql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & lineAdd & "' + " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " & _
-                 "Recipient recip, " & strFrom & " where recip.RecipientEntityId = bus.Id And  " & strFrom & ".RecipientId = recip.Id  And " & strFrom & ".IsPrinted = 'True' and recip.FilerId = " & id
+            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & lineAdd & "' || " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " & _
+                 "Recipient recip, " & strFrom & " where recip.RecipientEntityId = bus.Id And  " & strFrom & ".RecipientId = recip.Id  And " & strFrom & ".IsPrinted = 1 and recip.FilerId = " & id
 
             If isCorrected Then
-                sql = sql & " And " & strFrom & ".IsCorrected = 'True' "
+                sql = sql & " And " & strFrom & ".IsCorrected = 1 "
             End If
 
             If isEfiled <> 2 Then
                 sql = sql & " And " & strFrom & ".IsEfile = " & isEfiled & " " & orders
 
             Else
-                sql = sql & orders
+                sql = sql & " " & orders
 
             End If
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sql)
@@ -201,7 +201,7 @@ Public Class PrintTax1099Misc
     Public Function SetPrinted99Misc(ByRef id As String, ByRef trans As String) As String
         Try
             Dim upd As String
-            upd = "UPDATE IrsFormData1099Misc SET IsPrinted = 'True' "
+            upd = "UPDATE IrsFormData1099Misc SET IsPrinted = 1 "
             ' A non-numeric id or trans throws before UpdateDetails runs, so no row changes.
             upd &= "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(upd)
@@ -212,7 +212,7 @@ Public Class PrintTax1099Misc
     Public Function SetNotPrinted99Misc(ByRef id As String, ByRef trans As String) As String
         Try
             Dim upd As String
-            upd = "UPDATE IrsFormData1099Misc SET IsPrinted = 'False' "
+            upd = "UPDATE IrsFormData1099Misc SET IsPrinted = 0 "
             upd &= "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(upd)
 

@@ -14,6 +14,7 @@ Public Class PrintTax1099Q
     Inherits BaseVm
 
     Private ReadOnly _currMdiHostVm As MdiHostVm
+    Private ReadOnly Property Context As New LanraNix.TaxSoftware.Model.TaxSoftwareDataEntities()
     Protected CurrFilerVm As FilerVm
     Public Filers As New List(Of FilerVm)
     Private _dataset1 As DataSet

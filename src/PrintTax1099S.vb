@@ -119,13 +119,13 @@ Public Class PrintTax1099S
             '===============================================================================================================================================================
             'NOT PRINTED
             '===============================================================================================================================================================
-            SQLStr = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  " _
-                      & "bus.PersNameMiddle + '  ' + bus.EntityName2 + '" + FED + "' + " + Query + ".ClientId as TaxIdAndEntityName " _
+            SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
+                      & "bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And " _
-                       & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 'False' and recip.FilerId = " + CStr(Id)
+                       & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 0 and recip.FilerId = " + CStr(Id)
 
             If isCorrected = True Then
-                SQLStr = SQLStr + " And " + Query + ".IsCorrected = 'True' "
+                SQLStr = SQLStr + " And " + Query + ".IsCorrected = 1 "
             End If
             If isEfiled <> 2 Then
                 SQLStr = SQLStr + " And " + Query + ".IsEfile = " + CStr(isEfiled) & " " & strSort
@@ -164,13 +164,13 @@ Public Class PrintTax1099S
             '========================================================================================================================================================
             'PRINTED
             '========================================================================================================================================================
-            SQLStr = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  " _
-                      & "bus.PersNameMiddle + '  ' + bus.EntityName2 + '" + FED + "' + " + Query + ".ClientId as TaxIdAndEntityName " _
+            SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
+                      & "bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And  " _
-                       & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 'True' and recip.FilerId = " + CStr(Id)
+                       & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 1 and recip.FilerId = " + CStr(Id)
 
             If isCorrected = True Then
-                SQLStr = SQLStr + " And " + Query + ".IsCorrected = 'True' "
+                SQLStr = SQLStr + " And " + Query + ".IsCorrected = 1 "
             End If
 
 
@@ -214,7 +214,7 @@ Public Class PrintTax1099S
     Public Function SetPrinted1099S(ByRef id As String, ByRef trans As String) As String
         Try
             Dim SQLStr As String
-            SQLStr = "UPDATE IrsFormData1099s SET IsPrinted = 'True' "
+            SQLStr = "UPDATE IrsFormData1099s SET IsPrinted = 1 "
             SQLStr = SQLStr + "WHERE RecipientId = " + id + " And ClientId = " + trans
             _currMdiHostVm.UpdateDetails(SQLStr)
 
@@ -228,7 +228,7 @@ Public Class PrintTax1099S
     Public Function SetNotPrinted1099S(ByRef id As String, ByRef trans As String) As String
         Try
             Dim SQLStr As String
-            SQLStr = "UPDATE IrsFormData1099s SET IsPrinted = 'False' "
+            SQLStr = "UPDATE IrsFormData1099s SET IsPrinted = 0 "
             SQLStr = SQLStr + "WHERE RecipientId = " + id + " And ClientId = " + trans
             _currMdiHostVm.UpdateDetails(SQLStr)
 

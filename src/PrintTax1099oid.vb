@@ -60,12 +60,12 @@ Public Class PrintTax1099Oid
             If sform = String.Empty Then Exit Function
 
             ' not printed
-            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" + space + "' + " + sform + ".ClientId as TaxIdAndEntityName " +
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + space + "' || " + sform + ".ClientId as TaxIdAndEntityName " +
                          " From BusinessEntity bus, Recipient recip, " + sform + " where recip.RecipientEntityId = bus.Id And " +
                          sform + ".RecipientId = recip.Id " +
-                         " And " + sform + ".IsPrinted = 'False' and recip.FilerId = " & id
+                         " And " + sform + ".IsPrinted = 0 and recip.FilerId = " & id
             ' Limits both lists to corrected forms only.
-            If isCorrected Then strSql = strSql + " And " + sform + ".IsCorrected = 'True' "
+            If isCorrected Then strSql = strSql + " And " + sform + ".IsCorrected = 1 "
 
             ' An isEfiled of 2 means no e-file filter. Any other value must equal IsEfile. The
             ' ORDER BY is appended last in both branches because it must follow every filter.
@@ -111,11 +111,11 @@ Public Class PrintTax1099Oid
             ' sorted again on the decrypted display text.
             If sorting = "TIN" Then bs.Sort = "TaxIdAndEntityName ASC"
             ' This is printed need to trim off data
-            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" + space + "' + " + sform + ".ClientId as TaxIdAndEntityName " +
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + space + "' || " + sform + ".ClientId as TaxIdAndEntityName " +
                          " From BusinessEntity bus, Recipient recip, " + sform + " where recip.RecipientEntityId = bus.Id And  " +
                          sform + ".RecipientId = recip.Id " +
-                         " And " + sform + ".IsPrinted = 'True' and recip.FilerId = " & id
-            If isCorrected Then strSql = strSql + " And " + sform + ".IsCorrected = 'True' "
+                         " And " + sform + ".IsPrinted = 1 and recip.FilerId = " & id
+            If isCorrected Then strSql = strSql + " And " + sform + ".IsCorrected = 1 "
 
             If isEfiled <> 2 Then
                 strSql = strSql + " And " + sform + ".IsEfile = " & isEfiled & " " & stemp
@@ -156,7 +156,7 @@ Public Class PrintTax1099Oid
     Public Function SetPrinted99Oid(ByRef id As String, ByRef trans As String) As String
         Try
             Dim strSql As String
-            strSql = "UPDATE IrsFormData1099Oid SET IsPrinted = 'True' "
+            strSql = "UPDATE IrsFormData1099Oid SET IsPrinted = 1 "
             ' Every row matching both RecipientId and ClientId is updated. Any error is
             ' swallowed, and Nothing is returned in every case.
             strSql = strSql + "WHERE RecipientId = " & SqlText(id) & " And ClientId = " & SqlText(trans)
@@ -169,7 +169,7 @@ Public Class PrintTax1099Oid
     Public Function SetNotPrinted99Oid(ByRef id As String, ByRef trans As String) As String
         Try
             Dim strSql As String
-            strSql = "UPDATE IrsFormData1099Oid SET IsPrinted = 'False' "
+            strSql = "UPDATE IrsFormData1099Oid SET IsPrinted = 0 "
             strSql = strSql + "WHERE RecipientId = " & SqlText(id) & " And ClientId = " & SqlText(trans)
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception

@@ -154,11 +154,11 @@ Public Class PrintTax1099R
 
             ' The 100 spaces separate the name from ClientId. ClientId stays part of the display
             ' text, so the search filter also matches it.
-            sSQL2 = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & sSpaces & "' + " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
-                       & "where recip.RecipientEntityId = bus.Id And " & strsource & ".RecipientId = recip.Id  And " & strsource & ".IsPrinted = 'False' and recip.FilerId = " & Id & ""
+            sSQL2 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & sSpaces & "' || " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
+                       & "where recip.RecipientEntityId = bus.Id And " & strsource & ".RecipientId = recip.Id  And " & strsource & ".IsPrinted = 0 and recip.FilerId = " & Id & ""
 
             If isCorrected Then
-                sSQL2 = sSQL2 & " And " & strsource & ".IsCorrected = 'True' "
+                sSQL2 = sSQL2 & " And " & strsource & ".IsCorrected = 1 "
             End If
 
             ' An isEfiled of 2 means no e-file condition. The ORDER BY must stay the last clause
@@ -201,11 +201,11 @@ Public Class PrintTax1099R
                 BsTop.Sort = "TaxIdAndEntityName ASC"
             End If
             'Printed recipients (bottom list)
-            sSQL2 = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & sSpaces & "' + " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
-                 & "where recip.RecipientEntityId = bus.Id And  " & strsource & ".RecipientId = recip.Id  And " & strsource & ".IsPrinted = 'True' and recip.FilerId = " & Id & ""
+            sSQL2 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & sSpaces & "' || " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
+                 & "where recip.RecipientEntityId = bus.Id And  " & strsource & ".RecipientId = recip.Id  And " & strsource & ".IsPrinted = 1 and recip.FilerId = " & Id & ""
 
             If isCorrected Then
-                sSQL2 = sSQL2 & " And " & strsource & ".IsCorrected = 'True' "
+                sSQL2 = sSQL2 & " And " & strsource & ".IsCorrected = 1 "
             End If
             If isEfiled <> 2 Then
                 sSQL2 = sSQL2 & " And " & strsource & ".IsEfile = " & isEfiled & " " & StrOrderBy
@@ -251,7 +251,7 @@ Public Class PrintTax1099R
             Dim sSQL2 As String
 
 
-            sSQL2 = "UPDATE IrsFormData1099r SET IsPrinted = 'True' "
+            sSQL2 = "UPDATE IrsFormData1099r SET IsPrinted = 1 "
             ' A non-numeric id or trans throws inside the Try and the empty Catch drops it, so no
             ' row is updated and no message is shown.
             sSQL2 = sSQL2 & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans) & ""
@@ -270,7 +270,7 @@ Public Class PrintTax1099R
             Dim sSQL2 As String
 
 
-            sSQL2 = "UPDATE IrsFormData1099r SET IsPrinted = 'False' "
+            sSQL2 = "UPDATE IrsFormData1099r SET IsPrinted = 0 "
             ' Same rule as SetPrinted99R: bad input updates nothing and reports nothing.
             sSQL2 = sSQL2 & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans) & ""
 

@@ -106,16 +106,16 @@ Public Class PrintTax3921
             End If
             strTable = "IrsFormData3921"
             If strTable = String.Empty Then Exit Function
-            SQL = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' + " & _
-                " bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & blanks & "' + " & strTable & ".ClientId" & _
+            SQL = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
+                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blanks & "' || " & strTable & ".ClientId" & _
                 " as TaxIdAndEntityName " & _
                       " From BusinessEntity bus, Recipient recip, " & strTable & _
                       " where recip.RecipientEntityId = bus.Id And " & strTable & ".RecipientId = recip.Id " & _
-                      " And " & strTable & ".IsPrinted = 'False'" & _
+                      " And " & strTable & ".IsPrinted = 0" & _
                       " and recip.FilerId = " & Id
             'Add condition if user chose doing just the corrected one
             If isCorrected Then
-                SQL &= " And " & strTable & ".IsCorrected = 'True' "
+                SQL &= " And " & strTable & ".IsCorrected = 1 "
             End If
             ' The value 2 means no IsEfile condition. Any other value is compared as a number.
             ' strOrder must come last in both branches.
@@ -166,16 +166,16 @@ Public Class PrintTax3921
             End If
 
             'populate already printed recipients
-            SQL = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' + " & _
-                " bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & blanks & "' + " & strTable & ".ClientId" & _
+            SQL = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
+                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blanks & "' || " & strTable & ".ClientId" & _
                     " as TaxIdAndEntityName " & _
                       " From BusinessEntity bus, Recipient recip, " & strTable & _
                       " where recip.RecipientEntityId = bus.Id And " & _
                             " " & strTable & ".RecipientId = recip.Id " & _
-                      " And " & strTable & ".IsPrinted = 'True'" & _
+                      " And " & strTable & ".IsPrinted = 1" & _
                       " and recip.FilerId = " & Id
             If isCorrected Then
-                SQL &= " And " & strTable & ".IsCorrected = 'True' "
+                SQL &= " And " & strTable & ".IsCorrected = 1 "
             End If
             If isEfiled <> 2 Then
                 SQL &= " And " & strTable & ".IsEfile = " & isEfiled & " " & strOrder
@@ -222,7 +222,7 @@ Public Class PrintTax3921
     ''' </summary>
     Public Function SetPrinted3921(ByRef id As String, ByRef trans As String) As String
         Try
-            Dim strSql As String = "UPDATE IrsFormData3921 SET IsPrinted = 'True' "
+            Dim strSql As String = "UPDATE IrsFormData3921 SET IsPrinted = 1 "
             strSql = strSql & "WHERE RecipientId = " & SqlText(id) & _
                      " And ClientId = " & SqlText(trans)
             _currMdiHostVm.UpdateDetails(strSql)
@@ -233,7 +233,7 @@ Public Class PrintTax3921
 
     Public Function SetNotPrinted3921(ByRef id As String, ByRef trans As String) As String
         Try
-            Dim strSql As String = "UPDATE IrsFormData3921 SET IsPrinted = 'False' "
+            Dim strSql As String = "UPDATE IrsFormData3921 SET IsPrinted = 0 "
             strSql = strSql & "WHERE RecipientId = " & SqlText(id) & _
                      " And ClientId = " & SqlText(trans)
             _currMdiHostVm.UpdateDetails(strSql)

@@ -106,17 +106,17 @@ ByRef lstbottom As ListBox, ByRef taxform As String, ByRef sorting As String, By
 			TaxIdAndEntityName1 =
 "Select " &
 "recip.Id as Id, " &
-"bus.TaxId + ' - ' + " &
-"bus.PersNameLast + ' ' + " &
-"bus.PersNameFirst + ' ' + " &
-" bus.PersNameMiddle + '  ' + " &
-"bus.EntityName2 + '" & s & "' + " & Tax & ".ClientId as TaxIdAndEntityName " &
+"bus.TaxId || ' - ' || " &
+"bus.PersNameLast || ' ' || " &
+"bus.PersNameFirst || ' ' || " &
+" bus.PersNameMiddle || '  ' || " &
+"bus.EntityName2 || '" & s & "' || " & Tax & ".ClientId as TaxIdAndEntityName " &
 " From BusinessEntity bus, Recipient recip, " & Tax &
 " where recip.RecipientEntityId = bus.Id And " &
-Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 'False' and recip.FilerId = " & Id
+Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId = " & Id
 
 			If isCorrected Then
-				TaxIdAndEntityName1 = TaxIdAndEntityName1 + " And " & Tax & ".IsCorrected = 'True' "
+				TaxIdAndEntityName1 = TaxIdAndEntityName1 + " And " & Tax & ".IsCorrected = 1 "
 			End If
 
 			' An isEfiled value of 2 means no IsEfile filter.
@@ -173,17 +173,17 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 'False' and recip.Fi
 			TaxIdAndEntityName2 =
 			"Select " &
 			"recip.Id as Id, " &
-			"bus.TaxId + ' - ' + " &
-			"bus.PersNameLast + ' ' + " &
-			"bus.PersNameFirst + ' ' + " &
-			" bus.PersNameMiddle + '  ' + " &
-			"bus.EntityName2 + '" & s & "' + " & Tax & ".ClientId as TaxIdAndEntityName " &
+			"bus.TaxId || ' - ' || " &
+			"bus.PersNameLast || ' ' || " &
+			"bus.PersNameFirst || ' ' || " &
+			" bus.PersNameMiddle || '  ' || " &
+			"bus.EntityName2 || '" & s & "' || " & Tax & ".ClientId as TaxIdAndEntityName " &
 			" From BusinessEntity bus, Recipient recip, " &
 			Tax & " where recip.RecipientEntityId = bus.Id And " &
-			" " & Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 'True' and recip.FilerId = " & Id
+			" " & Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 1 and recip.FilerId = " & Id
 
 			If isCorrected Then
-				TaxIdAndEntityName2 = TaxIdAndEntityName2 + " And " & Tax & ".IsCorrected = 'True' "
+				TaxIdAndEntityName2 = TaxIdAndEntityName2 + " And " & Tax & ".IsCorrected = 1 "
 			End If
 
 			If isEfiled <> 2 Then
@@ -242,7 +242,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 'False' and recip.Fi
 			' Both keys are concatenated into SQL, so each must parse as a Long. Otherwise no
 			' update runs and Nothing is returned.
 			If Not IsWholeNumber(id) OrElse Not IsWholeNumber(trans) Then Return Nothing
-			Dim sql As String = "UPDATE IrsFormData3922 SET IsPrinted = 'True' " ' For DB operation
+			Dim sql As String = "UPDATE IrsFormData3922 SET IsPrinted = 1 " ' For DB operation
 			sql = sql & "WHERE RecipientId = " & id & " And ClientId = " & trans
 			_currMdiHostVm.UpdateDetails(sql)
 		Catch ex As Exception
@@ -252,7 +252,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 'False' and recip.Fi
 	Public Function SetNotPrinted3922(ByRef id As String, ByRef trans As String) As String
 		Try
 			If Not IsWholeNumber(id) OrElse Not IsWholeNumber(trans) Then Return Nothing
-			Dim sql As String = "UPDATE IrsFormData3922 SET IsPrinted = 'False' "
+			Dim sql As String = "UPDATE IrsFormData3922 SET IsPrinted = 0 "
 			sql = sql & "WHERE RecipientId = " & id & " And ClientId = " & trans
 			_currMdiHostVm.UpdateDetails(sql)
 		Catch ex As Exception

@@ -106,17 +106,17 @@ Public Class PrintTax5498
             ' The 100 spaces put the ClientId at the end of the display text, where the Like
             ' filter below still matches it.
             str = _
-                "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' + " &
-                " bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & blankspace & "' + " & _
+                "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " &
+                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blankspace & "' || " & _
                 join & ".ClientId as TaxIdAndEntityName  " &
                 "From BusinessEntity bus, Recipient recip, " & join & " " &
                 "where recip.RecipientEntityId = bus.Id And " & _
-                join & ".RecipientId = recip.Id  And " & join & ".IsPrinted = 'False' " &
+                join & ".RecipientId = recip.Id  And " & join & ".IsPrinted = 0 " &
                 "and recip.FilerId = " & CStr(Id)
 
             ' Added before the sort clause so that ORDER BY stays at the end of the query.
             If isCorrected Then
-                str = str & " And " & join & ".IsCorrected = 'True' "
+                str = str & " And " & join & ".IsCorrected = 1 "
             End If
 
             ' 2 means no IsEfile filter; any other value is compared with IsEfile as it is.
@@ -175,16 +175,16 @@ Public Class PrintTax5498
             End If
 
             str = _
-                "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' + " &
-                " bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & blankspace & "' + " & _
+                "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " &
+                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blankspace & "' || " & _
                 join & ".ClientId as TaxIdAndEntityName  " &
                 "From BusinessEntity bus, Recipient recip, " & join & " " &
                 "where recip.RecipientEntityId = bus.Id And " & _
-                " " & join & ".RecipientId = recip.Id  And " & join & ".IsPrinted = 'True' " &
+                " " & join & ".RecipientId = recip.Id  And " & join & ".IsPrinted = 1 " &
                 "and recip.FilerId = " & CStr(Id)
 
             If isCorrected Then
-                str = str & " And " & join & ".IsCorrected = 'True' "
+                str = str & " And " & join & ".IsCorrected = 1 "
             End If
 
             If isEfiled <> 2 Then
@@ -243,7 +243,7 @@ Public Class PrintTax5498
         Try
             Dim str As String
 
-            str = "UPDATE IrsFormData5498 SET IsPrinted = 'True' "
+            str = "UPDATE IrsFormData5498 SET IsPrinted = 1 "
             str = str & "WHERE RecipientId = " & SqlInteger(id) & " And ClientId = " & SqlInteger(trans)
 
             _currMdiHostVm.UpdateDetails(str)
@@ -260,7 +260,7 @@ Public Class PrintTax5498
         Try
             Dim str As String
 
-            str = "UPDATE IrsFormData5498 SET IsPrinted = 'False' "
+            str = "UPDATE IrsFormData5498 SET IsPrinted = 0 "
             str = str & "WHERE RecipientId = " & SqlInteger(id) & " And ClientId = " & SqlInteger(trans)
 
             _currMdiHostVm.UpdateDetails(str)

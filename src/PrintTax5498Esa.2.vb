@@ -15,6 +15,7 @@ Public Class PrintTax5498Esa
     Inherits BaseVm
 
     Private ReadOnly _currMdiHostVm As MdiHostVm
+    Private ReadOnly Property Context As New LanraNix.TaxSoftware.Model.TaxSoftwareDataEntities()
 
     Public Sub New(currentMdiHostVm As MdiHostVm)
         _currMdiHostVm = currentMdiHostVm

@@ -10,6 +10,7 @@ Public Class PrintTax5498Sa
     Inherits BaseVm
 
     Private ReadOnly _currMdiHostVm As MdiHostVm
+    Private ReadOnly Property Context As New LanraNix.TaxSoftware.Model.TaxSoftwareDataEntities()
     Protected CurrFilerVm As FilerVm
     Public Filers As New List(Of FilerVm)
     Private _dataset1 As DataSet

@@ -288,4 +288,77 @@ Public Class PrintTaxForms
         End Try
         Return strAlignment
     End Function
+
+    ''' <summary>
+    ''' Shared helpers of the current FireForm print classes: list padding, totals label, two-up and
+    ''' three-up sheet choices, the calendar year fields of a sheet, amounts and unique PDF names.
+    ''' </summary>
+    Public Shared ExtraSpaces As String = New String(" "c, 100)
+    Public Shared NumberOfRecipients As String = "Number of recipients:"
+    Public Shared TwoUpKeepPrint As String = "Keep 1st, Print 2nd"
+    Public Shared TwoUpVoidPrint As String = "Void 1st, Print 2nd"
+    Public Shared ThreeUpKeepPrintBlank As String = "Keep 1st, Print 2nd, Blank 3rd"
+    Public Shared ThreeUpKeepPrintPrint As String = "Keep 1st, Print 2nd && 3rd"
+    Public Shared ThreeUpVoidPrintBlank As String = "Void 1st, Print 2nd, Blank 3rd"
+    Public Shared ThreeUpVoidPrintPrint As String = "Void 1st, Print 2nd && 3rd"
+    Public Shared ThreeUpKeepKeepPrint As String = "Keep 1st && 2nd, Print 3rd"
+    Public Shared ThreeUpVoidVoidPrint As String = "Void 1st && 2nd, Print 3rd"
+    ' Slots of the sheet still to get the calendar year: 0 all, 1 the second of two, 12 the
+    ' second and third of three, 2 the third of three.
+    Public Shared PrintIndex As Integer = 0
+
+    Public Shared Function GetPrintIndex0() As String
+        Return "Calendar_year_#1"
+    End Function
+
+    Public Shared Function GetPrintIndex1() As String
+        Return "Calendar_year_#2"
+    End Function
+
+    Public Shared Function GetPrintIndex2() As String
+        Return "Calendar_year_#3"
+    End Function
+
+    Public Shared Function GetPrintIndexLower0() As String
+        Return "calendar_year_#1"
+    End Function
+
+    Public Shared Function GetPrintIndexLower1() As String
+        Return "calendar_year_#2"
+    End Function
+
+    Public Shared Function GetPrintIndexLower2() As String
+        Return "calendar_year_#3"
+    End Function
+
+    ' The last digits of the tax year, e.g. 4 gives "2026" and 2 gives "26".
+    Public Shared Function GetYearFormat(digits As Integer) As String
+        Dim year As String = BaseVm.SoftwareTaxYear.ToString()
+        Return year.Substring(Math.Max(0, year.Length - digits))
+    End Function
+
+    Public Shared Function IsQAPrint() As Boolean
+        Return New MdiHostVM().IsQAPrint()
+    End Function
+
+    ' A stored amount as a number: "$1,200.50" gives 1200.5; empty text gives 0.
+    Public Shared Function GetNumber(amount As String) As Decimal
+        Dim digits As String = If(amount, "").Replace("$", "").Replace(",", "").Trim()
+        If digits = "" Then Return 0D
+        Return Decimal.Parse(digits, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ' The path itself when no file has it, else the first free "name(n).ext" in the same folder.
+    Public Shared Function FileExistIncrementer(filePath As String) As String
+        Dim folder As String = IO.Path.GetDirectoryName(filePath)
+        Dim name As String = IO.Path.GetFileNameWithoutExtension(filePath)
+        Dim ext As String = IO.Path.GetExtension(filePath)
+        Dim result As String = filePath
+        Dim n As Integer = 0
+        While IO.File.Exists(result)
+            n += 1
+            result = IO.Path.Combine(folder, name & "(" & n & ")" & ext)
+        End While
+        Return result
+    End Function
 End Class

@@ -98,12 +98,12 @@ Public Class PrintTaxW2
             If taxformTable = String.Empty Then GoTo thisExit
 
             'Not Printed Recipients
-            sqlQuery = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & maxChars & "' + " &
+            sqlQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & maxChars & "' || " &
                 taxformTable & ".ClientId as TaxIdAndEntityName  " & _
                             "From BusinessEntity bus, Recipient recip, " & taxformTable & " " & _
                             "where recip.RecipientEntityId = bus.Id " & _
                             "And " & taxformTable & ".RecipientId = recip.Id " & _
-                            " And " & taxformTable & ".IsPrinted = 'False' and recip.FilerId = " & id
+                            " And " & taxformTable & ".IsPrinted = 0 and recip.FilerId = " & id
 
             ' An isEfiled of 2 means no IsEfile filter. Any other value keeps only rows with
             ' that exact IsEfile. The sort clause is appended in both cases.
@@ -154,12 +154,12 @@ Public Class PrintTaxW2
             End If
 
             'Already Printed Recipients
-            sqlQuery = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & maxChars & "' + " &
+            sqlQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & maxChars & "' || " &
                 taxformTable & ".ClientId as TaxIdAndEntityName  " & _
                 "From BusinessEntity bus, Recipient recip, " & taxformTable & " where " & _
                 "recip.RecipientEntityId = bus.Id " & _
                 "And  " & taxformTable & ".RecipientId = recip.Id " & _
-                " And " & taxformTable & ".IsPrinted = 'True' and recip.FilerId = " & id
+                " And " & taxformTable & ".IsPrinted = 1 and recip.FilerId = " & id
 
             If isEfiled <> 2 Then
                 sqlQuery += " And " & taxformTable & ".IsEfile = " & isEfiled & " " & orderClause
@@ -212,7 +212,7 @@ thisExit:
             If Not IsNumeric(id) OrElse Not IsNumeric(trans) Then Exit Try
 
             Dim strSQL As String
-            strSQL = "UPDATE IrsFormDataW2 SET IsPrinted = 'True' "
+            strSQL = "UPDATE IrsFormDataW2 SET IsPrinted = 1 "
             strSQL += "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(strSQL)
         Catch ex As Exception
@@ -226,7 +226,7 @@ thisExit:
             If Not IsNumeric(id) OrElse Not IsNumeric(trans) Then Exit Try
 
             Dim strSQL As String
-            strSQL = "UPDATE IrsFormDataW2 SET IsPrinted = 'False' "
+            strSQL = "UPDATE IrsFormDataW2 SET IsPrinted = 0 "
             strSQL += "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(strSQL)
         Catch ex As Exception

@@ -117,12 +117,12 @@ Public Class PrintTaxW2C
             If filerType = String.Empty Then Exit Function
             ' In SQL, '+' with a NULL gives NULL, and only Corr_MI is wrapped in isnull. A
             ' missing corrected SSN or name makes RecipientTaxIdAndEntityName NULL.
-            searchRec = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  " &
-                    "bus.PersNameMiddle + '" & space & "' + " & filerType & ".ClientId as TaxIdAndEntityName , " &
-                    filerType & ".Corr_SSN  + ' - ' + " & filerType & ".Corr_LastName  + ' ' +" & filerType & ".Corr_FirstName  + ' ' + " &
-                    "isnull(" & filerType & ".Corr_MI,'') + '" & space & "' + " & filerType & ".ClientId as RecipientTaxIdAndEntityName  " &
+            searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
+                    "bus.PersNameMiddle || '" & space & "' || " & filerType & ".ClientId as TaxIdAndEntityName , " &
+                    filerType & ".Corr_SSN  || ' - ' || " & filerType & ".Corr_LastName  || ' ' ||" & filerType & ".Corr_FirstName  || ' ' || " &
+                    "ifnull(" & filerType & ".Corr_MI,'') || '" & space & "' || " & filerType & ".ClientId as RecipientTaxIdAndEntityName  " &
                     " From BusinessEntity bus, Recipient recip, " & filerType & " where recip.RecipientEntityId = bus.Id " &
-                    "And " & filerType & ".RecipientId = recip.Id  And " & filerType & ".IsPrinted = 'False' and recip.FilerId = " & id
+                    "And " & filerType & ".RecipientId = recip.Id  And " & filerType & ".IsPrinted = 0 and recip.FilerId = " & id
 
             ' The year filter is applied only when the text is exactly four characters. Any
             ' other length is ignored without notice.
@@ -132,9 +132,9 @@ Public Class PrintTaxW2C
 
             ' Any value other than "Paper" or "E-File" applies no filing-method filter.
             If methodFiling = "Paper" Then
-                searchRec = searchRec & " AND IsEfile = 'False'"
+                searchRec = searchRec & " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                searchRec = searchRec & " AND IsEfile = 'True'"
+                searchRec = searchRec & " AND IsEfile = 1"
             End If
 
             ' The ORDER BY must be appended after every WHERE condition.
@@ -166,21 +166,21 @@ Public Class PrintTaxW2C
             lstTop.SelectedIndex = -1
 
             ' Same query as above, except that it selects rows with IsPrinted = 'True'.
-            searchRec = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  " &
-                     "bus.PersNameMiddle + '" & space & "' + " & filerType & ".ClientId as TaxIdAndEntityName , " &
-                     filerType & ".Corr_SSN  + ' - ' + " & filerType & ".Corr_LastName  + ' ' +" & filerType & ".Corr_FirstName  + ' ' + " &
-                     "isnull(" & filerType & ".Corr_MI,'') + '" & space & "' + " & filerType & ".ClientId as RecipientTaxIdAndEntityName  " &
+            searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
+                     "bus.PersNameMiddle || '" & space & "' || " & filerType & ".ClientId as TaxIdAndEntityName , " &
+                     filerType & ".Corr_SSN  || ' - ' || " & filerType & ".Corr_LastName  || ' ' ||" & filerType & ".Corr_FirstName  || ' ' || " &
+                     "ifnull(" & filerType & ".Corr_MI,'') || '" & space & "' || " & filerType & ".ClientId as RecipientTaxIdAndEntityName  " &
                      " From BusinessEntity bus, Recipient recip, " & filerType & " where recip.RecipientEntityId = bus.Id " &
-                     "And  " & filerType & ".RecipientId = recip.Id  And " & filerType & ".IsPrinted = 'True' and recip.FilerId = " & id
+                     "And  " & filerType & ".RecipientId = recip.Id  And " & filerType & ".IsPrinted = 1 and recip.FilerId = " & id
 
             If yearCorrected <> String.Empty Then
                 If Len(yearCorrected) = 4 Then searchRec = searchRec & " AND (yearCorrected = '" & Replace(yearCorrected, "'", "''") & "')"
             End If
 
             If methodFiling = "Paper" Then
-                searchRec = searchRec & " AND IsEfile = 'False'"
+                searchRec = searchRec & " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                searchRec = searchRec & " AND IsEfile = 'True'"
+                searchRec = searchRec & " AND IsEfile = 1"
             End If
 
             searchRec = searchRec & " " & sorted
@@ -229,7 +229,7 @@ Public Class PrintTaxW2C
     Public Function SetPrintedW2C(ByRef id As String, ByRef trans As String) As String
         Try
             Dim strSQLString As String
-            strSQLString = "UPDATE IrsFormDataW2C SET IsPrinted = 'True' "
+            strSQLString = "UPDATE IrsFormDataW2C SET IsPrinted = 1 "
             strSQLString = strSQLString & "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(strSQLString)
 
@@ -243,7 +243,7 @@ Public Class PrintTaxW2C
     Public Function SetNotPrintedW2C(ByRef id As String, ByRef trans As String) As String
         Try
             Dim strSQLString As String
-            strSQLString = "UPDATE IrsFormDataW2C SET IsPrinted = 'False' "
+            strSQLString = "UPDATE IrsFormDataW2C SET IsPrinted = 0 "
             strSQLString = strSQLString & "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(strSQLString)
 

@@ -92,8 +92,8 @@ Public Class PrintTaxW3
 
                 ' The 100 spaces put ClientId well past the name text inside the same display
                 ' string.
-                strsql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & spacer & "' + " & strFormDataTable & ".ClientId as TaxIdAndEntityName " & " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And " &
-                    strFormDataTable & ".RecipientId = recip.Id  And " & strFormDataTable & ".IsPrinted = 'False' and recip.FilerId = " &
+                strsql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & spacer & "' || " & strFormDataTable & ".ClientId as TaxIdAndEntityName " & " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And " &
+                    strFormDataTable & ".RecipientId = recip.Id  And " & strFormDataTable & ".IsPrinted = 0 and recip.FilerId = " &
                     id
 
                 If statecode <> String.Empty Then
@@ -106,9 +106,9 @@ Public Class PrintTaxW3
                 ' Any methodFiling other than "Paper" or "E-File" lists both paper and e-filed
                 ' forms.
                 If methodFiling = "Paper" Then
-                    strsql = strsql & " AND IsEfile = 'False'"
+                    strsql = strsql & " AND IsEfile = 0"
                 ElseIf methodFiling = "E-File" Then
-                    strsql = strsql & " AND IsEfile = 'True'"
+                    strsql = strsql & " AND IsEfile = 1"
                 End If
                 strsql = strsql & " " & orderby
                 DtNotPrintRecipients = _currMdiHostVm.GetDetails(strsql)
@@ -138,8 +138,8 @@ Public Class PrintTaxW3
                 lstTop.DataSource = yourBindingSource
                 lstTop.SelectedIndex = -1
 
-                strsql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" & spacer & "' + " & strFormDataTable & ".ClientId as TaxIdAndEntityName " &
-                         " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And  " & strFormDataTable & ".RecipientId = recip.Id  And " & strFormDataTable & ".IsPrinted = 'True' and recip.FilerId = " &
+                strsql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & spacer & "' || " & strFormDataTable & ".ClientId as TaxIdAndEntityName " &
+                         " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And  " & strFormDataTable & ".RecipientId = recip.Id  And " & strFormDataTable & ".IsPrinted = 1 and recip.FilerId = " &
                          id
                 If statecode <> String.Empty Then
                     If Len(statecode) = 2 Then
@@ -147,9 +147,9 @@ Public Class PrintTaxW3
                     End If
                 End If
                 If methodFiling = "Paper" Then
-                    strsql = strsql & " AND IsEfile = 'False'"
+                    strsql = strsql & " AND IsEfile = 0"
                 ElseIf methodFiling = "E-File" Then
-                    strsql = strsql & " AND IsEfile = 'True'"
+                    strsql = strsql & " AND IsEfile = 1"
                 End If
                 strsql = strsql & " " & orderby
 
@@ -205,7 +205,7 @@ Public Class PrintTaxW3
         Try
             ' Without a WHERE clause this marks every W2 row of every filer as unfinished. Any
             ' exception is discarded, and the caller gets no result.
-            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'False'"
+            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 0"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
 
@@ -221,7 +221,7 @@ Public Class PrintTaxW3
         Try
             ' A non-numeric recipientId makes CLng throw. That exception is discarded like any
             ' other, and no row changes.
-            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'True' " &
+            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 1 " &
                                       "WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
@@ -234,7 +234,7 @@ Public Class PrintTaxW3
 
         Try
             ' With no WHERE clause this marks every W2 row of every filer as finished.
-            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'True'"
+            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 1"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
 

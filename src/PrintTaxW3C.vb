@@ -133,9 +133,9 @@ Public Class PrintTaxW3C
 
             ' The top list holds corrections with IsPrinted = 'False'. The second query below
             ' fills the bottom list with 'True'.
-            query1 = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" + SpaceStr + "' + " + TblNm + ".ClientId as TaxIdAndEntityName " _
+            query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
                      + " From BusinessEntity bus, Recipient recip, " + TblNm + " where recip.RecipientEntityId = bus.Id " _
-                     + "And " + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 'False' and recip.FilerId = " & id
+                     + "And " + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 0 and recip.FilerId = " & id
             If yearCorrected <> String.Empty Then
                 ' Only a four-digit numeric year narrows the list, for example "2019". Any other
                 ' value lists every corrected year.
@@ -145,9 +145,9 @@ Public Class PrintTaxW3C
             End If
             ' Any method other than "Paper" or "E-File" adds no filing-method filter.
             If methodFiling = "Paper" Then
-                query1 &= " AND IsEfile = 'False'"
+                query1 &= " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                query1 &= " AND IsEfile = 'True'"
+                query1 &= " AND IsEfile = 1"
             End If
             query1 &= " " & ordr
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(query1)
@@ -180,18 +180,18 @@ Public Class PrintTaxW3C
             lstTop.SelectedIndex = -1
 
             'printed recpts 
-            query1 = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '" + SpaceStr + "' + " + TblNm + ".ClientId as TaxIdAndEntityName " _
+            query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
                      + " From BusinessEntity bus, Recipient recip, " + TblNm + " where recip.RecipientEntityId = bus.Id And  " _
-                     + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 'True' and recip.FilerId = " & id
+                     + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 1 and recip.FilerId = " & id
             If yearCorrected <> String.Empty Then
                 If Len(yearCorrected) = 4 AndAlso IsNumeric(yearCorrected) Then
                     query1 &= " AND (yearCorrected = '" & yearCorrected & "')"
                 End If
             End If
             If methodFiling = "Paper" Then
-                query1 &= " AND IsEfile = 'False'"
+                query1 &= " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
-                query1 &= " AND IsEfile = 'True'"
+                query1 &= " AND IsEfile = 1"
             End If
             query1 &= " " & ordr
 
@@ -237,7 +237,7 @@ Public Class PrintTaxW3C
             Dim query1 As String
 
             ' This clears IsFinished on every W-2c row, for all filers.
-            query1 = "Update IrsFormDataW2C SET IsFinished = 'False'"
+            query1 = "Update IrsFormDataW2C SET IsFinished = 0"
 
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
@@ -254,7 +254,7 @@ Public Class PrintTaxW3C
             If Not Long.TryParse(recipientId, Nothing) Then Exit Sub
 
             ' A row is marked finished only when both RecipientId and ClientId match.
-            query1 = "Update IrsFormDataW2C SET IsFinished = 'True' WHERE RecipientId = " & recipientId & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
+            query1 = "Update IrsFormDataW2C SET IsFinished = 1 WHERE RecipientId = " & recipientId & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
 
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
@@ -268,7 +268,7 @@ Public Class PrintTaxW3C
             Dim query1 As String
 
             ' This marks every W-2c row finished, for all filers.
-            query1 = "Update IrsFormDataW2C SET IsFinished = 'True'"
+            query1 = "Update IrsFormDataW2C SET IsFinished = 1"
 
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 

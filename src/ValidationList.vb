@@ -117,6 +117,26 @@ Public Module ValidationList
             FormatNumber = strValue
         End If
     End Function
+
+    ' The amount checks of Validation.ValidationList, under the names these validators call.
+    Public Function IsValid1099BAmount(ByVal amount As String) As Boolean
+        Return Validation.ValidationList.IsValid1099BAmount(amount)
+    End Function
+
+    Public Function ValidateIrsAmountWithZeroAllowed(ByVal amount As String) As Boolean
+        Return Validation.ValidationList.ValidateIrsAmountWithZeroAllowed(amount)
+    End Function
+
+    Public Function CheckAmtZero(ByVal num As String) As Boolean
+        Return Validation.ValidationList.CheckAmtZero(num)
+    End Function
+
+    ''' <summary>
+    ''' True when an amount was entered, zero included (CheckAmtZero).
+    ''' </summary>
+    Public Function IsValidAmtOrZero(ByVal amount As String) As Boolean
+        Return Validation.ValidationList.CheckAmtZero(amount)
+    End Function
 #End Region
 
 End Module

@@ -310,7 +310,7 @@ Public Class Validator1099Misc
 
 		End If
 		' State code 1
-		If formVm.IsStateFiling1() = False Then
+		If formVm.IsStateFiling1 = False Then
 			' Without direct filing, a valid Box 16a amount requires a state, a state number and a
 			' non-empty Box 18a. Because 18a is tested with IsNullOrEmpty, spaces alone satisfy
 			' it.
@@ -449,7 +449,7 @@ Public Class Validator1099Misc
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
 		End If
 		' State code 2
-		If formVm.IsStateFiling2() = False Then
+		If formVm.IsStateFiling2 = False Then
 			If (Not String.IsNullOrWhiteSpace(formVm.StateTaxWithheld2)) AndAlso
 				(IsValidIrsAmount(formVm.StateTaxWithheld2, "")) Then
 				' Unlike State 1, Box 18b must also be a valid amount, not merely non-empty.

@@ -35,10 +35,15 @@ Public MustInherit Class ValidatorBase
         "OR", "PA", "RI", "SC", "SD", "TN", "TX", "UT", "VT", "VA", "WA", "WV", "WI", "WY"}
 
     ''' <summary>
-    ''' The amount rule of ValidationList.isValidIrsAmount; strField names the box checked.
+    ''' The amount rule of ValidationList.isValidIrsAmount. With strField (the box, e.g. "f1a") an amount that
+    ''' fails it is also reported, under the key CheckAmtField uses for that box.
     ''' </summary>
     Protected Function IsValidIrsAmount(ByVal amount As String, Optional ByVal strField As String = "") As Boolean
-        Return ValidationList.isValidIrsAmount(amount)
+        Dim isValid As Boolean = ValidationList.isValidIrsAmount(amount)
+        If Not isValid AndAlso Not String.IsNullOrEmpty(strField) AndAlso Not RetErrors.ContainsKey("InValid amount value|" & strField) Then
+            RetErrors.Add("InValid amount value|" & strField, "Invalid amount in Box " & Replace(Replace(strField, "f", ""), "BOX", ""))
+        End If
+        Return isValid
     End Function
 
     ''' <summary>

@@ -60,7 +60,7 @@ Public Class W2GValidator
         'Date Edits
         Dim testDate As DateTime
         Dim Min As DateTime = DateTime.Parse("1900-1-1")
-        Dim Max As DateTime = DateTime.Parse("2017-12-31")
+        Dim Max As DateTime = DateTime.Parse(LastDayOfTaxYear)
 
         Dim testBox3 As Integer
         ' Underscores are removed before parsing. Empty passes; a non-integer or a value outside 0

@@ -192,7 +192,7 @@ Public Class _1095CValidator
                 End If
 
                 If Not String.IsNullOrEmpty(formVm.SSNList(i)) Then
-                    If Not LanraNix.TaxSoftware.ViewModel.ValidationTaxId.isValidTaxId(formVm.SSNList(i), True) Then
+                    If Not LanraNix.TaxSoftware.ViewModel.Validation.ValidationTaxId.isValidTaxId(formVm.SSNList(i), True) Then
                         RetErrors.Add("Validation " & i + 17 & " SSN|PART3_" & i + 17 & "B", "Line " & i + 17 & ": SSN is invalid.")
                     End If
                 End If

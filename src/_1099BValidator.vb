@@ -181,11 +181,11 @@ Public Class _1099BValidator
 
         Dim dateVal As Date
         ' Only a parsable date reaches the range checks. It gets at most one range error: either
-        ' later than 2017-12-31 or earlier than 1900-01-01.
+        ' later than LastDayOfTheYear or earlier than 1900-01-01.
         If Date.TryParse(formVm.DateAcquired, dateVal) Then
             Dim currentDateAcquired As Date = Convert.ToDateTime(formVm.DateAcquired)
-            If currentDateAcquired > Convert.ToDateTime("2017-12-31") Then
-                RetErrors.Add("Validation Box 1b" & "|" & "f1b_date", "Date Acquired and Date Sold or Disposed cannot be later than 12/31/2017.")
+            If currentDateAcquired > Convert.ToDateTime(LastDayOfTheYear) Then
+                RetErrors.Add("Validation Box 1b" & "|" & "f1b_date", "Date Acquired and Date Sold or Disposed cannot be later than " & LastDayOfTheYear & ".")
             Else
                 If currentDateAcquired < minDate Then
                     RetErrors.Add("Validation Box 1b format" & "|" & "f1b_date", "Box 1b_date must be after 01/01/1900.")
@@ -194,8 +194,8 @@ Public Class _1099BValidator
         End If
         If Date.TryParse(formVm.DateSold, dateVal) Then
             Dim currentDateSold As Date = Convert.ToDateTime(formVm.DateSold)
-            If currentDateSold > Convert.ToDateTime("2017-12-31") Then
-                RetErrors.Add("Validation Box 1c" & "|" & "f1c_date", "Date Acquired and Date Sold or Disposed cannot be later than 12/31/2017.")
+            If currentDateSold > Convert.ToDateTime(LastDayOfTheYear) Then
+                RetErrors.Add("Validation Box 1c" & "|" & "f1c_date", "Date Acquired and Date Sold or Disposed cannot be later than " & LastDayOfTheYear & ".")
             Else
                 If currentDateSold < minDate Then
                     RetErrors.Add("Validation Box 1c format" & "|" & "f1c_date", "Box 1c_date must be after 01/01/1900.")

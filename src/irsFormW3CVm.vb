@@ -76,6 +76,10 @@ Public Class IrsFormW3CVm
     Public Property DtTaxStates As DataTable
     Public Property DtYearCorrected As DataTable
     Public Property DtOtherData As DataTable
+
+    ' The filing flag and state pair of the last RetrieveTaxData, which UpdateTaxData loads again.
+    Private _isNotEfiling As Integer
+    Private KvKeyFlagFiler, KvValueFlagFiler, KvKeyFlagTemp, KvValueFlagTemp As String
 #End Region
 
 
@@ -155,6 +159,9 @@ Public Class IrsFormW3CVm
                                    ByRef stateNumberReported As String,
                                    ByRef yearCorrect As Integer) As DataTable
         Dim ds As DataSet
+        _isNotEfiling = notEfileFiling
+        KvKeyFlagFiler = stateNameCorrect : KvValueFlagFiler = stateNumberCorrect
+        KvKeyFlagTemp = stateNameReported : KvValueFlagTemp = stateNumberReported
         Try
             Dim sqlParameters(6) As SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
