@@ -57,10 +57,10 @@ Public Class ExcelImport1098Vm
 
     Public Function GetCountry(ByVal CountryCode As String) As String
         Try
-            ' For an unknown code, FirstOrDefault returns Nothing and .Name throws, and the
+            ' For an unknown code, FirstOrDefault returns Nothing and .Code throws, and the
             ' catch turns that into returning the code unchanged. A database failure is
             ' handled the same way.
-            Return _Context.lkupCountries.Where(Function(form) form.Code = CountryCode).FirstOrDefault().Name.ToString
+            Return _Context.lkupCountries.Where(Function(form) form.Code = CountryCode).FirstOrDefault().Code.ToString
         Catch ex As Exception
             Return CountryCode
         End Try

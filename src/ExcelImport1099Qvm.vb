@@ -169,7 +169,7 @@ Public Class ExcelImport1099Qvm
         Try
             ' An unknown code makes FirstOrDefault return Nothing. ToString then throws, and the
             ' Catch returns an empty string.
-            Return _Context.lkupCountries.Where(Function(form) form.Code = CountryCode).Select(Function(form) form.Name).FirstOrDefault().ToString
+            Return _Context.lkupCountries.Where(Function(form) form.Code = CountryCode).Select(Function(form) form.Code).FirstOrDefault().ToString
 
         Catch
             Return String.Empty

@@ -166,7 +166,7 @@ Public Class ExcelImport1099SaVM
 
 #Region "Validate Excel Data"
     ''' <summary>
-    ''' Returns the lkupCountries Name for a Code. With no match, FirstOrDefault returns Nothing and
+    ''' Returns the Code when lkupCountries has it. With no match, FirstOrDefault returns Nothing and
     ''' ToString throws, so the Catch returns an empty string; a failed query does the same.
     ''' </summary>
     Public Function GetCountry(CountryCode As String) As String
@@ -174,7 +174,7 @@ Public Class ExcelImport1099SaVM
         Try
             x = (From form In _Context.lkupCountries _
                  Where form.Code = CountryCode _
-                 Select form.Name).FirstOrDefault.ToString
+                 Select form.Code).FirstOrDefault.ToString
 
         Catch ex As Exception
             Return String.Empty

@@ -172,7 +172,7 @@ Public Class ExcelImportW2Gvm
         Try
             ' FirstOrDefault gives Nothing when no code matches. The ToString call then throws,
             ' and the catch turns that into an empty string.
-            Dim countryName As String = _Context.lkupCountries.Where(Function(form) form.Code = CountryCode).Select(Function(form) form.Name).FirstOrDefault()
+            Dim countryName As String = _Context.lkupCountries.Where(Function(form) form.Code = CountryCode).Select(Function(form) form.Code).FirstOrDefault()
             Return countryName.ToString
         Catch ex As Exception
             Return String.Empty

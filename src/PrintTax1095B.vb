@@ -136,7 +136,7 @@ Public Class PrintTax1095B
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort
             Else
-                strSql = strSql & strSort
+                strSql = strSql & " " & strSort
             End If
 
             ' Each call replaces the table rather than adding to it.
@@ -195,7 +195,7 @@ Public Class PrintTax1095B
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort
             Else
-                strSql = strSql & strSort
+                strSql = strSql & " " & strSort
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(strSql)

@@ -123,7 +123,7 @@ Public Class PrintTax1095C
                 ' IsEfile. The sort clause goes last in both branches.
                 sqlRead = sqlRead & " " & "And" & " " & strTaxForm & ".IsEfile = " & isEfiled & " " & strSorting
             Else
-                sqlRead = sqlRead & strSorting
+                sqlRead = sqlRead & " " & strSorting
             End If
 
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(sqlRead)
@@ -187,7 +187,7 @@ Public Class PrintTax1095C
             If isEfiled <> 2 Then
                 sqlRead = sqlRead & " " & "And" & " " & strTaxForm & ".IsEfile = " & isEfiled & " " & strSorting
             Else
-                sqlRead = sqlRead & strSorting
+                sqlRead = sqlRead & " " & strSorting
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sqlRead)

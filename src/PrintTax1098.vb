@@ -93,7 +93,7 @@ Public Class PrintTax1098
             If isEfiled <> 2 Then
                 Sql = Sql & " And " & strnames & ".IsEfile = " & isEfiled & " " & orderby
             Else
-                Sql = Sql & orderby
+                Sql = Sql & " " & orderby
             End If
 
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(Sql)
@@ -149,7 +149,7 @@ Public Class PrintTax1098
             If isEfiled <> 2 Then
                 Sql = Sql & " And " & strnames & ".IsEfile = " & isEfiled & " " & orderby
             Else
-                Sql = Sql & orderby
+                Sql = Sql & " " & orderby
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(Sql)

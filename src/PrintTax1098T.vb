@@ -130,7 +130,7 @@ Public Class PrintTax1098T
             If isEfiled <> 2 Then
                 sqlstr = sqlstr + " And " + tablename + ".IsEfile = " + isEfiled.ToString + " " + sqlstr2
             Else
-                sqlstr = sqlstr + sqlstr2
+                sqlstr = sqlstr + " " + sqlstr2
             End If
 
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(sqlstr)
@@ -196,7 +196,7 @@ Public Class PrintTax1098T
             If isEfiled <> 2 Then
                 sqlstr = sqlstr + " And " + tablename + ".IsEfile = " + isEfiled.ToString + " " + sqlstr2
             Else
-                sqlstr = sqlstr + sqlstr2
+                sqlstr = sqlstr + " " + sqlstr2
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sqlstr)

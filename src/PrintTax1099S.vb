@@ -130,7 +130,7 @@ Public Class PrintTax1099S
             If isEfiled <> 2 Then
                 SQLStr = SQLStr + " And " + Query + ".IsEfile = " + CStr(isEfiled) & " " & strSort
             Else
-                SQLStr = SQLStr + strSort
+                SQLStr = SQLStr + " " + strSort
 
             End If
 
@@ -177,7 +177,7 @@ Public Class PrintTax1099S
             If isEfiled <> 2 Then
                 SQLStr = SQLStr + " And " + Query + ".IsEfile = " + CStr(isEfiled) & " " & strSort
             Else
-                SQLStr = SQLStr + strSort
+                SQLStr = SQLStr + " " + strSort
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(SQLStr)

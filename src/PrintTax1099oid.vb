@@ -72,7 +72,7 @@ Public Class PrintTax1099Oid
             If isEfiled <> 2 Then
                 strSql = strSql + " And " + sform + ".IsEfile = " & isEfiled & " " & stemp
             Else
-                strSql += stemp
+                strSql += " " & stemp
             End If
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(strSql)
             For x = 0 To DtNotPrintRecipients.Rows.Count - 1 Step 1
@@ -120,7 +120,7 @@ Public Class PrintTax1099Oid
             If isEfiled <> 2 Then
                 strSql = strSql + " And " + sform + ".IsEfile = " & isEfiled & " " & stemp
             Else
-                strSql += stemp
+                strSql += " " & stemp
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(strSql)

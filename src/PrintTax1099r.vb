@@ -166,7 +166,7 @@ Public Class PrintTax1099R
             If isEfiled <> 2 Then
                 sSQL2 = sSQL2 & " And " & strsource & ".IsEfile = " & isEfiled & " " & StrOrderBy
             Else
-                sSQL2 = sSQL2 & StrOrderBy
+                sSQL2 = sSQL2 & " " & StrOrderBy
             End If
 
 
@@ -210,7 +210,7 @@ Public Class PrintTax1099R
             If isEfiled <> 2 Then
                 sSQL2 = sSQL2 & " And " & strsource & ".IsEfile = " & isEfiled & " " & StrOrderBy
             Else
-                sSQL2 = sSQL2 & StrOrderBy
+                sSQL2 = sSQL2 & " " & StrOrderBy
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sSQL2)

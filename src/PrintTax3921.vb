@@ -122,7 +122,7 @@ Public Class PrintTax3921
             If isEfiled <> 2 Then
                 SQL &= " And " & strTable & ".IsEfile = " & isEfiled & " " & strOrder
             Else
-                SQL &= strOrder
+                SQL &= " " & strOrder
             End If
 
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(SQL)
@@ -180,7 +180,7 @@ Public Class PrintTax3921
             If isEfiled <> 2 Then
                 SQL &= " And " & strTable & ".IsEfile = " & isEfiled & " " & strOrder
             Else
-                SQL &= strOrder
+                SQL &= " " & strOrder
             End If
             DtPrintedRecipients = _currMdiHostVm.GetDetails(SQL)
 

@@ -123,7 +123,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			If isEfiled <> 2 Then
 				TaxIdAndEntityName1 = TaxIdAndEntityName1 + " And " & Tax & ".IsEfile = " & isEfiled & " " & orderby
 			Else
-				TaxIdAndEntityName1 = TaxIdAndEntityName1 & orderby
+				TaxIdAndEntityName1 = TaxIdAndEntityName1 & " " & orderby
 			End If
 
 			DtNotPrintRecipients = _currMdiHostVm.GetDetails(TaxIdAndEntityName1)
@@ -189,7 +189,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			If isEfiled <> 2 Then
 				TaxIdAndEntityName2 = TaxIdAndEntityName2 + " And " & Tax & ".IsEfile = " & isEfiled & " " & orderby
 			Else
-				TaxIdAndEntityName2 = TaxIdAndEntityName2 & orderby
+				TaxIdAndEntityName2 = TaxIdAndEntityName2 & " " & orderby
 			End If
 
 			DtPrintedRecipients = _currMdiHostVm.GetDetails(TaxIdAndEntityName2)

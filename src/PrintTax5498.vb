@@ -123,7 +123,7 @@ Public Class PrintTax5498
             If isEfiled <> 2 Then
                 str = str & " And " & join & ".IsEfile = " & isEfiled & " " & sortstring
             Else
-                str = str & sortstring
+                str = str & " " & sortstring
             End If
 
             ' this dataset will be used for filling in the textfiles, hence, the index should remain
@@ -190,7 +190,7 @@ Public Class PrintTax5498
             If isEfiled <> 2 Then
                 str = str & " And " & join & ".IsEfile = " & isEfiled & " " & sortstring
             Else
-                str = str & sortstring
+                str = str & " " & sortstring
             End If
 
             ' this dataset will be used for filling in the textfiles, hence, the index should remain

@@ -376,7 +376,7 @@ Public Class ReportsVm
             ' rewritten so the combo shows it in plain text.
             For r As Integer = 0 To DtRecipientsPerPayer.Rows.Count - 1
                 Dim taxIdName = DtRecipientsPerPayer.Rows(r)("TaxIdAndName").ToString
-                Dim firstAndLast() As String = taxIdName.Split("|", StringSplitOptions.None)
+                Dim firstAndLast() As String = taxIdName.Split({"|"c}, StringSplitOptions.None)
                 ' An empty tax ID gives " | Ann Lee", which splits to " " and " Ann Lee". Only the
                 ' name part is then shown.
                 If (String.IsNullOrEmpty(firstAndLast(0).ToString()) Or firstAndLast(0).ToString() = " ") Then
