@@ -21,7 +21,7 @@ Public Class ExcelErrorVm
     ''' without errors. The label is EntityName1 and EntityName2 joined by a space.
     ''' </summary>
     Public Function GetFilerAndErrCount() As DataTable
-        Dim sql As String = "Select f.Id, be.EntityName1 + ' ' + be.EntityName2 " &
+        Dim sql As String = "Select f.Id, be.EntityName1 || ' ' || be.EntityName2 " &
                 "as FilerAndErrCount from Filer f join ErrorExcel err On f.Id = err.FilerId " &
                 "join BusinessEntity be On f.FilerEntityId = be.Id " &
                 "group by be.EntityName1, be.EntityName2, f.Id"

@@ -683,7 +683,7 @@ Public Class ExcelImport1095BVM
                 objFName_Excel = Me.DtImportedExcel(rowCounter)("FIRST NAME").ToString
                 objLName_Excel = Me.DtImportedExcel(rowCounter)("LAST NAME").ToString
                 If Not String.IsNullOrEmpty(Me.DtImportedExcel(rowCounter)("SSN").ToString()) Then
-                    objEId_Excel = Me.DtImportedExcel(rowCounter)("SSN").ToString
+                    objEId_Excel = DataEncryption.Encrypt(Me.DtImportedExcel(rowCounter)("SSN").ToString)
                     objSSN = objEId_Excel & " " & objFName_Excel & " " & objLName_Excel
                 Else
                     objSSN = " " & objFName_Excel & " " & objLName_Excel

@@ -658,7 +658,7 @@ Public Class ExcelImport1098Vm
             Dim companyName As String
             Dim rowVal As String
             For row As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                taxId = DtImportedExcel.Rows(row)("rfin").ToString()
+                taxId = DataEncryption.Encrypt(DtImportedExcel.Rows(row)("rfin").ToString())
                 firstName = DtImportedExcel.Rows(row)("rname1").ToString()
                 lastName = DtImportedExcel.Rows(row)("LastName").ToString()
                 companyName = DtImportedExcel.Rows(row)("CompanyName").ToString()

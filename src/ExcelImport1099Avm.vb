@@ -819,11 +819,11 @@ Public Class ExcelImport1099Avm
             Dim name2 As String
             Dim Description As String
 
-            ' Resolves the recipient Id for each remaining row by the same key used in
-            ' DeleteExcelErrorData. Rows whose key is not found keep their previous Error
-            ' value.
+            ' Resolves the recipient Id for each remaining row by the key the recipient is
+            ' stored under (encrypted TIN and names). Rows whose key is not found keep their
+            ' previous Error value.
             For rowVariable = 0 To DtImportedExcel.Rows.Count - 1
-                TaxId = DtImportedExcel.Rows(rowVariable)("TIN").ToString
+                TaxId = DataEncryption.Encrypt(DtImportedExcel.Rows(rowVariable)("TIN").ToString)
                 firstName = DtImportedExcel.Rows(rowVariable)("FIRSTNAME").ToString
                 lastName = DtImportedExcel.Rows(rowVariable)("LASTNAME").ToString
                 name2 = DtImportedExcel.Rows(rowVariable)("NAME2").ToString

@@ -720,7 +720,7 @@ Public Class ExcelImport1099DivVm
 
             For RowCounter = 0 To DtImportedExcel.Rows.Count - 1
 
-                rfin = DtImportedExcel(RowCounter)("rfin").ToString
+                rfin = DataEncryption.Encrypt(DtImportedExcel(RowCounter)("rfin").ToString)
                 rname1 = DtImportedExcel(RowCounter)("rname1").ToString
                 LastName = DtImportedExcel(RowCounter)("LastName").ToString
                 CompanyName = DtImportedExcel(RowCounter)("CompanyName").ToString

@@ -795,7 +795,7 @@ Public Class ExcelImport1099IntVm
             Dim gm4 As String
 
             For x As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                gm1 = DtImportedExcel(x)("rfin").ToString
+                gm1 = DataEncryption.Encrypt(DtImportedExcel(x)("rfin").ToString)
                 gm2 = DtImportedExcel(x)("rname1").ToString
                 gm3 = DtImportedExcel(x)("LastName").ToString
                 gm4 = DtImportedExcel(x)("CompanyName").ToString

@@ -730,7 +730,7 @@ Public Class ExcelImport1099Qvm
             Dim coName As String = String.Empty
             Dim Name As String = String.Empty
             For rowIndex = 0 To DtImportedExcel.Rows.Count - 1
-                taxId = DtImportedExcel.Rows(rowIndex)("TIN").ToString
+                taxId = DataEncryption.Encrypt(DtImportedExcel.Rows(rowIndex)("TIN").ToString)
                 fName = DtImportedExcel.Rows(rowIndex)("FIRSTNAME").ToString
                 lName = DtImportedExcel.Rows(rowIndex)("LASTNAME").ToString
                 coName = DtImportedExcel.Rows(rowIndex)("NAME2").ToString

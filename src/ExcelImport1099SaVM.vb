@@ -715,7 +715,7 @@ Public Class ExcelImport1099SaVM
         Try
             For i = 0 To DtImportedExcel.Rows.Count - 1
                 Dim tinvar As String
-                tinvar = DtImportedExcel.Rows(i)("TIN").ToString
+                tinvar = DataEncryption.Encrypt(DtImportedExcel.Rows(i)("TIN").ToString)
                 Dim fnamevar As String
                 fnamevar = DtImportedExcel.Rows(i)("FIRSTNAME").ToString
                 Dim lnamevar As String

@@ -855,7 +855,7 @@ Public Class ExcelImport1099bVm
 
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
 
-                taxid = DtImportedExcel.Rows(i)("rfin").ToString
+                taxid = DataEncryption.Encrypt(DtImportedExcel.Rows(i)("rfin").ToString)
                 rname1 = DtImportedExcel.Rows(i)("rname1").ToString
                 LastName = DtImportedExcel.Rows(i)("LastName").ToString
                 CompanyName = DtImportedExcel.Rows(i)("CompanyName").ToString

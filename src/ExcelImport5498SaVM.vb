@@ -632,11 +632,11 @@ Public Class ExcelImport5498SaVM
         Dim Key As String
         Try
             For j As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                sTin = DtImportedExcel(j).Item("TIN").ToString
+                sTin = DataEncryption.Encrypt(DtImportedExcel(j).Item("TIN").ToString)
                 firstName = DtImportedExcel(j).Item("FIRSTNAME").ToString
                 lastName = DtImportedExcel(j).Item("LASTNAME").ToString
                 ' ImportError is always empty, so the trailing space is trimmed away. The key is
-                ' TIN, first name and last name, with nothing cut.
+                ' encrypted TIN, first name and last name, with nothing cut.
                 Key = sTin + " " + firstName + " " + lastName + " " + ImportError
                 Key = Key.Trim()
 

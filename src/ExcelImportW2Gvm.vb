@@ -643,7 +643,7 @@ Public Class ExcelImportW2Gvm
     End Function 'SaveData
 
     ''' <summary>
-    ''' Replaces "Error" with the recipient id for every row whose SSN-first-last key matches an
+    ''' Replaces "Error" with the recipient id for every row whose encrypted SSN-first-last key matches an
     ''' existing recipient of this filer. Rows with no match keep their earlier value.
     ''' </summary>
     Overrides Sub PrepareData()
@@ -655,7 +655,7 @@ Public Class ExcelImportW2Gvm
 
         Try
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                SSN = DtImportedExcel.Rows(i).Item("BOX9_SSN").ToString
+                SSN = DataEncryption.Encrypt(DtImportedExcel.Rows(i).Item("BOX9_SSN").ToString)
                 First = DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString
                 Last = DtImportedExcel.Rows(i).Item("LASTNAME").ToString
                 val = SSN + " " + First + " " + Last

@@ -714,7 +714,7 @@ Public Class ExcelImportw2cvm
 
 
     ''' <summary>
-    ''' For each row whose "taxid first last" matches an existing recipient of this filer,
+    ''' For each row whose "encrypted taxid first last" matches an existing recipient of this filer,
     ''' stores the recipient id in Error. Rows without a match keep their earlier Error value.
     ''' </summary>
     Public Overrides Sub PrepareData()
@@ -725,7 +725,7 @@ Public Class ExcelImportw2cvm
 
             For i = 0 To DtImportedExcel.Rows.Count - 1
 
-                tax_id = DtImportedExcel(i)("CORR_SSN").ToString()
+                tax_id = DataEncryption.Encrypt(DtImportedExcel(i)("CORR_SSN").ToString())
                 firstName = DtImportedExcel(i)("FIRSTNAME").ToString()
                 lastName = DtImportedExcel(i)("LASTNAME").ToString()
                 Dim Number As String = tax_id + " " + firstName + " " + lastName

@@ -73,9 +73,9 @@ Public Class Form1098Validator
             RetErrors.Add("Validation Box 3|f3", "Box 3 is required.")
         Else
             If DateTime.TryParse(formVm.Origination, testDate) = True Then
-                ' The upper bound is inclusive: 12/31/2017 passes, 01/01/2018 fails.
-                If DateTime.Compare(CDate(formVm.Origination), Convert.ToDateTime("2017-12-31")) > 0 Then
-                    RetErrors.Add("Validation Box 3Max|f3", "Date has to be on or before 12/31/2017.")
+                ' The upper bound, the last day of the tax year, is inclusive.
+                If DateTime.Compare(CDate(formVm.Origination), Convert.ToDateTime(LastDayOfTaxYear)) > 0 Then
+                    RetErrors.Add("Validation Box 3Max|f3", "Date has to be on or before " & LastDayOfTaxYear & ".")
                 ElseIf DateTime.Compare(testDate, Min) < 0 Then
                     RetErrors.Add("Validation Box 3 format|f3", "Box 3 must be after 01/01/1900.")
                 End If

@@ -3403,6 +3403,11 @@ Public Class IrsForm1095BVm
             _RowinExcelCount = value
         End Set
     End Property
+    ' Lines the Excel template does not carry; the older import (ExcelImport1095BVM) saves them from these.
+    Public Property L23_FirstName As String
+    Public Property L23_Suffix As String
+    Public Property L29_TIN As String
+    Public Property L29_Dob As String
 #End Region
 
 #Region "Constructor"

@@ -26,6 +26,11 @@ Public Class IrsForm1098Vm
     Public Property Other1 As String
     Public Property Other2 As String
     Public Property AcquisitionDate As String
+    ' The older Excel import (ExcelImport1098Vm) and its validator (Form1098Validator) check these.
+    Public Property Origination As String
+    Public Property PropertyAddress1 As String
+    Public Property PropertyAddress2 As String
+    Public Property PropertyAddress3 As String
 
     Public Sub New(currentRecipientVm As RecipientVm)
         MyBase.New(currentRecipientVm)

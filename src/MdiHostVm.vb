@@ -1105,9 +1105,8 @@ Public Class MdiHostVm
       Try
          Dim dt As DataTable = GetDetails(QueryBuilder.CheckExportTable())
 
-         ' This is True unless GetDetails returns Nothing. A query that fails inside GetDetails
-         ' gives an empty table, and that still counts as True here.
-         If dt Is Nothing Then
+         ' A query that fails inside GetDetails (no export table) gives a table with no columns.
+         If dt Is Nothing OrElse dt.Columns.Count = 0 Then
             bRes = False
          End If
 

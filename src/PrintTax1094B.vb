@@ -60,7 +60,7 @@ Public Class PrintTax1094B
     End Function    ' GetFilers
 
     ''' <summary>
-    ''' Fills both list boxes with 1095-B recipients of filer id. Rows with TaxYear 2017 go to
+    ''' Fills both list boxes with 1095-B recipients of filer id. Rows with TaxYear SoftwareTaxYear go to
     ''' lstTop and rows with TaxYear 94 go to lstbottom. SetPrinted1094B and SetNotPrinted1094B
     ''' move a recipient between the lists by rewriting TaxYear. None of the ByRef arguments are
     ''' changed.
@@ -99,10 +99,9 @@ Public Class PrintTax1094B
             sTable = "IrsFormData1095B"
             If sTable = String.Empty Then Exit Function
 
-            ' isCorrected is concatenated as the text True or False, which SQL Server converts
-            ' for the bit comparison. A methodFiling other than Paper or E-File adds no
-            ' IsEfile filter.
-            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 2017 And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
+            ' isCorrected is concatenated as 1 or 0 for the bit comparison. A methodFiling other
+            ' than Paper or E-File adds no IsEfile filter.
+            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = " & SoftwareTaxYear & " And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
             If methodFiling = "Paper" Then
                 strQuery &= " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
@@ -199,7 +198,7 @@ Public Class PrintTax1094B
     End Function
 
     ''' <summary>
-    ''' Reverses SetPrinted1094B by setting TaxYear back to 2017, under the same parsing rule.
+    ''' Reverses SetPrinted1094B by setting TaxYear back to SoftwareTaxYear, under the same parsing rule.
     ''' </summary>
     Public Function SetNotPrinted1094B(ByRef id As String, ByRef trans As String) As String
         Try
@@ -207,7 +206,7 @@ Public Class PrintTax1094B
             Dim clientNumber As Long
             If Not Long.TryParse(id, recipientNumber) OrElse Not Long.TryParse(trans, clientNumber) Then Exit Function
             Dim strSql As String
-            strSql = "Update IrsFormData1095B SET TaxYear = 2017 "
+            strSql = "Update IrsFormData1095B SET TaxYear = " & SoftwareTaxYear & " "
             strSql &= "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception

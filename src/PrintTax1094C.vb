@@ -99,11 +99,11 @@ Public Class PrintTax1094C
                 Exit Function
             End If
 
-            ' Rows still to print are those with TaxYear 2017; SetNotPrinted1094C writes that
+            ' Rows still to print are those with TaxYear SoftwareTaxYear; SetNotPrinted1094C writes that
             ' value back. The 100 spaces push ClientId past the visible width of the list
             ' text.
             sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formnames & ".ClientId as TaxIdAndEntityName " _
-                   & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = 2017 And " & formnames & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = " & -isCorrected & " "
+                   & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = " & SoftwareTaxYear & " And " & formnames & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = " & -isCorrected & " "
 
 
 
@@ -228,8 +228,8 @@ Public Class PrintTax1094C
                 Return Nothing
             End If
 
-            ' Restoring TaxYear 2017 returns the form to the to-print list.
-            sqlCommand = "Update IrsFormData1095C SET TaxYear = 2017 "
+            ' Restoring TaxYear SoftwareTaxYear returns the form to the to-print list.
+            sqlCommand = "Update IrsFormData1095C SET TaxYear = " & SoftwareTaxYear & " "
             sqlCommand = sqlCommand + "WHERE RecipientId = " + recipientId.ToString() + " And ClientId = " + clientId.ToString()
             _currMdiHostVm.UpdateDetails(sqlCommand)
 

@@ -281,7 +281,7 @@ Public Class PrintTax1095B
             ' Here isCorrected always filters, because VB writes it as 'True' or 'False', so
             ' False selects only uncorrected records. Only records with a non-empty
             ' L29_LastName are listed, and a NULL there also fails the <> '' test.
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 0" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
+            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & spaces & "' + " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 'False'" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
 
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort
@@ -326,7 +326,7 @@ Public Class PrintTax1095B
 
             '======================== Printed Records =========================================================
 
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 1" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
+            strSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & spaces & "' + " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 'True'" & " and recip.FilerId = " & id & " And " & strIrsFormData & ".IsCorrected = '" & isCorrected & "' " & " And " & strIrsFormData & ".L29_LastName <> '' "
 
             If isEfiled <> 2 Then
                 strSql = strSql & " And " & strIrsFormData & ".IsEfile = " & isEfiled & " " & strSort

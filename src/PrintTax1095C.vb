@@ -264,13 +264,13 @@ Public Class PrintTax1095C
             'Display all recipients for the filer who's not yet printed
 
             sqlRead = "Select recip.Id as Id," &
-                      " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
-                      "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
-                      " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" &
+                      " bus.TaxId + ' - ' + bus.PersNameLast" & " " & "+" & " " & "' '" & " " & "+" & " " & "bus.PersNameFirst" & " " &
+                      "+" & " " & "' '" & " " & "+" & "  " & "bus.PersNameMiddle" &
+                      " " & "+" & " " & "'  '" & " " & "+" & " " & "bus.EntityName2" & " " & "+" & " " & "'" & spcName & "'" & " " & "+" & " " & strTaxForm & ".ClientId" &
                       " " & "as TaxIdAndEntityName " &
                       " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id" & " " & "And" & " " & strTaxForm & ".RecipientId = recip.Id  " &
                       "And" &
-                      " " & strTaxForm & ".IsPrinted = 0" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
+                      " " & strTaxForm & ".IsPrinted = 'False'" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
 
             'Add this one to display particular form
             If isEfiled <> 2 Then
@@ -312,12 +312,12 @@ Public Class PrintTax1095C
             'Display all recipients for the filer who's already printed
 
             sqlRead = "Select recip.Id as Id," &
-                     " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
-                     "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
-                     " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
+                     " bus.TaxId + ' - ' + bus.PersNameLast" & " " & "+" & " " & "' '" & " " & "+" & " " & "bus.PersNameFirst" & " " &
+                     "+" & " " & "' '" & " " & "+" & "  " & "bus.PersNameMiddle" &
+                     " " & "+" & " " & "'  '" & " " & "+" & " " & "bus.EntityName2" & " " & "+" & " " & "'" & spcName & "'" & " " & "+" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
                      " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id And " & " " & strTaxForm & ".RecipientId = recip.Id  " &
                      "And" &
-                     " " & strTaxForm & ".IsPrinted = 1" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
+                     " " & strTaxForm & ".IsPrinted = 'True'" & " " & "and recip.FilerId = " & id & " " & "And" & " " & strTaxForm & ".IsCorrected = '" & isCorrected & "' " & " " & "And" & " " & strTaxForm & ".L23_LastName" & " " & "<> ''" & " "
 
             'Add this one to display particular form
             If isEfiled <> 2 Then

@@ -212,7 +212,7 @@ Public Class PrintTax1096
         Dim strSql As String
         Try
 
-            strSql = "Update " & taxform & " SET IsVoid = 1"
+            strSql = "Update " & taxform & " SET IsVoid = 'True'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
         End Try
@@ -225,7 +225,7 @@ Public Class PrintTax1096
     Public Sub ConvertListOfFinishedTaxForm(ByRef taxform As String, ByRef recipientId As String, ByRef transId As String)
         Dim strSql As String
         Try
-            strSql = "Update " & taxform & " SET IsVoid = 0 WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
+            strSql = "Update " & taxform & " SET IsVoid = 'False' WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
         End Try
@@ -234,7 +234,7 @@ Public Class PrintTax1096
     Public Sub ConvertAllToFinished(ByRef taxform As String)
         Dim strSql As String
         Try
-            strSql = "Update " & taxform & " SET IsVoid = 0"
+            strSql = "Update " & taxform & " SET IsVoid = 'False'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
         End Try

@@ -115,7 +115,7 @@ Public Class PrintTaxW2C
 
             filerType = "IrsFormDataW2C"
             If filerType = String.Empty Then Exit Function
-            ' In SQL, '+' with a NULL gives NULL, and only Corr_MI is wrapped in isnull. A
+            ' In SQL, '||' with a NULL gives NULL, and only Corr_MI is wrapped in ifnull. A
             ' missing corrected SSN or name makes RecipientTaxIdAndEntityName NULL.
             searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
                     "bus.PersNameMiddle || '" & space & "' || " & filerType & ".ClientId as TaxIdAndEntityName , " &
@@ -165,7 +165,7 @@ Public Class PrintTaxW2C
             ' Nothing is selected after binding.
             lstTop.SelectedIndex = -1
 
-            ' Same query as above, except that it selects rows with IsPrinted = 'True'.
+            ' Same query as above, except that it selects rows with IsPrinted = 1.
             searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
                      "bus.PersNameMiddle || '" & space & "' || " & filerType & ".ClientId as TaxIdAndEntityName , " &
                      filerType & ".Corr_SSN  || ' - ' || " & filerType & ".Corr_LastName  || ' ' ||" & filerType & ".Corr_FirstName  || ' ' || " &

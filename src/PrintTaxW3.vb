@@ -205,7 +205,7 @@ Public Class PrintTaxW3
         Try
             ' Without a WHERE clause this marks every W2 row of every filer as unfinished. Any
             ' exception is discarded, and the caller gets no result.
-            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 0"
+            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'False'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
 
@@ -221,7 +221,7 @@ Public Class PrintTaxW3
         Try
             ' A non-numeric recipientId makes CLng throw. That exception is discarded like any
             ' other, and no row changes.
-            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 1 " &
+            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'True' " &
                                       "WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
@@ -234,7 +234,7 @@ Public Class PrintTaxW3
 
         Try
             ' With no WHERE clause this marks every W2 row of every filer as finished.
-            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 1"
+            Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'True'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
 

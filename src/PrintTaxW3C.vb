@@ -131,8 +131,8 @@ Public Class PrintTaxW3C
             TblNm = "IrsFormDataW2C"
             If TblNm = String.Empty Then Exit Function
 
-            ' The top list holds corrections with IsPrinted = 'False'. The second query below
-            ' fills the bottom list with 'True'.
+            ' The top list holds corrections with IsPrinted = 0. The second query below
+            ' fills the bottom list with 1.
             query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
                      + " From BusinessEntity bus, Recipient recip, " + TblNm + " where recip.RecipientEntityId = bus.Id " _
                      + "And " + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 0 and recip.FilerId = " & id
@@ -237,7 +237,7 @@ Public Class PrintTaxW3C
             Dim query1 As String
 
             ' This clears IsFinished on every W-2c row, for all filers.
-            query1 = "Update IrsFormDataW2C SET IsFinished = 0"
+            query1 = "Update IrsFormDataW2C SET IsFinished = 'False'"
 
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
@@ -254,7 +254,7 @@ Public Class PrintTaxW3C
             If Not Long.TryParse(recipientId, Nothing) Then Exit Sub
 
             ' A row is marked finished only when both RecipientId and ClientId match.
-            query1 = "Update IrsFormDataW2C SET IsFinished = 1 WHERE RecipientId = " & recipientId & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
+            query1 = "Update IrsFormDataW2C SET IsFinished = 'True' WHERE RecipientId = " & recipientId & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
 
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
@@ -268,7 +268,7 @@ Public Class PrintTaxW3C
             Dim query1 As String
 
             ' This marks every W-2c row finished, for all filers.
-            query1 = "Update IrsFormDataW2C SET IsFinished = 1"
+            query1 = "Update IrsFormDataW2C SET IsFinished = 'True'"
 
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
