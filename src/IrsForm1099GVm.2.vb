@@ -7,6 +7,8 @@ Imports LanraNix.Utilities
 ''' </summary>
 Public Class IrsForm1099GVm
     Inherits BaseIrsFormVm
+    Public Property ExsitingCount As Integer
+    Public Property RowinExcelCount As Integer
 #Region "For 1099GM Form"
     Public Property RecipientId As Integer
     Public Property TransId As String

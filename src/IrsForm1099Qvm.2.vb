@@ -7,6 +7,8 @@ Imports LanraNix.Utilities
 
 Public Class IrsForm1099Qvm
     Inherits BaseIrsFormVm
+    Public Property ExsitingCount As Integer
+    Public Property RowinExcelCount As Integer
     Public Property DistrCodeList As String() = {"", "Distributions (including transfers)", "Excess contributions plus earnings taxable in the calendar year", "Excess contributions plus earnings taxable in the prior calendar year", "Disability", "Death", "Prohibited transaction"}
     Public Property RecipientId As Integer
     Public Property TransId As String

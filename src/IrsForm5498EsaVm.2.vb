@@ -9,6 +9,8 @@ Imports LanraNix.Utilities
 ''' </summary>
 Public Class IrsForm5498EsaVm
     Inherits BaseIrsFormVm
+    Public Property ExsitingCount As Integer
+    Public Property RowinExcelCount As Integer
 
     Public Property RecipientId As Integer
 

@@ -7,6 +7,8 @@ Imports LanraNix.Utilities
 ''' </summary>
 Public Class IrsForm5498SaVm
     Inherits BaseIrsFormVm
+    Public Property ExsitingCount As Integer
+    Public Property RowinExcelCount As Integer
     Public Property RecipientId As Integer
     Public Property TransId As String
     Public Property CurrFilerId As Integer
