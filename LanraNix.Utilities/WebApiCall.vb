@@ -93,9 +93,16 @@ Public Class WebApiCall
         Return SiteUrl(partnerSite) & "/preview?" & Form("user", userToken) & "&" & Form("session", sessionToken)
     End Function
 
-    ''' <summary>Opens an address in the browser or a file in its default viewer.</summary>
+    ''' <summary>
+    ''' Opens an address in the browser or a file in its default viewer; on Unix through the desktop's
+    ''' xdg-open (Mono's shell execute does not open addresses there).
+    ''' </summary>
     Public Shared Sub OpenSite(urlOrFile As String)
-        Process.Start(urlOrFile)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", """" & urlOrFile & """")
+        Else
+            Process.Start(urlOrFile)
+        End If
     End Sub
 
     Private Shared Function SiteUrl(site As String) As String

@@ -11,7 +11,7 @@ Public Class EfileEncourageVm
     ''' connection.
     ''' </summary>
     Public Sub UpdateEfilePopUp()
-        Dim cmd As New SqlCommand()
+        Dim cmd = _Context.Database.Connection.CreateCommand()
         Dim Query As String = "UPDATE Preparer SET IsEfilePopUp = 'True' WHERE PreparerEntityId = 1"
 
         _Context.Database.Connection.Open()

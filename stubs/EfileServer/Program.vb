@@ -83,6 +83,7 @@ Module Program
             Try
                 Dim bytes As Byte() = Encoding.UTF8.GetBytes(answer)
                 context.Response.StatusCode = status
+                context.Response.KeepAlive = False
                 context.Response.ContentType = contentType
                 context.Response.ContentLength64 = bytes.Length
                 context.Response.OutputStream.Write(bytes, 0, bytes.Length)

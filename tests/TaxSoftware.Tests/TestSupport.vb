@@ -52,14 +52,28 @@ Public Class MessageBoxes
     Public ReadOnly Texts As New List(Of String)
     Public ReadOnly Answers As New Queue(Of DialogResult)
     Private ReadOnly _timer As New Timer() With {.Interval = 20}
+    ' Boxes a worker thread opens are answered on that thread (a Windows Forms timer ticks only on its own).
+    Private ReadOnly _workerBoxes As New Threading.Timer(AddressOf AnswerOnWorkers, Nothing, 50, 50)
 
     Public Sub New()
         AddHandler _timer.Tick, AddressOf Answer
         _timer.Start()
     End Sub
 
+    Private Sub AnswerOnWorkers(state As Object)
+        If Not Threading.Monitor.TryEnter(Texts) Then Return
+        Try
+            For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso f.InvokeRequired).ToList()
+                box.Invoke(New EventHandler(AddressOf Answer), box, EventArgs.Empty)
+            Next
+        Catch ex As Exception
+        Finally
+            Threading.Monitor.Exit(Texts)
+        End Try
+    End Sub
+
     Private Sub Answer(sender As Object, e As EventArgs)
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso Not f.InvokeRequired).ToList()
             Dim textField As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
             Texts.Add(If(textField Is Nothing, box.Text, CStr(textField.GetValue(box))))
             box.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
@@ -69,5 +83,6 @@ Public Class MessageBoxes
     Public Sub Dispose() Implements IDisposable.Dispose
         _timer.Stop()
         _timer.Dispose()
+        _workerBoxes.Dispose()
     End Sub
 End Class
