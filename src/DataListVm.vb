@@ -80,7 +80,7 @@ Public Class DataListVm
                 " From Recipient recip, BusinessEntity bus, ACACountry" &
                 " Where Not exists (select * from " & GetFormTable() & " where " & GetFormTable() & ".RecipientId = recip.Id )" &
                 " And bus.id = recip.RecipientEntityId" &
-                " And" &
+                " And bus.AddressCountryCode = ACACountry.Code" &
                 " And recip.FilerId = " & id
 
 

@@ -208,7 +208,7 @@ Public Class PayersTests
     End Sub
 
     <Fact>
-    Public Sub DataListShowsRecipientsWithAndWithoutA1099Nec()
+    Public Sub DataListShowsRecipientsWithAndWithoutAForm()
         Dim host = NewHost()
         Dim payer = LaunchTests.AddPayer(host, "Acme Supply", "12-3456780")
         AddNec(AddRecipient(host, payer, "Ann", "Lee", "401-22-3333"), "100.00")
@@ -225,6 +225,8 @@ Public Class PayersTests
             Assert.Equal({"2 recipients", "1 recipient"}, {count1.Text, count2.Text})
             Assert.Equal({"403-22-3333", "402-22-3333"}, CType(without.DataSource, DataTable).Rows.Cast(Of DataRow)().Select(Function(r) r("RecipientTIN").ToString()).ToArray())
             Assert.Equal("Lee", CType(withForm.DataSource, DataTable).Rows(0)("RecipientLastName"))
+            Call New DataListVm(host, IrsFormType.Employee1095C).PopulateACANotFillRecipients(payer.Id, without)
+            Assert.Equal(3, CType(without.DataSource, DataTable).Rows.Count)
         End Using
     End Sub
 
