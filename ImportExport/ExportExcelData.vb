@@ -15,8 +15,8 @@ Namespace Efile
     Public Class ExportExcelData
 
         ''' <summary>
-        ''' Writes data to filePath, replacing any file there. sheetName, when given, names the
-        ''' first sheet; columns, when given, keeps only those properties (callers pass Nothing).
+        ''' Writes data to filePath, replacing any file there. sheetName and columns are not used
+        ''' (the callers pass Nothing).
         ''' </summary>
         Public Sub Export(data As IEnumerable, filePath As String, sheetName As String, columns As IEnumerable(Of String))
             Dim groups = data.Cast(Of Object)().Where(Function(o) o IsNot Nothing).GroupBy(Function(o) o.GetType()).ToList()
@@ -26,15 +26,13 @@ Namespace Efile
                 bookPart.Workbook = New Workbook()
                 Dim sheets As Sheets = bookPart.Workbook.AppendChild(New Sheets())
                 If groups.Count = 0 Then
-                    AddSheet(bookPart, sheets, If(sheetName, "Sheet1"), New List(Of PropertyInfo), New List(Of Object))
+                    AddSheet(bookPart, sheets, "Sheet1", New List(Of PropertyInfo), New List(Of Object))
                 End If
                 For Each group In groups
                     Dim props As List(Of PropertyInfo) = group.Key.GetProperties(BindingFlags.Public Or BindingFlags.Instance).
-                        Where(Function(p) p.CanRead AndAlso p.GetIndexParameters().Length = 0 AndAlso
-                              (columns Is Nothing OrElse columns.Contains(p.Name, StringComparer.OrdinalIgnoreCase))).
+                        Where(Function(p) p.CanRead AndAlso p.GetIndexParameters().Length = 0).
                         OrderBy(Function(p) p.MetadataToken).ToList()
-                    Dim name As String = If(sheets.ChildElements.Count = 0 AndAlso sheetName IsNot Nothing, sheetName, group.Key.Name)
-                    AddSheet(bookPart, sheets, name, props, group.ToList())
+                    AddSheet(bookPart, sheets, group.Key.Name, props, group.ToList())
                 Next
                 bookPart.Workbook.Save()
             End Using

@@ -34,9 +34,4 @@ Public Class BusinessEntity
     Public Property CompOfficeCode As String
     Public Property ControlId As String
     Public Property Description As String
-
-    ''' <summary>Payers whose FilerEntityId is this entity.</summary>
-    Public Overridable Property Filers As ICollection(Of Filer) = New HashSet(Of Filer)
-    ''' <summary>Recipients whose RecipientEntityId is this entity.</summary>
-    Public Overridable Property Recipients As ICollection(Of Recipient) = New HashSet(Of Recipient)
 End Class

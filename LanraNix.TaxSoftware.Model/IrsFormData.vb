@@ -13,14 +13,6 @@ Public Class IrsFormData1095B
     Public Property ClientId As String
 End Class
 
-<Table("IrsFormData1095C")>
-Public Class IrsFormData1095C
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
 <Table("IrsFormData1098")>
 Public Class IrsFormData1098
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
@@ -31,14 +23,6 @@ End Class
 
 <Table("IrsFormData1098E")>
 Public Class IrsFormData1098E
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
-<Table("IrsFormData1098t")>
-Public Class IrsFormData1098t
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
     Public Property Id As Integer
     Public Property RecipientId As Integer
@@ -61,14 +45,6 @@ Public Class IrsFormData1099b
     Public Property ClientId As String
 End Class
 
-<Table("IrsFormData1099c")>
-Public Class IrsFormData1099c
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
 <Table("IrsFormData1099Cap")>
 Public Class IrsFormData1099Cap
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
@@ -85,12 +61,8 @@ Public Class IrsFormData1099Div
     Public Property ClientId As String
 End Class
 
-<Table("IrsFormData1099G")>
+''' <summary>Names the table IrsFormData1099G for NameOf; not mapped.</summary>
 Public Class IrsFormData1099G
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
 End Class
 
 <Table("IrsFormData1099Int")>
@@ -109,14 +81,6 @@ Public Class IrsFormData1099Ltc
     Public Property ClientId As String
 End Class
 
-<Table("IrsFormData1099Misc")>
-Public Class IrsFormData1099Misc
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
 <Table("IrsFormData1099Oid")>
 Public Class IrsFormData1099Oid
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
@@ -125,32 +89,8 @@ Public Class IrsFormData1099Oid
     Public Property ClientId As String
 End Class
 
-<Table("IrsFormData1099Patr")>
-Public Class IrsFormData1099Patr
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
 <Table("IrsFormData1099Q")>
 Public Class IrsFormData1099Q
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
-<Table("IrsFormData1099R")>
-Public Class IrsFormData1099R
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
-<Table("IrsFormData1099S")>
-Public Class IrsFormData1099S
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
     Public Property Id As Integer
     Public Property RecipientId As Integer
@@ -181,14 +121,6 @@ Public Class IrsFormData3922
     Public Property ClientId As String
 End Class
 
-<Table("IrsFormData5498")>
-Public Class IrsFormData5498
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
 <Table("IrsFormData5498Esa")>
 Public Class IrsFormData5498Esa
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
@@ -199,14 +131,6 @@ End Class
 
 <Table("IrsFormData5498Sa")>
 Public Class IrsFormData5498Sa
-    <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
-    Public Property Id As Integer
-    Public Property RecipientId As Integer
-    Public Property ClientId As String
-End Class
-
-<Table("IrsFormDataW2")>
-Public Class IrsFormDataW2
     <Key, DatabaseGenerated(DatabaseGeneratedOption.Identity)>
     Public Property Id As Integer
     Public Property RecipientId As Integer

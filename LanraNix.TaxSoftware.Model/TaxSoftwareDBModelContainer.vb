@@ -2,7 +2,7 @@ Imports System.Data.Entity
 
 ''' <summary>
 ''' Second context over the same data file (connection string "TaxSoftwareDBModelContainer"), used for
-''' short units of work: Excel-import errors, countries and the valid EIN prefixes.
+''' short units of work: Excel-import errors and the valid EIN prefixes.
 ''' </summary>
 <DbConfigurationType(GetType(SQLiteConfiguration))>
 Public Class TaxSoftwareDBModelContainer
@@ -13,6 +13,5 @@ Public Class TaxSoftwareDBModelContainer
     End Sub
 
     Public Overridable Property ErrorExcels As DbSet(Of ErrorExcel)
-    Public Overridable Property lkupCountries As DbSet(Of lkupCountry)
     Public Overridable Property lkupEinValidPrefixes As DbSet(Of lkupEinValidPrefix)
 End Class

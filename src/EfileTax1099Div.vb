@@ -14,7 +14,6 @@ Public Class EfileTax1099Div
     ''' Prepare1099Div decrypts it in place, and Efile1099Div empties it.
     ''' </summary>
     Public Shared Dt As New DataTable
-    Public Shared BPrintError As Boolean = False
     Private _dataset1 As DataSet
 
     Public Overrides Function IsValid() As Dictionary(Of String, String)
@@ -150,7 +149,6 @@ Public Class EfileTax1099Div
             Return fileName
         Catch ex As Exception
             MsgBox(ex.Message, 16, "Prepare Tax Data")
-            BPrintError = True
             Dt.Clear()
             MyMsg.FlushMemory()
             BaseExcelExport.WriteLog("1099-DIV Create Data List", ex.Message, ex.StackTrace, If(ex.InnerException IsNot Nothing, ex.InnerException.Message, String.Empty))

@@ -253,7 +253,7 @@ Public Class ExcelImport1098Vm
                 ' row with no messages keeps the column's null value, which reads as empty
                 ' text.
                 StrErrorResult.Append("Error |")
-                ' After this step the column holds a country name for codes found in
+                ' After this step the column holds the code for codes found in
                 ' lkupCountries, the text as typed for codes not found, and "US" for blanks.
                 ' Later steps compare it with "US" to choose rstate and rzip over Province and
                 ' PostalCode.

@@ -280,7 +280,7 @@ Public Class ExcelImport1099Qvm
                     DtImportedExcel.Rows(rowIndex)("COUNTRYCODE") = "US"
                 Else
                     ' A blank country defaults to "US". Otherwise the cell is overwritten with the
-                    ' looked-up name, or with an empty string for an unknown code.
+                    ' looked-up code, or with an empty string for an unknown code.
                     DtImportedExcel.Rows(rowIndex)("COUNTRYCODE") = GetCountry(DtImportedExcel.Rows(rowIndex)("COUNTRYCODE").ToString())
                 End If
 

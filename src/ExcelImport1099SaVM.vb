@@ -265,7 +265,7 @@ Public Class ExcelImport1099SaVM
                 ' an empty cell.
                 StrErrorResult.Append("Error |")
 
-                ' A blank country becomes "US". A non-empty one is replaced by the Name that
+                ' A blank country becomes "US". A non-empty one is replaced by the Code that
                 ' lkupCountries holds for that Code, or by an empty string when GetCountry finds
                 ' none.
                 If DtImportedExcel.Rows(i)("COUNTRYCODE").ToString() = String.Empty Then

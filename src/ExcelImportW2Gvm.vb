@@ -263,8 +263,8 @@ Public Class ExcelImportW2Gvm
                 ' GetImportErrorData picks out failed rows by this leading "Error" text.
                 StrErrorResult.Append("Error |")
                 If DtImportedExcel.Rows(i).Item("COUNTRYCODE").ToString = String.Empty Then
-                    ' Only a blank country ends up as a literal code. Any other value is replaced
-                    ' by the lkupCountries name for that code, or by an empty string when no code
+                    ' A blank country becomes "US". Any other value is replaced
+                    ' by the lkupCountries code it matches, or by an empty string when no code
                     ' matches.
                     DtImportedExcel.Rows(i).Item("COUNTRYCODE") = "US"
                 Else

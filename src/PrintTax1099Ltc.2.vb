@@ -44,33 +44,33 @@ Public Class PrintTax1099Ltc
 	Public Overrides Function IsValid() As Dictionary(Of String, String)
 		Return New Dictionary(Of String, String)
 	End Function
-    Public Overrides Function CancelEdit() As String
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function CancelEdit() As String
+		Throw New NotImplementedException()
+	End Function
 
-    Public Overrides Function Add() As String
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function Add() As String
+		Throw New NotImplementedException()
+	End Function
 
-    Public Overrides Function Delete() As String
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function Delete() As String
+		Throw New NotImplementedException()
+	End Function
 
-    Public Overrides Function GetData() As String
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function GetData() As String
+		Throw New NotImplementedException()
+	End Function
 
-    Public Overrides Function GetData(ByVal id As Integer) As String
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function GetData(ByVal id As Integer) As String
+		Throw New NotImplementedException()
+	End Function
 
-    Public Overrides Function GetPayerData(ByVal id As Integer) As String
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function GetPayerData(ByVal id As Integer) As String
+		Throw New NotImplementedException()
+	End Function
 
-    Public Overrides Function Update() As Dictionary(Of String, String)
-        Throw New NotImplementedException()
-    End Function
+	Public Overrides Function Update() As Dictionary(Of String, String)
+		Throw New NotImplementedException()
+	End Function
 
 	Public Function GetFilers() As String
 
