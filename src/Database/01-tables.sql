@@ -137,7 +137,7 @@ CREATE TABLE FormAlignment (
     AlignmentMeasure TEXT
 );
 
--- filing deadlines shown by the deadlines grid; filled by QueryBuilder.FillUpDeadLines
+-- filing deadlines shown by the deadlines grid; filled by 06-deadlines.sql (again at a version update)
 CREATE TABLE FilingDeadlines (
     Id               INTEGER PRIMARY KEY AUTOINCREMENT,
     SoftwareVersion  TEXT,

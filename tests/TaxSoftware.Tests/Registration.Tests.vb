@@ -40,7 +40,6 @@ Public Class RegistrationTests
     Public Sub DeadlinesTutorialAndLookups()
         Dim host As New MdiHostVm()
         host.CheckRegistration()
-        host.FillUpDeadLines()
         Dim grid As New DataGridView()
         For Each edition In {"lslink", "taxright", "aca"}
             Call New DeadLinesVm(host).DisplayDeadLines(edition, grid)
