@@ -41,11 +41,11 @@ Public Class Validator1099Cap
             Else
 
                 If Date.Compare(boxDate, firstDay) < 0 OrElse Date.Compare(boxDate, TaxYearLastday) > 0 Then
-                    RetErrors.Add("Valid not full date information|BOX1", "A date between 1/1/1900 and 12/31/2022 is required in Box 1.")
+                    RetErrors.Add("Valid not full date information|BOX1", $"A date between 1/1/1900 and {LastDayOfTaxYear} is required in Box 1.")
                 End If
             End If
         Else
-            RetErrors.Add("Valid not full date information|BOX1", "A date between 1/1/1900 and 12/31/2022 is required in Box 1.")
+            RetErrors.Add("Valid not full date information|BOX1", $"A date between 1/1/1900 and {LastDayOfTaxYear} is required in Box 1.")
         End If
 
         If formVm.IsCorrected Then

@@ -69,7 +69,7 @@ Public Class Validator1099Ltc
                 Exit Sub
             End If
             If DateTime.Compare(dateCertifiedValue, dateBegin) < 0 OrElse DateTime.Compare(dateCertifiedValue, dateEnd) > 0 Then
-                RetErrors.Add("Valid not full date DateCertified|DATE_CERTIFIED", "Date Certified must be between 1/1/1900 and 12/31/2022.")
+                RetErrors.Add("Valid not full date DateCertified|DATE_CERTIFIED", $"Date Certified must be between 1/1/1900 and {LastDayOfTaxYear}.")
             End If
         End If
     End Sub

@@ -42,11 +42,11 @@ Public Class Validator3921
                 RetErrors.Add("Valid not full date information|BOX1", "Date option granted in Box 1 is invalid.")
             Else
                 If DateTime.Compare(dateGrantedValue, dateBegin) < 0 OrElse DateTime.Compare(dateGrantedValue, dateEnd) > 0 Then
-                    RetErrors.Add("Valid not full date granted|BOX1", $"Date in Box 1 must be between 1/1/1800 and 12/31/2022.")
+                    RetErrors.Add("Valid not full date granted|BOX1", $"Date in Box 1 must be between 1/1/1800 and {LastDayOfTaxYear}.")
                 End If
             End If
         Else
-            RetErrors.Add("Valid not full date granted|BOX1", $"A date in Box 1 between 1/1/1800 and 12/31/2022 is required.")
+            RetErrors.Add("Valid not full date granted|BOX1", $"A date in Box 1 between 1/1/1800 and {LastDayOfTaxYear} is required.")
         End If
 
         If Not String.IsNullOrEmpty(formVm.DateExercised) Then
@@ -54,11 +54,11 @@ Public Class Validator3921
                 RetErrors.Add("Valid not full date exercised|BOX2", "Date option exercised in Box 2 is invalid.")
             Else
                 If DateTime.Compare(datExercisedValue, dateBegin) < 0 OrElse DateTime.Compare(datExercisedValue, dateEnd) > 0 Then
-                    RetErrors.Add("Valid not full date exercised|BOX2", $"Date in Box 2 must be between 1/1/1800 and 12/31/2022.")
+                    RetErrors.Add("Valid not full date exercised|BOX2", $"Date in Box 2 must be between 1/1/1800 and {LastDayOfTaxYear}.")
                 End If
             End If
         Else
-            RetErrors.Add("Valid not full date exercised|BOX2", $"A date in Box 2 between 1/1/1800 and 12/31/2022 is required.")
+            RetErrors.Add("Valid not full date exercised|BOX2", $"A date in Box 2 between 1/1/1800 and {LastDayOfTaxYear} is required.")
         End If
         'Box 3
         If String.IsNullOrEmpty(formVm.AmtExercisePrice) Then

@@ -50,11 +50,11 @@ Public Class Validator3922
                 Me.RetErrors.Add("Valid not full date information|BOX1", "Date option granted in Box 1 is invalid.")
             ElseIf dt < minDt OrElse dt > maxDt Then
 
-                Me.RetErrors.Add("Valid not full date granted|BOX1", "Date in Box 1 must be between 1/1/1800 and 12/31/2022.")
+                Me.RetErrors.Add("Valid not full date granted|BOX1", $"Date in Box 1 must be between 1/1/1800 and {Me.LastDayOfTaxYear}.")
             End If
 
         Else
-            Me.RetErrors.Add("Valid not full date granted|BOX1", "A date in Box 1 between 1/1/1800 and 12/31/2022 is required.")
+            Me.RetErrors.Add("Valid not full date granted|BOX1", $"A date in Box 1 between 1/1/1800 and {Me.LastDayOfTaxYear} is required.")
         End If
         If Not String.IsNullOrEmpty(formVm.DateExercised) Then
             If DateTime.TryParse(formVm.DateExercised, dt) = False Then
@@ -62,11 +62,11 @@ Public Class Validator3922
                 Me.RetErrors.Add("Valid not full date exercised|BOX2", "Date option exercised in Box 2 is invalid.")
             ElseIf dt < minDt OrElse dt > maxDt Then
 
-                Me.RetErrors.Add("Valid not full date exercised|BOX2", "Date in Box 2 must be between 1/1/1800 and 12/31/2022.")
+                Me.RetErrors.Add("Valid not full date exercised|BOX2", $"Date in Box 2 must be between 1/1/1800 and {Me.LastDayOfTaxYear}.")
             End If
 
         Else
-            Me.RetErrors.Add("Valid not full date exercised|BOX2", "A date in Box 2 between 1/1/1800 and 12/31/2022 is required.")
+            Me.RetErrors.Add("Valid not full date exercised|BOX2", $"A date in Box 2 between 1/1/1800 and {Me.LastDayOfTaxYear} is required.")
         End If
 
         If String.IsNullOrEmpty(formVm.AmtFmvGrant) AndAlso
@@ -113,12 +113,12 @@ Public Class Validator3922
                 Return
             ElseIf dt < minDt OrElse dt > maxDt Then
 
-                Me.RetErrors.Add("Valid not full date exercised|BOX7", "Date in Box 7 must be between 1/1/1800 and 12/31/2022.")
+                Me.RetErrors.Add("Valid not full date exercised|BOX7", $"Date in Box 7 must be between 1/1/1800 and {Me.LastDayOfTaxYear}.")
                 Return
             End If
 
         Else
-            Me.RetErrors.Add("Valid not full date exercised|BOX7", "A date in Box 7 between 1/1/1800 and 12/31/2022 is required.")
+            Me.RetErrors.Add("Valid not full date exercised|BOX7", $"A date in Box 7 between 1/1/1800 and {Me.LastDayOfTaxYear} is required.")
         End If
 
 

@@ -196,7 +196,7 @@ Public Class ValidationTests
         Assert.Equal(message, Check(validatorName, "Valid", NewForm(form, stateBoxes & ";" & box & "=" & bad))(key))
     End Sub
 
-    ''' <summary>One rule of each form type's own (the form screen's validator).</summary>
+    ''' <summary>One rule of each form type's own (the form screen's validator), and the dates of 3921, 3922, 1099-CAP and 1099-LTC against the tax year's last day.</summary>
     <Theory>
     <InlineData("1094-C", "ContactTitle=", "Validation TitleName", "The title in Part II is required.")>
     <InlineData("1095-B", "OriginCoverage=", "Validation OriginCoverageALL|POLICY_ORIGIN", "One of the following codes is required in Box 8: A, B, C, D, E, F, or G.")>
@@ -209,10 +209,12 @@ Public Class ValidationTests
     <InlineData("1099-B", "PropertyDescription=", "Validation Box f1a|f1a", "Box 1a (Description of property) is required.")>
     <InlineData("1099-C", "EventCode=", "Valid not full code information|f6", "Please enter a code in Box 6.  Allowable codes are: A, B, C, D, E, F, G, and H.")>
     <InlineData("1099-CAP", "NumberOfShares=", "Validation Box 3 required|BOX3", "Box 3, No. of shares exchanged, is required.")>
+    <InlineData("1099-CAP", "ExchangeDate=", "Valid not full date information|BOX1", "A date between 1/1/1900 and 12/31/{Y} is required in Box 1.")>
     <InlineData("1099-DIV", "QualifiedDividends=400.00", "Valid box2e|f2e", "Values in Box 1b + 2e + 6 must be less than or equal to the value in Box 1a.")>
     <InlineData("1099-G", "AmtUnemployment=", "Validation Amounts|BOX1", "An amount greater than zero is required in Box 1, 2, 5, 6, 7, 9, or 10.")>
     <InlineData("1099-INT", "InterestIncome=", "Valid not full state information|f1", "There must be at least one value entered in boxes 1, 3, 8, 10, 11, or 13.")>
     <InlineData("1099-LTC", "InsuredName1=", "Validation Insured Data|INSURED_NAME", "Insured's TIN, Insured's name, street address, city or town, state or province, country, and ZIP or foreign postal are all required.")>
+    <InlineData("1099-LTC", "DateCertified=12/31/1899", "Valid not full date DateCertified|DATE_CERTIFIED", "Date Certified must be between 1/1/1900 and 12/31/{Y}.")>
     <InlineData("1099-MISC", "Rents=", "Valid Box 7 unchecked and without an amount entered|f1", "You must enter an amount greater than 0 in either Boxes 1, 2, 3, 5, 6, 8, 9, 10, 11, 12, or 15, Or check Box 7.")>
     <InlineData("1099-NEC", "CashTips=100.00", "Blank TTOC|f1c_1", "Box 1c Treasury Tipped Occupation Code (TTOC) is required when Box 1b Cash tips is greater than zero.")>
     <InlineData("1099-OID", "Description1=", "Valid not full desc information|BOX7_1", "Description in Box 7 is required.")>
@@ -222,7 +224,8 @@ Public Class ValidationTests
     <InlineData("1099-S", "AmtCashProceeds=100.00", "Valid not equal proceeds|f2b", "Total of Boxes 2b + 2c must be equal to Box 2a.")>
     <InlineData("1099-SA", "IsHsa=False", "Validation Box 5 Valid|Box5_HSA", "You must select one type of account in Box 5 - HSA, Archer MSA, or MA MSA.")>
     <InlineData("3921", "NumberOfShares=", "Validation Box 5 blank|BOX5", "Box 5, No. of shares transferred, is required.")>
-    <InlineData("3922", "DateTransferred=", "Valid not full date exercised|BOX7", "A date in Box 7 between 1/1/1800 and 12/31/2022 is required.")>
+    <InlineData("3921", "DateExercised=", "Valid not full date exercised|BOX2", "A date in Box 2 between 1/1/1800 and 12/31/{Y} is required.")>
+    <InlineData("3922", "DateTransferred=", "Valid not full date exercised|BOX7", "A date in Box 7 between 1/1/1800 and 12/31/{Y} is required.")>
     <InlineData("5498", "AmtFairMarket=", "Invalid BOX 7 Checkboxes|BOX7_SEP", "A value greater than zero is required in Box 2, Box 5, or Box 15a when an option in Box 7 is selected.")>
     <InlineData("5498-ESA", "Esa=", "Validation Box 1|BOX1", "An amount is required in Box 1 or Box 2.")>
     <InlineData("5498-SA", "IsHsa=False", "Validation Box 6 Valid|HSA", "Type of Account in Box 6 (HSA, Archer MSA, or MA MSA) is required.")>
