@@ -104,9 +104,9 @@ Public Class ExcelImport1095BVM
                 Return "Please get the template and try again."
             Else
                 MySpreadsheet.Close()
-                ' Only a title containing "2017" is accepted. Any other template gets the same
-                ' "get the template" message.
-                If template1099RTitle.ToString().Contains("2017") Then
+                ' Only a title containing the software tax year is accepted. Any other template gets
+                ' the same "get the template" message.
+                If template1099RTitle.ToString().Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     ' Reset to "FH" before appending so repeated imports do not stack row
                     ' numbers. With 100 records requested and 9 instruction rows, the range
                     ' ends at FH109.

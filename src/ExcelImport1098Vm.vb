@@ -3,8 +3,8 @@ Imports System.Data.OleDb
 Imports LanraNix.Utilities
 Imports DocumentFormat.OpenXml.Packaging
 ''' <summary>
-''' Imports 1098 forms from the "1098" sheet of the 2017 template for the current filer. The
-''' steps share DtImportedExcel, and its Error column carries state from one step to the next:
+''' Imports 1098 forms from the "1098" sheet of the tax year's template for the current filer.
+''' The steps share DtImportedExcel, and its Error column carries state from one step to the next:
 ''' first validation text, then the "1" and "2" markers, then the recipient id that
 ''' UpdateTaxForm saves against.
 ''' </summary>
@@ -90,9 +90,9 @@ Public Class ExcelImport1098Vm
             PackageTitle = doc.PackageProperties.Title
             If Not PackageTitle Is Nothing Then
                 doc.Close()
-                ' The template is recognised only by its package Title containing "2017". Any
-                ' other title, or none, asks the user to get the template.
-                If PackageTitle.ToString.Contains("2017") Then
+                ' The template is recognised only by its package Title containing the software tax
+                ' year. Any other title, or none, asks the user to get the template.
+                If PackageTitle.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "AN"
                     ' The range ends at column AN and at sheet row requested + 9. For example,
                     ' 50 records give "AN59". With HDR=YES, row 1 becomes the column names,
@@ -307,7 +307,7 @@ Public Class ExcelImport1098Vm
                 ' "isVoid" column created in CreateImportDataTableFields.
                 DtImportedExcel.Rows(row)("IsVoid") = "False"
                 DtImportedExcel.Rows(row)("IsCorrected") = "False"
-                ' This value matches the "2017" template title check. UpdateTaxForm sends
+                ' This value is fixed at "2017". UpdateTaxForm sends
                 ' _BaseVM.SoftwareTaxYear to the database instead of this column.
                 DtImportedExcel.Rows(row)("TaxYear") = "2017"
                 DtImportedExcel.Rows(row)("IsPrinted") = "False"

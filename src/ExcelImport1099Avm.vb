@@ -81,8 +81,8 @@ Public Class ExcelImport1099Avm
 
             mypackage.Close()
             ' The template is recognized only by its document Title property containing
-            ' "2017"; the sheet contents are not checked here.
-            If titleRange.ToString.Contains("2017") Then
+            ' the software tax year; the sheet contents are not checked here.
+            If titleRange.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                 EndCell = "Z"
             Else
                 Return "Please get the template and try again."

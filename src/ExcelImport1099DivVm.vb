@@ -130,14 +130,14 @@ Public Class ExcelImport1099DivVm
             Dim Temp As String
             Temp = SpreadsheetTestDocument.PackageProperties.Title
 
-            ' Template check: the package Title must be set and must contain "2017". Anything else
-            ' is rejected as not the template.
+            ' Template check: the package Title must be set and must contain the software tax year.
+            ' Anything else is rejected as not the template.
             If Temp IsNot Nothing Then
 
 
                 ' The package is closed before OLE DB opens the same copy below.
                 SpreadsheetTestDocument.Close()
-                If (Temp.ToString.Contains("2017")) Then
+                If (Temp.ToString.Contains(BaseVm.SoftwareTaxYear.ToString)) Then
 
 
                     EndCell = "AM"

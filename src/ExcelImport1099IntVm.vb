@@ -141,9 +141,9 @@ Public Class ExcelImport1099IntVm
                 ' Closed before OLE DB opens the same file.
                 SpreadsheetDocument.Close()
 
-                ' Only a template whose document title contains "2017" is accepted; any other
-                ' title, or no title, gets the "get the template" message.
-                If TheFileTitle.ToString.Contains("2017") Then
+                ' Only a template whose document title contains the software tax year is accepted;
+                ' any other title, or no title, gets the "get the template" message.
+                If TheFileTitle.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "AM"
                     ' The range covers the header, the instruction rows and the requested
                     ' records. For example, 50 records give "AM59".

@@ -93,9 +93,9 @@ Public Class ExcelImport1099Qvm
             If Info IsNot Nothing Then
                 ' The Open XML handle is closed before the OLE DB provider opens the same file.
                 objSDoc.Close()
-                ' Only workbooks whose package Title contains "2017" are accepted. A workbook with
-                ' no Title is rejected at the Else below.
-                If Info.ToString.Contains("2017") Then
+                ' Only workbooks whose package Title contains the software tax year are accepted. A
+                ' workbook with no Title is rejected at the Else below.
+                If Info.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "Z"
                     ' The row range covers the requested records plus the instruction rows.
                     ' Example: 50 records and 1 instruction row give EndCell "Z51" and the query

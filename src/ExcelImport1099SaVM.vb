@@ -99,9 +99,9 @@ Public Class ExcelImport1099SaVM
             If packageTitleName Is Nothing Then Return "Please get the template and try again."
 
             doc.Close()
-            ' Only a workbook whose document Title contains "2017" is read. Any other title gets
-            ' the message in the Else branch.
-            If packageTitleName.ToString.Contains("2017") Then
+            ' Only a workbook whose document Title contains the software tax year is read. Any other
+            ' title gets the message in the Else branch.
+            If packageTitleName.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                 Me.EndCell = "W"
                 ' Example: 50 records requested plus 1 instruction row gives "W51". The query then
                 ' reads [1099Sa$A1:W51]: the header row and 50 data rows.

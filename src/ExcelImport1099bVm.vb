@@ -146,9 +146,9 @@ Public Class ExcelImport1099bVm
             If title IsNot Nothing Then
                 ' The package is closed before the OLE DB provider opens the same copy.
                 doc.Close()
-                ' Only a workbook whose document title contains "2017" is accepted. Any other
-                ' title, or no title at all, is rejected as not being the template.
-                If title.ToString.Contains("2017") Then
+                ' Only a workbook whose document title contains the software tax year is accepted.
+                ' Any other title, or no title at all, is rejected as not being the template.
+                If title.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
 
                     EndCell = "AV"
                     ' VB evaluates + before &, so 50 requested records with 9 instruction rows

@@ -81,9 +81,9 @@ Public Class ExcelImport5498SaVM
             Dim formTitle As String = document.PackageProperties.Title
             If formTitle IsNot Nothing Then
                 document.Close()
-                ' Only workbooks whose document title contains "2017" are accepted as the
-                ' template. A workbook with no title is refused the same way.
-                If formTitle.ToString.Contains("2017") Then
+                ' Only workbooks whose document title contains the software tax year are accepted as
+                ' the template. A workbook with no title is refused the same way.
+                If formTitle.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "W"
                     ' The range covers the header row plus the requested rows. For 50 records and
                     ' one instruction row this gives "A1:W51".

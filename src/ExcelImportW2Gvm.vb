@@ -10,9 +10,9 @@ Imports System.Collections.Generic
 
 
 ''' <summary>
-''' Imports W-2G rows from the "W2G" sheet of a workbook whose Title property contains "2017". It
-''' validates each row, keeps the rows that fail in DtError, writes recipients for the rows that
-''' pass, and saves one W-2G form per row through stored procedures.
+''' Imports W-2G rows from the "W2G" sheet of a workbook whose Title property contains the software
+''' tax year. It validates each row, keeps the rows that fail in DtError, writes recipients for the
+''' rows that pass, and saves one W-2G form per row through stored procedures.
 ''' </summary>
 Public Class ExcelImportW2Gvm
     Inherits _BaseExcelImport
@@ -103,9 +103,9 @@ Public Class ExcelImportW2Gvm
                 ' Released before OLE DB opens the same copy.
                 doc.Close()
 
-                ' Only workbooks whose Title property contains "2017" are read. A missing Title or
-                ' any other Title returns the "get the template" message.
-                If LibVersion.ToString.Contains("2017") Then
+                ' Only workbooks whose Title property contains the software tax year are read. A
+                ' missing Title or any other Title returns the "get the template" message.
+                If LibVersion.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "AE"
                     ' The range covers the header row plus the requested rows. For example, 50
                     ' requested records with 1 instruction row gives "AE51", so A1:AE51 is read.

@@ -108,14 +108,15 @@ Public Class ExcelImportw2cvm
             End Try
 
             ' The template is recognized by its Title document property, which must exist and
-            ' contain "2017". Any other workbook is rejected before the OLE DB query runs.
+            ' contain the software tax year. Any other workbook is rejected before the OLE DB
+            ' query runs.
             title = ss.PackageProperties.Title
             If title Is Nothing Then
                 Return "Please get the template and try again."
             Else
                 ' Closed before the OLE DB provider opens the same copy.
                 ss.Close()
-                If Not title.ToString().Contains("2017") Then
+                If Not title.ToString().Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     Return "Please get the template and try again."
                 End If
             End If

@@ -129,7 +129,10 @@ Public Class ExcelImportTests
         Assert.Contains("template and try again.", CType(Activator.CreateInstance(importType, payer), BaseExcelImport).GetExcelData(lastYear, 3, table))
     End Sub
 
-    ''' <summary>The older imports read the workbook through the ACE OLE DB provider, which Mono lacks: their later steps run on a table holding the rows.</summary>
+    ''' <summary>
+    ''' The older imports read the workbook through the ACE OLE DB provider, which Mono lacks: their later steps run on a table holding the rows.
+    ''' A workbook titled with this tax year passes their title check; one titled with another year is refused.
+    ''' </summary>
     <Theory>
     <InlineData(GetType(ExcelImport1095BVM), "IrsFormData1095B", "POSTALCODE=78701;POLICY_ORIGIN=B;PART4_23A_a=Kim;PART4_23A_c=Lee;PART4_23C=01/02/2010;PART4_23D=TRUE", "SSN FIRST~NAME MI LAST~NAME SUFFIX DOB ADDRESS CITY STATE POSTALCODE PHONE POLICY_ORIGIN EMPLOYERNAME EMPLOYER_EIN EMPLOYER_ADDR EMPLOYER_CITY EMPLOYER_STATE EMPLOYER_POSTAL " &
         "PART4_^A_a PART4_^A_b PART4_^A_c PART4_^A_d PART4_^B PART4_^C PART4_^D PART4_^_@")>
@@ -171,6 +174,15 @@ Public Class ExcelImportTests
         Assert.Empty(_boxes.Texts)
         Assert.Equal({"Ann", "Ben"}, Imported(formTable, payer.Id))
         Assert.Contains("Address is required.", errors.Rows.Cast(Of DataRow).Single()("Error").ToString())
+
+        ' Mono's OleDbConnection throws, and its finalizer then ends the run, so the read is stopped just before ACE: past the title
+        ' check the import adds its instruction rows to the count for the range it reads, and here they are no number.
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        importType.GetProperty("CountOfInstructionRows", flags Or BindingFlags.DeclaredOnly).SetValue(import, "none")
+        Dim thisYear = Workbook("Import template " & BaseVm.SoftwareTaxYear, "Sheet1", 2, Sample(columns.Split(" "c), values))
+        Assert.Throws(Of InvalidCastException)(Function() import.GetExcelData(thisYear, 3, table))
+        Dim lastYear = Workbook("Import template " & (BaseVm.SoftwareTaxYear - 1), "Sheet1", 2, Sample(columns.Split(" "c), values))
+        Assert.Equal("Please get the template and try again.", import.GetExcelData(lastYear, 3, table))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
