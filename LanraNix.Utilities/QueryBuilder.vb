@@ -943,7 +943,10 @@ SELECT Id, RecipientEntityId FROM Recipient WHERE RecipientEntityId = @Recipient
       Return "DELETE FROM TempExportPayer WHERE PEntityId = " & id & " OR REntityId = " & id & ";"
    End Function
 
-   ''' <summary>Sets the e-file flag of the form row formId of the given form type, for payer filerId when one is given.</summary>
+   ''' <summary>
+   ''' Sets the e-file flag of the form row formId of the given form type, for payer filerId when one is given, and keeps
+   ''' the e-file list (TempEfileList, the Efile report) in step: one row per e-filed form, with the encrypted TINs.
+   ''' </summary>
    Public Shared Function UpdateFormToEfile(ByVal formType As String, ByVal formId As String, ByVal isEfile As Integer, ByVal filerId As String) As String
       Dim table As String = TableOfFormType(formType)
       If table Is Nothing Then Return "SELECT 0 WHERE 0;"
@@ -951,7 +954,17 @@ SELECT Id, RecipientEntityId FROM Recipient WHERE RecipientEntityId = @Recipient
       If IdLiteral(filerId) <> "NULL" Then
          sql &= " AND RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = " & IdLiteral(filerId) & ")"
       End If
-      Return sql & ";"
+      ' TableOfFormType knows the form type, so it goes into the SQL text as it is.
+      Dim type As String = "'" & formType.Trim().ToUpperInvariant() & "'"
+      Return sql & ";" & vbCrLf &
+             "DELETE FROM TempEfileList WHERE FormType = " & type & " AND FormId = " & IdLiteral(formId) & ";" & vbCrLf &
+             "INSERT INTO TempEfileList (PId, PFIN, RFIN, FormType, FormId, Status)
+SELECT f.Id, p.TaxId, r.TaxId, " & type & ", frm.Id, 'Completed'
+  FROM " & table & " frm INNER JOIN Recipient recip ON recip.Id = frm.RecipientId
+       INNER JOIN Filer f ON f.Id = recip.FilerId
+       INNER JOIN BusinessEntity p ON p.Id = f.FilerEntityId
+       INNER JOIN BusinessEntity r ON r.Id = recip.RecipientEntityId
+ WHERE frm.Id = " & IdLiteral(formId) & " AND frm.IsEFile = 1;"
    End Function
 
    ''' <summary>Copies the payer rows of the export into the export work table (once per payer and recipient).</summary>

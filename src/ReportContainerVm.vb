@@ -358,9 +358,14 @@ Public Class ReportContainerVm
                     End If
                     Dt = CurrMdiHostVm.GetDetails(_sql)
                 Case "Efile"
-                    ' Loads TempEfileList as it stands, with no filter.
+                    ' Loads TempEfileList (the e-filed forms, kept by UpdateFormToEfile) with no filter.
+                    ' PFIN and RFIN are decrypted for the report, as in the export.
                     _sql = "select * from TempEfileList;"
                     Dt = CurrMdiHostVm.GetDetails(_sql)
+                    For i As Integer = 0 To Dt.Rows.Count - 1
+                        Dt.Rows(i).Item("PFIN") = DataEncryption.Decrypt(Dt.Rows(i).Item("PFIN").ToString())
+                        Dt.Rows(i).Item("RFIN") = DataEncryption.Decrypt(Dt.Rows(i).Item("RFIN").ToString())
+                    Next
                 Case "Export"
                     _sql = "select * from TempExportPayer "
                     If StrWhere <> "0" Then
