@@ -35,18 +35,20 @@ Public Class EfileTests
     End Sub
 
     ''' <summary>
-    ''' A payer with two recipients, one form each, saved through the form's view model with the members "sets" names
+    ''' A payer with two recipients (or the payer given, with its recipients), one form each, saved through the form's view model with the members "sets" names
     ''' ("#" is 1234.56 on the first form, 2345.67 on the second); a 1095's covered-people lists as its screen leaves them.
     ''' </summary>
-    Private Shared Function AddForms(vmType As String, sets As String) As FilerVm
+    Private Shared Function AddForms(vmType As String, sets As String, Optional payer As FilerVm = Nothing) As FilerVm
         Dim host As New MdiHostVm()
         host.GetApplicationSettings()
-        Dim payer = LaunchTests.AddPayer(host, "Acme Supply", "12-3456780")
-        For Each n In {1, 2}
-            Dim recipient As New RecipientVm(host, payer, 0) With {.PersonNameFirst = "Dana", .PersonNameLast = "Reyes" & n, .TaxId = "123-45-678" & n,
-                .AddressLine1 = "9 Elm St", .City = "Austin", .StateOrProvince = "TX", .PostalCode = "78702", .CountryCode = "US"}
-            Assert.Empty(recipient.Update())
-        Next
+        If payer Is Nothing Then
+            payer = LaunchTests.AddPayer(host, "Acme Supply", "12-3456780")
+            For Each n In {1, 2}
+                Dim recipient As New RecipientVm(host, payer, 0) With {.PersonNameFirst = "Dana", .PersonNameLast = "Reyes" & n, .TaxId = "123-45-678" & n,
+                    .AddressLine1 = "9 Elm St", .City = "Austin", .StateOrProvince = "TX", .PostalCode = "78702", .CountryCode = "US"}
+                Assert.Empty(recipient.Update())
+            Next
+        End If
         payer.GetData(payer.Id)
         For Each recipient In payer.Recipients
             Dim form As Object = Activator.CreateInstance(GetType(MdiHostVm).Assembly.GetType("LanraNix.TaxSoftware.ViewModel." & vmType), recipient)
@@ -153,6 +155,25 @@ Public Class EfileTests
         For Each value In {"<h2>_1095_C</h2>", "<h2>_1094_C</h2>", "Reyes1", "Reyes2", "1234.56", "2345.67", "Acme Health Plan"}
             Assert.Contains(value, page)
         Next
+        Assert.Empty(_boxes.Texts)
+    End Sub
+
+    <Fact>
+    Public Sub EfileReportListsTheEfiledFormsWithReadableTins()
+        Dim payer = AddForms("IrsForm1099NecVm", "NonEmployeeCompensation=#")
+        AddForms("IrsFormW2Vm", "Wages=#", payer)
+        _boxes.Texts.Clear()
+        Dim listed = Sub(types As String())
+                         Dim report As New ReportContainerVm With {.StrReport = "Efile", .StrTaxForm = "", .StrRecipient = "0", .StrWhere = "0"}
+                         Assert.True(report.LoadReport())
+                         Assert.Equal({1, 2}.SelectMany(Function(n) types.Select(Function(t) $"{payer.Id} 12-3456780 123-45-678{n} {t} Completed")),
+                                      ReportContainerVm.Dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r("PId"), r("PFIN"), r("RFIN"), r("FormType"), r("Status"))).OrderBy(Function(r) r))
+                     End Sub
+
+        Efile("1099-NEC", payer)
+        listed({"1099-NEC"})
+        Efile("W-2", payer)
+        listed({"1099-NEC", "W-2"})
         Assert.Empty(_boxes.Texts)
     End Sub
 

@@ -97,8 +97,6 @@ Public Class ReportsTests
         Next
         Assert.Equal({"Cal0", "Cal1"}, Report("Error", "1099NEC", "LastName"))
         Assert.Equal({"Blue Harbor"}, Report("Error", "1099NEC", "P_NAME", True))
-        _data.Query("INSERT INTO TempEfileList (PId, FormType, Status) VALUES (1, '1099-NEC', 'Accepted')")
-        Assert.Equal({"1099-NEC"}, Report("Efile", "", "FormType"))
     End Sub
 
     <Fact>
