@@ -157,7 +157,7 @@ Partial Public Class QueryBuilder
       {"IsFiled1098", "IrsFormData1098", "", "AmtMortgageInterest,AmtPointPaid"},
       {"IsFiled1098E", "IrsFormData1098E", "", "AmtLoanInterest"},
       {"IsFiled1098T", "IrsFormData1098t", "", ""},
-      {"IsFiled1099A", "IrsFormData1099A", "", ""},
+      {"IsFiled1099A", "IrsFormData1099A", "", "AmtBalance,AmtFairMarket"},
       {"IsFiled1099B", "IrsFormData1099b", "AmtFederalTax",
        "AmtProceeds,AmtCurrentClosedContract,AmtPriorOpenContract,AmtCurrentOpenContract,AmtAggregateProfit"},
       {"IsFiled1099C", "IrsFormData1099c", "", "AmtDebt"},

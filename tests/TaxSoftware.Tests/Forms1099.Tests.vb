@@ -29,7 +29,7 @@ Public Class Forms1099Tests
 
     ''' <summary>Boxes are "Field:Column=value;..."; the first one is an amount that the edit changes to 10.</summary>
     <Theory>
-    <InlineData("IrsForm1099Avm", "IrsFormData1099A", "AmtBalance:AmtBalance=1500.25;Desc1:Desc1=Car", 0, 0, 0)>
+    <InlineData("IrsForm1099Avm", "IrsFormData1099A", "AmtBalance:AmtBalance=1500.25;AmtFairMarket:AmtFairMarket=1200;Desc1:Desc1=Car", 0, 2700.25, 1210)>
     <InlineData("IrsForm1099BVm", "IrsFormData1099b", "AmtProceeds:AmtProceeds=2500;AmtFederalTax:AmtFederalTax=100;PropertyDescription:PropertyDescription=100 sh XYZ", 100, 2500, 10)>
     <InlineData("IrsForm1099CVm", "IrsFormData1099c", "AmtDebt:AmtDebt=4000;Description1:Description1=Card debt", 0, 4000, 10)>
     <InlineData("IrsForm1099CapVm", "IrsFormData1099Cap", "AmtAggregate:AmtAggregate=75000;StockClass:StockClass=Common", 0, 75000, 10)>
