@@ -174,7 +174,7 @@ Partial Public Class QueryBuilder
        "AmtCropInsuranceProceeds,AmtGrossProceedsPaidAttorney,AmtFishPurchased,AmtSection409ADeferrals"},
       {"IsFiled1099Nec", "IrsFormData1099Nec", "AmtFederalIncomeTaxWithheld", "AmtNonECompensation,AmtExcessGoldParachutePmt"},
       {"IsFiled1099Oid", "IrsFormData1099Oid", "AmtFederalTax",
-       "AmtOriginalIssue,AmtPeriodicInterest,AmtMaketDiscount,AmtAcquisition,AmtUsTreasury"},
+       "AmtOriginalIssue,AmtPeriodicInterest,AmtMaketDiscount,AmtAcquisition,AmtUsTreasury,AmtBondPremium,AmtExemptOID"},
       {"IsFiled1099Patr", "IrsFormData1099Patr", "AmtFederalTax", "AmtPatronage,AmtNonPatronage,AmtPerUnit,AmtRedemption"},
       {"IsFiled1099Q", "IrsFormData1099Q", "", "AmtGrossDistribution"},
       {"IsFiled1099R", "IrsFormData1099R", "AmtFederalTax", "AmtGrossDistribution"},

@@ -1,8 +1,9 @@
 -- Summary and work tables whose names the view models never spell: they are read and written only through the
--- QueryBuilder members of LanraNix.Utilities/QueryBuilder.Forms.vb.
+-- QueryBuilder members of LanraNix.Utilities/QueryBuilder.Forms.vb (Temp1096 also through two procedures, below).
 
 -- 1096: the figures of one payer and form, filled by CalculateTemp1096<form> (FormType = the IsFiled column of
--- IrsFormData1096) or by UpdateBusiness from the 1096 screen (FormType NULL), read by Create1096 / Update1096.
+-- IrsFormData1096) or by UpdateBusiness from the 1096 screen (FormType NULL), read by Create1096 / Update1096; the
+-- 1099-OID procedures SaveForm1099OID and DeleteFormByRecipient fill and read it the same way.
 CREATE TABLE IF NOT EXISTS Temp1096 (
    FilerId INTEGER,
    FormType TEXT,

@@ -39,7 +39,7 @@ Public Class Forms1099Tests
     <InlineData("IrsForm1099LtcVm", "IrsFormData1099Ltc", "AmtGrossBenefits:AmtGrossBenefits=12000;InsuredName1:InsuredName1=Lee Park", 0, 12000, 10)>
     <InlineData("IrsForm1099MiscVm", "IrsFormData1099Misc", "Rents:AmtRent=9600;FederalTaxWithheld:AmtFederalIncomeTaxWithheld=960", 960, 9600, 10)>
     <InlineData("IrsForm1099NecVm", "IrsFormData1099Nec", "NonEmployeeCompensation:AmtNonECompensation=5400;FederalTaxWithheld:AmtFederalIncomeTaxWithheld=540", 540, 5400, 10)>
-    <InlineData("IrsForm1099oidVM", "IrsFormData1099Oid", "AmtOriginalIssue:AmtOriginalIssue=700;AmtFederalTax:AmtFederalTax=70;Description1:Description1=Bond", 70, 700, 10)>
+    <InlineData("IrsForm1099oidVM", "IrsFormData1099Oid", "AmtOriginalIssue:AmtOriginalIssue=700;AmtFederalTax:AmtFederalTax=70;AmtBondPremium:AmtBondPremium=30;Description1:Description1=Bond", 70, 730, 40)>
     <InlineData("IrsForm1099PatrVm", "IrsFormData1099Patr", "AmtPatronage:AmtPatronage=1800;AmtFederalTax:AmtFederalTax=180", 180, 1800, 10)>
     <InlineData("IrsForm1099Qvm", "IrsFormData1099Q", "AmtGrossDistribution:AmtGrossDistribution=5000;AmtEarnings:AmtEarnings=1200", 0, 5000, 10)>
     <InlineData("IrsForm1099Rvm", "IrsFormData1099R", "AmtGrossDistribution:AmtGrossDistribution=20000;AmtFederalTax:AmtFederalTax=2000;DistributionCode:DistributionCode=7", 2000, 20000, 10)>
@@ -56,6 +56,9 @@ Public Class Forms1099Tests
         Assert.Empty(vm.UpdateTaxData())
         AssertStored(vm.RetrieveTaxData(_recipient.Id, _payer.Id, "1"), parsed)
         Assert.Equal({1D, federal, total}, Summary1096(formTable))
+        Dim filed1096 As String = "SELECT EntityName1 FROM IrsFormData1096 WHERE " & formTable.Replace("IrsFormData", "IsFiled") & " = 1"
+        Assert.Empty(New IrsForm1096Vm(_recipient) With {.ContactName = "Lee Park"}.UpdateTaxData(formTable))
+        Assert.Equal("Lee Park", _data.Query(filed1096).Rows.Cast(Of DataRow).Single()(0).ToString())
 
         vm.TransId = "1"
         parsed(0)(2) = "10"
@@ -67,8 +70,8 @@ Public Class Forms1099Tests
         vm.Delete()
         Assert.Equal(0, vm.RetrieveTaxData(_recipient.Id, _payer.Id, "1").Rows.Count)
         Assert.Null(Summary1096(formTable))
-        Assert.Equal(0, _data.Query("SELECT * FROM IrsFormData1096 WHERE " & formTable.Replace("IrsFormData", "IsFiled") & " = 1").Rows.Count)
-        Assert.Equal({"Tax form saved.", "Tax form saved.", "Tax form deleted."}, _boxes.Texts.ToArray())
+        Assert.Equal(0, _data.Query(filed1096).Rows.Count)
+        Assert.Equal({"Tax form saved.", "Tax form saved.", "Tax form saved.", "Tax form deleted."}, _boxes.Texts.ToArray())
     End Sub
 
     <Fact>
