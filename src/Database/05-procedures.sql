@@ -3855,7 +3855,7 @@ FROM (
       AND (@Corrected IS NULL OR (lower(coalesce(frm.IsCorrected, 0)) IN (''1'', ''true'')) = (lower(coalesce(@Corrected, 0)) IN (''1'', ''true'')))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0)), 0) AS TotalAmout
+    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0) + coalesce(frm.AmtFairMarket, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099A frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099A''
       AND r.FilerId = @FilerId
@@ -3935,7 +3935,7 @@ FROM (
       AND (@Corrected IS NULL OR (lower(coalesce(frm.IsCorrected, 0)) IN (''1'', ''true'')) = (lower(coalesce(@Corrected, 0)) IN (''1'', ''true'')))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0)), 0) AS TotalAmout
+    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0) + coalesce(frm.AmtBondPremium, 0) + coalesce(frm.AmtExemptOID, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099Oid frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099OID''
       AND r.FilerId = @FilerId
@@ -4067,7 +4067,7 @@ FROM (
       AND (@Corrected IS NULL OR (lower(coalesce(frm.IsCorrected, 0)) IN (''1'', ''true'')) = (lower(coalesce(@Corrected, 0)) IN (''1'', ''true'')))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0)), 0) AS TotalAmout
+    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0) + coalesce(frm.AmtFairMarket, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099A frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099A''
       AND r.FilerId = @FilerId
@@ -4147,7 +4147,7 @@ FROM (
       AND (@Corrected IS NULL OR (lower(coalesce(frm.IsCorrected, 0)) IN (''1'', ''true'')) = (lower(coalesce(@Corrected, 0)) IN (''1'', ''true'')))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0)), 0) AS TotalAmout
+    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0) + coalesce(frm.AmtBondPremium, 0) + coalesce(frm.AmtExemptOID, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099Oid frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099OID''
       AND r.FilerId = @FilerId
@@ -4282,7 +4282,7 @@ FROM (
       AND (coalesce(CAST(@GetFormType AS INTEGER), 2) NOT IN (0, 1) OR (lower(coalesce(frm.IsEFile, 0)) IN (''1'', ''true'')) <> CAST(@GetFormType AS INTEGER))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0)), 0) AS TotalAmout
+    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0) + coalesce(frm.AmtFairMarket, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099A frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099A''
       AND r.FilerId = @FilerId
@@ -4372,7 +4372,7 @@ FROM (
       AND (coalesce(CAST(@GetFormType AS INTEGER), 2) NOT IN (0, 1) OR (lower(coalesce(frm.IsEFile, 0)) IN (''1'', ''true'')) <> CAST(@GetFormType AS INTEGER))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0)), 0) AS TotalAmout
+    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0) + coalesce(frm.AmtBondPremium, 0) + coalesce(frm.AmtExemptOID, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099Oid frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099OID''
       AND r.FilerId = @FilerId
@@ -4519,7 +4519,7 @@ FROM (
       AND (coalesce(CAST(@GetFormType AS INTEGER), 2) NOT IN (0, 1) OR (lower(coalesce(frm.IsEFile, 0)) IN (''1'', ''true'')) <> CAST(@GetFormType AS INTEGER))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0)), 0) AS TotalAmout
+    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0) + coalesce(frm.AmtFairMarket, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099A frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099A''
       AND r.FilerId = @FilerId
@@ -4609,7 +4609,7 @@ FROM (
       AND (coalesce(CAST(@GetFormType AS INTEGER), 2) NOT IN (0, 1) OR (lower(coalesce(frm.IsEFile, 0)) IN (''1'', ''true'')) <> CAST(@GetFormType AS INTEGER))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0)), 0) AS TotalAmout
+    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0) + coalesce(frm.AmtBondPremium, 0) + coalesce(frm.AmtExemptOID, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099Oid frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099OID''
       AND r.FilerId = @FilerId
@@ -4753,7 +4753,7 @@ FROM (
       AND (coalesce(CAST(@GetFormType AS INTEGER), 2) NOT IN (0, 1) OR (lower(coalesce(frm.IsEFile, 0)) IN (''1'', ''true'')) <> CAST(@GetFormType AS INTEGER))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0)), 0) AS TotalAmout
+    SELECT ''1099A'' AS FormType, count(frm.Id) AS totalForms, 0 AS Federal, coalesce(sum(coalesce(frm.AmtBalance, 0) + coalesce(frm.AmtFairMarket, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099A frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099A''
       AND r.FilerId = @FilerId
@@ -4833,7 +4833,7 @@ FROM (
       AND (coalesce(CAST(@GetFormType AS INTEGER), 2) NOT IN (0, 1) OR (lower(coalesce(frm.IsEFile, 0)) IN (''1'', ''true'')) <> CAST(@GetFormType AS INTEGER))
     GROUP BY r.FilerId
     UNION ALL
-    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0)), 0) AS TotalAmout
+    SELECT ''1099OID'' AS FormType, count(frm.Id) AS totalForms, coalesce(sum(coalesce(frm.AmtFederalTax, 0)), 0) AS Federal, coalesce(sum(coalesce(frm.AmtOriginalIssue, 0) + coalesce(frm.AmtPeriodicInterest, 0) + coalesce(frm.AmtMaketDiscount, 0) + coalesce(frm.AmtAcquisition, 0) + coalesce(frm.AmtUsTreasury, 0) + coalesce(frm.AmtBondPremium, 0) + coalesce(frm.AmtExemptOID, 0)), 0) AS TotalAmout
     FROM p, IrsFormData1099Oid frm INNER JOIN Recipient r ON r.Id = frm.RecipientId
     WHERE p.FormKey = ''1099OID''
       AND r.FilerId = @FilerId

@@ -56,6 +56,7 @@ Public Class Forms1099Tests
         Assert.Empty(vm.UpdateTaxData())
         AssertStored(vm.RetrieveTaxData(_recipient.Id, _payer.Id, "1"), parsed)
         Assert.Equal({1D, federal, total}, Summary1096(formTable))
+        Assert.Equal(total, CDec(New PrintTax1096().RetrieveTaxData(formTable, _payer.Id, False, 2).Rows(0)("TotalAmout"))) ' the printed 1096's box 5
         Dim filed1096 As String = "SELECT EntityName1 FROM IrsFormData1096 WHERE " & formTable.Replace("IrsFormData", "IsFiled") & " = 1"
         Assert.Empty(New IrsForm1096Vm(_recipient) With {.ContactName = "Lee Park"}.UpdateTaxData(formTable))
         Assert.Equal("Lee Park", _data.Query(filed1096).Rows.Cast(Of DataRow).Single()(0).ToString())
