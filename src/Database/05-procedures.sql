@@ -844,17 +844,17 @@ SELECT @RecipientId,
     (lower(coalesce(@IsVoid, 0)) IN (''1'', ''true'')),
     (lower(coalesce(@IsPrinted, 0)) IN (''1'', ''true''))
 WHERE NOT (lower(coalesce(@IsEdit, 0)) IN (''1'', ''true''));
-DELETE FROM Temp1096;
+DELETE FROM Temp1096 WHERE EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE RecipientId = @RecipientId AND ClientId = @ClientId);
 INSERT INTO Temp1096 (FilerId, FormType, TotalForms, Federal, TotalAmout)
 SELECT r.FilerId, ''IsFiled1099Oid'', COUNT(f.Id), ROUND(TOTAL(f.AmtFederalTax), 2), ROUND(TOTAL(f.AmtOriginalIssue) + TOTAL(f.AmtPeriodicInterest) + TOTAL(f.AmtMaketDiscount) + TOTAL(f.AmtAcquisition) + TOTAL(f.AmtUsTreasury) + TOTAL(f.AmtBondPremium) + TOTAL(f.AmtExemptOID), 2)
 FROM Recipient r LEFT JOIN IrsFormData1099Oid f ON f.RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = r.FilerId) AND IFNULL(f.IsVoid, 0) = 0
-WHERE r.Id = @RecipientId AND NOT (lower(coalesce(@IsVoid, 0)) IN (''1'', ''true'')) GROUP BY r.Id;
+WHERE r.Id = @RecipientId AND NOT (lower(coalesce(@IsVoid, 0)) IN (''1'', ''true'')) AND EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE RecipientId = @RecipientId AND ClientId = @ClientId) GROUP BY r.Id;
 UPDATE IrsFormData1096 SET NumberOfForms = (SELECT TotalForms FROM Temp1096), Federal = (SELECT Federal FROM Temp1096), TotalAmout = (SELECT TotalAmout FROM Temp1096)
-WHERE IsFiled1099Oid = 1 AND FilerId IN (SELECT FilerId FROM Temp1096);
+WHERE IsFiled1099Oid = 1 AND FilerId IN (SELECT FilerId FROM Temp1096) AND EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE RecipientId = @RecipientId AND ClientId = @ClientId);
 INSERT INTO IrsFormData1096 (FilerId, IsFiled1099Oid, NumberOfForms, Federal, TotalAmout, EntityName1, Phone, Email, FaxNum)
 SELECT t.FilerId, 1, t.TotalForms, t.Federal, t.TotalAmout, be.CompContactName, be.Phone, be.CompContactEmail, be.Fax
 FROM Temp1096 t LEFT JOIN Filer f ON f.Id = t.FilerId LEFT JOIN BusinessEntity be ON be.Id = f.FilerEntityId
-WHERE NOT EXISTS (SELECT 1 FROM IrsFormData1096 x WHERE x.FilerId = t.FilerId AND x.IsFiled1099Oid = 1);');
+WHERE NOT EXISTS (SELECT 1 FROM IrsFormData1096 x WHERE x.FilerId = t.FilerId AND x.IsFiled1099Oid = 1) AND EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE RecipientId = @RecipientId AND ClientId = @ClientId);');
 
 INSERT INTO StoredProcedure(Name, Body) VALUES ('SaveForm1099PATR', '
 UPDATE IrsFormData1099Patr SET
