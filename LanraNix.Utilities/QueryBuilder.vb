@@ -954,17 +954,16 @@ SELECT Id, RecipientEntityId FROM Recipient WHERE RecipientEntityId = @Recipient
       If IdLiteral(filerId) <> "NULL" Then
          sql &= " AND RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = " & IdLiteral(filerId) & ")"
       End If
-      ' TableOfFormType knows the form type, so it goes into the SQL text as it is.
-      Dim type As String = "'" & formType.Trim().ToUpperInvariant() & "'"
+      ' The list's statements take @FormType and @FormId.
       Return sql & ";" & vbCrLf &
-             "DELETE FROM TempEfileList WHERE FormType = " & type & " AND FormId = " & IdLiteral(formId) & ";" & vbCrLf &
-             "INSERT INTO TempEfileList (PId, PFIN, RFIN, FormType, FormId, Status)
-SELECT f.Id, p.TaxId, r.TaxId, " & type & ", frm.Id, 'Completed'
+             "DELETE FROM TempEfileList WHERE FormType = @FormType AND FormId = @FormId;
+INSERT INTO TempEfileList (PId, PFIN, RFIN, FormType, FormId, Status)
+SELECT f.Id, p.TaxId, r.TaxId, @FormType, frm.Id, 'Completed'
   FROM " & table & " frm INNER JOIN Recipient recip ON recip.Id = frm.RecipientId
        INNER JOIN Filer f ON f.Id = recip.FilerId
        INNER JOIN BusinessEntity p ON p.Id = f.FilerEntityId
        INNER JOIN BusinessEntity r ON r.Id = recip.RecipientEntityId
- WHERE frm.Id = " & IdLiteral(formId) & " AND frm.IsEFile = 1;"
+ WHERE frm.Id = @FormId AND frm.IsEFile = 1;"
    End Function
 
    ''' <summary>Copies the payer rows of the export into the export work table (once per payer and recipient).</summary>

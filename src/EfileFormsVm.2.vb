@@ -438,7 +438,8 @@ Partial Public Class EfileFormsVm
         Try
             ' "Payers_Recipients" tables never change form status, whatever the caller passes.
             If Not formType = "Payers_Recipients" Then
-                DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateFormToEfile(formType, formId, isEfile, filerId), Nothing)
+                DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateFormToEfile(formType, formId, isEfile, filerId),
+                    {New SQLiteParameter("@FormType", formType.Trim().ToUpperInvariant()), New SQLiteParameter("@FormId", CLng(Val(formId)))})
             End If
         Catch ex As Exception
         End Try
