@@ -27,16 +27,16 @@ DELETE FROM IrsFormData1099Int WHERE @FormTable = ''IrsFormData1099Int'' COLLATE
 DELETE FROM IrsFormData1099Ltc WHERE @FormTable = ''IrsFormData1099Ltc'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
 DELETE FROM IrsFormData1099Misc WHERE @FormTable = ''IrsFormData1099Misc'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
 DELETE FROM IrsFormData1099Nec WHERE @FormTable = ''IrsFormData1099Nec'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
-DELETE FROM IrsFormData1099Oid WHERE @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
-DELETE FROM Temp1096;
+DELETE FROM Temp1096 WHERE EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId);
 INSERT INTO Temp1096 (FilerId, FormType, TotalForms, Federal, TotalAmout)
 SELECT r.FilerId, ''IsFiled1099Oid'', COUNT(f.Id), ROUND(TOTAL(f.AmtFederalTax), 2), ROUND(TOTAL(f.AmtOriginalIssue) + TOTAL(f.AmtPeriodicInterest) + TOTAL(f.AmtMaketDiscount) + TOTAL(f.AmtAcquisition) + TOTAL(f.AmtUsTreasury) + TOTAL(f.AmtBondPremium) + TOTAL(f.AmtExemptOID), 2)
-FROM Recipient r LEFT JOIN IrsFormData1099Oid f ON f.RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = r.FilerId) AND IFNULL(f.IsVoid, 0) = 0
-WHERE r.Id = @RecipientId AND @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE GROUP BY r.Id;
-DELETE FROM IrsFormData1096 WHERE IsFiled1099Oid = 1 AND FilerId IN (SELECT FilerId FROM Temp1096)
-  AND NOT EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = IrsFormData1096.FilerId));
+FROM Recipient r LEFT JOIN IrsFormData1099Oid f ON f.RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = r.FilerId) AND IFNULL(f.IsVoid, 0) = 0 AND NOT (f.RecipientId = @RecipientId AND f.ClientId = @ClientId)
+WHERE r.Id = @RecipientId AND EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId) GROUP BY r.Id;
+DELETE FROM IrsFormData1096 WHERE IsFiled1099Oid = 1 AND FilerId IN (SELECT FilerId FROM Temp1096) AND EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId)
+  AND NOT EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE RecipientId IN (SELECT Id FROM Recipient WHERE FilerId = IrsFormData1096.FilerId) AND NOT (RecipientId = @RecipientId AND ClientId = @ClientId));
 UPDATE IrsFormData1096 SET NumberOfForms = (SELECT TotalForms FROM Temp1096), Federal = (SELECT Federal FROM Temp1096), TotalAmout = (SELECT TotalAmout FROM Temp1096)
-WHERE IsFiled1099Oid = 1 AND FilerId IN (SELECT FilerId FROM Temp1096);
+WHERE IsFiled1099Oid = 1 AND FilerId IN (SELECT FilerId FROM Temp1096) AND EXISTS (SELECT 1 FROM IrsFormData1099Oid WHERE @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId);
+DELETE FROM IrsFormData1099Oid WHERE @FormTable = ''IrsFormData1099Oid'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
 DELETE FROM IrsFormData1099Patr WHERE @FormTable = ''IrsFormData1099Patr'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
 DELETE FROM IrsFormData1099Q WHERE @FormTable = ''IrsFormData1099Q'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;
 DELETE FROM IrsFormData1099R WHERE @FormTable = ''IrsFormData1099R'' COLLATE NOCASE AND RecipientId = @RecipientId AND ClientId = @ClientId;

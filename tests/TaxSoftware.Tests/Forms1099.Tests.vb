@@ -72,6 +72,11 @@ Public Class Forms1099Tests
         Assert.Equal(0, vm.RetrieveTaxData(_recipient.Id, _payer.Id, "1").Rows.Count)
         Assert.Null(Summary1096(formTable))
         Assert.Equal(0, _data.Query(filed1096).Rows.Count)
+        Dim temp1096 As String = "SELECT * FROM Temp1096"
+        Dim before = _data.Query(temp1096).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+        vm.Delete() ' no form is left: nothing is deleted, shown or changed
+        Assert.Equal(before, _data.Query(temp1096).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+        Assert.Equal(0, _data.Query(filed1096).Rows.Count)
         Assert.Equal({"Tax form saved.", "Tax form saved.", "Tax form saved.", "Tax form deleted."}, _boxes.Texts.ToArray())
     End Sub
 
