@@ -52,7 +52,10 @@ Public Class MessageBoxes
     Public ReadOnly Texts As New List(Of String)
     Public ReadOnly Answers As New Queue(Of DialogResult)
     Private ReadOnly _timer As New Timer() With {.Interval = 20}
-    ' Boxes a worker thread opens are answered on that thread (a Windows Forms timer ticks only on its own).
+    ' Boxes another thread opens are answered on that thread (a Windows Forms timer ticks only on its own). The answer is
+    ' posted, not waited for: one posted to a box that closes first may never run, and waiting for it would stop all later
+    ' answers. A posted answer that runs after Dispose does nothing.
+    Private _disposed As Boolean
     Private ReadOnly _workerBoxes As New Threading.Timer(AddressOf AnswerOnWorkers, Nothing, 50, 50)
 
     Public Sub New()
@@ -61,19 +64,17 @@ Public Class MessageBoxes
     End Sub
 
     Private Sub AnswerOnWorkers(state As Object)
-        If Not Threading.Monitor.TryEnter(Texts) Then Return
         Try
             For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso f.InvokeRequired).ToList()
-                box.Invoke(New EventHandler(AddressOf Answer), box, EventArgs.Empty)
+                box.BeginInvoke(New EventHandler(AddressOf Answer), box, EventArgs.Empty)
             Next
         Catch ex As Exception
-        Finally
-            Threading.Monitor.Exit(Texts)
         End Try
     End Sub
 
     Private Sub Answer(sender As Object, e As EventArgs)
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso Not f.InvokeRequired).ToList()
+        If _disposed Then Return
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso Not f.InvokeRequired AndAlso f.DialogResult = DialogResult.None).ToList()
             Dim textField As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
             Texts.Add(If(textField Is Nothing, box.Text, CStr(textField.GetValue(box))))
             box.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
@@ -81,6 +82,7 @@ Public Class MessageBoxes
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        _disposed = True
         _timer.Stop()
         _timer.Dispose()
         _workerBoxes.Dispose()
