@@ -85,6 +85,7 @@ Public Class BackupRestoreVm
             Return strMsg
         Catch sqlException As SqlException
             MsgBox(sqlException.Message)
+            SetLocalDbMultiUser()
             _sqlConn.Close()
             Return strMsg
         End Try
@@ -99,6 +100,16 @@ Public Class BackupRestoreVm
 
 
     End Function
+
+    Private Sub SetLocalDbMultiUser()
+        Try
+            If _sqlConn.State <> ConnectionState.Open Then _sqlConn.Open()
+            Using cmd As New SqlCommand("USE master ALTER DATABASE [" & GetLocalDataPath() & "] SET Multi_User", _sqlConn)
+                cmd.ExecuteNonQuery()
+            End Using
+        Catch ex As SqlException
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Supplies the database name for both commands; any SoftwareName other than the two literals,
