@@ -205,9 +205,25 @@ Public Class BaseIrsFormVm
         Me.Fw2GInstruction = "iw2g.pdf"
         Me.F3921Instruction = "i3921.pdf"
         Me.Fw2Instruction = "iw2-w3-w2c-w3c.pdf"
-        ' This runs after the property initializers, so it does not fill the Filer and
-        ' Recipient properties above.
+        ' This runs after the property initializers, so the Filer and Recipient properties
+        ' above are filled again here.
         _CurrRecipientVm = currentRecipientVm
+        FilerAddressLine1 = If(CurrRecipientVm?.ParentFilerVm?.AddressLine1, String.Empty)
+        FilerAddressLine2 = If(CurrRecipientVm?.ParentFilerVm?.AddressLine2, String.Empty)
+        FilerAddressCityStatePostalCode = If(CurrRecipientVm?.ParentFilerVm?.CityStateZip, String.Empty)
+        FilerEntityName1 = If(CurrRecipientVm?.ParentFilerVm?.EntityName1, String.Empty)
+        FilerEntityName2 = If(CurrRecipientVm?.ParentFilerVm?.EntityName2, String.Empty)
+        FilerPhone = If(CurrRecipientVm?.ParentFilerVm?.Phone.Number, String.Empty)
+        FilerFederalTaxId = If(CurrRecipientVm?.ParentFilerVm?.TaxId, String.Empty)
+        RecipientTaxId = If(CurrRecipientVm?.TaxId, String.Empty)
+        RecipientEntityName1 = If(CurrRecipientVm?.EntityName1, String.Empty)
+        RecipientEntityName2 = If(CurrRecipientVm?.EntityName2, String.Empty)
+        RecipientNameFirst = If(CurrRecipientVm?.PersonNameFirst, String.Empty)
+        RecipientNameLast = If(CurrRecipientVm?.PersonNameLast, String.Empty)
+        RecipientNameMiddleInitial = If(CurrRecipientVm?.PersonNameMiddle, String.Empty)
+        RecipientNameSuffix = If(CurrRecipientVm?.PersonNameSuffix, String.Empty)
+        RecipientAddressCityStateCountryPostalCode = If(CurrRecipientVm?.CityStateZip, String.Empty)
+        RecipientAddressLines1And2 = If(CurrRecipientVm?.AddressLines1And2, String.Empty)
     End Sub
 
     Public Shared Function GetNumEmpty(ByVal value As String) As String
