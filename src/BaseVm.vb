@@ -39,7 +39,7 @@ Public Class DataAccess
     Public Shared Function ConvertIntegertoList(Of T)(ByVal dt As DataTable) As List(Of Integer)
         Dim list As New List(Of Integer)()
         For Each row As DataRow In dt.Rows
-            Dim item As Integer = GetItem(Of Integer)(row)
+            Dim item As Integer = CInt(GetValue(row(0), GetType(Integer)))
             list.Add(item)
         Next
         Return list
@@ -97,8 +97,8 @@ Public Class DataAccess
     End Function
 
     ''' <summary>
-    ''' Strings and the listed integer and floating types get converted values. SByte gets the raw
-    ''' value unchanged. Every other type, and any exception, gives Nothing.
+    ''' Strings, Booleans, dates and the listed integer and floating types get converted values.
+    ''' SByte gets the raw value unchanged. Every other type, and any exception, gives Nothing.
     ''' </summary>
     Private Shared Function GetValue(ob As Object, targetType As Type) As Object
         Try
@@ -137,15 +137,29 @@ Public Class DataAccess
                 Double.TryParse(ob & "", output)
                 Return output
             ElseIf targetType = GetType(DateTime) Then
-                Return Nothing
+                If TypeOf ob Is DateTime Then Return ob
+                Dim output As DateTime = DateTime.MinValue
+                DateTime.TryParse(ob & "", output)
+                Return output
             ElseIf targetType = GetType(Boolean) Then
-                Return Nothing
+                Dim output As Boolean = False
+                If Not Boolean.TryParse(ob & "", output) Then
+                    Dim number As Long = 0
+                    If Long.TryParse(ob & "", number) Then output = (number <> 0)
+                End If
+                Return output
             ElseIf targetType = GetType([Decimal]) Then
-                Return Nothing
+                Dim output As Decimal = 0D
+                Decimal.TryParse(ob & "", output)
+                Return output
             ElseIf targetType = GetType([Single]) Then
-                Return Nothing
+                Dim output As Single = 0.0F
+                Single.TryParse(ob & "", output)
+                Return output
             ElseIf targetType = GetType([Byte]) Then
-                Return Nothing
+                Dim output As Byte = 0
+                Byte.TryParse(ob & "", output)
+                Return output
             ElseIf targetType = GetType(SByte) Then
                 Return ob
             Else
