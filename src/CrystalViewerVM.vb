@@ -38,7 +38,7 @@ Public Class CrystalViewerVM
 	''' empty string.
 	''' </summary>
 	Public StrWhere As String = "0"
-	Public StrRecipient As String = String.Empty
+	Public StrRecipient As String = "0"
 	Public StrSort As String
 	Public StrCopy As String = String.Empty
 	Public StrPrintLayout As String = String.Empty
@@ -348,7 +348,7 @@ Public Class CrystalViewerVM
 					End If
 					' The form name is embedded as a literal. Single quotes are doubled so a
 					' quote in StrTaxForm stays inside the string.
-					_sql = _sql + " And FileType = '" + Replace(StrTaxForm, "'", "''") + "'"
+					_sql = _sql + If(StrWhere = "0", " Where", " And") + " FileType = '" + Replace(StrTaxForm, "'", "''") + "'"
 					ReportData = GetReportData(_sql, errorFilters)
 					Exit Select
 				Case "Efile"
