@@ -176,7 +176,7 @@ Partial Public Class EfileFormsVM
     Protected Function NameStrip(ByRef name As String) As String
         ' Only digits, letters, whitespace and hyphens are kept. For example, "O'Neil & Co."
         ' becomes "ONeil  Co", with the double space kept.
-        Dim strPattern As String = "[0-9A-za-z\s\-]"
+        Dim strPattern As String = "[0-9A-Za-z\s\-]"
         Dim rXP As New Regex(strPattern)
         Dim mCol As MatchCollection = rXP.Matches(name)
         Dim NewChar As String = ""
@@ -221,7 +221,7 @@ Partial Public Class EfileFormsVM
                 File.Delete(CsvFilePath)
             End If
             ' The old file was deleted just above, so appending starts a fresh file.
-            Dim writer As New System.IO.StreamWriter(AppPath & "E-file\" & FormType & ".csv", True)
+            Using writer As New System.IO.StreamWriter(AppPath & "E-file\" & FormType & ".csv", True)
             Dim sb As String = String.Empty
             ' Headers come from the first table only. Every table in the list must share its
             ' column order, or the values shift under the wrong headers.
@@ -274,8 +274,9 @@ Partial Public Class EfileFormsVM
                         If tbl.Columns(colIndex).ColumnName = "Id" Then
 
                             ' Forms are marked as e-filed while their rows are written, before
-                            ' anything is uploaded. Only an unsuccessful upload response clears
-                            ' the marks again; the exception handlers below leave them set.
+                            ' anything is uploaded. An unsuccessful upload response or a failed
+                            ' connection clears the marks again; the other exception handlers
+                            ' below leave them set.
                             If Not String.IsNullOrEmpty(FilterId) Then
                                 UpdateFormToEfile(FormType, row.Item(colIndex).ToString(), 1, FilterId)
                             Else
@@ -419,6 +420,7 @@ Partial Public Class EfileFormsVM
 
             ' The file must be closed before it is read back for the workbook.
             writer.Close()
+            End Using
 
             Dim fileExcelTemplateName = AppPath & "ExcelTemplate\" & "template.xlsx"
             Dim destFile As String = System.IO.Path.GetDirectoryName(CsvFilePath)
@@ -468,8 +470,10 @@ Partial Public Class EfileFormsVM
         Catch ex As ServiceModel.EndpointNotFoundException
             ' This must stay ahead of CommunicationException, which it derives from. Otherwise
             ' this message would never show.
+            Reset(tables, FormType, FilterId)
             MsgBox("Cannot connect to the service.", , "Connection Error")
         Catch ex As ServiceModel.CommunicationException
+            Reset(tables, FormType, FilterId)
             MsgBox("Cannot connect to E-file site. Please check your network connection.", , "Connection Error")
         Catch ex As Exception
             ' Anything else is appended to efile.log in the E-file folder, with every inner
@@ -516,7 +520,7 @@ Partial Public Class EfileFormsVM
             If File.Exists(CsvFilePath) Then
                 File.Delete(CsvFilePath)
             End If
-            Dim writer As New System.IO.StreamWriter(AppPath & "E-file\" & FORM94C & ".csv", True)
+            Using writer As New System.IO.StreamWriter(AppPath & "E-file\" & FORM94C & ".csv", True)
             Dim sb As String = String.Empty
             For colIndex As Integer = 0 To tables(0).Columns.Count - 1
 
@@ -586,6 +590,7 @@ Partial Public Class EfileFormsVM
             Next
 
             writer.Close()
+            End Using
             '9494C The end
             '946C from here
             TblTemplateRelation = GetTemplateRelation(FormType)
@@ -596,7 +601,7 @@ Partial Public Class EfileFormsVM
                 File.Delete(CsvFilePath1)
             End If
 
-            Dim writer1 As New System.IO.StreamWriter(AppPath & "E-file\" & FormType & ".csv", True)
+            Using writer1 As New System.IO.StreamWriter(AppPath & "E-file\" & FormType & ".csv", True)
 
             Dim sb1 As String = String.Empty
 
@@ -634,7 +639,7 @@ Partial Public Class EfileFormsVM
                         Else
                             If tbl.Columns(colIndex).ColumnName = "PFIN" Or tbl.Columns(colIndex).ColumnName = "RFIN" Then
                                 ColumnValue = DataEncryption.Decrypt(row.Item(colIndex).ToString())
-                            ElseIf tbl.Columns(colIndex).ColumnName = "PName" Or tbl.Columns(colIndex).ColumnName = "RName1" Or tbl.Columns(colIndex).ColumnName = "RName2" Then
+                            ElseIf tbl.Columns(colIndex).ColumnName = "PName" Or (tbl.Columns(colIndex).ColumnName = "RName1" And Not String.IsNullOrEmpty(row.Item(colIndex).ToString())) Or tbl.Columns(colIndex).ColumnName = "RName2" Then
                                 Dim txt = row.Item(colIndex).ToString()
                                 ColumnValue = NameStrip(txt)
                             ElseIf tbl.Columns(colIndex).ColumnName = "RName1" Then
@@ -654,8 +659,8 @@ Partial Public Class EfileFormsVM
                                 ColumnValue = ""
 
                             Else
-                                ' A RecipientId or blank RName1 never reaches the branches above.
-                                ' Those names are caught earlier, so every other column is written
+                                ' A RecipientId never reaches the branch above.
+                                ' That name is caught earlier, so every other column is written
                                 ' unchanged.
                                 ColumnValue = row.Item(colIndex).ToString()
                             End If
@@ -671,6 +676,7 @@ Partial Public Class EfileFormsVM
             Next
 
             writer1.Close()
+            End Using
 
             Dim fileExcelTemplateName = AppPath & "ExcelTemplate\" & "template.xlsx"
             Dim destFile As String = System.IO.Path.GetDirectoryName(CsvFilePath1)
