@@ -353,6 +353,7 @@ Public Class EfileTax1094C
                 fcity = _dataset1.Tables(0).Rows(i).Item("FilerCity").ToString
                 fstate = _dataset1.Tables(0).Rows(i).Item("FilerState").ToString
                 fzip = _dataset1.Tables(0).Rows(i).Item("FilerZip").ToString
+                fcountry = String.Empty
 
                 If Not String.IsNullOrEmpty(fzip) Then
                     ' The first 4 characters of FilerZip hold the country plus a separator. For
@@ -380,6 +381,7 @@ Public Class EfileTax1094C
                 eacity = _dataset1.Tables(0).Rows(i).Item("ProviderCity").ToString
                 eastate = _dataset1.Tables(0).Rows(i).Item("ProviderState").ToString
                 eazip = _dataset1.Tables(0).Rows(i).Item("ProviderPostal").ToString
+                eacountry = String.Empty
 
                 If Not String.IsNullOrEmpty(eazip) Then
                     ' The first 3 characters of ProviderPostal hold the country and a pipe. For
