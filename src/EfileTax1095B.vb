@@ -431,10 +431,9 @@ Public Class EfileTax1095B
                 ' IsCorrected throws and fails the whole batch.
                 blnCorrected = CBool(_dataset1.Tables(0).Rows(i)("IsCorrected").ToString())
                 strRSSN = _dataset1.Tables(0).Rows(i)("R_SSN").ToString()
-                ' Contains matches "000" anywhere in the decrypted value, not only as a whole
-                ' group. Any identifier with three zeros in a row is blanked, so SSN_TIN_ is
-                ' left unset for that recipient.
-                If strRSSN.Contains("000") Then
+                ' Only the area "000" of the placeholder 000-00-0000 blanks the identifier, as on
+                ' the printed form, so SSN_TIN_ is then left unset for that recipient.
+                If strRSSN.StartsWith("000") Then
                     strRSSN = String.Empty
                 End If
                 strRDob = _dataset1.Tables(0).Rows(i)("RecipientDob").ToString()
@@ -476,6 +475,8 @@ Public Class EfileTax1095B
                     strCountryCode = StringUtil.GetLeft(strRPostal, 3)
                     strCountryCode = Replace(strCountryCode, ",", "")
                     strRPostal = strRPostal.Remove(0, 3)
+                Else
+                    strCountryCode = String.Empty
                 End If
 
                 strREmpEin = _dataset1.Tables(0).Rows(i)("EmployerEin").ToString()
@@ -518,6 +519,8 @@ Public Class EfileTax1095B
                     strREinCountryCode = StringUtil.GetLeft(strFPostal, 4)
                     strREinCountryCode = Replace(strREinCountryCode, ", ", "")
                     strFPostal = strFPostal.Remove(0, 4)
+                Else
+                    strREinCountryCode = String.Empty
                 End If
 
                 ' Dataset columns L23 to L40 and Is23 to Is40 map in order to covered-person
