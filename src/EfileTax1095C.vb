@@ -444,6 +444,7 @@ Public Class EfileTax1095C
                 recCity = _dataset1.Tables(0).Rows(i)("RecCity").ToString()
                 recState = _dataset1.Tables(0).Rows(i)("RecState").ToString()
                 recZip = _dataset1.Tables(0).Rows(i)("RecZip").ToString()
+                countryZip = String.Empty
                 ' The first four characters are taken as a country prefix with any ", "
                 ' removed, and the rest becomes the ZIP. For example, "US, 12345" gives
                 ' country "US" and ZIP "12345". String.Remove(0, 4) throws on a non-empty
@@ -465,6 +466,7 @@ Public Class EfileTax1095C
                 filerCity = _dataset1.Tables(0).Rows(i)("FilerCity").ToString()
                 filerState = _dataset1.Tables(0).Rows(i)("FilerState").ToString()
                 filerZip = _dataset1.Tables(0).Rows(i)("FilerZip").ToString()
+                filerCountryZip = String.Empty
                 filerPhone = _dataset1.Tables(0).Rows(i)("Phone").ToString()
                 ' The employer's ZIP is split the same way as the employee's: "US, 12345"
                 ' gives ALE country "US" and ZIP "12345". A non-empty value under four
