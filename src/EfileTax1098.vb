@@ -341,6 +341,7 @@ Public Class EfileTax1098
                 LendersState = _dataset1.Tables(0).Rows(i)("FilerState").ToString()
                 'lenders zip
                 LendersZip = _dataset1.Tables(0).Rows(i)("FilerZip").ToString()
+                LendersCountry = String.Empty
                 ' The zip column carries a country prefix. The first four characters become the
                 ' country, with ", " removed, and the rest stays as the zip. For example, "US,
                 ' 12345" gives the country "US" and the zip "12345". A non-empty value shorter
@@ -381,6 +382,7 @@ Public Class EfileTax1098
                 BorrowerState = _dataset1.Tables(0).Rows(i)("RecState").ToString()
                 'borrowers' zip
                 BorrowerZip = _dataset1.Tables(0).Rows(i)("RecZip").ToString()
+                BorrowerCountry = String.Empty
                 ' The borrower zip follows the same split as the lender zip. For example, "CA, K1A
                 ' 0B1" gives the country "CA" and the zip "K1A 0B1".
                 If Not String.IsNullOrEmpty(BorrowerZip.Trim()) Then
