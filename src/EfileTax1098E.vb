@@ -299,6 +299,7 @@ Public Class EfileTax1098E
                 city = _dataset1.Tables(0).Rows(i).Item("FilerCity").ToString
                 state = _dataset1.Tables(0).Rows(i).Item("FilerState").ToString
                 zip = _dataset1.Tables(0).Rows(i).Item("FilerZip").ToString
+                country = String.Empty
 
                 ' The stored zip begins with a four-character country prefix. For example, "US,
                 ' 12345" gives country "US" and zip "12345". A non-empty zip shorter than four
@@ -323,6 +324,7 @@ Public Class EfileTax1098E
                 recCity = _dataset1.Tables(0).Rows(i).Item("RecCity").ToString
                 recState = _dataset1.Tables(0).Rows(i).Item("RecState").ToString
                 recZip = _dataset1.Tables(0).Rows(i).Item("RecZip").ToString
+                recCountry = String.Empty
 
                 If Not String.IsNullOrEmpty(recZip.Trim) Then
                     recCountry = StringUtil.GetLeft(recZip, 4)
