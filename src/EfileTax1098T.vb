@@ -317,6 +317,8 @@ Public Class EfileTax1098T
             For number = 0 To numberOfForms - 1
                 'Create new instance
                 taxForm = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(desiredType, "I_1098_T")
+                address2 = String.Empty
+                recAddress2 = String.Empty
 
                 'Set the filer values
                 ein = _dataset1.Tables(0).Rows(number)("FEDERALID").ToString()
