@@ -369,6 +369,7 @@ Inherits BaseVm
                 ' them leaves the code, and those 4 characters are then dropped from the zip. For
                 ' example "US, 12345" gives country "US" and zip "12345". A non-blank zip shorter
                 ' than 4 characters makes Remove throw, and the whole list is lost.
+                countrycode = String.Empty
                 If Not String.IsNullOrEmpty(filerZip.Trim()) Then
                     countrycode = StringUtil.GetLeft(filerZip, 4)
 
@@ -395,8 +396,8 @@ Inherits BaseVm
                 r_zip = _dataset1.Tables(0).Rows(intRowIndex)("RecZip").ToString()
 
                 ' Same 4-character split as the payer zip. R_countrycode and countrycode are
-                ' declared outside the loop, so on a row with a blank zip they keep the previous
-                ' row's value.
+                ' reset for each row, so a row with a blank zip gets an empty country code.
+                R_countrycode = String.Empty
                 If Not String.IsNullOrEmpty(r_zip.Trim()) Then
                     R_countrycode = StringUtil.GetLeft(r_zip, 4)
                     R_countrycode = Replace(R_countrycode, ", ", "")
