@@ -265,6 +265,8 @@ Public Class EfileTax1099C : Inherits BaseVm
         Dim bDebtorLiable As Boolean
         Try
             For indx = 0 To numberOfForms - 1
+                cZip1 = String.Empty
+                cZip2 = String.Empty
                 ' The form object is created for the tax year and late-bound, so the field
                 ' names below must exist on that year's I_1099_C type.
                 Dim form1099 As Object = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(TaxYear, "I_1099_C")
