@@ -294,6 +294,7 @@ Public Class EfileTax1099G
                 Compcity = _dataset1.Tables(0).Rows(i).Item("FilerCity").ToString()
                 CompState = _dataset1.Tables(0).Rows(i).Item("FilerState").ToString()
                 CompZip = _dataset1.Tables(0).Rows(i).Item("FilerZip").ToString()
+                compcountrycode = String.Empty
                 ' The zip column starts with a four-character country prefix. For example,
                 ' "US, 12345" gives the country code "US" and the postal code "12345". A
                 ' non-empty zip shorter than four characters makes Remove throw, and the whole
@@ -320,6 +321,7 @@ Public Class EfileTax1099G
                 RecCity = _dataset1.Tables(0).Rows(i).Item("RecCity").ToString()
                 RecState = _dataset1.Tables(0).Rows(i).Item("RecState").ToString()
                 RecZip = _dataset1.Tables(0).Rows(i).Item("RecZip").ToString()
+                RecCountry_Code = String.Empty
                 If Not String.IsNullOrEmpty(RecZip.Trim) Then
                     RecCountry_Code = StringUtil.GetLeft(RecZip, 4)
                     RecCountry_Code = Replace(RecCountry_Code, ", ", "")
