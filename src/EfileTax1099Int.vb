@@ -222,6 +222,9 @@ Public Class EfileTax1099Int
 			If tempInt Is Nothing Then
 				tempInt = GetTaxData(_dataset1.Tables(0).Rows.Count)
 			End If
+			If tempInt Is Nothing Then
+				Throw New InvalidOperationException("The 1099-INT filing records could not be created.")
+			End If
 			'Create new spreadsheet and save to disk
 			Dim export As New ExportExcelData
 			export.Export(tempInt, fileName, Nothing, Nothing)
@@ -323,6 +326,7 @@ Public Class EfileTax1099Int
                    recZipCode = _dataset1.Tables(0).Rows(x)("RecZip").ToString()
 
                    ' Same country/zip split as the payer's: "US, 98765" gives "US" and "98765".
+                   recCountry = String.Empty
                    If Not String.IsNullOrEmpty(recZipCode.Trim()) Then
                        recCountry = StringUtil.GetLeft(recZipCode, 4)
                        recCountry = Replace(recCountry, ", ", "")
