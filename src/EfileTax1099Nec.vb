@@ -245,6 +245,9 @@ Public Class EfileTax1099Nec
             If taxDatas Is Nothing Then
                 taxDatas = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If taxDatas Is Nothing Then
+                Throw New InvalidOperationException("1099-NEC tax data could not be collected. See the log for details.")
+            End If
 
             Call New ImportExport.Efile.ExportExcelData().Export(taxDatas, outFile, Nothing, Nothing)
             LanraNix.Utilities.MyMsg.FlushMemory()
