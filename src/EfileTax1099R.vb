@@ -63,13 +63,13 @@ Public Class EfileTax1099R
     Function GetFilerByFormType(ByRef isEfiled As Integer) As String
         Try
             ' Lists US filers of entity type C that have at least one uncorrected 1099-R; the
-            ' GROUP BY collapses a filer with many recipients or forms to one row. In SQLite, ||
-            ' with a NULL operand yields NULL, so a NULL last name or entity name gives a NULL
-            ' display name when a first name is present.
+            ' GROUP BY collapses a filer with many recipients or forms to one row. A NULL last name
+            ' or entity name is treated as empty, so the display name is still built when a first
+            ' name is present.
             Dim strQuery As String = "SELECT f.Id, 
                     CASE 
                     WHEN bus.PersNameFirst = '' OR bus.PersNameFirst IS NULL then bus.EntityName1
-                    ELSE bus.PersNameFirst || ' ' || bus.PersNameLast || ' ' || bus.EntityName1
+                    ELSE bus.PersNameFirst || ' ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.EntityName1, '')
                     END EntityName1 
                     FROM Filer f 
                         INNER JOIN Recipient r ON f.id = r.FilerId 
@@ -274,6 +274,7 @@ Public Class EfileTax1099R
                 payerCity = _dataset1.Tables(0).Rows(i)("FilerCity").ToString
                 payerState = _dataset1.Tables(0).Rows(i)("FilerState").ToString
                 payerZCode = _dataset1.Tables(0).Rows(i)("FilerZip").ToString
+                companyPostalCode = String.Empty
                 If Not String.IsNullOrEmpty(payerZCode.Trim) Then
                     companyPostalCode = StringUtil.GetLeft(payerZCode, 4)
                     companyPostalCode = Replace(companyPostalCode, ", ", "")
@@ -297,6 +298,7 @@ Public Class EfileTax1099R
                 recipientCity = _dataset1.Tables(0).Rows(i)("RecCity").ToString
                 recipientState = _dataset1.Tables(0).Rows(i)("RecState").ToString
                 recipientZip = _dataset1.Tables(0).Rows(i)("RecZip").ToString
+                recipientCompPostalCode = String.Empty
                 If Not String.IsNullOrEmpty(recipientZip.Trim) Then
                     recipientCompPostalCode = StringUtil.GetLeft(recipientZip, 4)
                     recipientCompPostalCode = Replace(recipientCompPostalCode, ", ", "")
