@@ -362,6 +362,7 @@ Public Class EfileTax1099S
                 city = _dataset1.Tables(0).Rows(indx)("FilerCity").ToString()
                 state = _dataset1.Tables(0).Rows(indx)("FilerState").ToString()
                 zip = _dataset1.Tables(0).Rows(indx)("FilerZip").ToString()
+                country = String.Empty
                 ' The value is expected as country code, ", " and then ZIP. For "US, 12345" the
                 ' first four characters "US, " lose ", " to become "US", and Remove(0, 4) leaves
                 ' "12345". A non-blank value shorter than four characters makes Remove throw and
@@ -388,6 +389,7 @@ Public Class EfileTax1099S
                 cityTransferor = _dataset1.Tables(0).Rows(indx)("RecCity").ToString()
                 stateTransferor = _dataset1.Tables(0).Rows(indx)("RecState").ToString()
                 zipTransferor = _dataset1.Tables(0).Rows(indx)("RecZip").ToString()
+                countryTransferor = String.Empty
                 If Not String.IsNullOrEmpty(zipTransferor.Trim()) Then
                     countryTransferor = StringUtil.GetLeft(zipTransferor, 4)
                     countryTransferor = Replace(countryTransferor, ", ", "")
