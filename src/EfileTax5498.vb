@@ -389,6 +389,7 @@ Public Class EfileTax5498
                 recipientCity = _dataset1.Tables(0).Rows(i)("RecCity").ToString
                 recipientState = _dataset1.Tables(0).Rows(i)("RecState").ToString
                 recipientZip = _dataset1.Tables(0).Rows(i)("RecZip").ToString
+                recipientCountry = String.Empty
                 ' Same split as the filer zip. For example, "CA, K1A0B1" gives country "CA"
                 ' and zip "K1A0B1".
                 If Not String.IsNullOrEmpty(recipientZip.Trim) Then
