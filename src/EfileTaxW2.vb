@@ -339,6 +339,7 @@ Public Class EfileTaxW2
                 ' country code, and the rest stays as the zip. For example, "US, 12345" gives
                 ' "US" and " 12345", which is trimmed to "12345" when assigned. A non-blank
                 ' value shorter than 4 characters makes Remove throw.
+                txtBox8 = String.Empty
                 If Not String.IsNullOrEmpty(txtBox7.Trim) Then
                     txtBox8 = StringUtil.GetLeft(txtBox7, 4)
                     txtBox8 = Replace(txtBox8, ", ", "")
@@ -362,6 +363,7 @@ Public Class EfileTaxW2
                 txtBox1_18 = _dataset1.Tables(0).Rows(intRowCount)("RecZip").ToString
                 ' The employee zip is split the same way, and the 4-character prefix feeds
                 ' Employees_country_.
+                txtRecCountry = String.Empty
                 If Not String.IsNullOrEmpty(txtBox1_18.Trim) Then
                     txtRecCountry = StringUtil.GetLeft(txtBox1_18, 4)
                     txtRecCountry = Replace(txtRecCountry, ", ", "")
