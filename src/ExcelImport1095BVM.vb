@@ -101,6 +101,7 @@ Public Class ExcelImport1095BVM
             template1099RTitle = MySpreadsheet.PackageProperties.Title
 
             If template1099RTitle Is Nothing Then
+                MySpreadsheet.Close()
                 Return "Please get the template and try again."
             Else
                 MySpreadsheet.Close()
@@ -167,7 +168,7 @@ Public Class ExcelImport1095BVM
     End Function
     ''' <summary>
     ''' Deletes every 1095B form of the current filer through DeleteFormsByFiler. Exceptions are
-    ''' swallowed, so the caller gets no signal of failure.
+    ''' passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -176,7 +177,7 @@ Public Class ExcelImport1095BVM
             sqlParameters(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParameters)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Protected Overrides Function RemoveImportInstructionRows() As String
@@ -242,9 +243,9 @@ Public Class ExcelImport1095BVM
     ''' are dropped, fixed values are stamped on the survivors and the view is sorted.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim rowCount As Integer = 0
         Try
             Dim maxCount As Integer = Me.DtImportedExcel.Rows.Count - 1
-            Dim rowCount As Integer = 0
             Dim objExcel As String
             For rowCount = 0 To maxCount
                 ' Error text always starts "Error |" and ends with "|", and GetImportErrorData
@@ -335,7 +336,7 @@ Public Class ExcelImport1095BVM
 
                 ' A row with both names empty and no validation message is tagged "Blank" and
                 ' removed below. Rows with messages are kept for the error report.
-                If DtImportedExcel.Rows(rowCount)("FIRST NAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(rowCount)("LAST NAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(rowCount)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(rowCount)("FIRST NAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(rowCount)("LAST NAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(rowCount)("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(rowCount)("Error") = "Blank"
                     DtImportedExcel.Rows(rowCount)("FIRST NAME") = "Name_Missing"
                 End If
@@ -371,9 +372,14 @@ Public Class ExcelImport1095BVM
             Threading.Thread.Sleep(100)
             Threading.Thread.Sleep(100)
         Catch ex As Exception
-            ' A failure stops validation midway. Rows after the failing one keep no Error
-            ' text, so DeleteExcelErrorData treats them as valid.
+            ' A failure stops validation midway. Rows from the failing one on that have no
+            ' Error text get the exception message, so DeleteExcelErrorData drops them.
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Critical + MyMsg.FlagType.OkOnly + MyMsg.FlagType.DefaultButton1, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            For i As Integer = rowCount To Me.DtImportedExcel.Rows.Count - 1
+                If Me.DtImportedExcel.Rows(i)("Error").ToString() = String.Empty Then
+                    Me.DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
     End Function
 
@@ -563,7 +569,7 @@ Public Class ExcelImport1095BVM
                     Dim dt As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParameters).Tables(0)
 
                     If dt.Rows.Count > 0 Then
-                        Me.DtImportedExcel(count)("Error") = dt.Rows(0).Item(0)
+                        dr("Error") = dt.Rows(0).Item(0)
                         editVm.Id = dt.Rows(0).Item(0)
                         editVm.BusinessEntityId = dt.Rows(0).Item(1)
 
@@ -636,7 +642,7 @@ Public Class ExcelImport1095BVM
                     sqlParameters(1) = New SqlParameter("@Number", dup1095bName)
                     Dim dt As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParameters).Tables(0)
                     If dt.Rows.Count > 0 Then
-                        Me.DtImportedExcel(count)("Error") = dt.Rows(0).Item(0)
+                        dr("Error") = dt.Rows(0).Item(0)
                         editVm.Id = dt.Rows(0).Item(0)
                         editVm.BusinessEntityId = dt.Rows(0).Item(1)
                         editVm.Update()
@@ -715,7 +721,7 @@ Public Class ExcelImport1095BVM
                 ' The new ClientId is one more than the highest ClientId already stored for
                 ' this recipient, or "1" when none exists. For example, stored "1" and "2"
                 ' give "3".
-                Dim clientId As String = _Context.IrsFormData1095B.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+                Dim clientId As String = _Context.IrsFormData1095B.Where(Function(form) form.RecipientId = RecipientId).Select(Function(form) form.ClientId).AsEnumerable().OrderByDescending(Function(id) Val(id)).FirstOrDefault()
                 If String.IsNullOrWhiteSpace(clientId) Then
                     clientId = CStr(1)
                 Else
@@ -1094,7 +1100,7 @@ Public Class ExcelImport1095BVM
                     If dt.Rows.Count > 0 Then
                         Dim sqlParameters3(2) As SqlParameter
                         sqlParameters3(0) = New SqlParameter("@RecipientId", dsEntityId.Tables(0).Rows(0)(0))
-                        sqlParameters3(1) = New SqlParameter("@FormType", "1099-Q")
+                        sqlParameters3(1) = New SqlParameter("@FormType", "1095-B")
                         Dim dsFormtype As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetFormTypeByRecipient", sqlParameters3)
                         rowCount = dsFormtype.Tables(0).Rows.Count
                     End If
