@@ -149,6 +149,7 @@ Public Class ExcelImport1095CVM
                     Return "Please get the template and try again."
                 End If
             Else
+                excelDocument.Close()
                 Return "Please get the template and try again."
             End If
         Catch ex As System.Data.OleDb.OleDbException
@@ -386,7 +387,7 @@ Public Class ExcelImport1095CVM
                 ' nameless row that did produce errors stays in the table and is reported.
                 If DtImportedExcel.Rows(RecCount)("FIRSTNAME").ToString = String.Empty AndAlso
                     DtImportedExcel.Rows(RecCount)("LASTNAME").ToString = String.Empty AndAlso
-                        DtImportedExcel.Rows(RecCount)("Error") = String.Empty Then
+                        DtImportedExcel.Rows(RecCount)("Error").ToString = String.Empty Then
                     ' SSN and FIRSTNAME are overwritten as well. The loop below removes every
                     ' row whose Error is "Blank".
                     DtImportedExcel.Rows(RecCount)("Error") = "Blank"
@@ -518,7 +519,7 @@ Public Class ExcelImport1095CVM
                 strCompareSsnFirstLastName = strSSN & " " & strFirstName & " " & strLastName
                 strCompareSsnFirstLastName = strCompareSsnFirstLastName.Trim()
                 Dim parameterArray(2) As SqlClient.SqlParameter
-                parameterArray(0) = New SqlClient.SqlParameter("@FilerId", DtImportedExcel.Rows(i)("Error").ToString)
+                parameterArray(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
                 parameterArray(1) = New SqlClient.SqlParameter("@Number", strCompareSsnFirstLastName)
 
                 Dim dsRecipient As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, _
@@ -643,7 +644,7 @@ Public Class ExcelImport1095CVM
                     ' view model before Update. Otherwise Update runs with the Id 0 set by the
                     ' constructor.
                     If tblRecipient.Rows.Count > 0 Then
-                        DtImportedExcel(xx)("Error") = tblRecipient.Rows(0)(0)
+                        dr("Error") = tblRecipient.Rows(0)(0)
                         RecipientVM.Id = tblRecipient.Rows(0)(0)
                         RecipientVM.BusinessEntityId = tblRecipient.Rows(0)(1)
                         RecipientVM.Update()
@@ -716,7 +717,7 @@ Public Class ExcelImport1095CVM
                     Dim tblRecipient As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, _
                                "GetRecipientIdByFilerAndNo", [paramArray]).Tables(0)
                     If tblRecipient.Rows.Count > 0 Then
-                        DtImportedExcel(xx)("Error") = tblRecipient.Rows(0)(0)
+                        dr("Error") = tblRecipient.Rows(0)(0)
                         RecipientVM.Id = tblRecipient.Rows(0)(0)
                         RecipientVM.BusinessEntityId = tblRecipient.Rows(0)(1)
                         RecipientVM.Update()
