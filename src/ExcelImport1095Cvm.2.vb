@@ -335,7 +335,7 @@ Public Class ExcelImport1095Cvm
                 '//3.27.2019
                 '//if all other validations passed and the non required name fields are empty then error
                 '//required to continue processing correct (non-error) rows.
-                If DtImportedExcel.Rows(p)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(p)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(p)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(p)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(p)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(p)("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(p)("Error") = "Blank"
                     DtImportedExcel.Rows(p)("rfin") = "Blank"
                     DtImportedExcel.Rows(p)("rname1") = "Name_Missing"
@@ -373,6 +373,7 @@ Public Class ExcelImport1095Cvm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -448,7 +449,7 @@ Public Class ExcelImport1095Cvm
                 ' The lookup key is encrypted TIN, first name and last name joined by spaces. It
                 ' matches only when it equals the Description that Modify stores for the
                 ' recipient.
-                Dim strPersonName As String = DataEncryption.Encrypt(rfin) & " " & fname & " " & lname
+                Dim strPersonName As String = DataEncryption.Encrypt(StringUtil.GetLeft(rfin, 11).Trim()) & " " & StringUtil.GetLeft(fname, 40).Trim() & " " & StringUtil.GetLeft(lname, 40).Trim()
                 strPersonName = strPersonName.Trim()
 
                 Dim searchValues(2) As SQLiteParameter
