@@ -193,6 +193,7 @@ Public Class ExcelImport1098EVM
                     Return "Please get the template and try again."
                 End If
             Else
+                Spreadsheet.Close()
                 Return "Please get the template and try again."
             End If
         Catch excelEx As OleDbException
@@ -656,7 +657,7 @@ Public Class ExcelImport1098EVM
 
                     If dTable.Rows.Count > 0 Then
                         'Modify the existing recipient
-                        DtImportedExcel(cnt)("Error") = dTable.Rows(0)(0)
+                        dr("Error") = dTable.Rows(0)(0)
                         objRecipientVM.Id = dTable.Rows(0)(0)
                         objRecipientVM.BusinessEntityId = dTable.Rows(0)(1)
                         objRecipientVM.Update()
@@ -679,7 +680,7 @@ Public Class ExcelImport1098EVM
                             param2(1) = New SqlParameter("@FullName", strFullName)
                             Dim dSet2 As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", param2)
 
-                            DtImportedExcel(cnt)("Error") = dSet2.Tables(0).Rows(0)(0)
+                            dr("Error") = dSet2.Tables(0).Rows(0)(0)
                             objRecipientVM.Id = CInt(dSet2.Tables(0).Rows(0)(0))
                             objRecipientVM.BusinessEntityId = CInt(dSet1.Tables(0).Rows(0)(0))
                         End If
@@ -703,8 +704,7 @@ Public Class ExcelImport1098EVM
         End If
     End Function
     ''' <summary>
-    ''' Same flow as Modify, except that an existing recipient writes column 1 of the lookup result
-    ''' into Error instead of column 0.
+    ''' Same flow as Modify.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim dictResult = New Dictionary(Of String, String)()
@@ -766,7 +766,7 @@ Public Class ExcelImport1098EVM
 
 
 
-                        DtImportedExcel(cnt)("Error") = dSet.Tables(0).Rows(0)(1)
+                        dr("Error") = dTable.Rows(0)(0)
                         objRecipientVM.Id = CInt(dTable.Rows(0)(0))
                         objRecipientVM.BusinessEntityId = dTable.Rows(0)(1)
                         objRecipientVM.Update()
@@ -787,7 +787,7 @@ Public Class ExcelImport1098EVM
                             param2(1) = New SqlParameter("@FullName", strFullName)
                             Dim dSet2 As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", param2)
 
-                            DtImportedExcel(cnt)("Error") = dSet2.Tables(0).Rows(0)(0)
+                            dr("Error") = dSet2.Tables(0).Rows(0)(0)
                             objRecipientVM.Id = CInt(dSet2.Tables(0).Rows(0)(0))
                             objRecipientVM.BusinessEntityId = CInt(dSet1.Tables(0).Rows(0)(0))
                         End If
