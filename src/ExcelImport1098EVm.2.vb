@@ -170,7 +170,7 @@ Public Class ExcelImport1098EVm
             DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.Delete1098EByFiler, parameters)
 
         Catch ex As Exception
-
+            Throw
         End Try
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
     End Sub
