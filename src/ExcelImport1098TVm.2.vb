@@ -84,6 +84,7 @@ Public Class ExcelImport1098TVm
                     Return "Please get the template and try again."
                 End If
             Else
+                doc.Dispose()
                 Return "Please get the template and try again."
             End If
 
@@ -262,7 +263,7 @@ Public Class ExcelImport1098TVm
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1098TByFiler, args)
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
