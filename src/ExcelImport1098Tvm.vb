@@ -155,8 +155,8 @@ Public Class ExcelImport1098Tvm
             ' A workbook with no Title package property is rejected as not being the template. The
             ' Title must also contain the year text checked below.
             Dim Title = mySpreadsheet.PackageProperties.Title
+            mySpreadsheet.Close()
             If Title IsNot Nothing Then
-                mySpreadsheet.Close()
                 If Title.ToString.Contains("2017") Then
                     EndCell = "Z"
                     ' The read range ends after the instruction rows plus the requested records.
@@ -164,7 +164,7 @@ Public Class ExcelImport1098Tvm
                     EndCell = EndCell & CStr(CountOfRecordsRequested + CountOfInstructionRows)
 
                     ' Establish the Connection
-                    Dim myConnection As OleDbConnection = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & copiedFileFullPath & ";Extended Properties=""Excel 12.0;HDR=YES;""")
+                    Using myConnection As OleDbConnection = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & copiedFileFullPath & ";Extended Properties=""Excel 12.0;HDR=YES;""")
                     ' This check runs after EndCell is built but before any read, so a zero count
                     ' never queries the sheet.
                     If CountOfRecordsRequested = 0 Then
@@ -175,13 +175,15 @@ Public Class ExcelImport1098Tvm
                     ' message is returned.
                     Dim SqlTwo As String = String.Format("SELECT * FROM [{0}${1}:{2}]", NameOfExcelWorksheet, StartCell, EndCell)
                     Try
-                        Dim myCommand As OleDbDataAdapter = New OleDbDataAdapter(SqlTwo, myConnection)
+                        Using myCommand As OleDbDataAdapter = New OleDbDataAdapter(SqlTwo, myConnection)
                         DtImportedExcel.Clear()
                         myCommand.Fill(DtImportedExcel)
+                        End Using
 
                     Catch ex As Exception
                         Return "Please choose a " + NameOfExcelWorksheet + " template."
                     End Try
+                    End Using
                     If DtImportedExcel.Rows.Count = 0 Then
                         Return "This Excel file is not a corrrect file."
                     End If
@@ -290,7 +292,7 @@ Public Class ExcelImport1098Tvm
 
     ''' <summary>
     ''' This removes every 1098-T form of the current filer through the stored procedure. Any
-    ''' failure is swallowed without a message.
+    ''' failure is passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
 
@@ -302,7 +304,7 @@ Public Class ExcelImport1098Tvm
             DBUtils.ExecuteNonQuery(DbConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParams)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -361,7 +363,7 @@ Public Class ExcelImport1098Tvm
                 'If blank line confirmed, mark row deleted
                 If DtImportedExcel.Rows(rowIndex)("rname1").ToString = String.Empty _
                     AndAlso DtImportedExcel.Rows(rowIndex)("LastName").ToString = String.Empty _
-                    AndAlso DtImportedExcel.Rows(rowIndex)("Error") = String.Empty Then
+                    AndAlso DtImportedExcel.Rows(rowIndex)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(rowIndex)("Error") = "Blank"
                     DtImportedExcel.Rows(rowIndex)("rfin") = "Blank"
                     DtImportedExcel.Rows(rowIndex)("rname1") = "Name_Missing"
@@ -517,7 +519,7 @@ Public Class ExcelImport1098Tvm
                 NewName = NewName.Trim()
                 ' Check Existing Recipient Records
                 Dim sqlParams(2) As SqlParameter
-                sqlParams(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(rowIndex1)("Error").ToString)
+                sqlParams(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 sqlParams(1) = New SqlParameter("@Number", NewName)
                 Dim ds As DataSet = DBUtils.ExecuteDataset(DbConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams)
 
@@ -607,7 +609,7 @@ Public Class ExcelImport1098Tvm
                 Dim column As String() = row.ToString().Split("|")
                 ' Modify Existing Recipient
                 If row("Error") = "1" AndAlso row("ClientId") = "1" Then
-                    NewIndex = 0
+                    NewIndex = DtImportedExcel.Rows.IndexOf(row)
                     ' This key uses at most 11 characters of rfin, while TaxId below keeps 12.
                     ' PrepareData and DeleteExcelErrorData use the whole rfin, so the keys agree
                     ' only when rfin has 11 characters or fewer.
@@ -732,7 +734,7 @@ Public Class ExcelImport1098Tvm
 
                 ' Modify Existing Recipient
                 If row("Error") = "1" AndAlso row("ClientId") = "1" Then
-                    NewIndex = 0
+                    NewIndex = DtImportedExcel.Rows.IndexOf(row)
                     strFirstName = StringUtil.GetLeft(row("rfin"), 11)
 
                     Dim recipientModifyVm As New RecipientVM(_currMdiHostVm, Me.CurrFilerVm, 0)
@@ -879,7 +881,7 @@ Public Class ExcelImport1098Tvm
                 ' ClientId is one more than the value the descending sort puts first for this
                 ' recipient, or 1 when the recipient has no 1098-T yet. For example, a last
                 ' ClientId of "3" gives 4.
-                Dim form = (From form1 In _Context.IrsFormData1098t Where form1.RecipientId = RId Order By form1.ClientId Descending Take 1 Select LastClientId = form1.ClientId).FirstOrDefault()
+                Dim form = (From form1 In _Context.IrsFormData1098t Where form1.RecipientId = RId Order By form1.ClientId.Length Descending, form1.ClientId Descending Take 1 Select LastClientId = form1.ClientId).FirstOrDefault()
 
                 Dim ClientID As String
 
