@@ -121,6 +121,7 @@ Public Class ExcelImport1099CAPVM
                     Return "Please get the template and try again."
                 End If
             Else
+                xlPackage.Close()
                 Return "Please get the template and try again."
             End If
         Catch ex As Exception
@@ -159,10 +160,10 @@ Public Class ExcelImport1099CAPVM
                 Return String.Format("Error in {0}: The Excel import datatable object is not set or does not have enough rows", "RemoveImportInstructionRows")
             End If
 
-            For rowId As Integer = CountOfInstructionRows - 2 To 0 Step -1
+            For rowId As Integer = CountOfInstructionRows - 1 To 0 Step -1
                 Me.DtImportedExcel.Rows.RemoveAt(rowId)
             Next
-            Kill(tempFolderPath)
+            Kill(tempFolderPath & "excel.xlsx")
         Catch ex As Exception
         End Try
 
@@ -364,7 +365,7 @@ Public Class ExcelImport1099CAPVM
                 ' Only rows with all three name fields empty and no validation error count as
                 ' blank. They are tagged "Blank" and removed in the next loop. Rows with errors
                 ' keep their data and go to the error table instead.
-                If Me.DtImportedExcel.Rows(ctr).Item("FIRSTNAME").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(ctr).Item("LASTNAME").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(ctr).Item("NAME2").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(ctr).Item("Error") = String.Empty Then
+                If Me.DtImportedExcel.Rows(ctr).Item("FIRSTNAME").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(ctr).Item("LASTNAME").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(ctr).Item("NAME2").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(ctr).Item("Error").ToString = String.Empty Then
                     Me.DtImportedExcel.Rows(ctr).Item("Error") = "Blank"
                     Me.DtImportedExcel.Rows(ctr).Item("TIN") = "Blank"
                     Me.DtImportedExcel.Rows(ctr).Item("FIRSTNAME") = "Name_Missing"
@@ -476,7 +477,7 @@ Public Class ExcelImport1099CAPVM
                 taxId = tin & " " & fname & " " & lname & " " & CompanyName
                 taxId = taxId.Trim
                 Dim params As SQLiteParameter() = New SQLiteParameter(2) {}
-                params(0) = New SQLiteParameter("@FilerId", Me.DtImportedExcel.Rows(cnt).Item("Error").ToString)
+                params(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
                 params(1) = New SQLiteParameter("@Number", taxId)
                 Dim ds As DataSet = DBUtils.ExecuteSQLiteDataset(DBConnString, QueryBuilder.GetRecipientIdByFilerAndNo, params)
                 ' "2" marks a row whose key already matches a recipient, which keeps Modify and
@@ -610,7 +611,7 @@ Public Class ExcelImport1099CAPVM
                     ' found, UpdateRecipient returns the recipient Id to use. If none is found,
                     ' recp.Update runs without an Id or BusinessEntityId assigned here.
                     If dt.Rows.Count > 0 Then
-                        Me.DtImportedExcel(SequenceNum).Item("Error") = dt.Rows(0).Item(0)
+                        dr("Error") = dt.Rows(0).Item(0)
 
                         recp.Id = dt.Rows(0).Item(0)
                         recp.BusinessEntityId = CInt(dt.Rows(0).Item(1))
@@ -641,7 +642,7 @@ Public Class ExcelImport1099CAPVM
 
                             Dim dsResult As DataSet = DBUtils.ExecuteSQLiteDataset(DBConnString, QueryBuilder.UpdateRecipient, sqlParamGet)
 
-                            Me.DtImportedExcel(SequenceNum).Item("Error") = dsResult.Tables(0).Rows(0).Item(0)
+                            dr("Error") = dsResult.Tables(0).Rows(0).Item(0)
                             recp.Id = dsResult.Tables(0).Rows(0).Item(0)
                             recp.BusinessEntityId = CInt(dsRecp.Tables(0).Rows(0).Item(0))
 
@@ -723,7 +724,7 @@ Public Class ExcelImport1099CAPVM
                     Dim dt As DataTable = ds.Tables(0)
                     If dt.Rows.Count > 0 Then
 
-                        Me.DtImportedExcel(SequenceNum).Item("Error") = ds.Tables(0).Rows(0).Item(1)
+                        dr("Error") = ds.Tables(0).Rows(0).Item(0)
 
                         recp.Id = CInt(dt.Rows(0).Item(0))
                         recp.BusinessEntityId = CInt(dt.Rows(0).Item(1))
@@ -751,7 +752,7 @@ Public Class ExcelImport1099CAPVM
 
                             Dim dsResult As DataSet = DBUtils.ExecuteSQLiteDataset(DBConnString, QueryBuilder.UpdateRecipient, sqlParamGet)
 
-                            Me.DtImportedExcel(SequenceNum).Item("Error") = dsResult.Tables(0).Rows(0).Item(0)
+                            dr("Error") = dsResult.Tables(0).Rows(0).Item(0)
                             recp.Id = dsResult.Tables(0).Rows(0).Item(0)
                             recp.BusinessEntityId = CInt(dsRecp.Tables(0).Rows(0).Item(0))
 
@@ -873,13 +874,13 @@ Public Class ExcelImport1099CAPVM
     End Function
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
-            ' A numeric cell is read as an Excel serial day number, and Convert.ToInt32 rounds
-            ' away any time fraction. The value returned is the Date converted to a string. Text
+            ' A numeric cell is read as an Excel serial day number, and Fix drops any time
+            ' fraction. The value returned is the Date converted to a string. Text
             ' that DateTime.TryParse accepts comes back as a short date. Other text is returned
             ' unchanged, and empty input gives an empty string.
             If IsNumeric(dtStr) Then
 
-                Dim DateNumber As Double = Convert.ToInt32(dtStr).ToString("d")
+                Dim DateNumber As Double = Convert.ToInt32(Fix(Convert.ToDouble(dtStr))).ToString("d")
                 Dim dasdate As Date = Date.FromOADate(DateNumber)
                 Return CDate(dasdate)
             Else
