@@ -68,7 +68,7 @@ Public Class ExcelImport1099CAPvm
 			Dim dirTempFullPath = My.Application.Info.DirectoryPath & "\" & dirTemp & "\"
 			' The workbook is read from a copy under the application's Temp folder with a
 			' fixed name, so each import overwrites the previous copy. The copy is deleted
-			' only when the whole read succeeds.
+			' when the read ends, whether it succeeds or not.
 			FileCopy(excelFileLocation, dirTempFullPath & "excel.xlsx")
 			dirTempFullPath = dirTempFullPath + "excel.xlsx"
 			Dim spreadsheetDocument As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument
@@ -145,6 +145,9 @@ Public Class ExcelImport1099CAPvm
 				Return "You must close the file before import."
 			End If
 			Return String.Format("Error in {0} : {1})", "GetExcelData", ex.Message)
+		Finally
+			Dim tempCopy As String = My.Application.Info.DirectoryPath & "\Temp\excel.xlsx"
+			If IO.File.Exists(tempCopy) Then IO.File.Delete(tempCopy)
 		End Try
 		Return String.Empty
 	End Function
@@ -329,11 +332,11 @@ Public Class ExcelImport1099CAPvm
 				StrErrorResult.Append("Error |")
 
 				If DtImportedExcel.Rows(coun)("COUNTRYCODE").ToString() = String.Empty Then
-					' An empty country code becomes "US". Any other value is replaced by the
-					' lookup result, which is a country name or an empty string.
+					' An empty country code becomes "US". Any other value is kept when the
+					' lookup finds it and is otherwise replaced by an empty string.
 					DtImportedExcel.Rows(coun)("COUNTRYCODE") = "US"
 				Else
-					DtImportedExcel.Rows(coun)("COUNTRYCODE") = GetCountry(DtImportedExcel.Rows(coun)("COUNTRYCODE").ToString())
+					DtImportedExcel.Rows(coun)("COUNTRYCODE") = If(GetCountry(DtImportedExcel.Rows(coun)("COUNTRYCODE").ToString()) = String.Empty, String.Empty, DtImportedExcel.Rows(coun)("COUNTRYCODE").ToString())
 				End If
 
 				Dim dicErrors As Dictionary(Of String, String) = Me.ValidateFields(DtImportedExcel.Rows(coun))
@@ -353,7 +356,7 @@ Public Class ExcelImport1099CAPvm
 				Next
 				''TIN,FIRSTNAME,LASTNAME,NAME2
 				If DtImportedExcel.Rows(coun)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(coun)("LASTNAME").ToString() = String.Empty AndAlso
-					   DtImportedExcel.Rows(coun)("NAME2").ToString() = String.Empty AndAlso DtImportedExcel.Rows(coun)("Error") = String.Empty Then
+					   DtImportedExcel.Rows(coun)("NAME2").ToString() = String.Empty AndAlso DtImportedExcel.Rows(coun)("Error").ToString() = String.Empty Then
 					' Rows with no first, last or company name and no validation error are
 					' marked Blank. The placeholder values keep them out of the error report,
 					' and the next loop removes them.
@@ -489,7 +492,7 @@ Public Class ExcelImport1099CAPvm
 				Dim recpNum As String = strTin & " " & strfirstName & " " & strlastName & " " & strName2
 				recpNum = recpNum.Trim
 				Dim params() As SqlParameter = New SqlParameter(2) {}
-				params(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(i)("Error").ToString())
+				params(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
 				params(1) = New SqlParameter("@Number", recpNum)
 				Dim recipientDs As DataSet = DBUtils.ExecuteDataset(DBConnString,
 																	   CommandType.StoredProcedure,
@@ -613,7 +616,7 @@ Public Class ExcelImport1099CAPvm
 					If recipientDt.Rows.Count > 0 Then 'Recipient exists
 						' The recipient id overwrites the Error marker. UpdateTaxForm converts
 						' this value to an integer.
-						DtImportedExcel(NoINExcelRowError)("Error") = recipientDt.Rows(0)(0)
+						ImportRow("Error") = recipientDt.Rows(0)(0)
 						currentRecipientVm.Id = recipientDt.Rows(0)(0)
 						currentRecipientVm.BusinessEntityId = recipientDt.Rows(0)(1)
 						currentRecipientVm.Update()
@@ -642,7 +645,7 @@ Public Class ExcelImport1099CAPvm
 																		  CommandType.StoredProcedure,
 																		  "UpdateRecipient",
 																		  params2)
-							DtImportedExcel(NoINExcelRowError)("Error") = RepRecipientIdDs.Tables(0).Rows(0)(0)
+							ImportRow("Error") = RepRecipientIdDs.Tables(0).Rows(0)(0)
 							currentRecipientVm.Id = RepRecipientIdDs.Tables(0).Rows(0)(0)
 							currentRecipientVm.BusinessEntityId = EntityIdDs.Tables(0).Rows(0)(0)
 						End If
@@ -663,8 +666,8 @@ Public Class ExcelImport1099CAPvm
 	End Function
 
 	''' <summary>
-	''' Same flow as Modify, except here the second result column of the number lookup, which is
-	''' also used as BusinessEntityId, goes into the Error column.
+	''' Same flow as Modify; the first result column of the number lookup, the recipient id,
+	''' goes into the Error column.
 	''' </summary>
 	Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
 
@@ -714,7 +717,7 @@ Public Class ExcelImport1099CAPvm
 																   params)
 					Dim recipientDt = records.Tables(0)
 					If recipientDt.Rows.Count > 0 Then 'Recipient exists
-						DtImportedExcel(NoINExcelRowError)("Error") = records.Tables(0).Rows(0)(1)
+						ImportRow("Error") = records.Tables(0).Rows(0)(0)
 						currentRecipientVm.Id = recipientDt.Rows(0)(0)
 						currentRecipientVm.BusinessEntityId = recipientDt.Rows(0)(1)
 						currentRecipientVm.Update()
@@ -737,7 +740,7 @@ Public Class ExcelImport1099CAPvm
 																		  CommandType.StoredProcedure,
 																		  "UpdateRecipient",
 																		  params2)
-							DtImportedExcel(NoINExcelRowError)("Error") = RepRecipientIdDs.Tables(0).Rows(0)(0)
+							ImportRow("Error") = RepRecipientIdDs.Tables(0).Rows(0)(0)
 							currentRecipientVm.Id = RepRecipientIdDs.Tables(0).Rows(0)(0)
 							currentRecipientVm.BusinessEntityId = EntityIdDs.Tables(0).Rows(0)(0)
 						End If
