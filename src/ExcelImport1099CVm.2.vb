@@ -90,6 +90,7 @@ Public Class ExcelImport1099CVm
                     Return "Please get the template and try again."
                 End If
             Else
+                ss.Dispose()
                 Return "Please get the template and try again."
             End If
         Catch ex As Exception
@@ -376,7 +377,7 @@ Public Class ExcelImport1099CVm
                 If (DtImportedExcel.Rows(rowIndx)("rname1").ToString() = String.Empty _
                     AndAlso DtImportedExcel.Rows(rowIndx)("LastName").ToString() = String.Empty _
                     AndAlso DtImportedExcel.Rows(rowIndx)("CompanyName").ToString() = String.Empty _
-                    AndAlso DtImportedExcel.Rows(rowIndx)("Error") = String.Empty) Then
+                    AndAlso DtImportedExcel.Rows(rowIndx)("Error").ToString() = String.Empty) Then
 
                     DtImportedExcel.Rows(rowIndx)("Error") = "Blank"
                     DtImportedExcel.Rows(rowIndx)("rfin") = "Blank"
