@@ -283,7 +283,7 @@ Public Class ExcelImport1099DivVm
             spParams(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", spParams)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -458,7 +458,7 @@ Public Class ExcelImport1099DivVm
                 Dim Name As String = rfin & " " & rname1 & " " & LastName & " " & CompanyName
                 Name = Name.Trim
                 Dim spParamsRecipient(2) As SqlParameter
-                spParamsRecipient(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(RowCounter)("Error").ToString())
+                spParamsRecipient(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 spParamsRecipient(1) = New SqlParameter("@Number", Name)
                 Dim dsRecipient As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", spParamsRecipient)
 
@@ -575,7 +575,7 @@ Public Class ExcelImport1099DivVm
                     Dim dsRecipient As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", spParamsRecipient).Tables(0)
 
                     If dsRecipient.Rows.Count > 0 Then
-                        DtImportedExcel(Counter).Item("Error") = dsRecipient.Rows(0)(0)
+                        rowExcel("Error") = dsRecipient.Rows(0)(0)
                         vmRecipient.Id = dsRecipient.Rows(0)(0)
                         vmRecipient.BusinessEntityId = dsRecipient.Rows(0)(1)
                         vmRecipient.Update()
@@ -598,7 +598,7 @@ Public Class ExcelImport1099DivVm
                             spParamsRecipientUpdate(0) = New SqlParameter("@RecipientEntityId", dsRecipientEntityId.Tables(0).Rows(0)(0))
                             spParamsRecipientUpdate(1) = New SqlParameter("@FullName", Name)
                             Dim dsRecipientUpdate As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", spParamsRecipientUpdate)
-                            DtImportedExcel(Counter).Item("Error") = dsRecipientUpdate.Tables(0).Rows(0)(0)
+                            rowExcel("Error") = dsRecipientUpdate.Tables(0).Rows(0)(0)
                             vmRecipient.Id = dsRecipientUpdate.Tables(0).Rows(0)(0)
                             vmRecipient.BusinessEntityId = dsRecipientEntityId.Tables(0).Rows(0)(0)
                         End If
@@ -665,7 +665,7 @@ Public Class ExcelImport1099DivVm
                     Dim dsRecipient As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", spParamsRecipient).Tables(0)
 
                     If dsRecipient.Rows.Count > 0 Then
-                        DtImportedExcel(Counter).Item("Error") = dsRecipient.Rows(0)(0)
+                        rowExcel("Error") = dsRecipient.Rows(0)(0)
                         vmRecipient.Id = dsRecipient.Rows(0)(0)
                         vmRecipient.BusinessEntityId = dsRecipient.Rows(0)(1)
                         vmRecipient.Update()
@@ -684,7 +684,7 @@ Public Class ExcelImport1099DivVm
                             spParamsRecipientUpdate(0) = New SqlParameter("@RecipientEntityId", dsRecipientEntityId.Tables(0).Rows(0)(0))
                             spParamsRecipientUpdate(1) = New SqlParameter("@FullName", Name)
                             Dim dsRecipientUpdate As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", spParamsRecipientUpdate)
-                            DtImportedExcel(Counter).Item("Error") = dsRecipientUpdate.Tables(0).Rows(0)(0)
+                            rowExcel("Error") = dsRecipientUpdate.Tables(0).Rows(0)(0)
                             vmRecipient.Id = dsRecipientUpdate.Tables(0).Rows(0)(0)
                             vmRecipient.BusinessEntityId = dsRecipientEntityId.Tables(0).Rows(0)(0)
                         End If
@@ -752,7 +752,7 @@ Public Class ExcelImport1099DivVm
                 ' The new ClientId is one more than the first ClientId in descending order for
                 ' this recipient: "3" gives 4. A recipient without forms gets 1.
                 Dim strClientId As String = (From form In _Context.IrsFormData1099Div
-                                             Where form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+                                             Where form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
 
                 If String.IsNullOrWhiteSpace(strClientId) Then
                     strClientId = 1
