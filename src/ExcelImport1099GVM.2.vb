@@ -126,7 +126,7 @@ Public Class ExcelImport1099GVM
 
     ''' <summary>
     ''' Returns a message for the user, or an empty string when the data was loaded. An
-    ''' unexpected exception is shown in a message box and also ends with an empty string.
+    ''' unexpected exception is shown in a message box and its message is returned.
     ''' </summary>
     Public Overrides Function GetExcelData(excelFileLocation As String, CountOfRecordsRequested As Integer, ByRef excelDataTable As DataTable) As String
         Dim ExcelStoredLocation As String = String.Empty
@@ -182,6 +182,7 @@ Public Class ExcelImport1099GVM
                     Return "Please get the template and try again."
                 End If
             Else
+                dd.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -194,6 +195,7 @@ Public Class ExcelImport1099GVM
 
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             ' This also runs on the early returns above.
             MyMsg.FlushMemory()
@@ -567,7 +569,7 @@ Public Class ExcelImport1099GVM
                 Dim FullName As String = TIN + " " + FIRSTNAME + " " + LASTNAME + " " + NAME2
                 FullName = FullName.Trim()
                 Dim sqlParamsGetRecipientIdByFilerAndNo(2) As SQLiteParameter
-                sqlParamsGetRecipientIdByFilerAndNo(0) = New SQLiteParameter("@FilerId", DtImportedExcel.Rows(i).Item("Error").ToString())
+                sqlParamsGetRecipientIdByFilerAndNo(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
                 sqlParamsGetRecipientIdByFilerAndNo(1) = New SQLiteParameter("@Number", FullName)
                 Dim dsRecipientId As DataSet = ExecuteSQLiteDataset(DBConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParamsGetRecipientIdByFilerAndNo)
 
@@ -686,7 +688,7 @@ Public Class ExcelImport1099GVM
                     Dim ds = ExecuteSQLiteDataset(DBConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParamsGetRecipientIdByFilerAndNo)
                     Dim dt = ds.Tables(0)
                     If (dt.Rows.Count > 0) Then
-                        DtImportedExcel.Rows(RecipientIdCount).Item("Error") = ds.Tables(0).Rows(0).Item(0)
+                        dr("Error") = ds.Tables(0).Rows(0).Item(0)
                         rvm.Id = dt.Rows(0).Item(0)
                         rvm.BusinessEntityId = dt.Rows(0).Item(1)
                         rvm.Update()
@@ -719,7 +721,7 @@ Public Class ExcelImport1099GVM
                             ' Column 0 of UpdateRecipient's result is used as the recipient
                             ' id, and column 0 of the entity lookup is used as
                             ' BusinessEntityId.
-                            DtImportedExcel.Rows(RecipientIdCount).Item("Error") = dsUp.Tables(0).Rows(0).Item(0)
+                            dr("Error") = dsUp.Tables(0).Rows(0).Item(0)
                             rvm.Id = dsUp.Tables(0).Rows(0).Item(0)
                             rvm.BusinessEntityId = dsRecipient.Tables(0).Rows(0).Item(0)
                             dsRecipient.Tables(0).Dispose()
@@ -750,8 +752,7 @@ Public Class ExcelImport1099GVM
         End If
     End Function
     ''' <summary>
-    ''' Mirrors Modify, with one difference: when the name key matches, Error receives column 1
-    ''' of the lookup result rather than column 0.
+    ''' Mirrors Modify.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim errors As New Dictionary(Of String, String)
@@ -791,6 +792,7 @@ Public Class ExcelImport1099GVM
                         FullName = TIN + " " + StringUtil.GetLeft(dr("FIRSTNAME"), 41) + " " + StringUtil.GetLeft(dr("LASTNAME"), 41) + " " + StringUtil.GetLeft(dr("NAME2"), 41)
                         .Description = FullName.Trim()
                     End With
+                    FullName = FullName.Trim()
 
                     Dim sqlParamsGetRecipientIdByFilerAndNo(2) As SQLiteParameter
                     sqlParamsGetRecipientIdByFilerAndNo(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
@@ -798,7 +800,7 @@ Public Class ExcelImport1099GVM
                     Dim ds = ExecuteSQLiteDataset(DBConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParamsGetRecipientIdByFilerAndNo)
                     Dim dt = ds.Tables(0)
                     If (dt.Rows.Count > 0) Then
-                        DtImportedExcel.Rows(RecipientIdCount).Item("Error") = ds.Tables(0).Rows(0).Item(1)
+                        dr("Error") = ds.Tables(0).Rows(0).Item(0)
                         rvm.Id = dt.Rows(0).Item(0)
                         rvm.BusinessEntityId = dt.Rows(0).Item(1)
                         rvm.Update()
@@ -824,7 +826,7 @@ Public Class ExcelImport1099GVM
                             sqlparams(1) = New SQLiteParameter("@FullName", FullName)
                             Dim dsUp As DataSet = ExecuteSQLiteDataset(DBConnString, QueryBuilder.UpdateRecipient, sqlparams)
 
-                            DtImportedExcel.Rows(RecipientIdCount).Item("Error") = dsUp.Tables(0).Rows(0).Item(0)
+                            dr("Error") = dsUp.Tables(0).Rows(0).Item(0)
                             rvm.Id = dsUp.Tables(0).Rows(0).Item(0)
                             rvm.BusinessEntityId = dsRecipient.Tables(0).Rows(0).Item(0)
                             dsRecipient.Tables(0).Dispose()
