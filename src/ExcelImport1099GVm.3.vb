@@ -93,6 +93,7 @@ Public Class ExcelImport1099GVm
                     Return "Please get the template and try again."
                 End If
             Else
+                document.Dispose()
                 Return "Please get the template and try again."
             End If
 
@@ -104,11 +105,12 @@ Public Class ExcelImport1099GVm
             Catch ex2 As Exception
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
         ' An empty string lets the caller go on. Errors caught by the outer Catch are shown in
-        ' a message box and also return an empty string.
+        ' a message box and return the error message.
         Return String.Empty
     End Function
 
@@ -181,7 +183,7 @@ Public Class ExcelImport1099GVm
     End Function
 
     ''' <summary>
-    ''' Deletes the 1099-G records for the current filer; any exception is ignored.
+    ''' Deletes the 1099-G records for the current filer; any exception is passed to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -189,7 +191,7 @@ Public Class ExcelImport1099GVm
             parameters(0) = New SQLiteParameter("@FilerId", FilerId)
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1099GByFiler, parameters)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
