@@ -134,6 +134,7 @@ Public Class ExcelImport1099Gvm
                     Return "Please get the template and try again."
                 End If
             Else
+                spreadSheetDocument.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -288,14 +289,14 @@ Public Class ExcelImport1099Gvm
     Public Overrides Sub DeleteData()
         Try
             ' A VB array bound of 2 gives three slots; only the first two are set here. Any
-            ' exception from the delete is discarded.
+            ' exception from the delete is passed on to the caller.
             Dim args As SqlClient.SqlParameter() = New SqlClient.SqlParameter(2) {}
             args(0) = New SqlClient.SqlParameter("@FormTable", "IrsFormData1099G")
             args(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
 
             Utilities.DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", args)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -311,9 +312,9 @@ Public Class ExcelImport1099Gvm
 
                 'Business Logic-
                 If (Not DtImportedExcel.Rows(i)("COUNTRYCODE").ToString() = String.Empty) Then
-                    ' Replaces the code with the country Name from the lookup. From here on,
-                    ' COUNTRYCODE holds a name, "US", or blank.
-                    DtImportedExcel.Rows(i)("COUNTRYCODE") = GetCountry(DtImportedExcel.Rows(i)("COUNTRYCODE").ToString())
+                    ' Keeps the code when the lookup knows it and blanks it otherwise. From here
+                    ' on, COUNTRYCODE holds a code, "US", or blank.
+                    DtImportedExcel.Rows(i)("COUNTRYCODE") = If(GetCountry(DtImportedExcel.Rows(i)("COUNTRYCODE").ToString()) = String.Empty, String.Empty, DtImportedExcel.Rows(i)("COUNTRYCODE").ToString())
                 Else
                     ' A blank country is taken as "US", which later selects the STATE/ZIP
                     ' columns over PROVINCE/POSTALCODE.
@@ -371,7 +372,7 @@ Public Class ExcelImport1099Gvm
                 If (DtImportedExcel.Rows(i)("FIRSTNAME").ToString() = String.Empty AndAlso
                 DtImportedExcel.Rows(i)("LASTNAME").ToString() = String.Empty AndAlso
                 DtImportedExcel.Rows(i)("NAME2").ToString() = String.Empty AndAlso
-                DtImportedExcel.Rows(i)("Error") = String.Empty) Then
+                DtImportedExcel.Rows(i)("Error").ToString() = String.Empty) Then
                     DtImportedExcel.Rows(i)("Error") = "Blank"
                     DtImportedExcel.Rows(i)("TIN") = "Blank"
                     DtImportedExcel.Rows(i)("FIRSTNAME") = "Name_Missing"
@@ -419,6 +420,7 @@ Public Class ExcelImport1099Gvm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim drNewRow As DataRow = DtError.NewRow()
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim StrErrorResult As String = String.Empty
@@ -426,7 +428,7 @@ Public Class ExcelImport1099Gvm
                 ' A row counts as an error when Error starts with "Error", the prefix written
                 ' by validation. This must run before DeleteExcelErrorData writes "1"/"2",
                 ' because Substring(0, 5) on a shorter value throws and the catch stops the
-                ' copy. DtError is not cleared here, so each call appends.
+                ' copy. DtError is cleared at the start, so it holds only this call's rows.
                 If (StrErrorResult.Length > 0 AndAlso StrErrorResult.Substring(0, 5) = "Error") Then
                     drNewRow = DtError.NewRow()
 
@@ -603,7 +605,7 @@ Public Class ExcelImport1099Gvm
                         .EntityAddress.City = StringUtil.GetLeft(dr("CITY"), 41)
                         .EntityAddress.CountryCode = StringUtil.GetLeft(dr("COUNTRYCODE"), 2)
                         ' Tests the first two letters of the value left by ValidateExcelData:
-                        ' "US" for a blank input, otherwise the looked-up name.
+                        ' "US" for a blank input, otherwise the code as entered.
                         If StringUtil.GetLeft(dr("COUNTRYCODE"), 2).ToLower() = "us" Then
                             .EntityAddress.StateOrProvince = StringUtil.GetLeft(dr("STATE"), 3)
                             .EntityAddress.PostalCode = StringUtil.GetLeft(dr("ZIP"), 11)
@@ -637,7 +639,7 @@ Public Class ExcelImport1099Gvm
                     ' A matching key supplies Id and BusinessEntityId (columns 0 and 1), so
                     ' Update writes over that recipient.
                     If dt.Rows.Count > 0 Then
-                        DtImportedExcel(RowCount)("Error") = dt.Rows(0)(0)
+                        dr("Error") = dt.Rows(0)(0)
                         rv.Id = dt.Rows(0)(0)
                         rv.BusinessEntityId = dt.Rows(0)(1)
                         rv.Update()
@@ -732,7 +734,7 @@ Public Class ExcelImport1099Gvm
                     Dim ds = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", args)
                     Dim dt = ds.Tables(0)
                     If dt.Rows.Count > 0 Then
-                        DtImportedExcel(RowCount)("Error") = dt.Rows(0)(0)
+                        dr("Error") = dt.Rows(0)(0)
                         rv.Id = dt.Rows(0)(0)
                         rv.BusinessEntityId = dt.Rows(0)(1)
                         rv.Update()
@@ -797,6 +799,13 @@ Public Class ExcelImport1099Gvm
 
                 Dim ds = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", args)
                 Dim dt = ds.Tables(0)
+                ' Recipients saved by Modify carry the TIN cut to 11 and the names cut to 41.
+                If dt.Rows.Count = 0 Then
+                    Dim args2 As SqlClient.SqlParameter() = New SqlClient.SqlParameter(2) {}
+                    args2(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
+                    args2(1) = New SqlClient.SqlParameter("@Number", (StringUtil.GetLeft(TIN, 11) + " " + StringUtil.GetLeft(FirstName, 41) + " " + StringUtil.GetLeft(LastName, 41) + " " + StringUtil.GetLeft(Suffix, 41)).Trim())
+                    dt = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", args2).Tables(0)
+                End If
                 If dt.Rows.Count > 0 Then
                     DtImportedExcel(x)("Error") = dt.Rows(0)(0)
                 End If
