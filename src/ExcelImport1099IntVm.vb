@@ -136,10 +136,10 @@ Public Class ExcelImport1099IntVm
                 Return "This Excel file is not a corrrect file."
             End Try
             Dim TheFileTitle = SpreadsheetDocument.PackageProperties.Title
+            ' Closed before OLE DB opens the same file.
+            SpreadsheetDocument.Close()
 
             If TheFileTitle IsNot Nothing Then
-                ' Closed before OLE DB opens the same file.
-                SpreadsheetDocument.Close()
 
                 ' Only a template whose document title contains the software tax year is accepted;
                 ' any other title, or no title, gets the "get the template" message.
@@ -205,6 +205,12 @@ Public Class ExcelImport1099IntVm
             End If
             Return String.Format("Error in {0} : {1})", "GetExcelData", ex.Message)
 
+        Finally
+            'deleting the Temp file created
+            Dim tempCopy As String = My.Application.Info.DirectoryPath & "\Temp\excel.xlsx"
+            If System.IO.File.Exists(tempCopy) Then
+                Kill(tempCopy)
+            End If
         End Try
 
         Return String.Empty
@@ -359,7 +365,7 @@ Public Class ExcelImport1099IntVm
                 Next
 
                 If DtImportedExcel.Rows(x)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(x)("LastName").ToString = String.Empty AndAlso
-                    DtImportedExcel.Rows(x)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(x)("Error") = String.Empty Then
+                    DtImportedExcel.Rows(x)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(x)("Error").ToString = String.Empty Then
 
                     ' A row with no first, last or company name and no validation message is
                     ' marked "Blank". The placeholder names never reach the database, because
@@ -630,7 +636,7 @@ Public Class ExcelImport1099IntVm
                     ' When the key already exists, the existing recipient id and entity id are
                     ' reused and updated rather than added.
                     If (DtRecipient.Rows.Count > 0) Then
-                        Me.DtImportedExcel(client)("Error") = DtRecipient.Rows(0)(0)
+                        drImportedExcel("Error") = DtRecipient.Rows(0)(0)
                         Client1XA.Id = DtRecipient.Rows(0)(0)
                         Client1XA.BusinessEntityId = DtRecipient.Rows(0)(1)
                         Client1XA.Update()
@@ -653,7 +659,7 @@ Public Class ExcelImport1099IntVm
                             Dim ds1 As DataSet = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "UpdateRecipient", Params1)
                             ' UpdateRecipient returns the recipient id in its first column,
                             ' and the row keeps it as its Error value.
-                            Me.DtImportedExcel(client)("Error") = ds1.Tables(0).Rows(0).Item(0)
+                            drImportedExcel("Error") = ds1.Tables(0).Rows(0).Item(0)
 
                             Client1XA.Id = ds1.Tables(0).Rows(0).Item(0)
                             Client1XA.BusinessEntityId = ds.Tables(0).Rows(0).Item(0)
@@ -735,7 +741,7 @@ Public Class ExcelImport1099IntVm
                     Dim DtRecipient As DataTable = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", Params2).Tables(0)
 
                     If (DtRecipient.Rows.Count > 0) Then
-                        Me.DtImportedExcel(client)("Error") = DtRecipient.Rows(0)(0)
+                        drImportedExcel("Error") = DtRecipient.Rows(0)(0)
                         Client1XA.Id = DtRecipient.Rows(0)(0)
                         Client1XA.BusinessEntityId = DtRecipient.Rows(0)(1)
                         Client1XA.Update()
@@ -754,7 +760,7 @@ Public Class ExcelImport1099IntVm
                             Params1(1) = New SqlParameter("@FullName", RecipientKey)
 
                             Dim ds1 As DataSet = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "UpdateRecipient", Params1)
-                            Me.DtImportedExcel(client)("Error") = ds1.Tables(0).Rows(0).Item(0)
+                            drImportedExcel("Error") = ds1.Tables(0).Rows(0).Item(0)
 
                             Client1XA.Id = ds1.Tables(0).Rows(0).Item(0)
                             Client1XA.BusinessEntityId = ds.Tables(0).Rows(0).Item(0)
@@ -831,7 +837,7 @@ Public Class ExcelImport1099IntVm
                 ' Takes the first ClientId in descending order for this recipient and adds 1,
                 ' or uses 1 when the recipient has no forms. For example, an existing "3"
                 ' gives "4".
-                Dim c = (From form In _Context.IrsFormData1099Int Where form.RecipientId = _RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+                Dim c = (From form In _Context.IrsFormData1099Int Where form.RecipientId = _RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
                 If String.IsNullOrWhiteSpace(c) Then
                     strMaxCount = 1
                 Else
