@@ -138,7 +138,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
                 End If
 
             Else ' we dont have a tag that we can validate with so we need to do something different.
-
+                spreadSheetDoc.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -290,7 +290,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
                 If (DtImportedExcel.Rows(RowIndex)("FIRSTNAME").ToString() = String.Empty) AndAlso
                     (DtImportedExcel.Rows(RowIndex)("LASTNAME").ToString() = String.Empty) AndAlso
                     (DtImportedExcel.Rows(RowIndex)("NAME2").ToString() = String.Empty) AndAlso
-                    (DtImportedExcel.Rows(RowIndex)("Error") = String.Empty) Then
+                    (DtImportedExcel.Rows(RowIndex)("Error").ToString() = String.Empty) Then
 
                     ' Reached only when no name field is filled and validation added no error.
                     ' Such a row is an unused template row, because the range spans the full
@@ -441,7 +441,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
                 fullName = fullName.Trim
 
                 Dim spRecipientId(2) As SqlClient.SqlParameter
-                spRecipientId(0) = New SqlClient.SqlParameter("@FilerId", DtImportedExcel.Rows(k)("Error").ToString)
+                spRecipientId(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
                 spRecipientId(1) = New SqlClient.SqlParameter("@Number", fullName)
 
                 Dim recipientTableResult As DataTable
