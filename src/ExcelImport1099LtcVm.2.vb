@@ -117,6 +117,7 @@ Public Class ExcelImport1099LtcVm
                     Return "Please get the template and try again."
                 End If
             Else
+                spreadsheetDoc.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -129,6 +130,7 @@ Public Class ExcelImport1099LtcVm
             Catch exx As Exception
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -329,6 +331,7 @@ Public Class ExcelImport1099LtcVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -534,7 +537,7 @@ Public Class ExcelImport1099LtcVm
                     If dtSearch.Rows.Count > 0 Then
                         ' The recipient id replaces the status flag in "Error". UpdateTaxForm
                         ' reads it back with CInt.
-                        DtImportedExcel(inx).Item("Error") = dtSearch.Rows(0).Item(0)
+                        excelRow.Item("Error") = dtSearch.Rows(0).Item(0)
                         payerMV.Id = dtSearch.Rows(0).Item(0)
                         payerMV.BusinessEntityId = dtSearch.Rows(0).Item(1)
                         result = payerMV.Update()
@@ -564,7 +567,7 @@ Public Class ExcelImport1099LtcVm
                             ' The matched entity gets its full name reset to the new key. Its
                             ' recipient id is then read from the first returned row.
                             Dim dsSaveRecipient As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, paramInfoUpdate)
-                            DtImportedExcel(inx).Item("Error") = dsSaveRecipient.Tables(0).Rows(0).Item(0)
+                            excelRow.Item("Error") = dsSaveRecipient.Tables(0).Rows(0).Item(0)
                             payerMV.Id = dsSaveRecipient.Tables(0).Rows(0).Item(0)
                             payerMV.BusinessEntityId = dsResult.Tables(0).Rows(0).Item(0)
                             dsResult.Tables(0).Dispose()
@@ -631,10 +634,10 @@ Public Class ExcelImport1099LtcVm
                     End With
                     Dim paramInfo(2) As SQLiteParameter
                     paramInfo(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
-                    paramInfo(1) = New SQLiteParameter("@Number", fullName)
+                    paramInfo(1) = New SQLiteParameter("@Number", fullName.Trim)
                     Dim dtSearch As DataTable = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, paramInfo).Tables(0)
                     If dtSearch.Rows.Count > 0 Then
-                        DtImportedExcel(inx).Item("Error") = dtSearch.Rows(0).Item(0)
+                        excelRow.Item("Error") = dtSearch.Rows(0).Item(0)
                         payerMV.Id = dtSearch.Rows(0).Item(0)
                         payerMV.BusinessEntityId = dtSearch.Rows(0).Item(1)
                         result = payerMV.Update()
@@ -654,9 +657,9 @@ Public Class ExcelImport1099LtcVm
                         If dsResult.Tables(0).Rows.Count > 0 Then
                             Dim paramInfoUpdate(2) As SQLiteParameter
                             paramInfoUpdate(0) = New SQLiteParameter("@RecipientEntityId", dsResult.Tables(0).Rows(0).Item(0))
-                            paramInfoUpdate(1) = New SQLiteParameter("@FullName", fullName)
+                            paramInfoUpdate(1) = New SQLiteParameter("@FullName", fullName.Trim)
                             Dim dsSaveRecipient As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, paramInfoUpdate)
-                            DtImportedExcel(inx).Item("Error") = dsSaveRecipient.Tables(0).Rows(0).Item(0)
+                            excelRow.Item("Error") = dsSaveRecipient.Tables(0).Rows(0).Item(0)
                             payerMV.Id = dsSaveRecipient.Tables(0).Rows(0).Item(0)
                             payerMV.BusinessEntityId = dsResult.Tables(0).Rows(0).Item(0)
                             dsResult.Tables(0).Dispose()
