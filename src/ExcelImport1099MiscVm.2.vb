@@ -86,6 +86,7 @@ Public Class ExcelImport1099MiscVm
                     Return "Please get the template and try again."
                 End If
             Else
+                excelDoc.Dispose()
                 Return "Please get the template and try again."
             End If
         Catch exError As Exception
@@ -251,7 +252,7 @@ Public Class ExcelImport1099MiscVm
                 Next
 
                 'remove blank recipient
-                If DtImportedExcel.Rows(i)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(i)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                     ' A row with no first, last or company name and no validation error is
                     ' marked Blank and dropped below, not reported as an error.
                     DtImportedExcel.Rows(i)("Error") = "Blank"
