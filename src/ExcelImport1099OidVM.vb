@@ -101,6 +101,7 @@ Public Class ExcelImport1099OidVM
                     Return "Please get the template and try again."
                 End If
             Else
+                xdoc.Close()
                 Return "Please get the template and try again."
             End If
         Catch ex As OleDb.OleDbException
@@ -124,7 +125,7 @@ Public Class ExcelImport1099OidVM
     ''' </summary>
     Public Function GetCountry(ByVal CountryCode As String) As String
         Try
-            Return (From form In _Context.lkupCountries Where form.Code = CountryCode Select form.Name).FirstOrDefault().ToString()
+            Return (From form In _Context.lkupCountries Where form.Code = CountryCode Select form.Code).FirstOrDefault().ToString()
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -370,7 +371,7 @@ Public Class ExcelImport1099OidVM
                 uniquerecipientName = uniquerecipientName.Trim
 
                 Dim sqlParams As SqlClient.SqlParameter() = New SqlClient.SqlParameter(2) {}
-                sqlParams(0) = New SqlClient.SqlParameter("@FilerId", DtImportedExcel.Rows(i)("Error").ToString())
+                sqlParams(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
                 sqlParams(1) = New SqlClient.SqlParameter("@Number", uniquerecipientName)
                 Dim dtResult = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams)
 
@@ -498,7 +499,7 @@ Public Class ExcelImport1099OidVM
 
 
                     If dt.Rows.Count > 0 Then
-                        DtImportedExcel(j).Item("Error") = dt.Rows(0)(0)
+                        rt.Item("Error") = dt.Rows(0)(0)
 
                         rec.Id = CInt(dt.Rows(0)(0))
                         rec.BusinessEntityId = CInt(dt.Rows(0)(1))
@@ -524,7 +525,7 @@ Public Class ExcelImport1099OidVM
                             ' The first cell of UpdateRecipient's result is taken as the
                             ' recipient id. An empty result throws, and the Catch below then
                             ' stops the remaining rows.
-                            DtImportedExcel(j).Item("Error") = dtRowResult.Tables(0).Rows(0)(0)
+                            rt.Item("Error") = dtRowResult.Tables(0).Rows(0)(0)
                             rec.Id = CInt(dtRowResult.Tables(0).Rows(0)(0))
                             rec.BusinessEntityId = CInt(dtRecipientEntity.Rows(0)(0))
                         End If
@@ -611,7 +612,7 @@ Public Class ExcelImport1099OidVM
 
 
                     If dt.Rows.Count > 0 Then
-                        DtImportedExcel(j).Item("Error") = dt.Rows(0)(0)
+                        rt.Item("Error") = dt.Rows(0)(0)
 
                         rec.Id = CInt(dt.Rows(0)(0))
                         rec.BusinessEntityId = CInt(dt.Rows(0)(1))
@@ -634,7 +635,7 @@ Public Class ExcelImport1099OidVM
                             sqlParams3(1) = New SqlClient.SqlParameter("@FullName", uniquerecipientName)
                             Dim dtRowResult = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParams3)
 
-                            DtImportedExcel(j).Item("Error") = dtRowResult.Tables(0).Rows(0)(0)
+                            rt.Item("Error") = dtRowResult.Tables(0).Rows(0)(0)
                             rec.Id = CInt(dtRowResult.Tables(0).Rows(0)(0))
                             rec.BusinessEntityId = CInt(dtRecipientEntity.Rows(0)(0))
                         End If
@@ -712,7 +713,7 @@ Public Class ExcelImport1099OidVM
                 ' or 1 when none exists. For example, existing forms 1 and 2 give 3.
                 Dim clientID = (From form In _Context.IrsFormData1099Oid
                                  Where form.RecipientId = NameIdNo
-                                 Order By form.ClientId Descending
+                                 Order By form.ClientId.Length Descending, form.ClientId Descending
                                  Select form.ClientId Take 1).FirstOrDefault()
 
                 If String.IsNullOrWhiteSpace(clientID) Then clientID = 1 _
