@@ -90,9 +90,9 @@ Public Class ExcelImport1099OidVm
             End Try
 
             lastModifiedDateTime = document.PackageProperties.Title
+            document.Close()
 
             If lastModifiedDateTime IsNot Nothing Then
-                document.Close()
                 ' The template's package Title must contain SoftwareTaxYear. A file with no
                 ' Title, or with another year's Title, is rejected before any rows are read.
                 If lastModifiedDateTime.ToString.Contains(SoftwareTaxYear) Then
@@ -135,6 +135,7 @@ Public Class ExcelImport1099OidVm
             End Try
 
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -217,6 +218,7 @@ Public Class ExcelImport1099OidVm
             DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Delete1099OidByFiler, parameters)
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -333,6 +335,7 @@ Public Class ExcelImport1099OidVm
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -565,7 +568,7 @@ Public Class ExcelImport1099OidVm
                     ' Column 0 of the result is the recipient id and column 1 its business
                     ' entity id, and the id goes into Error for UpdateTaxForm to read.
                     If dsRecipientId.Tables(0).Rows.Count > 0 Then
-                        DtImportedExcel(i).Item("Error") = dsRecipientId.Tables(0).Rows(0)(0)
+                        drImportedExcel.Item("Error") = dsRecipientId.Tables(0).Rows(0)(0)
                         recipient.Id = dsRecipientId.Tables(0).Rows(0)(0)
                         recipient.BusinessEntityId = dsRecipientId.Tables(0).Rows(0)(1)
 
@@ -605,7 +608,7 @@ Public Class ExcelImport1099OidVm
                             parametersFullName(1) = New SQLiteParameter("@FullName", recipientName)
                             Dim dsUpdatedRecipient = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, parametersFullName)
 
-                            DtImportedExcel(i).Item("Error") = dsUpdatedRecipient.Tables(0).Rows(0)(0)
+                            drImportedExcel.Item("Error") = dsUpdatedRecipient.Tables(0).Rows(0)(0)
                             recipient.Id = dsUpdatedRecipient.Tables(0).Rows(0)(0)
                             recipient.BusinessEntityId = dsRecipientEntityId.Tables(0).Rows(0)(0)
                             dsRecipientEntityId.Tables(0).Dispose()
@@ -696,7 +699,7 @@ Public Class ExcelImport1099OidVm
                     Dim dsRecipientId = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, parameters)
 
                     If dsRecipientId.Tables(0).Rows.Count > 0 Then
-                        DtImportedExcel(i).Item("Error") = dsRecipientId.Tables(0).Rows(0)(0)
+                        drImportedExcel.Item("Error") = dsRecipientId.Tables(0).Rows(0)(0)
                         recipient.Id = dsRecipientId.Tables(0).Rows(0)(0)
                         recipient.BusinessEntityId = dsRecipientId.Tables(0).Rows(0)(1)
 
@@ -724,7 +727,7 @@ Public Class ExcelImport1099OidVm
                             parametersFullName(1) = New SQLiteParameter("@FullName", recipientName)
                             Dim dsUpdatedRecipient = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, parametersFullName)
 
-                            DtImportedExcel(i).Item("Error") = dsUpdatedRecipient.Tables(0).Rows(0)(0)
+                            drImportedExcel.Item("Error") = dsUpdatedRecipient.Tables(0).Rows(0)(0)
                             recipient.Id = dsUpdatedRecipient.Tables(0).Rows(0)(0)
                             recipient.BusinessEntityId = dsRecipientEntityId.Tables(0).Rows(0)(0)
                             dsRecipientEntityId.Tables(0).Dispose()
