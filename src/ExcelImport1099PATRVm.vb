@@ -137,6 +137,7 @@ Public Class ExcelImport1099PATRvm
                 End If
 
             Else
+                Ssdoc.Close()
                 Return "Please get the template and try again."
             End If
         Catch exception As Data.OleDb.OleDbException
@@ -258,9 +259,9 @@ Public Class ExcelImport1099PATRvm
                 If DtImportedExcel.Rows(counter)("COUNTRYCODE").ToString = String.Empty Then
                     DtImportedExcel.Rows(counter)("COUNTRYCODE") = "US"
                 Else
-                    ' A non-blank entry is replaced by the lkupCountries Name whose Code
-                    ' matches it. An unknown code becomes an empty string.
-                    DtImportedExcel.Rows(counter)("COUNTRYCODE") = GetCountry(DtImportedExcel.Rows(counter)("COUNTRYCODE").ToString)
+                    ' A non-blank entry is kept when lkupCountries has that Code. An unknown
+                    ' code becomes an empty string.
+                    DtImportedExcel.Rows(counter)("COUNTRYCODE") = If(GetCountry(DtImportedExcel.Rows(counter)("COUNTRYCODE").ToString) = String.Empty, String.Empty, DtImportedExcel.Rows(counter)("COUNTRYCODE").ToString)
                 End If
                 formErrorType = DtImportedExcel.Rows(counter)("TIN_2").ToString.ToUpper
                 DtImportedExcel.Rows(counter)("TIN_2") = ExcelUtil.BooleanCheck(formErrorType)
@@ -285,7 +286,7 @@ Public Class ExcelImport1099PATRvm
                 ' A row counts as blank only when all three name columns are empty and
                 ' validation added no error. A nameless row with field errors stays and is
                 ' reported. The placeholder values below are removed together with the row.
-                If DtImportedExcel.Rows(counter)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(counter)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(counter)("NAME2").ToString = String.Empty AndAlso DtImportedExcel.Rows(counter)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(counter)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(counter)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(counter)("NAME2").ToString = String.Empty AndAlso DtImportedExcel.Rows(counter)("Error").ToString = String.Empty Then
 
                     DtImportedExcel.Rows(counter)("Error") = "Blank"
                     DtImportedExcel.Rows(counter)("TIN") = "Blank"
@@ -639,7 +640,7 @@ Public Class ExcelImport1099PATRvm
                         Dim dt As DataTable = ds.Tables(0)
 
                         If dt.Rows.Count > 0 Then
-                            row("Error") = ds.Tables(0).Rows(0)(1)
+                            row("Error") = ds.Tables(0).Rows(0)(0)
                             rcVm.Id = dt.Rows(0)(0)
                             rcVm.BusinessEntityId = dt.Rows(0)(1)
                             rcVm.Update()
