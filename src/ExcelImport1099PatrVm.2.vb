@@ -99,6 +99,7 @@ Public Class ExcelImport1099PatrVm
 
                 End If
             Else
+                xlfile.Dispose()
                 GetExcelData = "Please get the template and try again."
                 Exit Function
             End If
@@ -111,12 +112,14 @@ Public Class ExcelImport1099PatrVm
             Catch ex1 As Exception
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            GetExcelData = ex.Message
+            Exit Function
         Finally
             LanraNix.Utilities.MyMsg.FlushMemory()
         End Try
 
-        ' Also reached after the Catch, so an unexpected exception returns an empty string and
-        ' is reported only by the message box.
+        ' Reached only when the import succeeded; an unexpected exception returns its message
+        ' from the Catch.
         GetExcelData = String.Empty
     End Function
     Protected Overrides Function RemoveImportInstructionRows() As String
@@ -269,8 +272,9 @@ Public Class ExcelImport1099PatrVm
             Utilities.MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
-        ' Always returns an empty string. Failures are reported only through the message box.
+        ' Returns an empty string on success. A failure returns its message text.
         Return String.Empty
     End Function
 
