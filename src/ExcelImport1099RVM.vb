@@ -108,6 +108,7 @@ Public Class ExcelImport1099RVM
             End Try
             strtitle = xDoc.PackageProperties.Title
             If strtitle Is Nothing Then
+                xDoc.Close()
                 Return "Please get the template and try again."
             Else
                 xDoc.Close()
@@ -306,7 +307,7 @@ Public Class ExcelImport1099RVM
                 ' A row with no name of any kind and no validation message is treated as an empty
                 ' sheet row. It is marked "Blank" so the next loop drops it instead of reporting
                 ' it as an error.
-                If DtImportedExcel.Rows(j)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(j)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(j)("CompanyName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(j)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(j)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(j)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(j)("CompanyName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(j)("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(j)("Error") = "Blank"
                     DtImportedExcel.Rows(j)("rfin") = "Blank"
                     DtImportedExcel.Rows(j)("rname1") = "Name_Missing"
@@ -438,7 +439,7 @@ Public Class ExcelImport1099RVM
                 FullName = FullName.Trim()
 
                 Dim ChkRecipent(2) As SqlParameter
-                ChkRecipent(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(j)("Error").ToString())
+                ChkRecipent(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 ChkRecipent(1) = New SqlParameter("@Number", FullName)
 
                 Dim ChkresultDs As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", ChkRecipent)
@@ -668,7 +669,7 @@ Public Class ExcelImport1099RVM
                     Dim resultDt As DataTable = resultDs.Tables(0)
 
                     If resultDt.Rows.Count > 0 Then
-                        currRow("Error") = resultDs.Tables(0).Rows(0).Item(1)
+                        currRow("Error") = resultDs.Tables(0).Rows(0).Item(0)
                         _newRecipientVM.Id = CType(resultDt.Rows(0).Item(0), Integer)
                         _newRecipientVM.BusinessEntityId = CType(resultDt.Rows(0).Item(1), Integer)
                         _newRecipientVM.Update()
@@ -762,7 +763,7 @@ Public Class ExcelImport1099RVM
                 ' same recipient, or 1 when the recipient has none. For a recipient whose highest
                 ' ClientId is "3", the new form gets "4".
                 Dim strClientId As String = (From form In _Context.IrsFormData1099R.Where(Function(form) form.RecipientId = RecipientId)
-                                             Order By form.ClientId Descending
+                                             Order By form.ClientId.Length Descending, form.ClientId Descending
                                              Take 1
                                              Select form.ClientId).FirstOrDefault
 
