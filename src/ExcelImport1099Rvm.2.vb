@@ -103,6 +103,7 @@ Public Class ExcelImport1099Rvm
                     Return "Please get the template and try again."
                 End If
             Else
+                sourceDoc.Dispose()
                 Return "Please get the template and try again."
             End If
         Catch ex As Exception
@@ -282,7 +283,7 @@ Public Class ExcelImport1099Rvm
                 ' A row counts as blank only when first, last and company name are all empty
                 ' and no validation message was recorded. Such rows are tagged "Blank" here
                 ' and dropped below, so they never reach the error list.
-                If DtImportedExcel.Rows(currentRow)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(currentRow)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(currentRow)("CompanyName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(currentRow)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(currentRow)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(currentRow)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(currentRow)("CompanyName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(currentRow)("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(currentRow)("Error") = "Blank"
                     DtImportedExcel.Rows(currentRow)("rfin") = "Blank"
                     DtImportedExcel.Rows(currentRow)("rname1") = "Name_Missing"
@@ -391,10 +392,10 @@ Public Class ExcelImport1099Rvm
             Dim tid, name1, lastname, entityname2 As String
             Dim nameStr As String
             For currentRow As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                tid = DtImportedExcel.Rows(currentRow)("rfin").ToString().Trim()
-                name1 = DtImportedExcel.Rows(currentRow)("rname1").ToString().Trim()
-                lastname = DtImportedExcel.Rows(currentRow)("LastName").ToString().Trim()
-                entityname2 = DtImportedExcel.Rows(currentRow)("CompanyName").ToString().Trim()
+                tid = StringUtil.GetLeft(DtImportedExcel.Rows(currentRow)("rfin"), 11).Trim()
+                name1 = StringUtil.GetLeft(DtImportedExcel.Rows(currentRow)("rname1"), 40).Trim()
+                lastname = StringUtil.GetLeft(DtImportedExcel.Rows(currentRow)("LastName"), 40).Trim()
+                entityname2 = StringUtil.GetLeft(DtImportedExcel.Rows(currentRow)("CompanyName"), 40).Trim()
 
                 ' Example: encrypted TIN "X", first name "", last name "Lee" and company ""
                 ' give "X  Lee" after trimming. The double space left by an empty inner part
