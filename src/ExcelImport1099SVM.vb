@@ -173,6 +173,7 @@ Public Class ExcelImport1099SVM
                     Return "Please get the template and try again."
                 End If
             Else
+                spreadsheetDoc.Close()
                 Return "Please get the template and try again."
 
             End If
@@ -284,11 +285,13 @@ Public Class ExcelImport1099SVM
                 If DtImportedExcel.Rows(i).Item("CountryCode").ToString = String.Empty Then
                     DtImportedExcel.Rows(i).Item("CountryCode") = "US"
                 Else
-                    ' A blank country becomes "US". Any other value is replaced by the name
-                    ' that GetCountry finds for that code, or by an empty string when no code
-                    ' matches. Modify then takes the domestic state and zip columns only when
+                    ' A blank country becomes "US". Any other value is kept when GetCountry
+                    ' finds a country for that code, or is replaced by an empty string when no
+                    ' code matches. Modify then takes the domestic state and zip columns only when
                     ' this cell reads "us" in any case.
-                    DtImportedExcel.Rows(i).Item("CountryCode") = GetCountry(DtImportedExcel.Rows(i).Item("CountryCode").ToString())
+                    If GetCountry(DtImportedExcel.Rows(i).Item("CountryCode").ToString()) = String.Empty Then
+                        DtImportedExcel.Rows(i).Item("CountryCode") = String.Empty
+                    End If
                 End If
 
                 Dim strValue = DtImportedExcel.Rows(i).Item("f4_bit").ToString().ToUpper()
@@ -321,7 +324,7 @@ Public Class ExcelImport1099SVM
                 ' A row with no first name, last name or company name and no validation error
                 ' is marked "Blank". The loop below then removes it instead of reporting it.
                 If DtImportedExcel.Rows(i).Item("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("CompanyName").ToString = String.Empty Then
-                    If DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                    If DtImportedExcel.Rows(i).Item("Error").ToString = String.Empty Then
                         DtImportedExcel.Rows(i).Item("Error") = "Blank"
                         DtImportedExcel.Rows(i).Item("rfin") = "Blank"
                         DtImportedExcel.Rows(i).Item("rname1") = "Name_Missing"
@@ -587,7 +590,7 @@ Public Class ExcelImport1099SVM
                     ' The proc's first column is the recipient id and the second is the
                     ' business entity id.
                     If dt.Rows.Count > 0 Then
-                        DtImportedExcel(iRowIndex).Item("Error") = dt.Rows(0)(0)
+                        itemRow("Error") = dt.Rows(0)(0)
                         CurrRecipientVM.Id = dt.Rows(0)(0)
                         CurrRecipientVM.BusinessEntityId = dt.Rows(0)(1)
                         CurrRecipientVM.Update()
@@ -611,7 +614,7 @@ Public Class ExcelImport1099SVM
                             updParam(0) = New SqlClient.SqlParameter("@RecipientEntityId", DsNew.Tables(0).Rows(0)(0))
                             updParam(1) = New SqlClient.SqlParameter("@FullName", description)
                             Dim updDs As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", updParam)
-                            DtImportedExcel(iRowIndex).Item("Error") = updDs.Tables(0).Rows(0)(0)
+                            itemRow("Error") = updDs.Tables(0).Rows(0)(0)
 
                             CurrRecipientVM.Id = updDs.Tables(0).Rows(0)(0)
                             CurrRecipientVM.BusinessEntityId = DsNew.Tables(0).Rows(0)(0)
@@ -641,8 +644,8 @@ Public Class ExcelImport1099SVM
     End Function
 
     ''' <summary>
-    ''' This works like Modify, except that on a key match Error gets the second result column,
-    ''' the business entity id.
+    ''' This works like Modify, and on a key match Error gets the first result column, the
+    ''' recipient id.
     ''' </summary>
     Public Overrides Function Update(ByRef ExcelDataTable As DataTable) As Dictionary(Of String, String)
         Dim _StrErrors As New Dictionary(Of String, String)
@@ -699,8 +702,8 @@ Public Class ExcelImport1099SVM
                     Dim dt As DataTable = ds.Tables(0)
 
                     If dt.Rows.Count > 0 Then
-                        ' This is the second column, where Modify stores the first.
-                        DtImportedExcel(iRowIndex).Item("Error") = ds.Tables(0).Rows(0)(1)
+                        ' This is the first column, the recipient id, as in Modify.
+                        itemRow("Error") = ds.Tables(0).Rows(0)(0)
 
                         CurrRecipientVM.Id = dt.Rows(0)(0)
                         CurrRecipientVM.BusinessEntityId = dt.Rows(0)(1)
@@ -723,7 +726,7 @@ Public Class ExcelImport1099SVM
                             updParam(0) = New SqlClient.SqlParameter("@RecipientEntityId", DsNew.Tables(0).Rows(0)(0))
                             updParam(1) = New SqlClient.SqlParameter("@FullName", description)
                             Dim updDs As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", updParam)
-                            DtImportedExcel(iRowIndex).Item("Error") = updDs.Tables(0).Rows(0)(0)
+                            itemRow("Error") = updDs.Tables(0).Rows(0)(0)
 
                             CurrRecipientVM.Id = updDs.Tables(0).Rows(0)(0)
                             CurrRecipientVM.BusinessEntityId = DsNew.Tables(0).Rows(0)(0)
