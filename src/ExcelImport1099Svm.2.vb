@@ -102,6 +102,7 @@ Public Class ExcelImport1099Svm
                     Return "Please get the template and try again."
                 End If
             Else
+                doc.Dispose()
                 Return "Please get the template and try again."
             End If
         Catch ex As Exception
@@ -113,6 +114,7 @@ Public Class ExcelImport1099Svm
             Catch
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -328,7 +330,7 @@ Public Class ExcelImport1099Svm
                 If DtImportedExcel.Rows(intCount).Item("rname1").ToString() = String.Empty _
                         AndAlso DtImportedExcel.Rows(intCount).Item("LastName").ToString() = String.Empty _
                         AndAlso DtImportedExcel.Rows(intCount).Item("CompanyName").ToString() = String.Empty _
-                        AndAlso DtImportedExcel.Rows(intCount).Item("Error") = String.Empty Then
+                        AndAlso DtImportedExcel.Rows(intCount).Item("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(intCount).Item("Error") = "Blank"
                     DtImportedExcel.Rows(intCount).Item("rfin") = "Blank"
                     DtImportedExcel.Rows(intCount).Item("rname1") = "Name_Missing"
@@ -366,6 +368,7 @@ Public Class ExcelImport1099Svm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -627,6 +630,7 @@ Public Class ExcelImport1099Svm
             Next
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Save Recipient Records")
+            errors("Save Recipient Records") = ex.Message
         End Try
 
         If errors.Count > 0 Then
