@@ -142,10 +142,10 @@ Public Class ExcelImport1099bVm
             End Try
             Dim title As String
             title = doc.PackageProperties.Title
+            ' The package is closed before the OLE DB provider opens the same copy.
+            doc.Close()
 
             If title IsNot Nothing Then
-                ' The package is closed before the OLE DB provider opens the same copy.
-                doc.Close()
                 ' Only a workbook whose document title contains the software tax year is accepted.
                 ' Any other title, or no title at all, is rejected as not being the template.
                 If title.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
@@ -347,6 +347,7 @@ Public Class ExcelImport1099bVm
             SqlParamArray(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", SqlParamArray)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
