@@ -110,8 +110,8 @@ Public Class ExcelImport1099cVm
             End Try
 
             Dim title As String = excelDoc.PackageProperties.Title
+            excelDoc.Close()
             If title IsNot Nothing Then
-                excelDoc.Close()
                 ' Only a package whose Title contains "2017" is accepted as the template. The
                 ' document is closed before this check so OLE DB can open the same copy.
                 If (title.ToString().Contains("2017")) Then
@@ -330,14 +330,14 @@ Public Class ExcelImport1099cVm
     Public Overrides Sub DeleteData()
         Try
             ' The stored procedure takes the form table name and the filer id. Any failure is
-            ' swallowed, so the caller cannot tell whether forms were deleted.
+            ' passed on to the caller.
             Dim ParamArray1(2) As SqlParameter
             ParamArray1(0) = New SqlParameter("@FormTable", "IrsFormData1099c")
             ParamArray1(1) = New SqlParameter("@FilerId", Me.CurrFilerVm.Id)
 
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", ParamArray1)
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -377,7 +377,7 @@ Public Class ExcelImport1099cVm
                 ' A row with no first, last or company name and no validation text is treated as
                 ' an empty template line. It is tagged "Blank" and removed below, so it never
                 ' reaches the error list or the database.
-                If Me.DtImportedExcel.Rows(i).Item("rname1").ToString() = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("LastName").ToString() = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("CompanyName").ToString() = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                If Me.DtImportedExcel.Rows(i).Item("rname1").ToString() = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("LastName").ToString() = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("CompanyName").ToString() = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("Error").ToString() = String.Empty Then
                     Me.DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     Me.DtImportedExcel.Rows(i).Item("rfin") = "Blank"
                     Me.DtImportedExcel.Rows(i).Item("rname1") = "Name_Missing"
@@ -593,7 +593,7 @@ Public Class ExcelImport1099cVm
                     ' Column 0 of the result is the recipient id and column 1 the business entity
                     ' id. The id is also written to Error, where UpdateTaxForm reads it.
                     If recp.Rows.Count > 0 Then
-                        Me.DtImportedExcel(Existindex).Item("Error") = recp.Rows(0)(0)
+                        dr.Item("Error") = recp.Rows(0)(0)
                         vmRec.Id = recp.Rows(0)(0)
                         vmRec.BusinessEntityId = recp.Rows(0)(1)
                         vmRec.Update()
@@ -615,7 +615,7 @@ Public Class ExcelImport1099cVm
                             ' UpdateRecipient returns the recipient id in its first cell. The
                             ' business entity id comes from the lookup above.
                             Dim RecipientEntitiy As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", [ParamArray])
-                            Me.DtImportedExcel(Existindex).Item("Error") = RecipientEntitiy.Tables(0).Rows(0)(0)
+                            dr.Item("Error") = RecipientEntitiy.Tables(0).Rows(0)(0)
                             vmRec.Id = RecipientEntitiy.Tables(0).Rows(0)(0)
                             vmRec.BusinessEntityId = temp.Tables(0).Rows(0)(0)
                         End If
@@ -688,7 +688,7 @@ Public Class ExcelImport1099cVm
                     recp = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", parm).Tables(0)
 
                     If recp.Rows.Count > 0 Then
-                        Me.DtImportedExcel(Existindex).Item("Error") = recp.Rows(0)(0)
+                        dr.Item("Error") = recp.Rows(0)(0)
                         vmRec.Id = recp.Rows(0)(0)
                         vmRec.BusinessEntityId = recp.Rows(0)(1)
                         vmRec.Update()
@@ -707,7 +707,7 @@ Public Class ExcelImport1099cVm
                             [ParamArray](0) = New SqlParameter("@RecipientEntityId", temp.Tables(0).Rows(0)(0))
                             [ParamArray](1) = New SqlParameter("@FullName", FullName)
                             Dim RecipientEntitiy As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", [ParamArray])
-                            Me.DtImportedExcel(Existindex).Item("Error") = RecipientEntitiy.Tables(0).Rows(0)(0)
+                            dr.Item("Error") = RecipientEntitiy.Tables(0).Rows(0)(0)
                             vmRec.Id = RecipientEntitiy.Tables(0).Rows(0)(0)
                             vmRec.BusinessEntityId = temp.Tables(0).Rows(0)(0)
                         End If
