@@ -97,6 +97,7 @@ Public Class ExcelImport1099miscVM
                     Return "Please get the template and try again."
                 End If
             Else
+                document.Close()
                 Return "Please get the template and try again."
 
             End If
@@ -334,6 +335,7 @@ Public Class ExcelImport1099miscVM
         Catch ex As System.Exception
             'Display Error Message
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
     End Function
 
@@ -419,7 +421,7 @@ Public Class ExcelImport1099miscVM
                 Dim strNumber As String = TIN + " " + FirstName + " " + LastName + " " + CompanyName
                 strNumber = strNumber.Trim()
                 Dim sqlParams(2) As SqlParameter
-                sqlParams(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(i)("Error").ToString())
+                sqlParams(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 sqlParams(1) = New SqlParameter("@Number", strNumber)
                 Dim dsEntity As DataSet = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams)
                 If dsEntity.Tables(0).Rows.Count > 0 Then
@@ -722,7 +724,7 @@ Public Class ExcelImport1099miscVM
                 ' with no forms gets 1.
                 Dim clientId = (From form In _Context.IrsFormData1099Misc
                                 Where form.RecipientId = ft
-                                Order By form.ClientId Descending
+                                Order By form.ClientId.Length Descending, form.ClientId Descending
                                 Take 1
                                 Select formClientId = form.ClientId).FirstOrDefault()
                 If String.IsNullOrWhiteSpace(clientId) Then
