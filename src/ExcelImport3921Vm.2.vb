@@ -99,6 +99,7 @@ Public Class ExcelImport3921Vm
             ' year, or one without a Title, gets the "get the template" message.
             Dim strTitle As String = xlSDoc.PackageProperties.Title
             If strTitle Is Nothing Then
+                xlSDoc.Close()
                 Return "Please get the template and try again."
             End If
             ' The document is closed before ReadExcelFile opens the same copy.
@@ -134,12 +135,13 @@ Public Class ExcelImport3921Vm
             End If
         Catch ex As Exception
             ' On an unexpected error the temp copy is deleted and the message is shown. The
-            ' function still returns an empty string, the same as on success.
+            ' function returns the message, so the caller does not treat it as success.
             Try
                 Kill(strTempFilePath)
             Catch
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             ' Flush unused memory
             MyMsg.FlushMemory()
