@@ -76,8 +76,8 @@ Public Class ExcelImport3922Vm
             End Try
 
             title = spreadSheetDoc.PackageProperties.Title
+            spreadSheetDoc.Close()
             If title IsNot Nothing Then
-                spreadSheetDoc.Close()
                 ' The package Title must contain the software tax year, so a template from
                 ' another year is rejected before any row is read.
                 If title.ToString.Contains(BaseVm.SoftwareTaxYear) Then
@@ -117,7 +117,7 @@ Public Class ExcelImport3922Vm
             End If
         Catch ex As Exception
             ' The temp copy is removed on an unexpected failure. After the message, the
-            ' function still returns an empty string, the same value as success.
+            ' error text is returned, so the caller does not take it for success.
             Try
                 Kill(strTempFilePath)
             Catch
@@ -125,6 +125,7 @@ Public Class ExcelImport3922Vm
 
             ' Style 16 shows a critical-stop icon. Elsewhere, 48 shows an exclamation icon.
             MsgBox(ex.Message, 16, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -496,7 +497,7 @@ Public Class ExcelImport3922Vm
                     If data.Rows.Count > 0 Then
                         ' The Error column now holds the recipient id, column 0 of the lookup.
                         ' UpdateTaxForm later reads it back as RecipientId.
-                        DtImportedExcel(rowIndex)("Error") = data.Rows(0)(0)
+                        drImportedExcel("Error") = data.Rows(0)(0)
                         recipientVm.Id = CType(data.Rows(0)(0), Integer)
                         recipientVm.BusinessEntityId = CType(data.Rows(0)(1), Integer)
                         ' results is replaced for every row, so only the last processed row's
@@ -524,7 +525,7 @@ Public Class ExcelImport3922Vm
                             ' The returned row's first column becomes the recipient id.
                             Dim dataSet3 = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, args3)
                             Dim data3 = dataSet3.Tables(0)
-                            DtImportedExcel(rowIndex)("Error") = data3.Rows(0)(0)
+                            drImportedExcel("Error") = data3.Rows(0)(0)
                             recipientVm.Id = CType(data3.Rows(0)(0), Integer)
                             recipientVm.BusinessEntityId = CType(data2.Rows(0)(0), Integer)
                             data2.Dispose()
@@ -586,6 +587,7 @@ Public Class ExcelImport3922Vm
                     End With
 
                     Dim strOldFullName As String = strTIN + " " + StringUtil.GetLeft(drImportedExcel("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(drImportedExcel("LASTNAME"), 40).Trim
+                    strOldFullName = strOldFullName.Trim
 
                     Dim args(2) As SQLiteParameter
                     args(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
@@ -593,7 +595,7 @@ Public Class ExcelImport3922Vm
                     Dim dataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, args)
                     Dim data = dataSet.Tables(0)
                     If data.Rows.Count > 0 Then
-                        DtImportedExcel(rowIndex)("Error") = dataSet.Tables(0).Rows(0)(1)
+                        drImportedExcel("Error") = data.Rows(0)(0)
                         recipientVm.Id = CType(data.Rows(0)(0), Integer)
                         recipientVm.BusinessEntityId = CType(data.Rows(0)(1), Integer)
                         results = recipientVm.Update
@@ -610,7 +612,7 @@ Public Class ExcelImport3922Vm
                             args3(0) = New SQLiteParameter("@RecipientEntityId", dataSet2.Tables(0).Rows(0)(0))
                             args3(1) = New SQLiteParameter("@FullName", strOldFullName)
                             Dim dataSet3 = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, args3)
-                            DtImportedExcel(rowIndex)("Error") = dataSet3.Tables(0).Rows(0)(0)
+                            drImportedExcel("Error") = dataSet3.Tables(0).Rows(0)(0)
                             recipientVm.Id = CType(dataSet3.Tables(0).Rows(0)(0), Integer)
                             recipientVm.BusinessEntityId = CType(dataSet2.Tables(0).Rows(0)(0), Integer)
                             dataSet2.Tables(0).Dispose()
