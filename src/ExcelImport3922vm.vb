@@ -194,6 +194,7 @@ Public Class ExcelImport3922vm
                     Return "Please get the template and try again."
                 End If
             Else
+                xlsdoc.Close()
                 Return "Please get the template and try again."
             End If
         Catch ex As OleDbException
@@ -333,7 +334,7 @@ Public Class ExcelImport3922vm
                 ' A row with no names and no validation errors is marked "Blank" and removed
                 ' below. A nameless row that has errors keeps them and goes to the error list.
                 If ((DtImportedExcel.Rows(intCounter).Item("FIRSTNAME").ToString() = String.Empty) AndAlso (DtImportedExcel.Rows(intCounter).Item("LASTNAME").ToString() = String.Empty)) Then
-                    If (DtImportedExcel.Rows(intCounter).Item("Error") = String.Empty) Then
+                    If (DtImportedExcel.Rows(intCounter).Item("Error").ToString() = String.Empty) Then
                         DtImportedExcel.Rows(intCounter).Item("Error") = "Blank"
                         DtImportedExcel.Rows(intCounter).Item("TIN") = "Blank"
                         DtImportedExcel.Rows(intCounter).Item("FIRSTNAME") = "Name_Missing"
@@ -459,7 +460,7 @@ Public Class ExcelImport3922vm
 
                 Dim arPrams(2) As SqlParameter
 
-                arPrams(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(t).Item("Error").ToString())
+                arPrams(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 arPrams(1) = New SqlParameter("@Number", str)
 
                 Dim dsReturn1 As DataSet
