@@ -150,6 +150,7 @@ Public Class ExcelImport5498EsaVM
 			Dim title As String = document.PackageProperties.Title
 
 			If title Is Nothing Then
+				document.Close()
 				Return "Please get the template and try again."
 			Else
 
@@ -379,9 +380,9 @@ Public Class ExcelImport5498EsaVM
 				If DtImportedExcel.Rows(i).Item("COUNTRYCODE").ToString = String.Empty Then
 					DtImportedExcel.Rows(i).Item("COUNTRYCODE") = "US"
 				Else
-					' An empty code defaults to "US". Otherwise the column now holds the country
-					' name from lkupCountries, or an empty string when the code is not found.
-					DtImportedExcel.Rows(i).Item("COUNTRYCODE") = GetCountry(DtImportedExcel.Rows(i).Item("COUNTRYCODE").ToString)
+					' An empty code defaults to "US". Otherwise the column keeps the code when
+					' lkupCountries has it, or an empty string when the code is not found.
+					DtImportedExcel.Rows(i).Item("COUNTRYCODE") = If(GetCountry(DtImportedExcel.Rows(i).Item("COUNTRYCODE").ToString) = String.Empty, String.Empty, DtImportedExcel.Rows(i).Item("COUNTRYCODE").ToString)
 
 				End If
 
@@ -690,7 +691,7 @@ Public Class ExcelImport5498EsaVM
 						' The lookup result is read as column 0 = recipient id and column 1 =
 						' BusinessEntityId. When it is found, Update works on the existing
 						' recipient instead of creating one.
-						DtImportedExcel(rowCtr)("Error") = returnValue.Rows(0)(0)
+						excelDataRow("Error") = returnValue.Rows(0)(0)
 						recip.Id = returnValue.Rows(0)(0)
 						recip.BusinessEntityId = returnValue.Rows(0)(1)
 						recip.Update()
@@ -775,7 +776,7 @@ Public Class ExcelImport5498EsaVM
 					Dim returnValue As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", objParams).Tables(0)
 					'update Error column so that it can be used in the tax form.
 					If (returnValue.Rows.Count > 0) Then
-						DtImportedExcel(rowCtr)("Error") = returnValue.Rows(0)(0)
+						excelDataRow("Error") = returnValue.Rows(0)(0)
 						recip.Id = returnValue.Rows(0)(0)
 						recip.BusinessEntityId = returnValue.Rows(0)(1)
 						recip.Update()
@@ -860,7 +861,7 @@ Public Class ExcelImport5498EsaVM
 				Dim recipientId As Integer = Trim(excelDataRow("Error").ToString())
 				clientId = (From form In _Context.IrsFormData5498Esa
 							Where form.RecipientId = recipientId
-							Order By form.ClientId Descending
+							Order By form.ClientId.Length Descending, form.ClientId Descending
 							Take 1
 							Select formClientId = form.ClientId).FirstOrDefault
 				If String.IsNullOrWhiteSpace(clientId) Then
