@@ -166,6 +166,7 @@ Public Class ExcelImport5498EsaVm
             Catch ex1 As Exception
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -728,11 +729,10 @@ Public Class ExcelImport5498EsaVm
                 Dim commandParameters(12) As SQLiteParameter
                 commandParameters(0) = New SQLiteParameter("@IsEFIle", 0)
                 commandParameters(1) = New SQLiteParameter("@RecipientId", CInt(Trim(drowImportedExcel("Error").ToString())))
-                ' Amounts are cut to 13 characters before CheckImportAmt, while ValidateFields
-                ' validated up to 16. A longer value is truncated here even after it has
-                ' passed validation.
-                commandParameters(2) = New SQLiteParameter("@AmtESA", Me.CheckImportAmt(StringUtil.GetLeft(drowImportedExcel("BOX1"), 13)))
-                commandParameters(3) = New SQLiteParameter("@AmtRollover", Me.CheckImportAmt(StringUtil.GetLeft(drowImportedExcel("BOX2"), 13)))
+                ' Amounts are cut to 16 characters before CheckImportAmt, the same length
+                ' that ValidateFields validated.
+                commandParameters(2) = New SQLiteParameter("@AmtESA", Me.CheckImportAmt(StringUtil.GetLeft(drowImportedExcel("BOX1"), 16)))
+                commandParameters(3) = New SQLiteParameter("@AmtRollover", Me.CheckImportAmt(StringUtil.GetLeft(drowImportedExcel("BOX2"), 16)))
                 commandParameters(4) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)
                 commandParameters(5) = New SQLiteParameter("@IsFinished", 1)
                 commandParameters(6) = New SQLiteParameter("@ClientId", clientNum)
