@@ -335,7 +335,7 @@ Public Class ExcelImport5498VM
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParameters)
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -488,7 +488,7 @@ Public Class ExcelImport5498VM
                 name = name.Trim()
 
                 Dim sqlParameters2(2) As SqlParameter
-                sqlParameters2(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(i).Item("Error").ToString())
+                sqlParameters2(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 sqlParameters2(1) = New SqlParameter("@Number", name)
                 Dim ds As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParameters2)
                 ' date from DB
@@ -604,7 +604,7 @@ Public Class ExcelImport5498VM
                     dt2 = ds.Tables(0)
 
                     If dt2.Rows.Count > 0 Then
-                        DtImportedExcel(currentIndex)("Error") = dt2.Rows(0)(0)
+                        row("Error") = dt2.Rows(0)(0)
 
                         recipientVm.Id = dt2.Rows(0)(0)
                         recipientVm.BusinessEntityId = dt2.Rows(0)(1)
@@ -630,7 +630,7 @@ Public Class ExcelImport5498VM
                             Dim dtRecipient As DataTable
                             ds2 = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParameters3)
                             dtRecipient = ds2.Tables(0)
-                            DtImportedExcel(currentIndex)("Error") = dtRecipient.Rows(0)(0)
+                            row("Error") = dtRecipient.Rows(0)(0)
                             recipientVm.Id = dtRecipient.Rows(0)(0)
                             recipientVm.BusinessEntityId = dt.Rows(0)(0)
                         End If
@@ -719,7 +719,7 @@ Public Class ExcelImport5498VM
 
                     If dt2.Rows.Count > 0 Then
 
-                        DtImportedExcel(currentIndex)("Error") = ds.Tables(0).Rows(0)(1)
+                        row("Error") = dt2.Rows(0)(0)
                         recipientVm.Id = dt2.Rows(0)(0)
                         recipientVm.BusinessEntityId = dt2.Rows(0)(1)
 
@@ -750,7 +750,7 @@ Public Class ExcelImport5498VM
                             ds2 = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParameters3)
                             dtRecipient = ds2.Tables(0)
 
-                            DtImportedExcel(currentIndex)("Error") = ds2.Tables(0).Rows(0)(0)
+                            row("Error") = ds2.Tables(0).Rows(0)(0)
 
                             recipientVm.Id = dtRecipient.Rows(0)(0)
                             recipientVm.BusinessEntityId = dt.Rows(0)(0)
