@@ -186,7 +186,7 @@ Public Class ExcelImport5498Vm
             sqlParameterArray(1) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
             DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.Delete5498ByFiler, sqlParameterArray)
         Catch exp As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -258,7 +258,7 @@ Public Class ExcelImport5498Vm
                 If DtImportedExcel.Rows(i)("rname1").ToString = String.Empty AndAlso
                    DtImportedExcel.Rows(i)("LastName").ToString = String.Empty AndAlso
                    DtImportedExcel.Rows(i)("CompanyName").ToString = String.Empty AndAlso
-                   DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                   DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i)("Error") = "Blank"
                     DtImportedExcel.Rows(i)("rfin") = "Blank"
                     DtImportedExcel.Rows(i)("rname1") = "Name_Missing"
@@ -299,6 +299,7 @@ Public Class ExcelImport5498Vm
 
         Catch exp As Exception
             MsgBox(exp.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return exp.Message
         End Try
 
         Return String.Empty
@@ -370,9 +371,9 @@ Public Class ExcelImport5498Vm
         Try
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim ss = DtImportedExcel.Rows(i)("rfin").ToString().Trim
-                rname1 = DtImportedExcel.Rows(i)("rname1").ToString.Trim
-                lastName = DtImportedExcel.Rows(i)("LastName").ToString.Trim
-                name2 = DtImportedExcel.Rows(i)("CompanyName").ToString.Trim
+                rname1 = StringUtil.GetLeft(DtImportedExcel.Rows(i)("rname1").ToString, 40).Trim
+                lastName = StringUtil.GetLeft(DtImportedExcel.Rows(i)("LastName").ToString, 40).Trim
+                name2 = StringUtil.GetLeft(DtImportedExcel.Rows(i)("CompanyName").ToString, 40).Trim
 
                 ' The lookup string is the encrypted TIN, first name, last name and company,
                 ' joined by single spaces and trimmed. Modify builds Description in the same
