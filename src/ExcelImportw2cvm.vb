@@ -112,6 +112,7 @@ Public Class ExcelImportw2cvm
             ' query runs.
             title = ss.PackageProperties.Title
             If title Is Nothing Then
+                ss.Close()
                 Return "Please get the template and try again."
             Else
                 ' Closed before the OLE DB provider opens the same copy.
@@ -171,7 +172,7 @@ Public Class ExcelImportw2cvm
 
 
     ''' <summary>
-    ''' Returns the country Name for a code from lkupCountries. With no match, FirstOrDefault
+    ''' Returns the country Code for a code from lkupCountries. With no match, FirstOrDefault
     ''' returns Nothing and ToString on it throws. An unknown code and a database error
     ''' therefore both give an empty string.
     ''' </summary>
@@ -179,7 +180,7 @@ Public Class ExcelImportw2cvm
         Try
             Return (From form In _Context.lkupCountries
                     Where form.Code = CountryCode
-                    Select form.Name).FirstOrDefault().ToString()
+                    Select form.Code).FirstOrDefault().ToString()
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -269,7 +270,7 @@ Public Class ExcelImportw2cvm
 
                 ' A blank country code defaults to "US", which makes ValidateFields and Modify
                 ' read STATE and ZIP rather than PROVINCE and POSTALCODE. A non-blank code is
-                ' replaced with the name from GetCountry, or with an empty string when the
+                ' kept when GetCountry finds it, or replaced with an empty string when the
                 ' code is not found.
                 If DtImportedExcel.Rows(i)("COUNTRYCODE").ToString() = "" Then
                     DtImportedExcel.Rows(i)("COUNTRYCODE") = "US"
@@ -443,7 +444,7 @@ Public Class ExcelImportw2cvm
                 Dim Number As String = tax_id + " " + firstName + " " + lastName + " " + MI
                 Number = Number.Trim()
                 Dim sqlParams0 = New SqlParameter(2) {}
-                sqlParams0(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(i)("Error").ToString())
+                sqlParams0(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 sqlParams0(1) = New SqlParameter("@Number", Number)
                 Dim dsData = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams0)
                 If dsData.Tables(0).Rows.Count > 0 Then
@@ -553,7 +554,7 @@ Public Class ExcelImportw2cvm
                     sqlParams0(1) = New SqlParameter("@Number", Combo)
                     Dim dtRecipient = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams0).Tables(0)
                     If dtRecipient.Rows.Count > 0 Then
-                        DtImportedExcel(iRow)("Error") = dtRecipient.Rows(0)(0)
+                        drImportedExcel("Error") = dtRecipient.Rows(0)(0)
                         objVmRecipient.Id = dtRecipient.Rows(0)(0)
                         objVmRecipient.BusinessEntityId = dtRecipient.Rows(0)(1)
                         objVmRecipient.Update()
@@ -576,7 +577,7 @@ Public Class ExcelImportw2cvm
                             Dim dsUpdated As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParams2)
                             ' UpdateRecipient must return at least one row. An empty result
                             ' throws, and the Catch ends processing of all remaining rows.
-                            DtImportedExcel(iRow)("Error") = dsUpdated.Tables(0).Rows(0)(0)
+                            drImportedExcel("Error") = dsUpdated.Tables(0).Rows(0)(0)
                             objVmRecipient.Id = dsUpdated.Tables(0).Rows(0)(0)
                             objVmRecipient.BusinessEntityId = ds.Tables(0).Rows(0)(0)
                         End If
@@ -601,8 +602,7 @@ Public Class ExcelImportw2cvm
     End Function
 
     ''' <summary>
-    ''' Same steps as Modify, with two differences. The lookup key is not trimmed, and on a
-    ''' match Error receives column 1 of the result rather than column 0.
+    ''' Same steps as Modify, with one difference. The lookup key is not trimmed.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
 
@@ -645,7 +645,7 @@ Public Class ExcelImportw2cvm
                     Dim dsData = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams0)
                     Dim dtRecipient = dsData.Tables(0)
                     If dtRecipient.Rows.Count > 0 Then
-                        DtImportedExcel(iRow)("Error") = dsData.Tables(0).Rows(0)(1)
+                        drImportedExcel("Error") = dtRecipient.Rows(0)(0)
                         objVmRecipient.Id = dtRecipient.Rows(0)(0)
                         objVmRecipient.BusinessEntityId = dtRecipient.Rows(0)(1)
                         objVmRecipient.Update()
@@ -664,7 +664,7 @@ Public Class ExcelImportw2cvm
                             sqlParams2(0) = New SqlParameter("@RecipientEntityId", ds.Tables(0).Rows(0)(0))
                             sqlParams2(1) = New SqlParameter("@FullName", Combo)
                             Dim dsUpdated As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParams2)
-                            DtImportedExcel(iRow)("Error") = dsUpdated.Tables(0).Rows(0)(0)
+                            drImportedExcel("Error") = dsUpdated.Tables(0).Rows(0)(0)
                             objVmRecipient.Id = dsUpdated.Tables(0).Rows(0)(0)
                             objVmRecipient.BusinessEntityId = ds.Tables(0).Rows(0)(0)
                         End If
