@@ -30,9 +30,9 @@ Public Class Form1099AValidator
         Dim Min As DateTime = DateTime.Parse("1900-1-1")
 
         If Not String.IsNullOrEmpty(formVm.AcquisitionDate) Then
-            ' Only trimmed lengths of 8 to 10, such as 1/1/2017 or 12/31/2017, are parsed; other
+            ' Only trimmed lengths of 8 or more, such as 1/1/2017 or 12/31/2017, are parsed; shorter
             ' lengths pass with no error.
-            If formVm.AcquisitionDate.Trim().Length = 10 Or formVm.AcquisitionDate.Trim().Length = 8 Or formVm.AcquisitionDate.Trim().Length = 9 Or formVm.AcquisitionDate.Trim.Length = 0 Then
+            If formVm.AcquisitionDate.Trim().Length >= 8 Or formVm.AcquisitionDate.Trim.Length = 0 Then
                 ' Whitespace-only text trims to length 0, reaches TryParse and fails as a format
                 ' error.
                 If DateTime.TryParse(formVm.AcquisitionDate, testDate) = False Then
