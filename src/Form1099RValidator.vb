@@ -78,7 +78,7 @@ Public Class Form1099RValidator
 
         If String.IsNullOrEmpty(formVm.DistributionCode) = False Then
             If Not str.Contains(formVm.DistributionCode) Then
-                RetErrors.Add("Valid State Box7include|f10", "Box 7 is invalid.")
+                RetErrors.Add("Valid State Box7include|f7a", "Box 7 is invalid.")
             End If
         End If
 
