@@ -20,11 +20,11 @@ Public Class IrsForm1094BVM:Inherits _BaseIrsFormVM
         MyBase.New(currentRecipientVm)
     End Sub
     Public Function GetCountry(CountryCode As String) As String
-        ' An unknown code makes FirstOrDefault return Nothing, so ToString then throws
-        ' NullReferenceException.
-        Return (From form In _Context.lkupCountries
+        ' An unknown code makes FirstOrDefault return Nothing, so an empty name is returned.
+        Dim countryName = (From form In _Context.lkupCountries
                 Where form.Code = CountryCode
-                Select form.Name).FirstOrDefault().ToString
+                Select form.Name).FirstOrDefault()
+        Return If(countryName Is Nothing, String.Empty, countryName.ToString)
     End Function
     '*************************************************************************************************************************************
     '1094
@@ -54,10 +54,11 @@ Public Class IrsForm1094BVM:Inherits _BaseIrsFormVM
             DtTax.Clear()
             ReDim Prms(1)
             Prms(0) = New SQLiteParameter("@FilerId", FilerId.ToString)
-            ' On any exception this returns Nothing without a message.
+            ' On any exception this shows the message and returns Nothing.
             DtTax = DBUtils.ExecuteSQLiteDataset(DBConnString, QueryBuilder.Get1094TaxData, Prms).Tables(0)
             Return DtTax
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
 
@@ -68,10 +69,11 @@ Public Class IrsForm1094BVM:Inherits _BaseIrsFormVM
             DtRecip.Clear()
             ReDim Prms(1)
             Prms(0) = New SQLiteParameter("@FilerId", FilerId.ToString)
-            ' On any exception this returns Nothing without a message.
+            ' On any exception this shows the message and returns Nothing.
             DtRecip = DBUtils.ExecuteSQLiteDataset(DBConnString, QueryBuilder.GetTotalFormCountFrom1095B, Prms).Tables(0)
             Return DtRecip
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
     Public Function UpdateTaxData() As Dictionary(Of String, String)
