@@ -609,8 +609,8 @@ Public Class IrsForm1094Cvm
                 End If
             Else
                 ' This is the same parameter set as the update branch without @Id. The new row's
-                ' id comes from the database, and Me.Id is not changed here, so a second save from
-                ' this instance takes the insert path again.
+                ' id comes from the database and is read back into Me.Id, so a second save from
+                ' this instance takes the update path.
                 Dim sqlParameters = {
                    Nothing,
                    New SQLiteParameter("@FilerId", CurrRecipientVm.ParentFilerVm.Id),
@@ -771,6 +771,8 @@ Public Class IrsForm1094Cvm
                 ' As with the update, the saved message depends on the affected-row count being
                 ' above zero.
                 If DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1094C, sqlParameters) > 0 Then
+                    Dim idParameters As SQLiteParameter() = {Nothing}
+                    Me.Id = CInt(DbUtils.ExecuteSqLiteDataset(DataConnString, "SELECT MAX(Id) FROM " & Me.FormTableName, idParameters).Tables(0).Rows(0)(0))
                     MsgBox(QueryBuilder.TaxformSaved,, "1094-C")
                 End If
             End If
