@@ -544,7 +544,7 @@ Public Class IrsForm1095BVM
         ' the Integer.Parse below run before the Try, so their exceptions reach the caller
         ' instead of the returned dictionary.
         Dim maxTransId As String =
-            (From form In _Context.IrsFormData1095B Where form.RecipientId = Me.RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+            (From form In _Context.IrsFormData1095B Where form.RecipientId = Me.RecipientId Select form.ClientId).AsEnumerable().Where(Function(id) Not String.IsNullOrWhiteSpace(id)).Select(Function(id) Integer.Parse(id)).DefaultIfEmpty(0).Max().ToString()
         If String.IsNullOrWhiteSpace(maxTransId) Then
             maxTransId = 1
         Else
