@@ -3746,11 +3746,13 @@ Public Class IrsForm1095CVM
 
 
             End If
+            Return Result
 
         Catch ex As Exception
-            ' The error text is shown to the user and swallowed, so callers cannot tell a failed
+            ' The error text is shown to the user and returned, so callers can tell a failed
             ' delete from a successful one.
             MsgBox(ex.Message)
+            Return ex.Message
         Finally
 
         End Try
