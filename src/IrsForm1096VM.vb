@@ -62,7 +62,7 @@ Public Class IrsForm1096VM
 	Public Function GetCountry(ByVal CountryCode As String) As String
 		Return (From form In _Context.lkupCountries
 				Where form.Code = CountryCode
-				Select form.Name).FirstOrDefault().ToString
+				Select form.Name).FirstOrDefault()?.ToString
 	End Function
 
 	''' <summary>
@@ -91,7 +91,7 @@ Public Class IrsForm1096VM
 			_BaseIrsFormVM.DtTax = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "Get1096TaxData", _paramArray).Tables(0)
 			Return _BaseIrsFormVM.DtTax
 		Catch ex As Exception
-
+			MsgBox(ex.Message)
 		End Try
 	End Function
 
