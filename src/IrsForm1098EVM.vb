@@ -71,6 +71,7 @@ Public Class IrsForm1098EVM
             Return DtFiler
         Catch ex As Exception
             MsgBox(ex.Message)
+            Throw
         End Try
 
 
@@ -102,6 +103,7 @@ Public Class IrsForm1098EVM
             Return DtTax
         Catch ex As Exception
             MsgBox(ex.Message)
+            Throw
         End Try
     End Function
 
@@ -122,6 +124,7 @@ Public Class IrsForm1098EVM
             Return DtTax
         Catch ex As Exception
             MsgBox(ex.Message)
+            Throw
         End Try
     End Function
 
@@ -130,7 +133,7 @@ Public Class IrsForm1098EVM
 
         ' Next entry number for this recipient: their highest stored ClientId plus one, or 1 when
         ' they have none. Example: a last ClientId of "4" gives 5.
-        Dim TransId As String = _Context.IrsFormData1098E.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+        Dim TransId As String = _Context.IrsFormData1098E.Where(Function(form) form.RecipientId = RecipientId).Select(Function(form) form.ClientId).AsEnumerable().OrderByDescending(Function(id) Val(id)).FirstOrDefault
         If String.IsNullOrWhiteSpace(TransId) Then
             TransId = 1
         Else
