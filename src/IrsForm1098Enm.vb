@@ -122,7 +122,7 @@ Public Class IrsForm1098Enm
         ' The next ClientId is one past the highest existing ClientId for this recipient. For
         ' example, "7" gives 8, and no forms give 1. The value is stored back into a String
         ' variable.
-        Dim lastClientId = (From form In Context.IrsFormData1098E Where form.RecipientId = Me.RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+        Dim lastClientId = (From form In Context.IrsFormData1098E Where form.RecipientId = Me.RecipientId Select form.ClientId).AsEnumerable().OrderByDescending(Function(id) Val(id)).FirstOrDefault()
         If String.IsNullOrWhiteSpace(lastClientId) Then
             lastClientId = 1
         Else
