@@ -67,14 +67,15 @@ Public Class IrsForm1098TVM
             Dim i = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormByRecipient", myparams)
             If i > 0 Then
                 StringUtil.RetVar = MyMsg.xMsgBox("Tax form deleted.", "1098-T", MyMsg.FlagType.mbInformation, MyMsg.DefaultButton.mbDefaultButton3)
+                Return "1"
             End If
 
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
-        ' This always returns "1", whether a row was deleted, nothing matched, or an error was
-        ' shown.
-        Return "1"
+        ' This returns "1" only when a row was deleted, and "0" when nothing matched or an
+        ' error was shown.
+        Return "0"
 
     End Function
 
@@ -117,7 +118,7 @@ Public Class IrsForm1098TVM
 
     Public Function RetrieveTaxData(ByRef RecipientId As Integer, ByRef FilerId As Integer, ByRef Transaction As String) As DataTable
         Try
-            DtTax.Clear()
+            DtTax = New DataTable()
 
             Dim parms(3) As SqlClient.SqlParameter
             parms(0) = New SqlClient.SqlParameter("@RecipientId", RecipientId)
@@ -142,7 +143,7 @@ Public Class IrsForm1098TVM
         ' This local TransId hides the property. Me.TransId below refers to the property.
         Dim TransId As String = (From form In _Context.IrsFormData1098t
                                  Where form.RecipientId = Me.RecipientId
-                                 Order By form.ClientId Descending
+                                 Order By form.ClientId.Length Descending, form.ClientId Descending
                                  Take 1 Select form.ClientId).FirstOrDefault()
         ' The next number is the recipient's highest ClientId plus one, or 1 if none exist.
         ' For example, a last ClientId of "4" gives "5". A non-numeric ClientId makes
