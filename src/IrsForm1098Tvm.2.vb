@@ -51,7 +51,7 @@ Public Class IrsForm1098Tvm
     End Sub
 
     Public Overrides Function Delete() As String
-        Dim success = "1"
+        Dim success = "0"
 
         Try
             Dim dbParams(3) As SQLiteParameter
@@ -60,6 +60,7 @@ Public Class IrsForm1098Tvm
 
             Dim rowCount As Integer = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.DeleteTaxForm1098T, dbParams)
             If rowCount > 0 Then
+                success = "1"
 
                 MsgBox(QueryBuilder.TaxformDeleted, vbApplicationModal, "1098-T")
                 ' The summary is refreshed only when a row was removed. It uses CurrFilerId, which
@@ -248,7 +249,7 @@ Public Class IrsForm1098Tvm
                 rowCount = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1098T, dbParams)
             End If
             ' The message and the summary refresh happen only when the query changed a row.
-            If rowCount > 0 AndAlso CBool(IsVoid) = False Then
+            If rowCount > 0 AndAlso (IsVoid = "Null" OrElse CBool(IsVoid) = False) Then
 
                 MsgBox(QueryBuilder.TaxformSaved, vbApplicationModal, "1098-T")
 
