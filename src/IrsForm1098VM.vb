@@ -292,9 +292,9 @@ Public Class IrsForm1098VM
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errAccs As New Dictionary(Of String, String)
         ' This local TransId hides the public field. Later lines use Me.TransId where they mean
-        ' the field. It takes the first ClientId in descending order among this recipient's 1098
-        ' rows.
-        Dim TransId As String = (From form In _Context.IrsFormData1098.OrderByDescending(Function(form) form.ClientId).Where(Function(form) form.RecipientId = RecipientId).Take(1) Select form.ClientId).FirstOrDefault
+        ' the field. It takes the highest ClientId, ordered by length and then text so numbers sort
+        ' by value, among this recipient's 1098 rows.
+        Dim TransId As String = (From form In _Context.IrsFormData1098.OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Where(Function(form) form.RecipientId = RecipientId).Take(1) Select form.ClientId).FirstOrDefault
 
         ' The next ClientId follows the last one: no rows gives "1", and a last ClientId of "4"
         ' gives "5". The Integer assigned here is stored as its string form.
