@@ -67,6 +67,7 @@ Public Class IrsForm1099AVM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     Public Function RetrievePayerData(ByRef filerId As Integer) As DataTable
@@ -156,22 +157,22 @@ Public Class IrsForm1099AVM
         ' 2. Add 1 to that, this is the new Transaction Id.
         ' 3. Add the record with this TransId.
         ' By design, each new record gets 1 higher TransId.
-        Dim TransId As String
-        ' The next form number is the highest ClientId stored for this recipient plus one. With no
-        ' forms yet the value is 1; with a highest ClientId of "3" the new form gets "4".
-        TransId = (From form In _Context.IrsFormData1099A
-                   Where form.RecipientId = Me.RecipientId
-                   Order By form.ClientId Descending
-                   Select form.ClientId).Take(1).FirstOrDefault
-
-        If String.IsNullOrWhiteSpace(TransId) Then
-            TransId = 1
-        Else
-            TransId = (Integer.Parse(TransId) + 1)
-        End If
         Dim IsEdit As Boolean = False
 
         Try
+            Dim TransId As String
+            ' The next form number is the highest ClientId stored for this recipient plus one. With no
+            ' forms yet the value is 1; with a highest ClientId of "3" the new form gets "4".
+            TransId = (From form In _Context.IrsFormData1099A
+                       Where form.RecipientId = Me.RecipientId
+                       Select form.ClientId).ToList().OrderByDescending(Function(c) If(String.IsNullOrWhiteSpace(c), 0, Integer.Parse(c))).FirstOrDefault
+
+            If String.IsNullOrWhiteSpace(TransId) Then
+                TransId = 1
+            Else
+                TransId = (Integer.Parse(TransId) + 1)
+            End If
+
             ' A TransId already set on the view model means an existing form is being edited. Its
             ' own number is kept and IsEdit tells SaveForm1099a to update rather than add.
             If Not String.IsNullOrWhiteSpace(Me.TransId) Then
