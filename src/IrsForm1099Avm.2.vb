@@ -81,15 +81,15 @@ Public Class IrsForm1099Avm
     Public Function IsPrinted1099A(ByRef form As String) As String
         Dim result As String
         Try
-            ' Clear empties the table already handed to earlier callers before the field is
-            ' replaced. On failure the returned table is left empty.
-            DtFiler.Clear()
+            ' The print status is read into its own table, so the payer table already handed to
+            ' earlier callers is left as it was.
+            Dim printStatus As DataTable
             Dim sqlParameters(2) As SQLite.SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@ClientId", TransId)
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1099A, sqlParameters).Tables(0)
+            printStatus = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1099A, sqlParameters).Tables(0)
             ' An empty result throws here and is caught, so a missing record reads as "False".
-            result = DtFiler.Rows(0)("IsPrinted").ToString
+            result = printStatus.Rows(0)("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, , form)
             result = "False"
