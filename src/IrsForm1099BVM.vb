@@ -191,7 +191,7 @@ Public Class IrsForm1099BVM
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim dicResult As New Dictionary(Of String, String)
         '1. generate new transaction Id - max number of client_id in the irsform data 
-        Dim new_TransId As String = (From form In _Context.IrsFormData1099b Where form.RecipientId = RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+        Dim new_TransId As String = (From form In _Context.IrsFormData1099b Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
         ' With no saved transaction for this recipient the first id is "1". Otherwise the top
         ' id plus one, e.g. "4" becomes "5". The Integer result is stored back as text.
         If String.IsNullOrWhiteSpace(new_TransId) Then
