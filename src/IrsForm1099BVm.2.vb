@@ -125,14 +125,14 @@ Public Class IrsForm1099BVm
     ''' </summary>
     Public Function IsPrinted1099B(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlCmdParameters(2) As SQLiteParameter
             sqlCmdParameters(0) = New SQLiteParameter("@ClientId", TransId)
             sqlCmdParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(BaseVm.DataConnString, QueryBuilder.IsPrinted1099B, sqlCmdParameters).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(BaseVm.DataConnString, QueryBuilder.IsPrinted1099B, sqlCmdParameters).Tables(0)
             ' A missing row makes Rows(0) throw, so the caller gets "False" rather than an empty
             ' result.
-            Return DtFiler.Rows(0)("IsPrinted").ToString()
+            Return dtFlag.Rows(0)("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, vbApplicationModal + vbOKOnly, form)
             Return "False"
@@ -144,12 +144,12 @@ Public Class IrsForm1099BVm
     ''' </summary>
     Public Function IsEfiled1099B(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlCmdParameters(2) As SQLiteParameter
             sqlCmdParameters(0) = New SQLiteParameter("@ClientId", TransId)
             sqlCmdParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(BaseVm.DataConnString, QueryBuilder.IseFiled1099B, sqlCmdParameters).Tables(0)
-            Return DtFiler.Rows(0)("IsEFile").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(BaseVm.DataConnString, QueryBuilder.IseFiled1099B, sqlCmdParameters).Tables(0)
+            Return dtFlag.Rows(0)("IsEFile").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, vbApplicationModal + vbOKOnly, form)
             Return "False"
