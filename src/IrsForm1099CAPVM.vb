@@ -231,7 +231,7 @@ Public Class IrsForm1099CAPVM
         ' one. If the last is "4", this gives "5". With no forms it gives "1". Integer.Parse
         ' runs outside the Try, so a non-numeric ClientId throws to the caller instead of
         ' landing in the returned dictionary.
-        Dim TransactionId As String = (From form In _Context.IrsFormData1099Cap Where form.RecipientId = Me.RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+        Dim TransactionId As String = (From form In _Context.IrsFormData1099Cap Where form.RecipientId = Me.RecipientId Select form.ClientId).AsEnumerable().OrderByDescending(Function(id) If(String.IsNullOrWhiteSpace(id), 0, Integer.Parse(id))).FirstOrDefault
         If String.IsNullOrWhiteSpace(TransactionId) Then
             TransactionId = 1
         Else
