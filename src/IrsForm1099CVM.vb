@@ -122,7 +122,7 @@ Public Class IrsForm1099CVM : Inherits _BaseIrsFormVM
 
         Dim ClientId As String = (From form In _Context.IrsFormData1099c
                                   Where form.RecipientId = Me.RecipientId
-                                  Order By form.ClientId Descending
+                                  Order By form.ClientId.Length Descending, form.ClientId Descending
                                   Take 1
                                   Select LastClientId = form.ClientId).FirstOrDefault
 
