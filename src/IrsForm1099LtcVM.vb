@@ -349,7 +349,7 @@ Public Class IrsForm1099LtcVM
         ' A new form's ClientId is the recipient's highest stored ClientId plus one, so a stored
         ' "4" gives 5. CInt needs that stored value to be numeric, and this step runs outside the
         ' Try.
-        Dim maxNum = (From form In _Context.IrsFormData1099Ltc Where form.RecipientId = RecipientId Order By form.ClientId Descending Select form.ClientId).Take(1).FirstOrDefault()
+        Dim maxNum = (From form In _Context.IrsFormData1099Ltc Where form.RecipientId = RecipientId Select form.ClientId).AsEnumerable().Where(Function(c) Not String.IsNullOrWhiteSpace(c)).OrderByDescending(Function(c) CInt(c)).FirstOrDefault()
         ' No earlier form for this recipient, so numbering starts at 1. maxNum is a String here,
         ' so the number is stored as text.
         If String.IsNullOrWhiteSpace(maxNum) Then
