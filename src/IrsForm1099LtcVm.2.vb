@@ -152,7 +152,7 @@ Public Class IrsForm1099LtcVm
         ' the Try, so a non-numeric ClientId throws to the caller.
         Dim tempTransId As String = (From form In Context.IrsFormData1099Ltc
                                      Where form.RecipientId = RecipientId
-                                     Order By form.ClientId Descending
+                                     Order By form.ClientId.Length Descending, form.ClientId Descending
                                      Take 1
                                      Select form.ClientId).FirstOrDefault
 
