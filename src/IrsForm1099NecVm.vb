@@ -205,7 +205,7 @@ Public Class IrsForm1099NecVm
             p(23) = New SQLiteParameter("@IsStateFiling2", Me.IsStateFiling2)
             p(24) = New SQLiteParameter("@FilerId", CurrFilerId)
             p(25) = New SQLiteParameter("@FilerId", CurrFilerId)
-            p(26) = New SQLiteParameter("@IsFATCA", 0)
+            p(26) = New SQLiteParameter("@IsFATCA", Me.IsFatcaFilingRequirement)
             p(27) = New SQLiteParameter("@AmtCashTips", Me.CashTips)
             p(28) = New SQLiteParameter("@TTOC1", Me.TTOC1)
             p(29) = New SQLiteParameter("@TTOC2", Me.TTOC2)
