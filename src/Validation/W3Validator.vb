@@ -58,7 +58,7 @@ Public Class W3Validator
             If formVm.TotalW2.Equals("0") Then
                 RetErrors.Add("Validation Box C|C", " Box C must be greater than 0.")
             Else
-                If Val(formVm.TotalW2) > 250 Then
+                If Val(formVm.TotalW2.Replace(",", "")) > 250 Then
                     MsgBox("IRS requires electronic filing for more than 250 forms.", vbInformation, "W-3")
                 End If
             End If
