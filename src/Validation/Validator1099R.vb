@@ -109,7 +109,7 @@ Namespace Validation
             If Not String.IsNullOrEmpty(formVm.DistributionCode) Then
                 If codeArray.Contains(formVm.DistributionCode) = False Then
                     ' The indexer is used, so a repeated key overwrites instead of throwing.
-                    RetErrors("Valid State Box7include|f10") = "Box 7 is invalid."
+                    RetErrors("Valid State Box7include|f7a") = "Box 7 is invalid."
                 End If
             End If
 
