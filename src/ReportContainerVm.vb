@@ -29,7 +29,7 @@ Public Class ReportContainerVm
     ''' a payer is chosen.
     ''' </summary>
     Public StrWhere As String = "0"
-    Public StrRecipient As String = String.Empty
+    Public StrRecipient As String = "0"
     Public StrSort As String
     Public StrCopy As String = String.Empty
     Private _sql As String
