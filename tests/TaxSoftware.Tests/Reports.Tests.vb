@@ -100,6 +100,13 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
+    Public Sub SummaryOfOnePayerWithNoRecipientChosenHoldsItsForms()
+        SaveForm(GetType(IrsForm1099NecVm), 1, "NonEmployeeCompensation", "250")
+        Assert.True(New ReportContainerVm With {.StrReport = "Summary Report", .StrTaxForm = "1099-NEC", .StrWhere = _payers(1).Id.ToString()}.LoadReport())
+        Assert.Equal({"Park"}, ReportContainerVm.Dt.Rows.Cast(Of DataRow).Select(Function(r) r("R_LNAME").ToString()))
+    End Sub
+
+    <Fact>
     Public Sub SummarySortedByTinDecryptsToSortAndKeepsTheTinsEncrypted()
         SaveForm(GetType(IrsForm1099NecVm), 0, "NonEmployeeCompensation", "100")
         SaveForm(GetType(IrsForm1099NecVm), 1, "NonEmployeeCompensation", "250")

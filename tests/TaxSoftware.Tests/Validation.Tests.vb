@@ -234,6 +234,7 @@ Public Class ValidationTests
     <InlineData("W-2G", "WagerType=", "Validation BOX3 amount Valid|BOX3", "A wager code is required in Box 3. Valid codes include 1, 2, 3, 4, 5, 6, 7, 8, or 9.")>
     <InlineData("W-3", "TotalW2=0", "Validation Box C|C", " Box C must be greater than 0.")>
     <InlineData("W-3C", "ContactPerson=", "Validation of ContactPerson", "The contact name is required.")>
+    <InlineData("W-3C", "WagesCorrect=41000.00", "Validation Box 1 PREblank|PRE_BOX1", " When Box 1 correcting a value, the corresponding previously reported Box 1 amount must be provided.")>
     Public Sub FormRuleGivesItsKeyAndMessage(form As String, boxes As String, key As String, message As String)
         Dim validatorName = Cases(form)(2).Split(" "c)(0)
         Dim errors = If(Check(validatorName, "Valid", NewForm(form, boxes)), Check(validatorName, "ValidForm", NewForm(form, boxes)))
