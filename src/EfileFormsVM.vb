@@ -719,8 +719,10 @@ Partial Public Class EfileFormsVM
             MsgBox("Your forms are in import queue. Visit https://" + userDT.Tables(0).Rows(0)("PartnerSite").ToString + " to check their status.", , "Time Out")
 
         Catch ex As ServiceModel.EndpointNotFoundException
+            Reset(tables1, FormType, FilterId)
             MsgBox("Cannot connect to the service.", , "Connection Error")
         Catch ex As ServiceModel.CommunicationException
+            Reset(tables1, FormType, FilterId)
             MsgBox("Cannot connect to E-file site. Please check your network connection.", , "Connection Error")
         Catch ex As Exception
             Dim MsgError As String = vbNullString
