@@ -300,11 +300,10 @@ Public Class EfileTax1099Int
                    ' code. For example, "US, 12345" gives the country "US" and the zip "12345". A
                    ' non-blank value shorter than four characters makes Remove throw, which fails
                    ' the whole batch.
+                   filerCountry = String.Empty
                    If Not String.IsNullOrEmpty(filerZipCode.Trim()) Then
                        filerCountry = StringUtil.GetLeft(filerZipCode, 4)
                        filerCountry = Replace(filerCountry, ", ", "")
-                       ' A blank zip leaves filerCountry unchanged from the previous row, since
-                       ' the variable is declared outside the loop.
                        filerZipCode = filerZipCode.Remove(0, 4)
                    End If
 

@@ -352,6 +352,7 @@ Public Class EfileTax1099Nec
                 ' The first four characters become the country, with any ", " taken out, and the
                 ' ZIP keeps the rest. For example, "AB, 12345" gives country "AB" and ZIP "
                 ' 12345", which is trimmed to "12345" when assigned.
+                FilerCountry = String.Empty
                 If Not String.IsNullOrEmpty(P_ZIP.Trim()) Then
                     'get FilerCountry if not in USA "737313, INDIA"
                     FilerCountry = StringUtil.GetLeft(P_ZIP, 4)
@@ -379,6 +380,7 @@ Public Class EfileTax1099Nec
                 R_CITY = _dataset1.Tables(0).Rows(i)("RecCity").ToString()
                 R_STATE = _dataset1.Tables(0).Rows(i)("RecState").ToString()
                 R_ZIP = _dataset1.Tables(0).Rows(i)("RecZip").ToString()
+                RecipCountry = String.Empty
                 If Not String.IsNullOrEmpty(R_ZIP.Trim()) Then
                     'get RecipCountry if not in USA "737313, INDIA"
                     RecipCountry = StringUtil.GetLeft(R_ZIP, 4)

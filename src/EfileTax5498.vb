@@ -368,6 +368,7 @@ Public Class EfileTax5498
                 ' example, "US, 12345" splits into country "US" and zip "12345". A non-blank
                 ' value shorter than four characters makes Remove throw, which aborts the
                 ' whole batch.
+                filerCountry = String.Empty
                 If Not String.IsNullOrEmpty(filerZip.Trim) Then
                     filerCountry = StringUtil.GetLeft(filerZip, 4)
                     filerCountry = Replace(filerCountry, ", ", "")
