@@ -82,7 +82,7 @@ Inherits BaseVm
             Dim strFilers As String = "SELECT f.Id, 
                     CASE 
                     WHEN bus.PersNameFirst = '' OR bus.PersNameFirst IS NULL then bus.EntityName1
-                    ELSE bus.PersNameFirst || ' ' || bus.PersNameLast || ' ' || bus.EntityName1
+                    ELSE bus.PersNameFirst || ' ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.EntityName1, '')
                     END EntityName1 
                     FROM Filer f 
                         INNER JOIN Recipient r ON f.id = r.FilerId 
