@@ -250,10 +250,12 @@ Public Class EfileTax1095B
             efileTaxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
 
             ' A Nothing result means GetTaxData caught and logged an exception. The same rows
-            ' are mapped once more. If that also returns Nothing, Nothing is passed on to
-            ' Export.
+            ' are mapped once more. If that also returns Nothing, nothing is exported.
             If efileTaxData Is Nothing Then
                 efileTaxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
+            End If
+            If efileTaxData Is Nothing Then
+                Throw New InvalidOperationException("1095-B tax data could not be collected. See the log for details.")
             End If
 
             Dim excelData As New ExportExcelData

@@ -226,6 +226,9 @@ Public Class EfileTax1098
             If taxDataList Is Nothing Then
                 taxDataList = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If taxDataList Is Nothing Then
+                Throw New InvalidOperationException("1098 tax data could not be collected. See the log for details.")
+            End If
             Dim ex As New ExportExcelData()
             ex.Export(taxDataList, filePath, Nothing, Nothing)
 

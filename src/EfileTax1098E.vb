@@ -215,6 +215,9 @@ Public Class EfileTax1098E
             If efileTaxData Is Nothing Then
                 efileTaxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If efileTaxData Is Nothing Then
+                Throw New InvalidOperationException("1098-E tax data could not be collected. See the log for details.")
+            End If
             Dim exporter As New ImportExport.Efile.ExportExcelData
             ' export tax data to spreadsheet
             exporter.Export(efileTaxData, saveFilePath, Nothing, Nothing)

@@ -239,6 +239,9 @@ Public Class EfileTax1098T
             If taxDataList Is Nothing Then
                 taxDataList = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If taxDataList Is Nothing Then
+                Throw New InvalidOperationException("1098-T tax data could not be collected. See the log for details.")
+            End If
 
             Dim exportExcel As New ImportExport.Efile.ExportExcelData
             exportExcel.Export(taxDataList, sPathFile, Nothing, Nothing)

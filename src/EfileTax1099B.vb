@@ -217,6 +217,7 @@ Inherits BaseVm
             Dim oTaxData As New List(Of Object)
             oTaxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
             If oTaxData Is Nothing Then oTaxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
+            If oTaxData Is Nothing Then Throw New InvalidOperationException("1099-B tax data could not be collected. See the log for details.")
 
             Dim xp As New ExportExcelData
             xp.Export(oTaxData, strFullPath, Nothing, Nothing)

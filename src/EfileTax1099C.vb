@@ -212,6 +212,9 @@ Public Class EfileTax1099C : Inherits BaseVm
             If list Is Nothing Then
                 list = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If list Is Nothing Then
+                Throw New InvalidOperationException("1099-C tax data could not be collected. See the log for details.")
+            End If
 
             Dim excelExport As New ExportExcelData
             excelExport.Export(list, destFileName, Nothing, Nothing)

@@ -142,6 +142,9 @@ Public Class EfileTax1099Div
             If records Is Nothing Then
                 records = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If records Is Nothing Then
+                Throw New InvalidOperationException("1099-DIV tax data could not be collected. See the log for details.")
+            End If
             Call New ExportExcelData().Export(records, fileName, Nothing, Nothing)
             MyMsg.FlushMemory()
             File.Copy(fileName, Path.Combine(EfileFolderPath, "1099Div_forEfile.xlsx"), True)

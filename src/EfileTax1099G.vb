@@ -189,10 +189,13 @@ Public Class EfileTax1099G
             Dim path1 As String = System.IO.Path.Combine(UserTempPath, "1099G-" & EfileSpreadsheet)
             Dim taxData = New List(Of Object)
             ' GetTaxData returns Nothing on any row error, so it is tried once more. If it
-            ' fails again, Nothing is passed to Export.
+            ' fails again, nothing is exported.
             taxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
             If taxData Is Nothing Then
                 taxData = GetTaxData(_dataset1.Tables(0).Rows.Count)
+            End If
+            If taxData Is Nothing Then
+                Throw New InvalidOperationException("1099-G tax data could not be collected. See the log for details.")
             End If
             Dim se = New ExportExcelData()
             se.Export(taxData, path1, Nothing, Nothing)

@@ -206,6 +206,9 @@ Public Class EfileTax1099Misc
             If propsList Is Nothing Then
                 propsList = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If propsList Is Nothing Then
+                Throw New InvalidOperationException("1099-MISC tax data could not be collected. See the log for details.")
+            End If
             Dim expoImpo As New ExportExcelData() 'ImportExport.Efile.ExportExcelData
             expoImpo.Export(propsList, tempExcelFile, Nothing, Nothing)
             ' Overwrites any earlier spreadsheet of this name in the e-file folder. The temp

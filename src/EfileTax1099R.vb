@@ -211,6 +211,9 @@ Public Class EfileTax1099R
             If result Is Nothing Then
                 result = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If result Is Nothing Then
+                Throw New InvalidOperationException("1099-R tax data could not be collected. See the log for details.")
+            End If
             Dim export As ExportExcelData = New ExportExcelData
             export.Export(result, strSpreadsheetFilePath, Nothing, Nothing)
             FlushMemory()

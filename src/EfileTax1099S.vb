@@ -256,6 +256,9 @@ Public Class EfileTax1099S
 
                 data = Me.GetTaxData((_dataset1.Tables(0).Rows.Count))
             End If
+            If (data Is Nothing) Then
+                Throw New InvalidOperationException("1099-S tax data could not be collected. See the log for details.")
+            End If
 
             Dim exportExcel = New ExportExcelData()
             exportExcel.Export(data, fileFullPath, Nothing, Nothing)

@@ -248,6 +248,9 @@ Public Class EfileTax5498
             If listOfData Is Nothing Then
                 listOfData = GetTaxData(_dataset1.Tables(0).Rows.Count())
             End If
+            If listOfData Is Nothing Then
+                Throw New InvalidOperationException("5498 tax data could not be collected. See the log for details.")
+            End If
             Dim exportFromList As New ImportExport.Efile.ExportExcelData()
             exportFromList.Export(listOfData, destinationFileName, Nothing, Nothing)
             MyMsg.FlushMemory()

@@ -224,6 +224,9 @@ Public Class EfileTaxW2
             If efileDataList Is Nothing Then
                 efileDataList = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
+            If efileDataList Is Nothing Then
+                Throw New InvalidOperationException("W-2 tax data could not be collected. See the log for details.")
+            End If
 
             newExcelExport.Export(efileDataList, excelSettingsFile, Nothing, Nothing)
             MyMsg.FlushMemory()
