@@ -140,6 +140,23 @@ Public Class EfileTests
         Assert.Empty(_boxes.Texts)
     End Sub
 
+    ''' <summary>Each recipient goes out with its own country (the second has none) and its TIN, three zeros in a row or not.</summary>
+    <Theory>
+    <InlineData("1099-R", "IrsForm1099Rvm", "AmtGrossDistribution=#;IsFatca=False;IsNotDetermined=False;IsTotalDistribution=False")>
+    <InlineData("1095-B", "IrsForm1095BVm", "OriginCoverage=B;EmployerName=#")>
+    Public Sub EachRecipientGoesOutWithItsOwnCountryAndTin(formType As String, vmType As String, sets As String)
+        Dim payer = AddForms(vmType, sets)
+        _data.Query("UPDATE BusinessEntity SET AddressCountryCode = 'CA', AddressPostalCode = 'K1A 0B1' WHERE PersNameLast = 'Reyes1'")
+        _data.Query("UPDATE BusinessEntity SET AddressCountryCode = '', AddressPostalCode = '', TaxId = '" & DataEncryption.Encrypt("123-45-6000") & "' WHERE PersNameLast = 'Reyes2'")
+        _boxes.Texts.Clear()
+
+        Assert.Equal("Completed", Efile(formType, payer).EfileResult)
+        Dim rows = Preview().Split({"<tr>"}, StringSplitOptions.None)
+        Assert.Contains("<td>CA</td>", rows.Single(Function(r) r.Contains("Reyes1")))
+        Assert.DoesNotContain("<td>CA</td>", rows.Single(Function(r) r.Contains("Reyes2")))
+        Assert.Contains("<td>123-45-6000</td>", rows.Single(Function(r) r.Contains("Reyes2")))
+    End Sub
+
     <Fact>
     Public Sub Form1095cGoesWithIts1094cInOneWorkbook()
         Dim payer = AddForms("IrsForm1095Cvm", "CoverageAllMonths=1E;CurrentAge=41;ContributionAllMonths=#")
