@@ -121,12 +121,12 @@ Public Class ExcelImport1095Cvm
     End Function
 
     Public Overrides Sub DeleteData()
-        ' Any exception is swallowed, so the caller gets no sign that the delete failed.
         Try
             Dim paramIrs(2) As SQLiteParameter
             paramIrs(1) = New SQLiteParameter("@FilerId", FilerId)
             DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.Delete1095CByFiler, paramIrs)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
