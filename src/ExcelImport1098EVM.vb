@@ -354,15 +354,14 @@ Public Class ExcelImport1098EVM
             Dim paramsRecip(2) As SqlParameter
             paramsRecip(0) = New SqlParameter("@FormTable", "IrsFormData1098E")
             paramsRecip(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
-            ' Any failure is swallowed, so callers cannot tell whether the filer's 1098E forms
-            ' were removed.
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", paramsRecip)
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim i As Integer = 0
         Try
             Dim cnt = DtImportedExcel.Rows.Count - 1
 
@@ -407,7 +406,7 @@ Public Class ExcelImport1098EVM
 
                 ' A row with no first name, no last name and no error is treated as an empty
                 ' template line. It is marked "Blank" and removed by the reverse loop below.
-                If DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LASTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                If DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LASTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i).Item("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     DtImportedExcel.Rows(i).Item("TIN") = "Blank"
                     DtImportedExcel.Rows(i).Item("FIRSTNAME") = "Name_Missing"
@@ -450,6 +449,12 @@ Public Class ExcelImport1098EVM
             Dim strMsg As String = ex.Message
             Dim CaptionMsg As String = "Excel Data Validation"
             StringUtil.RetVar = MyMsg.xMsgBox(strMsg, CaptionMsg & "", MyMsg.MyButtons.MyOKOnly + MyMsg.MyIcons.MyStopIcon, MyMsg.DefaultButton.Button1, )
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For j As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(j)("Error").ToString() = String.Empty Then
+                    DtImportedExcel.Rows(j)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
     End Function
 
@@ -865,7 +870,7 @@ Public Class ExcelImport1098EVM
                 '  No real primary key for 1098E so check that one does not already exist before insert
                 Dim strClientId = (From form In _Context.IrsFormData1098E
                                    Where form.RecipientId = irSec
-                                   Order By form.ClientId Descending
+                                   Order By form.ClientId.Length Descending, form.ClientId Descending
                                    Take 1
                                    Select form.ClientId).FirstOrDefault
 
