@@ -166,7 +166,7 @@ Public Class ExcelImport1095CVM
 
     ''' <summary>
     ''' Deletes every 1095-C form for the current filer through DeleteFormsByFiler. Exceptions
-    ''' are caught and dropped, so the caller is not told whether the delete happened.
+    ''' are passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -177,7 +177,7 @@ Public Class ExcelImport1095CVM
                                     "DeleteFormsByFiler", [paramArray])
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -275,9 +275,10 @@ Public Class ExcelImport1095CVM
     ''' the default columns.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As System.Data.DataTable) As String
+        Dim RecCount As Integer = 0
         Try
             Dim strValue As String
-            For RecCount As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For RecCount = 0 To DtImportedExcel.Rows.Count - 1
                 ' Each row's message starts with "Error |". GetImportErrorData selects rows by
                 ' that five-letter prefix.
                 StrErrorResult.Clear()
@@ -408,7 +409,7 @@ Public Class ExcelImport1095CVM
             ' Defaults are written into every remaining row, including rows with errors.
             ' ClientId "1" is the value Modify and Update look for. FileType takes the
             ' worksheet name.
-            For RecCount As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For RecCount = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(RecCount)("IsVoid") = "False"
                 DtImportedExcel.Rows(RecCount)("IsCorrected") = "False"
                 DtImportedExcel.Rows(RecCount)("TaxYear") = "2017"
@@ -428,10 +429,16 @@ Public Class ExcelImport1095CVM
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             ' Exceptions are shown in a message box and not rethrown. Rows processed before
-            ' the failure keep their changes.
+            ' the failure keep their changes; rows from the failing one on that have no Error
+            ' text get the message, so DeleteExcelErrorData drops them.
             Dim sMsg = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(sMsg, "Excel Data Validation", _
                 MyMsg.vbOkOnly + MyMsg.vbSupress, MyMsg.vbDefaultButton1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            For i As Integer = RecCount To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
 
     End Function
@@ -788,7 +795,7 @@ Public Class ExcelImport1095CVM
                 ' If it is missing or blank, the form gets "1"; otherwise it gets that value
                 ' plus one, so a latest value of 2 gives 3. A non-numeric value makes
                 ' Integer.Parse throw, which stops the remaining rows.
-                Dim dsCurrentClientId As String = _Context.IrsFormData1095C.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+                Dim dsCurrentClientId As String = _Context.IrsFormData1095C.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
                 If String.IsNullOrWhiteSpace(dsCurrentClientId) Then
                     dsCurrentClientId = 1
                 Else
