@@ -220,7 +220,7 @@ Public Class ExcelImport1098EVm
 
                 ' A row with no first name, no last name and no validation message is treated
                 ' as an unused template row and is removed below instead of being reported.
-                If DtImportedExcel.Rows(i).Item("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                If DtImportedExcel.Rows(i).Item("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     DtImportedExcel.Rows(i).Item("rfin") = "Blank"
                     DtImportedExcel.Rows(i).Item("rname1") = "Name_Missing"
@@ -256,6 +256,7 @@ Public Class ExcelImport1098EVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -326,9 +327,9 @@ Public Class ExcelImport1098EVm
         Try
             Dim combineName As String
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                rfin = DtImportedExcel.Rows(i).Item("rfin").ToString.Trim()
-                rfname = DtImportedExcel.Rows(i).Item("rname1").ToString.Trim()
-                rlname = DtImportedExcel.Rows(i).Item("LastName").ToString.Trim()
+                rfin = StringUtil.GetLeft(DtImportedExcel.Rows(i).Item("rfin"), 11).Trim()
+                rfname = StringUtil.GetLeft(DtImportedExcel.Rows(i).Item("rname1"), 40).Trim()
+                rlname = StringUtil.GetLeft(DtImportedExcel.Rows(i).Item("LastName"), 40).Trim()
                 ' This key must match the Description built in Modify (encrypted tax id, first
                 ' name and last name joined by spaces), or existing recipients will not be
                 ' found. It also relies on Encrypt giving the same output for the same input.
@@ -373,8 +374,7 @@ Public Class ExcelImport1098EVm
             For Each row In DtImportedExcel.Rows
                 If row("Error") = "1" Then
                     ' The stored tax id is the first 11 characters, trimmed, then encrypted.
-                    ' DeleteExcelErrorData and RollBackBusinessEntity encrypt the trimmed
-                    ' value without that cut.
+                    ' RollBackBusinessEntity encrypts the trimmed value without that cut.
                     taxId = DataEncryption.Encrypt(StringUtil.GetLeft(row("rfin"), 11).Trim)
 
                     'save person here
