@@ -328,7 +328,7 @@ Public Class ExcelImport1098TVm
                 ' and removed by the next loop. It is never listed as an error row.
                 If DtImportedExcel.Rows(i).Item("rname1").ToString() = String.Empty AndAlso
                     DtImportedExcel.Rows(i).Item("LastName").ToString() = String.Empty AndAlso
-                   DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                   DtImportedExcel.Rows(i).Item("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     DtImportedExcel.Rows(i).Item("rfin") = "Blank"
                     DtImportedExcel.Rows(i).Item("rname1") = "Name_Missing"
@@ -365,6 +365,7 @@ Public Class ExcelImport1098TVm
 
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -445,9 +446,9 @@ Public Class ExcelImport1098TVm
 
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
 
-                recipientRfin = DtImportedExcel.Rows(i).Item("rfin").ToString().Trim()
-                recipientFname = DtImportedExcel.Rows(i).Item("rname1").ToString().Trim()
-                recipientLname = DtImportedExcel.Rows(i).Item("LastName").ToString().Trim()
+                recipientRfin = StringUtil.GetLeft(DtImportedExcel.Rows(i).Item("rfin"), 11).Trim()
+                recipientFname = StringUtil.GetLeft(DtImportedExcel.Rows(i).Item("rname1"), 40).Trim()
+                recipientLname = StringUtil.GetLeft(DtImportedExcel.Rows(i).Item("LastName"), 40).Trim()
 
                 ' This lookup key must match the Description built in Modify: encrypted TIN, first
                 ' name and last name joined by single spaces. With an empty first name the key is
