@@ -310,11 +310,10 @@ Public Class ExcelImport1098Tvm
     End Sub
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
-
+        Dim rowIndex = 0
         Try
 
             Dim rowCount = DtImportedExcel.Rows.Count - 1
-            Dim rowIndex = 0
             Dim ValData As String
 
             For rowIndex = 0 To rowCount
@@ -410,7 +409,12 @@ Public Class ExcelImport1098Tvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
-
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = rowIndex To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
 
     End Function
@@ -711,8 +715,7 @@ Public Class ExcelImport1098Tvm
     End Function
 
     ''' <summary>
-    ''' This has the same flow as Modify, except that on a name-key match it writes column 1 of the
-    ''' result into Error rather than column 0.
+    ''' This has the same flow as Modify.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim StrValidationResults As New Dictionary(Of String, String)
@@ -777,7 +780,7 @@ Public Class ExcelImport1098Tvm
 
                     If dt.Rows.Count > 0 Then
 
-                        DtImportedExcel(NewIndex).Item("Error") = ds.Tables(0).Rows(0).Item(1)
+                        DtImportedExcel(NewIndex).Item("Error") = ds.Tables(0).Rows(0).Item(0)
                         recipientModifyVm.Id = dt.Rows(0).Item(0)
                         recipientModifyVm.BusinessEntityId = dt.Rows(0).Item(1)
                         recipientModifyVm.Update()
