@@ -320,16 +320,17 @@ Public Class ExcelImport1099CAPVM
             searchParameters(1) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteSQLiteNonQuery(DBConnString, QueryBuilder.Delete1099CapByFiler, searchParameters)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim ctr As Integer = 0
         Try
             Dim rowNo As Integer
             Dim TaxID As String
             Dim accountNo As String
             rowNo = Me.DtImportedExcel.Rows.Count - 1
-            Dim ctr As Integer = 0
             Dim fields As Dictionary(Of String, String)
             For ctr = 0 To rowNo
                 ' The builder is reset for each row. A row with any failure ends up as "Error
@@ -401,6 +402,12 @@ Public Class ExcelImport1099CAPVM
             MyMsg.FlushMemory()
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = ctr To Me.DtImportedExcel.Rows.Count - 1
+                If Me.DtImportedExcel.Rows(i).Item("Error").ToString = String.Empty Then
+                    Me.DtImportedExcel.Rows(i).Item("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
     End Function
 
