@@ -315,6 +315,7 @@ Public Class ExcelImport1099CAPvm
 			params(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
 			DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", params)
 		Catch ex As Exception
+			Throw
 		End Try
 	End Sub
 
@@ -323,9 +324,9 @@ Public Class ExcelImport1099CAPvm
 	''' stamped on what remains. This keeps the blank test free of the default values.
 	''' </summary>
 	Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+		Dim coun As Integer = 0
 		Try
 			Dim Count As Integer = DtImportedExcel.Rows.Count - 1
-			Dim coun As Integer = 0
 
 			While coun <= Count
 				StrErrorResult.Clear()
@@ -409,6 +410,12 @@ Public Class ExcelImport1099CAPvm
 		Catch ex As Exception
 			Dim Msg = ex.Message
 			StringUtil.RetVar = MyMsg.xMsgBox(Msg, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3)
+			' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+			For i As Integer = Math.Max(coun, 0) To DtImportedExcel.Rows.Count - 1
+				If DtImportedExcel.Rows(i)("Error").ToString() = String.Empty Then
+					DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+				End If
+			Next
 		End Try
 	End Function
 
@@ -808,7 +815,7 @@ Public Class ExcelImport1099CAPvm
 				Dim clientid As Integer = Trim((row("Error").ToString))
 				' The new ClientId is the recipient's highest existing ClientId plus one, or 1
 				' when the recipient has no forms. For example, existing 1 and 2 give 3.
-				Dim strMaxClientId = _Context.IrsFormData1099Cap.Where(Function(form) form.RecipientId = clientid).OrderByDescending(Function(form) (form.ClientId)).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+				Dim strMaxClientId = _Context.IrsFormData1099Cap.Where(Function(form) form.RecipientId = clientid).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
 
 				If String.IsNullOrWhiteSpace(strMaxClientId) Then
 					strMaxClientId = 1
