@@ -327,7 +327,7 @@ Public Class ExcelImport1099CVm
             parameters(1) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1099CByFiler, parameters)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -420,6 +420,7 @@ Public Class ExcelImport1099CVm
             Utilities.MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -505,15 +506,15 @@ Public Class ExcelImport1099CVm
 
             For rowIndx = 0 To DtImportedExcel.Rows.Count - 1 Step 1
                 'validate record fields, except for Instruction Rows
-                Dim rfin As String = DtImportedExcel.Rows(rowIndx)("rfin").ToString().Trim()
-                name1 = DtImportedExcel.Rows(rowIndx)("rname1").ToString().Trim()
-                lastName = DtImportedExcel.Rows(rowIndx)("LastName").ToString().Trim()
-                name2 = DtImportedExcel.Rows(rowIndx)("CompanyName").ToString().Trim()
+                Dim rfin As String = StringUtil.GetLeft(DtImportedExcel.Rows(rowIndx)("rfin"), 11).Trim()
+                name1 = StringUtil.GetLeft(DtImportedExcel.Rows(rowIndx)("rname1"), 40).Trim()
+                lastName = StringUtil.GetLeft(DtImportedExcel.Rows(rowIndx)("LastName"), 40).Trim()
+                name2 = StringUtil.GetLeft(DtImportedExcel.Rows(rowIndx)("CompanyName"), 40).Trim()
 
                 ' This key must be built exactly like the Description saved in Modify: encrypted
                 ' TIN, first name, last name and company joined by single spaces, then trimmed. An
-                ' empty middle part leaves two spaces, so both sides must keep that. Modify also
-                ' cuts each name to 40 characters.
+                ' empty middle part leaves two spaces, so both sides must keep that. Both cut the
+                ' TIN to 11 characters and each name to 40.
                 Dim recipient As String = DataEncryption.Encrypt(rfin) & " " & name1 & " " & lastName & " " & name2
                 recipient = recipient.Trim()
                 'added line above 10/7/2015 because if either field is blank (no name2) then some string concatenation must happen above for a match in the db
