@@ -338,7 +338,7 @@ Public Class ExcelImport1099DivVm
                 Next
                 ' A row with no first name, last name or company name and no validation error
                 ' counts as blank. It is tagged "Blank" and given placeholder names.
-                If DtImportedExcel.Rows(RowCounter)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(RowCounter)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(RowCounter)("CompanyName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(RowCounter)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(RowCounter)("rname1").ToString() = String.Empty AndAlso DtImportedExcel.Rows(RowCounter)("LastName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(RowCounter)("CompanyName").ToString() = String.Empty AndAlso DtImportedExcel.Rows(RowCounter)("Error").ToString() = String.Empty Then
 
                     DtImportedExcel.Rows(RowCounter)("Error") = "Blank"
                     DtImportedExcel.Rows(RowCounter)("rfin") = "Blank"
@@ -380,6 +380,12 @@ Public Class ExcelImport1099DivVm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Msg_Critical + MyMsg.FlagType.Msg_NONE, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = RowCounter To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString() = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
     End Function
 
