@@ -128,6 +128,7 @@ Public Class ExcelImport1098Vm
                     Return "Please get the template and try again."
                 End If
             Else
+                doc.Close()
                 Return "Please get the template and try again."
             End If
         Catch ex2 As OleDbException
@@ -232,19 +233,19 @@ Public Class ExcelImport1098Vm
             sqlParams(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParams)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
 
     ''' <summary>
     ''' Normalises and validates each row, removes empty template lines, then fills the fixed
-    ''' columns. Any exception is shown in a message box and leaves the rows after it
-    ''' unprocessed.
+    ''' columns. Any exception is shown in a message box, and the rows not yet validated get
+    ''' its message as their error.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim row As Integer
         Try
-            Dim row As Integer
             Dim CountOfRecordsRequested As Integer = DtImportedExcel.Rows.Count - 1
             For row = 0 To CountOfRecordsRequested
                 StrErrorResult.Clear()
@@ -286,7 +287,7 @@ Public Class ExcelImport1098Vm
                 ' A row with no first name, no last name, no company and no validation error
                 ' is treated as an empty template line. It is marked "Blank" and removed by
                 ' the loop below.
-                If DtImportedExcel.Rows(row)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(row)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(row)("Error") = "Blank"
                     DtImportedExcel.Rows(row)("rfin") = "Blank"
                     DtImportedExcel.Rows(row)("rname1") = "Name_Missing"
@@ -326,6 +327,11 @@ Public Class ExcelImport1098Vm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation")
+            For i As Integer = row To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
 
     End Function
@@ -526,7 +532,7 @@ Public Class ExcelImport1098Vm
                             ' Column 0 of the UpdateRecipient result is read as the recipient
                             ' id, and column 0 of GetRecipientEntityIdByTaxId as the business
                             ' entity id.
-                            DtImportedExcel.Rows(ClientId)("Error") = ds1.Tables(0).Rows(0)(0)
+                            row("Error") = ds1.Tables(0).Rows(0)(0)
                             currRecipientVM.Id = CInt(ds1.Tables(0).Rows(0)(0))
                             currRecipientVM.BusinessEntityId = CInt(ds.Tables(0).Rows(0)(0))
                         End If
@@ -601,7 +607,7 @@ Public Class ExcelImport1098Vm
                     Dim _ds As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams2)
                     Dim _dt As DataTable = _ds.Tables(0)
                     If _dt.Rows.Count > 0 Then 'Update
-                        DtImportedExcel.Rows(ClientId)("Error") = _ds.Tables(0).Rows(0)(1)
+                        row("Error") = _ds.Tables(0).Rows(0)(0)
                         ' The GetRecipientIdByFilerAndNo result is read as recipient id in
                         ' column 0 and business entity id in column 1.
                         currRecipientVM.Id = CInt(_dt.Rows(0)(0))
@@ -621,7 +627,7 @@ Public Class ExcelImport1098Vm
                             sqlParams1(0) = New SqlClient.SqlParameter("@RecipientEntityId", ds.Tables(0).Rows(0)(0))
                             sqlParams1(1) = New SqlClient.SqlParameter("@FullName", PayerName)
                             Dim ds1 As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParams1)
-                            DtImportedExcel.Rows(ClientId)("Error") = ds1.Tables(0).Rows(0)(0)
+                            row("Error") = ds1.Tables(0).Rows(0)(0)
                             currRecipientVM.Id = CInt(ds1.Tables(0).Rows(0)(0))
                             currRecipientVM.BusinessEntityId = CInt(ds.Tables(0).Rows(0)(0))
                         End If
@@ -687,7 +693,7 @@ Public Class ExcelImport1098Vm
                 ' The next ClientId for the recipient is one more than the highest stored on
                 ' its 1098 forms, or 1 when it has none. For example, stored values 1 and 2
                 ' give 3.
-                Dim clientId As String = _Context.IrsFormData1098.Where(Function(form) form.RecipientId = entryNo).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+                Dim clientId As String = _Context.IrsFormData1098.Where(Function(form) form.RecipientId = entryNo).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
                 If String.IsNullOrWhiteSpace(clientId) Then
                     clientId = 1
                 Else
