@@ -76,6 +76,7 @@ Public Class ExcelImport1099Avm
 
             'Close the Excel package, and open it again after loading the title
             If titleRange Is Nothing Then
+                mypackage.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -321,8 +322,8 @@ Public Class ExcelImport1099Avm
         Try
             ' Populate the SqlParameter array
             Dim params As SqlClient.SqlParameter() = New SqlClient.SqlParameter(2) {}
-            ' Deletes every 1099-A form of the current filer. Any exception is caught and not
-            ' reported, so the caller gets no result either way.
+            ' Deletes every 1099-A form of the current filer. Any exception is passed on to
+            ' the caller.
             params(0) = New SqlClient.SqlParameter("@FormTable", "IrsFormData1099A")
             params(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString,
@@ -330,11 +331,12 @@ Public Class ExcelImport1099Avm
                                     "DeleteFormsByFiler",
                                     params)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim row As Integer = 0
         Try
 
             Dim outputText As String
@@ -375,7 +377,7 @@ Public Class ExcelImport1099Avm
 
                 'Skip Error Blank rows here
 
-                If DtImportedExcel.Rows(row)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("NAME2").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(row)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("NAME2").ToString = String.Empty AndAlso DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
                     ' Only rows with no name at all and no validation error are marked. A
                     ' nameless row that failed validation stays and reaches the error list.
                     ' The values set here last only until the removal pass below.
@@ -430,7 +432,12 @@ Public Class ExcelImport1099Avm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.vbOKOnly + MyMsg.FlagType.vbInformation, MyMsg.DefaultButton.vbApplicationModal, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
-
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = row To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
         End Try
     End Function
 
@@ -756,7 +763,7 @@ Public Class ExcelImport1099Avm
                     Dim dtExist As DataTable = dsExist.Tables(0)
                     If (dtExist.Rows.Count > 0) Then
 
-                        row("Error") = dsExist.Tables(0).Rows(0)(1)
+                        row("Error") = dsExist.Tables(0).Rows(0)(0)
                         tRecipient.Id = dtExist.Rows(0)(0)
                         tRecipient.BusinessEntityId = dtExist.Rows(0)(1)
 
@@ -865,7 +872,7 @@ Public Class ExcelImport1099Avm
                 Dim sequenceId As Integer = Integer.Parse(Trim(row("Error").ToString))
                 Dim ClientId = (From form In _Context.IrsFormData1099A
                                 Where form.RecipientId = sequenceId
-                                Order By form.ClientId Descending
+                                Order By form.ClientId.Length Descending, form.ClientId Descending
                                 Select formClientId = form.ClientId).Take(1).FirstOrDefault
                 ' The next ClientId is one above the highest stored for this recipient's
                 ' 1099-A forms. A highest value of "3" gives 4, and a recipient with no form
