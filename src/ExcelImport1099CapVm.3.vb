@@ -128,6 +128,7 @@ ByRef excelDataTable As DataTable
 
                 End If
             Else
+                excelDoc.Close()
                 Return "Please get tax year " & BaseVm.SoftwareTaxYear &
                        " Excel template and try again."
             End If
@@ -224,7 +225,7 @@ ByRef excelDataTable As DataTable
             DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Delete1099CapByFiler, oConn)
 
         Catch exception As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -290,7 +291,7 @@ ByRef excelDataTable As DataTable
                 If DtImportedExcel.Rows(currRowCtr)("FIRSTNAME").ToString = String.Empty _
                     AndAlso DtImportedExcel.Rows(currRowCtr)("LASTNAME").ToString = String.Empty _
                     AndAlso DtImportedExcel.Rows(currRowCtr)("NAME2").ToString = String.Empty _
-                    AndAlso DtImportedExcel.Rows(currRowCtr)("Error") = String.Empty Then
+                    AndAlso DtImportedExcel.Rows(currRowCtr)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(currRowCtr)("Error") = "Blank"
                     DtImportedExcel.Rows(currRowCtr)("TIN") = "Blank"
                     DtImportedExcel.Rows(currRowCtr)("FIRSTNAME") = "Name_Missing"
@@ -324,6 +325,7 @@ ByRef excelDataTable As DataTable
             LanraNix.Utilities.MyMsg.FlushMemory()
         Catch eX As Exception
             MsgBox(eX.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return eX.Message
         End Try
 
         Return String.Empty
@@ -655,9 +657,8 @@ ByRef excelDataTable As DataTable
                     Dim dt As DataTable = currDs.Tables(0)
 
                     If dt.Rows.Count > 0 Then
-                        ' Here Error takes column 1 of the lookup result, the same value that
-                        ' is assigned to BusinessEntityId below.
-                        DtImportedExcel(currCount)("Error") = currDs.Tables(0).Rows(0)(1)
+                        ' Error is overwritten with the recipient Id (column 0 of the lookup).
+                        DtImportedExcel(currCount)("Error") = currDs.Tables(0).Rows(0)(0)
 
                         ' Found Recipient
                         currRecipientVM.Id = dt.Rows(0)(0)
