@@ -129,6 +129,32 @@ Public Class ExcelImportTests
         Assert.Contains("template and try again.", CType(Activator.CreateInstance(importType, payer), BaseExcelImport).GetExcelData(lastYear, 3, table))
     End Sub
 
+    ''' <summary>Importing the same 1095-C rows again finds their recipients, though a name was typed with a trailing space.</summary>
+    <Fact>
+    Public Sub ImportingA1095CWorkbookAgainAddsNoRecipient()
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim rows = Sample(("rfin rname1 MiddleName LastName raddress1 raddress2 rcity rstate rzip rphone CURRENT_AGE MONTH_START PART3_COVERAGE CODE_14_ALL CODE_14_@ AMT_15_ALL AMT_15_@ " &
+            "CODE_16_ALL CODE_16_@ ZIPCODE_17_ALL ZIPCODE_17_@ PART3_^A_a PART3_^A_b PART3_^A_c PART3_^B PART3_^C PART3_^D PART3_^_@").Split(" "c), "CODE_14_ALL=1E;AMT_15_ALL=100.00;MONTH_START=01")
+        rows.Rows(0)("rname1") = "Ann "
+        For Each run In {1, 2}
+            Dim import As New ExcelImport1095Cvm(payer) With {.CurrMdiHostVm = host}
+            Dim table As DataTable = Nothing, errors As DataTable = Nothing
+            Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, "1095C", 9, rows), 3, table))
+            import.ValidateExcelData(table)
+            import.GetImportErrorData(errors)
+            import.DeleteExcelErrorData(table)
+            import.Modify(table)
+            import.PrepareData()
+            import.UpdateTaxForm(table)
+        Next
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal(3L, _data.Query("select count(*) from Recipient where FilerId = " & payer.Id).Rows(0)(0))
+        Assert.Equal({"Ann", "Ben", "Ann", "Ben"}, Imported("IrsFormData1095C", payer.Id))
+    End Sub
+
     ''' <summary>
     ''' The older imports read the workbook through the ACE OLE DB provider, which Mono lacks: their later steps run on a table holding the rows.
     ''' A workbook titled with this tax year passes their title check; one titled with another year is refused.
