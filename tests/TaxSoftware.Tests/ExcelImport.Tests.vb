@@ -155,6 +155,33 @@ Public Class ExcelImportTests
         Assert.Equal({"Ann", "Ben", "Ann", "Ben"}, Imported("IrsFormData1095C", payer.Id))
     End Sub
 
+    ''' <summary>The sheet imported again after an import that saved only its first recipient: the new recipient's form goes to that recipient.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1099OidVm), "1099OID", "IrsFormData1099Oid", "BOX1=100.00;BOX7_1=City bond", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO TIN_2 FATCA BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7_1 BOX7_2 BOX8 BOX9 BOX10 BOX11 BOX12_1 BOX12_2 BOX13_1 BOX13_2 BOX14_1 BOX14_2")>
+    <InlineData(GetType(ExcelImport1099LtcVm), "1099LTC", "IrsFormData1099Ltc", "BOX1=100.00;INSURED_TIN=123-45-6784;INSURED_NAME=Pat Lee;INSURED_ADDRESS=1 Oak St;INSURED_CITY=Austin;INSURED_PROVINCE=TX;INSURED_POSTAL=78701;INSURED_COUNTRYCODE=US", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3_PERDIEM BOX3_REIMBURSED BOX4 BOX5_CHRONICALLY BOX5_TERMINALLY DATE_CERTIFIED INSURED_NAME INSURED_TIN INSURED_ADDRESS INSURED_CITY INSURED_PROVINCE INSURED_POSTAL INSURED_COUNTRYCODE")>
+    Public Sub ASecondImportSavesTheNewRecipientsForm(importType As Type, sheet As String, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim first = Sample(columns.Split(" "c), values)
+        first.Rows.RemoveAt(1)
+        For Each rows In {first, Sample(columns.Split(" "c), values)}
+            Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
+            importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
+            Dim table As DataTable = Nothing
+            Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, 2, rows), 3, table))
+            import.ValidateExcelData(table)
+            import.DeleteExcelErrorData(table)
+            import.Modify(table)
+            import.Update(table)
+            import.PrepareData()
+            import.UpdateTaxForm(table)
+        Next
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({"Ann", "Ann", "Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
     ''' <summary>
     ''' The older imports read the workbook through the ACE OLE DB provider, which Mono lacks: their later steps run on a table holding the rows.
     ''' A workbook titled with this tax year passes their title check; one titled with another year is refused.
