@@ -487,6 +487,7 @@ Public Class ExcelImport1099GVM
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim DrError As DataRow = DtError.NewRow()
             Dim StrError As String
             Dim IntILoopCount As Integer

@@ -291,6 +291,7 @@ Public Class ExcelImport1099GVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim str As String
             For i = 0 To DtImportedExcel.Rows.Count - 1
                 str = DtImportedExcel.Rows(i)("Error").ToString()

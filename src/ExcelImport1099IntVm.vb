@@ -426,11 +426,11 @@ Public Class ExcelImport1099IntVm
 
     End Function
     ''' <summary>
-    ''' Copies rows whose Error starts with "Error" into DtError. DtError is not cleared here,
-    ''' so calling this again appends the same rows again.
+    ''' Copies rows whose Error starts with "Error" into DtError, cleared first.
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim str As String
             Dim drError As DataRow = DtError.NewRow()
             For x As Integer = 0 To DtImportedExcel.Rows.Count - 1

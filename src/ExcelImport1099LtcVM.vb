@@ -361,6 +361,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
     'Getting the Error from Error Datatable and then deleting data to bring in only error records
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim DrRecord As DataRow
             Dim ErrorString As String
             DrRecord = DtError.NewRow()

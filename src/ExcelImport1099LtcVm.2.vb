@@ -342,6 +342,7 @@ Public Class ExcelImport1099LtcVm
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim errorStr As String
             Dim dr As DataRow
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1

@@ -299,6 +299,7 @@ Public Class ExcelImport1099MiscVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim errString As String
             Dim drError As DataRow
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
@@ -336,7 +337,6 @@ Public Class ExcelImport1099MiscVm
                     DtError.Rows.Add(drError)
                 End If
             Next
-            ' DtError is not cleared here, so each call adds to the rows already in it.
             excelErrorTable = DtError
             MyMsg.FlushMemory()
         Catch excError As Exception

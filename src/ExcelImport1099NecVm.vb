@@ -452,6 +452,7 @@ Public Class ExcelImport1099NecVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             'Prepare Recipient Error
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim StrErrorCode As String = DtImportedExcel.Rows(i)("Error").ToString

@@ -292,6 +292,7 @@ Public Class ExcelImport1099OidVM
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim strErr As String
             Dim drError = DtError.NewRow()
             With DtImportedExcel

@@ -343,6 +343,7 @@ Public Class ExcelImport1099OidVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             For intRowIndex As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim checkErrorExists = DtImportedExcel.Rows(intRowIndex)("Error").ToString
