@@ -375,6 +375,7 @@ Public Class ExcelImport1099GVM
             ExecuteSQLiteNonQuery(DBConnString, QueryBuilder.Delete1099GByFiler, sqlParamsDelete1099g)
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     ''' <summary>

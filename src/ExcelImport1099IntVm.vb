@@ -305,7 +305,7 @@ Public Class ExcelImport1099IntVm
             Params(1) = New SqlParameter("@FilerId", Me.CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(Me.DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", Params)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

@@ -236,13 +236,14 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
     'Deleting Data only from current Filer and current form table here
     Public Overrides Sub DeleteData()
         Try
-            ' Removes every 1099-LTC form already stored for this filer. Failures are caught and
-            ' ignored, so the caller gets no sign of whether anything was deleted.
+            ' Removes every 1099-LTC form already stored for this filer. Failures are passed on to
+            ' the caller.
             Dim spFormData(2) As SqlClient.SqlParameter
             spFormData(0) = New SqlClient.SqlParameter("@FormTable", "IrsFormData1099LTC")
             spFormData(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", spFormData)
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub

@@ -208,6 +208,7 @@ Public Class ExcelImport1099LtcVm
             paramInfo(0) = New SQLiteParameter("@FilerId", FilerId)
             DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Delete1099LtcByFiler, paramInfo)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 

@@ -181,10 +181,10 @@ Public Class ExcelImport1099MiscVm
         Try
             Dim paramSqLite(2) As SQLiteParameter
             paramSqLite(0) = New SQLiteParameter("@FilerId", FilerId)
-            ' Removes every 1099-MISC for this filer; failures are ignored.
+            ' Removes every 1099-MISC for this filer; failures are passed on to the caller.
             DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.Delete1099MiscByFiler, paramSqLite)
         Catch
-            ' Ignore
+            Throw
         End Try
 
     End Sub

@@ -319,6 +319,7 @@ Public Class ExcelImport1099NecVm
             sqlLiteParameters1099_NEC(0) = New SQLiteParameter("@FilerId", Me.FilerId)
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1099NecByFiler, sqlLiteParameters1099_NEC)
         Catch
+            Throw
         End Try
     End Sub
 

@@ -202,6 +202,7 @@ Public Class ExcelImport1099OidVM
             sqlParams(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParams)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
