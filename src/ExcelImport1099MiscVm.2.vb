@@ -96,9 +96,9 @@ Public Class ExcelImport1099MiscVm
                 ' Ignore exception
             End Try
 
-            ' Unexpected errors are shown here, and the function still returns an empty
-            ' string, just as it does on success.
+            ' Unexpected errors are shown here, and their message is returned.
             MsgBox(exError.Message, MsgBoxStyle.Critical, "Data Import")
+            Return exError.Message
         Finally
             MyMsg.FlushMemory()
         End Try

@@ -113,11 +113,11 @@ Public Class ExcelImport1099NecVm
             Catch
             End Try
             MsgBox(ex.Message, vbCritical Or vbOKOnly, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
-        ' An empty return covers both success and errors already shown in a message box; only
-        ' template problems return text.
+        ' An empty return means success; errors shown in a message box also return their text.
         Return String.Empty
     End Function
 
