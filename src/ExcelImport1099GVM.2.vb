@@ -477,6 +477,7 @@ Public Class ExcelImport1099GVM
             MyMsg.FlushMemory()
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", vbInformation, vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
 
     End Function

@@ -413,8 +413,9 @@ Public Class ExcelImport1099Gvm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.vbExclamation, MyMsg.DefaultButton.vbOk, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
-        ' Always returns Nothing. Failures surface only through the message box.
+        ' Returns Nothing on success; a failure is shown in a message box and its message returned.
         Return Nothing
     End Function
 

@@ -422,6 +422,7 @@ Public Class ExcelImport1099IntVm
         Catch ex As Exception
             Dim ErrorMessage As String = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(ErrorMessage, "Excel Data Validation", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, CInt(0), CInt(0), Nothing, Nothing, "OK", Nothing, 0)
+            Return ErrorMessage
         End Try
 
     End Function

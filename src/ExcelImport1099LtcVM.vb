@@ -353,10 +353,11 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
 
-        ' Always returns Nothing. Validation errors stay in the Error column, and exceptions are
-        ' shown in a message box.
+        ' Returns Nothing on success. Validation errors stay in the Error column, and exceptions are
+        ' shown in a message box and their message returned.
         Return Nothing
     End Function
     'Getting the Error from Error Datatable and then deleting data to bring in only error records

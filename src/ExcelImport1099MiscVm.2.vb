@@ -291,6 +291,7 @@ Public Class ExcelImport1099MiscVm
 
         Catch excError As Exception
             MsgBox(excError.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return excError.Message
         End Try
 
         Return String.Empty

@@ -446,6 +446,7 @@ Public Class ExcelImport1099NecVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation Or vbOKOnly, "Excel Data Validation")
+            Return ex.Message
         End Try
 
         Return String.Empty
