@@ -830,7 +830,7 @@ Public Class ExcelImport1099Gvm
                 ' one, or 1 when none exists; for example, a stored "3" gives 4.
                 Dim latestClientId = (From form In _Context.IrsFormData1099G
                                       Where form.RecipientId = RecipientId
-                                      Order By form.ClientId Descending
+                                      Order By form.ClientId.Length Descending, form.ClientId Descending
                                       Take 1
                                       Select form.ClientId).FirstOrDefault()
                 If String.IsNullOrWhiteSpace(latestClientId) Then

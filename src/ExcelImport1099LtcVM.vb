@@ -807,7 +807,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
                 RecipientId = CInt(Trim(row("Error").ToString()))
                 ' The next ClientId is one above the highest stored for this recipient, or 1 if
                 ' there is none: stored "1" and "2" give "3".
-                Dim clientNewID As String = _Context.IrsFormData1099Ltc.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+                Dim clientNewID As String = _Context.IrsFormData1099Ltc.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
 
                 If String.IsNullOrWhiteSpace(clientNewID) Then
                     clientNewID = 1
