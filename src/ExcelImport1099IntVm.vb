@@ -689,8 +689,7 @@ Public Class ExcelImport1099IntVm
         End If
     End Function
     ''' <summary>
-    ''' Same steps as Modify, except that the lookup key here is not trimmed. A key with empty
-    ''' trailing name parts therefore keeps its trailing spaces.
+    ''' Same steps as Modify; the lookup key is trimmed as there.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim ErrDict As New Dictionary(Of String, String)
@@ -734,6 +733,7 @@ Public Class ExcelImport1099IntVm
                         RecipientKey = TempString & " " & StringUtil.GetLeft(drImportedExcel("rname1"), 41) & " " & StringUtil.GetLeft(drImportedExcel("LastName"), 41) & " " & StringUtil.GetLeft(drImportedExcel("CompanyName"), 41)
                         .Description = RecipientKey
                     End With
+                    RecipientKey = RecipientKey.Trim()
 
                     Dim Params2(2) As SqlParameter
                     Params2(0) = New SqlParameter("@FilerId", Me.CurrFilerVm.Id)

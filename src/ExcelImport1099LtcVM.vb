@@ -646,7 +646,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
 
     ''' <summary>
     ''' Follows the same steps as Modify, so changes to matching or field limits must be made in
-    ''' both. Here the key is used without trimming.
+    ''' both.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim dictAllError As New Dictionary(Of String, String)
@@ -689,6 +689,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
                         FullName = TIN + " " + StringUtil.GetLeft(row("FIRSTNAME"), 41) + " " + StringUtil.GetLeft(row("LASTNAME"), 41) + " " + StringUtil.GetLeft(row("NAME2"), 41)
                         .Description = FullName
                     End With
+                    FullName = FullName.Trim
 
                     Dim spRecipientId(2) As SqlClient.SqlParameter
                     spRecipientId(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)

@@ -554,8 +554,7 @@ Public Class ExcelImport1099OidVM
     End Function
 
     ''' <summary>
-    ''' This method repeats Modify with one difference: the lookup key is not trimmed. With an
-    ''' empty NAME2 it ends in a space. A change to one method usually needs the same change in
+    ''' This method repeats Modify. A change to one method usually needs the same change in
     ''' the other.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
@@ -606,6 +605,7 @@ Public Class ExcelImport1099OidVM
                         uniquerecipientName = uniqueTIN & " " & StringUtil.GetLeft(rt("FIRSTNAME"), 41) & " " & StringUtil.GetLeft(rt("LASTNAME"), 41) & " " & StringUtil.GetLeft(rt("NAME2"), 41)
                         .Description = uniquerecipientName
                     End With
+                    uniquerecipientName = uniquerecipientName.Trim
 
                     Dim sqlParams1 As SqlClient.SqlParameter() = New SqlClient.SqlParameter(2) {}
                     sqlParams1(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
