@@ -128,7 +128,6 @@ Public Class ExcelImport1099Gvm
                     CreateImportDataTableFields()
                     CreateImportDataErrors()
                     excelDataTable = DeleteExtraNum(DtImportedExcel)
-                    ' The temp copy is deleted only on this successful path.
                     FileSystem.Kill(TempFilePath)
                 Else
                     Return "Please get the template and try again."
@@ -146,6 +145,12 @@ Public Class ExcelImport1099Gvm
                 Return "You must close the file before import."
             End If
             Return String.Format("Error in {0} : {1})", "GetExcelData", exOle.Message())
+        Finally
+            'deleting the Temp file created
+            Dim tempCopy As String = My.Application.Info.DirectoryPath & "\Temp\excel.xlsx"
+            If System.IO.File.Exists(tempCopy) Then
+                Kill(tempCopy)
+            End If
         End Try
         Return String.Empty
     End Function

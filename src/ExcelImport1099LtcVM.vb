@@ -151,6 +151,12 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
             End If
 
             Return String.Format("Error in {0} : {1})", "GetExcelData", oledbExcelFile.Message)
+        Finally
+            'deleting the Temp file created
+            Dim tempCopy As String = My.Application.Info.DirectoryPath & "\Temp\excel.xlsx"
+            If System.IO.File.Exists(tempCopy) Then
+                Kill(tempCopy)
+            End If
         End Try
         ' An empty string means success; every failure path returns user-facing text.
         Return String.Empty

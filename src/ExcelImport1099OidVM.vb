@@ -113,6 +113,12 @@ Public Class ExcelImport1099OidVM
             Else
                 Return String.Format("Error in {0} : {1})", "GetExcelData", ex.Message)
             End If
+        Finally
+            'deleting the Temp file created
+            Dim tempCopy As String = My.Application.Info.DirectoryPath & "\Temp\excel.xlsx"
+            If System.IO.File.Exists(tempCopy) Then
+                Kill(tempCopy)
+            End If
         End Try
 
         ' An empty string means success. Every other return is a message for the user.
