@@ -149,6 +149,7 @@ Public Class ExcelImport1099Qvm
                     Return "Please get the template and try again."
                 End If
             Else
+                objSDoc.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -258,7 +259,7 @@ Public Class ExcelImport1099Qvm
 
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", param)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
@@ -346,7 +347,7 @@ Public Class ExcelImport1099Qvm
                 ' line. It is tagged "Blank" here and removed in the next loop.
                 If DtImportedExcel.Rows(rowIndex)("FIRSTNAME").ToString() = String.Empty AndAlso
                 DtImportedExcel.Rows(rowIndex)("LASTNAME").ToString() = String.Empty AndAlso
-                DtImportedExcel.Rows(rowIndex)("NAME2").ToString() = String.Empty AndAlso DtImportedExcel.Rows(rowIndex)("Error") = String.Empty Then
+                DtImportedExcel.Rows(rowIndex)("NAME2").ToString() = String.Empty AndAlso DtImportedExcel.Rows(rowIndex)("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(rowIndex)("Error") = "Blank"
                     DtImportedExcel.Rows(rowIndex)("TIN") = "Blank"
                     DtImportedExcel.Rows(rowIndex)("FIRSTNAME") = "Name_Missing"
@@ -393,6 +394,7 @@ Public Class ExcelImport1099Qvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
 
     End Function
@@ -605,7 +607,7 @@ Public Class ExcelImport1099Qvm
                     ' Both branches call Update. They differ only in whether the matched
                     ' recipient's Id and BusinessEntityId are set first.
                     If (dtRecipientsResult.Rows.Count > 0) Then
-                        DtImportedExcel.Rows(rowIndex)("Error") = dtRecipientsResult.Rows(0).Item(0)
+                        rw("Error") = dtRecipientsResult.Rows(0).Item(0)
                         item.Id = dtRecipientsResult.Rows(0).Item(0)
                         item.BusinessEntityId = dtRecipientsResult.Rows(0).Item(1)
 
@@ -624,6 +626,7 @@ Public Class ExcelImport1099Qvm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            errors("Save Recipient Records") = ex.Message
         End Try
 
         If errors.Count > 0 Then
@@ -690,7 +693,7 @@ Public Class ExcelImport1099Qvm
                     Dim dtRecipientsResult As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", param).Tables(0)
 
                     If (dtRecipientsResult.Rows.Count > 0) Then
-                        DtImportedExcel.Rows(rowIndex)("Error") = dtRecipientsResult.Rows(0).Item(0)
+                        rw("Error") = dtRecipientsResult.Rows(0).Item(0)
                         item.Id = dtRecipientsResult.Rows(0).Item(0)
                         item.BusinessEntityId = dtRecipientsResult.Rows(0).Item(1)
 
@@ -709,6 +712,7 @@ Public Class ExcelImport1099Qvm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            errors("Save Recipient Records") = ex.Message
         End Try
 
         If errors.Count > 0 Then
@@ -767,7 +771,7 @@ Public Class ExcelImport1099Qvm
 
                 ' Next ClientId is the recipient's top ClientId, sorted descending, plus one.
                 ' Example: "7" becomes "8". A recipient with no 1099-Q forms starts at "1".
-                Dim newClientId As String = (From form In _Context.IrsFormData1099Q Where form.RecipientId = RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+                Dim newClientId As String = (From form In _Context.IrsFormData1099Q Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
                 If String.IsNullOrWhiteSpace(newClientId) Then
                     newClientId = 1
                 Else
