@@ -96,9 +96,9 @@ Public Class ExcelImport1099SaVM
             'get the Title (version) property that we coded into the document properties title.
             Dim packageTitleName As String = doc.PackageProperties.Title
             'dispose and close the document
+            doc.Close()
             If packageTitleName Is Nothing Then Return "Please get the template and try again."
 
-            doc.Close()
             ' Only a workbook whose document Title contains the software tax year is read. Any other
             ' title gets the message in the Else branch.
             If packageTitleName.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
@@ -245,6 +245,7 @@ Public Class ExcelImport1099SaVM
             ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", param)
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -303,7 +304,7 @@ Public Class ExcelImport1099SaVM
                 ' A row with no name of any kind and no validation error is marked "Blank" and
                 ' dropped in the next loop. A nameless row that failed validation stays and goes
                 ' to the error table.
-                If DtImportedExcel.Rows(i)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("NAME2").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(i)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("NAME2").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i)("Error") = "Blank"
                     DtImportedExcel.Rows(i)("TIN") = "Blank"
                     DtImportedExcel.Rows(i)("FIRSTNAME") = "Name_Missing"
@@ -350,6 +351,7 @@ Public Class ExcelImport1099SaVM
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", 64, 512, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
     End Function
 
@@ -437,7 +439,7 @@ Public Class ExcelImport1099SaVM
                 fullnamevar = tinvar + " " + fnamevar + " " + lnamevar + " " + lname2var
                 fullnamevar = fullnamevar.Trim
                 Dim param0 As SqlParameter() = New SqlParameter(2) {}
-                param0(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(i)("Error").ToString)
+                param0(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 param0(1) = New SqlParameter("@Number", fullnamevar)
                 Dim RecipientIDDataTable1 = ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", param0)
                 If (RecipientIDDataTable1.Tables(0).Rows.Count > 0) Then
@@ -607,6 +609,7 @@ Public Class ExcelImport1099SaVM
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", 64, 512, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            errorDic("Save Recipient Records") = ex.Message
         End Try
 
         If errorDic.Count > 0 Then Return errorDic
@@ -696,6 +699,7 @@ Public Class ExcelImport1099SaVM
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", 64, 512, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            errorDic("Save Recipient Records") = ex.Message
         End Try
 
         If errorDic.Count > 0 Then Return errorDic
@@ -761,7 +765,7 @@ Public Class ExcelImport1099SaVM
                 ' when the recipient has no form yet. Example: a stored "3" gives "4".
                 ClientID = (From form In _Context.IrsFormData1099Sa _
                             Where form.RecipientId = RecipientId _
-                            Order By form.ClientId Descending _
+                            Order By form.ClientId.Length Descending, form.ClientId Descending _
                             Take 1 _
                             Select formClientId = form.ClientId).FirstOrDefault
 
