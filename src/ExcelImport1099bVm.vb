@@ -431,7 +431,7 @@ Public Class ExcelImport1099bVm
                 If DtImportedExcel.Rows(i)("rname1").ToString = String.Empty _
                     AndAlso DtImportedExcel.Rows(i)("LastName").ToString = String.Empty _
                     AndAlso DtImportedExcel.Rows(i)("CompanyName").ToString = String.Empty _
-                    AndAlso DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                    AndAlso DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i)("Error") = "Blank"
                     DtImportedExcel.Rows(i)("rfin") = "Blank"
                     DtImportedExcel.Rows(i)("rname1") = "Name_Missing"
@@ -475,6 +475,7 @@ Public Class ExcelImport1099bVm
             Dim Style As MyMsg.FlagType = MyMsg.FlagType.Ok + MyMsg.FlagType.MsgBox
             Dim defaultBtn As MyMsg.DefaultButton = MyMsg.DefaultButton.Button_1
             StringUtil.RetVar = MyMsg.xMsgBox(Msg, Caption, Style, defaultBtn, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return Msg
         End Try
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
@@ -727,6 +728,7 @@ Public Class ExcelImport1099bVm
             Dim defaultBtn As MyMsg.DefaultButton = MyMsg.DefaultButton.Button_1
 
             StringUtil.RetVar = MyMsg.xMsgBox(Msg, Caption, Style, defaultBtn, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            formErrors(Caption) = Msg
         End Try
         If formErrors.Count > 0 Then Return formErrors
 
@@ -832,6 +834,7 @@ Public Class ExcelImport1099bVm
             Dim defaultBtn As MyMsg.DefaultButton = MyMsg.DefaultButton.Button_1
 
             StringUtil.RetVar = MyMsg.xMsgBox(Msg, Caption, Style, defaultBtn, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            formErrors(Caption) = Msg
         End Try
         If formErrors.Count > 0 Then Return formErrors
 
@@ -896,7 +899,7 @@ Public Class ExcelImport1099bVm
 
                 ClientId = (From form In _Context.IrsFormData1099b
                           Where form.RecipientId = RecipientId
-                          Order By form.ClientId Descending
+                          Order By form.ClientId.Length Descending, form.ClientId Descending
                           Take 1
                           Select formClientId = form.ClientId).FirstOrDefault()
 
