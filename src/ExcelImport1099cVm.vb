@@ -415,6 +415,7 @@ Public Class ExcelImport1099cVm
             Threading.Thread.Sleep(100)
         Catch ex As System.Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.msgExclamation, MyMsg.DefaultButton.msgdefault1stOK, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
 
     End Function
@@ -631,6 +632,7 @@ Public Class ExcelImport1099cVm
         Catch ex As System.Exception
             Dim errmsg As String = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(errmsg, "Save Recipient Records", MyMsg.FlagType.msgExclamation, MyMsg.DefaultButton.msgdefault1stOK, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            recErrorResult("Save Recipient Records") = errmsg
         End Try
         If recErrorResult.Count > 0 Then
             Return recErrorResult
@@ -723,6 +725,7 @@ Public Class ExcelImport1099cVm
         Catch ex As System.Exception
             Dim errmsg As String = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(errmsg, "Save Recipient Records", MyMsg.FlagType.msgExclamation, MyMsg.DefaultButton.msgdefault1stOK, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            recErrorResult("Save Recipient Records") = errmsg
         End Try
         If recErrorResult.Count > 0 Then
             Return recErrorResult
@@ -772,7 +775,7 @@ Public Class ExcelImport1099cVm
                 Dim RecipientId As Integer = Trim(dr.Item("Error").ToString())
                 Dim ClientId As String = (From form In _Context.IrsFormData1099c
                                           Where form.RecipientId = RecipientId
-                                          Order By form.ClientId Descending
+                                          Order By form.ClientId.Length Descending, form.ClientId Descending
                                           Take 1
                                           Select formClientId = form.ClientId).FirstOrDefault()
                 ' ClientId numbers forms per recipient. With no form yet it is 1; otherwise it is
