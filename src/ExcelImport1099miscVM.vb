@@ -224,8 +224,8 @@ Public Class ExcelImport1099miscVM
     End Function
 
     ''' <summary>
-    ''' Removes the filer's forms from IrsFormData1099Misc. Any exception is swallowed, so the
-    ''' caller gets no sign of failure.
+    ''' Removes the filer's forms from IrsFormData1099Misc. Any exception is passed on to the
+    ''' caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -234,6 +234,7 @@ Public Class ExcelImport1099miscVM
             sqlParams(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             Utilities.DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParams)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -296,7 +297,7 @@ Public Class ExcelImport1099miscVM
                 ' an empty template line. It is marked "Blank" and removed below. A nameless
                 ' row that has errors stays and is reported.
                 If DtImportedExcel.Rows(i)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("LastName").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("CompanyName").ToString = String.Empty Then
-                    If DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                    If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                         DtImportedExcel.Rows(i)("Error") = "Blank"
                         DtImportedExcel.Rows(i)("rfin") = "Blank"
                         DtImportedExcel.Rows(i)("rname1") = "Name_Missing"
@@ -576,6 +577,7 @@ Public Class ExcelImport1099miscVM
             System.Threading.Thread.Sleep(100)
         Catch ex As System.Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ErrorMsg("Save Recipient Records") = ex.Message
         End Try
         If ErrorMsg.Count > 0 Then
             Return ErrorMsg
@@ -666,6 +668,7 @@ Public Class ExcelImport1099miscVM
             System.Threading.Thread.Sleep(100)
         Catch ex As System.Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ErrorMsg("Save Recipient Records") = ex.Message
         End Try
         If ErrorMsg.Count > 0 Then
             Return ErrorMsg
