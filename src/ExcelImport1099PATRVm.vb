@@ -224,8 +224,8 @@ Public Class ExcelImport1099PATRvm
         Return String.Empty
     End Function
     ''' <summary>
-    ''' Removes every 1099-PATR form of the current filer. Any failure is swallowed, so the
-    ''' caller cannot tell whether the delete ran.
+    ''' Removes every 1099-PATR form of the current filer. Any failure is passed on to the
+    ''' caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -235,15 +235,15 @@ Public Class ExcelImport1099PATRvm
             prmtr(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", prmtr)
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
 
     ''' <summary>
     ''' Fills Error for each row and drops blank rows. Results live in DtImportedExcel, and the
-    ''' function returns Nothing. An exception shows a message box and leaves the rows processed
-    ''' so far changed.
+    ''' function returns Nothing. An exception shows a message box, leaves the rows processed
+    ''' so far changed and returns its message.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Try
@@ -324,6 +324,7 @@ Public Class ExcelImport1099PATRvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
@@ -578,6 +579,7 @@ Public Class ExcelImport1099PATRvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            dicErrorMsgs("Save Recipient Records") = ex.Message
         End Try
 
         If dicErrorMsgs.Count > 0 Then
@@ -682,6 +684,7 @@ Public Class ExcelImport1099PATRvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Save Recipient Records", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            dicErrorMsgs("Save Recipient Records") = ex.Message
         End Try
 
         If dicErrorMsgs.Count > 0 Then
@@ -747,7 +750,7 @@ Public Class ExcelImport1099PATRvm
                 ' The next ClientId for this recipient is the highest existing one plus 1, or
                 ' 1 when it has no 1099-PATR form. Existing 1 and 2 give 3. The query runs
                 ' against the database on each row rather than using a cached value.
-                Dim clientId As String = (From form In _Context.IrsFormData1099Patr Where form.RecipientId = recipientId Order By form.ClientId Descending).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+                Dim clientId As String = (From form In _Context.IrsFormData1099Patr Where form.RecipientId = recipientId Order By form.ClientId.Length Descending, form.ClientId Descending).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
 
                 If String.IsNullOrWhiteSpace(clientId) Then
                     ' clientId is a String, so 1 and the sum are stored as their text form.
