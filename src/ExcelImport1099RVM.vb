@@ -236,8 +236,8 @@ Public Class ExcelImport1099RVM
     End Function
 
     ''' <summary>
-    ''' Removes every 1099-R form stored for the current filer; any exception is discarded without a
-    ''' message.
+    ''' Removes every 1099-R form stored for the current filer; any exception is passed on to the
+    ''' caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -246,6 +246,7 @@ Public Class ExcelImport1099RVM
             spParams(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", spParams)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -352,6 +353,7 @@ Public Class ExcelImport1099RVM
         Catch ex As Exception
             Dim message = ex.Message()
             StringUtil.RetVar = MyMsg.xMsgBox(message, "Excel Data Validation", MyMsg.FlagType.vbOKOnly Or MyMsg.FlagType.vbInformation, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return message
         End Try
 
 
@@ -604,6 +606,7 @@ Public Class ExcelImport1099RVM
         Catch ex As Exception
             Dim message = ex.Message()
             StringUtil.RetVar = MyMsg.xMsgBox(message, "Save Recipient Records", MyMsg.FlagType.vbOKOnly Or MyMsg.FlagType.vbInformation, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            _dctColNameErrors("Save Recipient Records") = message
         End Try
 
         If _dctColNameErrors.Count > 0 Then
@@ -703,6 +706,7 @@ Public Class ExcelImport1099RVM
         Catch ex As Exception
             Dim message = ex.Message()
             StringUtil.RetVar = MyMsg.xMsgBox(message, "Save Recipient Records", MyMsg.FlagType.vbOKOnly Or MyMsg.FlagType.vbInformation, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            _dctColNameErrors("Save Recipient Records") = message
         End Try
 
         If _dctColNameErrors.Count > 0 Then
