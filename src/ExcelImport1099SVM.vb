@@ -251,8 +251,8 @@ Public Class ExcelImport1099SVM
     End Function
 
     ''' <summary>
-    ''' This removes every 1099-S form of the current filer. Any failure is swallowed, so the
-    ''' caller gets no sign of it.
+    ''' This removes every 1099-S form of the current filer. Any failure is passed on to the
+    ''' caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -261,7 +261,7 @@ Public Class ExcelImport1099SVM
             param(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", param)
         Catch ex As Exception
-
+            Throw
         End Try
 
 
@@ -371,6 +371,7 @@ Public Class ExcelImport1099SVM
         Catch ex As Exception
             Dim sMsg As String = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(sMsg, "Excel Data Validation", MyMsg.FlagType.vbOKOnlyDefaultButton, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return sMsg
         End Try
     End Function
 
@@ -633,6 +634,7 @@ Public Class ExcelImport1099SVM
         Catch ex As Exception
             strErrorMessage = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(strErrorMessage, "Save Recipient Records", MyMsg.FlagType.vbOKOnlyDefaultButton, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            _StrErrors("Save Recipient Records") = strErrorMessage
         End Try
 
         ' With no entries the function ends without a Return and so returns Nothing. Callers
@@ -745,6 +747,7 @@ Public Class ExcelImport1099SVM
         Catch ex As Exception
             strErrorMessage = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(strErrorMessage, "Save Recipient Records", MyMsg.FlagType.vbOKOnlyDefaultButton, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            _StrErrors("Save Recipient Records") = strErrorMessage
         End Try
         If _StrErrors.Count > 0 Then
             Return _StrErrors
@@ -814,7 +817,7 @@ Public Class ExcelImport1099SVM
                 ' is 1, and with a highest ClientId of 3 it becomes 4.
                 Dim clientId = (From form In _Context.IrsFormData1099S
                                 Where form.RecipientId = iClientId
-                                Order By form.ClientId Descending
+                                Order By form.ClientId.Length Descending, form.ClientId Descending
                                 Select formClientId = form.ClientId
                                 ).Take(1).FirstOrDefault()
 
