@@ -178,7 +178,7 @@ Public Class ExcelImport1099PatrVm
         Return String.Empty
     End Function
     ''' <summary>
-    ''' Runs Delete1099PatrByFiler for this filer. Any exception is caught and not reported.
+    ''' Runs Delete1099PatrByFiler for this filer. Any exception is passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -186,7 +186,7 @@ Public Class ExcelImport1099PatrVm
             objErrMasterParam(0) = New SQLiteParameter("@FilerId", FilerId)
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1099PatrByFiler, objErrMasterParam)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
@@ -234,7 +234,7 @@ Public Class ExcelImport1099PatrVm
 
                 'If all the data in a line is empty then the record will be deleted
                 If DtImportedExcel.Rows(row)("rname1").ToString() = String.Empty And DtImportedExcel.Rows(row)("LastName").ToString() = String.Empty And DtImportedExcel.Rows(row)("CompanyName").ToString() = String.Empty Then
-                    If DtImportedExcel.Rows(row)("Error") = String.Empty Then
+                    If DtImportedExcel.Rows(row)("Error").ToString() = String.Empty Then
                         DtImportedExcel.Rows(row)("Error") = "Blank"
                         DtImportedExcel.Rows(row)("rfin") = "Blank"
                         DtImportedExcel.Rows(row)("rname1") = "Name_Missing"
@@ -342,14 +342,13 @@ Public Class ExcelImport1099PatrVm
 
 
             For row As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                rfin = DtImportedExcel.Rows(row)("rfin").ToString().Trim()
-                rname11 = DtImportedExcel.Rows(row)("rname1").ToString().Trim()
-                LastName1 = DtImportedExcel.Rows(row)("LastName").ToString().Trim()
-                CoName1 = DtImportedExcel.Rows(row)("CompanyName").ToString().Trim()
+                rfin = StringUtil.GetLeft(DtImportedExcel.Rows(row)("rfin"), 11).Trim()
+                rname11 = StringUtil.GetLeft(DtImportedExcel.Rows(row)("rname1"), 40).Trim()
+                LastName1 = StringUtil.GetLeft(DtImportedExcel.Rows(row)("LastName"), 40).Trim()
+                CoName1 = StringUtil.GetLeft(DtImportedExcel.Rows(row)("CompanyName"), 40).Trim()
 
-                ' This key has the same layout as the Description written in Modify. Modify
-                ' first cuts rfin to 11 characters and the names to 40, so the two keys agree
-                ' only when the values fit those lengths. Empty parts leave inner double
+                ' This key is built as the Description written in Modify: rfin cut to 11
+                ' characters and the names to 40. Empty parts leave inner double
                 ' spaces, because Trim only touches the ends: TIN "E", first "Ann", last "",
                 ' company "Co" gives "E Ann  Co".
                 ApplId = DataEncryption.Encrypt(rfin) & " " & rname11 & " " & LastName1 & " " & CoName1
@@ -503,6 +502,7 @@ Public Class ExcelImport1099PatrVm
             Next
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Save Recipient Records")
+            dicrt("Save Recipient Records") = ex.Message
         End Try
         If dicrt.Count > 0 Then Return dicrt Else Return Nothing
     End Function
