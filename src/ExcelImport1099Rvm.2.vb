@@ -107,14 +107,15 @@ Public Class ExcelImport1099Rvm
                 Return "Please get the template and try again."
             End If
         Catch ex As Exception
-            ' On an unexpected error, the temp copy is removed and the message is shown. The
-            ' function still returns an empty string afterwards.
+            ' On an unexpected error, the temp copy is removed, the message is shown and
+            ' returned.
             Try
                 Kill(excelChekFilePath)
             Catch
             End Try
 
             MsgBox(ex.Message, vbCritical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -192,7 +193,7 @@ Public Class ExcelImport1099Rvm
     End Function
 
     ''' <summary>
-    ''' Deletes every 1099-R form of the current filer; any error is ignored.
+    ''' Deletes every 1099-R form of the current filer; any error is passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -201,14 +202,14 @@ Public Class ExcelImport1099Rvm
 
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1099RByFiler, args)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
     ''' <summary>
     ''' Normalises each row, records validation messages in Error, drops blank rows and fills
-    ''' the default form fields. An exception stops all remaining rows and is shown in a message
-    ''' box.
+    ''' the default form fields. An exception stops all remaining rows, is shown in a message
+    ''' box and its message is returned.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Try
@@ -320,6 +321,7 @@ Public Class ExcelImport1099Rvm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -590,6 +592,7 @@ Public Class ExcelImport1099Rvm
             Next
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Save Recipient Records")
+            IsUpdated("Save Recipient Records") = ex.Message
         End Try
 
         If IsUpdated.Count > 0 Then
