@@ -265,10 +265,10 @@ Public Class ExcelImport1099Svm
         Try
             Dim args(2) As SQLiteParameter
             args(0) = New SQLiteParameter("@FilerId", FilerId)
-            ' Any failure in the delete is ignored, so the caller gets no indication of it.
+            ' Any failure in the delete is passed on to the caller.
             dbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.Delete1099SByFiler, args)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -447,14 +447,15 @@ Public Class ExcelImport1099Svm
             For intCount = 0 To DtImportedExcel.Rows.Count - 1
 
                 ' set RFIN from previous screen to retain space.
-                Dim strRfin As String = DtImportedExcel.Rows(intCount).Item("rfin").ToString().Trim()
-                Dim strFirstname As String = DtImportedExcel.Rows(intCount).Item("rname1").ToString().Trim()
-                Dim strLastname As String = DtImportedExcel.Rows(intCount).Item("LastName").ToString().Trim()
-                Dim strName2 As String = DtImportedExcel.Rows(intCount).Item("CompanyName").ToString().Trim()
+                Dim strRfin As String = StringUtil.GetLeft(DtImportedExcel.Rows(intCount).Item("rfin"), 11).Trim()
+                Dim strFirstname As String = StringUtil.GetLeft(DtImportedExcel.Rows(intCount).Item("rname1"), 40).Trim()
+                Dim strLastname As String = StringUtil.GetLeft(DtImportedExcel.Rows(intCount).Item("LastName"), 40).Trim()
+                Dim strName2 As String = StringUtil.GetLeft(DtImportedExcel.Rows(intCount).Item("CompanyName"), 40).Trim()
 
                 ' This lookup key must be built exactly like the Description that Modify
                 ' stores for a new recipient: the encrypted TIN, first name, last name and
-                ' company name, joined by single spaces, with only the outer spaces trimmed.
+                ' company name, cut to 11 and 40 characters and joined by single spaces, with
+                ' only the outer spaces trimmed.
                 ' Empty middle parts still leave their spaces. For example, a row with only a
                 ' TIN and a company name gives three spaces between the two values. Any change
                 ' here must also be made in Modify, or re-imports will create duplicate
