@@ -238,6 +238,55 @@ Public Class ExcelImportTests
         Assert.Equal("Please get the template and try again.", import.GetExcelData(lastYear, 3, table))
     End Sub
 
+    ''' <summary>Runs an older import's steps on the rows of a table for a payer, as OlderImportsSaveTheRowsOfATable does.</summary>
+    Private Shared Sub ImportRows(importType As Type, host As MdiHostVm, payer As FilerVm, values As String, columns As String)
+        Dim import = CType(Activator.CreateInstance(importType, payer), _BaseExcelImport)
+        importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        GetType(_BaseExcelImport).GetField("DtImportedExcel", flags).SetValue(import, Sample(columns.Split(" "c), values))
+        GetType(_BaseExcelImport).GetMethod("CreateImportDataTableFields", flags).Invoke(import, Nothing)
+        GetType(_BaseExcelImport).GetMethod("CreateImportDataErrors", flags).Invoke(import, Nothing)
+        Dim table As DataTable = Nothing, errors As DataTable = Nothing
+        import.ValidateExcelData(table)
+        import.GetImportErrorData(errors)
+        import.DeleteExcelErrorData(table)
+        import.SaveToErrorExcel(table)
+        import.Modify(table)
+        import.Update(table)
+        import.PrepareData()
+        import.UpdateTaxForm(table)
+    End Sub
+
+    ''' <summary>A recipient whose forms are numbered up to 10 gets 11 for the next one: "9" sorts above "10" only as text.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1099bVm), "IrsFormData1099B", "f1a=10 sh XYZ;f1b_date=01/02/2025;f1c_date=03/01/2026;f1d=1000.00;f1e=800.00", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice rfatca cusip f1a f1b_date f1c_date f1d f1e f1f f1g f2a_bit f2b_bit f2c_bit f3_bit f4 f5_bit f6a_bit f6b_bit f7_bit f8 f8949 f9 f10 f11 f12_bit f13 f14a f14b f15a f15b f16a f16b")>
+    <InlineData(GetType(ExcelImport1099SaVM), "IrsFormData1099Sa", "BOX1=100.00;BOX3=1", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 Archer_MSA MA_MSA H#S#A#")>
+    Public Sub OlderImportsNumberTheFormAfterTheTenth(importType As Type, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        ImportRows(importType, host, payer, values, columns)
+        _data.Query("update " & formTable & " set ClientId = '9'; create temp table tenth as select * from " & formTable & "; update tenth set Id = null, ClientId = '10'; insert into " & formTable & " select * from tenth;")
+
+        ImportRows(importType, host, payer, values, columns)
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({"9", "9", "10", "10", "11", "11"}, _data.Query("select ClientId from " & formTable & " order by Id").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
+    End Sub
+
+    ''' <summary>An older import looks its rows up among the current payer's recipients: another payer's recipient with the same key takes none of its forms.</summary>
+    <Fact>
+    Public Sub OlderImportLooksRecipientsUpUnderTheCurrentPayer()
+        Dim host As New MdiHostVm()
+        Dim first = PayerWithRecipient(host)
+        _data.Query("update Recipient set FilerRecipientNumber = '123-45-6781 Ann Lee' where FilerId = " & first.Id)
+        Dim second = LaunchTests.AddPayer(host, "Blue Harbor", "27-1234567")
+
+        ImportRows(GetType(ExcelImport1099SaVM), host, second, "BOX1=100.00;BOX3=1", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 Archer_MSA MA_MSA H#S#A#")
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({"Ann", "Ben"}, Imported("IrsFormData1099Sa", second.Id))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _boxes.Dispose()
         _data.Dispose()
