@@ -110,6 +110,7 @@ Public Class ExcelImport5498Vm
             Catch
             End Try
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Data Import")
+            Return ex.Message
         Finally
             MyMsg.FlushMemory()
         End Try
@@ -616,13 +617,13 @@ Public Class ExcelImport5498Vm
                     Dim createParams(33) As SQLiteParameter
                     createParams(1) = New SQLiteParameter("@IsEFile", 0)
                     createParams(2) = New SQLiteParameter("@RecipientId", CInt(Trim(row("Error").ToString())))
-                    ' Amounts are cut to 13 characters before CheckImportAmt converts them.
-                    createParams(3) = New SQLiteParameter("@AmtIraContributions", CheckImportAmt(StringUtil.GetLeft(row("BOX1"), 13)))
-                    createParams(4) = New SQLiteParameter("@AmtRollover", CheckImportAmt(StringUtil.GetLeft(row("BOX2"), 13)))
-                    createParams(25) = New SQLiteParameter("@AmtRothIraConversion", CheckImportAmt(StringUtil.GetLeft(row("BOX3"), 13)))
-                    createParams(5) = New SQLiteParameter("@AmtRecharacterized", CheckImportAmt(StringUtil.GetLeft(row("BOX4"), 13)))
-                    createParams(6) = New SQLiteParameter("@AmtFairMarket", CheckImportAmt(StringUtil.GetLeft(row("BOX5"), 13)))
-                    createParams(7) = New SQLiteParameter("@AmtLifeInsurance", CheckImportAmt(StringUtil.GetLeft(row("BOX6"), 13)))
+                    ' Amounts are cut to 16 characters, as validated, before CheckImportAmt converts them.
+                    createParams(3) = New SQLiteParameter("@AmtIraContributions", CheckImportAmt(StringUtil.GetLeft(row("BOX1"), 16)))
+                    createParams(4) = New SQLiteParameter("@AmtRollover", CheckImportAmt(StringUtil.GetLeft(row("BOX2"), 16)))
+                    createParams(25) = New SQLiteParameter("@AmtRothIraConversion", CheckImportAmt(StringUtil.GetLeft(row("BOX3"), 16)))
+                    createParams(5) = New SQLiteParameter("@AmtRecharacterized", CheckImportAmt(StringUtil.GetLeft(row("BOX4"), 16)))
+                    createParams(6) = New SQLiteParameter("@AmtFairMarket", CheckImportAmt(StringUtil.GetLeft(row("BOX5"), 16)))
+                    createParams(7) = New SQLiteParameter("@AmtLifeInsurance", CheckImportAmt(StringUtil.GetLeft(row("BOX6"), 16)))
 
                     Dim isIraRes = String.Empty
                     Dim res1 = StringUtil.GetLeft(UCase(row("BOX7_IRA").ToString()), 5)
@@ -670,9 +671,9 @@ Public Class ExcelImport5498Vm
                     End If
 
                     createParams(11) = New SQLiteParameter("@IsRothIRA", isRothIraRes)
-                    createParams(12) = New SQLiteParameter("@AmtSEP", CheckImportAmt(StringUtil.GetLeft(row("BOX8"), 13)))
-                    createParams(13) = New SQLiteParameter("@AmtSIMPLE", CheckImportAmt(StringUtil.GetLeft(row("BOX9"), 13)))
-                    createParams(14) = New SQLiteParameter("@AmtRothIRA", CheckImportAmt(StringUtil.GetLeft(row("BOX10"), 13)))
+                    createParams(12) = New SQLiteParameter("@AmtSEP", CheckImportAmt(StringUtil.GetLeft(row("BOX8"), 16)))
+                    createParams(13) = New SQLiteParameter("@AmtSIMPLE", CheckImportAmt(StringUtil.GetLeft(row("BOX9"), 16)))
+                    createParams(14) = New SQLiteParameter("@AmtRothIRA", CheckImportAmt(StringUtil.GetLeft(row("BOX10"), 16)))
 
                     Dim isRMDRes = String.Empty
                     Dim res5 = StringUtil.GetLeft(UCase(row("BOX11").ToString()), 5)
@@ -685,15 +686,15 @@ Public Class ExcelImport5498Vm
                     createParams(15) = New SQLiteParameter("@IsRMD", isRMDRes)
 
                     createParams(16) = New SQLiteParameter("@DateRMD", GetDateTimeStr(row("BOX12A").ToString()))
-                    createParams(17) = New SQLiteParameter("@AmtRMD", CheckImportAmt(StringUtil.GetLeft(row("BOX12B"), 13)))
-                    createParams(18) = New SQLiteParameter("@AmtPostponed", CheckImportAmt(StringUtil.GetLeft(row("BOX13A"), 13)))
+                    createParams(17) = New SQLiteParameter("@AmtRMD", CheckImportAmt(StringUtil.GetLeft(row("BOX12B"), 16)))
+                    createParams(18) = New SQLiteParameter("@AmtPostponed", CheckImportAmt(StringUtil.GetLeft(row("BOX13A"), 16)))
                     createParams(19) = New SQLiteParameter("@YearPostponed", StringUtil.GetLeft(row("BOX13B"), 4).Trim)
                     createParams(20) = New SQLiteParameter("@CodePostponed", StringUtil.GetLeft(row("BOX13C"), 8).Trim)
-                    createParams(21) = New SQLiteParameter("@AmtRepayments", CheckImportAmt(StringUtil.GetLeft(row("BOX14A"), 13)))
+                    createParams(21) = New SQLiteParameter("@AmtRepayments", CheckImportAmt(StringUtil.GetLeft(row("BOX14A"), 16)))
                     createParams(22) = New SQLiteParameter("@CodeRepayments",
                                         UCase(StringUtil.GetLeft(row("BOX14B"), 2)).Trim)
 
-                    createParams(23) = New SQLiteParameter("@AmtAssetFairMarket", CheckImportAmt(StringUtil.GetLeft(row("BOX15A"), 13)))
+                    createParams(23) = New SQLiteParameter("@AmtAssetFairMarket", CheckImportAmt(StringUtil.GetLeft(row("BOX15A"), 16)))
                     createParams(24) = New SQLiteParameter("@CodeAsset", UCase(StringUtil.GetLeft(row("BOX15B"), 2)).Trim)
                     createParams(26) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)
                     createParams(27) = New SQLiteParameter("@IsFinished", 1)
