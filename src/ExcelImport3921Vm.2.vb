@@ -305,17 +305,18 @@ Public Class ExcelImport3921Vm
     Public Overrides Sub DeleteData()
         Try
             Dim sqlParameters(2) As SQLiteParameter
-            ' Runs Delete3921ByFiler for the current filer's Id. Any failure is ignored.
+            ' Runs Delete3921ByFiler for the current filer's Id. A failure reaches the caller.
             sqlParameters(1) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
             DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Delete3921ByFiler, sqlParameters)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
     ''' <summary>
     ''' Normalises country, state and account number, writes validation messages into Error,
-    ''' drops blank rows and fills the fixed columns. Errors are shown in a message box, and an
-    ''' empty string is returned either way.
+    ''' drops blank rows and fills the fixed columns. An error is shown in a message box and
+    ''' its message returned; success returns an empty string.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Try
@@ -356,7 +357,7 @@ Public Class ExcelImport3921Vm
                 ' an unused template line. It is tagged "Blank" and removed by the next loop.
                 ' A nameless row that did get messages keeps them and is reported.
                 If DtImportedExcel.Rows(i)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i)("LASTNAME").ToString = String.Empty Then
-                    If DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                    If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                         DtImportedExcel.Rows(i)("Error") = "Blank"
                         DtImportedExcel.Rows(i)("TIN") = "Blank"
                         DtImportedExcel.Rows(i)("FIRSTNAME") = "Name_Missing"
@@ -390,6 +391,7 @@ Public Class ExcelImport3921Vm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -692,6 +694,7 @@ Public Class ExcelImport3921Vm
                         accountStr = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
                         .Description = accountStr.Trim()
                     End With
+                    accountStr = accountStr.Trim()
 
                     Dim sqlParameters(2) As SQLiteParameter
                     sqlParameters(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
@@ -806,11 +809,11 @@ Public Class ExcelImport3921Vm
                 sqlParameters(1) = New SQLiteParameter("@RecipientId", CInt(Trim(row("Error").ToString)))
                 sqlParameters(2) = New SQLiteParameter("@Dategranted", BaseExcelImport.GetDateTimeStr(row("BOX1").ToString))
                 sqlParameters(3) = New SQLiteParameter("@DateExercised", BaseExcelImport.GetDateTimeStr(row("BOX2").ToString))
-                ' Amounts are cut to 13 characters and shares to 8 here, while ValidateFields
-                ' checks up to 16 and 9. Validation therefore sees a longer text than the one
-                ' stored.
-                sqlParameters(4) = New SQLiteParameter("@AmtExercisePrice", CheckImportAmt(StringUtil.GetLeft(row("BOX3"), 13)))
-                sqlParameters(5) = New SQLiteParameter("@AmtFairMarket", CheckImportAmt(StringUtil.GetLeft(row("BOX4"), 13)))
+                ' Amounts are cut to the 16 characters ValidateFields checks. Shares are cut
+                ' to 8 here, while ValidateFields checks up to 9, so validation sees a longer
+                ' text than the one stored.
+                sqlParameters(4) = New SQLiteParameter("@AmtExercisePrice", CheckImportAmt(StringUtil.GetLeft(row("BOX3"), 16)))
+                sqlParameters(5) = New SQLiteParameter("@AmtFairMarket", CheckImportAmt(StringUtil.GetLeft(row("BOX4"), 16)))
                 sqlParameters(6) = New SQLiteParameter("@NumberOfShares", StringUtil.GetLeft(row("BOX5"), 8).Trim)
                 sqlParameters(7) = New SQLiteParameter("@PropertyDesc1", StringUtil.GetLeft(row("BOX6_1"), 39).Trim)
                 sqlParameters(8) = New SQLiteParameter("@PropertyDesc2", StringUtil.GetLeft(row("BOX6_2"), 39).Trim)
