@@ -195,7 +195,7 @@ Public Class ExcelImport3922Vm
         Return String.Empty
     End Function
     ''' <summary>
-    ''' Removes all Form 3922 records of the current filer. Any failure is swallowed.
+    ''' Removes all Form 3922 records of the current filer. A failure reaches the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -203,6 +203,7 @@ Public Class ExcelImport3922Vm
             args(1) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
             DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Delete3922ByFiler, args)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -258,7 +259,7 @@ Public Class ExcelImport3922Vm
                 ' A row with no first name, no last name and no validation message is treated
                 ' as an empty sheet line. It is marked "Blank" and dropped by the loop below,
                 ' so it is neither saved nor reported.
-                If DtImportedExcel.Rows(index)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(index)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(index)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(index)("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(index)("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(index)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(index)("Error") = "Blank"
                     DtImportedExcel.Rows(index)("TIN") = "Blank"
                     DtImportedExcel.Rows(index)("FIRSTNAME") = "Name_Missing"
@@ -295,6 +296,7 @@ Public Class ExcelImport3922Vm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, 48, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -701,15 +703,15 @@ Public Class ExcelImport3922Vm
                 args(1) = New SQLiteParameter("@RecipientId", CInt(Trim(row("Error").ToString)))
                 args(2) = New SQLiteParameter("@Dategranted", GetDateTimeStr(row("BOX1").ToString))
                 args(3) = New SQLiteParameter("@DateExercised", GetDateTimeStr(row("BOX2").ToString))
-                ' Amounts are stored at 13 characters and the share count at 8. ValidateFields
-                ' checks 16 and 9 characters, so a value that passes validation can still be
-                ' cut here.
-                args(4) = New SQLiteParameter("@AmtExercisePrice", CheckImportAmt(StringUtil.GetLeft(row("BOX5"), 13)))
-                args(5) = New SQLiteParameter("@AmtFMVGrant", CheckImportAmt(StringUtil.GetLeft(row("BOX3"), 13)))
-                args(6) = New SQLiteParameter("@AmtFMVExercise", CheckImportAmt(StringUtil.GetLeft(row("BOX4"), 13)))
+                ' Amounts are stored at the 16 characters ValidateFields checks. The share
+                ' count is stored at 8 while ValidateFields checks 9, so a count that passes
+                ' validation can still be cut here.
+                args(4) = New SQLiteParameter("@AmtExercisePrice", CheckImportAmt(StringUtil.GetLeft(row("BOX5"), 16)))
+                args(5) = New SQLiteParameter("@AmtFMVGrant", CheckImportAmt(StringUtil.GetLeft(row("BOX3"), 16)))
+                args(6) = New SQLiteParameter("@AmtFMVExercise", CheckImportAmt(StringUtil.GetLeft(row("BOX4"), 16)))
                 args(7) = New SQLiteParameter("@NumberOfShares", StringUtil.GetLeft(row("BOX6"), 8).Trim)
                 args(8) = New SQLiteParameter("@DateTransferred", GetDateTimeStr(row("BOX7").ToString))
-                args(9) = New SQLiteParameter("@AmtDeterminedOption", CheckImportAmt(StringUtil.GetLeft(row("BOX8"), 13)))
+                args(9) = New SQLiteParameter("@AmtDeterminedOption", CheckImportAmt(StringUtil.GetLeft(row("BOX8"), 16)))
                 args(12) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)
                 args(13) = New SQLiteParameter("@IsFinished", 1)
                 args(14) = New SQLiteParameter("@ClientId", strClientid)
