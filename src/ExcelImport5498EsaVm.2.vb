@@ -246,7 +246,7 @@ Public Class ExcelImport5498EsaVm
             commandParameters(1) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
             DbUtils.ExecuteSqLiteNonQuery(Me.DbConnString, QueryBuilder.Delete5498EsaByFiler, commandParameters)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
@@ -291,7 +291,7 @@ Public Class ExcelImport5498EsaVm
                 ' an empty template row. It is tagged "Blank" and removed by the next loop.
                 If DtImportedExcel.Rows(count)("FIRSTNAME").ToString = String.Empty AndAlso
                     DtImportedExcel.Rows(count)("LASTNAME").ToString = String.Empty AndAlso
-                    DtImportedExcel.Rows(count)("Error") = String.Empty Then
+                    DtImportedExcel.Rows(count)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(count)("Error") = "Blank"
                     DtImportedExcel.Rows(count)("TIN") = "Blank"
                     DtImportedExcel.Rows(count)("FIRSTNAME") = "Name_Missing"
@@ -326,6 +326,7 @@ Public Class ExcelImport5498EsaVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -529,7 +530,7 @@ Public Class ExcelImport5498EsaVm
                     If dsRecipientByNum.Rows.Count > 0 Then
                         ' The matched recipient's Id replaces the "1" marker, and
                         ' UpdateTaxForm later reads it as the RecipientId.
-                        DtImportedExcel(i)("Error") = dsRecipientByNum.Rows(0)(0)
+                        drowImportedExcel("Error") = dsRecipientByNum.Rows(0)(0)
                         recipient.Id = dsRecipientByNum.Rows(0)(0)
                         recipient.BusinessEntityId = dsRecipientByNum.Rows(0)(1)
                         errList = recipient.Update()
@@ -554,7 +555,7 @@ Public Class ExcelImport5498EsaVm
                             cmdParamUdtRecp(0) = New SQLiteParameter("@RecipientEntityId", dsRecipientEntityId.Tables(0).Rows(0)(0))
                             cmdParamUdtRecp(1) = New SQLiteParameter("@FullName", strFullName)
                             Dim dsRecipientId As DataSet = DbUtils.ExecuteSqLiteDataset(Me.DbConnString, QueryBuilder.UpdateRecipient, cmdParamUdtRecp)
-                            DtImportedExcel(i)("Error") = dsRecipientId.Tables(0).Rows(0)(0)
+                            drowImportedExcel("Error") = dsRecipientId.Tables(0).Rows(0)(0)
                             recipient.Id = dsRecipientId.Tables(0).Rows(0)(0)
                             recipient.BusinessEntityId = dsRecipientEntityId.Tables(0).Rows(0)(0)
                             dsRecipientEntityId.Tables(0).Dispose()
@@ -580,8 +581,7 @@ Public Class ExcelImport5498EsaVm
     End Function
 
     ''' <summary>
-    ''' This body matches Modify, except that strFullName is not trimmed again before the
-    ''' lookup. Any change to one should be checked against the other.
+    ''' This body matches Modify. Any change to one should be checked against the other.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim errList As New Dictionary(Of String, String)
@@ -620,12 +620,13 @@ Public Class ExcelImport5498EsaVm
                         strFullName = strPrimaryCoR & " " & StringUtil.GetLeft(drowImportedExcel("FIRSTNAME"), 40).Trim & " " & StringUtil.GetLeft(drowImportedExcel("LASTNAME"), 40).Trim
                         .Description = strFullName.Trim
                     End With
+                    strFullName = strFullName.Trim()
                     Dim cmdParam(2) As SQLiteParameter
                     cmdParam(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
                     cmdParam(1) = New SQLiteParameter("@Number", strFullName)
                     Dim dsRecipientByNum As DataTable = DbUtils.ExecuteSqLiteDataset(Me.DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, cmdParam).Tables(0)
                     If dsRecipientByNum.Rows.Count > 0 Then
-                        DtImportedExcel(i)("Error") = dsRecipientByNum.Rows(0)(0)
+                        drowImportedExcel("Error") = dsRecipientByNum.Rows(0)(0)
                         recipient.Id = dsRecipientByNum.Rows(0)(0)
                         recipient.BusinessEntityId = dsRecipientByNum.Rows(0)(1)
                         errList = recipient.Update()
@@ -643,7 +644,7 @@ Public Class ExcelImport5498EsaVm
                             cmdParamUdtRecp(0) = New SQLiteParameter("@RecipientEntityId", dsRecipientEntityId.Tables(0).Rows(0)(0))
                             cmdParamUdtRecp(1) = New SQLiteParameter("@FullName", strFullName)
                             Dim dsRecipientId As DataSet = DbUtils.ExecuteSqLiteDataset(Me.DbConnString, QueryBuilder.UpdateRecipient, cmdParamUdtRecp)
-                            DtImportedExcel(i)("Error") = dsRecipientId.Tables(0).Rows(0)(0)
+                            drowImportedExcel("Error") = dsRecipientId.Tables(0).Rows(0)(0)
                             recipient.Id = dsRecipientId.Tables(0).Rows(0)(0)
                             recipient.BusinessEntityId = dsRecipientEntityId.Tables(0).Rows(0)(0)
                             dsRecipientEntityId.Tables(0).Dispose()
