@@ -156,6 +156,7 @@ Public Class ExcelImportW2Gvm
                     Return "Please get the template and try again."
                 End If
             Else
+                doc.Close()
                 Return "Please get the template and try again."
             End If
         Catch ex As OleDbException
@@ -239,8 +240,7 @@ Public Class ExcelImportW2Gvm
     End Function                       'CreateImportDataErrors
 
     ''' <summary>
-    ''' Removes every IrsFormDataW2G form of the current filer. Any failure is caught here and not
-    ''' passed on.
+    ''' Removes every IrsFormDataW2G form of the current filer. A failure reaches the caller.
     ''' </summary>
     Overrides Sub DeleteData()
         Try
@@ -249,6 +249,7 @@ Public Class ExcelImportW2Gvm
             objParamList(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", objParamList)
         Catch ex As Exception
+            Throw
         End Try
     End Sub     'DeleteData
     ''' <summary>
@@ -288,7 +289,7 @@ Public Class ExcelImportW2Gvm
                 Next
                 ' A row with no first name, no last name and no errors is treated as an empty
                 ' sheet line. Rows missing names but carrying errors are kept.
-                If DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                If DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(i).Item("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     DtImportedExcel.Rows(i).Item("BOX9_SSN") = "Blank"
                     DtImportedExcel.Rows(i).Item("FIRSTNAME") = "Name_Missing"
@@ -324,6 +325,7 @@ Public Class ExcelImportW2Gvm
             System.Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.MsgBoxOKOnly + MyMsg.FlagType.MsgBoxError + MyMsg.FlagType.MsgBoxSetForeground + MyMsg.FlagType.MsgBoxDefaultButton2)
+            Return ex.Message
         End Try
     End Function                      'ValidateExcelData
 
@@ -510,7 +512,7 @@ Public Class ExcelImportW2Gvm
                     ' A recipient that already matches the key is reused: its Id and
                     ' BusinessEntityId are copied from the lookup row before Update runs.
                     If rcntTable.Rows.Count > 0 Then
-                        DtImportedExcel.AsEnumerable.ElementAtOrDefault(Id).Item("Error") = rcntTable.Rows(0)(0)
+                        row("Error") = rcntTable.Rows(0)(0)
                         currRecipientVm.Id = rcntTable.Rows(0)(0)
                         currRecipientVm.BusinessEntityId = rcntTable.Rows(0)(1)
 
@@ -530,7 +532,7 @@ Public Class ExcelImportW2Gvm
                             objPar(0) = New SqlParameter("@RecipientEntityId", dsVmP.Tables(0).Rows(0)(0))
                             objPar(1) = New SqlParameter("@FullName", val)
                             Dim dsRecipient As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", objPar)
-                            DtImportedExcel.AsEnumerable.ElementAtOrDefault(Id).Item("Error") = dsRecipient.Tables(0).Rows(0)(0)
+                            row("Error") = dsRecipient.Tables(0).Rows(0)(0)
                             currRecipientVm.Id = dsRecipient.Tables(0).Rows(0)(0)
                             currRecipientVm.BusinessEntityId = dsVmP.Tables(0).Rows(0)(0)
                         End If
@@ -590,13 +592,14 @@ Public Class ExcelImportW2Gvm
                         val = SSN + " " + StringUtil.GetLeft(row("FIRSTNAME"), 41) + " " + StringUtil.GetLeft(row("LASTNAME"), 41)
                         .Description = val
                     End With
+                    val = val.Trim
                     Dim objParamList(2) As SqlParameter
                     objParamList(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                     objParamList(1) = New SqlParameter("@Number", val)
                     Dim rcntSet As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", objParamList)
                     Dim rcntTable As DataTable = rcntSet.Tables(0)
                     If rcntTable.Rows.Count > 0 Then
-                        DtImportedExcel.AsEnumerable.ElementAtOrDefault(Id).Item("Error") = rcntSet.Tables(0).Rows(0)(1)
+                        row("Error") = rcntTable.Rows(0)(0)
                         currRecipientVm.Id = rcntTable.Rows(0)(0)
                         currRecipientVm.BusinessEntityId = rcntTable.Rows(0)(1)
 
@@ -615,7 +618,7 @@ Public Class ExcelImportW2Gvm
                             objPar(0) = New SqlParameter("@RecipientEntityId", dsVmP.Tables(0).Rows(0)(0))
                             objPar(1) = New SqlParameter("@FullName", val)
                             Dim dsRecipient As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", objPar)
-                            DtImportedExcel.AsEnumerable.ElementAtOrDefault(Id).Item("Error") = dsRecipient.Tables(0).Rows(0)(0)
+                            row("Error") = dsRecipient.Tables(0).Rows(0)(0)
                             currRecipientVm.Id = dsRecipient.Tables(0).Rows(0)(0)
                             currRecipientVm.BusinessEntityId = dsVmP.Tables(0).Rows(0)(0)
                         End If
@@ -685,9 +688,9 @@ Public Class ExcelImportW2Gvm
                 Dim ClientId As String
                 Dim val As Integer
                 val = CInt(Trim(row("Error").ToString))
-                ' The new form takes the next ClientId after the recipient's highest existing one.
+                ' The new form takes the next ClientId after the one of the recipient's newest form.
                 ' For example, "3" gives 4, and a recipient with no forms starts at 1.
-                ClientId = _Context.IrsFormDataW2g.Where(Function(form) form.RecipientId = val).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+                ClientId = _Context.IrsFormDataW2g.Where(Function(form) form.RecipientId = val).OrderByDescending(Function(form) form.Id).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
                 If String.IsNullOrWhiteSpace(ClientId) Then
                     ClientId = 1
                 Else
@@ -698,25 +701,25 @@ Public Class ExcelImportW2Gvm
                 Dim objParamList(30) As SqlParameter
                 objParamList(0) = New SqlParameter("@IsEFIle", "False")
                 objParamList(1) = New SqlParameter("@RecipientId", CInt(Trim(row("Error").ToString)))
-                objParamList(2) = New SqlParameter("@AmtReportWinnings", StringUtil.GetLeft(row("BOX1").ToString, 13))
+                objParamList(2) = New SqlParameter("@AmtReportWinnings", StringUtil.GetLeft(row("BOX1").ToString, 14))
                 ' Readable dates are rewritten in the current culture's short-date pattern. Under
                 ' en-US, "2017-03-05" becomes "3/5/2017".
                 objParamList(3) = New SqlParameter("@DateWon", GetDateTimeStr(row("BOX2").ToString))
                 objParamList(4) = New SqlParameter("@WagerType", StringUtil.GetLeft(row("BOX3"), 1))
-                objParamList(5) = New SqlParameter("@AmtFederalTax", StringUtil.GetLeft(row("BOX4").ToString, 13))
+                objParamList(5) = New SqlParameter("@AmtFederalTax", StringUtil.GetLeft(row("BOX4").ToString, 14))
                 objParamList(6) = New SqlParameter("@TransactionName", StringUtil.GetLeft(row("BOX5"), 20))
                 objParamList(7) = New SqlParameter("@RaceName", StringUtil.GetLeft(row("BOX6"), 20))
-                objParamList(8) = New SqlParameter("@AmtWagerWinnings", StringUtil.GetLeft(row("BOX7").ToString, 13))
+                objParamList(8) = New SqlParameter("@AmtWagerWinnings", StringUtil.GetLeft(row("BOX7").ToString, 14))
                 objParamList(9) = New SqlParameter("@CashierNumber", StringUtil.GetLeft(row("BOX8"), 20))
                 objParamList(10) = New SqlParameter("@WindowNumber", StringUtil.GetLeft(row("BOX10"), 20))
                 objParamList(11) = New SqlParameter("@FirstId", StringUtil.GetLeft(row("BOX11"), 20))
                 objParamList(12) = New SqlParameter("@SecondId", StringUtil.GetLeft(row("BOX12"), 20))
                 objParamList(13) = New SqlParameter("@StateName", StringUtil.GetLeft(row("STATE_NAME"), 2))
                 objParamList(14) = New SqlParameter("@StateId", StringUtil.GetLeft(row("STATE_ID"), 20))
-                objParamList(15) = New SqlParameter("@StateWinnings", StringUtil.GetLeft(row("BOX14").ToString, 13))
-                objParamList(16) = New SqlParameter("@StateTaxWithheld", StringUtil.GetLeft(row("BOX15").ToString, 13))
-                objParamList(17) = New SqlParameter("@LocalWinnings", StringUtil.GetLeft(row("BOX16").ToString, 13))
-                objParamList(18) = New SqlParameter("@LocalTaxWithheld", StringUtil.GetLeft(row("BOX17").ToString, 13))
+                objParamList(15) = New SqlParameter("@StateWinnings", StringUtil.GetLeft(row("BOX14").ToString, 14))
+                objParamList(16) = New SqlParameter("@StateTaxWithheld", StringUtil.GetLeft(row("BOX15").ToString, 14))
+                objParamList(17) = New SqlParameter("@LocalWinnings", StringUtil.GetLeft(row("BOX16").ToString, 14))
+                objParamList(18) = New SqlParameter("@LocalTaxWithheld", StringUtil.GetLeft(row("BOX17").ToString, 14))
                 objParamList(19) = New SqlParameter("@LocalName", StringUtil.GetLeft(row("BOX18"), 20))
                 objParamList(21) = New SqlParameter("@TaxYear", _BaseVM.SoftwareTaxYear)
                 objParamList(22) = New SqlParameter("@IsFinished", "True")
