@@ -246,8 +246,8 @@ Public Class ExcelImportw2cvm
     End Function
 
     ''' <summary>
-    ''' Deletes every IrsFormDataw2c form of the current filer through a stored procedure. Any
-    ''' exception is swallowed, so the caller cannot tell whether the delete ran.
+    ''' Deletes every IrsFormDataw2c form of the current filer through a stored procedure. A
+    ''' failure reaches the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -256,6 +256,7 @@ Public Class ExcelImportw2cvm
             sqlParams(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", sqlParams)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -324,7 +325,7 @@ Public Class ExcelImportw2cvm
                 ' A row counts as blank only when both names are empty and no validation
                 ' message was stored. A nameless row with errors stays and is reported. The
                 ' "Blank" marker in Error is what the removal loop below looks for.
-                If DtImportedExcel.Rows(i)("FIRSTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i)("LASTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                If DtImportedExcel.Rows(i)("FIRSTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i)("LASTNAME").ToString() = String.Empty AndAlso DtImportedExcel.Rows(i)("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(i)("Error") = "Blank"
                     DtImportedExcel.Rows(i)("CORR_SSN") = "Blank"
                     DtImportedExcel.Rows(i)("FIRSTNAME") = "Name_Missing"
@@ -365,7 +366,7 @@ Public Class ExcelImportw2cvm
             Dim FlagType = MyMsg.FlagType.eOkOnly + MyMsg.FlagType.eExclamation
             Dim DefaultButton = MyMsg.DefaultButton.Button1
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", FlagType, DefaultButton, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
-
+            Return ex.Message
         End Try
 
     End Function
@@ -602,7 +603,7 @@ Public Class ExcelImportw2cvm
     End Function
 
     ''' <summary>
-    ''' Same steps as Modify, with one difference. The lookup key is not trimmed.
+    ''' Same steps as Modify.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
 
@@ -638,7 +639,7 @@ Public Class ExcelImportw2cvm
                         Combo = tax_id + " " + GetLeft(drImportedExcel("FIRSTNAME"), 41) + " " + GetLeft(drImportedExcel("LASTNAME"), 41)
                         .Description = Combo
                     End With
-
+                    Combo = Combo.Trim()
                     Dim sqlParams0 = New SqlParameter(2) {}
                     sqlParams0(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                     sqlParams0(1) = New SqlParameter("@Number", Combo)
@@ -767,10 +768,10 @@ Public Class ExcelImportw2cvm
                 Dim recId As Integer = Integer.Parse(ClientId)
 
                 ' Forms are numbered per recipient. With no form yet the new ClientId is 1;
-                ' otherwise it is the top value in descending ClientId order plus 1.
+                ' otherwise it is the ClientId of the recipient's newest form plus 1.
                 Dim strNewClientId As String = (From form In _Context.IrsFormDataW2c
                                                 Where form.RecipientId = recId
-                                                Order By form.ClientId Descending
+                                                Order By form.Id Descending
                                                 Take 1
                                                 Select lastClientId = form.ClientId).FirstOrDefault
 
@@ -797,28 +798,28 @@ Public Class ExcelImportw2cvm
                 sqlParams(2) = New SqlParameter("@ReportedSSN", GetLeft(drExcelTable("INCORR_SSN"), 11))
                 sqlParams(3) = New SqlParameter("@ReportedName", GetLeft(drExcelTable("INCORR_NAME"), 39))
 
-                sqlParams(4) = New SqlParameter("@WagesReported", GetLeft(drExcelTable("PRE_BOX1"), 13))
-                sqlParams(5) = New SqlParameter("@WagesCorrect", GetLeft(drExcelTable("CORR_BOX1"), 13))
-                sqlParams(6) = New SqlParameter("@FederalTaxReported", GetLeft(drExcelTable("PRE_BOX2"), 13))
-                sqlParams(7) = New SqlParameter("@FederalTaxCorrect", GetLeft(drExcelTable("CORR_BOX2"), 13))
+                sqlParams(4) = New SqlParameter("@WagesReported", GetLeft(drExcelTable("PRE_BOX1"), 14))
+                sqlParams(5) = New SqlParameter("@WagesCorrect", GetLeft(drExcelTable("CORR_BOX1"), 14))
+                sqlParams(6) = New SqlParameter("@FederalTaxReported", GetLeft(drExcelTable("PRE_BOX2"), 14))
+                sqlParams(7) = New SqlParameter("@FederalTaxCorrect", GetLeft(drExcelTable("CORR_BOX2"), 14))
                 sqlParams(8) = New SqlParameter("@YearCorrected", CorrectedYear)
-                sqlParams(9) = New SqlParameter("@SSwagesReported", GetLeft(drExcelTable("PRE_BOX3"), 13))
-                sqlParams(10) = New SqlParameter("@SSwagesCorrect", GetLeft(drExcelTable("CORR_BOX3"), 13))
-                sqlParams(11) = New SqlParameter("@SStaxReported", GetLeft(drExcelTable("PRE_BOX4"), 13))
-                sqlParams(12) = New SqlParameter("@SStaxCorrect", GetLeft(drExcelTable("CORR_BOX4"), 13))
-                sqlParams(13) = New SqlParameter("@MedicareWagesReported", GetLeft(drExcelTable("PRE_BOX5"), 13))
-                sqlParams(14) = New SqlParameter("@MedicareWagesCorrect", GetLeft(drExcelTable("CORR_BOX5"), 13))
-                sqlParams(15) = New SqlParameter("@MedicareTaxReported", GetLeft(drExcelTable("PRE_BOX6"), 13))
-                sqlParams(16) = New SqlParameter("@MedicareTaxCorrect", GetLeft(drExcelTable("CORR_BOX6"), 13))
-                sqlParams(17) = New SqlParameter("@SStipsReported", GetLeft(drExcelTable("PRE_BOX7"), 13))
-                sqlParams(18) = New SqlParameter("@SStipsCorrect", GetLeft(drExcelTable("CORR_BOX7"), 13))
-                sqlParams(19) = New SqlParameter("@AllocatedTipsReported", GetLeft(drExcelTable("PRE_BOX8"), 13))
-                sqlParams(20) = New SqlParameter("@AllocatedTipsCorrect", GetLeft(drExcelTable("CORR_BOX8"), 13))
+                sqlParams(9) = New SqlParameter("@SSwagesReported", GetLeft(drExcelTable("PRE_BOX3"), 14))
+                sqlParams(10) = New SqlParameter("@SSwagesCorrect", GetLeft(drExcelTable("CORR_BOX3"), 14))
+                sqlParams(11) = New SqlParameter("@SStaxReported", GetLeft(drExcelTable("PRE_BOX4"), 14))
+                sqlParams(12) = New SqlParameter("@SStaxCorrect", GetLeft(drExcelTable("CORR_BOX4"), 14))
+                sqlParams(13) = New SqlParameter("@MedicareWagesReported", GetLeft(drExcelTable("PRE_BOX5"), 14))
+                sqlParams(14) = New SqlParameter("@MedicareWagesCorrect", GetLeft(drExcelTable("CORR_BOX5"), 14))
+                sqlParams(15) = New SqlParameter("@MedicareTaxReported", GetLeft(drExcelTable("PRE_BOX6"), 14))
+                sqlParams(16) = New SqlParameter("@MedicareTaxCorrect", GetLeft(drExcelTable("CORR_BOX6"), 14))
+                sqlParams(17) = New SqlParameter("@SStipsReported", GetLeft(drExcelTable("PRE_BOX7"), 14))
+                sqlParams(18) = New SqlParameter("@SStipsCorrect", GetLeft(drExcelTable("CORR_BOX7"), 14))
+                sqlParams(19) = New SqlParameter("@AllocatedTipsReported", GetLeft(drExcelTable("PRE_BOX8"), 14))
+                sqlParams(20) = New SqlParameter("@AllocatedTipsCorrect", GetLeft(drExcelTable("CORR_BOX8"), 14))
 
-                sqlParams(21) = New SqlParameter("@DependentCareReported", GetLeft(drExcelTable("PRE_BOX10"), 13))
-                sqlParams(22) = New SqlParameter("@DependentCareCorrect", GetLeft(drExcelTable("CORR_BOX10"), 13))
-                sqlParams(23) = New SqlParameter("@NonqualifiedPlansReported", GetLeft(drExcelTable("PRE_BOX11"), 13))
-                sqlParams(24) = New SqlParameter("@NonqualifiedPlansCorrect", GetLeft(drExcelTable("CORR_BOX11"), 13))
+                sqlParams(21) = New SqlParameter("@DependentCareReported", GetLeft(drExcelTable("PRE_BOX10"), 14))
+                sqlParams(22) = New SqlParameter("@DependentCareCorrect", GetLeft(drExcelTable("CORR_BOX10"), 14))
+                sqlParams(23) = New SqlParameter("@NonqualifiedPlansReported", GetLeft(drExcelTable("PRE_BOX11"), 14))
+                sqlParams(24) = New SqlParameter("@NonqualifiedPlansCorrect", GetLeft(drExcelTable("CORR_BOX11"), 14))
 
                 sqlParams(95) = New SqlParameter("@ReportedCodeA", GetLeft(drExcelTable("PRE_CODE12A"), 2).ToUpper())
                 sqlParams(96) = New SqlParameter("@CorrectCodeA", GetLeft(drExcelTable("CORR_CODE12A"), 2).ToUpper())
@@ -829,14 +830,14 @@ Public Class ExcelImportw2cvm
                 sqlParams(29) = New SqlParameter("@ReportedCodeD", GetLeft(drExcelTable("PRE_CODE12D"), 2).ToUpper())
                 sqlParams(30) = New SqlParameter("@CorrectCodeD", GetLeft(drExcelTable("CORR_CODE12D"), 2).ToUpper())
 
-                sqlParams(31) = New SqlParameter("@ReportedAmtA", GetLeft(drExcelTable("PRE_AMT12A"), 13))
-                sqlParams(32) = New SqlParameter("@CorrectAmtA", GetLeft(drExcelTable("CORR_AMT12A"), 13))
-                sqlParams(33) = New SqlParameter("@ReportedAmtB", GetLeft(drExcelTable("PRE_AMT12B"), 13))
-                sqlParams(34) = New SqlParameter("@CorrectAmtB", GetLeft(drExcelTable("CORR_AMT12B"), 13))
-                sqlParams(35) = New SqlParameter("@ReportedAmtC", GetLeft(drExcelTable("PRE_AMT12C"), 13))
-                sqlParams(36) = New SqlParameter("@CorrectAmtC", GetLeft(drExcelTable("CORR_AMT12C"), 13))
-                sqlParams(37) = New SqlParameter("@ReportedAmtD", GetLeft(drExcelTable("PRE_AMT12D"), 13))
-                sqlParams(38) = New SqlParameter("@CorrectAmtD", GetLeft(drExcelTable("CORR_AMT12D"), 13))
+                sqlParams(31) = New SqlParameter("@ReportedAmtA", GetLeft(drExcelTable("PRE_AMT12A"), 14))
+                sqlParams(32) = New SqlParameter("@CorrectAmtA", GetLeft(drExcelTable("CORR_AMT12A"), 14))
+                sqlParams(33) = New SqlParameter("@ReportedAmtB", GetLeft(drExcelTable("PRE_AMT12B"), 14))
+                sqlParams(34) = New SqlParameter("@CorrectAmtB", GetLeft(drExcelTable("CORR_AMT12B"), 14))
+                sqlParams(35) = New SqlParameter("@ReportedAmtC", GetLeft(drExcelTable("PRE_AMT12C"), 14))
+                sqlParams(36) = New SqlParameter("@CorrectAmtC", GetLeft(drExcelTable("CORR_AMT12C"), 14))
+                sqlParams(37) = New SqlParameter("@ReportedAmtD", GetLeft(drExcelTable("PRE_AMT12D"), 14))
+                sqlParams(38) = New SqlParameter("@CorrectAmtD", GetLeft(drExcelTable("CORR_AMT12D"), 14))
 
                 sqlParams(47) = New SqlParameter("@IsStatutoryEmployeeReported", GetLeft(If(UCase(drExcelTable("PRE_STAT_EMP").ToString()) = String.Empty, "False", UCase(drExcelTable("PRE_STAT_EMP").ToString())), 5))
                 sqlParams(48) = New SqlParameter("@IsStatutoryEmployeeCorrect", GetLeft(If(UCase(drExcelTable("CORR_STAT_EMP").ToString()) = String.Empty, "False", UCase(drExcelTable("CORR_STAT_EMP").ToString())), 5))
@@ -855,14 +856,14 @@ Public Class ExcelImportw2cvm
                 sqlParams(60) = New SqlParameter("@StateCode1Correct", GetLeft(drExcelTable("CORR_STATE1"), 2))
                 sqlParams(61) = New SqlParameter("@StateId1Reported", GetLeft(drExcelTable("PRE_ST_ID1"), 20))
                 sqlParams(62) = New SqlParameter("@StateId1Correct", GetLeft(drExcelTable("CORR_ST_ID1"), 20))
-                sqlParams(63) = New SqlParameter("@AmtStateWages1Reported", GetLeft(drExcelTable("PRE_ST_WAGE1"), 13))
-                sqlParams(64) = New SqlParameter("@AmtStateWages1Correct", GetLeft(drExcelTable("CORR_ST_WAGE1"), 13))
-                sqlParams(65) = New SqlParameter("@AmtStateTax1Reported", GetLeft(drExcelTable("PRE_ST_TAX1"), 13))
-                sqlParams(66) = New SqlParameter("@AmtStateTax1Correct", GetLeft(drExcelTable("CORR_ST_TAX1"), 13))
-                sqlParams(67) = New SqlParameter("@AmtLocalWages1Reported", GetLeft(drExcelTable("PRE_LC_WAGE1"), 13))
-                sqlParams(68) = New SqlParameter("@AmtLocalWages1Correct", GetLeft(drExcelTable("CORR_LC_WAGE1"), 13))
-                sqlParams(69) = New SqlParameter("@AmtLocalTax1Reported", GetLeft(drExcelTable("PRE_LC_TAX1"), 13))
-                sqlParams(70) = New SqlParameter("@AmtLocalTax1Correct", GetLeft(drExcelTable("CORR_LC_TAX1"), 13))
+                sqlParams(63) = New SqlParameter("@AmtStateWages1Reported", GetLeft(drExcelTable("PRE_ST_WAGE1"), 14))
+                sqlParams(64) = New SqlParameter("@AmtStateWages1Correct", GetLeft(drExcelTable("CORR_ST_WAGE1"), 14))
+                sqlParams(65) = New SqlParameter("@AmtStateTax1Reported", GetLeft(drExcelTable("PRE_ST_TAX1"), 14))
+                sqlParams(66) = New SqlParameter("@AmtStateTax1Correct", GetLeft(drExcelTable("CORR_ST_TAX1"), 14))
+                sqlParams(67) = New SqlParameter("@AmtLocalWages1Reported", GetLeft(drExcelTable("PRE_LC_WAGE1"), 14))
+                sqlParams(68) = New SqlParameter("@AmtLocalWages1Correct", GetLeft(drExcelTable("CORR_LC_WAGE1"), 14))
+                sqlParams(69) = New SqlParameter("@AmtLocalTax1Reported", GetLeft(drExcelTable("PRE_LC_TAX1"), 14))
+                sqlParams(70) = New SqlParameter("@AmtLocalTax1Correct", GetLeft(drExcelTable("CORR_LC_TAX1"), 14))
                 sqlParams(71) = New SqlParameter("@LocalityName1Reported", GetLeft(drExcelTable("PRE_LC_NAME1"), 7))
                 sqlParams(72) = New SqlParameter("@LocalityName1Correct", GetLeft(drExcelTable("CORR_LC_NAME1"), 7))
 
@@ -870,14 +871,14 @@ Public Class ExcelImportw2cvm
                 sqlParams(74) = New SqlParameter("@StateCode2Correct", GetLeft(drExcelTable("CORR_STATE2"), 2))
                 sqlParams(75) = New SqlParameter("@StateId2Reported", GetLeft(drExcelTable("PRE_ST_ID2"), 20))
                 sqlParams(76) = New SqlParameter("@StateId2Correct", GetLeft(drExcelTable("CORR_ST_ID2"), 20))
-                sqlParams(77) = New SqlParameter("@AmtStateWages2Reported", GetLeft(drExcelTable("PRE_ST_WAGE2"), 13))
-                sqlParams(78) = New SqlParameter("@AmtStateWages2Correct", GetLeft(drExcelTable("CORR_ST_WAGE2"), 13))
-                sqlParams(79) = New SqlParameter("@AmtStateTax2Reported", GetLeft(drExcelTable("PRE_ST_TAX2"), 13))
-                sqlParams(80) = New SqlParameter("@AmtStateTax2Correct", GetLeft(drExcelTable("CORR_ST_TAX2"), 13))
-                sqlParams(81) = New SqlParameter("@AmtLocalWages2Reported", GetLeft(drExcelTable("PRE_LC_WAGE2"), 13))
-                sqlParams(82) = New SqlParameter("@AmtLocalWages2Correct", GetLeft(drExcelTable("CORR_LC_WAGE2"), 13))
-                sqlParams(83) = New SqlParameter("@AmtLocalTax2Reported", GetLeft(drExcelTable("PRE_LC_TAX2"), 13))
-                sqlParams(39) = New SqlParameter("@AmtLocalTax2Correct", GetLeft(drExcelTable("CORR_LC_TAX2"), 13))
+                sqlParams(77) = New SqlParameter("@AmtStateWages2Reported", GetLeft(drExcelTable("PRE_ST_WAGE2"), 14))
+                sqlParams(78) = New SqlParameter("@AmtStateWages2Correct", GetLeft(drExcelTable("CORR_ST_WAGE2"), 14))
+                sqlParams(79) = New SqlParameter("@AmtStateTax2Reported", GetLeft(drExcelTable("PRE_ST_TAX2"), 14))
+                sqlParams(80) = New SqlParameter("@AmtStateTax2Correct", GetLeft(drExcelTable("CORR_ST_TAX2"), 14))
+                sqlParams(81) = New SqlParameter("@AmtLocalWages2Reported", GetLeft(drExcelTable("PRE_LC_WAGE2"), 14))
+                sqlParams(82) = New SqlParameter("@AmtLocalWages2Correct", GetLeft(drExcelTable("CORR_LC_WAGE2"), 14))
+                sqlParams(83) = New SqlParameter("@AmtLocalTax2Reported", GetLeft(drExcelTable("PRE_LC_TAX2"), 14))
+                sqlParams(39) = New SqlParameter("@AmtLocalTax2Correct", GetLeft(drExcelTable("CORR_LC_TAX2"), 14))
                 sqlParams(84) = New SqlParameter("@LocalityName2Reported", GetLeft(drExcelTable("PRE_LC_NAME2"), 7))
                 sqlParams(85) = New SqlParameter("@LocalityName2Correct", GetLeft(drExcelTable("CORR_LC_NAME2"), 7))
 
@@ -972,8 +973,8 @@ Public Class ExcelImportw2cvm
 
         objVmW2C.YearCorrected = CorrectedYear
         ' For most columns the length given here is one more than UpdateTaxForm uses when
-        ' saving. Examples are 12 against 11 for INCORR_SSN, 14 against 13 for amounts, and 3
-        ' against 2 for box 12 codes.
+        ' saving. Examples are 12 against 11 for INCORR_SSN and 3 against 2 for box 12 codes.
+        ' Amounts are saved at the 14 characters given here.
         objVmW2C.ReportedSSN = GetLeft(drImportedExcel("INCORR_SSN"), 12)
         objVmW2C.ReportedName = GetLeft(drImportedExcel("INCORR_NAME"), 40)
 
