@@ -121,6 +121,7 @@ Public Class ExcelImport5498SaVM
                     Return "Please get the template and try again."
                 End If
             Else
+                document.Close()
                 Return "Please get the template and try again."
             End If
 
@@ -212,19 +213,19 @@ Public Class ExcelImport5498SaVM
 
         Try
             Dim args(2) As SqlClient.SqlParameter
-            ' Removes every 5498-SA form stored for the current filer. Any failure is swallowed
-            ' without a message.
+            ' Removes every 5498-SA form stored for the current filer. A failure reaches the
+            ' caller.
             args(0) = New SqlClient.SqlParameter("@FormTable", "IrsFormData5498SA")
             args(1) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
             Utilities.DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", args)
         Catch ex As Exception
-            Return
+            Throw
         End Try
 
     End Sub
     ''' <summary>
     ''' Fills Error on every row, drops blank rows and stamps the fixed import values. An exception
-    ''' stops at the current row and shows a message. The function returns Nothing either way.
+    ''' stops at the current row, shows a message and returns it; success returns Nothing.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
@@ -284,7 +285,7 @@ Public Class ExcelImport5498SaVM
 
                 ' A row with neither name and no validation message is treated as an empty sheet
                 ' row. It is marked "Blank" here and removed by the next loop.
-                If (DtImportedExcel.Rows(dataRowCounter).Item("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(dataRowCounter).Item("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(dataRowCounter).Item("Error") = String.Empty) Then
+                If (DtImportedExcel.Rows(dataRowCounter).Item("FIRSTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(dataRowCounter).Item("LASTNAME").ToString = String.Empty AndAlso DtImportedExcel.Rows(dataRowCounter).Item("Error").ToString = String.Empty) Then
                     DtImportedExcel.Rows(dataRowCounter).Item("Error") = "Blank"
                     DtImportedExcel.Rows(dataRowCounter).Item("TIN") = "Blank"
                     DtImportedExcel.Rows(dataRowCounter).Item("FIRSTNAME") = "Name_Missing"
@@ -330,6 +331,7 @@ Public Class ExcelImport5498SaVM
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", vbOKOnly + vbInformation + vbDefaultButton1, vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
     End Function
 
@@ -400,7 +402,7 @@ Public Class ExcelImport5498SaVM
                 Key = Key.Trim()
 
                 Dim args(2) As SqlClient.SqlParameter
-                args(0) = New SqlClient.SqlParameter("@FilerId", DtImportedExcel.Rows(j).Item("Error").ToString)
+                args(0) = New SqlClient.SqlParameter("@FilerId", CurrFilerVm.Id)
                 args(1) = New SqlClient.SqlParameter("@Number", Key)
 
                 Dim ds As DataSet = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", args)
@@ -515,7 +517,7 @@ Public Class ExcelImport5498SaVM
                         Dim dt As DataTable = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", args).Tables(0)
                         If dt.Rows.Count > 0 Then
 
-                            DtImportedExcel(rowCount).Item("Error") = dt.Rows(0)(0)
+                            row.Item("Error") = dt.Rows(0)(0)
 
                             ' A match supplies Id and BusinessEntityId from the first two result
                             ' columns, so Update works on that recipient. Without a match the Id
@@ -595,7 +597,7 @@ Public Class ExcelImport5498SaVM
                         Dim dt As DataTable = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", args).Tables(0)
                         If dt.Rows.Count > 0 Then
 
-                            DtImportedExcel(rowCount).Item("Error") = dt.Rows(0)(0)
+                            row.Item("Error") = dt.Rows(0)(0)
 
                             vm.Id = CInt(dt.Rows(0)(0))
                             vm.BusinessEntityId = CInt(dt.Rows(0)(1))
@@ -672,9 +674,9 @@ Public Class ExcelImport5498SaVM
                 Dim RecipientId As Integer = CInt(Trim(row.Item("Error").ToString))
 
                 Dim newClientId As String = _Context.IrsFormData5498Sa.Where(
-                    Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
-                ' The next ClientId is one past the first value in descending order for this
-                ' recipient, or 1 when the recipient has none. With an existing "2" the new form
+                    Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.Id).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+                ' The next ClientId is one past the ClientId of this recipient's newest form,
+                ' or 1 when the recipient has none. With an existing "2" the new form
                 ' gets 3.
                 If String.IsNullOrWhiteSpace(newClientId) Then
                     newClientId = 1
