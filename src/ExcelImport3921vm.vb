@@ -203,6 +203,7 @@ Public Class ExcelImport3921vm
                     Return strResult
                 End If
             Else
+                spreadsheetDocument1.Close()
                 strResult = "Please get the template and try again."
                 Return strResult
             End If
@@ -224,12 +225,12 @@ Public Class ExcelImport3921vm
 
     End Function
     ''' <summary>
-    ''' Returns the lookup name for a code. For an unknown code FirstOrDefault yields Nothing,
+    ''' Returns the lookup code for a code. For an unknown code FirstOrDefault yields Nothing,
     ''' the Catch is reached, and an empty string is returned.
     ''' </summary>
     Public Function GetCountry(CountryCode As String) As String
         Try
-            Return (From form In _Context.lkupCountries Where form.Code = CountryCode).FirstOrDefault.Name.ToString
+            Return (From form In _Context.lkupCountries Where form.Code = CountryCode).FirstOrDefault.Code.ToString
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -415,7 +416,7 @@ Public Class ExcelImport3921vm
                                     SqlParams)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -439,8 +440,8 @@ Public Class ExcelImport3921vm
 
                 ' This must run before ValidateFields, which uses COUNTRYCODE to choose
                 ' between STATE/ZIP and PROVINCE/POSTALCODE. A blank cell becomes "US". Any
-                ' other code is replaced by the country name from lkupCountries, or by an
-                ' empty string when the code is not found.
+                ' other code is kept when lkupCountries has it, or replaced by an empty
+                ' string when the code is not found.
                 If DtImportedExcel.Rows(i)("COUNTRYCODE").ToString = String.Empty Then
                     DtImportedExcel.Rows(i)("COUNTRYCODE") = "US"
                 Else
@@ -468,7 +469,7 @@ Public Class ExcelImport3921vm
                 ' recorded. Rows with messages reach the error list even without names.
                 If DtImportedExcel.Rows(i)("FIRSTNAME").ToString = String.Empty AndAlso _
                    DtImportedExcel.Rows(i)("LASTNAME").ToString = String.Empty AndAlso _
-                   DtImportedExcel.Rows(i)("Error") = String.Empty Then
+                   DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i)("Error") = "Blank"
                     DtImportedExcel.Rows(i)("TIN") = "Blank"
                     DtImportedExcel.Rows(i)("FIRSTNAME") = "Name_Missing"
@@ -504,6 +505,7 @@ Public Class ExcelImport3921vm
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.UserInformation, _
                                               MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            Return ex.Message
         End Try
 
         Return strResult
@@ -600,7 +602,7 @@ Public Class ExcelImport3921vm
                 fullName = fullName.Trim()
 
                 Dim SqlParams(2) As SqlParameter
-                SqlParams(0) = New SqlParameter("@FilerId", DtImportedExcel.Rows(Index)("Error").ToString)
+                SqlParams(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                 SqlParams(1) = New SqlParameter("@Number", fullName)
 
                 Dim DsRecipientStatus As DataSet = DBUtils.ExecuteDataset(DBConnString, _
@@ -738,7 +740,7 @@ Public Class ExcelImport3921vm
                     ' entity id. The id goes into the Error column for UpdateTaxForm.
                     If (dtResult.Rows.Count > 0) Then
                         ' already exist record
-                        DtImportedExcel(tmpInt)("Error") = dtResult.Rows(0).Item(0)
+                        Col("Error") = dtResult.Rows(0).Item(0)
                         recipientVm.Id = CInt(dtResult.Rows(0).Item(0))
                         recipientVm.BusinessEntityId = CInt(dtResult.Rows(0).Item(1))
                         recipientVm.Update()
@@ -773,7 +775,7 @@ Public Class ExcelImport3921vm
                                                                        "UpdateRecipient", _
                                                                        insertRecipientParams)
 
-                            DtImportedExcel(tmpInt)("Error") = rd.Tables(0).Rows(0).Item(0)
+                            Col("Error") = rd.Tables(0).Rows(0).Item(0)
                             recipientVm.Id = CInt(rd.Tables(0).Rows(0).Item(0))
                             recipientVm.BusinessEntityId = CInt(resultDs.Tables(0).Rows(0).Item(0))
 
@@ -842,7 +844,7 @@ Public Class ExcelImport3921vm
                         strFullname = strName & " " & StringUtil.GetLeft(Col("FIRSTNAME"), 40) & " " & StringUtil.GetLeft(Col("LASTNAME"), 40)
                         .Description = strFullname
                     End With
-
+                    strFullname = strFullname.Trim()
                     Dim SqlParamsCheckRecipient(2) As SqlParameter
                     SqlParamsCheckRecipient(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
                     SqlParamsCheckRecipient(1) = New SqlParameter("@Number", strFullname)
@@ -854,7 +856,7 @@ Public Class ExcelImport3921vm
                     Dim dtResult As DataTable = ds.Tables(0)
                     If (dtResult.Rows.Count > 0) Then
                         ' already exist record
-                        DtImportedExcel(tmpInt)("Error") = ds.Tables(0).Rows(0).Item(1)
+                        Col("Error") = dtResult.Rows(0).Item(0)
                         recipientVm.Id = CInt(dtResult.Rows(0).Item(0))
                         recipientVm.BusinessEntityId = CInt(dtResult.Rows(0).Item(1))
                         recipientVm.Update()
@@ -883,7 +885,7 @@ Public Class ExcelImport3921vm
                                                                        "UpdateRecipient", _
                                                                        insertRecipientParams)
 
-                            DtImportedExcel(tmpInt)("Error") = rd.Tables(0).Rows(0).Item(0)
+                            Col("Error") = rd.Tables(0).Rows(0).Item(0)
                             recipientVm.Id = CInt(rd.Tables(0).Rows(0).Item(0))
                             recipientVm.BusinessEntityId = CInt(resultDs.Tables(0).Rows(0).Item(0))
 
@@ -974,10 +976,10 @@ Public Class ExcelImport3921vm
 
                 Dim ClientId As String
 
-                ' Each recipient has its own ClientId sequence: the highest stored ClientId
+                ' Each recipient has its own ClientId sequence: the ClientId of the newest form
                 ' for that recipient plus one, or 1 when the recipient has no 3921 form yet.
                 ' With stored ClientIds "1" and "2", the new form gets 3.
-                ClientId = (From form In _Context.IrsFormData3921 Where form.RecipientId = RecipientId).OrderByDescending(Function(form As Model.IrsFormData3921) form.ClientId).Take(1).Select(Function(form As Model.IrsFormData3921) form.ClientId).FirstOrDefault
+                ClientId = (From form In _Context.IrsFormData3921 Where form.RecipientId = RecipientId).OrderByDescending(Function(form As Model.IrsFormData3921) form.Id).Take(1).Select(Function(form As Model.IrsFormData3921) form.ClientId).FirstOrDefault
                 If String.IsNullOrWhiteSpace(ClientId) Then
                     ClientId = 1
                 Else
@@ -992,8 +994,8 @@ Public Class ExcelImport3921vm
                 SqlParams(1) = New SqlParameter("@RecipientId", CInt(Trim(Col("Error").ToString)))
                 SqlParams(2) = New SqlParameter("@Dategranted", GetDateTimeStr(Col("BOX1").ToString))
                 SqlParams(3) = New SqlParameter("@DateExercised", GetDateTimeStr(Col("BOX2").ToString))
-                SqlParams(4) = New SqlParameter("@AmtExercisePrice", StringUtil.GetLeft(Col("BOX3"), 13))
-                SqlParams(5) = New SqlParameter("@AmtFairMarket", StringUtil.GetLeft(Col("BOX4"), 13))
+                SqlParams(4) = New SqlParameter("@AmtExercisePrice", StringUtil.GetLeft(Col("BOX3"), 14))
+                SqlParams(5) = New SqlParameter("@AmtFairMarket", StringUtil.GetLeft(Col("BOX4"), 14))
                 SqlParams(6) = New SqlParameter("@NumberOfShares", StringUtil.GetLeft(Col("BOX5"), 9))
                 SqlParams(7) = New SqlParameter("@PropertyDesc1", StringUtil.GetLeft(Col("BOX6_1"), 39))
                 SqlParams(8) = New SqlParameter("@PropertyDesc2", StringUtil.GetLeft(Col("BOX6_2"), 39))
