@@ -281,7 +281,7 @@ Public Class ExcelImport3922vm
     End Function
 
     ''' <summary>
-    ''' Deletes every 3922 form stored for the current filer. Exceptions are caught and discarded.
+    ''' Deletes every 3922 form stored for the current filer. A failure reaches the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
@@ -292,6 +292,7 @@ Public Class ExcelImport3922vm
             arPrams(1) = New SqlParameter("@FilerId", CurrFilerVm.Id)
             DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", arPrams)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -379,8 +380,9 @@ Public Class ExcelImport3922vm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation")
+            Return ex.Message
         End Try
-        ' Returns Nothing in every case. Exceptions are shown in a message box and not returned.
+        ' Returns Nothing on success. An exception is shown in a message box and returned.
         Return (Nothing)
 
     End Function
@@ -625,8 +627,7 @@ Public Class ExcelImport3922vm
     End Function
 
     ''' <summary>
-    ''' Same flow as Modify, except the lookup key is not trimmed. With an empty last name the key
-    ''' ends in a space and differs from the key Modify looks up.
+    ''' Same flow as Modify.
     ''' </summary>
     Public Overrides Function Update(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim dicErrors As New Dictionary(Of String, String)
@@ -665,6 +666,7 @@ Public Class ExcelImport3922vm
                         strFullName = strTIN + " " + StringUtil.GetLeft(rowItem("FIRSTNAME"), 41) + " " + StringUtil.GetLeft(rowItem("LASTNAME"), 41)
                         .Description = strFullName
                     End With
+                    strFullName = strFullName.Trim
                     'Check if Recipient exists in table, use Recipient VM
                     Dim arPrams(2) As SqlParameter
 
@@ -771,9 +773,9 @@ Public Class ExcelImport3922vm
                 ' Error must hold a whole-number recipient id by now. A non-numeric value throws,
                 ' and the catch skips the rest of the rows, while forms already saved stay saved.
                 Dim recipientId As Integer = CInt(Trim(row("Error").ToString()))
-                ' The new form's ClientId is the recipient's highest existing ClientId plus one,
+                ' The new form's ClientId is the ClientId of the recipient's newest form plus one,
                 ' or 1 if the recipient has none. For example, an existing "3" gives "4".
-                Dim latestClientId As String = _Context.IrsFormData3922.Where(Function(form) form.RecipientId = recipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+                Dim latestClientId As String = _Context.IrsFormData3922.Where(Function(form) form.RecipientId = recipientId).OrderByDescending(Function(form) form.Id).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
 
                 If (String.IsNullOrWhiteSpace(latestClientId)) Then
                     latestClientId = 1
@@ -792,8 +794,8 @@ Public Class ExcelImport3922vm
                 ' Parameters are matched by name, not by column order. BOX5 is the exercise price,
                 ' and BOX3 and BOX4 are the fair market values at grant and at exercise.
                 arixParamS1(4) = New SqlParameter("@AmtExercisePrice", StringUtil.GetLeft(row("BOX5"), 13))
-                arixParamS1(5) = New SqlParameter("@AmtFMVGrant", StringUtil.GetLeft(row("BOX3"), 13))
-                arixParamS1(6) = New SqlParameter("@AmtFMVExercise", StringUtil.GetLeft(row("BOX4"), 13))
+                arixParamS1(5) = New SqlParameter("@AmtFMVGrant", StringUtil.GetLeft(row("BOX3"), 14))
+                arixParamS1(6) = New SqlParameter("@AmtFMVExercise", StringUtil.GetLeft(row("BOX4"), 14))
                 arixParamS1(7) = New SqlParameter("@NumberOfShares", StringUtil.GetLeft(row("BOX6"), 9))
                 arixParamS1(8) = New SqlParameter("@DateTransferred", GetDateTimeStr(row("BOX7").ToString()))
                 arixParamS1(9) = New SqlParameter("@AmtDeterminedOption", StringUtil.GetLeft(row("BOX8"), 13))
