@@ -382,7 +382,7 @@ Public Class ExcelImport5498VM
                 ' Marking the Error field with the work "Blank" allows us to remove these rows from the grid
                 If DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString = String.Empty AndAlso
                     DtImportedExcel.Rows(i).Item("LASTNAME").ToString = String.Empty AndAlso
-                    DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                    DtImportedExcel.Rows(i).Item("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     DtImportedExcel.Rows(i).Item("TIN") = "Blank"
                     DtImportedExcel.Rows(i).Item("FIRSTNAME") = "Name_Missing"
@@ -421,6 +421,7 @@ Public Class ExcelImport5498VM
             Dim Message$ = ex.Message
             Dim CompanyNm As String = "Excel Data Validation"
             StringUtil.RetVar = MyMsg.xMsgBox(Message, CompanyNm, MyMsg.FlagType.Critical, MyMsg.DefaultButton.None)
+            Return Message
         End Try
     End Function 'ValidateExcelData
 
@@ -705,7 +706,7 @@ Public Class ExcelImport5498VM
                         currentName = currentTin & " " & StringUtil.GetLeft(row("FIRSTNAME"), 41) & " " & StringUtil.GetLeft(row("LASTNAME"), 41)
                         .Description = currentName
                     End With
-
+                    currentName = currentName.Trim()
                     'Check existence of current record by recipient number, it is combined by "tin firstname lastname"
                     Dim sqlParameters2(2) As SqlParameter
                     sqlParameters2(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
@@ -824,7 +825,7 @@ Public Class ExcelImport5498VM
                 Dim recipientId As Integer = Trim(row("Error").ToString())
                 Dim newclientid = (From form In _Context.IrsFormData5498
                                    Where form.RecipientId = recipientId
-                                   Order By form.ClientId Descending
+                                   Order By form.Id Descending
                                    Take 1
                                    Select form.ClientId).FirstOrDefault
 
@@ -840,28 +841,28 @@ Public Class ExcelImport5498VM
                 Dim sqlParameters = {
                 New SqlParameter("@IsEFIle", "False"),
                 New SqlParameter("@RecipientId", Trim(row("Error").ToString())),
-                New SqlParameter("@AmtIraContributions", StringUtil.GetLeft(row("BOX1"), 13)),
-                New SqlParameter("@AmtRollover", StringUtil.GetLeft(row("BOX2"), 13)),
-                New SqlParameter("@AmtRothIraConversion", StringUtil.GetLeft(row("BOX3"), 13)),
-                New SqlParameter("@AmtRecharacterized", StringUtil.GetLeft(row("BOX4"), 13)),
-                New SqlParameter("@AmtFairMarket", StringUtil.GetLeft(row("BOX5"), 13)),
-                New SqlParameter("@AmtLifeInsurance", StringUtil.GetLeft(row("BOX6"), 13)),
+                New SqlParameter("@AmtIraContributions", StringUtil.GetLeft(row("BOX1"), 14)),
+                New SqlParameter("@AmtRollover", StringUtil.GetLeft(row("BOX2"), 14)),
+                New SqlParameter("@AmtRothIraConversion", StringUtil.GetLeft(row("BOX3"), 14)),
+                New SqlParameter("@AmtRecharacterized", StringUtil.GetLeft(row("BOX4"), 14)),
+                New SqlParameter("@AmtFairMarket", StringUtil.GetLeft(row("BOX5"), 14)),
+                New SqlParameter("@AmtLifeInsurance", StringUtil.GetLeft(row("BOX6"), 14)),
                 New SqlParameter("@IsIRA", StringUtil.GetLeft(If(UCase(row("BOX7_IRA").ToString()) = "", "False", UCase(row("BOX7_IRA").ToString())), 5)),
                 New SqlParameter("@IsSEP", StringUtil.GetLeft(If(UCase(row("BOX7_SEP").ToString()) = "", "False", UCase(row("BOX7_SEP").ToString())), 5)),
                 New SqlParameter("@IsSIMPLE", StringUtil.GetLeft(If(UCase(row("BOX7_SIMPLE").ToString()) = "", "False", UCase(row("BOX7_SIMPLE").ToString())), 5)),
                 New SqlParameter("@IsRothIRA", StringUtil.GetLeft(If(UCase(row("BOX7_ROTH_IRA").ToString()) = "", "False", UCase(row("BOX7_ROTH_IRA").ToString())), 5)),
-                New SqlParameter("@AmtSEP", StringUtil.GetLeft(row("BOX8"), 13)),
-                New SqlParameter("@AmtSIMPLE", StringUtil.GetLeft(row("BOX9"), 13)),
-                New SqlParameter("@AmtRothIRA", StringUtil.GetLeft(row("BOX10"), 13)),
+                New SqlParameter("@AmtSEP", StringUtil.GetLeft(row("BOX8"), 14)),
+                New SqlParameter("@AmtSIMPLE", StringUtil.GetLeft(row("BOX9"), 14)),
+                New SqlParameter("@AmtRothIRA", StringUtil.GetLeft(row("BOX10"), 14)),
                 New SqlParameter("@IsRMD", StringUtil.GetLeft(If(UCase(row("BOX11").ToString()) = "", "False", UCase(row("BOX11").ToString())), 5)),
                 New SqlParameter("@DateRMD", GetDateTimeStr(row("BOX12A").ToString())),
-                New SqlParameter("@AmtRMD", StringUtil.GetLeft(row("BOX12B"), 13)),
-                New SqlParameter("@AmtPostponed", StringUtil.GetLeft(row("BOX13A"), 13)),
+                New SqlParameter("@AmtRMD", StringUtil.GetLeft(row("BOX12B"), 14)),
+                New SqlParameter("@AmtPostponed", StringUtil.GetLeft(row("BOX13A"), 14)),
                 New SqlParameter("@YearPostponed", StringUtil.GetLeft(row("BOX13B"), 4)),
                 New SqlParameter("@CodePostponed", StringUtil.GetLeft(row("BOX13C"), 2)),
-                New SqlParameter("@AmtRepayments", StringUtil.GetLeft(row("BOX14A"), 13)),
+                New SqlParameter("@AmtRepayments", StringUtil.GetLeft(row("BOX14A"), 14)),
                 New SqlParameter("@CodeRepayments", UCase(StringUtil.GetLeft(row("BOX14B"), 2))),
-                New SqlParameter("@AmtAssetFairMarket", StringUtil.GetLeft(row("BOX15A"), 13)),
+                New SqlParameter("@AmtAssetFairMarket", StringUtil.GetLeft(row("BOX15A"), 14)),
                 New SqlParameter("@CodeAsset", UCase(StringUtil.GetLeft(row("BOX15B"), 2))),
                 New SqlParameter("@TaxYear", _BaseVM.SoftwareTaxYear),
                 New SqlParameter("@IsFinished", "True"),
