@@ -359,6 +359,7 @@ Public Class ExcelImport5498EsaVM
 			DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormsByFiler", objParams)
 
 		Catch ex As Exception
+			Throw
 		End Try
 	End Sub
 	''' <summary>
@@ -434,7 +435,7 @@ Public Class ExcelImport5498EsaVM
 				If Me.DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString = String.Empty AndAlso Me.DtImportedExcel.Rows(i).Item("LASTNAME").ToString = String.Empty Then
 					' A row with both names empty and no validation errors is marked "Blank" and
 					' removed below. A row with errors keeps its errors and is reported instead.
-					If Me.DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+					If Me.DtImportedExcel.Rows(i).Item("Error").ToString = String.Empty Then
 						Me.DtImportedExcel.Rows(i).Item("Error") = "Blank"
 						Me.DtImportedExcel.Rows(i).Item("TIN") = "Blank"
 						Me.DtImportedExcel.Rows(i).Item("FIRSTNAME") = "Name_Missing"
@@ -484,6 +485,7 @@ Public Class ExcelImport5498EsaVM
 		 "Excel Data Validation",
 		MyMsg.FlagType.ApplicationModal + MyMsg.FlagType.Exclamation,
 		MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+			Return sMsg
 		End Try
 	End Function
 	''' <summary>
@@ -878,8 +880,8 @@ Public Class ExcelImport5498EsaVM
 				Dim objParams(12) As SqlClient.SqlParameter
 				objParams(0) = New SqlClient.SqlParameter("@IsEFIle", isEfile)
 				objParams(1) = New SqlClient.SqlParameter("@RecipientId", Integer.Parse(Trim(excelDataRow("Error").ToString())))
-				objParams(2) = New SqlClient.SqlParameter("@AmtESA", StringUtil.GetLeft(excelDataRow("BOX1"), 13))
-				objParams(3) = New SqlClient.SqlParameter("@AmtRollover", StringUtil.GetLeft(excelDataRow("BOX2"), 13))
+				objParams(2) = New SqlClient.SqlParameter("@AmtESA", StringUtil.GetLeft(excelDataRow("BOX1"), 14))
+				objParams(3) = New SqlClient.SqlParameter("@AmtRollover", StringUtil.GetLeft(excelDataRow("BOX2"), 14))
 				objParams(4) = New SqlClient.SqlParameter("@TaxYear", _BaseVM.SoftwareTaxYear)
 				objParams(5) = New SqlClient.SqlParameter("@IsFinished", "True")
 				objParams(6) = New SqlClient.SqlParameter("@ClientId", clientId)
