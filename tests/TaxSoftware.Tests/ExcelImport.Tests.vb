@@ -129,6 +129,36 @@ Public Class ExcelImportTests
         Assert.Contains("template and try again.", CType(Activator.CreateInstance(importType, payer), BaseExcelImport).GetExcelData(lastYear, 3, table))
     End Sub
 
+    ''' <summary>A workbook whose first row is a recipient on file (id 2, so not the "1" of a new row): Modify handles that row, and Update must still give each later row its own recipient.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport3922Vm), "3922", "IrsFormData3922", "BOX1=01/15/2026;BOX2=02/15/2026;BOX3=10.00;BOX4=12.00;BOX5=9.00;BOX6=10;BOX7=03/01/2026", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8")>
+    <InlineData(GetType(ExcelImport5498EsaVm), "5498ESA", "IrsFormData5498Esa", "BOX1=100.00", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2")>
+    Public Sub ImportsTheRecipientOnFileFirstAndTheNewOnesUnderTheirOwnIds(importType As Type, sheet As String, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Assert.Empty(New RecipientVm(host, payer, 0) With {.TaxId = "123-45-6784", .PersonNameFirst = "Yan", .PersonNameLast = "Lee", .AddressLine1 = "8 Oak Ave",
+            .City = "Dallas", .StateOrProvince = "TX", .PostalCode = "75201", .CountryCode = "US"}.Update())
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim rows = Sample(columns.Split(" "c), values)
+        rows.Rows(0)("TIN") = "123-45-6784"
+        rows.Rows(0)("FIRSTNAME") = "Yan"
+        Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
+        importType.GetProperty("CurrMdiHostVm").SetValue(import, host)
+        Dim table As DataTable = Nothing, errors As DataTable = Nothing
+
+        Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, 2, rows), 3, table))
+        import.ValidateExcelData(table)
+        import.GetImportErrorData(errors)
+        import.DeleteExcelErrorData(table)
+        import.Modify(table)
+        import.Update(table)
+        import.PrepareData()
+        import.UpdateTaxForm(table)
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({"Yan", "Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
     ''' <summary>Importing the same 1095-C rows again finds their recipients, though a name was typed with a trailing space.</summary>
     <Fact>
     Public Sub ImportingA1095CWorkbookAgainAddsNoRecipient()
