@@ -3859,7 +3859,7 @@ Public Class IrsForm1095CVM
         ' The highest stored form number for this recipient. Numbering is per recipient, so two
         ' recipients can both have form 1. This runs even when TransId is set, and then its value
         ' is replaced below.
-        Dim NextId As String = (From form In _Context.IrsFormData1095C Where form.RecipientId = RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+        Dim NextId As String = (From form In _Context.IrsFormData1095C Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
 
         ' A null or blank result means this recipient has no saved 1095-C yet, and the new form
         ' becomes number 1.
