@@ -491,6 +491,7 @@ Public Class IrsForm1094CVM
                 ' Same rule as the update branch: the message shows only when more than zero
                 ' rows are affected.
                 If DBUtils.ExecuteNonQuery(ConnString, commandType, spName, params) > 0 Then
+                    Me.Id = CInt(DBUtils.ExecuteDataset(ConnString, CommandType.Text, "SELECT MAX(Id) FROM " & FormTableName).Tables(0).Rows(0)(0))
                     MsgBox("Tax form saved.", , "1094-C")
                 End If
             End If
