@@ -94,7 +94,10 @@ Public Class IrsForm1094Bvm
                 param2(2) = New SQLiteParameter("@FilerId", Me.FormFilerId)
 
                 reccnt = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1094B, param2)
-                If reccnt > 0 Then MsgBox(QueryBuilder.TaxformSaved, MsgBoxStyle.ApplicationModal, "1094-B")
+                If reccnt > 0 Then
+                    StrMsg = QueryBuilder.TaxformSaved
+                    MsgBox(QueryBuilder.TaxformSaved, MsgBoxStyle.ApplicationModal, "1094-B")
+                End If
             End If
         Catch ex As Exception
             ' Errors go back to the caller instead of a message box, so an empty dictionary means
