@@ -511,7 +511,7 @@ Public Class IrsForm1095BVM
 
     Public Function RetrieveTaxData(ByRef RecipientId As Integer, ByRef FilerId As Integer, ByRef Transaction As String) As DataTable
         Try
-            DtTax.Clear()
+            DtTax = New DataTable()
 
             Dim SQLParams As SqlClient.SqlParameter() = New SqlClient.SqlParameter(3) {}
 

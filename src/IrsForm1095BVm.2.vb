@@ -3528,8 +3528,8 @@ Public Class IrsForm1095BVm
     End Function
 
     ''' <summary>
-    ''' Shares its result table with RetrieveTaxData, so calling either one empties the table
-    ''' the other returned.
+    ''' Shares its result table with RetrieveTaxData, so calling it empties the table either
+    ''' one returned.
     ''' </summary>
     Public Function RetrieveRecipientData(ByRef recipId As Integer, ByRef filerId As Integer) As DataTable
         Try
@@ -3554,7 +3554,7 @@ Public Class IrsForm1095BVm
                                     ByRef transaction As String) _
         As DataTable
         Try
-            BaseIrsFormVm.DtTax.Clear()
+            BaseIrsFormVm.DtTax = New DataTable()
             Dim arParams(3) As SQLiteParameter
 
             arParams(0) = New SQLiteParameter("@RecipientId", recipId)

@@ -3801,8 +3801,8 @@ Public Class IrsForm1095CVM
     End Function
     ''' <summary>
     ''' Loads the recipient row for a filer into the shared _BaseIrsFormVM.DtTax and returns it.
-    ''' RetrieveTaxData writes the same shared table, so calling one clears the other's earlier
-    ''' result. On error it returns Nothing after a message box.
+    ''' RetrieveTaxData replaces the same shared table with a new one. On error it returns Nothing
+    ''' after a message box.
     ''' </summary>
     Function RetrieveRecipientData(ByRef RecipientId As Integer, ByRef FilerId As Integer) As DataTable
         Try
@@ -3813,7 +3813,7 @@ Public Class IrsForm1095CVM
             par(0) = New SqlParameter("@FilerId", FilerId)
             par(1) = New SqlParameter("@RecipientId", RecipientId)
             ' The returned reference is the shared table itself, not a copy. The next call to this
-            ' method or RetrieveTaxData clears it.
+            ' method clears it.
             _BaseIrsFormVM.DtTax = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientByFilerAndRecipient", par).Tables(0)
             Return _BaseIrsFormVM.DtTax
         Catch ex As Exception
@@ -3825,9 +3825,7 @@ Public Class IrsForm1095CVM
 
     Function RetrieveTaxData(ByRef RecipientId As Integer, ByRef FilerId As Integer, ByRef Transaction As String) As DataTable
         Try
-            ' This clears the same table RetrieveRecipientData returned. Any reference to that
-            ' result is emptied here.
-            _BaseIrsFormVM.DtTax.Clear()
+            _BaseIrsFormVM.DtTax = New DataTable()
             Dim par(3) As SqlParameter
             par(0) = New SqlParameter("@RecipientId", RecipientId)
             par(1) = New SqlParameter("@FilerId", FilerId)

@@ -579,7 +579,7 @@ Public Class IrsForm1095Cvm
     Public Function RetrieveTaxData(ByRef recipId As Integer, ByRef filerId As Integer, ByRef transaction As String) As DataTable
 
         Try
-            DtTax.Clear()
+            DtTax = New DataTable()
             ' This is stored before the query runs, so it changes even when the query fails. The
             ' save reads it afterwards.
             CurrFilerId = filerId

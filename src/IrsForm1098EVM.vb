@@ -89,7 +89,7 @@ Public Class IrsForm1098EVM
                                     ByRef FilerId As Integer,
                                     ByRef Transaction As String) As DataTable
         Try
-            DtTax.Clear()
+            DtTax = New DataTable()
 
             Dim params(3) As SqlClient.SqlParameter
 

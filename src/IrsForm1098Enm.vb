@@ -74,7 +74,7 @@ Public Class IrsForm1098Enm
 
     Function RetrieveTaxData(ByRef reciptId As Integer, ByRef filerId As Integer, ByRef transaction As String) As DataTable
         Try
-            DtTax.Clear()
+            DtTax = New DataTable()
             ' UpdateTaxData and UpdateTax1096 read CurrFilerId, so this must run for the filer
             ' before a save or a delete.
             CurrFilerId = filerId

@@ -58,9 +58,7 @@ Public Class IrsForm1098Evm
     End Function
     Public Function RetrieveTaxData(ByRef reciptId As Integer, ByRef filerId As Integer, ByRef transaction As String) As DataTable
         Try
-            ' Clearing DtTax also empties any table an earlier RetrieveTaxData or
-            ' RetrieveRecipientData call returned.
-            DtTax.Clear()
+            DtTax = New DataTable()
             CurrFilerId = filerId
             Dim args(3) As SqLiteParameter
             args(0) = New SqLiteParameter("@RecipientId", reciptId)

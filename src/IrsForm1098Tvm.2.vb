@@ -125,7 +125,7 @@ Public Class IrsForm1098Tvm
 
         Try
 
-            DtTax.Clear()
+            DtTax = New DataTable()
             ' Later saves, deletes and summary refreshes use CurrFilerId, so loading a record here
             ' fixes which payer they act on.
             CurrFilerId = filerId

@@ -87,7 +87,7 @@ Public Class IrsForm1098Vm
     Public Function RetrieveTaxData(ByRef recipId As Integer, ByRef filerId As Integer, ByRef transaction As String) As DataTable
         Try
 
-            DtTax.Clear()
+            DtTax = New DataTable()
             CurrFilerId = filerId
             Dim params = New SQLite.SQLiteParameter() {
                 New SQLite.SQLiteParameter("@FilerId", filerId),
