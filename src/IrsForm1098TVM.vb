@@ -193,9 +193,8 @@ Public Class IrsForm1098TVM
 
             Dim i = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1098T", myparams)
             If (i > 0) Then
-                ' IsVoid is read with CBool only after a successful save, so by then it should
-                ' hold "True" or "False" rather than "Null".
-                If Not CBool(Me.IsVoid) Then
+                ' IsVoid still holding its default "Null" counts as not void.
+                If Me.IsVoid = "Null" OrElse Not CBool(Me.IsVoid) Then
                     MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "1098-T")
                 End If
             End If
