@@ -532,9 +532,10 @@ Public Class IrsForm1094CVM
                 StringUtil.RetVar = MyMsg.xMsgBox(myMsg1, myButtons1, MyMsg.FlagType.Info)
             End If
         Catch ex As Exception
-            ' Errors are shown to the user and not rethrown, so callers cannot tell a failed
-            ' delete from a successful one.
+            ' Errors are shown to the user and returned, so callers can tell a failed delete
+            ' from a successful one.
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

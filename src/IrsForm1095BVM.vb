@@ -431,8 +431,8 @@ Public Class IrsForm1095BVM
     ''' <summary>
     ''' Deletes the form that matches TransId and RecipientId from the table named by
     ''' FormTableName. The confirmation only shows when the procedure reports at least one
-    ''' affected row, so no match shows nothing. Exceptions are shown in a message box and not
-    ''' rethrown.
+    ''' affected row, so no match shows nothing. Exceptions are shown in a message box and their
+    ''' message is returned.
     ''' </summary>
     Public Overrides Function Delete() As String
         Try
@@ -445,6 +445,7 @@ Public Class IrsForm1095BVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function

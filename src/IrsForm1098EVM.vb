@@ -52,6 +52,7 @@ Public Class IrsForm1098EVM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function

@@ -223,6 +223,7 @@ Public Class IrsForm1098VM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     ''' <summary>
