@@ -237,6 +237,40 @@ Public Class FormsOtherTests
         Assert.Equal(0, vm1094.RetrieveTaxData(_payer.Id).Rows.Count)
     End Sub
 
+    <Theory>
+    <InlineData(GetType(IrsForm1094Bvm), "IrsFormData1094b")>
+    <InlineData(GetType(IrsForm1094Cvm), "IrsFormData1094C")>
+    Public Sub Form1094SavedTwiceFromOneScreenStaysOneReturn(vmType As Type, table As String)
+        Dim vm As Object = Activator.CreateInstance(vmType, _recipient)
+        vm.RetrieveTaxData(_payer.Id)
+        vm.ContactTitle = "HR Manager"
+        Assert.Empty(vm.UpdateTaxData())
+        vm.ContactTitle = "Payroll Lead"
+        Assert.Empty(vm.UpdateTaxData())
+        Assert.Equal({"Payroll Lead"}, _data.Query($"SELECT ContactTitle FROM {table}").AsEnumerable().Select(Function(r) r(0).ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub Form1098tSavesWithTheVoidFlagUntouchedAndDeleteTellsIfARowWent()
+        Dim vm As New IrsForm1098Tvm(_recipient) With {.RecipientId = _recipient.Id, .AmtQualifiledReceived = "9000"}
+        vm.RetrieveTaxData(_recipient.Id, _payer.Id, "")
+        Assert.Empty(vm.UpdateTaxData())
+        AssertSummary("IsFiled1098T", 1, 0D)
+        vm.TransId = "1"
+        Assert.Equal("1", vm.Delete())
+        Assert.Equal("0", vm.Delete())
+        Assert.Equal({"Tax form saved.", "Tax form deleted."}, _boxes.Texts.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Form1098eAfterTenFormsOfARecipientGetsNumberEleven()
+        _data.Query($"INSERT INTO IrsFormData1098E (RecipientId, FilerId, ClientId) VALUES ({_recipient.Id}, {_payer.Id}, '9'), ({_recipient.Id}, {_payer.Id}, '10')")
+        Dim vm As New IrsForm1098Enm(_recipient) With {.RecipientId = _recipient.Id, .AmtLoanInterest = "845.25"}
+        vm.RetrieveTaxData(_recipient.Id, _payer.Id, "")
+        Assert.Empty(vm.UpdateTaxData())
+        Assert.Equal({"10", "11", "9"}, _data.Query("SELECT ClientId FROM IrsFormData1098E ORDER BY ClientId").AsEnumerable().Select(Function(r) r(0).ToString()))
+    End Sub
+
     ''' <summary>The payer's stored 1096 of the form type holds the number of forms and the box 5 total.</summary>
     Private Sub AssertSummary(filedFlag As String, forms As Integer, total As Decimal)
         Dim rows = _data.Query($"SELECT NumberOfForms, TotalAmout FROM IrsFormData1096 WHERE FilerId = {_payer.Id} AND {filedFlag} = 1").Rows
