@@ -66,15 +66,15 @@ Public Class IrsForm1099CVm
     End Function
     Public Function IsPrinted1099C(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlipParamList(2) As SQLiteParameter
             sqlipParamList(0) = New SQLiteParameter("@ClientId", TransId)
             sqlipParamList(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099C, sqlipParamList).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099C, sqlipParamList).Tables(0)
             ' With no matching row, Rows(0) throws; the catch shows the message and the result
             ' falls back to "False", as for any query error.
-            Return DtFiler.Rows(0).Item("IsPrinted").ToString()
+            Return dtFlag.Rows(0).Item("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"
@@ -82,13 +82,13 @@ Public Class IrsForm1099CVm
     End Function
     Public Function IsEfiled1099C(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlipParamList(2) As SQLiteParameter
             sqlipParamList(0) = New SQLiteParameter("@ClientId", TransId)
             sqlipParamList(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099C, sqlipParamList).Tables(0)
-            Return DtFiler.Rows(0).Item("IsEFile").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099C, sqlipParamList).Tables(0)
+            Return dtFlag.Rows(0).Item("IsEFile").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"

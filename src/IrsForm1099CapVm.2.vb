@@ -159,8 +159,7 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
     End Function
     Public Function RetrievePayerData(ByRef filerId As Integer) As DataTable
         Try
-            ' DtFiler is shared with IsPrinted1099Cap, so each call replaces the other's rows. On
-            ' failure the cleared, empty table is returned.
+            ' On failure the cleared, empty table is returned.
             DtFiler.Clear()
             Dim sqlParameters() As SQLiteParameter = New SQLiteParameter(1) {}
             sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
@@ -197,17 +196,17 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
     End Function
     ''' <summary>
     ''' The form argument is only used as the message box title. With no matching row or any error,
-    ''' the result is "False", and DtFiler is overwritten.
+    ''' the result is "False".
     ''' </summary>
     Public Function IsPrinted1099Cap(ByRef form As String) As String
         Dim result As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlParameters() As SQLiteParameter = New SQLiteParameter(2) {}
             sqlParameters(0) = New SQLiteParameter("@ClientId", TransId)
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Cap, sqlParameters).Tables(0)
-            result = DtFiler.Rows(0).Item("IsPrinted").ToString
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Cap, sqlParameters).Tables(0)
+            result = dtFlag.Rows(0).Item("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, form)
             result = "False"

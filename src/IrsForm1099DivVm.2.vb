@@ -97,14 +97,14 @@ Public Class IrsForm1099DivVm
 	''' </summary>
 	Public Function IsPrinted1099Div(ByRef form As String) As String
 		Try
-			DtFiler.Clear()
+			Dim dtFlag As DataTable
 			Dim sqlParams(2) As SQLiteParameter
 			sqlParams(0) = New SQLiteParameter("@ClientId", TransId)
 			sqlParams(1) = New SQLiteParameter("@RecipientId", RecipientId)
-			DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1099Div, sqlParams).Tables(0)
+			dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1099Div, sqlParams).Tables(0)
 			' With no matching row, Rows(0) throws, so a missing return is shown as an error and
 			' reported as "False".
-			Return DtFiler.Rows(0)("IsPrinted").ToString()
+			Return dtFlag.Rows(0)("IsPrinted").ToString()
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
 			Return "False"
@@ -113,12 +113,12 @@ Public Class IrsForm1099DivVm
 	End Function
 	Public Function IsEfiled1099Div(ByRef form As String) As String
 		Try
-			DtFiler.Clear()
+			Dim dtFlag As DataTable
 			Dim sqlParams(2) As SQLiteParameter
 			sqlParams(0) = New SQLiteParameter("@ClientId", TransId)
 			sqlParams(1) = New SQLiteParameter("@RecipientId", RecipientId)
-			DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiled1099Div, sqlParams).Tables(0)
-			Return DtFiler.Rows(0)("IsEFile").ToString()
+			dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiled1099Div, sqlParams).Tables(0)
+			Return dtFlag.Rows(0)("IsEFile").ToString()
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
 			Return "False"

@@ -108,15 +108,15 @@ Public Class IrsForm1099GVm
     End Function
     Public Function IsPrinted1099G(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameters(2) As SQLiteParameter
             parameters(0) = New SQLiteParameter("@ClientId", TransId)
             parameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099G, parameters).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099G, parameters).Tables(0)
             ' If there is no matching row, Rows(0) throws and the Catch returns "False". The
             ' form argument only sets the message box title.
-            Return DtFiler.Rows(0)("IsPrinted").ToString
+            Return dtFlag.Rows(0)("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"
@@ -124,13 +124,13 @@ Public Class IrsForm1099GVm
     End Function
     Public Function IsEfiled1099G(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameters(2) As SQLiteParameter
             parameters(0) = New SQLiteParameter("@ClientId", TransId)
             parameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099G, parameters).Tables(0)
-            Return DtFiler.Rows(0)("IsEFile").ToString
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099G, parameters).Tables(0)
+            Return dtFlag.Rows(0)("IsEFile").ToString
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"

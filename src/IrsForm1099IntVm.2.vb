@@ -109,8 +109,7 @@ Public Class IrsForm1099IntVm
     Public Function RetrievePayerData(ByRef filerId As Integer) As DataTable
         Try
             ' Clearing empties the DataTable object last returned from DtFiler. A caller still
-            ' holding that table sees it emptied, including after IsPrinted1099Int or
-            ' IsEfiled1099Int runs.
+            ' holding that table sees it emptied.
             DtFiler.Clear()
 
             Dim paramList As SQLite.SQLiteParameter() = New SQLite.SQLiteParameter(1) {}
@@ -145,15 +144,15 @@ Public Class IrsForm1099IntVm
 
     Public Function IsPrinted1099Int(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim pList As SQLite.SQLiteParameter() = New SQLite.SQLiteParameter(2) {}
             pList(0) = New SQLite.SQLiteParameter("@ClientId", TransId)
             pList(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
             Dim ds As DataSet = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099Int, pList)
-            DtFiler = ds.Tables(0)
+            dtFlag = ds.Tables(0)
             ' If no row matches, the index error is caught, a message box shows and "False" is
             ' returned.
-            Return DtFiler.Rows(0).Item("IsPrinted").ToString()
+            Return dtFlag.Rows(0).Item("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"
@@ -162,13 +161,13 @@ Public Class IrsForm1099IntVm
     End Function
     Public Function IsEfiled1099Int(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim pList As SQLite.SQLiteParameter() = New SQLite.SQLiteParameter(2) {}
             pList(0) = New SQLite.SQLiteParameter("@ClientId", TransId)
             pList(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
             Dim ds As DataSet = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099Int, pList)
-            DtFiler = ds.Tables(0)
-            Return DtFiler.Rows(0).Item("IsEFile").ToString()
+            dtFlag = ds.Tables(0)
+            Return dtFlag.Rows(0).Item("IsEFile").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"

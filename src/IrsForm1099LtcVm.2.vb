@@ -127,16 +127,16 @@ Public Class IrsForm1099LtcVm
 
     Public Function IsPrinted1099Ltc(ByRef [form] As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
 
             Dim sqlParam(2) As SQLiteParameter
             sqlParam(0) = New SQLiteParameter("@ClientId", TransId)
             sqlParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Ltc, sqlParam).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Ltc, sqlParam).Tables(0)
             ' An empty result throws on Rows(0). That case, like any error, is reported as
             ' "False".
-            Return DtFiler.Rows(0)("IsPrinted").ToString()
+            Return dtFlag.Rows(0)("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, [form])
             Return "False"

@@ -107,16 +107,14 @@ Public Class IrsForm1099MiscVm
     ' Forms 1099 Misc
     Public Function IsPrinted1099Misc(ByRef form As String) As String
         Try
-            ' DtFiler is the same table object RetrievePayerData returns, so clearing it here
-            ' also empties a table a caller got from that method.
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameter(2) As SQLiteParameter
             parameter(0) = New SQLiteParameter("@ClientId", TransId)
             parameter(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrintedMISC, parameter).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrintedMISC, parameter).Tables(0)
             ' If no row matches, Rows(0) throws and the catch returns "False". The form
             ' argument is used only as the message box caption.
-            Return DtFiler.Rows(0).Item("IsPrinted").ToString
+            Return dtFlag.Rows(0).Item("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"
@@ -124,12 +122,12 @@ Public Class IrsForm1099MiscVm
     End Function
     Public Function IsEfiled1099Misc(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameter(2) As SQLiteParameter
             parameter(0) = New SQLiteParameter("@ClientId", TransId)
             parameter(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiledMISC, parameter).Tables(0)
-            Return DtFiler.Rows(0).Item("IsEFile").ToString
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiledMISC, parameter).Tables(0)
+            Return dtFlag.Rows(0).Item("IsEFile").ToString
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             Return "False"

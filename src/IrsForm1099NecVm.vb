@@ -71,16 +71,14 @@ Public Class IrsForm1099NecVm
     Public Function IsPrinted1099Nec(ByRef form As String) As String
         Dim printedValue As String
         Try
-            ' Clear empties the same table object that an earlier call returned, so a caller still
-            ' holding that table sees it emptied.
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim p(2) As SQLiteParameter
             p(0) = New SQLiteParameter("@ClientId", Me.TransId)
             p(1) = New SQLiteParameter("@RecipientId", Me.RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrintedNEC, p).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrintedNEC, p).Tables(0)
             ' When no row matches, Rows(0) throws. That is caught, a message is shown, and "False"
             ' is returned.
-            printedValue = DtFiler.Rows(0)("IsPrinted").ToString()
+            printedValue = dtFlag.Rows(0)("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, , form)
             printedValue = "False"
@@ -90,12 +88,12 @@ Public Class IrsForm1099NecVm
     Public Function IsEfiled1099Nec(ByRef form As String) As String
         Dim efiledValue As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim p(2) As SQLiteParameter
             p(0) = New SQLiteParameter("@ClientId", Me.TransId)
             p(1) = New SQLiteParameter("@RecipientId", Me.RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiledNEC, p).Tables(0)
-            efiledValue = DtFiler.Rows(0)("IsEFile").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiledNEC, p).Tables(0)
+            efiledValue = dtFlag.Rows(0)("IsEFile").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, , form)
             efiledValue = "False"

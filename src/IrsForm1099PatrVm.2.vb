@@ -102,13 +102,12 @@ Public Class IrsForm1099PatrVm
     ''' </summary>
     Public Function IsPrinted1099Patr(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameters(2) As SQLiteParameter
             parameters(0) = New SQLiteParameter("@ClientId", TransId)
             parameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            ' This replaces DtFiler, so the payer table loaded earlier is no longer held.
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1099Patr, parameters).Tables(0)
-            IsPrinted1099Patr = DtFiler.Rows(0)("IsPrinted").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1099Patr, parameters).Tables(0)
+            IsPrinted1099Patr = dtFlag.Rows(0)("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             ' A missing row makes Rows(0) throw, so a return with no stored row reports "False".

@@ -115,15 +115,13 @@ Public Class IrsForm1099Qvm
     Public Function IsPrinted1099Q(ByRef form As String) As String
         Dim result As String = "False"
         Try
-            ' This fills the same DtFiler as RetrievePayerData, so the payer data loaded earlier
-            ' is replaced.
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqParms(2) As SQLiteParameter
             sqParms(0) = New SQLiteParameter("@ClientId", TransId)
             sqParms(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Q, sqParms).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Q, sqParms).Tables(0)
             ' When no row matches, the lookup throws, a message is shown and "False" is returned.
-            result = DtFiler.Rows(0)("IsPrinted").ToString
+            result = dtFlag.Rows(0)("IsPrinted").ToString
         Catch ex As Exception
             ' The caption comes from the caller's form argument, unlike the fixed "1099-Q" caption
             ' used elsewhere.

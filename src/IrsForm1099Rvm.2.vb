@@ -534,8 +534,8 @@ Public Class IrsForm1099Rvm
     ''' <remarks></remarks>
     Public Function RetrievePayerData(ByRef filerId As Integer) As DataTable
         Try
-            ' DtFiler is shared with IsPrinted1099R and IsEfiled1099R. Clearing it empties any
-            ' table a caller still holds from an earlier call on this object.
+            ' Clearing DtFiler empties any table a caller still holds from an earlier call on
+            ' this object.
             DtFiler.Clear()
             Dim filerParam(1) As SQLiteParameter
             filerParam(0) = New SQLiteParameter("@FilerId", filerId)
@@ -606,14 +606,14 @@ Public Class IrsForm1099Rvm
 
     Public Function IsPrinted1099R(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim filerParam(2) As SQLiteParameter
             filerParam(0) = New SQLiteParameter("@ClientId", TransId)
             filerParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099R, filerParam).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099R, filerParam).Tables(0)
             ' A missing row throws inside the Try, which shows a message box and yields "False".
             ' The returned text is the stored value as it is, not a normalised Boolean.
-            Return DtFiler.Rows(0).Item("IsPrinted").ToString
+            Return dtFlag.Rows(0).Item("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, , form)
             Return "False"
@@ -623,13 +623,13 @@ Public Class IrsForm1099Rvm
 
     Public Function IsEfiled1099R(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim filerParam(2) As SQLiteParameter
             filerParam(0) = New SQLiteParameter("@ClientId", TransId)
             filerParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099R, filerParam).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099R, filerParam).Tables(0)
             ' A missing row behaves the same way as in IsPrinted1099R.
-            Return DtFiler.Rows(0).Item("IsEFile").ToString
+            Return dtFlag.Rows(0).Item("IsEFile").ToString
         Catch ex As Exception
             MsgBox(ex.Message, , form)
             Return "False"

@@ -114,15 +114,15 @@ Public Class IrsForm1099SaVm
     End Function
     Public Function IsPrinted1099Sa(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim param(2) As SQLiteParameter
             param(0) = New SQLiteParameter("@ClientId", TransId)
             param(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Sa, param).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted1099Sa, param).Tables(0)
             ' With no matching row, Rows(0) throws and the catch returns "False" after showing
             ' the message titled with form.
-            Return (DtFiler.Rows(0)("IsPrinted").ToString())
+            Return (dtFlag.Rows(0)("IsPrinted").ToString())
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, form)

@@ -129,15 +129,15 @@ Public Class IrsForm1099Svm
     Public Function IsPrinted1099S(ByRef form As String) As String
 
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlParameters(2) As SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@ClientId", TransId)
 
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099S, sqlParameters).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099S, sqlParameters).Tables(0)
             ' Any failure, including no matching row, shows the error under the caller's
             ' caption and returns "False".
-            Return DtFiler.Rows(0)("IsPrinted").ToString
+            Return dtFlag.Rows(0)("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, Microsoft.VisualBasic.MsgBoxStyle.ApplicationModal, form)
 
@@ -147,16 +147,16 @@ Public Class IrsForm1099Svm
     Public Function IsEfiled1099S(ByRef form As String) As String
 
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlParameters(2) As SQLiteParameter
 
             sqlParameters(0) = New SQLiteParameter("@ClientId", TransId)
 
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099S, sqlParameters).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099S, sqlParameters).Tables(0)
 
             ' As with IsPrinted1099S, a missing row or error yields "False".
-            Return DtFiler.Rows(0)("IsEFile").ToString
+            Return dtFlag.Rows(0)("IsEFile").ToString
 
         Catch ex As Exception
             MsgBox(ex.Message, Microsoft.VisualBasic.MsgBoxStyle.ApplicationModal, form)

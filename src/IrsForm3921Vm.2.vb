@@ -130,13 +130,12 @@ Public Class IrsForm3921Vm
     ''' </summary>
     Public Function IsPrinted3921(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameters = New SQLiteParameter(2) {}
             parameters(0) = New SQLiteParameter("@ClientId", TransId)
             parameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            ' Replaces the same DtFiler table that RetrievePayerData returns.
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted3921, parameters).Tables(0)
-            Return DtFiler.Rows(0).Item("IsPrinted").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted3921, parameters).Tables(0)
+            Return dtFlag.Rows(0).Item("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, vbOKOnly, form)
             Return "False"

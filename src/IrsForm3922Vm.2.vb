@@ -114,12 +114,12 @@ Public Class IrsForm3922Vm
     Public Function IsPrinted3922(ByRef form As String) As String
 
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim par(2) As SqLiteParameter
             par(0) = New SqLiteParameter("@ClientId", TransId)
             par(1) = New SqLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted3922, par).Tables(0)
-            Return DtFiler.Rows(0)("IsPrinted").ToString
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted3922, par).Tables(0)
+            Return dtFlag.Rows(0)("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, , form)
             Return "False"

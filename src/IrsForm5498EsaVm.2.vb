@@ -118,12 +118,12 @@ Public Class IrsForm5498EsaVm
     ''' </summary>
     Public Function IsPrinted5498Esa(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim parameters() As SQLiteParameter = New SQLiteParameter(2) {}
             parameters(0) = New SQLiteParameter("@ClientId", TransId)
             parameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted5498Esa, parameters).Tables(0)
-            Dim resultant As String = DtFiler.Rows(0)("IsPrinted").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted5498Esa, parameters).Tables(0)
+            Dim resultant As String = dtFlag.Rows(0)("IsPrinted").ToString()
             Return resultant
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, form)

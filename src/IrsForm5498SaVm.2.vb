@@ -115,16 +115,16 @@ Public Class IrsForm5498SaVm
     End Function
     Public Function IsPrinted5498Sa(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
 
             Dim sqlparams(2) As SQLiteParameter
             sqlparams(0) = New SQLiteParameter("@ClientId", TransId)
             sqlparams(1) = New SQLiteParameter("@RecipientId", RecipientId)
 
-            DtFiler = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted5498Sa, sqlparams).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted5498Sa, sqlparams).Tables(0)
             ' Rows(0) throws when no row matches; the catch then shows the message and returns
             ' "False".
-            Return DtFiler.Rows(0).Item("IsPrinted").ToString
+            Return dtFlag.Rows(0).Item("IsPrinted").ToString
         Catch ex As Exception
             MsgBox(ex.Message, vbOKOnly, form)
             Return "False"

@@ -149,15 +149,15 @@ Public Class IrsForm5498Vm
 
 	Public Function IsPrinted5498(ByRef form As String) As String
 		Try
-			DtFiler.Clear()
+			Dim dtFlag As DataTable
 
 			Dim sqlParameterList() As SQLite.SQLiteParameter = New SQLite.SQLiteParameter(2) {}
 			sqlParameterList(0) = New SQLite.SQLiteParameter("@ClientId", TransId)
 			sqlParameterList(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
-			DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted5498, sqlParameterList).Tables(0)
+			dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted5498, sqlParameterList).Tables(0)
 			' When no row matches, reading Rows(0) throws. The message is shown and "False" is
 			' returned, the same as an unprinted return.
-			Return DtFiler.Rows(0).Item("IsPrinted").ToString()
+			Return dtFlag.Rows(0).Item("IsPrinted").ToString()
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
 		End Try
@@ -166,15 +166,15 @@ Public Class IrsForm5498Vm
 
 	Public Function IsEfiled5498(ByRef form As String) As String
 		Try
-			DtFiler.Clear()
+			Dim dtFlag As DataTable
 
 			Dim sqlParameterList() As SQLite.SQLiteParameter = New SQLite.SQLiteParameter(2) {}
 			sqlParameterList(0) = New SQLite.SQLiteParameter("@ClientId", TransId)
 			sqlParameterList(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
-			DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled5498, sqlParameterList).Tables(0)
+			dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled5498, sqlParameterList).Tables(0)
 			' Returns the stored flag as text. A missing row or any error shows a message and
 			' yields "False".
-			Return DtFiler.Rows(0).Item("IsEFile").ToString()
+			Return dtFlag.Rows(0).Item("IsEFile").ToString()
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
 		End Try

@@ -114,14 +114,14 @@ Public Class IrsFormW2GVm
 
     Public Function IsPrintedW2G(ByRef form As String) As String
         Try
-            DtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlParam(2) As SQLiteParameter
             sqlParam(0) = New SQLiteParameter("@ClientId", TransId)
             sqlParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            DtFiler = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrintedW2G, sqlParam).Tables(0)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrintedW2G, sqlParam).Tables(0)
             ' Returns the IsPrinted value as text. A missing row or any other error shows a
             ' message and returns "False".
-            Return DtFiler.Rows(0)("IsPrinted").ToString()
+            Return dtFlag.Rows(0)("IsPrinted").ToString()
         Catch ex As Exception
             ' The form argument is used only as the message box caption.
             MsgBox(ex.Message, vbApplicationModal, form)

@@ -131,14 +131,12 @@ Public Class IrsFormW2Vm
     Public Function IsPrintedW2(ByRef form As String) As String
         Dim isPrinted As String
         Try
-            ' dtFiler is also the table RetrievePayerData hands back, so clearing it here
-            ' empties that table for anyone still holding it.
-            dtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlParameters(2) As SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@ClientId", TransId)
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            dtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrintedW2, sqlParameters).Tables(0)
-            isPrinted = dtFiler.Rows(0).Item("IsPrinted").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrintedW2, sqlParameters).Tables(0)
+            isPrinted = dtFlag.Rows(0).Item("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             isPrinted = "False"
@@ -152,12 +150,12 @@ Public Class IrsFormW2Vm
     Public Function IsEfiledW2(ByRef form As String) As String
         Dim isEfiled As String
         Try
-            dtFiler.Clear()
+            Dim dtFlag As DataTable
             Dim sqlParameters(2) As SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@ClientId", TransId)
             sqlParameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            dtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiledW2, sqlParameters).Tables(0)
-            isEfiled = dtFiler.Rows(0).Item("IsEFile").ToString()
+            dtFlag = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiledW2, sqlParameters).Tables(0)
+            isEfiled = dtFlag.Rows(0).Item("IsEFile").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, form)
             isEfiled = "False"
@@ -166,9 +164,8 @@ Public Class IrsFormW2Vm
     End Function
 
     ''' <summary>
-    ''' Returns the table held in dtFiler, which IsPrintedW2, IsEfiledW2 and later calls clear.
-    ''' Copy it if it must outlive them. If the filer query fails, the cleared table is
-    ''' returned.
+    ''' Returns the table held in dtFiler, which later calls clear. Copy it if it must outlive
+    ''' them. If the filer query fails, the cleared table is returned.
     ''' </summary>
     Public Function RetrievePayerData(ByRef filerId As Integer) As DataTable
 
