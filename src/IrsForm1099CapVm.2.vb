@@ -237,7 +237,7 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
 
         ' The next key is the highest ClientId stored for this recipient plus one, e.g. "4" gives
         ' "5"; with no row yet it starts at "1". The key is only used when TransId is empty.
-        key = Context.IrsFormData1099Cap.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+        key = Context.IrsFormData1099Cap.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
         If String.IsNullOrWhiteSpace(key) Then
             key = 1
         Else

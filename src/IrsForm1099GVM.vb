@@ -444,7 +444,7 @@ Public Class IrsForm1099GVM
         ' one, or 1 when there are none. For example, a top value of "3" gives "4". This query
         ' and the parse run before the Try, so a failure or a non-numeric ClientId throws to
         ' the caller instead of being added to the returned dictionary.
-        Dim TransactionId As String = (From form In _Context.IrsFormData1099G Where form.RecipientId = Me.RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+        Dim TransactionId As String = (From form In _Context.IrsFormData1099G Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
         If (String.IsNullOrWhiteSpace(TransactionId)) Then
             ' With implicit conversion this stores the string "1".
             TransactionId = 1

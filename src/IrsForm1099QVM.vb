@@ -150,7 +150,7 @@ Public Class IrsForm1099QVM
         ' example, stored "4" gives "5", and no stored form gives "1". This runs before the
         ' Try, so a non-numeric ClientId throws to the caller instead of being added to the
         ' returned dictionary.
-        Dim transactionId As String = _Context.IrsFormData1099Q.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+        Dim transactionId As String = _Context.IrsFormData1099Q.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
 
         If (String.IsNullOrWhiteSpace(transactionId)) Then
             transactionId = 1

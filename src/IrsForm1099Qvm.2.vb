@@ -137,7 +137,7 @@ Public Class IrsForm1099Qvm
         Dim rowsAffected = 0
         Dim irsFormId = (From form In Context.IrsFormData1099Q
                         Where form.RecipientId = RecipientId
-                        Order By form.ClientId Descending
+                        Order By form.ClientId.Length Descending, form.ClientId Descending
                         Select form.ClientId).Take(1).FirstOrDefault()
         If String.IsNullOrWhiteSpace(irsFormId) Then
             irsFormId = 1

@@ -163,7 +163,7 @@ Public Class IrsForm1099RVM
 		' exist. For example, if the top is "4", the new form gets "5".
 		TransIdCreated = (From form In _Context.IrsFormData1099R
 		Where form.RecipientId = Me.RecipientId
-		Order By form.ClientId Descending
+		Order By form.ClientId.Length Descending, form.ClientId Descending
 		Take 1 Select form.ClientId).FirstOrDefault()
 		If String.IsNullOrWhiteSpace(TransIdCreated) Then
 			TransIdCreated = 1

@@ -149,7 +149,7 @@ Public Class IrsForm1099SVM
         ' exception.
         Dim TID As String = (From form In _Context.IrsFormData1099S
                             Where form.RecipientId = Me.RecipientId
-                            Order By form.ClientId Descending
+                            Order By form.ClientId.Length Descending, form.ClientId Descending
                             Take 1
                             Select form.ClientId).FirstOrDefault()
         If String.IsNullOrWhiteSpace(TID) Then

@@ -118,7 +118,7 @@ Public Class IrsForm1099SaVM
         ' The new ClientId is one more than this recipient's highest stored ClientId, so "3" gives
         ' 4. A recipient with no saved form starts at 1. Integer.Parse sits outside the Try, so a
         ' stored ClientId that is not a number throws to the caller.
-        Dim CurrentFormRecord = (From form In _Context.IrsFormData1099Sa Where form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+        Dim CurrentFormRecord = (From form In _Context.IrsFormData1099Sa Where form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
         If String.IsNullOrWhiteSpace(CurrentFormRecord) Then
             CurrentFormRecord = 1
         Else

@@ -141,7 +141,7 @@ Public Class IrsForm1099SaVm
         ' with none it starts at "1".
         Dim newTransId As String = (From form In Context.IrsFormData1099Sa
                                     Where form.RecipientId = Me.RecipientId
-                                    Order By form.ClientId Descending
+                                    Order By form.ClientId.Length Descending, form.ClientId Descending
                                     Take 1
                                     Select form.ClientId).FirstOrDefault
 

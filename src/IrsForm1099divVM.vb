@@ -161,7 +161,7 @@ Public Class IrsForm1099divVM
         ' example, a top value of "4" gives "5", and no stored row gives "1". This runs outside
         ' the Try, so a ClientId that is not numeric throws to the caller instead of going into
         ' errs.
-        Dim clntRecord = (From form In _Context.IrsFormData1099Div Where form.RecipientId = Me.RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+        Dim clntRecord = (From form In _Context.IrsFormData1099Div Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
         Dim actualClientId As String
         If String.IsNullOrWhiteSpace(clntRecord) Then
             actualClientId = 1

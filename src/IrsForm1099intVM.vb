@@ -459,7 +459,7 @@ Public Class IrsForm1099intVM
         ' becomes 4. With no stored form it starts at 1. This lookup and the Integer.Parse run
         ' outside the Try below, so their exceptions reach the caller instead of the outcome
         ' dictionary.
-        Dim NewClientId As String = _Context.IrsFormData1099Int.Where(Function(form) form.RecipientId = Me.RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+        Dim NewClientId As String = _Context.IrsFormData1099Int.Where(Function(form) form.RecipientId = Me.RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
 
         If String.IsNullOrWhiteSpace(NewClientId) Then
             NewClientId = 1

@@ -169,7 +169,7 @@ Public Class IrsForm1099miscVM
         Dim validationErrors As New Dictionary(Of String, String)
         ' A new form gets the recipient's highest existing ClientId plus one, or 1 when there
         ' is none. For example, a highest value of "3" gives 4.
-        Dim id As String = (From form In _Context.IrsFormData1099Misc Where form.RecipientId = RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+        Dim id As String = (From form In _Context.IrsFormData1099Misc Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
 
         If String.IsNullOrWhiteSpace(id) Then
             id = 1

@@ -404,7 +404,7 @@ Public Class IrsForm1099oidVM
     ' gives "5", and no rows give "1".
     Dim strClientId As String = (From form In _Context.IrsFormData1099Oid
                                  Where form.RecipientId = RecipientId
-                                 Order By form.ClientId Descending
+                                 Order By form.ClientId.Length Descending, form.ClientId Descending
                                  Take 1
                                  Select form.ClientId).FirstOrDefault()
 

@@ -152,7 +152,7 @@ Public Class IrsForm3921Vm
         ' Next ClientId is the highest existing one for this recipient plus one, e.g. "4" gives
         ' "5", or 1 when none exists. This runs outside the Try, so a non-numeric ClientId makes
         ' Integer.Parse throw to the caller.
-        Dim transactionId As String = (From form In Context.IrsFormData3921 Where form.RecipientId = RecipientId Order By form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+        Dim transactionId As String = (From form In Context.IrsFormData3921 Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
         If String.IsNullOrWhiteSpace(transactionId) Then
             transactionId = 1
         Else

@@ -165,7 +165,7 @@ Public Class IrsForm3922VM
         ' the caller instead of landing in the returned list.
         Dim strLastId As String = (From form In _Context.IrsFormData3922
                                    Where form.RecipientId = Me.RecipientId
-                                   Order By form.ClientId Descending
+                                   Order By form.ClientId.Length Descending, form.ClientId Descending
                                    Select form.ClientId).Take(1).FirstOrDefault
 
 

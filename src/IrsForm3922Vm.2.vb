@@ -135,7 +135,7 @@ Public Class IrsForm3922Vm
         ' Next ClientId is the recipient's highest ClientId plus one, e.g. highest "4" gives "5".
         Dim newClientId As String = (From form In Context.IrsFormData3922
                                  Where form.RecipientId = RecipientId
-                                 Order By form.ClientId Descending).Take(1).Select(Of String)(Function(form) form.ClientId).FirstOrDefault
+                                 Order By form.ClientId.Length Descending, form.ClientId Descending).Take(1).Select(Of String)(Function(form) form.ClientId).FirstOrDefault
 
         ' A recipient with no forms starts at ClientId "1".
         If String.IsNullOrWhiteSpace(newClientId) Then

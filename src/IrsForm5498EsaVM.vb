@@ -128,7 +128,7 @@ Public Class IrsForm5498EsaVM
 
         ' Takes the ClientId that sorts last for this recipient and adds one, so "3" gives "4".
         ' A non-numeric value makes Integer.Parse throw outside the Try.
-        TempTransId = _Context.IrsFormData5498Esa.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+        TempTransId = _Context.IrsFormData5498Esa.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
         If String.IsNullOrWhiteSpace(TempTransId) Then
             TempTransId = 1
         Else

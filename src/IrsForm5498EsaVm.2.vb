@@ -140,7 +140,7 @@ Public Class IrsForm5498EsaVm
         Dim errorList As New Dictionary(Of String, String)()
         Dim resultant As Integer
         Dim maxClient =
-                Context.IrsFormData5498Esa.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId).Take(1) _
+                Context.IrsFormData5498Esa.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1) _
                     .Select(Function(form) form.ClientId).FirstOrDefault()
 
         If String.IsNullOrWhiteSpace(maxClient) Then

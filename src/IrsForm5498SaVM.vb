@@ -135,7 +135,7 @@ Public Class IrsForm5498SaVM
         ' and "4" gives "5". This runs before the Try, so a ClientId that isn't an integer is
         ' raised to the caller and not added to errors.
         Dim mTransId As String = _Context.IrsFormData5498Sa.Where(Function(form) form.RecipientId = Me.RecipientId) _
-                                   .OrderByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+                                   .OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
         If String.IsNullOrWhiteSpace(mTransId) Then
             mTransId = 1
         Else

@@ -137,7 +137,7 @@ Public Class IrsForm5498SaVm
         'Check for an existing form record
         Dim lastTransId = (From form In Context.IrsFormData5498Sa
                            Where form.RecipientId = Me.RecipientId
-                           Order By form.ClientId Descending
+                           Order By form.ClientId.Length Descending, form.ClientId Descending
                            Take 1
                            Select form.ClientId).FirstOrDefault()
 

@@ -216,7 +216,7 @@ Public Class IrsForm5498VM
         ' gives "4", and no stored rows gives "1".
         Dim TransId = (From form In _Context.IrsFormData5498
             Where form.RecipientId = Me.RecipientId
-            Order By form.ClientId Descending
+            Order By form.ClientId.Length Descending, form.ClientId Descending
             Take 1
             Select form.ClientId).FirstOrDefault
 

@@ -1205,7 +1205,7 @@ Public Class IrsFormW2CVM
         ' With no earlier W2C row j becomes "1". With a top value of "7" it becomes "8".
         Dim j = (From form In _Context.IrsFormDataW2c
                  Where form.RecipientId = RecipientId
-                 Order By form.ClientId Descending
+                 Order By form.ClientId.Length Descending, form.ClientId Descending
                  Take 1
                  Select form.ClientId).FirstOrDefault
         ' This numbering runs before the Try. If the stored ClientId is not numeric, Integer.Parse

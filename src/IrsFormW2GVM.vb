@@ -161,7 +161,7 @@ Public Class IrsFormW2GVM
         ' Get highest id in database.
         Dim ClientId As String = (From form In _Context.IrsFormData1099Div
                                 Where form.RecipientId = Me.RecipientId
-                                Order By form.ClientId Descending
+                                Order By form.ClientId.Length Descending, form.ClientId Descending
                                 Select LastClientId = form.ClientId).Take(1) _
                                 .FirstOrDefault()
         ' Numbering starts at 1 when the recipient has no stored ClientId; otherwise it is the

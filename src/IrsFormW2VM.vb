@@ -217,7 +217,7 @@ Public Class IrsFormW2VM
         ' Finds the recipient's highest ClientId to number a new form. This runs on every call,
         ' though only the create branch uses the result.
         Dim strTransToCreate As String = _Context.IrsFormDataW2.Where(Function(form) form.RecipientId = Me.RecipientId) _
-            .OrderByDescending(Function(form) form.ClientId).Select(Function(form) form.ClientId).Take(1).
+            .OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Select(Function(form) form.ClientId).Take(1).
             FirstOrDefault
 
         ' With no existing form the ClientId starts at "1". Otherwise it is the last one plus one,
