@@ -124,6 +124,45 @@ Public Class Forms1099Tests
         Assert.Equal({"Tax form saved."}, _boxes.Texts.ToArray())
     End Sub
 
+    <Theory>
+    <InlineData("IrsForm1099LtcVm", "IrsFormData1099Ltc", "AmtGrossBenefits")>
+    <InlineData("IrsForm1099CapVm", "IrsFormData1099Cap", "AmtAggregate")>
+    <InlineData("IrsForm1099Qvm", "IrsFormData1099Q", "AmtGrossDistribution")>
+    <InlineData("IrsForm1099SaVm", "IrsFormData1099Sa", "AmtGrossDistribution")>
+    Public Sub EleventhFormOfARecipientGetsNumberEleven(vmType As String, formTable As String, amount As String)
+        _data.Query($"INSERT INTO {formTable} (RecipientId, ClientId) VALUES " & String.Join(",", Enumerable.Range(1, 10).Select(Function(i) $"({_recipient.Id}, '{i}')")))
+        Dim vm As Object = Activator.CreateInstance(GetType(BaseVm).Assembly.GetType("LanraNix.TaxSoftware.ViewModel." & vmType), _recipient)
+        vm.RetrieveTaxData(_recipient.Id, _payer.Id, "")
+        vm.RecipientId = _recipient.Id
+        CallByName(vm, amount, CallType.Let, "100")
+        Assert.Empty(vm.UpdateTaxData())
+        Assert.Equal(Enumerable.Range(1, 11).Select(Function(i) i.ToString()), _data.Query($"SELECT ClientId FROM {formTable} ORDER BY Id").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()))
+    End Sub
+
+    <Theory>
+    <InlineData("IrsForm1099Avm", "IsPrinted1099A")>
+    <InlineData("IrsForm1099BVm", "IsPrinted1099B")>
+    <InlineData("IrsForm1099BVm", "IsEfiled1099B")>
+    <InlineData("IrsForm1099NecVm", "IsEfiled1099Nec")>
+    Public Sub CheckingTheFlagsLeavesThePayerTable(vmType As String, check As String)
+        Dim vm As Object = Activator.CreateInstance(GetType(BaseVm).Assembly.GetType("LanraNix.TaxSoftware.ViewModel." & vmType), _recipient)
+        Dim payerId As Integer = _payer.Id
+        Dim payerTable As DataTable = vm.RetrievePayerData(payerId)
+        vm.RecipientId = _recipient.Id
+        vm.TransId = "1"
+        CallByName(vm, check, CallType.Method, vmType)
+        Assert.Equal("Acme Supply", payerTable.Rows(0)("EntityName1"))
+    End Sub
+
+    <Fact>
+    Public Sub Form1099NecKeepsTheFatcaFilingRequirement()
+        Dim nec As New IrsForm1099NecVm(_recipient) With {.NonEmployeeCompensation = "5400", .IsFatcaFilingRequirement = True}
+        nec.RetrieveTaxData(_recipient.Id, _payer.Id, "")
+        nec.RecipientId = _recipient.Id
+        Assert.Empty(nec.UpdateTaxData())
+        Assert.True(CBool(_data.Query("SELECT IsFATCA FROM IrsFormData1099Nec").Rows(0)(0)))
+    End Sub
+
     Private Shared Sub AssertStored(stored As DataTable, boxes As String()())
         Assert.Equal(1, stored.Rows.Count)
         For Each box In boxes

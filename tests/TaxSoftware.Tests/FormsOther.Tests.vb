@@ -94,6 +94,22 @@ Public Class FormsOtherTests
         AssertSummary("IsFiled1098", 1, 300.25D)
     End Sub
 
+    <Theory>
+    <InlineData(GetType(IrsForm3921Vm), "IrsFormData3921", "AmtExercisePrice")>
+    <InlineData(GetType(IrsForm3922Vm), "IrsFormData3922", "AmtFmvGrant")>
+    <InlineData(GetType(IrsForm5498EsaVm), "IrsFormData5498Esa", "Esa")>
+    <InlineData(GetType(IrsForm5498SaVm), "IrsFormData5498Sa", "AmtTotalContributions")>
+    Public Sub EleventhFormOfARecipientGetsNumberEleven(vmType As Type, formTable As String, amount As String)
+        _data.Query($"INSERT INTO {formTable} (RecipientId, ClientId) VALUES " & String.Join(",", Enumerable.Range(1, 10).Select(Function(i) $"({_recipient.Id}, '{i}')")))
+        Dim vm As Object = Activator.CreateInstance(vmType, _recipient)
+        vm.RetrieveTaxData(_recipient.Id, _payer.Id, "")
+        vm.RecipientId = _recipient.Id
+        vm.IsVoid = "False"
+        CallByName(vm, amount, CallType.Let, "100")
+        Assert.Empty(vm.UpdateTaxData())
+        Assert.Equal(Enumerable.Range(1, 11).Select(Function(i) i.ToString()), _data.Query($"SELECT ClientId FROM {formTable} ORDER BY Id").AsEnumerable().Select(Function(r) r(0).ToString()))
+    End Sub
+
     <Fact>
     Public Sub W2SaveAndDeleteRebuildTheW3WithStateTotals()
         Dim w2 As New IrsFormW2Vm(_recipient) With {.CurrFilerId = _payer.Id, .RecipientId = _recipient.Id, .Wages = "52000", .FedTax = "6100.5",
