@@ -58,8 +58,9 @@ Public Class IrsForm3921VM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
-        ' Returns "1" whether or not a row was deleted or an error occurred.
+        ' Returns "1" whether or not a row was deleted.
         Return "1"
     End Function
 

@@ -157,6 +157,7 @@ Public Class IrsForm1099CAPVM
             End If
         Catch ex As System.Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -55,6 +55,7 @@ Public Class IrsForm1099CVM : Inherits _BaseIrsFormVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -327,6 +327,7 @@ Public Class IrsForm1099GVM
         Catch ex As Exception
             ' Errors are shown to the user and not rethrown.
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -242,6 +242,7 @@ Public Class IrsForm1099LtcVM
         Catch err As Exception
             ' Errors are shown to the user and not rethrown.
             MsgBox(err.Message)
+            Return err.Message
         End Try
 
     End Function

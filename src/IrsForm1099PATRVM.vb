@@ -48,6 +48,7 @@ Public Class IrsForm1099PATRVM : Inherits _BaseIrsFormVM
          End If
       Catch ex As Exception
          MsgBox(ex.Message)
+         Return ex.Message
       End Try
    End Function
 

@@ -70,6 +70,7 @@ Public Class IrsForm1099QVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 #Region "Payer Methods"

@@ -81,6 +81,7 @@ Public Class IrsForm1099RVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     ''' <summary>

@@ -71,6 +71,7 @@ Public Class IrsForm1099SVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
 
         End Try
 

@@ -60,6 +60,7 @@ Public Class IrsForm1099SaVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -75,6 +75,7 @@ Public Class IrsForm1099divVM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -355,6 +355,7 @@ Public Class IrsForm1099intVM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function

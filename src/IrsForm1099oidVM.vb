@@ -319,6 +319,7 @@ Public Class IrsForm1099oidVM
       End If
     Catch ex As Exception
       MsgBox(ex.Message)
+      Return ex.Message
     End Try
 
   End Function

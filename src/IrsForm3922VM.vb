@@ -90,8 +90,9 @@ Public Class IrsForm3922VM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
-        ' Returns "1" whether or not a row was deleted or an error occurred. The message
+        ' Returns "1" whether or not a row was deleted. The message
         ' appears only when the procedure reports affected rows.
         Return "1"
     End Function

@@ -51,6 +51,7 @@ Public Class IrsForm5498EsaVM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function

@@ -59,6 +59,7 @@ Public Class IrsForm5498SaVM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     Public Function RetrievePayerData(ByRef filerId As Integer) As DataTable

@@ -107,6 +107,7 @@ Public Class IrsForm5498VM
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function

@@ -1096,9 +1096,9 @@ Public Class IrsFormW2CVM
                 StringUtil.RetVar = MyMsg.xMsgBox(msg, "W2C", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, String.Empty, String.Empty, "OK", Nothing, 0)
             End If
         Catch ex As Exception
-            ' The error is shown in a message box and stops here. Callers get no exception to
-            ' react to.
+            ' The error is shown in a message box and returned, not rethrown.
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -71,6 +71,7 @@ Public Class IrsFormW2GVM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function

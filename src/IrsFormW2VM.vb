@@ -103,6 +103,7 @@ Public Class IrsFormW2VM
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return ex.Message
         End Try
 
     End Function
