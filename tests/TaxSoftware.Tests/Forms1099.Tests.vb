@@ -129,6 +129,7 @@ Public Class Forms1099Tests
     <InlineData("IrsForm1099CapVm", "IrsFormData1099Cap", "AmtAggregate")>
     <InlineData("IrsForm1099Qvm", "IrsFormData1099Q", "AmtGrossDistribution")>
     <InlineData("IrsForm1099SaVm", "IrsFormData1099Sa", "AmtGrossDistribution")>
+    <InlineData("IrsForm1099oidVM", "IrsFormData1099Oid", "AmtOriginalIssue")>
     Public Sub EleventhFormOfARecipientGetsNumberEleven(vmType As String, formTable As String, amount As String)
         _data.Query($"INSERT INTO {formTable} (RecipientId, ClientId) VALUES " & String.Join(",", Enumerable.Range(1, 10).Select(Function(i) $"({_recipient.Id}, '{i}')")))
         Dim vm As Object = Activator.CreateInstance(GetType(BaseVm).Assembly.GetType("LanraNix.TaxSoftware.ViewModel." & vmType), _recipient)
