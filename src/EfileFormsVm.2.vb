@@ -719,7 +719,7 @@ Partial Public Class EfileFormsVm
                     WebApiCall.OpenSite(go)
                 Else
                     EfileResult = "Error"
-                    Reset(tables, formType, filterId)
+                    Reset(tables1, formType, filterId)
                     MsgBox(EfileResult, MsgBoxStyle.Critical, "E-File")
                 End If
             Else
