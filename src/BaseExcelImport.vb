@@ -268,7 +268,7 @@ Public MustInherit Class BaseExcelImport
     ''' </summary>
     Public Shared Function GetDateTimeStr(ByVal dtStr As String) As String
         If String.IsNullOrEmpty(dtStr) Then Return String.Empty
-        If IsNumeric(dtStr) Then Return DateTime.FromOADate(Convert.ToInt32(dtStr)).ToString("d")
+        If IsNumeric(dtStr) Then Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr)))).ToString("d")
         Dim result As DateTime
         If DateTime.TryParse(dtStr, result) Then Return result.ToString("d")
         Return dtStr

@@ -1176,7 +1176,7 @@ Public Class ExcelImport1095CVM
         ' Numeric text is treated as an OLE Automation date serial.
         If (IsNumeric(dtStr)) Then
             ' Convert from OADate to String
-            dateTimeStr = DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+            dateTimeStr = DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
         ElseIf (DateTime.TryParse(dtStr, dateTime1)) Then
             ' The "d" format uses the current culture, so the output depends on the machine's
             ' regional settings.

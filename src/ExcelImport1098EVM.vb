@@ -920,7 +920,7 @@ Public Class ExcelImport1098EVM
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim tmpDate As Date
                 If DateTime.TryParse(dtStr, tmpDate) Then

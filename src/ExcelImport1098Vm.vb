@@ -807,7 +807,7 @@ Public Class ExcelImport1098Vm
                 ' Numeric text is taken as an Excel serial day number and read by FromOADate.
                 ' For example, 43000 gives 22 September 2017 at midnight, and the implicit
                 ' conversion to String writes a midnight value as a date without a time.
-                retVal = DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                retVal = DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 ' Other text is parsed with the current culture and rewritten as a short date.
                 ' Text that does not parse is returned as it came, and empty input gives empty

@@ -923,15 +923,14 @@ Public Class ExcelImport1099Avm
 
 
     ''' <summary>
-    ''' Turns an Excel cell value into a date string. A whole number is read as an Excel serial
-    ''' date through FromOADate. A fractional number passes IsNumeric but makes Convert.ToInt32
-    ''' throw. Text that does not parse yields the fixed date below instead of an error, and an
-    ''' empty or blank cell gives an empty string.
+    ''' Turns an Excel cell value into a date string. A number is read as an Excel serial date
+    ''' through FromOADate, and Fix drops its time fraction. Text that does not parse yields the
+    ''' fixed date below instead of an error, and an empty or blank cell gives an empty string.
     ''' </summary>
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrWhiteSpace(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim dtDate As DateTime
                 If DateTime.TryParse(dtStr, dtDate) Then

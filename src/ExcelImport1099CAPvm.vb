@@ -858,15 +858,14 @@ Public Class ExcelImport1099CAPvm
 	End Function
 
 	''' <summary>
-	''' Numeric text is treated as an Excel serial date. Only whole numbers convert, because a
-	''' fractional serial makes Convert.ToInt32 throw. Other text is parsed with the current
-	''' culture, returned unchanged when it does not parse, and empty input gives an empty
-	''' string.
+	''' Numeric text is treated as an Excel serial date, and Fix drops a time fraction. Other
+	''' text is parsed with the current culture, returned unchanged when it does not parse, and
+	''' empty input gives an empty string.
 	''' </summary>
 	Private Function GetDateTimeStr(ByRef dtStr As String) As String
 		If Not String.IsNullOrEmpty(dtStr) Then
 			If IsNumeric(dtStr) Then
-				Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+				Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
 			Else
 				Dim dtOutput As DateTime
 				If DateTime.TryParse(dtStr, dtOutput) Then

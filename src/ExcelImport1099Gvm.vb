@@ -899,14 +899,13 @@ Public Class ExcelImport1099Gvm
 
     ''' <summary>
     ''' Numeric text is read as an OLE Automation date serial, the day count Excel stores. For
-    ''' example, "2" gives 1900-01-01. Convert.ToInt32 accepts only whole-number text, so
-    ''' "43101.5" throws FormatException. Other text is reformatted when DateTime.TryParse
-    ''' accepts it and is otherwise returned as given.
+    ''' example, "2" gives 1900-01-01, and Fix drops a time fraction ("43101.5"). Other text is
+    ''' reformatted when DateTime.TryParse accepts it and is otherwise returned as given.
     ''' </summary>
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If (Not String.IsNullOrEmpty(dtStr)) Then
             If (IsNumeric(dtStr)) Then
-                Dim test2 As String = Convert.ToInt32(dtStr).ToString("d")
+                Dim test2 As String = Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d")
                 Return DateTime.FromOADate(test2)
 
             Else

@@ -871,7 +871,7 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return Date.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return Date.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim resultDate As Date
                 If DateTime.TryParse(dtStr, resultDate) Then

@@ -785,7 +785,7 @@ Public Class ExcelImport1099OidVM
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim result As DateTime
                 If DateTime.TryParse(dtStr, result) Then

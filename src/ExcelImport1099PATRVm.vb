@@ -831,9 +831,8 @@ Public Class ExcelImport1099PATRvm
             GetDateTimeStr = String.Empty
         Else
             If (IsNumeric(dtStr)) Then
-                ' Convert.ToInt32 on a string accepts only whole numbers. A serial with a time
-                ' fraction passes IsNumeric but throws FormatException here.
-                i2 = Convert.ToInt32(dtStr)
+                ' Fix drops the time fraction of a serial.
+                i2 = Convert.ToInt32(Fix(CDbl(dtStr)))
                 numDate = CDbl(i2.ToString("d"))
                 GetDateTimeStr = DateTime.FromOADate(numDate)
 

@@ -837,7 +837,7 @@ Public Class ExcelImport1099Qvm
         If Not String.IsNullOrWhiteSpace(dtStr) Then
             If IsNumeric(dtStr) = True Then
                 '' If dtStr is a digit - convert.
-                Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim dt As DateTime
                 '' if dtStr is a date

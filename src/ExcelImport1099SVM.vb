@@ -873,7 +873,7 @@ Public Class ExcelImport1099SVM
 
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return Date.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return Date.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             End If
 
             Dim dtValue As DateTime

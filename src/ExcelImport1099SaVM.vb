@@ -827,7 +827,7 @@ Public Class ExcelImport1099SaVM
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                GetDateTimeStr = DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                GetDateTimeStr = DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim dt As Date
                 If Date.TryParse(dtStr, dt) Then

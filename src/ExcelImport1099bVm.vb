@@ -1088,7 +1088,7 @@ Public Class ExcelImport1099bVm
         Dim lintdtDate As Integer
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                lintdtDate = Convert.ToInt32(dtStr)
+                lintdtDate = Convert.ToInt32(Fix(CDbl(dtStr)))
                 Return (Date.FromOADate(lintdtDate.ToString("d")))
             End If
             If Date.TryParse(dtStr, ldtDate) Then

@@ -871,9 +871,8 @@ Public Class ExcelImport1099cVm
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                ' Convert.ToInt32 on a string throws for a value with a fraction, so a serial that
-                ' includes a time part fails here.
-                Return Date.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                ' Fix drops the time fraction of a serial.
+                Return Date.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             End If
             ' check for date type
             Dim dt As Date

@@ -1031,7 +1031,7 @@ Public Class ExcelImport3921vm
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrWhiteSpace(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             End If
 
             Dim dtParse As DateTime

@@ -825,7 +825,7 @@ Public Class ExcelImport3922vm
                 ' A numeric cell is read as an OLE Automation day number, which is how Excel
                 ' stores dates. 43101 gives 1 January 2018. The result is returned as text in the
                 ' current culture's date format.
-                str = DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                str = DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim dt As DateTime
                 If (DateTime.TryParse(dtStr, dt)) Then

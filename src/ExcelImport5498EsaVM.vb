@@ -921,7 +921,7 @@ Public Class ExcelImport5498EsaVM
 
 		If Not String.IsNullOrEmpty(dtStr) Then
 			If IsNumeric(dtStr) = True Then
-				dateNetStr = DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+				dateNetStr = DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
 			Else
 				Dim result As DateTime
 				If DateTime.TryParse(dtStr, result) Then

@@ -741,9 +741,8 @@ Public Class ExcelImport5498SaVM
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                ' Numeric text is taken as an Excel serial day number. Convert.ToInt32 needs a
-                ' whole number, so fractional text throws FormatException.
-                Return DateTime.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                ' Numeric text is taken as an Excel serial day number; Fix drops a time fraction.
+                Return DateTime.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim dt As DateTime
                 If DateTime.TryParse(dtStr, dt) Then

@@ -887,7 +887,7 @@ Public Class ExcelImport5498VM
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrEmpty(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return CStr(DateTime.FromOADate(System.Convert.ToInt32(dtStr).ToString("d")))
+                Return CStr(DateTime.FromOADate(System.Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d")))
             Else
                 Dim dtTime As DateTime
                 If (DateTime.TryParse(dtStr, dtTime)) Then

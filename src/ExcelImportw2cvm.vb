@@ -700,7 +700,7 @@ Public Class ExcelImportw2cvm
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrWhiteSpace(dtStr) Then
             If IsNumeric(dtStr) Then
-                Return Date.FromOADate(Convert.ToInt32(dtStr).ToString("d"))
+                Return Date.FromOADate(Convert.ToInt32(Fix(CDbl(dtStr))).ToString("d"))
             Else
                 Dim temp As DateTime
                 If DateTime.TryParse(dtStr, temp) Then
