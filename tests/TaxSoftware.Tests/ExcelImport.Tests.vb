@@ -143,18 +143,7 @@ Public Class ExcelImportTests
         Dim rows = Sample(columns.Split(" "c), values)
         rows.Rows(0)("TIN") = "123-45-6784"
         rows.Rows(0)("FIRSTNAME") = "Yan"
-        Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
-        importType.GetProperty("CurrMdiHostVm").SetValue(import, host)
-        Dim table As DataTable = Nothing, errors As DataTable = Nothing
-
-        Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, 2, rows), 3, table))
-        import.ValidateExcelData(table)
-        import.GetImportErrorData(errors)
-        import.DeleteExcelErrorData(table)
-        import.Modify(table)
-        import.Update(table)
-        import.PrepareData()
-        import.UpdateTaxForm(table)
+        ImportWorkbook(importType, host, payer, sheet, 2, rows)
 
         Assert.Empty(_boxes.Texts)
         Assert.Equal({"Yan", "Ben"}, Imported(formTable, payer.Id))
@@ -170,15 +159,7 @@ Public Class ExcelImportTests
             "CODE_16_ALL CODE_16_@ ZIPCODE_17_ALL ZIPCODE_17_@ PART3_^A_a PART3_^A_b PART3_^A_c PART3_^B PART3_^C PART3_^D PART3_^_@").Split(" "c), "CODE_14_ALL=1E;AMT_15_ALL=100.00;MONTH_START=01")
         rows.Rows(0)("rname1") = "Ann "
         For Each run In {1, 2}
-            Dim import As New ExcelImport1095Cvm(payer) With {.CurrMdiHostVm = host}
-            Dim table As DataTable = Nothing, errors As DataTable = Nothing
-            Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, "1095C", 9, rows), 3, table))
-            import.ValidateExcelData(table)
-            import.GetImportErrorData(errors)
-            import.DeleteExcelErrorData(table)
-            import.Modify(table)
-            import.PrepareData()
-            import.UpdateTaxForm(table)
+            ImportWorkbook(GetType(ExcelImport1095Cvm), host, payer, "1095C", 9, rows)
         Next
 
         Assert.Empty(_boxes.Texts)
@@ -197,16 +178,7 @@ Public Class ExcelImportTests
         Dim first = Sample(columns.Split(" "c), values)
         first.Rows.RemoveAt(1)
         For Each rows In {first, Sample(columns.Split(" "c), values)}
-            Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
-            importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
-            Dim table As DataTable = Nothing
-            Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, 2, rows), 3, table))
-            import.ValidateExcelData(table)
-            import.DeleteExcelErrorData(table)
-            import.Modify(table)
-            import.Update(table)
-            import.PrepareData()
-            import.UpdateTaxForm(table)
+            ImportWorkbook(importType, host, payer, sheet, 2, rows)
         Next
 
         Assert.Empty(_boxes.Texts)
@@ -270,6 +242,21 @@ Public Class ExcelImportTests
     End Sub
 
     ''' <summary>Runs an older import's steps on the rows of a table for a payer, as OlderImportsSaveTheRowsOfATable does.</summary>
+    ''' <summary>Runs a workbook of this tax year through the steps of an import, as its screen does.</summary>
+    Private Sub ImportWorkbook(importType As Type, host As MdiHostVm, payer As FilerVm, sheet As String, instructionRows As Integer, rows As DataTable)
+        Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
+        importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
+        Dim table As DataTable = Nothing, errors As DataTable = Nothing
+        Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, instructionRows, rows), 3, table))
+        import.ValidateExcelData(table)
+        import.GetImportErrorData(errors)
+        import.DeleteExcelErrorData(table)
+        import.Modify(table)
+        import.Update(table)
+        import.PrepareData()
+        import.UpdateTaxForm(table)
+    End Sub
+
     Private Shared Sub ImportRows(importType As Type, host As MdiHostVm, payer As FilerVm, values As String, columns As String)
         Dim import = CType(Activator.CreateInstance(importType, payer), _BaseExcelImport)
         importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
