@@ -222,9 +222,9 @@ Public Class ExcelImport1099GVM
         End Try
     End Function
     ''' <summary>
-    ''' Rows are removed from the highest index down so the lower indexes stay valid. With
-    ''' CountOfInstructionRows = 1 the range runs from -1 down to 0 and no row is removed. Every
-    ''' exception here, including the one from Kill, is swallowed and the method returns empty.
+    ''' Rows are removed from the highest index down so the lower indexes stay valid; with
+    ''' CountOfInstructionRows = 1 the one instruction row is removed. Every exception here,
+    ''' including the one from Kill, is swallowed and the method returns empty.
     ''' </summary>
     Protected Overrides Function RemoveImportInstructionRows() As String
 
@@ -233,10 +233,10 @@ Public Class ExcelImport1099GVM
             If DtImportedExcel Is Nothing OrElse DtImportedExcel.Rows.Count < CountOfInstructionRows Then
                 Return String.Format("Error in {0}: The Excel import datatable object is not set or does not have enough rows", "RemoveImportInstructionRows")
             End If
-            For index As Integer = CountOfInstructionRows - 2 To 0 Step -1
+            For index As Integer = CountOfInstructionRows - 1 To 0 Step -1
                 DtImportedExcel.Rows.RemoveAt(index)
             Next
-            Kill(tempFolderPath)
+            Kill(tempFolderPath + "excel.xlsx")
         Catch e As Exception
 
         End Try
@@ -366,7 +366,7 @@ Public Class ExcelImport1099GVM
         Return String.Empty
     End Function
     ''' <summary>
-    ''' Removes every stored 1099-G for the current FilerId. Any failure is swallowed.
+    ''' Removes every stored 1099-G for the current FilerId. A failure is passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
