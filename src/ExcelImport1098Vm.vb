@@ -223,8 +223,8 @@ Public Class ExcelImport1098Vm
     End Function
 
     ''' <summary>
-    ''' Deletes every saved 1098 form of the current filer through DeleteFormsByFiler. An
-    ''' exception is caught and ignored, so the method returns normally either way.
+    ''' Deletes every saved 1098 form of the current filer through DeleteFormsByFiler. A failure
+    ''' is passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try

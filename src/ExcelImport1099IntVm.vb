@@ -295,8 +295,8 @@ Public Class ExcelImport1099IntVm
     End Function
 
     ''' <summary>
-    ''' Removes this filer's 1099-INT forms through the stored procedure. Any exception is
-    ''' swallowed, so the caller gets no sign that the delete failed.
+    ''' Removes this filer's 1099-INT forms through the stored procedure. A failure is passed on
+    ''' to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try

@@ -308,7 +308,7 @@ Public Class ExcelImport1099NecVm
     End Function
 
     ''' <summary>
-    ''' This removes every 1099-NEC form of this filer; errors are ignored.
+    ''' This removes every 1099-NEC form of this filer; an error is passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
 

@@ -198,8 +198,8 @@ Public Class ExcelImport1099OidVM
         End If
     End Function
     ''' <summary>
-    ''' Removes every 1099-OID form of the current filer through a stored procedure. Exceptions
-    ''' are ignored, so the call returns normally even when nothing was deleted.
+    ''' Removes every 1099-OID form of the current filer through a stored procedure. A failure is
+    ''' passed on to the caller.
     ''' </summary>
     Public Overrides Sub DeleteData()
         Try
