@@ -713,6 +713,7 @@ Public Class IrsForm1099Rvm
             ' whether TransId was blank.
             If Not isUpdate Then
                 returnValue = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099R, updateParam)
+                If returnValue > 0 Then TransId = newTransId.ToString()
             Else
                 returnValue = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1099R, updateParam)
             End If
