@@ -160,7 +160,7 @@ Public Class IrsFormW2GVM
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim Errors As New Dictionary(Of String, String)
         ' Get highest id in database.
-        Dim ClientId As String = (From form In _Context.IrsFormData1099Div
+        Dim ClientId As String = (From form In _Context.IrsFormDataW2G
                                 Where form.RecipientId = Me.RecipientId
                                 Order By form.ClientId.Length Descending, form.ClientId Descending
                                 Select LastClientId = form.ClientId).Take(1) _
