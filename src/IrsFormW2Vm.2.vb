@@ -397,8 +397,8 @@ Public Class IrsFormW2Vm
 
     ''' <summary>
     ''' Rebuilds the filer's W-3 summary, then rewrites the payer and employer kind flags from
-    ''' the stored payer record. Any failure is swallowed, so a caller gets no sign that the
-    ''' summary was left unchanged.
+    ''' the stored payer record. Any failure is shown in a message box and is not passed to
+    ''' the caller.
     ''' </summary>
     Public Sub SaveFormW3ForAll(ByRef filerId As Integer)
         Try
@@ -484,6 +484,7 @@ Public Class IrsFormW2Vm
             DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateKindOfPayer, sqlParameters1)
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.ApplicationModal, "W-2")
         End Try
     End Sub
 
