@@ -955,7 +955,7 @@ Public Class MdiHostVm
                End If
             End If
 
-            If String.IsNullOrEmpty(sites) OrElse Not sites.Contains("https") Then
+            If Not String.IsNullOrEmpty(sites) AndAlso Not sites.Contains("https") Then
                sites = "https://" + sites
             End If
          ElseIf GetTestWebSite("E-file") = "DEVQA" Then
