@@ -115,10 +115,10 @@ Public Class PrintTax1094B
             ' str(0) is " " and the row shows only the text after the dash.
             For i = 0 To DtNotPrintRecipients.Rows.Count - 1
                 Dim tin As String = String.Empty
-                Dim str() As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Split("-"c)
+                Dim str() As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Split(New Char() {"-"c}, 2)
                 If String.IsNullOrEmpty(str(0).ToString) Or str(0).ToString = " " Then
                     tin = String.Empty
-                    DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = str(1)
+                    DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = If(str.Length > 1, str(1), String.Empty)
                 Else
                     tin = CType(str(0), String)
                     tin = DataEncryption.Decrypt(tin)
@@ -148,10 +148,10 @@ Public Class PrintTax1094B
             DtPrintedRecipients = _currMdiHostVm.GetDetails(strQuery)
             For i2 = 0 To DtPrintedRecipients.Rows.Count - 1
                 Dim tin As String = String.Empty
-                Dim str() As String = DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName").ToString.Split("-"c)
+                Dim str() As String = DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName").ToString.Split(New Char() {"-"c}, 2)
                 If String.IsNullOrEmpty(str(0).ToString) Or str(0).ToString = " " Then
                     tin = String.Empty
-                    DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName") = str(1)
+                    DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName") = If(str.Length > 1, str(1), String.Empty)
                 Else
                     tin = CType(str(0), String)
                     tin = DataEncryption.Decrypt(tin)
@@ -231,6 +231,7 @@ Public Class PrintTax1094B
             Next
             DtMerged.Merge(DtListbox)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
