@@ -186,9 +186,10 @@ Public Class PrintTax1094C
                 bsourceNotPrintRecipientsCorrected.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
-                ' The SQL order is by encrypted TaxId. This re-sorts the printed list by its
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
+                ' The SQL order is by encrypted TaxId. This re-sorts both lists by their
                 ' display text, which now starts with the decrypted TIN.
+                bsourceNotPrintRecipients.Sort = "TaxIdAndEntityName ASC"
                 bsourceNotPrintRecipientsCorrected.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch ex As Exception
@@ -213,7 +214,8 @@ Public Class PrintTax1094C
             sqlCommand = sqlCommand + "WHERE RecipientId = " + recipientId.ToString() + " And ClientId = " + clientId.ToString()
             DBUtils.ExecuteLongQuery(DBConnString, sqlCommand)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 
@@ -234,7 +236,8 @@ Public Class PrintTax1094C
             _currMdiHostVm.UpdateDetails(sqlCommand)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 
@@ -260,7 +263,7 @@ Public Class PrintTax1094C
             ' Print1094CPreprinted clears it.
             PrintTax1094C.MergedRecipients.Merge(DtListbox)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -285,8 +288,8 @@ Public Class PrintTax1094C
             _dataset1.Tables.Add(MergedRecipients.Copy)
 
             cr.SetDataSource(_dataset1.Tables(0))
-            ' This prints one copy, uncollated, page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' This prints one copy, uncollated, all pages.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             MergedRecipients.Clear()
             _dataset1.Tables.Clear()
@@ -295,7 +298,7 @@ Public Class PrintTax1094C
             ' The merged rows are cleared on failure too, so a failed print does not carry
             ' them into the next batch.
             MergedRecipients.Clear()
-            _dataset1.Tables.Clear()
+            If _dataset1 IsNot Nothing Then _dataset1.Tables.Clear()
             MsgBox(ex.Message)
         End Try
     End Sub
