@@ -152,7 +152,7 @@ Public Class PrintTax1095B
                     decrRecipName = String.Empty
                     ' With no TaxId, the item shows only the text after the first hyphen: the
                     ' names, then the padded ClientId.
-                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = returnArray(1)
+                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
                     decrRecipName = DataEncryption.Decrypt(returnArray(0))
                     ' Replace swaps the encrypted piece for its decrypted text and keeps the
@@ -207,7 +207,7 @@ Public Class PrintTax1095B
                 returnArray = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Split("-"c)
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
                     decrRecipName = String.Empty
-                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = returnArray(1)
+                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
                     decrRecipName = DataEncryption.Decrypt(returnArray(0))
                     DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
@@ -392,12 +392,12 @@ Public Class PrintTax1095B
             ' A non-numeric id or trans becomes "= NULL", so the update touches no row.
             strSql = strSql & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans)
 
-            ' No Return is reached, so the function yields Nothing whether or not a row
-            ' changed, and errors are dropped.
+            ' On success no Return is reached, so the function yields Nothing whether or not
+            ' a row changed, and an error returns its message.
             _currMdiHostVm.UpdateDetails(strSql)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
 
@@ -416,12 +416,12 @@ Public Class PrintTax1095B
 
             strSql = strSql & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans)
 
-            ' As in SetPrinted1095B, a non-numeric id updates nothing, errors are dropped and
-            ' the result is Nothing.
+            ' As in SetPrinted1095B, a non-numeric id updates nothing, an error returns its
+            ' message and otherwise the result is Nothing.
             _currMdiHostVm.UpdateDetails(strSql)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
 
@@ -455,7 +455,7 @@ Public Class PrintTax1095B
             DtPrintable.Merge(DtListbox)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -879,7 +879,7 @@ Public Class PrintTax1095B
             DtListbox.Clear()
             DtPrintable.Clear()
             ' The table is removed only if it had been added before the failure.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(DtPrintable)
             End If
             cr.Close()
@@ -916,7 +916,7 @@ Public Class PrintTax1095B
         Catch ex As Exception
             DtListbox.Clear()
             DtPrintable.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(DtPrintable)
             End If
             cr.Close()
