@@ -413,6 +413,7 @@ Public Class PrintTax1095C
             Dt.Merge(DtListbox)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -912,8 +913,8 @@ Public Class PrintTax1095C
             DtListbox.Clear()
             Dt.Clear()
             ' The failure may have come before Dt was added, so it is removed only when the
-            ' DataSet holds a table.
-            If _dataset1.Tables.Count > 0 Then
+            ' DataSet exists and holds a table.
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
 
@@ -950,7 +951,7 @@ Public Class PrintTax1095C
         Catch ex As Exception
             DtListbox.Clear()
             Dt.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
 
