@@ -189,14 +189,15 @@ Public Class PrintTax1096
 
             Next
 
-            ' The bottom list is rebound only when printed rows exist. An empty result leaves
-            ' its earlier binding in place.
+            ' The bottom list is rebound on every call, so an empty result clears its earlier
+            ' contents.
             If DtPrintedRecipients.Rows.Count > 0 Then
                 lstbottom.DisplayMember = "TaxIdAndEntityName"
                 lstbottom.ValueMember = "Id"
                 lstbottom.DataSource = DtPrintedRecipients
                 lstbottom.SelectedIndex = -1
-
+            Else
+                lstbottom.DataSource = DtPrintedRecipients
             End If
 
         Catch ex As Exception
@@ -215,12 +216,13 @@ Public Class PrintTax1096
             strSql = "Update " & taxform & " SET IsVoid = 'True'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
     ''' <summary>
     ''' Marks one recipient's form finished (IsVoid = 'False') for the given ClientId. A
-    ''' non-numeric recipientId throws in CLng and is ignored, so nothing is updated.
+    ''' non-numeric recipientId throws in CLng and is reported, so nothing is updated.
     ''' </summary>
     Public Sub ConvertListOfFinishedTaxForm(ByRef taxform As String, ByRef recipientId As String, ByRef transId As String)
         Dim strSql As String
@@ -228,6 +230,7 @@ Public Class PrintTax1096
             strSql = "Update " & taxform & " SET IsVoid = 'False' WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -237,6 +240,7 @@ Public Class PrintTax1096
             strSql = "Update " & taxform & " SET IsVoid = 'False'"
             DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -339,6 +343,7 @@ Public Class PrintTax1096
             ' The string margins are converted to integers here, and a non-numeric value
             ' throws into the Catch.
             Pm.topMargin = topmargin
+            Pm.bottomMargin = bottommargin
             Pm.leftMargin = leftright
             cr.PrintOptions.PrinterName = PrintTaxForms.GetPrinterName()
             cr.PrintOptions.ApplyPageMargins(Pm)

@@ -30,7 +30,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
             text.AppendLine("Printer: " & PrintOptions.PrinterName)
             text.AppendLine("Copies: " & nCopies & ", collated: " & collated)
             text.AppendLine("Pages: " & startPageN & " to " & endPageN)
-            text.AppendLine("Margins: left " & PrintOptions.PageMargins.leftMargin & ", top " & PrintOptions.PageMargins.topMargin)
+            text.AppendLine("Margins: left " & PrintOptions.PageMargins.leftMargin & ", top " & PrintOptions.PageMargins.topMargin &
+                           ", right " & PrintOptions.PageMargins.rightMargin & ", bottom " & PrintOptions.PageMargins.bottomMargin)
             text.AppendLine("Orientation: " & PrintOptions.PaperOrientation.ToString())
             For Each section In ReportDefinition.Sections.Named
                 text.AppendLine("Section " & section.Key & ": height " & section.Value.Height)
@@ -147,6 +148,8 @@ Namespace CrystalDecisions.Shared
     Public Structure PageMargins
         Public leftMargin As Integer
         Public topMargin As Integer
+        Public rightMargin As Integer
+        Public bottomMargin As Integer
     End Structure
 
     Public Enum PaperOrientation
