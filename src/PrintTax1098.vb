@@ -240,6 +240,7 @@ Public Class PrintTax1098
             ' Dt.
             Dt.Merge(DtListbox)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -249,6 +250,7 @@ Public Class PrintTax1098
         Try
             For i = 0 To Dt.Rows.Count - 1
                 Ssn = Dt.Rows(i)("R_SSN").ToString
+                newSSN = Ssn
                 If Len(Ssn) = 11 _
                  AndAlso Ssn.Substring(0, 3) <> "000" Then
                     ' An 11-character value such as "123-45-6789" becomes "***-**-6789". A
