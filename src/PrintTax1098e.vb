@@ -199,7 +199,7 @@ Public Class PrintTax1098e : Inherits _BaseVM
              _currMdiHostVm.UpdateDetails(szsqlstring)
 
          Catch e As Exception
-
+             MsgBox(e.Message)
          End Try
 
      End Function
@@ -214,7 +214,7 @@ Public Class PrintTax1098e : Inherits _BaseVM
              _currMdiHostVm.UpdateDetails(szsqlstring)
 
          Catch e As Exception
-
+             MsgBox(e.Message)
          End Try
 
      End Function
@@ -239,6 +239,7 @@ Public Class PrintTax1098e : Inherits _BaseVM
              ' Prepare1098E never clears this flag; only Combined1098E resets it.
              If transId = "98" Then _bVoid = True
          Catch ex As Exception
+             MsgBox(ex.Message)
          End Try
      End Sub
 
@@ -256,6 +257,10 @@ Public Class PrintTax1098e : Inherits _BaseVM
                      ssn4 = "***-**-" & StringUtil.GetRight(ssn, 4)
                  ElseIf Len(ssn) = 10 AndAlso ssn.Substring(0, 2) <> "00" Then
                      ssn4 = ssn
+                 ElseIf Len(ssn) <> 11 AndAlso Len(ssn) <> 10 Then
+                     ssn4 = ssn
+                 Else
+                     ssn4 = Nothing
                  End If
                  ReportRows.Rows(ii)("R_SSN") = ssn4
              Next
