@@ -272,6 +272,7 @@ Public Class PrintTax1099A
             _currMdiHostVm.UpdateDetails(sql)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -288,6 +289,7 @@ Public Class PrintTax1099A
             _currMdiHostVm.UpdateDetails(sql)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -340,6 +342,7 @@ Public Class PrintTax1099A
 
 
         Catch ex As Exception
+            MsgBox(ex.Message)
           
         End Try
 
@@ -360,6 +363,8 @@ Public Class PrintTax1099A
                     sLast4 = "***-**-" & StringUtil.GetRight(sQry, 4)
                 ElseIf Len(sQry) = 10 AndAlso sQry.Substring(0, 2) <> "00" Then
                     sLast4 = "**-***" & StringUtil.GetRight(sQry, 4)
+                Else
+                    sLast4 = sQry
                 End If
                 Dt.Rows(i)(tinCol) = sLast4
             Next
@@ -616,13 +621,15 @@ Public Class PrintTax1099A
                         ' preview in the temp folder.
                         UniqueFileName = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, File1))
 
-                        Dim stream As System.IO.Stream = instForm1Data.PrintToPDF(data1, printParams)
-                        Dim fs As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, UniqueFileName))
-                        System.Threading.Thread.Sleep(500)
-                        ' Rewinds the stream so CopyTo starts at the first byte.
-                        stream.Seek(0, System.IO.SeekOrigin.Begin)
-                        stream.CopyTo(fs)
-                        fs.Close()
+                        Using stream As System.IO.Stream = instForm1Data.PrintToPDF(data1, printParams)
+                            Using fs As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, UniqueFileName))
+                                System.Threading.Thread.Sleep(500)
+                                ' Rewinds the stream so CopyTo starts at the first byte.
+                                stream.Seek(0, System.IO.SeekOrigin.Begin)
+                                stream.CopyTo(fs)
+                                fs.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(UniqueFileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, vbCritical, "Tax Form Viewing")
@@ -893,11 +900,13 @@ Public Class PrintTax1099A
         If copy = "B" Then
             Dim backInst = new FireFormPDF.Forms2026.Print_5147_1099A_2026_Backer()
 
-            Dim stream As System.IO.Stream = backInst.PrintToPDF(instFormData2, printParams)
-            Dim fs As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, UniqueFileName))
-            stream.Seek(0, System.IO.SeekOrigin.Begin)
-            stream.CopyTo(fs)
-            fs.Close()
+            Using stream As System.IO.Stream = backInst.PrintToPDF(instFormData2, printParams)
+                Using fs As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, UniqueFileName))
+                    stream.Seek(0, System.IO.SeekOrigin.Begin)
+                    stream.CopyTo(fs)
+                    fs.Close()
+                End Using
+            End Using
             WebApiCall.OpenSite(UniqueFileName)
 
 
