@@ -163,7 +163,7 @@ Public Class PrintTax1099B
             ' removed. Single quotes are doubled for the filter literal.
             If searchtext <> "Search for Recipient" Then
                 If searchtop = True Then
-                    bs0.Filter = "TaxIdAndEntityName Like '%" & Replace(searchtext, "'", "''") & "%'"
+                    bs0.Filter = "TaxIdAndEntityName Like '%" & EscapeLikeValue(Replace(searchtext, "'", "''")) & "%'"
                 Else
                     bs0.RemoveFilter()
                 End If
@@ -211,7 +211,7 @@ Public Class PrintTax1099B
 
             If searchtext <> "Search for Recipient" Then
                 If searchtop = False Then
-                    bs1.Filter = "TaxIdAndEntityName Like '%" & Replace(searchtext, "'", "''") & "%'"
+                    bs1.Filter = "TaxIdAndEntityName Like '%" & EscapeLikeValue(Replace(searchtext, "'", "''")) & "%'"
                 Else
                     bs1.RemoveFilter()
                 End If
@@ -233,8 +233,8 @@ finished:
 
 
     ''' <summary>
-    ''' Marks one recipient's 1099-B row for one ClientId as printed. Any exception is discarded
-    ''' and the return value is always empty, so callers get no status.
+    ''' Marks one recipient's 1099-B row for one ClientId as printed. Any exception is shown
+    ''' in a message box and the return value is always empty, so callers get no status.
     ''' </summary>
     Public Function SetPrinted99B(ByRef id As String, ByRef trans As String) As String
         Try
@@ -242,6 +242,7 @@ finished:
             strSql = strSql + "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         Return String.Empty
@@ -300,7 +301,7 @@ finished:
             Dt.Merge(DtListbox)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -511,10 +512,12 @@ finished:
         Dim formOutput2_1099B As New Print_5155_1099B_2026_Copy2_1_OUTPUT
 
         Try
-            ' A failed print sets this shared flag. The next call only clears it and returns,
-            ' so the copy requested right after a failure produces nothing.
+            ' A failed print sets this shared flag. The next call clears it and the gathered
+            ' rows, then returns, so the copy requested right after a failure produces nothing.
             If BPrintError Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Sub
             End If
 
@@ -560,16 +563,18 @@ finished:
                         ' already a full path.
                         Dim pdfFileNameForPrinterAOutput As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, pdfNameCopyA))
                         'Generates the PDF document to a stream
-                        Dim readStreamA As Stream = formOutputCopyForFiler.PrintToPDF(formsToPrint, printParams)
-                        'Creates the PDF file in the temp folder
-                        Dim fileStreamA As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterAOutput))
-                        'Copy the PDF document from Stream to file
-                        Threading.Thread.Sleep(500)
-                        ' CopyTo starts at the stream's current position, so the stream is
-                        ' rewound first in case PrintToPDF leaves it at the end.
-                        readStreamA.Seek(0, SeekOrigin.Begin)
-                        readStreamA.CopyTo(fileStreamA)
-                        fileStreamA.Close()
+                        Using readStreamA As Stream = formOutputCopyForFiler.PrintToPDF(formsToPrint, printParams)
+                            'Creates the PDF file in the temp folder
+                            Using fileStreamA As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterAOutput))
+                                'Copy the PDF document from Stream to file
+                                Threading.Thread.Sleep(500)
+                                ' CopyTo starts at the stream's current position, so the stream is
+                                ' rewound first in case PrintToPDF leaves it at the end.
+                                readStreamA.Seek(0, SeekOrigin.Begin)
+                                readStreamA.CopyTo(fileStreamA)
+                                fileStreamA.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(pdfFileNameForPrinterAOutput)
                     Catch ex As Exception
                         MsgBox(ex.Message, vbCritical + vbApplicationModal, Title:="Tax Form Viewing")
@@ -582,14 +587,16 @@ finished:
                         Dim pdfNameCopyB As String = "1099B_Copy_B.PDF"
                         Dim pdfFileNameForPrinterBOutput As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, pdfNameCopyB))
                         'Generates the PDF document to a stream
-                        Dim readStreamB As Stream = formOutputCopyForPayee.PrintToPDF(formsToPrint, printParams)
-                        'Creates the PDF file in the temp folder
-                        Dim fileStreamB As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterBOutput))
-                        'Copy the PDF document from Stream to file
-                        Threading.Thread.Sleep(500)
-                        readStreamB.Seek(0, SeekOrigin.Begin)
-                        readStreamB.CopyTo(fileStreamB)
-                        fileStreamB.Close()
+                        Using readStreamB As Stream = formOutputCopyForPayee.PrintToPDF(formsToPrint, printParams)
+                            'Creates the PDF file in the temp folder
+                            Using fileStreamB As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterBOutput))
+                                'Copy the PDF document from Stream to file
+                                Threading.Thread.Sleep(500)
+                                readStreamB.Seek(0, SeekOrigin.Begin)
+                                readStreamB.CopyTo(fileStreamB)
+                                fileStreamB.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(pdfFileNameForPrinterBOutput)
                     Catch ex As Exception
                         MsgBox(ex.Message, vbCritical + vbApplicationModal, Title:="Tax Form Viewing")
@@ -602,14 +609,16 @@ finished:
                         Dim pdfName1 As String = "1099B_Copy_1.PDF"
                         Dim pdfFileNameForPrinterB1Output As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, pdfName1))
                         'Generates the PDF document to a stream
-                        Dim readStreamB As Stream = formOutput1_1099B.PrintToPDF(formsToPrint, printParams)
-                        'Creates the PDF file in the temp folder
-                        Dim fileStreamB As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterB1Output))
-                        'Copy the PDF document from Stream to file
-                        Threading.Thread.Sleep(500)
-                        readStreamB.Seek(0, SeekOrigin.Begin)
-                        readStreamB.CopyTo(fileStreamB)
-                        fileStreamB.Close()
+                        Using readStreamB As Stream = formOutput1_1099B.PrintToPDF(formsToPrint, printParams)
+                            'Creates the PDF file in the temp folder
+                            Using fileStreamB As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterB1Output))
+                                'Copy the PDF document from Stream to file
+                                Threading.Thread.Sleep(500)
+                                readStreamB.Seek(0, SeekOrigin.Begin)
+                                readStreamB.CopyTo(fileStreamB)
+                                fileStreamB.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(pdfFileNameForPrinterB1Output)
                     Catch ex As Exception
                         MsgBox(ex.Message, vbCritical + vbApplicationModal, Title:="Tax Form Viewing")
@@ -623,14 +632,16 @@ finished:
                         Dim pdfName2 As String = "1099B_Copy_2.PDF"
                         Dim pdfFileNameForPrinterB2Output As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, pdfName2))
                         'Generates the PDF document to a stream
-                        Dim readStreamB As Stream = formOutput2_1099B.PrintToPDF(formsToPrint, printParams)
-                        'Creates the PDF file in the temp folder
-                        Dim fileStreamB As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterB2Output))
-                        'Copy the PDF document from Stream to file
-                        Threading.Thread.Sleep(500)
-                        readStreamB.Seek(0, SeekOrigin.Begin)
-                        readStreamB.CopyTo(fileStreamB)
-                        fileStreamB.Close()
+                        Using readStreamB As Stream = formOutput2_1099B.PrintToPDF(formsToPrint, printParams)
+                            'Creates the PDF file in the temp folder
+                            Using fileStreamB As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterB2Output))
+                                'Copy the PDF document from Stream to file
+                                Threading.Thread.Sleep(500)
+                                readStreamB.Seek(0, SeekOrigin.Begin)
+                                readStreamB.CopyTo(fileStreamB)
+                                fileStreamB.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(pdfFileNameForPrinterB2Output)
                     Catch ex As Exception
                         MsgBox(ex.Message, vbCritical + vbApplicationModal, Title:="Tax Form Viewing")
@@ -681,6 +692,21 @@ finished:
 
     Private Shared Function GetFormKind() As PrintParameters.FormKindEnum
         Return PrintParameters.FormKindEnum.IrsCopy
+    End Function
+
+    ''' <summary>
+    ''' Encloses the filter pattern characters in brackets so they match literally.
+    ''' </summary>
+    Private Shared Function EscapeLikeValue(ByVal value As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In value
+            If c = "["c OrElse c = "]"c OrElse c = "*"c OrElse c = "%"c Then
+                sb.Append("[").Append(c).Append("]")
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
     End Function
 
     ''' <summary>
@@ -1032,13 +1058,15 @@ finished:
         If copy = "B" Then
             Dim instructionsOutput As New Print_5154_1099B_2026_Backer
             'Generates the PDF document to a stream
-            Dim readStreamInstructions As Stream = instructionsOutput.PrintToPDF(formsToPrint1, printParams)
-            'Creates the PDF file in the temp folder
-            Dim fileStreamInstructions As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterInstrOutput))
-            'Copy the PDF document from Stream to file
-            readStreamInstructions.Seek(0, SeekOrigin.Begin)
-            readStreamInstructions.CopyTo(fileStreamInstructions)
-            fileStreamInstructions.Close()
+            Using readStreamInstructions As Stream = instructionsOutput.PrintToPDF(formsToPrint1, printParams)
+                'Creates the PDF file in the temp folder
+                Using fileStreamInstructions As FileStream = File.Create(Path.Combine(TempFolderPath, pdfFileNameForPrinterInstrOutput))
+                    'Copy the PDF document from Stream to file
+                    readStreamInstructions.Seek(0, SeekOrigin.Begin)
+                    readStreamInstructions.CopyTo(fileStreamInstructions)
+                    fileStreamInstructions.Close()
+                End Using
+            End Using
             WebApiCall.OpenSite(pdfFileNameForPrinterInstrOutput)
         End If
     End Sub
