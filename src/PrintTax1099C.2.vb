@@ -184,14 +184,14 @@ Public Class PrintTax1099C
 
             '--if text are typed in on the search field, put it to the top box
             If searchtext <> "Search for Recipient" AndAlso searchtop <> False Then
-                bsTop.Filter = "TaxIdAndEntityName Like '%" & searchtext & "%'"
+                bsTop.Filter = "TaxIdAndEntityName Like '%" & searchtext.Replace("'", "''") & "%'"
             Else
                 bsTop.RemoveFilter()
             End If
 
             ' SQL ordering by TaxId sorts the encrypted values. For TIN order the list is
             ' therefore re-sorted on the decrypted display text.
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsTop.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -239,13 +239,13 @@ Public Class PrintTax1099C
 
 
             If searchtext <> "Search for Recipient" AndAlso searchtop = False Then
-                bsBottom.Filter = "TaxIdAndEntityName Like '%" & searchtext & "%'"
+                bsBottom.Filter = "TaxIdAndEntityName Like '%" & searchtext.Replace("'", "''") & "%'"
             Else
                 bsBottom.RemoveFilter()
             End If
 
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsBottom.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -257,8 +257,8 @@ Public Class PrintTax1099C
     End Function
 
     ''' <summary>
-    ''' A non-integer id or trans throws inside the Try and is swallowed. The row keeps its old flag
-    ''' and the caller still gets "".
+    ''' A non-integer id or trans throws inside the Try and is caught. The row keeps its old flag
+    ''' and the caller gets the exception message.
     ''' </summary>
     Public Function SetPrinted1099C(ByRef id As String, ByRef trans As String) As String
         Try
@@ -270,6 +270,7 @@ Public Class PrintTax1099C
             _currMdiHostVm.UpdateDetails(uSql)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -334,6 +335,7 @@ Public Class PrintTax1099C
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message,,)
         End Try
     End Sub
 
