@@ -288,13 +288,13 @@ Public Class PrintTax1099Cap : Inherits BaseVm
             Dim strSql As String
 
             strSql = "UPDATE IrsFormData1099Cap SET IsPrinted = 1 "
-            ' CLng makes a non-numeric id or trans throw before any SQL is built. All errors
-            ' are swallowed, and the result is always empty.
+            ' CLng makes a non-numeric id or trans throw before any SQL is built. Any error
+            ' returns its message, and success returns an empty string.
             strSql = strSql & "WHERE RecipientId = " & CLng(id) & " And ClientId = " & CLng(trans)
 
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
         Return String.Empty
 
@@ -304,13 +304,13 @@ Public Class PrintTax1099Cap : Inherits BaseVm
             Dim strSql As String
 
             strSql = "UPDATE IrsFormData1099Cap SET IsPrinted = 0 "
-            ' Same rules as SetPrinted1099Cap: a non-numeric argument throws, the exception is
-            ' swallowed, and the result is always empty.
+            ' Same rules as SetPrinted1099Cap: a non-numeric argument throws, any error
+            ' returns its message, and success returns an empty string.
             strSql = strSql & "WHERE RecipientId = " & CLng(id) & " And ClientId = " & CLng(trans)
 
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
         Return String.Empty
 
@@ -361,7 +361,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
                 _bVoid = True
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
