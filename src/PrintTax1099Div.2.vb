@@ -208,6 +208,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             _currMdiHostVm.UpdateDetails(strSql)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
         Return ""
     End Function
@@ -220,6 +221,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             _currMdiHostVm.UpdateDetails(strSql)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
         Return ""
     End Function
@@ -263,6 +265,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             Dim strRecpSSN As String
             Dim strSSN As String = String.Empty
             For j As Integer = 0 To Dt.Rows.Count - 1
+                strSSN = String.Empty
                 strRecpSSN = Dt.Rows(j)("R_SSN").ToString()
                 ' 11 characters, as in "123-45-6789", prints "***-**-6789". 10 characters, as in
                 ' "12-3456789", prints "**-***6789". The prefix checks exclude values starting
