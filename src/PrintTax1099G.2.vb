@@ -189,7 +189,7 @@ Public Class PrintTax1099G
             updateCriteria += "WHERE RecipientId = " & CLng(id).ToString() & " And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(updateCriteria)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -200,7 +200,7 @@ Public Class PrintTax1099G
             updateCriteria += "WHERE RecipientId = " & CLng(id).ToString() & " And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(updateCriteria)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
         Return String.Empty
     End Function
@@ -234,7 +234,7 @@ Public Class PrintTax1099G
                 _bVoid = True
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -458,12 +458,14 @@ Public Class PrintTax1099G
                     Try
                         fileName = "1099G_Copy_A.PDF"
                         newFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim pdfStream As Stream = copyAForm.PrintToPDF(taxData, printParams)
-                        Dim outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
-                        Thread.Sleep(500)
-                        pdfStream.Seek(0, SeekOrigin.Begin)
-                        pdfStream.CopyTo(outputFile)
-                        outputFile.Close()
+                        Using pdfStream As Stream = copyAForm.PrintToPDF(taxData, printParams)
+                            Using outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
+                                Thread.Sleep(500)
+                                pdfStream.Seek(0, SeekOrigin.Begin)
+                                pdfStream.CopyTo(outputFile)
+                                outputFile.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(newFileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -658,7 +660,7 @@ Public Class PrintTax1099G
             If Not String.IsNullOrEmpty(payerTin) Then
                 form1099G.PAYERS_TIN_ = payerTin
             End If
-            form1099G.PAYERS_Name1_ = payerName2.Trim()
+            form1099G.PAYERS_Name1_ = (payerName.Trim() & " " & payerName2.Trim()).Trim()
             If copy <> "A" Then
                 If String.IsNullOrEmpty(payerAddress2) Then
                     form1099G.PAYERS_address2_ = payerAddress1.Trim()
@@ -781,11 +783,13 @@ Public Class PrintTax1099G
         Dim newFileName As String
         newFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
         If copy = "B" Then
-            Dim pdfStream As Stream = New Print_5157_1099G_2026_Backer().PrintToPDF(instructions, printParams)
-            Dim outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
-            pdfStream.Seek(0, SeekOrigin.Begin)
-            pdfStream.CopyTo(outputFile)
-            outputFile.Close()
+            Using pdfStream As Stream = New Print_5157_1099G_2026_Backer().PrintToPDF(instructions, printParams)
+                Using outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
+                    pdfStream.Seek(0, SeekOrigin.Begin)
+                    pdfStream.CopyTo(outputFile)
+                    outputFile.Close()
+                End Using
+            End Using
             WebApiCall.OpenSite(newFileName)
         End If
     End Sub
