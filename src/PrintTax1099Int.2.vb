@@ -248,8 +248,8 @@ Public Class PrintTax1099Int
     End Function
 
     ''' <summary>
-    ''' Same as SetPrinted99Int, but every failure, including a non-integer argument, is swallowed
-    ''' silently.
+    ''' Same as SetPrinted99Int, but sets IsPrinted back to 0. A parse or query failure is shown in
+    ''' a MsgBox and no row is changed.
     ''' </summary>
     Public Function SetNotPrinted99Int(ByRef id As String, ByRef trans As String) As String
         Dim sql As String
@@ -261,14 +261,15 @@ Public Class PrintTax1099Int
             _currMdiHostVm.UpdateDetails(sql)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
         Return String.Empty
     End Function
 
     ''' <summary>
     ''' Decrypts R_SSN and FEDERALID in place and merges the rows into the shared Dt. transId is
-    ''' matched as quoted text, not through SqlInteger. Any failure is swallowed, and nothing from
-    ''' the failing row onward is merged.
+    ''' matched as quoted text, not through SqlInteger. Any failure is shown in a MsgBox, and no
+    ''' rows of that batch are merged.
     ''' </summary>
     Public Sub Prepare1099Int(ByRef payerId As String, ByRef payeeId As String, ByRef transId As String)
         Dim sql As String
@@ -300,13 +301,14 @@ Public Class PrintTax1099Int
             Dt.Merge(DtListbox)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
     ''' <summary>
     ''' Masks every row in Dt, including totals and blank rows. For example "123-45-6789" becomes
-    ''' "***-**-6789" and "12-3456789" becomes "**-***6789". Values starting with "000" or "00" do
-    ''' not get a fresh mask.
+    ''' "***-**-6789" and "12-3456789" becomes "**-***6789". Values starting with "000" or "00", and
+    ''' any other value, are left blank.
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Dim ssn As String
@@ -316,6 +318,7 @@ Public Class PrintTax1099Int
 
             For rownum = 0 To Dt.Rows.Count - 1
                 ssn = Dt.Rows(rownum)("R_SSN").ToString
+                ssn4 = String.Empty
 
                 If Len(ssn) = 11 AndAlso ssn.Substring(0, 3) <> "000" Then
                     ssn4 = "***-**-" + StringUtil.GetRight(ssn, 4)
