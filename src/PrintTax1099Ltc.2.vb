@@ -290,13 +290,13 @@ Public Class PrintTax1099Ltc
 
 			strSQL = "UPDATE IrsFormData1099Ltc SET IsPrinted = 1 "
 			' Both the recipient and the ClientId must match, so only one form row changes.
-			' Errors are swallowed, and the result is always empty.
-			strSQL = strSQL & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
+			' Errors return their message, and success returns an empty string.
+			strSQL = strSQL & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = '" & Replace(trans, "'", "''") & "'"
 
 			_currMdiHostVm.UpdateDetails(strSQL)
 
 		Catch ex As Exception
-
+			Return ex.Message
 		End Try
 
 		Return String.Empty
@@ -369,7 +369,7 @@ Public Class PrintTax1099Ltc
 			End If
 
 		Catch ex As Exception
-
+			MsgBox(ex.Message)
 		End Try
 	End Sub
 
