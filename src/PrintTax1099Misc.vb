@@ -207,6 +207,7 @@ Public Class PrintTax1099Misc
             _currMdiHostVm.UpdateDetails(upd)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
     Public Function SetNotPrinted99Misc(ByRef id As String, ByRef trans As String) As String
@@ -217,7 +218,7 @@ Public Class PrintTax1099Misc
             _currMdiHostVm.UpdateDetails(upd)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
 
@@ -241,6 +242,7 @@ Public Class PrintTax1099Misc
 
             PrintRows.Merge(DtListbox)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -256,6 +258,7 @@ Public Class PrintTax1099Misc
 
             For p As Integer = 0 To PrintRows.Rows.Count - 1
                 ssn = PrintRows.Rows(p).Item("R_SSN").ToString()
+                ssn2 = String.Empty
 
 
                 If Len(ssn) = 11 Then
@@ -506,7 +509,7 @@ Public Class PrintTax1099Misc
             ' the next one.
             DtListbox.Clear()
             PrintRows.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintRows)
             End If
             cr.Close()
