@@ -379,11 +379,11 @@ Outahere:
                 End If
             Next
             ' Merge appends this recipient's decrypted rows to the Shared Dt, which gathers the
-            ' whole print run until Print1099Nec clears it. Any failure above is swallowed, and Dt
-            ' then lacks this recipient.
+            ' whole print run until Print1099Nec clears it. Any failure above is shown in a message
+            ' box, and Dt then lacks this recipient.
             Dt.Merge(DtListbox)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -398,6 +398,7 @@ Outahere:
             ' This must run after the Prepare calls, since masking reads the decrypted R_SSN.
             ' Examples: "123-45-6789" becomes "***-**-6789" and "12-3456789" becomes "**-***6789".
             For i As Integer = 0 To Dt.Rows.Count - 1
+                last4SSN = String.Empty
                 s = Dt.Rows(i)("R_SSN").ToString
                 If Len(s) = 11 Then
                     'This is the last 4 of the SSN
