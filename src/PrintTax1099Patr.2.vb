@@ -235,8 +235,8 @@ Public Class PrintTax1099Patr
     End Function
 
     ''' <summary>
-    ''' CLng throws for a non-numeric id. The exception is swallowed, nothing is updated, and an
-    ''' empty string is still returned.
+    ''' CLng throws for a non-numeric id. The exception message is shown, nothing is updated, and
+    ''' an empty string is still returned.
     ''' </summary>
     Public Function SetPrinted1099Patr(ByRef id As String, ByRef trans As String) As String
         Try
@@ -246,14 +246,15 @@ Public Class PrintTax1099Patr
             _currMdiHostVm.UpdateDetails(strsql)
 
         Catch exception As Exception
-
+            MsgBox(exception.Message)
         End Try
 
         Return String.Empty
     End Function
 
     ''' <summary>
-    ''' This follows the same rules as SetPrinted1099Patr, with IsPrinted set back to 0.
+    ''' This builds the same update as SetPrinted1099Patr, with IsPrinted set back to 0. Here the
+    ''' exception is swallowed.
     ''' </summary>
     Public Function SetNotPrinted1099Patr(ByRef id As String, ByRef trans As String) As String
         Try
@@ -314,6 +315,7 @@ Public Class PrintTax1099Patr
             End If
 
         Catch exception As Exception
+            MsgBox(exception.Message)
         End Try
     End Sub
 
