@@ -178,6 +178,8 @@ Public Class PrintTax1099patr
             strsql = strsql & "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(strsql)
         Catch ex As Exception
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     Public Function SetNotPrinted1099Patr(ByRef id As String, ByRef trans As String) As String
@@ -210,6 +212,7 @@ Public Class PrintTax1099patr
                 _bVoid = True
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Sub PrintLast4Ssn()
@@ -219,6 +222,7 @@ Public Class PrintTax1099patr
 
             For k As Integer = 0 To Dt.Rows.Count - 1
                 in_ssn = Dt.Rows(k)("R_SSN").ToString
+                out_ssn = String.Empty
                 ' An 11-character value is masked to its last four characters, e.g.
                 ' "123-45-6789" becomes "***-**-6789". A 10-character value is printed as it
                 ' is.
@@ -423,7 +427,7 @@ Public Class PrintTax1099patr
         Catch ex As Exception
             DtListbox.Clear()
             Dt.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()
