@@ -306,11 +306,12 @@ Public Class PrintTax1099Q
         Try
             Dim CommandUp As String = "UPDATE IrsFormData1099Q SET IsPrinted = 1 "
             ' Single quotes in ClientId are doubled so the value stays inside the SQL string
-            ' literal. Errors, including a non-numeric id, are swallowed and the method still
-            ' returns an empty string.
+            ' literal. Errors, including a non-numeric id, are returned as the message text;
+            ' an empty string means success.
             CommandUp = CommandUp + "WHERE RecipientId = " + ToSqlInteger(id) + " And ClientId = '" + Replace(trans, "'", "''") + "'"
             _currMdiHostVm.UpdateDetails(CommandUp)
         Catch ex As Exception
+            Return ex.Message
         End Try
         Return String.Empty
 
@@ -370,7 +371,7 @@ Public Class PrintTax1099Q
                 _bVoid = True
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -614,10 +615,12 @@ Public Class PrintTax1099Q
         Dim print5196Lqc As New FireFormPDF.Forms2022.Print_5196_LQC_1099Q_2022_OUTPUT()
 
         Try
-            ' After a failed print, the next call only resets the flag and returns, so exactly
-            ' one later print is skipped.
+            ' After a failed print, the next call only resets the flag, clears the gathered
+            ' rows and returns, so exactly one later print is skipped.
             If BPrintError = True Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Sub
             End If
             _dataset1 = New DataSet
@@ -652,14 +655,16 @@ Public Class PrintTax1099Q
                         ' overwritten. Process.Start opens the file with the default PDF
                         ' handler.
                         Dim vfileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, outputFileName))
-                        Dim vfs As Stream = print5194Lqa.PrintToPDF(data, param)
-                        Dim vFile = File.Create(Path.Combine(TempFolderPath, vfileName))
-                        System.Threading.Thread.Sleep(500)
-                        ' CopyTo starts at the current position, so the stream is rewound
-                        ' first; otherwise the file can end up empty.
-                        vfs.Seek(0, SeekOrigin.Begin)
-                        vfs.CopyTo(vFile)
-                        vFile.Close()
+                        Using vfs As Stream = print5194Lqa.PrintToPDF(data, param)
+                            Using vFile = File.Create(Path.Combine(TempFolderPath, vfileName))
+                                System.Threading.Thread.Sleep(500)
+                                ' CopyTo starts at the current position, so the stream is rewound
+                                ' first; otherwise the file can end up empty.
+                                vfs.Seek(0, SeekOrigin.Begin)
+                                vfs.CopyTo(vFile)
+                                vFile.Close()
+                            End Using
+                        End Using
                         System.Diagnostics.Process.Start(vfileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -671,12 +676,14 @@ Public Class PrintTax1099Q
                         outputFileName = "1099Q_Copy_B.PDF"
 
                         Dim vfileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, outputFileName))
-                        Dim vfs As Stream = print5195Lqb.PrintToPDF(data, param)
-                        Dim vFile = File.Create(Path.Combine(TempFolderPath, vfileName))
-                        System.Threading.Thread.Sleep(500)
-                        vfs.Seek(0, SeekOrigin.Begin)
-                        vfs.CopyTo(vFile)
-                        vFile.Close()
+                        Using vfs As Stream = print5195Lqb.PrintToPDF(data, param)
+                            Using vFile = File.Create(Path.Combine(TempFolderPath, vfileName))
+                                System.Threading.Thread.Sleep(500)
+                                vfs.Seek(0, SeekOrigin.Begin)
+                                vfs.CopyTo(vFile)
+                                vFile.Close()
+                            End Using
+                        End Using
                         System.Diagnostics.Process.Start(vfileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -688,12 +695,14 @@ Public Class PrintTax1099Q
                         outputFileName = "1099Q_Copy_C.PDF"
 
                         Dim vfileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, outputFileName))
-                        Dim vfs As Stream = print5196Lqc.PrintToPDF(data, param)
-                        Dim vFile = File.Create(Path.Combine(TempFolderPath, vfileName))
-                        System.Threading.Thread.Sleep(500)
-                        vfs.Seek(0, SeekOrigin.Begin)
-                        vfs.CopyTo(vFile)
-                        vFile.Close()
+                        Using vfs As Stream = print5196Lqc.PrintToPDF(data, param)
+                            Using vFile = File.Create(Path.Combine(TempFolderPath, vfileName))
+                                System.Threading.Thread.Sleep(500)
+                                vfs.Seek(0, SeekOrigin.Begin)
+                                vfs.CopyTo(vFile)
+                                vFile.Close()
+                            End Using
+                        End Using
                         System.Diagnostics.Process.Start(vfileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -969,11 +978,13 @@ Public Class PrintTax1099Q
         Dim instFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, outputFileName))
         If copy = "B" Then
             Dim print5195LqB As New FireFormPDF.Forms2022.Print_5195_LQB_1099Q_2022_Backer
-            Dim vfs As Stream = print5195LqB.PrintToPDF(data, param)
-            Dim vFile = File.Create(Path.Combine(TempFolderPath, instFileName))
-            vfs.Seek(0, SeekOrigin.Begin)
-            vfs.CopyTo(vFile)
-            vFile.Close()
+            Using vfs As Stream = print5195LqB.PrintToPDF(data, param)
+                Using vFile = File.Create(Path.Combine(TempFolderPath, instFileName))
+                    vfs.Seek(0, SeekOrigin.Begin)
+                    vfs.CopyTo(vFile)
+                    vFile.Close()
+                End Using
+            End Using
             System.Diagnostics.Process.Start(instFileName)
         End If
     End Sub
