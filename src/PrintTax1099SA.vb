@@ -215,8 +215,8 @@ Public Class PrintTax1099SA
     End Function
 
     ''' <summary>
-    ''' Both ids must parse as Long, or nothing is updated. Parse errors and update errors are both
-    ''' swallowed.
+    ''' Both ids must parse as Long, or nothing is updated. Parse errors are swallowed, and
+    ''' SetPrinted1099SA returns the message of an update error.
     ''' </summary>
     Public Function SetPrinted1099SA(ByRef id As String, ByRef trans As String) As String
 
@@ -229,6 +229,7 @@ Public Class PrintTax1099SA
 
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            Return ex.Message
         End Try
 
     End Function
@@ -292,6 +293,7 @@ Public Class PrintTax1099SA
             Dim strRecSsn As String = String.Empty
 
             For i = 0 To Dt.Rows.Count - 1
+                strRecSsn = String.Empty
                 strSsn = Dt.Rows(i)("R_SSN").ToString
                 If Len(strSsn) = 11 AndAlso strSsn.Substring(0, 3) <> "000" Then
                     strRecSsn = "***-**-" & StringUtil.GetRight(strSsn, 4)
@@ -465,7 +467,7 @@ Public Class PrintTax1099SA
             DtListbox.Clear()
             Dt.Clear()
             ' Dt is detached on failure too, so the next print can still add it to a new DataSet.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()
