@@ -200,11 +200,11 @@ Public Class PrintTax1099Sa
                 Exit Try
             End If
 
-            ' SQLite's || yields NULL when any part is NULL. A recipient missing any name part
-            ' therefore has a NULL display text.
+            ' SQLite's || yields NULL when any part is NULL. IFNULL turns a missing middle name or
+            ' company name into empty text.
             strPayeeQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || " _
                                   & "bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " _
-                                  & " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & space & "' || " _
+                                  & " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & space & "' || " _
                                   & "" & IrsFormName & ".ClientId as TaxIdAndEntityName" _
                                   & "  From BusinessEntity bus, Recipient recip, " _
                                   & "" & IrsFormName & " where recip.RecipientEntityId = bus.Id" _
@@ -268,7 +268,7 @@ Public Class PrintTax1099Sa
             ' print recipients ---------------------
             strPayeeQuery =   "Select recip.Id as Id, bus.TaxId || ' - ' || " _
                                                 & "bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " _
-                                                & " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & space & "' || " _
+                                                & " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & space & "' || " _
                                                 & "" & IrsFormName & ".ClientId as TaxIdAndEntityName" _
                                                 & "  From BusinessEntity bus, Recipient recip, " _
                                                 & "" & IrsFormName & " where recip.RecipientEntityId = bus.Id" _
@@ -326,8 +326,8 @@ Public Class PrintTax1099Sa
     End Function
 
     ''' <summary>
-    ''' Marks only the row matching both recipient and ClientId. Errors are swallowed and the result
-    ''' is always empty.
+    ''' Marks only the row matching both recipient and ClientId. The result is empty on success
+    ''' and holds the error text on failure.
     ''' </summary>
     Public Function SetPrinted1099Sa(ByRef id As String, ByRef trans As String) As String
 
@@ -340,7 +340,7 @@ Public Class PrintTax1099Sa
             _currMdiHostVm.UpdateDetails(strSQL)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -348,7 +348,7 @@ Public Class PrintTax1099Sa
     End Function
 
     ''' <summary>
-    ''' Same match as SetPrinted1099Sa, setting IsPrinted back to 0. Errors are swallowed.
+    ''' Same match as SetPrinted1099Sa, setting IsPrinted back to 0. Errors are returned as text.
     ''' </summary>
     Public Function SetNotPrinted1099Sa(ByRef id As String, ByRef trans As String) As String
 
@@ -362,7 +362,7 @@ Public Class PrintTax1099Sa
             _currMdiHostVm.UpdateDetails(strSQL)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -408,14 +408,15 @@ Public Class PrintTax1099Sa
             End If
 
             ' _bVoid is reset on every call, so only the latest call decides. If the query above
-            ' throws, these lines are skipped and _bVoid keeps its earlier value.
+            ' throws, these lines are skipped and the Catch clears _bVoid.
             _bVoid = False
             If transId = "98" Then
                 _bVoid = True
             End If
 
         Catch ex As Exception
-
+            _bVoid = False
+            MsgBox(ex.Message)
         End Try
 
     End Sub
