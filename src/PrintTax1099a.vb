@@ -184,6 +184,7 @@ Public Class PrintTax1099a
             sqlstr = sqlstr & "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(sqlstr)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
 
@@ -194,6 +195,7 @@ Public Class PrintTax1099a
             sqlstr = sqlstr & "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(sqlstr)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
 
@@ -220,13 +222,13 @@ Public Class PrintTax1099a
                 _bVoid = True
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
     ''' An 11-character SSN is masked, e.g. "123-45-6789" becomes "***-**-6789". A 10-character
-    ''' value, e.g. "12-3456789", is kept as it is. Values starting "000" or "00" skip the
-    ''' assignment, and so do values of any other length.
+    ''' value, e.g. "12-3456789", is kept as it is. Values starting "000" or "00", and values of
+    ''' any other length such as "XTF" on the void and total rows, print blank.
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Try
@@ -234,6 +236,7 @@ Public Class PrintTax1099a
             Dim masked As String = String.Empty
             For k As Integer = 0 To PrintRecords.Rows.Count - 1
                 ssnToCompare = PrintRecords.Rows(k)("R_SSN").ToString()
+                masked = String.Empty
                 If Len(ssnToCompare) = 11 Then
                     If ssnToCompare.Substring(0, 3) <> "000" Then
                         masked = "***-**-" & StringUtil.GetRight(ssnToCompare, 4)
@@ -373,7 +376,7 @@ Public Class PrintTax1099a
         Catch ex As Exception
             DtListbox.Clear()
             PrintRecords.Clear()
-            If (_dataset1.Tables.Count > 0) Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Contains(PrintRecords.TableName) Then
                 _dataset1.Tables.Remove(PrintRecords)
             End If
             cr.Close()
