@@ -265,7 +265,7 @@ Public Class PrintTax1099b
 
             ' Only the form row that matches both the recipient and the ClientId is updated.
             ' Errors are swallowed, so the caller gets no failure signal.
-            sqlstr = sqlstr & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
+            sqlstr = sqlstr & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = '" & SqlText(trans) & "'"
             _currMdiHostVm.UpdateDetails(sqlstr)
 
         Catch ex As Exception
@@ -277,7 +277,7 @@ Public Class PrintTax1099b
 
             sqlstr = "UPDATE IrsFormData1099b SET IsPrinted = 'False' "
 
-            sqlstr = sqlstr & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
+            sqlstr = sqlstr & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = '" & SqlText(trans) & "'"
             _currMdiHostVm.UpdateDetails(sqlstr)
 
         Catch ex As Exception
@@ -313,6 +313,7 @@ Public Class PrintTax1099b
             RecipientRows.Merge(DtListbox)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -494,7 +495,7 @@ Public Class PrintTax1099b
             DtListbox.Clear()
             RecipientRows.Clear()
             ' The count check covers a failure that happens before RecipientRows was added.
-            If _dataset1.Tables.Count > 0 Then _dataset1.Tables.Remove(RecipientRows)
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then _dataset1.Tables.Remove(RecipientRows)
             cr.Close()
             cr.Dispose()
             MsgBox(ex.Message)
