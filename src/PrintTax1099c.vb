@@ -225,7 +225,7 @@ Public Class PrintTax1099c
             strSQL = strSQL & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans)
             _currMdiHostVm.UpdateDetails(strSQL)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -238,7 +238,7 @@ Public Class PrintTax1099c
             strSQL = strSQL & "WHERE RecipientId = " & ToSqlNumber(id) & " And ClientId = " & ToSqlNumber(trans)
             _currMdiHostVm.UpdateDetails(strSQL)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -274,7 +274,7 @@ Public Class PrintTax1099c
 
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -462,7 +462,7 @@ Public Class PrintTax1099c
 
             ' A failure can happen before PrintRows was added, and removing a table that is
             ' not in the collection would throw.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintRows)
             End If
 
