@@ -262,7 +262,7 @@ Public Class PrintTax1099cap
             sqlQuery = sqlQuery & "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(sqlQuery)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
     ''' <summary>
@@ -321,6 +321,7 @@ nextstartPrint:
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -504,8 +505,8 @@ nextexit:
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
 
-            ' Prints page 1 only. The laser routine passes 0, 0, which prints every page.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Passing 0, 0 prints every page, as the laser routine does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             ' Dt is shared across all instances and is emptied after each print. Prepare1099Cap
             ' rows collected before this are gone.
@@ -517,7 +518,7 @@ nextexit:
             DtListbox.Clear()
             Dt.Clear()
             ' Dt is removed only if it was added before the failure.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
 
