@@ -181,8 +181,8 @@ Public Class PrintTax1099div
     End Function
 
     ''' <summary>
-    ''' RecipientId and ClientId together pick the form row to mark. Failures are swallowed
-    ''' silently.
+    ''' RecipientId and ClientId together pick the form row to mark. Failures are shown in a
+    ''' message box.
     ''' </summary>
     Public Function SetPrinted99Div(ByRef id As String, ByRef trans As String) As String
         Try
@@ -193,6 +193,7 @@ Public Class PrintTax1099div
             strSql = strSql & "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -206,6 +207,7 @@ Public Class PrintTax1099div
             strSql = strSql & "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -228,6 +230,7 @@ Public Class PrintTax1099div
 
             Dt.Merge(DtListbox)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -389,7 +392,7 @@ Public Class PrintTax1099div
             'Set the datasource for the report
             cr.SetDataSource(_dataset1.Tables(0))
             'Print the Crystal Report without prompts.
-            cr.PrintToPrinter(1, False, 1, 1)
+            cr.PrintToPrinter(1, False, 0, 0)
 
             ' Clearing the shared table after printing keeps these forms out of the next print
             ' run.
@@ -404,7 +407,7 @@ Public Class PrintTax1099div
             DtListbox.Clear()
             Dt.Clear()
             ' The Add may not have happened before the failure, so removal is guarded.
-            If _dataset1.Tables.Count > 0 Then _dataset1.Tables.Remove(Dt)
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then _dataset1.Tables.Remove(Dt)
             'Close the Report Document
             cr.Close()
             'Dispose the Report Document
