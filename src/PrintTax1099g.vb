@@ -336,12 +336,13 @@ Public Class PrintTax1099g
             Dim strUpdPrinted As String
             strUpdPrinted = "UPDATE IrsFormData1099g SET IsPrinted = 'True' "
             ' CLng turns non-numeric text into an error before it reaches the SQL. Any
-            ' conversion or update failure is caught and ignored, and the caller gets Nothing
+            ' conversion or update failure is caught and its message shown, and the caller gets Nothing
             ' either way.
             strUpdPrinted = strUpdPrinted + "WHERE RecipientId = " & CLng(id) & " And ClientId = " & CLng(trans)
             _currMdiHostVm.UpdateDetails(strUpdPrinted)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
 
@@ -404,7 +405,7 @@ Public Class PrintTax1099g
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
