@@ -212,12 +212,12 @@ NoFilers:
             Dim strsql As String = "UPDATE IrsFormData1099Int SET IsPrinted = 'False' "
             strsql = strsql & "WHERE RecipientId = " & SqlWholeNumber(id) & " And ClientId = " & SqlWholeNumber(trans)
             ' Any failure here, including a non-numeric argument, leaves the row unchanged and
-            ' shows no message.
+            ' shows the message.
             _currMdiHostVm.UpdateDetails(strsql)
 
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -236,7 +236,7 @@ NoFilers:
             ReportRows.Merge(DtListbox)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
 
@@ -475,7 +475,7 @@ NoFilers:
             ReportRows.Clear()
             ' The failure may happen before ReportRows was added, so it is removed only when the
             ' DataSet holds it.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(ReportRows)
             End If
 
@@ -506,7 +506,7 @@ NoFilers:
         Catch ex As Exception
             DtListbox.Clear()
             ReportRows.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(ReportRows)
             End If
 
