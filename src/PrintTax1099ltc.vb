@@ -244,7 +244,7 @@ Public Class PrintTax1099ltc
 
     ''' <summary>
     ''' Both values must parse as Long, otherwise nothing is updated. Every row for that
-    ''' recipient and ClientId is marked, and any error is discarded.
+    ''' recipient and ClientId is marked, and any error is shown in a message box.
     ''' </summary>
     Public Function SetPrinted1099Ltc(ByRef id As String, ByRef trans As String) As String
         Try
@@ -256,7 +256,7 @@ Public Class PrintTax1099ltc
             _currMdiHostVm.UpdateDetails(newsql)
 
         Catch e As Exception
-
+            MsgBox(e.Message)
         End Try
     End Function
 
@@ -274,6 +274,7 @@ Public Class PrintTax1099ltc
             _currMdiHostVm.UpdateDetails(newsql)
 
         Catch e As Exception
+            MsgBox(e.Message)
         End Try
     End Function
 
@@ -309,7 +310,7 @@ Public Class PrintTax1099ltc
                 _bVoid = True
             End If
         Catch exp As Exception
-
+            MsgBox(exp.Message)
         End Try
     End Sub
 
@@ -322,14 +323,15 @@ Public Class PrintTax1099ltc
 
             ' An 11-character value not starting with 000, for example "123-45-6789", becomes
             ' "***-**-6789". A 10-character value not starting with 00 is kept as is. Any
-            ' other value gets the previous row's mask, or an empty string on the first row,
-            ' because strSSNMask is not reset.
+            ' other value becomes an empty string.
             For iCounter As Integer = 0 To (Dt.Rows.Count - 1)
                 SSN = Dt.Rows(iCounter).Item("R_SSN").ToString
                 If Len(SSN) = 11 AndAlso SSN.Substring(0, 3) <> "000" Then
                     strSSNMask = "***-**-" & StringUtil.GetRight(SSN, 4)
                 ElseIf Len(SSN) = 10 AndAlso SSN.Substring(0, 2) <> "00" Then
                     strSSNMask = SSN
+                Else
+                    strSSNMask = String.Empty
                 End If
 
 
@@ -497,8 +499,8 @@ Public Class PrintTax1099ltc
             DtListbox.Clear()
             Dt.Clear()
             ' The failure may have happened before Dt was added, so removal is skipped when
-            ' the DataSet is empty.
-            If _dataset1.Tables.Count > 0 Then
+            ' the DataSet is missing or empty.
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()
@@ -530,7 +532,7 @@ Public Class PrintTax1099ltc
         Catch ex As Exception
             DtListbox.Clear()
             Dt.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()
