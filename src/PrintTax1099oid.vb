@@ -157,12 +157,13 @@ Public Class PrintTax1099Oid
         Try
             Dim strSql As String
             strSql = "UPDATE IrsFormData1099Oid SET IsPrinted = 1 "
-            ' Every row matching both RecipientId and ClientId is updated. Any error is
-            ' swallowed, and Nothing is returned in every case.
+            ' Every row matching both RecipientId and ClientId is updated. On an error its
+            ' message is returned, and Nothing is returned on success.
             strSql = strSql + "WHERE RecipientId = " & SqlText(id) & " And ClientId = " & SqlText(trans)
 
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            Return ex.Message
         End Try
         Return Nothing
     End Function
@@ -173,6 +174,7 @@ Public Class PrintTax1099Oid
             strSql = strSql + "WHERE RecipientId = " & SqlText(id) & " And ClientId = " & SqlText(trans)
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            Return ex.Message
         End Try
         Return Nothing
     End Function
@@ -200,6 +202,7 @@ Public Class PrintTax1099Oid
             Next
             ReportRows.Merge(DtListbox)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Sub PrintLast4Ssn()
