@@ -268,6 +268,8 @@ Public Class PrintTax1099q
 
             _currMdiHostVm.UpdateDetails(strsql)
         Catch ex As Exception
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     Public Function SetNotPrinted1099Q(ByRef id As String, ByRef trans As String) As String
@@ -303,6 +305,7 @@ Public Class PrintTax1099q
                 _bVoid = True
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Sub PrintLast4Ssn()
@@ -464,7 +467,7 @@ Public Class PrintTax1099q
             DtListbox.Clear()
             PrintTax1099q.PrintRows.Clear()
             ' The table may not have been added yet when the failure came earlier.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintTax1099q.PrintRows)
             End If
             cr.Close()
