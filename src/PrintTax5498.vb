@@ -292,7 +292,7 @@ Public Class PrintTax5498
             Dt.Merge(DtListbox)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -308,6 +308,7 @@ Public Class PrintTax5498
             Dim str As String = String.Empty
 
             For i = 0 To Dt.Rows.Count - 1
+                str = String.Empty
                 chk = Dt.Rows(i).Item("R_SSN").ToString()
 
                 ' An 11-character value such as 123-45-6789 becomes ***-**-6789 unless it
@@ -538,7 +539,7 @@ Public Class PrintTax5498
             DtListbox.Clear()
             Dt.Clear()
             ' Dt is removed only if it was added before the error.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()
