@@ -305,13 +305,13 @@ Public Class PrintTax5498Esa
     Public Function SetPrinted5498Esa(ByRef id As String, ByRef trans As String) As String
         Try
             Dim sql As String = "UPDATE IrsFormData5498Esa SET IsPrinted = 1 "
-            ' Those exceptions and any update failure are swallowed, so the result is always
-            ' empty and no row changes. Every row with this RecipientId and ClientId is
+            ' Those exceptions and any update failure return their message and no row
+            ' changes. Every row with this RecipientId and ClientId is
             ' marked.
             sql = sql & "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(sql)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -320,12 +320,12 @@ Public Class PrintTax5498Esa
     Public Function SetNotPrinted5498Esa(ByRef id As String, ByRef trans As String) As String
         Try
             Dim sql As String = "UPDATE IrsFormData5498Esa SET IsPrinted = 0 "
-            ' As in SetPrinted5498Esa, failures are swallowed and every row with this
+            ' As in SetPrinted5498Esa, failures return their message and every row with this
             ' RecipientId and ClientId is reset.
             sql = sql & "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(sql)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -333,8 +333,8 @@ Public Class PrintTax5498Esa
     End Function
 
     Public Sub Prepare5498Esa(ByRef payerId As String, ByRef payeeId As String, ByRef transId As String)
-        ' Errors, including a failed decrypt or lookup, are swallowed, so a failing
-        ' transaction adds no rows.
+        ' Errors, including a failed decrypt or lookup, are shown in a message box, and a
+        ' failing transaction adds no rows.
         Try
 
             ' "98" and "99" are not client IDs and load no rows: "98" asks for a void row, and
@@ -377,7 +377,7 @@ Public Class PrintTax5498Esa
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
 
         End Try
     End Sub
@@ -395,6 +395,7 @@ Public Class PrintTax5498Esa
         Try
             For i As Integer = 0 To Dt.Rows.Count - 1
                 sSsn = Dt.Rows(i)("R_SSN").ToString
+                sMssn = String.Empty
                 If Len(sSsn) = 11 AndAlso Not sSsn.Substring(0, 3) = "000" Then
                     sMssn = "***-**-" & StringUtil.GetRight(sSsn, 4)
                 ElseIf Len(sSsn) = 10 AndAlso Not sSsn.Substring(0, 2) = "00" Then
