@@ -412,6 +412,7 @@ Public Class PrintTax5498Sa
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -423,6 +424,7 @@ Public Class PrintTax5498Sa
             For i As Integer = 0 To Dt.Rows.Count - 1
 
                 originalssn = Dt.Rows(i)("R_SSN").ToString
+                newssn = originalssn
 
                 ' Masks by length. An 11-character value such as "123-45-6789" becomes
                 ' "***-**-6789", and a 10-character value such as "12-3456789" becomes
@@ -697,14 +699,14 @@ Public Class PrintTax5498Sa
                     Try
                         strPdfFileName = "5498Sa_Copy_A.PDF"
                         Dim NewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdfFileName))
-                        Dim AStream As Stream
-                        AStream = coming5a.PrintToPDF(forms, prtParam)
+                        Using AStream As Stream = coming5a.PrintToPDF(forms, prtParam)
 
-                        Dim fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
-                        Threading.Thread.Sleep(500)
-                        AStream.Seek(0, SeekOrigin.Begin)
-                        AStream.CopyTo(fileStream)
-                        fileStream.Close()
+                            Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
+                                Threading.Thread.Sleep(500)
+                                AStream.Seek(0, SeekOrigin.Begin)
+                                AStream.CopyTo(fileStream)
+                            End Using
+                        End Using
 
                         Process.Start(NewFileName)
                     Catch ex As Exception
@@ -716,16 +718,16 @@ Public Class PrintTax5498Sa
                     Try
                         strPdfFileName = "5498Sa_Copy_B.PDF"
                         Dim NewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdfFileName))
-                        Dim AStream As Stream
-                        AStream = coming5b.PrintToPDF(forms, prtParam)
+                        Using AStream As Stream = coming5b.PrintToPDF(forms, prtParam)
 
-                        Dim fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
+                            Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
 
-                        Threading.Thread.Sleep(500)
+                                Threading.Thread.Sleep(500)
 
-                        AStream.Seek(0, SeekOrigin.Begin)
-                        AStream.CopyTo(fileStream)
-                        fileStream.Close()
+                                AStream.Seek(0, SeekOrigin.Begin)
+                                AStream.CopyTo(fileStream)
+                            End Using
+                        End Using
 
                         Process.Start(NewFileName)
                     Catch ex As Exception
@@ -737,16 +739,16 @@ Public Class PrintTax5498Sa
                     Try
                         strPdfFileName = "5498Sa_Copy_C.PDF"
                         Dim NewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdfFileName))
-                        Dim AStream As Stream
-                        AStream = coming5c.PrintToPDF(forms, prtParam)
+                        Using AStream As Stream = coming5c.PrintToPDF(forms, prtParam)
 
-                        Dim fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
+                            Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
 
-                        Threading.Thread.Sleep(500)
+                                Threading.Thread.Sleep(500)
 
-                        AStream.Seek(0, SeekOrigin.Begin)
-                        AStream.CopyTo(fileStream)
-                        fileStream.Close()
+                                AStream.Seek(0, SeekOrigin.Begin)
+                                AStream.CopyTo(fileStream)
+                            End Using
+                        End Using
 
                         Process.Start(NewFileName)
                     Catch ex As Exception
