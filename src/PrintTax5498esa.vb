@@ -328,6 +328,7 @@ Public Class PrintTax5498esa
             End If
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -340,6 +341,7 @@ Public Class PrintTax5498esa
         Dim TempLast4 As String = String.Empty
         Try
             For row = 0 To Dt.Rows.Count - 1
+                TempLast4 = String.Empty
                 temp = Dt.Rows(row)("R_SSN").ToString
                 If Len(temp) = 11 Then
                     If temp.Substring(0, 3) <> "000" Then
@@ -501,7 +503,7 @@ Public Class PrintTax5498esa
             ' for the next batch.
             DtListbox.Clear()
             Dt.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()
