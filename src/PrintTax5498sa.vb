@@ -486,7 +486,7 @@ Public Class PrintTax5498sa
             PrintRows.Clear()
 
             ' The table may not have been added yet when the failure happened.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintRows)
             End If
 
