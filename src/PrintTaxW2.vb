@@ -216,6 +216,7 @@ thisExit:
             strSQL += "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(strSQL)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -260,6 +261,7 @@ thisExit:
             DtPrintable.Merge(dtListbox)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -273,6 +275,7 @@ thisExit:
             Dim finalResult As String = String.Empty
             For i As Integer = 0 To (DtPrintable.Rows.Count - 1)
                 ssn = DtPrintable.Rows(i).Item("R_SSN").ToString()
+                finalResult = String.Empty
 
                 If Len(ssn) = 11 Then
                     If ssn.Substring(0, 3) <> "000" Then
@@ -558,7 +561,7 @@ thisExit:
             DtPrintable.Clear()
             ' Removal is guarded because the failure may have happened before DtPrintable was
             ' added.
-            If _Dataset1.Tables.Count > 0 Then _Dataset1.Tables.Remove(DtPrintable)
+            If _Dataset1 IsNot Nothing AndAlso _Dataset1.Tables.Count > 0 Then _Dataset1.Tables.Remove(DtPrintable)
             cr.Close()
             cr.Dispose()
 
@@ -583,7 +586,7 @@ thisExit:
         Catch ex As Exception
             dtListbox.Clear()
             DtPrintable.Clear()
-            If _Dataset1.Tables.Count > 0 Then _Dataset1.Tables.Remove(DtPrintable)
+            If _Dataset1 IsNot Nothing AndAlso _Dataset1.Tables.Count > 0 Then _Dataset1.Tables.Remove(DtPrintable)
             cr.Close()
             cr.Dispose()
             MsgBox(ex.Message)
