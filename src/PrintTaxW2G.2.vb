@@ -242,6 +242,7 @@ Public Class PrintTaxW2G
             _currMdiHostVm.UpdateDetails(strCommand)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         Return String.Empty
@@ -261,6 +262,7 @@ Public Class PrintTaxW2G
 
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         Return String.Empty
@@ -299,6 +301,7 @@ Public Class PrintTaxW2G
             Dt.Merge(DtListbox)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
             Exit Sub
         End Try
 
@@ -312,6 +315,7 @@ Public Class PrintTaxW2G
             For i As Integer = 0 To Dt.Rows.Count - 1
 
                 value = Dt.Rows(i)("R_SSN").ToString
+                tin = String.Empty
 
                 If Len(value) = 11 Then
                     If Not value.Substring(0, 3) = "000" Then
