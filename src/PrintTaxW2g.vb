@@ -213,7 +213,7 @@ Public Class PrintTaxW2g
             Next
             PrintRows.Merge(DtListbox)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>
