@@ -222,13 +222,14 @@ Public Class PrintTaxW3C
             Else
                 bsPrntrRecs2.RemoveFilter()
             End If
-            ' The SQL orders by the stored encrypted TaxId. After decryption only this printed
-            ' list is re-sorted on the display string, which now starts with the plain TaxId.
+            ' The SQL orders by the stored encrypted TaxId. After decryption both lists are
+            ' re-sorted on the display string, which now starts with the plain TaxId.
             If sorting = "TIN" Then
+                bsPrntrRecs.Sort = "TaxIdAndEntityName ASC"
                 bsPrntrRecs2.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Function
     Public Sub RevertW2CToUnFinished()
@@ -413,7 +414,9 @@ Public Class PrintTaxW3C
             ' The string margins are converted to Integer on assignment. A non-numeric value
             ' throws and is reported below.
             PageMargin.topMargin = topmargin
+            PageMargin.bottomMargin = bottommargin
             PageMargin.leftMargin = leftright
+            PageMargin.rightMargin = leftright
             cr.PrintOptions.PrinterName = PrintTaxForms.GetPrinterName
             cr.PrintOptions.ApplyPageMargins(PageMargin)
             _dataset1 = New DataSet
