@@ -99,7 +99,7 @@ Public Class RecipientVM
         If DtTax.Rows.Count > 0 Then
 
 
-            reciData.TaxId = DtTax.Rows(0).Item("TaxId").ToString()
+            reciData.TaxId = Utilities.DataEncryption.Decrypt(DtTax.Rows(0).Item("TaxId").ToString())
             reciData.PersonNameFirst = DtTax.Rows(0).Item("PersNameFirst").ToString()
             reciData.PersonNameMiddle = DtTax.Rows(0).Item("PersNameMiddle").ToString()
             reciData.PersonNameLast = DtTax.Rows(0).Item("PersNameLast").ToString()
@@ -129,7 +129,7 @@ Public Class RecipientVM
             Select Case irsFormTypeParam
                 Case Enums.IrsFormType._1099Misc
                     Dim newForm As New IrsForm1099miscVM(Me)
-                    Me.DictOfIrsForms.Add(irsFormTypeParam, newForm)
+                    Me.DictOfIrsForms(irsFormTypeParam) = Me.DictOfIrsForms(irsFormTypeParam).Concat(New _BaseIrsFormVM() {newForm}).ToList()
 
 
             End Select
@@ -253,8 +253,10 @@ Public Class RecipientVM
         ' `And` evaluates both sides, so the lookup always runs.
         If dtRecipientEntityId.Tables(0).Rows.Count > 0 And checkSave = "save" Then
             MsgBox("The TIN and the Name are currently in use. Please try another.", MsgBoxStyle.Exclamation, "Recipient Data")
+            errors.Add("DupeRecord", "The TIN and the Name are currently in use. Please try another.")
 
         ElseIf checkSave = "return" Then
+            TaxId = Utilities.DataEncryption.Decrypt(TaxId)
             Return errors
 
         Else
@@ -275,6 +277,7 @@ Public Class RecipientVM
                 Me.BusinessEntityId = businessEntity.Id
             Catch ex As Exception
                 errors.Add("Programmer_Exception", String.Format("Changes not saved due to an error :: {0}", ex.Message))
+                TaxId = Utilities.DataEncryption.Decrypt(TaxId)
                 Return errors
             End Try
         End If
@@ -282,7 +285,7 @@ Public Class RecipientVM
         ' Turns TaxId back into plain text after the encryption made for the duplicate lookup.
         ' Without this, the view model would keep showing and re-encrypting the ciphertext.
         TaxId = Utilities.DataEncryption.Decrypt(TaxId)
-        Me.IsDirty = False
+        If errors.Count = 0 Then Me.IsDirty = False
 
         Return errors
     End Function
@@ -327,7 +330,7 @@ Public Class RecipientVM
         ' removing through the context. An empty string signals success.
         Dim aBusinessEntity As BusinessEntity = _Context.BusinessEntities.FirstOrDefault(Function(be) be.Recipients.Any(Function(r) r.Id = Me.Id))
         Dim aEmployee As Recipient = _Context.Recipients.FirstOrDefault(Function(r) r.Id = Me.Id)
-        Dim aBusinessEntityByEmployee As BusinessEntity = _Context.BusinessEntities.FirstOrDefault(Function(be) be.Filers.Any(Function(f) f.FilerEntityId = aBusinessEntity.Id))
+        Dim aBusinessEntityByEmployee As BusinessEntity = If(aBusinessEntity Is Nothing, Nothing, _Context.BusinessEntities.FirstOrDefault(Function(be) be.Filers.Any(Function(f) f.FilerEntityId = aBusinessEntity.Id)))
         Try
             If aEmployee IsNot Nothing And aBusinessEntity IsNot Nothing Then
                 If aBusinessEntityByEmployee Is Nothing Then
