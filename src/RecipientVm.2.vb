@@ -43,6 +43,7 @@ Public Class RecipientVm
             ' On failure the message is shown and DtTax stays empty from the Clear above.
             MsgBox(ex.Message, 0 + 0 + 0, "Recipient Data")
         End Try
+        Return DtTax
     End Function
 
 
@@ -81,6 +82,7 @@ Public Class RecipientVm
 
         Catch ex As Exception
             MsgBox(ex.Message, 0 + 0 + 0, "Recipient Data")
+            Return New Data.DataTable
         End Try
         Return ds.Tables(0)
     End Function
@@ -155,8 +157,8 @@ Public Class RecipientVm
         End If
 
         ' From here to the end of the method TaxId holds the encrypted value, so the duplicate
-        ' check, the stored Description and the W-2C row all get ciphertext; the early returns
-        ' below leave it encrypted.
+        ' check, the stored Description and the W-2C row all get ciphertext; the duplicate-check
+        ' returns below restore the plain value first.
         TaxId = Utilities.DataEncryption.Encrypt(TaxId)
 
         Dim sqlParameterN(5) As SQLiteParameter
@@ -178,11 +180,14 @@ Public Class RecipientVm
         If ds.Tables(0).Rows.Count > 0 And CheckSave = "save" Then
 
             errorList.Add("DupeRecord", "The TIN and the Name are currently in use. Please try another.")
+            TaxId = DataEncryption.Decrypt(TaxId)
             Return errorList
         ElseIf ds.Tables(0).Rows.Count > 0 AndAlso ds.Tables(0).Rows(0)("Id") <> BusinessEntityId Then
             errorList.Add("DupeRecord", "The TIN and the Name are currently in use. Please try another.")
+            TaxId = DataEncryption.Decrypt(TaxId)
             Return errorList
         ElseIf CheckSave = "return" Then
+            TaxId = DataEncryption.Decrypt(TaxId)
             Return errorList
         End If
 
