@@ -146,7 +146,7 @@ Public Class ReportContainerVm
                     If StrWhere <> "0" Then
                         _sql &= "Where CompFedId = " & SqlInteger(StrWhere)
 
-                        If StrRecipient <> "0" Then
+                        If StrRecipient <> "0" AndAlso StrRecipient <> String.Empty Then
                             _sql &= " AND PERSID = " & SqlInteger(StrRecipient)
                         End If
 
@@ -211,7 +211,7 @@ Public Class ReportContainerVm
                             Dt.Clear()
                             Dt = tempDT
 
-                            Dt.DefaultView.Sort = StrSortField
+                            Dt.DefaultView.Sort = String.Empty
                         End With
                     End If
 
