@@ -171,7 +171,7 @@ Public Class ReportsVM
                 ' A blank tax ID is not decrypted. Only the text after the first bar is shown.
                 If String.IsNullOrEmpty(arr(0).ToString()) Or arr(0).ToString() = " " Then
                     taxid = String.Empty
-                    DtRecipientsPerPayer.Rows(index)("TaxIdAndName") = arr(1)
+                    DtRecipientsPerPayer.Rows(index)("TaxIdAndName") = If(arr.Length > 1, arr(1), String.Empty)
                 Else
                     taxid = DataEncryption.Decrypt(arr(0))
                     ' Every occurrence of the encrypted piece, including its space, is
