@@ -106,8 +106,8 @@ Public Class ReportsVm
     End Function
 
     ''' <summary>
-    ''' Fills cb with payers. An empty taxform lists every payer; any other value adds a FINISHED
-    ''' column and keeps only payers with a finished return of that form.
+    ''' Fills cb with payers. An empty or unlisted taxform lists every payer; a listed form adds a
+    ''' FINISHED column and keeps only payers with a finished return of that form.
     ''' </summary>
     Public Function PayerList(cb As ComboBox, Optional ByRef taxform As String = "") As String
         Try
@@ -207,7 +207,7 @@ Public Class ReportsVm
             Dim strGetPayers As String = $"SELECT distinct Filer.Id AS Id, 
                     FilerEntity.CompOfficeCode  || '  |  ' || Trim(ifnull(FilerEntity.PersNameFirst, '') || ' ' || ifnull(FilerEntity.PersNameLast, ''))  || ' ' || 
                     FilerEntity.EntityName1  AS LocationAndName "
-            If (taxform <> "") Then
+            If (tableName <> "") Then
                 strGetPayers &= ", tb.IsFinished AS FINISHED "
 
             End If
@@ -219,7 +219,7 @@ Public Class ReportsVm
                          Filer ON Recipient.FilerId = Filer.Id INNER JOIN
                          BusinessEntity AS FilerEntity ON Filer.FilerEntityId = FilerEntity.Id "
 
-            If (taxform <> "") Then
+            If (tableName <> "") Then
                 strGetPayers &= $"INNER JOIN {tableName} As tb On Recipient.Id = tb.RecipientId
                     WHERE tb.IsFinished = 1;"
             End If
@@ -360,9 +360,9 @@ Public Class ReportsVm
             If tableName = String.Empty Then
                 strGetRecipientsForPayer = $"Select recip.RecipientEntityId As Id, bus.TaxId || ' | ' || ifnull(bus.EntityName2, '') ||  ' ' || ifnull(bus.PersNameFirst, '') || ' ' || ifnull(bus.PersNameLast, '') as TaxIdAndName from Recipient recip inner join BusinessEntity bus on recip.RecipientEntityId = bus.id where recip.FilerId = {payerId}"
             ElseIf tableName = "viewFormW2PerRecipientPerFiler" Or tableName = "viewForm1095BPerRecipientPerFiler" Then
-                ' These two views are read without R_NAME2 and without ifnull. In SQLite a NULL
-                ' operand makes the whole concatenation NULL.
-                strGetRecipientsForPayer = $"Select {tableName}.PERSID AS Id, {tableName}.R_SSN || ' | ' || {tableName}.R_FNAME || ' ' || {tableName}.R_LNAME AS TaxIdAndname FROM {tableName} Where CompFedId = {payerId}"
+                ' These two views are read without R_NAME2. Each field is wrapped in ifnull, since in
+                ' SQLite a NULL operand makes the whole concatenation NULL.
+                strGetRecipientsForPayer = $"Select {tableName}.PERSID AS Id, ifnull({tableName}.R_SSN, '') || ' | ' || ifnull({tableName}.R_FNAME, '') || ' ' || ifnull({tableName}.R_LNAME, '') AS TaxIdAndname FROM {tableName} Where CompFedId = {payerId}"
             Else
                 ' The alias is spelled TaxIdAndname, but DataTable column lookup ignores case when
                 ' there is no exact-case match, so the loop below still finds it.
