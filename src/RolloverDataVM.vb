@@ -102,7 +102,8 @@ Public Class RolloverDataVM
                 PriorPathNameTFP = Replace(PriorPathNameTFP, "2015", "2016")
                 PriorLocation = PriorPathNameTFP
                 PriorSoftware = PriorYearTfp
-            ElseIf PriorPathName = String.Empty AndAlso PriorPathNameTFP = String.Empty Then
+            End If
+            If PriorPathName = String.Empty AndAlso PriorPathNameTFP = String.Empty Then
                 PriorPathNameACA = GetSetting(PriorYearAca, "Settings", "dataPath", "")
                 If PriorPathNameACA <> String.Empty Then
                     PriorLocation = PriorPathNameACA
@@ -123,7 +124,8 @@ Public Class RolloverDataVM
                 PriorPathName = GetSetting(PriorYearLsl, "Settings", "dataPath", "")
                 PriorLocation = PriorPathName
                 PriorSoftware = PriorYearLsl
-            ElseIf PriorPathName = String.Empty AndAlso PriorPathNameTFP = String.Empty Then
+            End If
+            If PriorPathName = String.Empty AndAlso PriorPathNameTFP = String.Empty Then
                 PriorPathNameACA = GetSetting(PriorYearAca, "Settings", "dataPath", "")
                 If PriorPathNameACA <> String.Empty Then
                     PriorLocation = PriorPathNameACA
@@ -182,7 +184,7 @@ Public Class RolloverDataVM
             ' Stores the path and software just found and resets Status to empty. A later call
             ' with the same title then takes the Trim(Status) = String.Empty branch and
             ' returns the path again.
-            If PriorLocation <> "NotFound" AndAlso Status <> "Not Now" Then
+            If PriorLocation <> "NotFound" AndAlso Status <> "Not Now" AndAlso Status <> "Imported" AndAlso Status <> "Multiple" Then
                 sqlquery = "UPDATE Setting SET SoftwareTitle = '" & SqlText(PriorSoftware) & "', "
                 sqlquery &= "PriorVersion_DirectoryName = '" & SqlText(PriorLocation) & "', "
                 sqlquery &= "Status = '' "
@@ -344,6 +346,8 @@ Public Class RolloverDataVM
         foundRecipients = DtRecipients.Select(strExpression)
         If foundRecipients.Length > 0 Then
             DtRecipientsPerPayer = foundRecipients.CopyToDataTable
+        Else
+            DtRecipientsPerPayer = DtRecipients.Clone()
         End If
         accessRecipientList = DtRecipientsPerPayer
     End Function
@@ -529,6 +533,8 @@ Public Class RolloverDataVM
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Import Payer Data", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+        Finally
+            _Context.Database.Connection.Close()
         End Try
     End Function
 
@@ -611,6 +617,7 @@ Public Class RolloverDataVM
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Import Payer Data", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
         Finally
+            _Context.Database.Connection.Close()
             ' Walks backwards so RemoveAt does not shift rows that have not been visited yet.
             ' Because this is in Finally, the payer leaves DtPayers even when its import
             ' failed.
@@ -788,6 +795,7 @@ Public Class RolloverDataVM
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Import Payer Data", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
         Finally
+            connection.Close()
             sqlQuery = "UPDATE Setting SET Status = 'Imported'"
             CurrMdiHostVm.UpdateDetails(sqlQuery)
             sqlQuery = "UPDATE BusinessEntity SET Description = ''"
