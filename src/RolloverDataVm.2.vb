@@ -376,8 +376,9 @@ Public Class RolloverDataVm
 				DtPayers.Clear()
 				' gather data from viewTempFilers
 				Dim selectTempTable = "Select * FROM viewTempFilers;"
-				' DtViewPayers is not cleared before Fill, so a second call appends the view rows
-				' again unless the table has a primary key.
+				' DtViewPayers is cleared before Fill, so a second call does not append the view
+				' rows again.
+				DtViewPayers.Clear()
 				Using conn As New SQLiteConnection(Base.DataConnString)
 					Try
 						conn.Open()
@@ -842,10 +843,10 @@ Public Class RolloverDataVm
 			DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, sqlString, Nothing)
 
 			'Hidden state code for selected filer.
-			sqlString = "DELETE FROM TempStateId WHERE FilerID <> @payerId"
-			DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, sqlString, {New SQLiteParameter("@payerId", payerid)})
 			sqlString = "INSERT INTO StateCode (StateCode, StateId) 
 				SELECT StateCode, StateId from TempStateID where FilerID = @payerId"
+			DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, sqlString, {New SQLiteParameter("@payerId", payerid)})
+			sqlString = "DELETE FROM TempStateId WHERE FilerID = @payerId"
 			DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, sqlString, {New SQLiteParameter("@payerId", payerid)})
 			sqlString = "SELECT Id from Filer WHERE FilerEntityId = " & filerEntityId
 			newFilerId = CurrMdiHostVm.GetDetails(sqlString).Rows(0)("Id").ToString()
@@ -1101,8 +1102,8 @@ Public Class RolloverDataVm
 			Using conn As New SQLiteConnection(Base.DataConnString)
 				Try
 					conn.Open()
-					' All rows commit together. An insert error skips Commit and is swallowed, so
-					' nothing from this call is kept and no message appears.
+					' All rows commit together. An insert error skips Commit, so nothing from this
+					' call is kept, and its message is shown.
 					Dim tr As SQLiteTransaction = conn.BeginTransaction(IsolationLevel.ReadCommitted)
 					Using AccessCmd As New SQLiteCommand(sqlString, conn)
 						AccessCmd.CommandText = sqlString
@@ -1123,6 +1124,7 @@ Public Class RolloverDataVm
 						tr.Commit()
 					End Using
 				Catch ex As Exception
+					MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Import Prior Year Data")
 				Finally
 				End Try
 			End Using
