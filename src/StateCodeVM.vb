@@ -77,9 +77,9 @@ Public Class StateCodeVM
         strQuery = "update tax SET tax.StateIdNo2 = st.StateId from IrsFormData1099b tax inner join StateCode st on tax.RecipientIrsFormDataId = st.FilerId AND UPPER(tax.State2) = st.StateCode"
         LanraNix.Utilities.DBUtils.ExecuteLongQuery(DBConnString, strQuery)
 
-        strQuery = "update tax SET tax.StateIdNo1 = st.StateId from IrsFormData1099Div tax inner join StateCode st on tax.TaxYear = st.FilerId AND UPPER(tax.State1) = st.StateCode"
+        strQuery = "update tax SET tax.StateIdNo1 = st.StateId from IrsFormData1099Div tax inner join StateCode st on tax.RecipientIrsFormDataId = st.FilerId AND UPPER(tax.State1) = st.StateCode"
         LanraNix.Utilities.DBUtils.ExecuteLongQuery(DBConnString, strQuery)
-        strQuery = "update tax SET tax.StateIdNo2 = st.StateId from IrsFormData1099Div tax inner join StateCode st on tax.TaxYear = st.FilerId AND UPPER(tax.State2) = st.StateCode"
+        strQuery = "update tax SET tax.StateIdNo2 = st.StateId from IrsFormData1099Div tax inner join StateCode st on tax.RecipientIrsFormDataId = st.FilerId AND UPPER(tax.State2) = st.StateCode"
         LanraNix.Utilities.DBUtils.ExecuteLongQuery(DBConnString, strQuery)
 
         strQuery = "update tax SET tax.StateIdNo1 = st.StateId from IrsFormData1099G tax inner join StateCode st on tax.RecipientIrsFormDataId = st.FilerId AND UPPER(tax.State1) = st.StateCode"
