@@ -27,7 +27,7 @@ Public Class UpgradeVersionVM
             End If
 
         Catch ex As Exception
-
+            result = "Error occurs when saving the Product Key."
         Finally
             ' The connection is closed in Finally so it is released even when the update throws.
             _Context.Database.Connection.Close()
