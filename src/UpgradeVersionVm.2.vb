@@ -79,7 +79,7 @@ Public Class UpgradeVersionVm
             End If
 
         Catch ex As Exception
-
+            updateResult = "Error occurs when saving the Product Key."
         End Try
 
         Return updateResult
