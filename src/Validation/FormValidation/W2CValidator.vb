@@ -265,7 +265,7 @@ Namespace Validation.FormValidation
 			' sum. Val also stops at the first character it can't read, so "1,000" reads as 1.
 			' Example: 120,000 in Box 3 plus 8,000 in Box 7 gives 128,000, which is flagged.
 			If Val(formVm.SSwagesReported) + Val(formVm.SStipsReported) > Convert.ToDouble(Convert.ToDecimal(127200.0)) Then
-				RetErrors.Add("Validation Box 3 and 7 Reported|PRE_BOX8", "Social Security Wage (Previously Reported Box 3) + Social Security Tips (Previously Reported Box 7) must not be more than $127,200.00.")
+				RetErrors.Add("Validation Box 3 and 7 Reported|PRE_BOX3", "Social Security Wage (Previously Reported Box 3) + Social Security Tips (Previously Reported Box 7) must not be more than $127,200.00.")
 			End If
 
 
@@ -406,7 +406,7 @@ Namespace Validation.FormValidation
 			If (Not String.IsNullOrEmpty(formVm.WagesCorrect) And Not String.IsNullOrEmpty(formVm.FederalTaxCorrect)) Then
 				If Double.Parse(formVm.WagesCorrect) + otherCorrrect < Double.Parse(formVm.FederalTaxCorrect) Then
 					If Not String.IsNullOrEmpty(formVm.WagesCorrect) AndAlso Not String.IsNullOrEmpty(formVm.FederalTaxCorrect) Then
-						RetErrors.Add("Validation Box 1 and 2 blank|PRE_ST_WAGE1", "Amounts in Box 2 Correct Information cannot be larger than amounts in Box 1 Correct + Box 14 Correct Information.")
+						RetErrors.Add("Validation Box 1 and 2 blank|CORR_BOX2", "Amounts in Box 2 Correct Information cannot be larger than amounts in Box 1 Correct + Box 14 Correct Information.")
 					End If
 				End If
 			End If
