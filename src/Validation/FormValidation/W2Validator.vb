@@ -96,7 +96,7 @@ Public Class W2Validator
             End If
 
             'Check for invalid employer name
-            If (Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)")) Then
+            If (Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)")) Then
                 RetErrors.Add("Validation EmployerName Contain", "Invalid Payer Name. Payer's Name may only contain A-Z, 0-9, hyphens, periods and apostrophes.")
             End If
 
