@@ -30,7 +30,7 @@ Namespace Validation.FormValidation
             ' Object, which is converted to text for parsing. Example: "4" passes, while "7" or
             ' "X" adds the box 3 error.
             If Integer.TryParse(IIf(String.IsNullOrEmpty(formVm.DistributionCode), 0, formVm.DistributionCode), BOXAmount) Then
-                If BOXAmount > 6 Then
+                If BOXAmount > 6 OrElse (BOXAmount < 1 AndAlso Not String.IsNullOrEmpty(formVm.DistributionCode)) Then
                     RetErrors.Add("Validation Box 3|BOX3", "Please provide 1,2,3,4,5 or 6 in box 3.")
                 End If
             Else
