@@ -18,7 +18,7 @@ Public Module ValidationList
             If amount.Length > 0 Then
                 tempAmount = Replace(amount, ",", String.Empty)
             End If
-            If tempAmount.Substring(0, 1) = "-" Then
+            If tempAmount.StartsWith("-", StringComparison.Ordinal) Then
                 ValidateIrsAmountWithZeroAllowed = False
             End If
         End If
@@ -72,9 +72,9 @@ Public Module ValidationList
     End Function
     Function IsValidStateInfo(ByRef stateCode As String, ByRef stateId As String, ByRef stateIncome As String) As Boolean
         Dim tempStateIncome As String = String.Empty
-        Dim tempStateCode As String = String.Empty
-        Dim tempStateId As String = String.Empty
-        Dim tempLocalInc As String = String.Empty
+        Dim tempStateCode As String = If(stateCode, String.Empty)
+        Dim tempStateId As String = If(stateId, String.Empty)
+        Dim tempLocalInc As String = If(stateIncome, String.Empty)
         IsValidStateInfo = True
         If tempStateCode = String.Empty AndAlso tempStateId = String.Empty AndAlso tempLocalInc = String.Empty Then
             IsValidStateInfo = True
@@ -84,7 +84,7 @@ Public Module ValidationList
             End If
             If tempStateIncome.Length > 13 Then
                 IsValidStateInfo = False
-            ElseIf tempStateIncome.Substring(0, 1) = "-" Then
+            ElseIf tempStateIncome.StartsWith("-", StringComparison.Ordinal) Then
                 IsValidStateInfo = False
             End If
             If Val(tempStateIncome) > 0 Then
