@@ -196,9 +196,9 @@ Public Module ValidationTaxId
         'check whether the prefix falls within the valid list of internal revenue service
         Dim prefix As String = StringUtil.GetLeft(ein, 2)
         ' The prefix must appear in lkupEinValidPrefixes. An empty table rejects every EIN.
-        With New TaxSoftwareDBModelContainer
-            Return .lkupEinValidPrefixes.Any(Function(e) e.EinPrefix.Equals(prefix, System.StringComparison.CurrentCultureIgnoreCase))
-        End With
+        Using db As New TaxSoftwareDBModelContainer
+            Return db.lkupEinValidPrefixes.Any(Function(e) e.EinPrefix.Equals(prefix, System.StringComparison.CurrentCultureIgnoreCase))
+        End Using
     End Function
 End Module
 End Namespace
