@@ -347,7 +347,7 @@ Public Class Validator1094C
             (Not String.IsNullOrEmpty(formVm.ProviderContactFirstName.Trim) AndAlso String.IsNullOrEmpty(formVm.ProviderContactLastName.Trim)) Then
             ' Only a half-filled provider contact name is rejected here. Both names blank is left
             ' to the provider all-or-nothing rule.
-            RetErrors.Add("Validation ContactName", "The Contact name in Box 15 is required.")
+            RetErrors.Add("Validation ProviderContactName", "The Contact name in Box 15 is required.")
         End If
 
         If String.IsNullOrEmpty(formVm.ContactTitle.Trim) Then
