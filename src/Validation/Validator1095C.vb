@@ -362,9 +362,9 @@ Namespace Validation
 
             Next
 
-            ' Counts of 1 through 10 raise the message; 0, 11 and 12 do not. For example, 1G in 3
+            ' Counts of 1 through 11 raise the message; 0 and 12 do not. For example, 1G in 3
             ' months gives chG1 = 3 and an error.
-            If chG1 > 0 And chG1 < 11 Then
+            If chG1 > 0 And chG1 < 12 Then
                 RetErrors("Validation Offer of Coverage|CODE_14_ALL") = "Other codes cannot be used for Line 14 when Code 1G is used."
             End If
 
