@@ -92,7 +92,7 @@ Namespace Validation
             ' "12/31/2019" is 10. Any other length is reported as a bad format without parsing.
             If Not formVm.IsCorrected Then
                 '================================================
-                If formVm.ClosingDate.Trim.Length = 10 Or formVm.ClosingDate.Trim.Length = 8 Or formVm.ClosingDate.Trim.Length = 9 Or formVm.ClosingDate.Trim.Length = 0 Then
+                If formVm.ClosingDate Is Nothing OrElse (formVm.ClosingDate.Trim.Length = 10 Or formVm.ClosingDate.Trim.Length = 8 Or formVm.ClosingDate.Trim.Length = 9 Or formVm.ClosingDate.Trim.Length = 0) Then
 
 
                     If (DateTime.TryParse(formVm.ClosingDate, fromDateObject) Or String.IsNullOrEmpty(formVm.ClosingDate)) Then
