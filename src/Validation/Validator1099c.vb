@@ -109,8 +109,8 @@ Inherits ValidatorBase
         If String.IsNullOrEmpty(formVm.EventCode) Then
             RetErrors.Add("Valid not full code information|f6", "Please select a code for box 6.")
         Else
-            ' The pattern accepts any string made only of the letters A to H, in either case.
-            If System.Text.RegularExpressions.Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]*$)") = False Then
+            ' The pattern accepts a single letter from A to H, in either case.
+            If System.Text.RegularExpressions.Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]$)") = False Then
                 RetErrors.Add("Valid not full code information|f6", "Code of Box 6 must be A, B, C, D, E, F, G or H.")
             End If
         End If
