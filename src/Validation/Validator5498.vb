@@ -125,9 +125,9 @@ Public Class Validator5498
                     RetErrors.Add("Validation Code|BOX15B", "Box 15b should have code(s) from the following list: A, B, C, D, E, F, G or H.")
                 End If
             Else
-                ' The pattern is unanchored: it passes when two adjacent letters A to G appear
-                ' anywhere. For example "AB" passes and "AH" does not.
-                Dim pattern As String = "([a-g]|[A-G])([a-g]|[A-G])"
+                ' The pattern is anchored: it passes only when every character is a letter A to G.
+                ' For example "AB" passes and "AH" does not.
+                Dim pattern As String = "^([a-g]|[A-G])([a-g]|[A-G])+$"
                 If Not Text.RegularExpressions.Regex.IsMatch(formVm.CodeAsset, pattern) Then
                     Dim codeAsset As String = UCase(formVm.CodeAsset)
                     ' The H message is given only when H is first or last, for example "HA". Other
