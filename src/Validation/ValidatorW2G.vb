@@ -114,7 +114,7 @@ Public Class ValidatorW2G
 
         Dim arParams(1) As SQLite.SQLiteParameter
         ' The state name is matched upper-cased against the state table.
-        arParams(0) = New SQLite.SQLiteParameter("@StateCode", formVm.StateName.ToUpper())
+        arParams(0) = New SQLite.SQLiteParameter("@StateCode", If(formVm.StateName, "").ToUpper())
         Dim ds As DataSet
         ds = Utilities.DbUtils.ExecuteSqLiteDataset(System.Configuration.ConfigurationManager.ConnectionStrings("TaxSoftwareConnection").ToString(), Utilities.QueryBuilder.GetState, arParams)
         If Not ds.Tables(0) Is Nothing Then
