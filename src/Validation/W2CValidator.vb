@@ -108,10 +108,9 @@ Public Class W2CValidator : Inherits ValidatorBase
 
         Dim year As Integer
 
-        ' Or does not short-circuit, so TryParse always runs. An empty box c leaves year at 0,
-        ' which is below 1990, so a blank year is reported. The upper bound is
+        ' A blank or non-numeric box c fails TryParse, so it is reported. The upper bound is
         ' BaseVm.SoftwareTaxYear, so a year equal to it passes.
-        If (String.IsNullOrEmpty(formVm.YearCorrected) Or Integer.TryParse(formVm.YearCorrected, year)) AndAlso (year < 1990 Or year > BaseVm.SoftwareTaxYear) Then
+        If Not Integer.TryParse(formVm.YearCorrected, year) OrElse year < 1990 OrElse year > BaseVm.SoftwareTaxYear Then
             RetErrors.Add("Validation YearCorrecter|Year", "Box c must be after the year of 1900 and cannot be greater than current year.")
         End If
 
@@ -154,7 +153,7 @@ Public Class W2CValidator : Inherits ValidatorBase
         End If
         ' Both entity names must match the anchored pattern. It allows letters, digits, spaces,
         ' apostrophes, hyphens and periods, and * means an empty name passes.
-        If Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)") Then
+        If Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)") Then
             RetErrors.Add("Validation EmployerName Contain", "Invalid Payer Name. Payer's Name may only contain A-Z, 0-9, hyphens, periods and apostrophes.")
         End If
 
