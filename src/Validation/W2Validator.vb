@@ -118,8 +118,8 @@ Namespace Validation
 			End If
 
 			'-Company Name
-			If Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or
-				Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)") Then
+			If Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or
+				Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)") Then
 				RetErrors.Add("Validation EmployerName Contain", "Invalid Payer Name. Payer's Name may only contain A-Z, 0-9, hyphens, periods and apostrophes.")
 			End If
 
@@ -403,7 +403,7 @@ Namespace Validation
 				End If
 			End If
 			If Not String.IsNullOrEmpty(formVm.CodeD) Then
-				If String.IsNullOrEmpty(formVm.CodeB) OrElse String.IsNullOrEmpty(formVm.CodeC) OrElse String.IsNullOrEmpty(formVm.CodeD) Then
+				If String.IsNullOrEmpty(formVm.CodeA) OrElse String.IsNullOrEmpty(formVm.CodeB) OrElse String.IsNullOrEmpty(formVm.CodeC) Then
 					RetErrors.Add("Validation Box 12Code Order|f12c1", "12d cannot be filled in unless 12a, 12b and 12c is filled.")
 				End If
 			End If
@@ -446,10 +446,10 @@ Namespace Validation
 				RetErrors.Add("Duplicate CodeCD|f12c1", "The Box 12C Code cannot use the same code as the Box 12D Code.")
 			End If
 
-			If (formVm.CodeA = "FF" AndAlso (Val(formVm.AmtA) > Code12FfAmount)) OrElse
-				 (formVm.CodeB = "FF" AndAlso (Val(formVm.AmtB) > Code12FfAmount)) OrElse
-				 (formVm.CodeC = "FF" AndAlso (Val(formVm.AmtC) > Code12FfAmount)) OrElse
-				 (formVm.CodeD = "FF" AndAlso (Val(formVm.AmtD) > Code12FfAmount)) Then
+			If (formVm.CodeA.ToUpper = "FF" AndAlso (Val(formVm.AmtA) > Code12FfAmount)) OrElse
+				 (formVm.CodeB.ToUpper = "FF" AndAlso (Val(formVm.AmtB) > Code12FfAmount)) OrElse
+				 (formVm.CodeC.ToUpper = "FF" AndAlso (Val(formVm.AmtC) > Code12FfAmount)) OrElse
+				 (formVm.CodeD.ToUpper = "FF" AndAlso (Val(formVm.AmtD) > Code12FfAmount)) Then
 				' The $10,450 in this text must match Code12FfAmount. Any number of offending
 				' boxes yields one message, keyed to Box 12a.
 				RetErrors.Add("Validation Code 12 Amount|f12a2",
@@ -477,14 +477,14 @@ Namespace Validation
 
 			If Not String.IsNullOrEmpty(formVm.LocalIncome1) Then
 				' A blank or zero Box 19 is never reported. Box 19a equal to Box 18a, such as 500
-				' and 500, is reported.
-				If Val(formVm.LocalIncome1) <> 0 AndAlso (Val(formVm.LocalIncome1) >= Val(formVm.LocalWages1)) Then
+				' and 500, is allowed.
+				If Val(formVm.LocalIncome1) <> 0 AndAlso (Val(formVm.LocalIncome1) > Val(formVm.LocalWages1)) Then
 					RetErrors.Add("Validation Box 18a and Box 19a|f18a", "Amount in Box 19a must be less than or equal to amount in Box 18a.")
 				End If
 			End If
 
 			If Not String.IsNullOrEmpty(formVm.LocalIncome2) Then
-				If Val(formVm.LocalIncome2) <> 0 AndAlso (Val(formVm.LocalIncome2) >= Val(formVm.LocalWages2)) Then
+				If Val(formVm.LocalIncome2) <> 0 AndAlso (Val(formVm.LocalIncome2) > Val(formVm.LocalWages2)) Then
 					RetErrors.Add("Validation Box 18b and Box 19b|f18b", "Amount in Box 19b must be less than or equal to amount in Box 18b.")
 				End If
 			End If
