@@ -74,7 +74,7 @@ Public Class W3Validator
         End If
 
         ' State code "X" requires the state ID in Box 15 to be blank.
-        If (formVm.StateCode.Equals("X") And Not String.IsNullOrWhiteSpace(formVm.StateId)) Then
+        If ("X".Equals(formVm.StateCode) And Not String.IsNullOrWhiteSpace(formVm.StateId)) Then
             RetErrors.Add("Validation Box 15|f15", "Box 15 must be left blank if the state selected is""X"".")
         End If
 
