@@ -45,8 +45,8 @@ Public Module ValidationList
         Return result
     End Function
     Public Function isValidStateInfo(ByRef stateCode As String, ByRef stateId As String, ByRef stateIncome As String) As Boolean
-        Dim result As Boolean, temp As String
-        Dim sCode As String = String.Empty, sNo As String = String.Empty, sAmt As String = String.Empty
+        Dim result As Boolean, temp As String = String.Empty
+        Dim sCode As String = If(stateCode, String.Empty), sNo As String = If(stateId, String.Empty), sAmt As String = If(stateIncome, String.Empty)
 
         result = True
 
@@ -62,7 +62,7 @@ Public Module ValidationList
 
             If temp.Length > 13 Then
                 result = False
-            ElseIf temp.Substring(0, 1) = "-" Then
+            ElseIf temp.StartsWith("-") Then
                 result = False
             End If
 
