@@ -24,14 +24,14 @@ Public Class Validator1094C
 	Public Function CheckBlankPartThree(ByRef formVm As IrsForm1094Cvm) As Boolean
 		' Part III counts as blank only if row 23 is fully unset and no month in rows 24 to 35
 		' has any entry. The loop expects every monthly list to hold at least 12 entries.
-		Dim blankPartThree As Boolean = If(formVm.P3AllMonthsEssentitalOffer <> True OrElse formVm.P3AllMonthsEssentitalOffer Is Nothing, True, False)
+		Dim blankPartThree As Boolean = If(formVm.P3AllMonthsEssentitalOffer Is Nothing, True, False)
 		blankPartThree = If(blankPartThree = False, False, If(String.IsNullOrEmpty(formVm.P3AllMonthsSection4980HCount) = False, False, blankPartThree))
 		blankPartThree = If(blankPartThree = False, False, If(String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) = False, False, blankPartThree))
 		blankPartThree = If(blankPartThree = False, False, If(formVm.P3AllMonthsAggregatedGroup = False, blankPartThree, False))
 		blankPartThree = If(blankPartThree = True, formVm.P3AllMonthsSection4980HRelief = False, False)
 		If blankPartThree = True Then
 			For index As Integer = 0 To 11
-				If formVm.CheckEssentialList(index) Or Not String.IsNullOrEmpty(formVm.Section4980HList(index)) Or Not String.IsNullOrEmpty(formVm.TotalALEList(index)) Or formVm.CheckGroupList(index) = True Then
+				If formVm.CheckEssentialList(index) Or formVm.CheckEssentialListNo(index) Or Not String.IsNullOrEmpty(formVm.Section4980HList(index)) Or Not String.IsNullOrEmpty(formVm.TotalALEList(index)) Or formVm.CheckGroupList(index) = True Then
 					blankPartThree = False
 				End If
 			Next
