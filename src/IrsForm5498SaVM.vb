@@ -112,13 +112,11 @@ Public Class IrsForm5498SaVM
     Public Function RetrieveRecipientData(ByRef RecipientId As Integer, ByRef FilerId As Integer) As DataTable
         Try
             'retrieve data from database table
-            DtTax.Clear()
             Dim params(2) As SqlClient.SqlParameter
             params(0) = New SqlClient.SqlParameter("@FilerId", FilerId)
             params(1) = New SqlClient.SqlParameter("@RecipientId", RecipientId)
 
-            DtTax = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientByFilerAndRecipient", params).Tables(0)
-            Return DtTax
+            Return DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientByFilerAndRecipient", params).Tables(0)
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
