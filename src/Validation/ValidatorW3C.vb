@@ -143,8 +143,8 @@ Public Class ValidatorW3C
 
         'Box C
         If Not String.IsNullOrWhiteSpace(formVm.TotalFormCount) Then
-            ' Only the exact text "0" is rejected here.
-            If formVm.TotalFormCount.Equals("0") Then
+            ' A count of zero or less, read through Val, is rejected here.
+            If Val(formVm.TotalFormCount) <= 0 Then
                 RetErrors.Add("Validation Box C|C", " Box C must be greater than 0.")
             Else
                 ' Over 250 forms, read through Val, shows an information box but adds no error, so

@@ -52,10 +52,10 @@ Public Class W3Validator
             End If
         End If
 
-        ' Only the exact text "0" is rejected. More than 250 forms shows a message but adds no
+        ' A count of zero or less is rejected. More than 250 forms shows a message but adds no
         ' error.
         If Not String.IsNullOrWhiteSpace(formVm.TotalW2) Then
-            If formVm.TotalW2.Equals("0") Then
+            If Val(formVm.TotalW2.Replace(",", "")) <= 0 Then
                 RetErrors.Add("Validation Box C|C", " Box C must be greater than 0.")
             Else
                 If Val(formVm.TotalW2.Replace(",", "")) > 250 Then
