@@ -29,7 +29,7 @@ Public Module ValidationList
             ' "1234567890.12", which is 13 characters and passes.
             If temp.Length > 13 Then
                 result = False
-            ElseIf temp.Substring(0, 1) = "-" Then
+            ElseIf temp.StartsWith("-") Then
                 result = False
             End If
 

@@ -38,7 +38,7 @@ Public Module ValidationList
             End If
             If tempAmount.Length > 13 Then
                 IsValidIrsAmount = False
-            ElseIf tempAmount.Substring(0, 1) = "-" Then
+            ElseIf tempAmount.StartsWith("-", StringComparison.Ordinal) Then
                 IsValidIrsAmount = False
             End If
             If tempAmount.Length > 10 AndAlso InStr(tempAmount, DecimalPoint) = 0 Then
