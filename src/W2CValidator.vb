@@ -214,7 +214,7 @@ Public Class W2CValidator : Inherits ValidatorBase
         ' An empty name matches, because the character class may repeat zero times. The class
         ' allows letters, digits, spaces, apostrophes, hyphens and periods. Both EntityName1 and
         ' EntityName2 are tested, and either one failing adds a single message.
-        If (Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or Not Regex.IsMatch(formVm.CurrRecipientVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)")) Then
+        If (Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or Not Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)")) Then
             RetErrors.Add("Validation EmployerName", "Invalid Employer Name. Employer's name may only contain A-Z, 0-9, hyphens, periods and apostrophes.")
         End If
 

@@ -149,8 +149,8 @@ Public Class W2Validator
         End If
 
         ' Validate Employer business name
-        If Not System.Text.RegularExpressions.Regex.IsMatch(formVm.CurrRecipientVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or
-            Not System.Text.RegularExpressions.Regex.IsMatch(formVm.CurrRecipientVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)") Then
+        If Not System.Text.RegularExpressions.Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName1, "(^[a-zA-Z0-9' '\'\-\.]*$)") Or
+            Not System.Text.RegularExpressions.Regex.IsMatch(formVm.CurrRecipientVm.ParentFilerVm.EntityName2, "(^[a-zA-Z0-9' '\'\-\.]*$)") Then
             RetErrors.Add("Validation EmployerName Contain", "Invalid Employer Name. Employer's name may only contain A-Z, 0-9, hyphens, periods and apostrophes.")
         End If
 
