@@ -270,7 +270,7 @@ Namespace Validation.FormValidation
 
 
 			If Val(formVm.SSwagesCorrect) + Val(formVm.SStipsCorrect) > Convert.ToDouble(Convert.ToDecimal(127200.0)) Then
-				RetErrors.Add("Validation Box 3 and 7 Correct|CORR_BOX8", "Social Security Wage (Corrected Box 3) + Social Security Tips (Corrected Box 7) must not be more than $127,200.00.")
+				RetErrors.Add("Validation Box 3 and 7 Correct|CORR_BOX3", "Social Security Wage (Corrected Box 3) + Social Security Tips (Corrected Box 7) must not be more than $127,200.00.")
 			End If
 
 			' 7,886.40 equals 127,200 × 0.062, so this cap is tied to the wage cap above and both
@@ -287,11 +287,11 @@ Namespace Validation.FormValidation
 			' all three are filled. Example: 100,000 + 5,000 = 105,000, so a Box 5 of 104,999 is
 			' flagged and 105,000 passes.
 			If Val(formVm.MedicareWagesReported) < (Val(formVm.SSwagesReported) + Val(formVm.SStipsReported)) AndAlso Not (String.IsNullOrEmpty(formVm.SSwagesReported) Or String.IsNullOrEmpty(formVm.SStipsReported) Or String.IsNullOrEmpty(formVm.MedicareWagesReported)) Then
-				RetErrors.Add("Validation Box 5, 3 and 7PRE|PRE_BOX10", "Medicare wages and tips (Previously Reported Box 5) must be greater than Social Security Wage (Previously Reported Box 3) and Social Security Tips (Previously Reported Box 7).")
+				RetErrors.Add("Validation Box 5, 3 and 7PRE|PRE_BOX5", "Medicare wages and tips (Previously Reported Box 5) must be greater than Social Security Wage (Previously Reported Box 3) and Social Security Tips (Previously Reported Box 7).")
 			End If
 
 			If Val(formVm.MedicareWagesCorrect) < (Val(formVm.SSwagesCorrect) + Val(formVm.SStipsCorrect)) AndAlso Not (String.IsNullOrEmpty(formVm.SSwagesCorrect) Or String.IsNullOrEmpty(formVm.SStipsCorrect) Or String.IsNullOrEmpty(formVm.MedicareWagesCorrect)) Then
-				RetErrors.Add("Validation Box 5, 3 and 7CORR|CORR_BOX10", "Medicare wages and tips (Corrected Box 5) must be greater than Social Security Wage (Corrected Box 3) and Social Security Tips (Corrected Box 7).")
+				RetErrors.Add("Validation Box 5, 3 and 7CORR|CORR_BOX5", "Medicare wages and tips (Corrected Box 5) must be greater than Social Security Wage (Corrected Box 3) and Social Security Tips (Corrected Box 7).")
 			End If
 
 			'Error 44
@@ -415,7 +415,7 @@ Namespace Validation.FormValidation
 			' filled.
 			If Val(formVm.SSwagesCorrect) < Val(formVm.SStaxCorrect) Then
 				If Not String.IsNullOrEmpty(formVm.SSwagesCorrect) AndAlso Not String.IsNullOrEmpty(formVm.SStaxCorrect) Then
-					RetErrors.Add("Validation Box 3 and 4 blank|CORR_ST_TAX1", "Amounts in Box 4 Correct Information cannot be larger than amounts in Box 3 Correct Information.")
+					RetErrors.Add("Validation Box 3 and 4 blank|CORR_BOX4", "Amounts in Box 4 Correct Information cannot be larger than amounts in Box 3 Correct Information.")
 				End If
 			End If
 
@@ -423,7 +423,7 @@ Namespace Validation.FormValidation
 			' filled.
 			If Val(formVm.MedicareWagesCorrect) < Val(formVm.MedicareTaxCorrect) Then
 				If Not String.IsNullOrEmpty(formVm.MedicareWagesCorrect) AndAlso Not String.IsNullOrEmpty(formVm.MedicareTaxCorrect) Then
-					RetErrors.Add("Validation Box 5 and 6 blank|CORR_LC_WAGE1", "Amounts in Box 6 Correct Information cannot be larger than amounts in Box 5 Correct Information.")
+					RetErrors.Add("Validation Box 5 and 6 blank|CORR_BOX6", "Amounts in Box 6 Correct Information cannot be larger than amounts in Box 5 Correct Information.")
 				End If
 			End If
 			' This is the same Box 14 total as above, computed again for the state-tax limits.
@@ -436,25 +436,25 @@ Namespace Validation.FormValidation
 			' not limited here. Example: wages 2,000 and a Box 14 total of 500 allow state tax up
 			' to 2,500, and 2,600 is flagged.
 			If Not String.IsNullOrEmpty(formVm.AmtStateTax1Correct) AndAlso Val(formVm.AmtStateWages1Correct) <> 0 AndAlso Val(formVm.AmtStateTax1Correct) > Val(formVm.AmtStateWages1Correct) + B14Val16_17 Then
-				RetErrors.Add("Validation Box 16a and Box 17a|f16a", "Amounts in Box 17_1 Correct Information cannot be larger than amounts in Box 16_1 + Box14 Correct Information.")
+				RetErrors.Add("Validation Box 16a and Box 17a|CORR_ST_TAX1", "Amounts in Box 17_1 Correct Information cannot be larger than amounts in Box 16_1 + Box14 Correct Information.")
 			End If
 
 			' The same limit applies to the second state line, with the same Box 14 total added.
 			If Not String.IsNullOrEmpty(formVm.AmtStateTax2Correct) AndAlso Val(formVm.AmtStateWages2Correct) <> 0 AndAlso Val(formVm.AmtStateTax2Correct) > Val(formVm.AmtStateWages2Correct) + B14Val16_17 Then
-				RetErrors.Add("Validation Box 16b and Box 17b|f16b", "Amounts in Box 17_2 Correct Information cannot be larger than amounts in Box 16_2 + Box14 Correct Information.")
+				RetErrors.Add("Validation Box 16b and Box 17b|CORR_ST_TAX2", "Amounts in Box 17_2 Correct Information cannot be larger than amounts in Box 16_2 + Box14 Correct Information.")
 			End If
 
 
 			' Box 19 may equal Box 18 on each local line, and both must be filled for the message.
 			If Val(formVm.AmtLocalWages1Correct) < Val(formVm.AmtLocalTax1Correct) Then
 				If Not String.IsNullOrEmpty(formVm.AmtLocalWages1Correct) AndAlso Not String.IsNullOrEmpty(formVm.AmtLocalTax1Correct) Then
-					RetErrors.Add("Validation Box 18 and 19 blank|CORR_ST_TAX2", "Amounts in Box 19_1 Correct Information cannot be larger than amounts in Box 18_1 Correct Information.")
+					RetErrors.Add("Validation Box 18 and 19 blank|CORR_LC_TAX1", "Amounts in Box 19_1 Correct Information cannot be larger than amounts in Box 18_1 Correct Information.")
 				End If
 			End If
 
 			If Val(formVm.AmtLocalWages2Correct) < Val(formVm.AmtLocalTax2Correct) Then
 				If Not String.IsNullOrEmpty(formVm.AmtLocalWages2Correct) AndAlso Not String.IsNullOrEmpty(formVm.AmtLocalTax2Correct) Then
-					RetErrors.Add("Validation Box 18 and 19 blank2|PRE_LC_WAGE2", "Amounts in Box 19_2 Correct Information cannot be larger than amounts in Box 18_2 Correct Information.")
+					RetErrors.Add("Validation Box 18 and 19 blank2|CORR_LC_TAX2", "Amounts in Box 19_2 Correct Information cannot be larger than amounts in Box 18_2 Correct Information.")
 				End If
 			End If
 
