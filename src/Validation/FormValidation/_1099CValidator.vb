@@ -22,9 +22,9 @@ Public Class _1099CValidator
         formVm.Description2 = CheckStringField(formVm.Description2, "f4b")
         Dim foobar As String = String.Empty
         If formVm.IsCorrected = True Then foobar = " or all amount boxes should be zero"
-        ' Empty text matches, and so does any run of these letters, e.g. "ab". EventCode must not
+        ' Empty text matches, and so does one of these letters, e.g. "a". EventCode must not
         ' be Nothing.
-        If Not Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]*$)") Then
+        If Not Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]?$)") Then
             RetErrors.Add("Valid not full state information|f6", "Box 6 must in a-h or A-H.")
         End If
 

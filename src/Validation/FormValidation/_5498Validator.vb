@@ -57,9 +57,9 @@ Public Class _5498Validator
                     RetErrors.Add("Validation Code|BOX15b", "You should select up to code(s) from the following list: A, B, C, D, E, F, G or H.")
                 End If
             Else
-                ' For longer codes, the pattern looks for two adjacent letters A–G anywhere in the
-                ' text. A failing code that starts or ends with H gets the single-code-H message.
-                If Not Regex.IsMatch(formVm.CodeAsset, "([a-g]|[A-G])([a-g]|[A-G])") Then
+                ' For longer codes, the pattern needs every character to be a letter A–G. A
+                ' failing code that starts or ends with H gets the single-code-H message.
+                If Not Regex.IsMatch(formVm.CodeAsset, "^([a-g]|[A-G])([a-g]|[A-G])+$") Then
                     Dim strCodeAsset As String = UCase(formVm.CodeAsset)
                     If strCodeAsset.EndsWith("H") Or strCodeAsset.StartsWith("H") Then
                         RetErrors.Add("Validation Code|BOX15b", "Code H means that more than two types of assets( listed in A through G) are held in this IRA. When selecting H, only 1 code is allowed.")
