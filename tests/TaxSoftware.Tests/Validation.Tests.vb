@@ -148,6 +148,12 @@ Public Class ValidationTests
         End If
     End Sub
 
+    ''' <summary>An amount made only of commas is reported for its box like any other text that is no amount.</summary>
+    <Fact>
+    Public Sub AmountOfOnlyCommasIsReported()
+        Assert.Equal("Invalid amount in Box 1", Check("W2Validator", "Valid", NewForm("W-2", "Wages=,"))("InValid amount value|f1"))
+    End Sub
+
     ''' <summary>Recipient TIN rule where it differs from the usual one: key, bad-TIN message, missing-TIN message
     ''' ("" where the validator leaves that TIN alone).</summary>
     Private Shared ReadOnly RecipientTin As New Dictionary(Of String, String()) From {
@@ -246,6 +252,24 @@ Public Class ValidationTests
     Public Sub W3For250FormsWarnsToEfile()
         Assert.Empty(Check("W3Validator", "Valid", NewForm("W-3", "TotalW2=250")))
         Assert.Equal({"You have a value of 250 or greater in Box C; the IRS requires that you electronically file."}, _boxes.Texts)
+    End Sub
+
+    ''' <summary>A state or date box never set (Nothing) is checked, not met with an exception that aborts the check.</summary>
+    <Theory>
+    <InlineData("1099-S", "Validation.Validator1099S", "ClosingDate")>
+    <InlineData("W-2G", "Validation.ValidatorW2G", "StateName")>
+    <InlineData("W-3", "Validation.W3Validator", "StateCode")>
+    Public Sub BoxNeverSetIsChecked(form As String, validatorName As String, box As String)
+        Dim vm = NewForm(form)
+        SetBox(vm, box, Nothing)
+        Assert.NotNull(Check(validatorName, "Valid", vm))
+    End Sub
+
+    ''' <summary>Box 19a local tax equal to Box 18a local wages is allowed, as the message says.</summary>
+    <Fact>
+    Public Sub W2LocalTaxEqualToLocalWagesPasses()
+        Dim errors = Check("Validation.W2Validator", "Valid", NewForm("W-2", "LocalityName1=Austin;LocalWages1=500.00;LocalIncome1=500.00"))
+        Assert.DoesNotContain("Validation Box 18a and Box 19a|f18a", errors.Keys)
     End Sub
 
     ''' <summary>The payer screen's checks: e-mail (top-level domains from the data file), password, direct state filing.</summary>
