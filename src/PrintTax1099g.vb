@@ -629,9 +629,8 @@ Public Class PrintTax1099g
             ' removes it again after printing.
             _dataset1.Tables.Add(PrintTable)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one uncollated copy of page 1 only. The laser method passes 0, 0 to print
-            ' all pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one uncollated copy of all pages, as the laser method does.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             ' Clear keeps PrintTable's columns but drops every queued row. The error path does
             ' the same, so after a failed print the forms must be prepared again.

@@ -457,8 +457,8 @@ NoFilers:
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(ReportRows)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints only page 1. The laser version passes 0, 0 to print all pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints all pages, as the laser version does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             ReportRows.Clear()
             ' A DataTable can belong to only one DataSet at a time. The shared ReportRows is

@@ -482,8 +482,8 @@ Public Class PrintTax1099ltc
             _dataset1.Tables.Add(Dt)
 
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints only page 1 of the preprinted layout, one copy, uncollated.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints all pages of the preprinted layout, one copy, uncollated.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             DtListbox.Clear()
             Dt.Clear()

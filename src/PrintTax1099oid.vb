@@ -336,8 +336,8 @@ Public Class PrintTax1099Oid
             cr.SetDataSource(_dataset1.Tables(0))
             Dim pagesToPrint As Integer = 1
 
-            ' One copy, uncollated, page 1 only.
-            cr.PrintToPrinter(pagesToPrint, False, 1, 1)
+            ' One copy, uncollated, all pages.
+            cr.PrintToPrinter(pagesToPrint, False, 0, 0)
             DtListbox.Clear()
             ' Cleared before removal so the next run starts with empty tables.
             ReportRows.Clear()

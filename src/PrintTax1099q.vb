@@ -453,9 +453,8 @@ Public Class PrintTax1099q
             _dataset1.Tables.Add(PrintTax1099q.PrintRows)
 
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one uncollated copy of page 1 only. The laser version passes 0, 0 to print
-            ' all pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one uncollated copy of all pages, as the laser version does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
 
             PrintTax1099q.PrintRows.Clear()

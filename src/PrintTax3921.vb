@@ -426,9 +426,8 @@ Public Class PrintTax3921
             ' printing so the next print can add it to a new DataSet.
             _dataset1.Tables.Add(ReportRows)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one copy of page 1 only. The laser version passes 0, 0 to print all
-            ' pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one copy of all pages, as the laser version does.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             DtListbox.Clear()
             ReportRows.Clear()

@@ -432,8 +432,8 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			_dataset1.Tables.Clear()
 			_dataset1.Tables.Add(Dt)
 			cr.SetDataSource(_dataset1.Tables(0))
-			' Prints copy 1, page 1 only. The laser version passes 0, 0 to print all pages.
-			cr.PrintToPrinter(1, False, 1, 1)
+			' Prints copy 1, all pages, as the laser version does.
+			cr.PrintToPrinter(1, False, 0, 0)
 			DtListbox.Clear()
 			Dt.Clear()
 			' A DataTable can belong to only one DataSet, so Dt must be removed before the

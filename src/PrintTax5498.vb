@@ -523,8 +523,8 @@ Public Class PrintTax5498
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' One uncollated copy of page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' One uncollated copy of all pages.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             DtListbox.Clear()
             Dt.Clear()

@@ -488,8 +488,8 @@ Public Class PrintTax5498esa
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one copy of page 1 only. The laser method passes 0, 0 to print all pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one copy of all pages, as the laser method does.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             DtListbox.Clear()
             Dt.Clear()

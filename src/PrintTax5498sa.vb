@@ -464,8 +464,8 @@ Public Class PrintTax5498sa
             _dataset1.Tables.Add(PrintRows)
             cr.SetDataSource(_dataset1.Tables(0))
 
-            ' Prints one uncollated copy of page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one uncollated copy of all pages.
+            cr.PrintToPrinter(1, False, 0, 0)
 
 
             'Clean Up 

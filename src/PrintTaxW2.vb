@@ -546,8 +546,8 @@ thisExit:
             _Dataset1.Tables.Add(DtPrintable)
 
             cr.SetDataSource(_Dataset1.Tables(0))
-            ' One copy, not collated, page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' One copy, not collated, all pages.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             ' The buffers are cleared and the report is closed and disposed on both success
             ' and failure. The caller must pass a new ReportDocument each time.

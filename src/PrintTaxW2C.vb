@@ -326,8 +326,8 @@ Public Class PrintTaxW2C
             ' what was handed to the report.
             _dataset1.Tables.Add(PendingPrintTable.Copy)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' One copy, uncollated, pages 1 to 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' One copy, uncollated, all pages.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             'Clear
             DtListbox.Clear()

@@ -360,8 +360,8 @@ Public Class PrintTaxW2g
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(PrintRows)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' The page range 1 to 1 prints only the first page.
-            cr.PrintToPrinter(1, False, 1, 1)    'controls which page range to print 
+            ' The page range 0 to 0 prints all pages.
+            cr.PrintToPrinter(1, False, 0, 0)    'controls which page range to print 
             DtListbox.Clear()
             PrintRows.Clear()
             ' PrintRows is Shared and a DataTable can belong to only one DataSet. It must be
