@@ -569,10 +569,12 @@ Public Class PrintTax5498Esa
 
         Try
 
-            ' After a failed print the next call only resets the flag and returns, so one
-            ' request is skipped. The flag is Shared across instances.
+            ' After a failed print the next call only resets the flag, clears the gathered rows
+            ' and returns, so one request is skipped. The flag is Shared across instances.
             If BPrintError Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Sub
             End If
             _dataset1 = New DataSet

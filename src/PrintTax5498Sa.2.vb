@@ -655,10 +655,12 @@ Public Class PrintTax5498Sa
         Dim coming5c As New Print_5135_L58SAC_5498SA_2022_OUTPUT
 
         Try
-            ' After a failed print this call is used up by resetting the flag, and nothing is
-            ' printed.
+            ' After a failed print this call is used up by resetting the flag and clearing the
+            ' gathered rows, and nothing is printed.
             If (BPrintError = True) Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Sub
             End If
 

@@ -442,6 +442,8 @@ Public Class PrintTaxW2G
     Public Sub PrintW2G(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef printOption As String, ByRef year As Integer)
         If BPrintError = True Then
             BPrintError = False
+            DtListbox.Clear()
+            Dt.Clear()
             Exit Sub
         End If
         year = 2
