@@ -492,7 +492,7 @@ Public Class PrintTax1099q
         Catch ex As Exception
             DtListbox.Clear()
             PrintTax1099q.PrintRows.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintTax1099q.PrintRows)
             End If
             cr.Close()

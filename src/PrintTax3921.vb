@@ -440,7 +440,7 @@ Public Class PrintTax3921
             DtListbox.Clear()
             ReportRows.Clear()
             ' ReportRows is removed only if it was already added before the failure.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(ReportRows)
             End If
             cr.Close()
@@ -468,7 +468,7 @@ Public Class PrintTax3921
         Catch ex As Exception
             DtListbox.Clear()
             ReportRows.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(ReportRows)
             End If
             cr.Close()

@@ -446,7 +446,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			Dt.Clear()
 			' The cleanup mirrors the success path so the next print starts with an empty,
 			' detached Dt.
-			If _dataset1.Tables.Count > 0 Then
+			If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
 				_dataset1.Tables.Remove(Dt)
 			End If
 			cr.Close()
@@ -472,7 +472,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 		Catch ex As Exception
 			DtListbox.Clear()
 			Dt.Clear()
-			If _dataset1.Tables.Count > 0 Then
+			If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
 				_dataset1.Tables.Remove(Dt)
 			End If
 			cr.Close()

@@ -531,7 +531,7 @@ Public Class PrintTax5498esa
         Catch ex As Exception
             DtListbox.Clear()
             Dt.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(Dt)
             End If
             cr.Close()

@@ -523,7 +523,7 @@ Public Class PrintTax5498sa
             DtListbox.Clear()
             PrintRows.Clear()
 
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintRows)
             End If
 
