@@ -277,7 +277,8 @@ Public Class PrintTax3921
 
     ''' <summary>
     ''' Masks R_SSN in every ReportRows row. An 11-character value such as 123-45-6789 becomes
-    ''' ***-**-6789. A 10-character value not starting with "00" is kept as is.
+    ''' ***-**-6789. A 10-character value not starting with "00" is kept as is. Any other
+    ''' value prints blank.
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Try
@@ -288,6 +289,7 @@ Public Class PrintTax3921
 
             For intRowCount = 0 To ReportRows.Rows.Count - 1
                 strOrig = ReportRows.Rows(intRowCount)("R_SSN").ToString
+                strOut = String.Empty
                 If (Len(strOrig) = 11 AndAlso strOrig.Substring(0, 3) <> "000") Then
 
                     strOut = "***-**-" & Utilities.StringUtil.GetRight(strOrig, 4)
