@@ -209,9 +209,9 @@ Public Class PrintTaxW2C
             End If
 
             ' Sorts by the display string, which starts with the decrypted TIN. The order
-            ' therefore follows the clear value, not the stored TaxId. This applies only to
-            ' the bottom list.
+            ' therefore follows the clear value, not the stored TaxId, in both lists.
             If sorting = "TIN" Then
+                BS1.Sort = "TaxIdAndEntityName ASC"
                 BS.Sort = "TaxIdAndEntityName ASC"
             End If
 

@@ -184,9 +184,10 @@ Public Class PrintTaxW3
                     yourBindingSource2.RemoveFilter()
                 End If
                 ' The SQL ORDER BY sorts on the stored encrypted TaxId. Sorting the display
-                ' text here orders the printed list by the decrypted TIN that now leads each
+                ' text here orders both lists by the decrypted TIN that now leads each
                 ' row.
                 If sorting = "TIN" Then
+                    yourBindingSource.Sort = "TaxIdAndEntityName ASC"
                     yourBindingSource2.Sort = "TaxIdAndEntityName ASC"
                 End If
 
