@@ -315,7 +315,9 @@ Public Class PrintTaxW2C
             ' The margin strings are converted to numbers on assignment. Non-numeric text
             ' throws and goes to the Catch.
             crMargin.topMargin = topmargin
+            crMargin.bottomMargin = bottommargin
             crMargin.leftMargin = leftright
+            crMargin.rightMargin = leftright
 
             cr.PrintOptions.PrinterName = PrintTaxForms.GetPrinterName
             cr.PrintOptions.ApplyPageMargins(crMargin)

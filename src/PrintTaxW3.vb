@@ -376,8 +376,10 @@ Public Class PrintTaxW3
             ' Crystal Reports page margins are in twips (1/1440 inch), so 720 is half an inch.
             ' Text that is not a number throws here, and the Catch clears Dt.
             marginset.topMargin = CType(topmargin, Integer)
-            ' leftright sets only the left margin.
+            marginset.bottomMargin = CType(bottommargin, Integer)
+            ' leftright sets both the left and the right margin.
             marginset.leftMargin = CType(leftright, Integer)
+            marginset.rightMargin = CType(leftright, Integer)
             cr.PrintOptions.PrinterName =
                 PrintTaxForms.GetPrinterName()
             cr.PrintOptions.ApplyPageMargins(marginset)
