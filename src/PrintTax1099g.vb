@@ -362,7 +362,7 @@ Public Class PrintTax1099g
             _currMdiHostVm.UpdateDetails(strUpdPrinted)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Function
 

@@ -282,6 +282,8 @@ Public Class PrintTax1099q
 
             _currMdiHostVm.UpdateDetails(strsql)
         Catch ex As Exception
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
     Public Sub Prepare1099Q(ByRef payerId As String, ByRef payeeId As String, ByRef transId As String)

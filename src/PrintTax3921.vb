@@ -218,7 +218,7 @@ Public Class PrintTax3921
 
     ''' <summary>
     ''' The update matches on both RecipientId and ClientId, so only that one form row changes.
-    ''' Errors are ignored.
+    ''' An error returns its message.
     ''' </summary>
     Public Function SetPrinted3921(ByRef id As String, ByRef trans As String) As String
         Try
@@ -227,7 +227,7 @@ Public Class PrintTax3921
                      " And ClientId = " & SqlText(trans)
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
 
@@ -238,7 +238,7 @@ Public Class PrintTax3921
                      " And ClientId = " & SqlText(trans)
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
 
@@ -272,6 +272,7 @@ Public Class PrintTax3921
                 _bVoid = True
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 

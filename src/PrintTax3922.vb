@@ -246,7 +246,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			sql = sql & "WHERE RecipientId = " & id & " And ClientId = " & trans
 			_currMdiHostVm.UpdateDetails(sql)
 		Catch ex As Exception
-
+			Return ex.Message
 		End Try
 	End Function
 	Public Function SetNotPrinted3922(ByRef id As String, ByRef trans As String) As String
@@ -256,7 +256,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			sql = sql & "WHERE RecipientId = " & id & " And ClientId = " & trans
 			_currMdiHostVm.UpdateDetails(sql)
 		Catch ex As Exception
-
+			Return ex.Message
 		End Try
 	End Function
 
@@ -291,7 +291,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 				_bVoid = True
 			End If
 		Catch ex As Exception
-
+			MsgBox(ex.Message)
 		End Try
 
 	End Sub

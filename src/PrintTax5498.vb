@@ -236,8 +236,8 @@ Public Class PrintTax5498
     End Function
 
     ''' <summary>
-    ''' A non-numeric id or trans throws in SqlInteger and is swallowed by the empty Catch, so
-    ''' nothing is updated and no message is shown.
+    ''' A non-numeric id or trans throws in SqlInteger, so nothing is updated and the message
+    ''' is returned.
     ''' </summary>
     Public Function SetPrinted5498(ByRef id As String, ByRef trans As String) As String
         Try
@@ -249,12 +249,13 @@ Public Class PrintTax5498
             _currMdiHostVm.UpdateDetails(str)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 
     ''' <summary>
-    ''' A non-numeric id or trans throws in SqlInteger and is swallowed by the empty Catch, so
-    ''' nothing is updated and no message is shown.
+    ''' A non-numeric id or trans throws in SqlInteger, so nothing is updated and the message
+    ''' is returned.
     ''' </summary>
     Public Function SetNotPrinted5498(ByRef id As String, ByRef trans As String) As String
         Try
@@ -266,6 +267,7 @@ Public Class PrintTax5498
             _currMdiHostVm.UpdateDetails(str)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 

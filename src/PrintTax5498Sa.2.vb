@@ -323,11 +323,12 @@ Public Class PrintTax5498Sa
                         & "WHERE RecipientId = " & ToSqlInteger(id) _
                         & " And ClientId = " & ToSqlInteger(trans)
 
-            ' Any failure, including an id or trans rejected by ToSqlInteger, is swallowed.
-            ' The caller always gets an empty string and cannot tell whether the row changed.
+            ' Any failure, including an id or trans rejected by ToSqlInteger, returns its
+            ' message. The caller gets an empty string only when the update ran.
             _currMdiHostVm.UpdateDetails(strUpdate)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
 
         Return String.Empty
@@ -352,6 +353,7 @@ Public Class PrintTax5498Sa
             _currMdiHostVm.UpdateDetails(strUpdate)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
 
         Return String.Empty

@@ -265,12 +265,13 @@ Public Class PrintTax5498esa
             tablename = String.Empty
             tablename = "IrsFormData5498Esa"
             strsql = "UPDATE " & tablename & " SET IsPrinted = 'True' "
-            ' id and trans must parse as integers. Otherwise SqlNumber throws, the empty catch
-            ' ignores it, and no row changes.
+            ' id and trans must parse as integers. Otherwise SqlNumber throws, its message is
+            ' returned, and no row changes.
             strsql = strsql & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
 
             _currMdiHostVm.UpdateDetails(strsql)
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 
@@ -287,6 +288,7 @@ Public Class PrintTax5498esa
 
 
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 

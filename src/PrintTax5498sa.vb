@@ -226,7 +226,7 @@ Public Class PrintTax5498sa
 
     ''' <summary>
     ''' Matching on both RecipientId and ClientId changes only that one form row. A non-numeric id
-    ''' throws in Long.Parse, and the empty Catch leaves the flag unchanged without notice.
+    ''' throws in Long.Parse, and the Catch leaves the flag unchanged and returns the message.
     ''' </summary>
     Public Function SetPrinted5498Sa(ByRef id As String, ByRef trans As String) As String
         Try
@@ -240,7 +240,7 @@ Public Class PrintTax5498sa
 
             _currMdiHostVm.UpdateDetails(strQuery)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
 
@@ -255,7 +255,7 @@ Public Class PrintTax5498sa
 
             _currMdiHostVm.UpdateDetails(strQuery)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
     End Function
@@ -288,7 +288,7 @@ Public Class PrintTax5498sa
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 

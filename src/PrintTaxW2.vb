@@ -231,6 +231,7 @@ thisExit:
             strSQL += "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(strSQL)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Function

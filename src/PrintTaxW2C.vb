@@ -216,7 +216,7 @@ Public Class PrintTaxW2C
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Function
@@ -234,6 +234,7 @@ Public Class PrintTaxW2C
             _currMdiHostVm.UpdateDetails(strSQLString)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 
@@ -248,6 +249,7 @@ Public Class PrintTaxW2C
             _currMdiHostVm.UpdateDetails(strSQLString)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 
@@ -272,7 +274,7 @@ Public Class PrintTaxW2C
             ' recipient twice can add its rows twice.
             PendingPrintTable.Merge(DtListbox)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 

@@ -172,7 +172,7 @@ Public Class PrintTaxW2g
     End Function
     ''' <summary>
     ''' If id or trans is not an integer, ToSqlInteger throws before the update runs. The
-    ''' exception is swallowed, so the row keeps its IsPrinted value.
+    ''' exception's message is returned, and the row keeps its IsPrinted value.
     ''' </summary>
     Public Function SetPrintedW2g(ByRef id As String, ByRef trans As String) As String
         Try
@@ -180,7 +180,7 @@ Public Class PrintTaxW2g
             SqlString = SqlString & "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(SqlString)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
     Public Function SetNotPrintedW2g(ByRef id As String, ByRef trans As String) As String
@@ -189,7 +189,7 @@ Public Class PrintTaxW2g
             SqlString = SqlString & "WHERE RecipientId = " & ToSqlInteger(id) & " And ClientId = " & ToSqlInteger(trans)
             _currMdiHostVm.UpdateDetails(SqlString)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
     End Function
     ''' <summary>
