@@ -617,14 +617,15 @@ Public Class PrintTax5498Esa
 
                         Dim filePath As String = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, fileName))
 
-                        Dim stream As Stream = P5126.PrintToPDF(formData, parameters)
-                        ' Read the memory stream and write it to the hard disk
-                        Dim file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, filePath))
-                        ' Use this wait to avoid DocumentException from being thrown
-                        Thread.Sleep(500)
-                        stream.Seek(0, SeekOrigin.Begin)
-                        stream.CopyTo(file)
-                        file.Close()
+                        Using stream As Stream = P5126.PrintToPDF(formData, parameters)
+                            ' Read the memory stream and write it to the hard disk
+                            Using file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, filePath))
+                                ' Use this wait to avoid DocumentException from being thrown
+                                Thread.Sleep(500)
+                                stream.Seek(0, SeekOrigin.Begin)
+                                stream.CopyTo(file)
+                            End Using
+                        End Using
 
                         'Show the pDF file
                         System.Diagnostics.Process.Start(filePath)
@@ -637,14 +638,15 @@ Public Class PrintTax5498Esa
                         fileName = "5498Esa_Copy_B.PDF"
                         Dim filePath As String = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, fileName))
 
-                        Dim stream As Stream = P5127.PrintToPDF(formData, parameters)
-                        ' Read the memory stream and write it to the hard disk
-                        Dim file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, filePath))
-                        ' Use this wait to avoid DocumentException from being thrown
-                        Thread.Sleep(500)
-                        stream.Seek(0, SeekOrigin.Begin)
-                        stream.CopyTo(file)
-                        file.Close()
+                        Using stream As Stream = P5127.PrintToPDF(formData, parameters)
+                            ' Read the memory stream and write it to the hard disk
+                            Using file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, filePath))
+                                ' Use this wait to avoid DocumentException from being thrown
+                                Thread.Sleep(500)
+                                stream.Seek(0, SeekOrigin.Begin)
+                                stream.CopyTo(file)
+                            End Using
+                        End Using
 
                         'Show the pDF file
                         System.Diagnostics.Process.Start(filePath)
@@ -656,14 +658,15 @@ Public Class PrintTax5498Esa
                     Try
                         fileName = "5498Esa_Copy_C.PDF"
                         Dim filePath As String = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim stream As Stream = P5128.PrintToPDF(formData, parameters)
-                        ' Read the memory stream and write it to the hard disk
-                        Dim file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, filePath))
-                        ' Use this wait to avoid DocumentException from being thrown
-                        Thread.Sleep(500)
-                        stream.Seek(0, SeekOrigin.Begin)
-                        stream.CopyTo(file)
-                        file.Close()
+                        Using stream As Stream = P5128.PrintToPDF(formData, parameters)
+                            ' Read the memory stream and write it to the hard disk
+                            Using file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, filePath))
+                                ' Use this wait to avoid DocumentException from being thrown
+                                Thread.Sleep(500)
+                                stream.Seek(0, SeekOrigin.Begin)
+                                stream.CopyTo(file)
+                            End Using
+                        End Using
 
                         'Show the pDF file
                         System.Diagnostics.Process.Start(filePath)
@@ -881,11 +884,12 @@ Public Class PrintTax5498Esa
         ' Read the memory stream and write it to the hard disk
         If copy = "B" Then
             Dim P5127 = New FireFormPDF.Forms2022.Print_5127_L58ESAB_5498ESA_2022_Backer()
-            Dim stream As Stream = P5127.PrintToPDF(instructionsData, paramters)
-            Dim file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, strFilePath))
-            stream.Seek(0, SeekOrigin.Begin)
-            stream.CopyTo(file)
-            file.Close()
+            Using stream As Stream = P5127.PrintToPDF(instructionsData, paramters)
+                Using file As FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, strFilePath))
+                    stream.Seek(0, SeekOrigin.Begin)
+                    stream.CopyTo(file)
+                End Using
+            End Using
 
             'Show or Print the pDF file
             System.Diagnostics.Process.Start(strFilePath)

@@ -1006,12 +1006,12 @@ Public Class PrintTax5498Sa
 
         'Print the instructions on the copy B backer
         If copy = "B" Then
-            Dim AStream As Stream
-            AStream = New FireFormPDF.Forms2022.Print_5134_L58SAB_5498SA_2022_Backer().PrintToPDF(form5498_5BForms, prtParam)
-            Dim fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
-            AStream.Seek(0, SeekOrigin.Begin)
-            AStream.CopyTo(fileStream)
-            fileStream.Close()
+            Using AStream As Stream = New FireFormPDF.Forms2022.Print_5134_L58SAB_5498SA_2022_Backer().PrintToPDF(form5498_5BForms, prtParam)
+                Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
+                    AStream.Seek(0, SeekOrigin.Begin)
+                    AStream.CopyTo(fileStream)
+                End Using
+            End Using
             Process.Start(NewFileName)
         End If
 

@@ -492,8 +492,6 @@ Public Class PrintTaxW2G
                 If copy = "A" Then
                     Dim FileName As String
                     Dim tmPath As String
-                    Dim FileStream As System.IO.FileStream
-                    Dim ms As Object
 
                     Try
 
@@ -501,14 +499,15 @@ Public Class PrintTaxW2G
 
                         tmPath = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, FileName))
 
-                        ms = Printa.PrintToPDF(alldata, para)
+                        Using ms As System.IO.Stream = Printa.PrintToPDF(alldata, para)
 
-                        FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                            Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
 
-                        Threading.Thread.Sleep(500)
-                        ms.Seek(0, System.IO.SeekOrigin.Begin)
-                        ms.CopyTo(FileStream)
-                        FileStream.Close()
+                                Threading.Thread.Sleep(500)
+                                ms.Seek(0, System.IO.SeekOrigin.Begin)
+                                ms.CopyTo(FileStream)
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(tmPath)
 
@@ -521,8 +520,6 @@ Public Class PrintTaxW2G
 
                     Dim FileName As String
                     Dim tmPath As String
-                    Dim FileStream As System.IO.FileStream
-                    Dim ms As Object
 
                     Try
 
@@ -530,14 +527,15 @@ Public Class PrintTaxW2G
 
                         tmPath = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, FileName))
 
-                        ms = Printb.PrintToPDF(alldata, para)
+                        Using ms As System.IO.Stream = Printb.PrintToPDF(alldata, para)
 
-                        FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                            Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
 
-                        Threading.Thread.Sleep(500)
-                        ms.Seek(0, System.IO.SeekOrigin.Begin)
-                        ms.CopyTo(FileStream)
-                        FileStream.Close()
+                                Threading.Thread.Sleep(500)
+                                ms.Seek(0, System.IO.SeekOrigin.Begin)
+                                ms.CopyTo(FileStream)
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(tmPath)
 
@@ -548,8 +546,6 @@ Public Class PrintTaxW2G
                 If copy = "C" Then
                     Dim FileName As String
                     Dim tmPath As String
-                    Dim FileStream As System.IO.FileStream
-                    Dim ms As Object
 
                     Try
 
@@ -557,14 +553,15 @@ Public Class PrintTaxW2G
 
                         tmPath = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, FileName))
 
-                        ms = Printc.PrintToPDF(alldata, para)
+                        Using ms As System.IO.Stream = Printc.PrintToPDF(alldata, para)
 
-                        FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                            Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
 
-                        Threading.Thread.Sleep(500)
-                        ms.Seek(0, System.IO.SeekOrigin.Begin)
-                        ms.CopyTo(FileStream)
-                        FileStream.Close()
+                                Threading.Thread.Sleep(500)
+                                ms.Seek(0, System.IO.SeekOrigin.Begin)
+                                ms.CopyTo(FileStream)
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(tmPath)
 
@@ -575,8 +572,6 @@ Public Class PrintTaxW2G
                 If copy = "D" Then
                     Dim FileName As String
                     Dim tmPath As String
-                    Dim FileStream As System.IO.FileStream
-                    Dim ms As Object
 
                     Try
 
@@ -584,14 +579,15 @@ Public Class PrintTaxW2G
 
                         tmPath = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, FileName))
 
-                        ms = Printd.PrintToPDF(alldata, para)
+                        Using ms As System.IO.Stream = Printd.PrintToPDF(alldata, para)
 
-                        FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                            Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
 
-                        Threading.Thread.Sleep(500)
-                        ms.Seek(0, System.IO.SeekOrigin.Begin)
-                        ms.CopyTo(FileStream)
-                        FileStream.Close()
+                                Threading.Thread.Sleep(500)
+                                ms.Seek(0, System.IO.SeekOrigin.Begin)
+                                ms.CopyTo(FileStream)
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(tmPath)
 
@@ -602,8 +598,6 @@ Public Class PrintTaxW2G
                 If copy = "1" Then
                     Dim FileName As String
                     Dim tmPath As String
-                    Dim FileStream As System.IO.FileStream
-                    Dim ms As Object
 
                     Try
 
@@ -611,14 +605,15 @@ Public Class PrintTaxW2G
 
                         tmPath = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, FileName))
 
-                        ms = Print1.PrintToPDF(alldata, para)
+                        Using ms As System.IO.Stream = Print1.PrintToPDF(alldata, para)
 
-                        FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                            Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
 
-                        Threading.Thread.Sleep(500)
-                        ms.Seek(0, System.IO.SeekOrigin.Begin)
-                        ms.CopyTo(FileStream)
-                        FileStream.Close()
+                                Threading.Thread.Sleep(500)
+                                ms.Seek(0, System.IO.SeekOrigin.Begin)
+                                ms.CopyTo(FileStream)
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(tmPath)
 
@@ -629,8 +624,6 @@ Public Class PrintTaxW2G
                 If copy = "2" Then
                     Dim FileName As String
                     Dim tmPath As String
-                    Dim FileStream As System.IO.FileStream
-                    Dim ms As Object
 
                     Try
 
@@ -638,14 +631,15 @@ Public Class PrintTaxW2G
 
                         tmPath = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, FileName))
 
-                        ms = Print2.PrintToPDF(alldata, para)
+                        Using ms As System.IO.Stream = Print2.PrintToPDF(alldata, para)
 
-                        FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                            Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
 
-                        Threading.Thread.Sleep(500)
-                        ms.Seek(0, System.IO.SeekOrigin.Begin)
-                        ms.CopyTo(FileStream)
-                        FileStream.Close()
+                                Threading.Thread.Sleep(500)
+                                ms.Seek(0, System.IO.SeekOrigin.Begin)
+                                ms.CopyTo(FileStream)
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(tmPath)
 
@@ -994,11 +988,12 @@ Public Class PrintTaxW2G
 
         If copy = "C" Then
             Dim ip As New FireFormPDF.Forms2026.Print_5232_W2G_2026_Backer()
-            Dim ms As System.IO.Stream = ip.PrintToPDF(data, para)
-            Dim FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
-            ms.Seek(0, System.IO.SeekOrigin.Begin)
-            ms.CopyTo(FileStream)
-            FileStream.Close()
+            Using ms As System.IO.Stream = ip.PrintToPDF(data, para)
+                Using FileStream As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, tmPath))
+                    ms.Seek(0, System.IO.SeekOrigin.Begin)
+                    ms.CopyTo(FileStream)
+                End Using
+            End Using
 
             WebApiCall.OpenSite(tmPath)
         End If
