@@ -117,6 +117,7 @@ Public Class PrintCrystalTests
         Assert.Contains("Printer: Front Desk Laser", printed)
         Assert.Contains("Margins: left 360", printed)
         Assert.Matches("top 720|GroupHeaderSection1: height 720", printed)
+        If {"1099Oid", "3921", "3922", "5498", "W2", "W2C"}.Contains(name) Then Assert.Contains("Pages: 0 to 0", printed) ' every page of the gathered forms
         For Each shown In If(base = "", {"Acme Supply", "12-3456780", "Ann", "Bob", "1200.5", "345.25"}, {"Acme Supply", "12-3456780", If(form.StartsWith("1094"), "TotalFormCount=2", "1545.75")})
             Assert.Contains(shown, printed)
         Next
@@ -127,6 +128,13 @@ Public Class PrintCrystalTests
         CallByName(print, "SetNotPrinted" & flag, CallType.Method, CStr(Listed(bottom)(0)("Id")), trans(Listed(bottom)(0))) ' to print again
         populate()
         Assert.Single(Listed(top))
+    End Sub
+
+    <Fact>
+    Public Sub FirstPrintWithABlankMarginShowsTheError()
+        Dim print As New PrintTax5498(New MdiHostVm())
+        print.Print5498Preprinted(New ReportDocument(), "", "0", "", False)
+        Assert.Single(_boxes.Texts)
     End Sub
 
     <Fact>
