@@ -156,8 +156,8 @@ Public Class ValidatorW3C
          Not String.IsNullOrWhiteSpace(formVm.SStaxReported) Or Not String.IsNullOrWhiteSpace(formVm.MedicareWagesReported) Or Not String.IsNullOrWhiteSpace(formVm.MedicareTaxReported) Or Not String.IsNullOrWhiteSpace(formVm.SStipsReported)) Then
          RetErrors.Add("Validation KindEmploye|KindEmploye", "Box 3 - 7 are only used for Social Security and Medicare information. If you need to report this information, check ""941"" box instead of CT-1.")
       End If
-      ' The text is compared literally with "0", so "00" or "0.00" does not trigger this error.
-      If Not String.IsNullOrWhiteSpace(formVm.TotalFormCount) AndAlso formVm.TotalFormCount.Equals("0") Then
+      ' A count of zero or less, read through Val, is rejected, so "00" and "-1" are too.
+      If Not String.IsNullOrWhiteSpace(formVm.TotalFormCount) AndAlso Val(formVm.TotalFormCount) <= 0 Then
          RetErrors.Add("Validation Box C|C", " Box C must be greater than 0.")
       End If
 
@@ -275,7 +275,7 @@ Public Class W3Validator
       End If
       ' Commas are removed before Val reads the number, so "1,000" counts as 1000 and "250" counts as 250.
       If Not String.IsNullOrWhiteSpace(formVm.TotalW2) Then
-         If formVm.TotalW2.Equals("0") Then
+         If Val(formVm.TotalW2.Replace(",", "")) <= 0 Then
             RetErrors.Add("Validation Box C|C", " Box C must be greater than 0.")
          ElseIf Val(formVm.TotalW2.Replace(",", "")) > 249 Then
             ' Reaching 250 shows a modal warning only. No entry is added to RetErrors, so

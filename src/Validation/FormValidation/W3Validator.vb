@@ -38,10 +38,10 @@ Public Class W3Validator
             RetErrors.Add("Validation KindEmploye|KindEmploye", "Box 3 - 7 are only used for Social Security and Medicare information. If you need to report this information, check ""941"" box instead of CT-1.")
         End If
 
-        ' "0" is rejected outright. Commas are removed before Val reads the count, so a count
+        ' A count of zero or less is rejected. Commas are removed before Val reads the count, so a count
         ' above 250 triggers the electronic filing message.
         If Not String.IsNullOrWhiteSpace(formVm.TotalW2) Then
-            If formVm.TotalW2.Equals("0") Then
+            If Val(formVm.TotalW2.Replace(",", "")) <= 0 Then
                 RetErrors.Add("Validation Box C|C", " Box C must be greater than 1.")
             ElseIf Val(formVm.TotalW2.Replace(",", "")) > 250 Then
                 RetErrors.Add("Validation Box C>205|C", " IRS requires electronic filing for more than 250 forms.")

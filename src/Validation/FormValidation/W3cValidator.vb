@@ -137,10 +137,10 @@ Public Class W3cValidator
             RetErrors.Add("Validation KindEmploye|KindEmploye", "Box 3 - 7 are only used for Social Security and Medicare information. If you need to report this information, check ""941"" box instead of CT-1.")
         End If
 
-        ' Only the exact text "0" is rejected. "00" passes both tests, because Val("00") is 0. Val
-        ' reads leading digits, so "251" exceeds 250 and raises the electronic filing message.
+        ' A count of zero or less, read through Val, is rejected. Val reads leading digits, so
+        ' "251" exceeds 250 and raises the electronic filing message.
         If Not String.IsNullOrWhiteSpace(formVm.TotalFormCount) Then
-            If formVm.TotalFormCount.Equals("0") Then
+            If Val(formVm.TotalFormCount) <= 0 Then
                 RetErrors.Add("Validation Box C|C", " Box C must be greater than 1.")
             ElseIf Val(formVm.TotalFormCount) > 250 Then
                 RetErrors.Add("Validation Box D>205|D", " IRS requires electronic filing for more than 250 forms.")
