@@ -293,7 +293,7 @@ Public Class W3Validator
       End If
 
 
-      If formVm.StateCode.Equals("X") And Not String.IsNullOrWhiteSpace(formVm.StateId) Then
+      If "X".Equals(formVm.StateCode) And Not String.IsNullOrWhiteSpace(formVm.StateId) Then
          RetErrors.Add("Validation Box 15|f15", "Box 15 must be left blank if the state selected is""X"".")
       End If
 

@@ -56,8 +56,8 @@ Public Class W3Validator
             RetErrors.Add("Validation Box 13 and 14|f13,f14", "Third-Party Sick Pay is checked, Box 13 and Box 14 should not be blank.")
         End If
 
-        ' StateCode must not be Nothing. Box 15 must be blank when the state is "X".
-        If formVm.StateCode.Equals("X") And Not String.IsNullOrWhiteSpace(formVm.StateId) Then
+        ' Box 15 must be blank when the state is "X".
+        If "X".Equals(formVm.StateCode) And Not String.IsNullOrWhiteSpace(formVm.StateId) Then
             RetErrors.Add("Validation Box 15|f15", "Box 15 must be left blank if the state selected is""X"".")
         End If
 
