@@ -97,7 +97,7 @@ Public Class ValidatorW2G : Inherits ValidatorBase
 
   Private Sub StateValidations(ByRef formVm As IrsFormW2GVm)
     Dim sqlParamUsState(1) As SQLiteParameter
-    sqlParamUsState(0) = New SQLiteParameter("@StateCode", formVm.StateName.ToUpper)
+    sqlParamUsState(0) = New SQLiteParameter("@StateCode", If(formVm.StateName, "").ToUpper)
     Dim dsUSState As DataSet
     dsUSState = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.GetUSstateRecordByCode, sqlParamUsState)
     ' An empty state name never reports an invalid state, even when the lookup finds no row.

@@ -94,7 +94,7 @@ Public Class W2GValidator
         Dim cmdParams(1) As SqlClient.SqlParameter
         ' The lookup runs on every call, even for an empty state. No rows is an error only when a
         ' state was entered.
-        cmdParams(0) = New SqlClient.SqlParameter("@StateCode", formVm.StateName.ToUpper())
+        cmdParams(0) = New SqlClient.SqlParameter("@StateCode", If(formVm.StateName, "").ToUpper())
         ' A missing TaxSoftwareConnection entry makes this line throw.
         Dim connStr As String = ConfigurationManager.ConnectionStrings("TaxSoftwareConnection").ToString()
         Dim ds = DBUtils.ExecuteDataset(connStr, CommandType.StoredProcedure, "GetState", cmdParams)
