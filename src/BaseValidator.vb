@@ -40,7 +40,7 @@ Public Class ValidatorW3C
 
    ''' <summary>
    ''' Every check here adds to RetErrors and nothing is returned, so the caller must read
-   ''' RetErrors afterwards. ReturnDate, PhoneNum and the other strings are used directly and
+   ''' RetErrors afterwards. PhoneNum and the other strings are used directly and
    ''' must not be Nothing where Trim or Length is called on them.
    ''' </summary>
    Public Sub ValidForm(ByRef formVm As IrsFormW3CVm)
@@ -133,7 +133,7 @@ Public Class ValidatorW3C
       ' "12/1/2024" (9) and "12/31/2024" (10). Any other length is reported as invalid without
       ' parsing. Whitespace-only input passes this test as length 0, then fails TryParse
       ' because IsNullOrEmpty is false for it.
-      If formVm.ReturnDate.Trim.Length = 10 Or formVm.ReturnDate.Trim.Length = 8 Or formVm.ReturnDate.Trim.Length = 9 Or formVm.ReturnDate.Trim.Length = 0 Then
+      If formVm.ReturnDate Is Nothing OrElse (formVm.ReturnDate.Trim.Length = 10 Or formVm.ReturnDate.Trim.Length = 8 Or formVm.ReturnDate.Trim.Length = 9 Or formVm.ReturnDate.Trim.Length = 0) Then
          If Not String.IsNullOrEmpty(formVm.ReturnDate) Then
             If Not DateTime.TryParse(formVm.ReturnDate, validDate) Then
                RetErrors.Add("Validation Return Date format", "The Return Date is invalid.")
@@ -227,7 +227,7 @@ Public Class ValidatorW3C
 
       ' Answering Yes makes the return date mandatory. The format of a non-empty date was
       ' already checked above.
-      If formVm.IsYes AndAlso formVm.ReturnDate.Trim.Length = 0 Then RetErrors.Add("Validation_IsYes", "The date when the return was filed is required when YES is selected.")
+      If formVm.IsYes AndAlso String.IsNullOrWhiteSpace(formVm.ReturnDate) Then RetErrors.Add("Validation_IsYes", "The date when the return was filed is required when YES is selected.")
 
    End Sub
 End Class

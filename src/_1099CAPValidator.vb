@@ -29,13 +29,12 @@ Public Class _1099CAPValidator
         Dim currentDate As Date
         Dim minDate As Date = Date.Parse("1900-1-1")
 
-        ' ExchangeDate must not be Nothing, because Trim runs before any null check. Blank is
-        ' allowed. A nonblank value must have a length of 8 to 10, parse, and be on or after
-        ' 1900-01-01.
-        If formVm.ExchangeDate.Trim().Length = 10 Or
+        ' Blank, or never set (Nothing), is allowed. A nonblank value must have a length of
+        ' 8 to 10, parse, and be on or after 1900-01-01.
+        If formVm.ExchangeDate Is Nothing OrElse (formVm.ExchangeDate.Trim().Length = 10 Or
                 formVm.ExchangeDate.Trim().Length = 8 Or
                 formVm.ExchangeDate.Trim().Length = 9 Or
-                formVm.ExchangeDate.Trim().Length = 0 Then
+                formVm.ExchangeDate.Trim().Length = 0) Then
             If Not String.IsNullOrEmpty(formVm.ExchangeDate) Then
                 If Not Date.TryParse(formVm.ExchangeDate, currentDate) Then
                     RetErrors.Add("Validation Box 1 format" & "|" & "BOX1", "Invalid date format for Box 1.")

@@ -107,7 +107,7 @@ Public Class ValidatorW3C
         ' A trimmed length outside 0, 8, 9 or 10 is rejected before parsing. For example,
         ' "1/2/2020" is 8 characters and "01/02/2020" is 10. An empty date passes here and is only
         ' required when IsYes is set.
-        If (formVm.ReturnDate.Trim.Length = 10 Or formVm.ReturnDate.Trim.Length = 8 Or formVm.ReturnDate.Trim.Length = 9 Or formVm.ReturnDate.Trim.Length = 0) Then
+        If formVm.ReturnDate Is Nothing OrElse (formVm.ReturnDate.Trim.Length = 10 Or formVm.ReturnDate.Trim.Length = 8 Or formVm.ReturnDate.Trim.Length = 9 Or formVm.ReturnDate.Trim.Length = 0) Then
             If Not String.IsNullOrEmpty(formVm.ReturnDate) Then
                 If Date.TryParse(formVm.ReturnDate, dummyDate) = False Then
                     RetErrors.Add("Validation Return Date format", "Invalid date format for Return Date.")
@@ -190,7 +190,7 @@ Public Class ValidatorW3C
         End If
         ' Choosing YES makes the return date mandatory. Its format was already checked above.
         If formVm.IsYes Then
-            If formVm.ReturnDate.Trim.Length = 0 Then
+            If String.IsNullOrWhiteSpace(formVm.ReturnDate) Then
                 RetErrors.Add("Validation_IsYes", "The return date is required when YES is selected.")
             End If
         End If

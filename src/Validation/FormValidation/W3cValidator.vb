@@ -111,9 +111,9 @@ Public Class W3cValidator
         Dim testvalReturnDate As Date = Date.Parse("1900-1-1")
         ' Length gate before parsing. After trimming, 8 to 10 characters covers forms such as
         ' "1/1/2000" (8) through "12/31/2000" (10); 0 means left blank, which is allowed.
-        ' ReturnDate must not be Nothing, because Trim is called on it. A value of only spaces
+        ' A ReturnDate never set (Nothing) counts as blank. A value of only spaces
         ' passes this gate but then fails TryParse.
-        If (formVm.ReturnDate.Trim.Length = 10) Or (formVm.ReturnDate.Trim.Length = 8) Or (formVm.ReturnDate.Trim.Length = 9) Or (formVm.ReturnDate.Trim.Length = 0) Then
+        If formVm.ReturnDate Is Nothing OrElse ((formVm.ReturnDate.Trim.Length = 10) Or (formVm.ReturnDate.Trim.Length = 8) Or (formVm.ReturnDate.Trim.Length = 9) Or (formVm.ReturnDate.Trim.Length = 0)) Then
             If Not String.IsNullOrEmpty(formVm.ReturnDate) Then
                 ' TryParse follows the current culture, so the accepted day/month order depends on
                 ' the machine settings.

@@ -33,8 +33,8 @@ Public Class _1099CValidator
         Dim minDate As Date = Date.Parse("1900-1-1")
         Dim maxDate As Date = Date.Parse("2017-12-31")
         ' Same length gate as the W-3c return date, but here a blank date is an error and dates
-        ' after maxDate are rejected. EventDate must not be Nothing.
-        If (formVm.EventDate.Trim.Length = 10) Or (formVm.EventDate.Trim.Length = 8) Or (formVm.EventDate.Trim.Length = 9) Or (formVm.EventDate.Trim.Length = 0) Then
+        ' after maxDate are rejected. An EventDate never set (Nothing) counts as blank.
+        If formVm.EventDate Is Nothing OrElse ((formVm.EventDate.Trim.Length = 10) Or (formVm.EventDate.Trim.Length = 8) Or (formVm.EventDate.Trim.Length = 9) Or (formVm.EventDate.Trim.Length = 0)) Then
             If Not String.IsNullOrEmpty(formVm.EventDate) Then
                 If Not Date.TryParse(formVm.EventDate, f1_dtChk) Then
                     RetErrors.Add("Valid not full state information|f1_date", "Invalid date format for Box 1.")

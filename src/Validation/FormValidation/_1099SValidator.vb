@@ -11,7 +11,7 @@ Namespace Validation.FormValidation
         End Function
 
         ''' <summary>
-        ''' ClosingDate must not be Nothing, because it is trimmed before any other check.
+        ''' A ClosingDate never set (Nothing) is reported as blank.
         ''' </summary>
         Public Sub ValidForm(ByRef formVm As IrsForm1099SVM)
             formVm.Description1 = CheckStringField(formVm.Description1, "f3_line1")
@@ -31,7 +31,7 @@ Namespace Validation.FormValidation
             ' After trimming, only lengths 0, 8, 9 or 10 pass this gate, e.g. "1/1/2017" (8) and
             ' "12/31/2017" (10). "Dec 31, 2017" is rejected here even though it parses. Parsing
             ' uses the current culture.
-            If formVm.ClosingDate.Trim.Length = 10 Or formVm.ClosingDate.Trim.Length = 8 Or formVm.ClosingDate.Trim.Length = 9 Or formVm.ClosingDate.Trim.Length = 0 Then
+            If formVm.ClosingDate Is Nothing OrElse (formVm.ClosingDate.Trim.Length = 10 Or formVm.ClosingDate.Trim.Length = 8 Or formVm.ClosingDate.Trim.Length = 9 Or formVm.ClosingDate.Trim.Length = 0) Then
                 If DateTime.TryParse(formVm.ClosingDate, DateTran) Or String.IsNullOrEmpty(formVm.ClosingDate) Then
                     If String.IsNullOrEmpty(formVm.ClosingDate) Then
                         ' Unlike the dates on the other forms, a blank closing date is an error.

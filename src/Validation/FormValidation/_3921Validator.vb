@@ -57,8 +57,8 @@ Namespace Validation.FormValidation
             ' After trimming, only lengths 0, 8, 9 or 10 pass, e.g. "12/31/2017" is 10. A blank
             ' date adds no error. A non-blank date either fails to parse and gets a format error,
             ' or is checked against the range 01/01/1900 through 12/31/2017 inclusive. Parsing
-            ' uses the current culture. Dategranted must not be Nothing.
-            If formVm.Dategranted.Trim.Length = 10 Or formVm.Dategranted.Trim.Length = 8 Or formVm.Dategranted.Trim.Length = 9 Or formVm.Dategranted.Trim.Length = 0 Then
+            ' uses the current culture. A date never set (Nothing) counts as blank.
+            If formVm.Dategranted Is Nothing OrElse (formVm.Dategranted.Trim.Length = 10 Or formVm.Dategranted.Trim.Length = 8 Or formVm.Dategranted.Trim.Length = 9 Or formVm.Dategranted.Trim.Length = 0) Then
                 If Not DateTime.TryParse(formVm.Dategranted, DateTran) AndAlso Not String.IsNullOrEmpty(formVm.Dategranted) Then
                     RetErrors.Add("Validation Box 1 date format|BOX1", "Invalid date format for Box 1.")
                 End If
@@ -78,7 +78,7 @@ Namespace Validation.FormValidation
             End If
 
             ' Box 2 follows the same rules as box 1.
-            If formVm.DateExercised.Trim.Length = 10 Or formVm.DateExercised.Trim.Length = 8 Or formVm.DateExercised.Trim.Length = 9 Or formVm.DateExercised.Trim.Length = 0 Then
+            If formVm.DateExercised Is Nothing OrElse (formVm.DateExercised.Trim.Length = 10 Or formVm.DateExercised.Trim.Length = 8 Or formVm.DateExercised.Trim.Length = 9 Or formVm.DateExercised.Trim.Length = 0) Then
                 If Not DateTime.TryParse(formVm.DateExercised, DateTran) AndAlso Not String.IsNullOrEmpty(formVm.DateExercised) Then
                     RetErrors.Add("Validation Box 2 date format|BOX2", "Invalid date format for Box 2.")
                 End If
