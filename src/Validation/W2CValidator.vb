@@ -287,10 +287,10 @@ Public Class W2CValidator : Inherits ValidatorBase
         ' Val returns 0 for a blank, so a missing box 7 adds nothing to box 3. The limit is
         ' SocialWagesAmount, while SocialWages is only the text shown in the message.
         If Val(formVm.SSwagesReported) + Val(formVm.SStipsReported) > SocialWagesAmount Then
-            RetErrors.Add("Validation Box 3 and 7 Reported|PRE_BOX8", "Social Security Wage (Box 3 Previously Reported) + Social Security Tips (Box 7 Previously Reported) must not be more than " & SocialWages & ".")
+            RetErrors.Add("Validation Box 3 and 7 Reported|PRE_BOX3", "Social Security Wage (Box 3 Previously Reported) + Social Security Tips (Box 7 Previously Reported) must not be more than " & SocialWages & ".")
         End If
         If Val(formVm.SSwagesCorrect) + Val(formVm.SStipsCorrect) > SocialWagesAmount Then
-            RetErrors.Add("Validation Box 3 and 7 Correct|CORR_BOX8", "Social Security Wage (Corrected Box 3) + Social Security Tips (Corrected Box 7) must not be more than " & SocialWages & ".")
+            RetErrors.Add("Validation Box 3 and 7 Correct|CORR_BOX3", "Social Security Wage (Corrected Box 3) + Social Security Tips (Corrected Box 7) must not be more than " & SocialWages & ".")
         End If
         ' Box 4 has its own cap, SocialTaxAmount, separate from the wage cap. SocialTax supplies
         ' the message text.
@@ -305,12 +305,12 @@ Public Class W2CValidator : Inherits ValidatorBase
         ' reported values are filled. Equality passes. For example, with box 3 = 1000 and box 7 =
         ' 200, a box 5 of 1200 passes and 1199 fails.
         If Val(formVm.MedicareWagesReported) < Val(formVm.SSwagesReported) + Val(formVm.SStipsReported) AndAlso (String.IsNullOrEmpty(formVm.SSwagesReported) Or String.IsNullOrEmpty(formVm.SStipsReported) Or String.IsNullOrEmpty(formVm.MedicareWagesReported)) = False Then
-            RetErrors.Add("Validation Box 5, 3 and 7PRE|PRE_BOX10", "Medicare wages and tips (Previously Reported Box 5) must be greater than Social Security Wage (Previously Reported Box 3) and Social Security Tips (Previously Reported Box 7).")
+            RetErrors.Add("Validation Box 5, 3 and 7PRE|PRE_BOX5", "Medicare wages and tips (Previously Reported Box 5) must be greater than Social Security Wage (Previously Reported Box 3) and Social Security Tips (Previously Reported Box 7).")
         End If
         ' Same rule for the corrected section. A blank in any of the three corrected amounts skips
         ' the check.
         If Val(formVm.MedicareWagesCorrect) < Val(formVm.SSwagesCorrect) + Val(formVm.SStipsCorrect) AndAlso (String.IsNullOrEmpty(formVm.SSwagesCorrect) Or String.IsNullOrEmpty(formVm.SStipsCorrect) Or String.IsNullOrEmpty(formVm.MedicareWagesCorrect)) = False Then
-            RetErrors.Add("Validation Box 5, 3 and 7CORR|CORR_BOX10", "Medicare wages and tips (Corrected Box 5) must be greater than Social Security Wage (Corrected Box 3) and Social Security Tips (Corrected Box 7).")
+            RetErrors.Add("Validation Box 5, 3 and 7CORR|CORR_BOX5", "Medicare wages and tips (Corrected Box 5) must be greater than Social Security Wage (Corrected Box 3) and Social Security Tips (Corrected Box 7).")
         End If
 
         ' Val compares numbers, so "100" and "100.00" count as equal. A blank corrected value
@@ -413,10 +413,10 @@ Public Class W2CValidator : Inherits ValidatorBase
         End If
         ' Tax equal to wages passes. A blank in either corrected box skips the rule.
         If Val(formVm.SSwagesCorrect) < Val(formVm.SStaxCorrect) AndAlso Not String.IsNullOrEmpty(formVm.SSwagesCorrect) AndAlso Not String.IsNullOrEmpty(formVm.SStaxCorrect) Then
-            RetErrors.Add("Validation Box 3 and 4 blank|CORR_ST_TAX1", "Amounts in Box 4 Corrected Information cannot be larger than amounts in Box 3 Correct Information.")
+            RetErrors.Add("Validation Box 3 and 4 blank|CORR_BOX4", "Amounts in Box 4 Corrected Information cannot be larger than amounts in Box 3 Correct Information.")
         End If
         If Val(formVm.MedicareWagesCorrect) < Val(formVm.MedicareTaxCorrect) AndAlso Not String.IsNullOrEmpty(formVm.MedicareWagesCorrect) AndAlso Not String.IsNullOrEmpty(formVm.MedicareTaxCorrect) Then
-            RetErrors.Add("Validation Box 5 and 6 blank|CORR_LC_WAGE1", "Amounts in Box 6 Corrected Information cannot be larger than amounts in Box 5 Correct Information.")
+            RetErrors.Add("Validation Box 5 and 6 blank|CORR_BOX6", "Amounts in Box 6 Corrected Information cannot be larger than amounts in Box 5 Correct Information.")
         End If
         ' The rule is skipped when corrected state wages read as 0, so state tax with blank wages
         ' passes this check.
@@ -428,10 +428,10 @@ Public Class W2CValidator : Inherits ValidatorBase
         End If
         ' Local tax equal to local wages passes, and the rule needs both corrected values filled.
         If Val(formVm.AmtLocalWages1Correct) < Val(formVm.AmtLocalTax1Correct) AndAlso Not String.IsNullOrEmpty(formVm.AmtLocalWages1Correct) AndAlso Not String.IsNullOrEmpty(formVm.AmtLocalTax1Correct) Then
-            RetErrors.Add("Validation Box 18 and 19 blank|CORR_ST_TAX2", "Amounts in Box 19_1 Corrected Information cannot be larger than amounts in Box 18_1 Correct Information.")
+            RetErrors.Add("Validation Box 18 and 19 blank|CORR_LC_TAX1", "Amounts in Box 19_1 Corrected Information cannot be larger than amounts in Box 18_1 Correct Information.")
         End If
         If Val(formVm.AmtLocalWages2Correct) < Val(formVm.AmtLocalTax2Correct) AndAlso Not String.IsNullOrEmpty(formVm.AmtLocalWages2Correct) AndAlso Not String.IsNullOrEmpty(formVm.AmtLocalTax2Correct) Then
-            RetErrors.Add("Validation Box 18 and 19 blank2|PRE_LC_WAGE2", "Amounts in Box 19_2 Corrected Information cannot be larger than amounts in Box 18_2 Correct Information.")
+            RetErrors.Add("Validation Box 18 and 19 blank2|CORR_LC_TAX2", "Amounts in Box 19_2 Corrected Information cannot be larger than amounts in Box 18_2 Correct Information.")
         End If
 
 
