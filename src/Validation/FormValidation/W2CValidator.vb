@@ -100,11 +100,9 @@ Namespace Validation.FormValidation
 
 
 			Dim year As Integer
-			' VB gives AndAlso higher precedence than Or, so this reads (empty) Or (parsed AndAlso
-			' year < 1990) Or (year > SoftwareTaxYear). A parsed year of 1989 or one after the tax
-			' year is flagged. Text that doesn't parse leaves year at 0 and adds no error
-			' here.
-			If String.IsNullOrEmpty(formVm.YearCorrected) Or (Integer.TryParse(formVm.YearCorrected, year) AndAlso year < 1990 Or year > BaseVm.SoftwareTaxYear) Then
+			' A blank or non-numeric Box c fails TryParse and is flagged, as is a year before 1990
+			' or after the tax year.
+			If Not Integer.TryParse(formVm.YearCorrected, year) OrElse year < 1990 OrElse year > BaseVm.SoftwareTaxYear Then
 				RetErrors.Add("Validation YearCorrecter|Year", "Box c must be after 1900 and cannot be greater than current year.")
 			End If
 			If String.IsNullOrEmpty(formVm.CurrRecipientVm.TaxId) Then
