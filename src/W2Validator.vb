@@ -453,7 +453,7 @@ Public Class W2Validator
         End If
 
         If Not String.IsNullOrEmpty(formVm.CodeD) Then
-            If String.IsNullOrEmpty(formVm.CodeB) OrElse String.IsNullOrEmpty(formVm.CodeC) OrElse String.IsNullOrEmpty(formVm.CodeD) Then
+            If String.IsNullOrEmpty(formVm.CodeA) OrElse String.IsNullOrEmpty(formVm.CodeB) OrElse String.IsNullOrEmpty(formVm.CodeC) Then
                 RetErrors.Add("Validation Box 12Code Order|f12c1", "12d cannot be filled in unless 12a, 12b and 12c are filled.")
             End If
         End If
