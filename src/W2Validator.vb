@@ -492,12 +492,12 @@ Public Class W2Validator
             End If
         End If
 
-        ' The FF limit applies to whichever box carries code FF, compared exactly as typed. One
+        ' The FF limit applies to whichever box carries code FF, in either case. One
         ' message is added, always pointing at f12a2, whichever box exceeded Code12FfAmount.
-        If (formVm.CodeA = "FF" AndAlso IsValidIrsAmount(formVm.AmtA, "") AndAlso Val(formVm.AmtA) > Code12FfAmount) OrElse
-            (formVm.CodeB = "FF" AndAlso IsValidIrsAmount(formVm.AmtB, "") AndAlso Val(formVm.AmtB) > Code12FfAmount) OrElse
-            (formVm.CodeC = "FF" AndAlso IsValidIrsAmount(formVm.AmtC, "") AndAlso Val(formVm.AmtC) > Code12FfAmount) OrElse
-            (formVm.CodeD = "FF" AndAlso IsValidIrsAmount(formVm.AmtD, "") AndAlso Val(formVm.AmtD) > Code12FfAmount) Then
+        If (formVm.CodeA.ToUpper = "FF" AndAlso IsValidIrsAmount(formVm.AmtA, "") AndAlso Val(formVm.AmtA) > Code12FfAmount) OrElse
+            (formVm.CodeB.ToUpper = "FF" AndAlso IsValidIrsAmount(formVm.AmtB, "") AndAlso Val(formVm.AmtB) > Code12FfAmount) OrElse
+            (formVm.CodeC.ToUpper = "FF" AndAlso IsValidIrsAmount(formVm.AmtC, "") AndAlso Val(formVm.AmtC) > Code12FfAmount) OrElse
+            (formVm.CodeD.ToUpper = "FF" AndAlso IsValidIrsAmount(formVm.AmtD, "") AndAlso Val(formVm.AmtD) > Code12FfAmount) Then
             RetErrors.Add("Validation Code 12 Amount|f12a2", "The maximum amount in Box 12 cannot exceed " & Code12FFLimit & " when code FF is selected.")
 
         End If
