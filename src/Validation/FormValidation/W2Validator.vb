@@ -301,12 +301,12 @@ Public Class W2Validator
         If ((Not String.IsNullOrEmpty(formVm.StateIncome2) AndAlso Val(formVm.StateIncome2) <> 0) AndAlso Val(formVm.StateIncome2) > Val(formVm.StateWages2) + otherAmount) Then
             RetErrors.Add("Validation Box 16b and Box 17b|f16b", "Amounts in Box 17b must be less than or equal to Box 16b + Box 14.")
         End If
-        ' Box 19 must be strictly below Box 18. A zero or empty Box 19 is never flagged.
-        If ((Not String.IsNullOrEmpty(formVm.LocalIncome1)) AndAlso Val(formVm.LocalIncome1) <> 0 AndAlso Val(formVm.LocalIncome1) >= Val(formVm.LocalWages1)) Then
-            RetErrors.Add("Validation Box 18a and Box 19a|f18a", "Amount in Box 19a must be less than amount in Box 18a.")
+        ' Box 19 may not exceed Box 18; equal amounts pass. A zero or empty Box 19 is never flagged.
+        If ((Not String.IsNullOrEmpty(formVm.LocalIncome1)) AndAlso Val(formVm.LocalIncome1) <> 0 AndAlso Val(formVm.LocalIncome1) > Val(formVm.LocalWages1)) Then
+            RetErrors.Add("Validation Box 18a and Box 19a|f18a", "Amount in Box 19a must be less than or equal to amount in Box 18a.")
         End If
-        If ((Not String.IsNullOrEmpty(formVm.LocalIncome2)) AndAlso Val(formVm.LocalIncome2) <> 0 AndAlso Val(formVm.LocalIncome2) >= Val(formVm.LocalWages2)) Then
-            RetErrors.Add("Validation Box 18b and Box 19b|f18b", "Amount in Box 19b must be less than amount in Box 18b.")
+        If ((Not String.IsNullOrEmpty(formVm.LocalIncome2)) AndAlso Val(formVm.LocalIncome2) <> 0 AndAlso Val(formVm.LocalIncome2) > Val(formVm.LocalWages2)) Then
+            RetErrors.Add("Validation Box 18b and Box 19b|f18b", "Amount in Box 19b must be less than or equal to amount in Box 18b.")
         End If
 
         'IRS Edit W-2-t7 amount should be less than or equal to amount in W2-44
