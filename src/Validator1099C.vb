@@ -83,7 +83,7 @@ Public Class Validator1099C
     If String.IsNullOrEmpty(formVm.EventCode) Then
       RetErrors.Add("Valid not full code information|f6", "Please enter a code in Box 6.  Allowable codes are: A, B, C, D, E, F, G, and H.")
     Else
-      If Not Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]*$)") Then
+      If Not Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]$)") Then
         RetErrors.Add("Valid not full code information|f6", "Allowable codes in Box 6 are: A, B, C, D, E, F, G, and H.")
       End If
     End If
