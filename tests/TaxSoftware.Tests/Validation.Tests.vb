@@ -259,6 +259,9 @@ Public Class ValidationTests
     <InlineData("1099-S", "Validation.Validator1099S", "ClosingDate")>
     <InlineData("W-2G", "Validation.ValidatorW2G", "StateName")>
     <InlineData("W-3", "Validation.W3Validator", "StateCode")>
+    <InlineData("W-2G", "ValidatorW2G", "StateName")>
+    <InlineData("W-3", "W3Validator", "StateCode")>
+    <InlineData("W-3C", "ValidatorW3C", "ReturnDate")>
     Public Sub BoxNeverSetIsChecked(form As String, validatorName As String, box As String)
         Dim vm = NewForm(form)
         SetBox(vm, box, Nothing)
