@@ -279,6 +279,7 @@ Public Class PrintTax1099S
             For i As Integer = 0 To Dt.Rows.Count - 1
 
                 tmpssnstr = Dt.Rows(i)("R_SSN").ToString()
+                displaystr = String.Empty
 
                 If Len(tmpssnstr) = 11 AndAlso tmpssnstr.Substring(0, 3) <> "000" Then
                     displaystr = "***-**-" + GetRight(tmpssnstr, 4)
