@@ -494,8 +494,8 @@ Public Class PrintTax1099Misc
             _dataset1.Tables.Add(PrintRows)
 
             cr.SetDataSource(_dataset1.Tables(0))
-            ' One copy, not collated, pages 1 to 1.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' One copy, not collated; page range 0 to 0 prints every page.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             PrintRows.Clear()
 
@@ -529,7 +529,7 @@ Public Class PrintTax1099Misc
             _dataset1.Tables.Add(PrintRows)
 
             cr.SetDataSource(_dataset1.Tables(0))
-            cr.PrintToPrinter(1, False, 1, 1)
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             PrintRows.Clear()
 

@@ -387,8 +387,8 @@ Public Class PrintTax1099patr
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints page 1 only. The laser version passes 0, 0 to print every page.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Passing 0, 0 prints every page, as the laser version does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             ' Clearing Dt lets the next batch start empty. It is also removed from the DataSet
             ' because a DataTable can belong to only one DataSet, and the next print adds it

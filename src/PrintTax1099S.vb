@@ -418,7 +418,7 @@ Public Class PrintTax1099S
 
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            cr.PrintToPrinter(1, False, 1, 1)
+            cr.PrintToPrinter(1, False, 0, 0)
 
             DtListbox.Clear()
             Dt.Clear()

@@ -452,8 +452,8 @@ Public Class PrintTax1099SA
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one copy of page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one copy of every page.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             Dt.Clear()
             ' A DataTable can belong to only one DataSet, so the shared Dt must be detached here

@@ -361,9 +361,8 @@ Public Class PrintTax1099a
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(PrintRecords)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints from page 1 to page 1 only. The laser version passes 0, 0, which prints
-            ' every page.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Passing 0, 0 prints every page, as the laser version does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             ' Clearing keeps the schema but drops the rows, so the next batch doesn't reprint
             ' these records.

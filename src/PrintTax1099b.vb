@@ -478,9 +478,8 @@ Public Class PrintTax1099b
             _dataset1.Tables.Add(RecipientRows)
             cr.SetDataSource(_dataset1.Tables(0))
 
-            ' Prints one copy of page 1 only. The laser version passes 0 and 0, which prints
-            ' all pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one copy of all pages (0 and 0), as the laser version does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             ' Printing uses up the gathered rows. The report is closed and disposed, so the
             ' caller cannot reuse cr.

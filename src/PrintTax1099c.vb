@@ -446,8 +446,8 @@ Public Class PrintTax1099c
             _dataset1.Tables.Add(PrintRows)
 
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints only the first page. The laser layout passes 0, 0 to print every page.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Passing 0, 0 prints every page, as the laser layout does.
+            cr.PrintToPrinter(1, False, 0, 0)
             'clear dataset
             DtListbox.Clear()
             ' Clear keeps the columns, so the next Merge and NewRow still match the schema.

@@ -567,8 +567,8 @@ Skip:           PrintData.Rows(ctr)("R_SSN") = right4
 
             _dataset1.Tables.Add(PrintData)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one copy of page 1 only. The laser method passes 0, 0 to print every page.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one copy of every page (0, 0), as the laser method does.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             PrintData.Clear()
             ' A DataTable can belong to only one DataSet. PrintData is Shared, so it must be
