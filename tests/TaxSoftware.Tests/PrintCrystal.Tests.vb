@@ -130,6 +130,30 @@ Public Class PrintCrystalTests
         Assert.Single(Listed(top))
     End Sub
 
+    ' A preprinted run of several recipients and their totals row prints every page, and the totals row shows no TIN.
+    <Theory>
+    <InlineData("1099-MISC", "1099Misc")>
+    <InlineData("1099-S", "1099S")>
+    Public Sub PreprintedRunPrintsEveryPageAndTotalsRowWithoutTin(form As String, name As String)
+        Dim host As New MdiHostVm()
+        Dim payer = LaunchTests.AddPayer(host, "Acme Supply", "12-3456780")
+        Dim print As Object = Activator.CreateInstance(GetType(PrintTaxForms).Assembly.GetType("LanraNix.TaxSoftware.ViewModel.PrintTax" & name, True, True), host)
+        For Each r In {AddRecipient(payer, "Ann", "231-54-7896"), AddRecipient(payer, "Bob", "412-68-3579")}
+            SaveForm(form, r, "100")
+            Dim trans = CStr(_data.Query("SELECT ClientId FROM IrsFormData" & form.Replace("-", "") & " WHERE RecipientId = " & r.Id).Rows(0)(0))
+            CallByName(print, "Prepare" & name, CallType.Method, CStr(payer.Id), CStr(r.Id), trans)
+            CallByName(print, "Combined" & name, CallType.Method, CStr(payer.Id), CStr(r.Id), trans)
+        Next
+        print.PrintTotal(CStr(payer.Id), "99")
+        print.PrintLast4Ssn()
+        CallByName(print, "Print" & name & "Preprinted", CallType.Method, New ReportDocument(), "0", "0", "0", False)
+
+        Dim printed = File.ReadAllLines(Directory.GetFiles(_printer).Single())
+        Assert.Contains("Pages: 0 to 0", printed)
+        Assert.Contains(printed, Function(l) l.Contains("***-**-3579"))
+        Assert.DoesNotContain("***-**-", printed.Single(Function(l) l.Contains("Total number of recipients")))
+    End Sub
+
     <Fact>
     Public Sub FirstPrintWithABlankMarginShowsTheError()
         Dim print As New PrintTax5498(New MdiHostVm())
