@@ -512,10 +512,12 @@ Public Class PrintTax1098E
         Dim printObj1098E_B As New FireFormPDF.Forms2026.Print_5186_1098E_2026_OUTPUT()
 
         Try
-            ' After a failed print, the next call only resets the flag and returns. The failing
-            ' call already cleared Dt, so nothing is printed.
+            ' After a failed print, the next call only resets the flag, clears the rows gathered
+            ' for it and returns, so nothing is printed.
             If BPrintError Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Sub
             End If
 

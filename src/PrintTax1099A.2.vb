@@ -564,6 +564,8 @@ Public Class PrintTax1099A
     Public Sub Print1099A(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef printOption As String, ByRef year As Integer)
          If BPrintError Then
             BPrintError = False
+            DtListbox.Clear()
+            Dt.Clear()
             Exit Sub
         End If
         Try

@@ -582,10 +582,12 @@ Public Class PrintTax1099Cap : Inherits BaseVm
         Dim Forms3 As New Print_5199_LCAPC_1099CAP_2022_OUTPUT
 
         Try
-            ' After a failed print, this call only clears the error flag and does nothing
-            ' else.
+            ' After a failed print, this call only clears the error flag and the rows gathered
+            ' for it.
             If BPrintError = True Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Try
             End If
 

@@ -420,6 +420,8 @@ Public Class PrintTax1099Div : Inherits BaseVM
 
         If BPrintError Then
             BPrintError = False
+            DtListBox.Clear()
+            Dt.Clear()
             Exit Sub
         End If
         Try

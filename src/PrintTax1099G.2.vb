@@ -429,6 +429,8 @@ Public Class PrintTax1099G
         Dim copy1And2Form As New Print_5158_1099G_2026_Copy2_1_Output()
         If BPrintError Then
             BPrintError = False
+            DtListbox.Clear()
+            Dt.Clear()
             Return
         End If
         Try

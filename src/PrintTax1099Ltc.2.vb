@@ -620,10 +620,12 @@ Public Class PrintTax1099Ltc
 
 		Try
 
-			' A failed print sets BPrintError. The next call clears the flag and returns
-			' without printing, so exactly one request is skipped after an error.
+			' A failed print sets BPrintError. The next call clears the flag and its gathered
+			' rows and returns without printing, so exactly one request is skipped after an error.
 			If BPrintError Then
 				BPrintError = False
+				DtListbox.Clear()
+				Dt.Clear()
 				Exit Sub
 
 			End If

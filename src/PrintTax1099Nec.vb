@@ -579,10 +579,12 @@ Outahere:
     End Sub
 
     Public Sub Print1099Nec(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef printOption As String)
-        ' After a failed print, the next call only clears the flag and returns, so one call is
-        ' skipped. The flag is Shared, so this holds across instances.
+        ' After a failed print, the next call only clears the flag and its gathered rows and
+        ' returns, so one call is skipped. The flag is Shared, so this holds across instances.
         If BPrintError Then
             BPrintError = False
+            DtListbox.Clear()
+            Dt.Clear()
             Return
         End If
         Try

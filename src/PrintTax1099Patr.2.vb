@@ -568,9 +568,11 @@ Public Class PrintTax1099Patr
 
 
         ' After a failed print sets BPrintError, the next call returns at once and clears the
-        ' flag, so exactly one later request is skipped.
+        ' flag and its gathered rows, so exactly one later request is skipped.
         If BPrintError = True Then
             BPrintError = False
+            DtListbox.Clear()
+            Dt.Clear()
             Exit Sub
         End If
 

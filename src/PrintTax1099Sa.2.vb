@@ -650,6 +650,8 @@ Public Class PrintTax1099Sa
 
             If BPrintError Then
                 BPrintError = False
+                DtListbox.Clear()
+                Dt.Clear()
                 Exit Sub
             End If
 
