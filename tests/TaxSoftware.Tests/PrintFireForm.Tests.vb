@@ -52,18 +52,23 @@ Public Class PrintFireFormTests
             Select(Function(r) {r("Id").ToString(), r("TaxIdAndEntityName").ToString().Split(" "c).Last()}).ToArray()
     End Function
 
-    ''' <summary>Prepares both forms and prints copy B, returning the one new PDF's text in folder.</summary>
-    Private Function PrintCopyB(printer As Object, forms As String()(), output As String, folder As String) As String
+    ''' <summary>Prepares the forms and asks for copy B with the given top margin.</summary>
+    Private Sub RequestCopyB(printer As Object, forms As String()(), output As String, Optional topmargin As String = "0")
         Dim name As String = printer.GetType().GetMethods().First(Function(m) m.Name.StartsWith("Prepare")).Name.Substring(7)
         For Each form In forms
             CallByName(printer, "Prepare" & name, CallType.Method, _payer.Id.ToString(), form(0), form(1))
         Next
-        Dim before = Directory.GetFiles(folder)
         Dim print As MethodInfo = printer.GetType().GetMethod("Print" & name)
         Dim args As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
-            {"output", output}, {"copy", "B"}, {"topmargin", "0"}, {"leftright", "0"}, {"bottomposition", "0"},
+            {"output", output}, {"copy", "B"}, {"topmargin", topmargin}, {"leftright", "0"}, {"bottomposition", "0"},
             {"printOption", "Laser Generated"}, {"year", 4}}
         print.Invoke(printer, print.GetParameters().Select(Function(p) args(p.Name)).ToArray())
+    End Sub
+
+    ''' <summary>Prepares both forms and prints copy B, returning the one new PDF's text in folder.</summary>
+    Private Function PrintCopyB(printer As Object, forms As String()(), output As String, folder As String) As String
+        Dim before = Directory.GetFiles(folder)
+        RequestCopyB(printer, forms, output)
         Dim made = Directory.GetFiles(folder).Except(before).ToArray()
         Assert.True(made.Length = 1, String.Join(" | ", _boxes.Texts))
         Dim pdf As String = File.ReadAllText(made(0))
@@ -108,6 +113,22 @@ Public Class PrintFireFormTests
         Next
         Assert.Empty(Listed(printer, True))
         Assert.Equal(forms.Select(Function(f) f(0)).OrderBy(Function(id) id), Listed(printer, False).Select(Function(f) f(0)).OrderBy(Function(id) id))
+    End Sub
+
+    ' After a print fails on a non-numeric margin the next request is skipped; its rows are dropped, not printed with the one after.
+    <Theory>
+    <InlineData(GetType(PrintTax1099Nec), GetType(IrsForm1099NecVm), "NonEmployeeCompensation")>
+    <InlineData(GetType(PrintTax1099Q), GetType(IrsForm1099Qvm), "AmtGrossDistribution;IsPrivate=True;IsTrustee=False;IsState=False;IsCoverdell=False;IsBeneficiary=False")>
+    Public Sub RequestSkippedAfterFailedPrintIsNotPrintedLater(printClass As Type, vmType As Type, boxes As String)
+        AddRecipientWithForm("Dana", "Reyes", "345-67-8912", vmType, boxes, Amounts(0))
+        AddRecipientWithForm("Lee", "Park", "234-56-7891", vmType, boxes, Amounts(1))
+        Dim printer As Object = Activator.CreateInstance(printClass, _host)
+        Dim forms = Listed(printer, True)
+        RequestCopyB(printer, forms, "View", "x")
+        Assert.NotEmpty(_boxes.Texts)
+        RequestCopyB(printer, {forms(0)}, "View")
+        Dim pdf = PrintCopyB(printer, {forms(1)}, "View", BaseVm.TempFolderPath)
+        Assert.Single({"Dana", "Lee"}.Where(Function(n) pdf.Contains(n)))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
