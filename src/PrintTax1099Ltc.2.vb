@@ -172,7 +172,7 @@ Public Class PrintTax1099Ltc
 
 			strSQL = "Select recip.Id as Id, " & _
 					 "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " & _
-					 "bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & strSpaces & "' || " + _
+					 "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & strSpaces & "' || " + _
 					 strFormTable + ".ClientId " & _
 					 "as TaxIdAndEntityName  " & _
 					 "From BusinessEntity bus, Recipient recip, " + strFormTable + " where " & _
@@ -230,7 +230,7 @@ Public Class PrintTax1099Ltc
 
 			strSQL = "Select recip.Id as Id, " & _
 					 "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " & _
-					 "bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & strSpaces & "' || " + _
+					 "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & strSpaces & "' || " + _
 					 strFormTable + ".ClientId " & _
 					 "as TaxIdAndEntityName  " & _
 					 "From BusinessEntity bus, Recipient recip, " + strFormTable + " where " & _

@@ -178,7 +178,7 @@ Public Class PrintTax1099Q
 
             If IrsFormData <> String.Empty Then
                 whereClause = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
-                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + Paddin + "' || " + IrsFormData + ".ClientId as TaxIdAndEntityName " + _
+                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + IrsFormData + ".ClientId as TaxIdAndEntityName " + _
                     " From BusinessEntity bus, Recipient recip, " + IrsFormData + " where recip.RecipientEntityId = bus.Id " + _
                     "And " + IrsFormData + ".RecipientId = recip.Id  And " + IrsFormData + ".IsPrinted = 0 and recip.FilerId = " & id
 
@@ -244,7 +244,7 @@ Public Class PrintTax1099Q
                 End If
 
                 sqlprocesstable = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
-             " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + Paddin + "' || " + IrsFormData + ".ClientId as TaxIdAndEntityName " + _
+             " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + IrsFormData + ".ClientId as TaxIdAndEntityName " + _
                  " From BusinessEntity bus, Recipient recip, " + IrsFormData + " where recip.RecipientEntityId = bus.Id " + _
                  "And  " + IrsFormData + ".RecipientId = recip.Id  And " + IrsFormData + ".IsPrinted = 1 and recip.FilerId = " & id
 

@@ -120,7 +120,7 @@ Public Class PrintTax1099S
             'NOT PRINTED
             '===============================================================================================================================================================
             SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
-                      & "bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
+                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And " _
                        & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 0 and recip.FilerId = " + CStr(Id)
 
@@ -165,7 +165,7 @@ Public Class PrintTax1099S
             'PRINTED
             '========================================================================================================================================================
             SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
-                      & "bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
+                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And  " _
                        & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 1 and recip.FilerId = " + CStr(Id)
 
