@@ -311,7 +311,7 @@ Public Class PrintTax1099Ltc
 
 			strSQL = "UPDATE IrsFormData1099Ltc SET IsPrinted = 0 "
 			' Mirrors SetPrinted1099Ltc with IsPrinted set back to 0.
-			strSQL = strSQL & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
+			strSQL = strSQL & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = '" & Replace(trans, "'", "''") & "'"
 
 			_currMdiHostVm.UpdateDetails(strSQL)
 
