@@ -316,7 +316,7 @@ Public Class PrintTax1099Ltc
 			_currMdiHostVm.UpdateDetails(strSQL)
 
 		Catch ex As Exception
-
+			Return ex.Message
 		End Try
 
 		Return String.Empty

@@ -310,12 +310,12 @@ Outahere:
 
         Try
             ' SqlInteger turns a non-numeric id or trans into NULL, and "= NULL" matches no row,
-            ' so such input updates nothing. Errors are swallowed, and the result is always an
+            ' so such input updates nothing. An error returns its message; success returns an
             ' empty string.
             Dim sqlstring2 As String = "UPDATE IrsFormData1099Nec SET IsPrinted = 1 WHERE RecipientId = " + SqlInteger(id) + " And ClientId = " + SqlInteger(trans)
             _currMdiHostVm.UpdateDetails(sqlstring2)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
         Return String.Empty
 
@@ -335,7 +335,7 @@ Outahere:
             Dim sqlstring2 As String = "UPDATE IrsFormData1099Nec SET IsPrinted = 0 WHERE RecipientId = " + SqlInteger(id) + " And ClientId = " + SqlInteger(trans)
             _currMdiHostVm.UpdateDetails(sqlstring2)
         Catch ex As Exception
-
+            Return ex.Message
         End Try
         Return String.Empty
 

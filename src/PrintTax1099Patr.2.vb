@@ -253,8 +253,8 @@ Public Class PrintTax1099Patr
     End Function
 
     ''' <summary>
-    ''' This builds the same update as SetPrinted1099Patr, with IsPrinted set back to 0. Here the
-    ''' exception is swallowed.
+    ''' This builds the same update as SetPrinted1099Patr, with IsPrinted set back to 0, and shows
+    ''' its exception message the same way.
     ''' </summary>
     Public Function SetNotPrinted1099Patr(ByRef id As String, ByRef trans As String) As String
         Try
@@ -263,7 +263,7 @@ Public Class PrintTax1099Patr
             strsql = strsql & "WHERE RecipientId = " & CLng(id) & " And ClientId = " & CLng(trans)
             _currMdiHostVm.UpdateDetails(strsql)
         Catch exception As Exception
-
+            MsgBox(exception.Message)
         End Try
 
         Return String.Empty

@@ -188,6 +188,7 @@ Public Class PrintTax1099patr
             strsql = strsql & "WHERE RecipientId = '" & Replace(id, "'", "''") & "' And ClientId = '" & Replace(trans, "'", "''") & "'"
             _currMdiHostVm.UpdateDetails(strsql)
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
     Public Sub Prepare1099Patr(ByRef payerId As String, ByRef payeeId As String, ByRef transId As String)

@@ -326,6 +326,7 @@ Public Class PrintTax1099Q
             CommandUp = CommandUp + "WHERE RecipientId = " + ToSqlInteger(id) + " And ClientId = '" + Replace(trans, "'", "''") + "'"
             _currMdiHostVm.UpdateDetails(CommandUp)
         Catch ex As Exception
+            Return ex.Message
         End Try
         Return String.Empty
 

@@ -219,7 +219,7 @@ Public Class PrintTax1099S
             _currMdiHostVm.UpdateDetails(SQLStr)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
 
@@ -233,7 +233,7 @@ Public Class PrintTax1099S
             _currMdiHostVm.UpdateDetails(SQLStr)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
 
@@ -266,6 +266,7 @@ Public Class PrintTax1099S
 
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
 

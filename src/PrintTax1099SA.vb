@@ -216,7 +216,7 @@ Public Class PrintTax1099SA
 
     ''' <summary>
     ''' Both ids must parse as Long, or nothing is updated. Parse errors are swallowed, and
-    ''' SetPrinted1099SA returns the message of an update error.
+    ''' both functions return the message of an update error.
     ''' </summary>
     Public Function SetPrinted1099SA(ByRef id As String, ByRef trans As String) As String
 
@@ -245,6 +245,7 @@ Public Class PrintTax1099SA
 
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            Return ex.Message
         End Try
 
     End Function
@@ -279,6 +280,7 @@ Public Class PrintTax1099SA
 
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub

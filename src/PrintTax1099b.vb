@@ -264,11 +264,12 @@ Public Class PrintTax1099b
             sqlstr = "UPDATE IrsFormData1099b SET IsPrinted = 'True' "
 
             ' Only the form row that matches both the recipient and the ClientId is updated.
-            ' Errors are swallowed, so the caller gets no failure signal.
+            ' Errors are shown in a message box.
             sqlstr = sqlstr & "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = '" & SqlText(trans) & "'"
             _currMdiHostVm.UpdateDetails(sqlstr)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
     Function SetNotPrinted99B(ByRef id As String, ByRef trans As String) As String
@@ -281,6 +282,7 @@ Public Class PrintTax1099b
             _currMdiHostVm.UpdateDetails(sqlstr)
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
     Sub Prepare1099B(ByRef payerId As String, ByRef payeeId As String, ByRef transId As String)

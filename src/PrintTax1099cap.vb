@@ -253,7 +253,7 @@ Public Class PrintTax1099cap
     Public Function SetPrinted1099Cap(ByRef id As String, ByRef trans As String) As String
         Try
             ' Both values go into the SQL text unquoted, so anything that is not a whole number
-            ' skips the update. Failures are swallowed.
+            ' skips the update. An update failure returns its message.
             If Not IsWholeNumber(id) OrElse Not IsWholeNumber(trans) Then
                 Exit Try
             End If
@@ -282,6 +282,7 @@ Public Class PrintTax1099cap
             sqlQuery = sqlQuery & "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(sqlQuery)
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 

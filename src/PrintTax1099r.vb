@@ -259,7 +259,7 @@ Public Class PrintTax1099R
             _currMdiHostVm.UpdateDetails(sSQL2)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
     End Function
@@ -277,7 +277,7 @@ Public Class PrintTax1099R
             _currMdiHostVm.UpdateDetails(sSQL2)
 
         Catch ex As Exception
-
+            Return ex.Message
         End Try
 
     End Function
@@ -302,7 +302,7 @@ Public Class PrintTax1099R
             PrintData.Merge(DtListbox)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
 
