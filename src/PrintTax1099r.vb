@@ -579,7 +579,7 @@ Skip:           PrintData.Rows(ctr)("R_SSN") = right4
         Catch ex As Exception
             DtListbox.Clear()
             PrintData.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(PrintData)
             End If
             cr.Close()
