@@ -254,8 +254,8 @@ Public Class PrintTax1094B
             ' can belong to only one DataSet.
             _dataset1.Tables.Add(DtMerged.Copy)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints one uncollated copy of page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one uncollated copy of every page.
+            cr.PrintToPrinter(1, False, 0, 0)
             ' Clearing DtMerged lets the next batch of Prepare1094B calls start empty.
             DtMerged.Clear()
             _dataset1.Tables.Clear()

@@ -860,9 +860,8 @@ Public Class PrintTax1095B
             _dataset1.Tables.Add(DtPrintable)
             cr.SetDataSource(_dataset1.Tables(0))
 
-            ' This prints one copy, uncollated, from page 1 to page 1, so only the first page
-            ' prints.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' This prints one copy, uncollated; a start and end page of 0 print every page.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             'Clear the table after print
             DtListbox.Clear()

@@ -892,9 +892,9 @@ Public Class PrintTax1095C
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' The arguments are one copy, not collated, pages 1 to 1, so only the first page
-            ' of the report prints.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' The arguments are one copy, not collated, pages 0 to 0, so every page of the
+            ' report prints.
+            cr.PrintToPrinter(1, False, 0, 0)
             ' The orientation goes back to the printer default after each print.
             cr.PrintOptions.PaperOrientation = CrystalDecisions.Shared.PaperOrientation.DefaultPaperOrientation
             DtListbox.Clear()

@@ -397,8 +397,8 @@ Public Class PrintTax1098
 
             _dataset1.Tables.Add(Dt)
             cr.SetDataSource(_dataset1.Tables(0))
-            ' Prints pages 1 to 1 only. The laser path passes 0, 0 to print all pages.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Pages 0 to 0 print all pages, as on the laser path.
+            cr.PrintToPrinter(1, False, 0, 0)
 
             DtListbox.Clear()
             Dt.Clear()

@@ -437,8 +437,8 @@ Public Class PrintTax1098T
             _dataset1.Tables.Add(DtPrintable)
             cr.SetDataSource(_dataset1.Tables(0))
 
-            ' Prints one uncollated copy of page 1 only.
-            cr.PrintToPrinter(1, False, 1, 1)
+            ' Prints one uncollated copy of every page.
+            cr.PrintToPrinter(1, False, 0, 0)
             DtListbox.Clear()
             DtPrintable.Clear()
             ' The table is detached so it can be added to a new DataSet on the next print. A

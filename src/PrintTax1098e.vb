@@ -387,9 +387,8 @@ Public Class PrintTax1098e : Inherits _BaseVM
              _dataset1.Tables.Clear()
              _dataset1.Tables.Add(ReportRows)
              cr.SetDataSource(_dataset1.Tables(0))
-             ' Prints only page 1 of the report; the laser version passes 0, 0 to print every
-             ' page.
-             cr.PrintToPrinter(1, False, 1, 1)
+             ' Prints every page of the report, as the laser version does.
+             cr.PrintToPrinter(1, False, 0, 0)
 
              DtListbox.Clear()
              ReportRows.Clear()
