@@ -25,8 +25,8 @@ Public Class PrintTax1099A
     Public StrWhere As String = "0"
     Private _bVoid As Boolean = False
     ''' <summary>
-    ''' Shared flag. After a failed print, the next call to Print1099A returns at once and resets
-    ''' it, so that one call does nothing.
+    ''' Shared flag. After a failed print, the next call to Print1099A resets it, clears the
+    ''' gathered rows and returns, so that one call prints nothing.
     ''' </summary>
     Public Shared BPrintError As Boolean = False
 #End Region

@@ -16,8 +16,8 @@ Public Class PrintTax1099C
     Public Shared Dt As New DataTable   'Used to store data to be printed
 
     ''' <summary>
-    ''' Shared flag. After a failed print, the next Print1099C call only resets it and prints
-    ''' nothing.
+    ''' Shared flag. After a failed print, the next Print1099C call only resets it, clears the
+    ''' gathered rows and prints nothing.
     ''' </summary>
     Public Shared BPrintError As Boolean = False
     Private _dataset1 As DataSet
@@ -538,6 +538,8 @@ Public Class PrintTax1099C
     Public Sub Print1099C(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef printOption As String, ByRef year As Integer)
         If (BPrintError) Then
             BPrintError = False
+            DtListBox.Clear()
+            Dt.Clear()
             Return
         End If
 

@@ -30,8 +30,8 @@ Public Class PrintTax1099Cap : Inherits BaseVm
     Protected DtPrintedRecipients As New DataTable
     Public StrWhere As String = "0"
     ''' <summary>
-    ''' Shared flag set when printing fails. The next Print1099Cap call only resets it and
-    ''' prints nothing.
+    ''' Shared flag set when printing fails. The next Print1099Cap call only resets it, clears
+    ''' the gathered rows and prints nothing.
     ''' </summary>
     Public Shared BPrintError As Boolean = False
     Private _bVoid As Boolean = False

@@ -27,8 +27,8 @@ Public Class PrintTax1099Div : Inherits BaseVM
     Protected DtPrintedRecipients As New DataTable
     Public StrWhere As String = "0"
     ''' <summary>
-    ''' Shared flag set when a print fails. The next Print1099Div call sees it, resets it and
-    ''' returns without printing, so only that one call is skipped.
+    ''' Shared flag set when a print fails. The next Print1099Div call sees it, resets it, clears
+    ''' the gathered rows and returns without printing, so only that one call is skipped.
     ''' </summary>
     Public Shared BPrintError As Boolean = False
 

@@ -31,7 +31,7 @@ Public Class PrintTax1099Int
     Public Shared Dt As New DataTable
     ''' <summary>
     ''' Set by any exception in Print1099Int's outer Try. The next call to Print1099Int only resets
-    ''' the flag and returns, so it prints nothing. Errors caught inside the View branches do not
+    ''' the flag, clears the gathered rows and returns, so it prints nothing. Errors caught inside the View branches do not
     ''' set it.
     ''' </summary>
     Public Shared BPrintError As Boolean = False
@@ -455,6 +455,8 @@ Public Class PrintTax1099Int
     Public Sub Print1099Int(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef printOption As String)
         If BPrintError = True Then
             BPrintError = False
+            DtListbox.Clear()
+            Dt.Clear()
             Exit Sub
         End If
         Try
