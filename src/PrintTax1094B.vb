@@ -169,10 +169,10 @@ Public Class PrintTax1094B
             ' False and the text is not one of the placeholder prompts. Single quotes are
             ' doubled for the RowFilter literal. In every other case the filter is removed.
             If searchtext <> "Search for Recipient" AndAlso searchtext <> "Search for Employee" AndAlso searchtop = False Then dvs1.Filter = "TaxIdAndEntityName Like '%" & Replace(searchtext, "'", "''") & "%'" Else dvs1.RemoveFilter()
-            ' The SQL ORDER BY sorts on the encrypted TaxId. Re-sorting the bottom list by
-            ' display text orders it by the decrypted TIN instead. The top list keeps the SQL
-            ' order.
-            If sorting = "TIN" Then
+            ' The SQL ORDER BY sorts on the encrypted TaxId. Re-sorting both lists by display
+            ' text orders them by the decrypted TIN instead.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
+                dvs.Sort = "TaxIdAndEntityName ASC"
                 dvs1.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch ex As Exception

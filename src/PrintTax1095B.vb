@@ -181,9 +181,9 @@ Public Class PrintTax1095B
                 bsrecipName2.RemoveFilter()
             End If
 
-            ' For TIN the SQL ordering runs on the stored, encrypted TaxId, so the list is
-            ' sorted again here on the decrypted display text.
-            If sorting = "TIN" Then
+            ' For TIN and the default the SQL ordering runs on the stored, encrypted TaxId, so
+            ' the list is sorted again here on the decrypted display text.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsrecipName2.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -231,7 +231,7 @@ Public Class PrintTax1095B
                 bsrecipName3.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsrecipName3.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -320,7 +320,7 @@ Public Class PrintTax1095B
                 bsrecipName2.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsrecipName2.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -366,7 +366,7 @@ Public Class PrintTax1095B
                 bsrecipName3.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsrecipName3.Sort = "TaxIdAndEntityName ASC"
             End If
 

@@ -162,9 +162,9 @@ Public Class PrintTax1095C
             Else
                 bs.RemoveFilter()
             End If
-            If sorting = "TIN" Then
-                ' SQL ordered by the stored TaxId before decryption, so the TIN option sorts
-                ' again here on the decrypted display text.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
+                ' SQL ordered by the stored TaxId before decryption, so the TIN option and the
+                ' default sort again here on the decrypted display text.
                 bs.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -214,7 +214,7 @@ Public Class PrintTax1095C
             Else
                 bs2.RemoveFilter()
             End If
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bs2.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -304,7 +304,7 @@ Public Class PrintTax1095C
             Else
                 bs.RemoveFilter()
             End If
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bs.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -350,7 +350,7 @@ Public Class PrintTax1095C
             Else
                 bs2.RemoveFilter()
             End If
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bs2.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch exception As Exception

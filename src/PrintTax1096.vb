@@ -151,6 +151,8 @@ Public Class PrintTax1096
             dataSet.Tables.Add(DtNotPrintRecipients)
             Dim bindingSource1 As New BindingSource()
             bindingSource1.DataSource = dataSet.Tables(0)
+            ' The SQL sorts the encrypted TaxId, so TIN order is applied on the decrypted text.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then bindingSource1.Sort = "TaxIdAndEntityName ASC"
             lstTop.ValueMember = "Id"
             lstTop.DisplayMember = "TaxIdAndEntityName"
             lstTop.DataSource = bindingSource1
@@ -189,6 +191,7 @@ Public Class PrintTax1096
 
             Next
 
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then DtPrintedRecipients.DefaultView.Sort = "TaxIdAndEntityName ASC"
             ' The bottom list is rebound on every call, so an empty result clears its earlier
             ' contents.
             If DtPrintedRecipients.Rows.Count > 0 Then

@@ -130,9 +130,9 @@ Public Class PrintTax1098
                 bs.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
-                ' SQL ordered on the stored TaxId, not the decrypted text, so for "TIN" the
-                ' bound list is re-sorted on the decrypted display string.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
+                ' SQL ordered on the stored TaxId, not the decrypted text, so for "TIN" and the
+                ' default the bound list is re-sorted on the decrypted display string.
                 bs.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -176,7 +176,7 @@ Public Class PrintTax1098
                 bs1.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bs1.Sort = "TaxIdAndEntityName ASC"
             End If
 

@@ -183,7 +183,7 @@ Public Class PrintTax1098E
 
             ' The SQL ORDER BY bus.TaxId sorts the encrypted values, so TIN order is applied again
             ' here on the decrypted display text.
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsFilers.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -234,7 +234,7 @@ Public Class PrintTax1098E
             Else
                 bsFilers1.RemoveFilter()
             End If
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsFilers1.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch ex As Exception

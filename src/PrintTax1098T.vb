@@ -170,7 +170,7 @@ Public Class PrintTax1098T
             End If
             ' SQL ordering by bus.TaxId follows the stored encrypted value, so TIN order is
             ' applied again on the decrypted display text.
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bindingSourceTop.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -226,7 +226,7 @@ Public Class PrintTax1098T
             Else
                 bindingSourceBottom.RemoveFilter()
             End If
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bindingSourceBottom.Sort = "TaxIdAndEntityName ASC"
             End If
 

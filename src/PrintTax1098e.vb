@@ -137,7 +137,7 @@ Public Class PrintTax1098e : Inherits _BaseVM
              End If
              ' The SQL orders by the stored TaxId, not the decrypted text, so a TIN sort is
              ' applied again here on the decrypted display text.
-             If sorting = "TIN" Then
+             If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                  bind1.Sort = "TaxIdAndEntityName ASC"
              End If
              '=========================This is the bottom list box generation======================================
@@ -180,7 +180,7 @@ Public Class PrintTax1098e : Inherits _BaseVM
              Else
                  abind1.RemoveFilter()
              End If
-             If sorting = "TIN" Then
+             If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                  abind1.Sort = "TaxIdAndEntityName ASC"
              End If
          Catch e As Exception

@@ -185,9 +185,9 @@ Public Class PrintTax1099A
                 bindingSource1.RemoveFilter()
             End If
 
-            ' The SQL order was applied to the stored TaxId, so for "TIN" the rows are sorted
-            ' again on the decrypted display text, which begins with the TIN.
-            If sorting = "TIN" Then
+            ' The SQL order was applied to the stored TaxId, so for "TIN" and the default the rows
+            ' are sorted again on the decrypted display text, which begins with the TIN.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bindingSource1.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -245,7 +245,7 @@ Public Class PrintTax1099A
             End If
 
             ' Same re-sort as the top list, for the same reason.
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bindingSource2.Sort = "TaxIdAndEntityName ASC"
             End If
 

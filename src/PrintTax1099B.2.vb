@@ -173,7 +173,7 @@ Public Class PrintTax1099B
 
             ' The SQL ORDER BY on bus.TaxId orders ciphertext, so TIN order is applied again
             ' here on the decrypted display text, which starts with the TIN.
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bs0.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -218,7 +218,7 @@ Public Class PrintTax1099B
             Else
                 bs1.RemoveFilter()
             End If
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bs1.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch ex As Exception

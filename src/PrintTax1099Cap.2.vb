@@ -221,7 +221,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
 
             ' The SQL ORDER BY sorted on the stored, encrypted TaxId. This sort runs on the
             ' decrypted display text, which begins with the TaxId.
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 LBSource.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -274,7 +274,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
                 PNSource.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 PNSource.Sort = "TaxIdAndEntityName ASC"
             End If
 

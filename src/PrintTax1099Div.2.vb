@@ -153,7 +153,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             ' The SQL ORDER BY bus.TaxId sorts the stored, encrypted values, so that order does
             ' not follow the decrypted TINs. Sorting the BindingSource on the decrypted display
             ' text gives the real TIN order.
-            If sorting = "TIN" Then notPrintedRecipientsBs.Sort = "TaxIdAndEntityName ASC"
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then notPrintedRecipientsBs.Sort = "TaxIdAndEntityName ASC"
 
             strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' || " +
                      " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & strExtraSpace & "' || " & strtable & ".ClientId as TaxIdAndEntityName " +
@@ -190,7 +190,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             Else
                 printedRecipientsBs.RemoveFilter()
             End If
-            If sorting = "TIN" Then printedRecipientsBs.Sort = "TaxIdAndEntityName ASC"
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then printedRecipientsBs.Sort = "TaxIdAndEntityName ASC"
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally

@@ -131,7 +131,7 @@ Public Class PrintTax1099G
                 bindingSource1.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bindingSource1.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -171,7 +171,7 @@ Public Class PrintTax1099G
                 bindingSource2.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bindingSource2.Sort = "TaxIdAndEntityName ASC"
             End If
 

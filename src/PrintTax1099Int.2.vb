@@ -168,10 +168,9 @@ Public Class PrintTax1099Int
                 bsListPrinted.RemoveFilter()
             End If
 
-            ' The SQL ORDER BY sorts the stored encrypted TaxId. For TIN this re-sorts on the
-            ' decrypted display text. "Select Sort Option" also orders by TaxId but is not
-            ' re-sorted here.
-            If sorting = "TIN" Then
+            ' The SQL ORDER BY sorts the stored encrypted TaxId. For TIN and "Select Sort Option"
+            ' this re-sorts on the decrypted display text.
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsListPrinted.Sort = "TaxIdAndEntityName ASC"
             End If
 
@@ -217,7 +216,7 @@ Public Class PrintTax1099Int
                 bsListNotPrinted.RemoveFilter()
             End If
 
-            If sorting = "TIN" Then
+            If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 bsListNotPrinted.Sort = "TaxIdAndEntityName ASC"
             End If
 
