@@ -182,7 +182,7 @@ Public Class PrintTax1094B
 
     ''' <summary>
     ''' Marks a recipient/ClientId pair as printed by setting TaxYear to 94. If either value
-    ''' does not parse as Long, nothing is updated. Exceptions are discarded.
+    ''' does not parse as Long, nothing is updated. An exception is shown and returned.
     ''' </summary>
     Public Function SetPrinted1094B(ByRef id As String, ByRef trans As String) As String
         Try
@@ -194,6 +194,8 @@ Public Class PrintTax1094B
             strSql &= "WHERE RecipientId = " & id & " And ClientId = " & trans
             LanraNix.Utilities.DBUtils.ExecuteLongQuery(DBConnString, strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 
@@ -210,6 +212,8 @@ Public Class PrintTax1094B
             strSql &= "WHERE RecipientId = " & id & " And ClientId = " & trans
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
+            Return ex.Message
         End Try
     End Function
 

@@ -359,8 +359,7 @@ Public Class PrintTax1095C
     End Function
     ''' <summary>
     ''' Marks one statement printed, keyed by RecipientId and ClientId. Val reads the leading
-    ''' number of each string, so non-numeric text becomes 0. Errors end the call without any
-    ''' message.
+    ''' number of each string, so non-numeric text becomes 0. An error returns its message.
     ''' </summary>
     Public Function SetPrinted1095C(ByRef id As String, ByRef trans As String) As String
         Try
@@ -370,12 +369,12 @@ Public Class PrintTax1095C
 
             _currMdiHostVm.UpdateDetails(SqlUpdate)
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
 
     ''' <summary>
-    ''' Reverses SetPrinted1095C for the same key; errors likewise end the call without any
-    ''' message.
+    ''' Reverses SetPrinted1095C for the same key; an error likewise returns its message.
     ''' </summary>
     Public Function SetNotPrinted1095C(ByRef id As String, ByRef trans As String) As String
         Try
@@ -385,6 +384,7 @@ Public Class PrintTax1095C
 
             _currMdiHostVm.UpdateDetails(SqlUpdate)
         Catch ex As Exception
+            Return ex.Message
         End Try
     End Function
     ''' <summary>

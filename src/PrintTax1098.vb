@@ -192,8 +192,8 @@ Public Class PrintTax1098
             Dim sqlFormat As String = "UPDATE IrsFormData1098 " & _
                                       "SET IsPrinted = 1 "
 
-            ' CLng throws on a non-numeric id or trans. The Catch drops the error, so no row
-            ' changes and the caller is not told.
+            ' CLng throws on a non-numeric id or trans. No row changes and the Catch shows the
+            ' error.
             Dim crit As String = "WHERE RecipientId = " & CLng(id) & " And ClientId = " & CLng(trans)
 
             sqlFormat += crit
@@ -201,7 +201,7 @@ Public Class PrintTax1098
             _currMdiHostVm.UpdateDetails(sqlFormat)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Function
 
@@ -211,8 +211,8 @@ Public Class PrintTax1098
             Dim sqlFormat As String = "UPDATE IrsFormData1098 " & _
                                       "SET IsPrinted = 0 "
 
-            ' CLng throws on a non-numeric id or trans. The Catch drops the error, so no row
-            ' changes and the caller is not told.
+            ' CLng throws on a non-numeric id or trans. No row changes and the Catch shows the
+            ' error.
             Dim crit As String = "WHERE RecipientId = " & CLng(id) & " And ClientId = " & CLng(trans)
 
             sqlFormat += crit
@@ -220,7 +220,7 @@ Public Class PrintTax1098
             _currMdiHostVm.UpdateDetails(sqlFormat)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Function
 

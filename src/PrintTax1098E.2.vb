@@ -245,8 +245,8 @@ Public Class PrintTax1098E
     End Function
 
     ''' <summary>
-    ''' A non-numeric id or trans throws in SqlNumber, and the empty Catch swallows it. No row
-    ''' changes, and the caller still receives an empty string.
+    ''' A non-numeric id or trans throws in SqlNumber, and the Catch shows it. No row changes,
+    ''' and the caller still receives an empty string.
     ''' </summary>
     Public Function SetPrinted1098E(ByRef id As String, ByRef trans As String) As String
         Try
@@ -254,14 +254,14 @@ Public Class PrintTax1098E
             sql &= "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
             _currMdiHostVm.UpdateDetails(sql)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
         Return String.Empty
     End Function
 
     ''' <summary>
-    ''' As in SetPrinted1098E, an invalid ID or a failed update leaves IsPrinted unchanged without
-    ''' notice.
+    ''' As in SetPrinted1098E, an invalid ID or a failed update leaves IsPrinted unchanged and is
+    ''' shown.
     ''' </summary>
     Public Function SetNotPrinted1098E(ByRef id As String, ByRef trans As String) As String
         Try
@@ -269,7 +269,7 @@ Public Class PrintTax1098E
             sql &= "WHERE RecipientId = " & SqlNumber(id) & " And ClientId = " & SqlNumber(trans)
             _currMdiHostVm.UpdateDetails(sql)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
         Return String.Empty
     End Function

@@ -238,7 +238,7 @@ Public Class PrintTax1098T
     End Function
     ''' <summary>
     ''' Matches on the RecipientId and ClientId pair. Errors, including a non-numeric id or trans,
-    ''' are swallowed, so the flag stays unchanged and no message is shown.
+    ''' leave the flag unchanged and are shown.
     ''' </summary>
     Public Function SetPrinted1098T(ByRef id As String, ByRef trans As String) As String
         Try
@@ -247,7 +247,7 @@ Public Class PrintTax1098T
             sqlstr = sqlstr + "WHERE RecipientId = " + ToSqlNumber(id) + " And ClientId = " + ToSqlNumber(trans)
             _currMdiHostVm.UpdateDetails(sqlstr)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Function
     ''' <summary>
@@ -260,6 +260,7 @@ Public Class PrintTax1098T
             sqlstr = sqlstr + "WHERE RecipientId = " + ToSqlNumber(id) + " And ClientId = " + ToSqlNumber(trans)
             _currMdiHostVm.UpdateDetails(sqlstr)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Function
     ''' <summary>

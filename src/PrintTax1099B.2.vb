@@ -250,7 +250,7 @@ finished:
     End Function
 
     ''' <summary>
-    ''' Reverse of SetPrinted99B, with the same matching and the same empty return.
+    ''' Reverse of SetPrinted99B, with the same matching, message and empty return.
     ''' </summary>
     Public Function SetNotPrinted99B(ByRef id As String, ByRef trans As String) As String
         Try
@@ -259,6 +259,7 @@ finished:
 
             _currMdiHostVm.UpdateDetails(strSql)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
         Return String.Empty

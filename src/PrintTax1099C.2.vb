@@ -286,6 +286,7 @@ Public Class PrintTax1099C
             _currMdiHostVm.UpdateDetails(uSql)
 
         Catch ex As Exception
+            Return ex.Message
         End Try
 
         Return String.Empty
