@@ -328,7 +328,7 @@ Public Class PrintTax1098E
             If transId = "98" Then _bVoid = True
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 

@@ -290,6 +290,7 @@ Public Class PrintTax1098T
             ' transaction.
             If transId = "98" Then _bVoid = True
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
     ''' <summary>

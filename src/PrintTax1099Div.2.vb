@@ -233,7 +233,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             Dim strState As String
             strSql = "select * from viewForm1099divPerRecipientPerFiler "
             ' The payer and payee ids are parsed as Long, so non-numeric input throws and is
-            ' caught, leaving Dt unchanged.
+            ' shown, leaving Dt unchanged.
             strSql = strSql + "Where CompFedId = " + Long.Parse(payerId, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture) + " AND PERSID = " + Long.Parse(payeeId, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture) + " AND ID_CLIENT = '" + Replace(transId, "'", "''") + "'"
 
 
@@ -256,6 +256,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             Next
             Dt.Merge(DtListBox)
         Catch ex As Exception
+            MsgBox(ex.Message)
             Exit Sub
         End Try
     End Sub
