@@ -334,8 +334,8 @@ Public Class PrintTax1098E
 
     ''' <summary>
     ''' Masks the tax IDs in Dt in place: an 11-character "123-45-6789" becomes "***-**-6789", and a
-    ''' 10-character "12-3456789" becomes "**-***6789". It must run after Prepare1098E has decrypted
-    ''' R_SSN.
+    ''' 10-character "12-3456789" becomes "**-***6789"; any other value is left blank. It must run
+    ''' after Prepare1098E has decrypted R_SSN.
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Try
@@ -343,6 +343,7 @@ Public Class PrintTax1098E
             Dim ssnMasked As String = String.Empty
             For i As Integer = 0 To (Dt.Rows.Count - 1)
                 str = Dt.Rows(i)("R_SSN").ToString
+                ssnMasked = String.Empty
                 If Len(str) = 11 AndAlso Not str.Substring(0, 3) = "000" Then
                     ssnMasked = "***-**-" & StringUtil.GetRight(str, 4)
                 ElseIf Len(str) = 10 AndAlso Not str.Substring(0, 2) = "00" Then

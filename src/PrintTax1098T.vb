@@ -295,7 +295,7 @@ Public Class PrintTax1098T
     End Sub
     ''' <summary>
     ''' Must run after Prepare1098T has decrypted R_SSN. An 11-character value such as 123-45-6789
-    ''' is masked to ***-**- plus GetRight(4). A 10-character value is printed unchanged.
+    ''' is masked to ***-**- plus GetRight(4). Any other value is printed unchanged.
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Try
@@ -303,6 +303,7 @@ Public Class PrintTax1098T
             Dim tempssn As String
             For i As Integer = 0 To DtPrintable.Rows.Count - 1
                 tempssn = DtPrintable.Rows(i).Item("R_SSN").ToString
+                tempssn2 = tempssn
                 If Len(tempssn) = 11 Then
                     If Not tempssn.Substring(0, 3) = "000" Then
                         tempssn2 = "***-**-" + tempssn.GetRight(4)
