@@ -453,7 +453,7 @@ Public Class PrintTax1098T
             DtListbox.Clear()
             DtPrintable.Clear()
             ' The table is detached only if it was added before the failure.
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(DtPrintable)
             End If
             cr.Close()
@@ -482,7 +482,7 @@ Public Class PrintTax1098T
         Catch ex As Exception
             DtListbox.Clear()
             DtPrintable.Clear()
-            If _dataset1.Tables.Count > 0 Then
+            If _dataset1 IsNot Nothing AndAlso _dataset1.Tables.Count > 0 Then
                 _dataset1.Tables.Remove(DtPrintable)
             End If
             cr.Close()
