@@ -298,7 +298,7 @@ Public Class PrintTax1095B
                 Dim decrRecipName As String = String.Empty
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
                     decrRecipName = String.Empty
-                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = returnArray(1)
+                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
                     decrRecipName = DataEncryption.Decrypt(returnArray(0))
                     DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
@@ -344,7 +344,7 @@ Public Class PrintTax1095B
                 Dim decrRecipName As String = String.Empty
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
                     decrRecipName = String.Empty
-                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = returnArray(1)
+                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
                     decrRecipName = DataEncryption.Decrypt(returnArray(0))
                     DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
