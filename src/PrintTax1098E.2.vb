@@ -553,13 +553,15 @@ Public Class PrintTax1098E
                     Try
                         Dim fileName = "1098E_Copy_A.PDF"
                         Dim fileName2 = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim ms As Stream = printObj1098E_A.PrintToPDF(forms, printParams)
-                        Dim tmpEFileStream As FileStream =
-                                File.Create(Path.Combine(BaseVm.TempFolderPath, fileName2))
-                        System.Threading.Thread.Sleep(500)
-                        ms.Seek(0, SeekOrigin.Begin)
-                        ms.CopyTo(tmpEFileStream)
-                        tmpEFileStream.Close()
+                        Using ms As Stream = printObj1098E_A.PrintToPDF(forms, printParams)
+                            Using tmpEFileStream As FileStream =
+                                        File.Create(Path.Combine(BaseVm.TempFolderPath, fileName2))
+                                System.Threading.Thread.Sleep(500)
+                                ms.Seek(0, SeekOrigin.Begin)
+                                ms.CopyTo(tmpEFileStream)
+                                tmpEFileStream.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(fileName2)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -570,13 +572,15 @@ Public Class PrintTax1098E
                     Try
                         Dim fileName = "1098E_Copy_B.PDF"
                         Dim fileName2 = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim ms As Stream = printObj1098E_B.PrintToPDF(forms, printParams)
-                        Dim tmpEFileStream As FileStream =
-                                File.Create(Path.Combine(BaseVm.TempFolderPath, fileName2))
-                        System.Threading.Thread.Sleep(500)
-                        ms.Seek(0, SeekOrigin.Begin)
-                        ms.CopyTo(tmpEFileStream)
-                        tmpEFileStream.Close()
+                        Using ms As Stream = printObj1098E_B.PrintToPDF(forms, printParams)
+                            Using tmpEFileStream As FileStream =
+                                        File.Create(Path.Combine(BaseVm.TempFolderPath, fileName2))
+                                System.Threading.Thread.Sleep(500)
+                                ms.Seek(0, SeekOrigin.Begin)
+                                ms.CopyTo(tmpEFileStream)
+                                tmpEFileStream.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(fileName2)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -800,11 +804,13 @@ Public Class PrintTax1098E
         ' form with no data.
         If copy = "B" Then
             Dim printObj = New FireFormPDF.Forms2026.Print_5186_1098E_2026_Backer()
-            Dim ms As Stream = printObj.PrintToPDF(forms, printParams)
-            Dim tmpEFileStream As FileStream = System.IO.File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
-            ms.Seek(0, SeekOrigin.Begin)
-            ms.CopyTo(tmpEFileStream)
-            tmpEFileStream.Close()
+            Using ms As Stream = printObj.PrintToPDF(forms, printParams)
+                Using tmpEFileStream As FileStream = System.IO.File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
+                    ms.Seek(0, SeekOrigin.Begin)
+                    ms.CopyTo(tmpEFileStream)
+                    tmpEFileStream.Close()
+                End Using
+            End Using
             WebApiCall.OpenSite(fileName)
         End If
     End Sub

@@ -643,12 +643,14 @@ Public Class PrintTax1099A
                         File1 = "1099A_Copy_B.PDF"
                         UniqueFileName = PrintTaxForms.FileExistIncrementer(System.IO.Path.Combine(BaseVm.TempFolderPath, File1))
 
-                        Dim stream As System.IO.Stream = instBack1Data.PrintToPDF(data1, printParams)
-                        Dim fs As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, UniqueFileName))
-                        System.Threading.Thread.Sleep(500)
-                        stream.Seek(0, System.IO.SeekOrigin.Begin)
-                        stream.CopyTo(fs)
-                        fs.Close()
+                        Using stream As System.IO.Stream = instBack1Data.PrintToPDF(data1, printParams)
+                            Using fs As System.IO.FileStream = System.IO.File.Create(System.IO.Path.Combine(BaseVm.TempFolderPath, UniqueFileName))
+                                System.Threading.Thread.Sleep(500)
+                                stream.Seek(0, System.IO.SeekOrigin.Begin)
+                                stream.CopyTo(fs)
+                                fs.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(UniqueFileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, vbCritical, "Tax Form Viewing")

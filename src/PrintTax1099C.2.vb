@@ -628,15 +628,17 @@ Public Class PrintTax1099C
 
                         ' PrintA and PrintB are Object, so PrintToPDF and Print bind at run time.
                         ' A wrong argument type only surfaces when this line runs.
-                        Dim streamA As Object = PrintA.PrintToPDF(data, parameters)
+                        Using streamA As Stream = PrintA.PrintToPDF(data, parameters)
 
-                        Dim fs As FileStream = File.Create(Path.Combine(TempFolderPath, strPdfCombid))
-                        System.Threading.Thread.Sleep(500)
-                        ' CopyTo copies from the current position, so the stream is rewound first
-                        ' in case rendering left it at the end.
-                        streamA.Seek(0, SeekOrigin.Begin)
-                        streamA.CopyTo(fs)
-                        fs.Close()
+                            Using fs As FileStream = File.Create(Path.Combine(TempFolderPath, strPdfCombid))
+                                System.Threading.Thread.Sleep(500)
+                                ' CopyTo copies from the current position, so the stream is rewound first
+                                ' in case rendering left it at the end.
+                                streamA.Seek(0, SeekOrigin.Begin)
+                                streamA.CopyTo(fs)
+                                fs.Close()
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(strPdfCombid)
                     Catch exx As Exception
@@ -650,13 +652,15 @@ Public Class PrintTax1099C
                         strPdf = "1099C_Copy_B.PDF"
                         strPdfCombid = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdf))
 
-                        Dim streamB As Object = PrintB.PrintToPDF(data, parameters)
+                        Using streamB As Stream = PrintB.PrintToPDF(data, parameters)
 
-                        Dim fs As FileStream = File.Create(Path.Combine(TempFolderPath, strPdfCombid))
-                        System.Threading.Thread.Sleep(500)
-                        streamB.Seek(0, SeekOrigin.Begin)
-                        streamB.CopyTo(fs)
-                        fs.Close()
+                            Using fs As FileStream = File.Create(Path.Combine(TempFolderPath, strPdfCombid))
+                                System.Threading.Thread.Sleep(500)
+                                streamB.Seek(0, SeekOrigin.Begin)
+                                streamB.CopyTo(fs)
+                                fs.Close()
+                            End Using
+                        End Using
 
                         WebApiCall.OpenSite(strPdfCombid)
                     Catch exx As Exception
@@ -915,10 +919,13 @@ Public Class PrintTax1099C
         If (copy = "B") Then
             streamIns = (New FireFormPDF.Forms2026.Print_5138_1099C_2026_Backer()).PrintToPDF(data, parameters)
 
-            Dim fs As FileStream = File.Create(Path.Combine(TempFolderPath, strPdfInstrCombid))
-            streamIns.Seek(0, SeekOrigin.Begin)
-            streamIns.CopyTo(fs)
-            fs.Close()
+            Using streamIns
+                Using fs As FileStream = File.Create(Path.Combine(TempFolderPath, strPdfInstrCombid))
+                    streamIns.Seek(0, SeekOrigin.Begin)
+                    streamIns.CopyTo(fs)
+                    fs.Close()
+                End Using
+            End Using
 
             WebApiCall.OpenSite(strPdfInstrCombid)
         End If

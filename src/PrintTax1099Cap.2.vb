@@ -634,15 +634,17 @@ Public Class PrintTax1099Cap : Inherits BaseVm
                         ' folder.
                         Dim strNewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, objfileName))
 
-                        Dim retStrm As Stream = Forms.PrintToPDF(objData, clsParameters)
+                        Using retStrm As Stream = Forms.PrintToPDF(objData, clsParameters)
 
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
-                        System.Threading.Thread.Sleep(500)
-                        ' The stream is rewound, because the form writer may leave its
-                        ' position at the end.
-                        retStrm.Seek(0, SeekOrigin.Begin)
-                        retStrm.CopyTo(fileStream)
-                        fileStream.Close()
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
+                                System.Threading.Thread.Sleep(500)
+                                ' The stream is rewound, because the form writer may leave its
+                                ' position at the end.
+                                retStrm.Seek(0, SeekOrigin.Begin)
+                                retStrm.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
 
                         System.Diagnostics.Process.Start(strNewFileName)
                     Catch ex As Exception
@@ -658,13 +660,15 @@ Public Class PrintTax1099Cap : Inherits BaseVm
 
                         Dim strNewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, objfileName))
 
-                        Dim retStrm As Stream = Forms2.PrintToPDF(objData, clsParameters)
+                        Using retStrm As Stream = Forms2.PrintToPDF(objData, clsParameters)
 
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
-                        System.Threading.Thread.Sleep(500)
-                        retStrm.Seek(0, SeekOrigin.Begin)
-                        retStrm.CopyTo(fileStream)
-                        fileStream.Close()
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
+                                System.Threading.Thread.Sleep(500)
+                                retStrm.Seek(0, SeekOrigin.Begin)
+                                retStrm.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
 
                         System.Diagnostics.Process.Start(strNewFileName)
                     Catch ex As Exception
@@ -678,13 +682,15 @@ Public Class PrintTax1099Cap : Inherits BaseVm
 
                         Dim strNewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, objfileName))
 
-                        Dim retStrm As Stream = Forms3.PrintToPDF(objData, clsParameters)
+                        Using retStrm As Stream = Forms3.PrintToPDF(objData, clsParameters)
 
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
-                        System.Threading.Thread.Sleep(500)
-                        retStrm.Seek(0, SeekOrigin.Begin)
-                        retStrm.CopyTo(fileStream)
-                        fileStream.Close()
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
+                                System.Threading.Thread.Sleep(500)
+                                retStrm.Seek(0, SeekOrigin.Begin)
+                                retStrm.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
 
                         System.Diagnostics.Process.Start(strNewFileName)
                     Catch ex As Exception
@@ -967,12 +973,14 @@ Public Class PrintTax1099Cap : Inherits BaseVm
         If copy = "B" Then
 
             Dim Forms2 As New Print_5198_LCAPB_1099CAP_2022_Backer
-            Dim retStrm As Stream = Forms2.PrintToPDF(objData, clsParameters)
+            Using retStrm As Stream = Forms2.PrintToPDF(objData, clsParameters)
 
-            Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
-            retStrm.Seek(0, SeekOrigin.Begin)
-            retStrm.CopyTo(fileStream)
-            fileStream.Close()
+                Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, strNewFileName))
+                    retStrm.Seek(0, SeekOrigin.Begin)
+                    retStrm.CopyTo(fileStream)
+                    fileStream.Close()
+                End Using
+            End Using
 
             Process.Start(strNewFileName)
 

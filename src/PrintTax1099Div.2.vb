@@ -466,14 +466,16 @@ Public Class PrintTax1099Div : Inherits BaseVM
                     Try
                         FylNam = "DIV_Copy_A.PDF"
                         newFylNam = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, FylNam))
-                        Dim PrintdMemoryStream As Stream = objPrintCopyA.PrintToPDF(taxDataArray, parameters)
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
-                        ' Pausing for 500 milliseconds to ensure the file is ready for copying.
-                        Thread.Sleep(500)
-                        ' Copy the bytes of the stream to the file
-                        PrintdMemoryStream.Seek(0, SeekOrigin.Begin)
-                        PrintdMemoryStream.CopyTo(fileStream)
-                        fileStream.Close()
+                        Using PrintdMemoryStream As Stream = objPrintCopyA.PrintToPDF(taxDataArray, parameters)
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
+                                ' Pausing for 500 milliseconds to ensure the file is ready for copying.
+                                Thread.Sleep(500)
+                                ' Copy the bytes of the stream to the file
+                                PrintdMemoryStream.Seek(0, SeekOrigin.Begin)
+                                PrintdMemoryStream.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
                         ' Open the file
                         WebApiCall.OpenSite(newFylNam)
                     Catch ex As Exception
@@ -484,14 +486,16 @@ Public Class PrintTax1099Div : Inherits BaseVM
                     Try
                         FylNam = "DIV_Copy_B.PDF"
                         newFylNam = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, FylNam))
-                        Dim printdMemoryStream As Stream = objPrintCopyB.PrintToPDF(taxDataArray, parameters)
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
-                        ' Pausing for 500 milliseconds to ensure the file is ready for copying.
-                        Thread.Sleep(500)
-                        ' Copy the bytes of the stream to the file
-                        printdMemoryStream.Seek(0, SeekOrigin.Begin)
-                        printdMemoryStream.CopyTo(fileStream)
-                        fileStream.Close()
+                        Using printdMemoryStream As Stream = objPrintCopyB.PrintToPDF(taxDataArray, parameters)
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
+                                ' Pausing for 500 milliseconds to ensure the file is ready for copying.
+                                Thread.Sleep(500)
+                                ' Copy the bytes of the stream to the file
+                                printdMemoryStream.Seek(0, SeekOrigin.Begin)
+                                printdMemoryStream.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
                         ' Open the file
                         WebApiCall.OpenSite(newFylNam)
                     Catch ex As Exception
@@ -502,14 +506,16 @@ Public Class PrintTax1099Div : Inherits BaseVM
                     Try
                         FylNam = "DIV_Copy_1.PDF"
                         newFylNam = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, FylNam))
-                        Dim printdMemoryStream As Stream = objPrintCopyC1.PrintToPDF(taxDataArray, parameters)
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
-                        ' Pausing for 500 milliseconds to ensure the file is ready for copying.
-                        Thread.Sleep(500)
-                        ' Copy the bytes of the stream to the file
-                        printdMemoryStream.Seek(0, SeekOrigin.Begin)
-                        printdMemoryStream.CopyTo(fileStream)
-                        fileStream.Close()
+                        Using printdMemoryStream As Stream = objPrintCopyC1.PrintToPDF(taxDataArray, parameters)
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
+                                ' Pausing for 500 milliseconds to ensure the file is ready for copying.
+                                Thread.Sleep(500)
+                                ' Copy the bytes of the stream to the file
+                                printdMemoryStream.Seek(0, SeekOrigin.Begin)
+                                printdMemoryStream.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
                         ' Open the file
                         WebApiCall.OpenSite(newFylNam)
                     Catch ex As Exception
@@ -522,14 +528,16 @@ Public Class PrintTax1099Div : Inherits BaseVM
                         newFylNam = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, FylNam))
                         ' Copies 1 and 2 use the same Copy2_1 layout. Only the output file name
                         ' differs.
-                        Dim printdMemoryStream As Stream = objPrintCopyC1.PrintToPDF(taxDataArray, parameters)
-                        Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
-                        ' Pausing for 500 milliseconds to ensure the file is ready for copying.
-                        Thread.Sleep(500)
-                        ' Copy the bytes of the stream to the file
-                        printdMemoryStream.Seek(0, SeekOrigin.Begin)
-                        printdMemoryStream.CopyTo(fileStream)
-                        fileStream.Close()
+                        Using printdMemoryStream As Stream = objPrintCopyC1.PrintToPDF(taxDataArray, parameters)
+                            Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
+                                ' Pausing for 500 milliseconds to ensure the file is ready for copying.
+                                Thread.Sleep(500)
+                                ' Copy the bytes of the stream to the file
+                                printdMemoryStream.Seek(0, SeekOrigin.Begin)
+                                printdMemoryStream.CopyTo(fileStream)
+                                fileStream.Close()
+                            End Using
+                        End Using
                         ' Open the file
                         WebApiCall.OpenSite(newFylNam)
                     Catch ex As Exception
@@ -820,12 +828,14 @@ Public Class PrintTax1099Div : Inherits BaseVM
         ' Only copy B produces instructions. Any other copy value returns without creating a file.
         If copy = "B" Then
             Dim objPrintInstructionsCopyB As New FireFormPDF.Forms2026.Print_5131_1099DIV_2026_Backer()
-            Dim printdMemoryStream As Stream = objPrintInstructionsCopyB.PrintToPDF(taxDataArray, printParams)
-            Dim fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
-            ' Copy the bytes of the stream to the file
-            printdMemoryStream.Seek(0, SeekOrigin.Begin)
-            printdMemoryStream.CopyTo(fileStream)
-            fileStream.Close()
+            Using printdMemoryStream As Stream = objPrintInstructionsCopyB.PrintToPDF(taxDataArray, printParams)
+                Using fileStream As FileStream = File.Create(Path.Combine(TempFolderPath, newFylNam))
+                    ' Copy the bytes of the stream to the file
+                    printdMemoryStream.Seek(0, SeekOrigin.Begin)
+                    printdMemoryStream.CopyTo(fileStream)
+                    fileStream.Close()
+                End Using
+            End Using
             ' Open the file
             WebApiCall.OpenSite(newFylNam)
         End If

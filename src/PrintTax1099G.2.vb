@@ -477,12 +477,14 @@ Public Class PrintTax1099G
                     Try
                         fileName = "1099G_Copy_B.PDF"
                         newFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim pdfStream As Stream = copyBForm.PrintToPDF(taxData, printParams)
-                        Dim outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
-                        Thread.Sleep(500)
-                        pdfStream.Seek(0, SeekOrigin.Begin)
-                        pdfStream.CopyTo(outputFile)
-                        outputFile.Close()
+                        Using pdfStream As Stream = copyBForm.PrintToPDF(taxData, printParams)
+                            Using outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
+                                Thread.Sleep(500)
+                                pdfStream.Seek(0, SeekOrigin.Begin)
+                                pdfStream.CopyTo(outputFile)
+                                outputFile.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(newFileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -492,12 +494,14 @@ Public Class PrintTax1099G
                     Try
                         fileName = "1099G_Copy_1.PDF"
                         newFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim pdfStream As Stream = copy1And2Form.PrintToPDF(taxData, printParams)
-                        Dim outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
-                        Thread.Sleep(500)
-                        pdfStream.Seek(0, SeekOrigin.Begin)
-                        pdfStream.CopyTo(outputFile)
-                        outputFile.Close()
+                        Using pdfStream As Stream = copy1And2Form.PrintToPDF(taxData, printParams)
+                            Using outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
+                                Thread.Sleep(500)
+                                pdfStream.Seek(0, SeekOrigin.Begin)
+                                pdfStream.CopyTo(outputFile)
+                                outputFile.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(newFileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -507,12 +511,14 @@ Public Class PrintTax1099G
                     Try
                         fileName = "1099G_Copy_2.PDF"
                         newFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, fileName))
-                        Dim pdfStream As Stream = copy1And2Form.PrintToPDF(taxData, printParams)
-                        Dim outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
-                        Thread.Sleep(500)
-                        pdfStream.Seek(0, SeekOrigin.Begin)
-                        pdfStream.CopyTo(outputFile)
-                        outputFile.Close()
+                        Using pdfStream As Stream = copy1And2Form.PrintToPDF(taxData, printParams)
+                            Using outputFile As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, newFileName))
+                                Thread.Sleep(500)
+                                pdfStream.Seek(0, SeekOrigin.Begin)
+                                pdfStream.CopyTo(outputFile)
+                                outputFile.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(newFileName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")

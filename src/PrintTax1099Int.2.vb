@@ -510,18 +510,20 @@ Public Class PrintTax1099Int
                         ' or a full path.
                         tempName = PrintTaxForms.FileExistIncrementer(IO.Path.Combine(BaseVm.TempFolderPath, pdfName))
 
-                        Dim sm As System.IO.Stream = print5120.PrintToPDF(listTax, pp)
+                        Using sm As System.IO.Stream = print5120.PrintToPDF(listTax, pp)
 
-                        Dim fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
+                            Using fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
 
-                        Threading.Thread.Sleep(500)
-                        ' The renderer may leave the stream positioned at its end. Without
-                        ' rewinding, CopyTo would write an empty file.
-                        sm.Seek(0, IO.SeekOrigin.Begin)
-                        sm.CopyTo(fs)
-                        ' The file is closed before opening so it is complete and not held open by
-                        ' this process.
-                        fs.Close()
+                                Threading.Thread.Sleep(500)
+                                ' The renderer may leave the stream positioned at its end. Without
+                                ' rewinding, CopyTo would write an empty file.
+                                sm.Seek(0, IO.SeekOrigin.Begin)
+                                sm.CopyTo(fs)
+                                ' The file is closed before opening so it is complete and not held open by
+                                ' this process.
+                                fs.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(tempName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -531,15 +533,17 @@ Public Class PrintTax1099Int
                     Try
                         pdfName = "INT_Copy_B.PDF"
                         tempName = PrintTaxForms.FileExistIncrementer(IO.Path.Combine(BaseVm.TempFolderPath, pdfName))
-                        Dim sm As System.IO.Stream = print5121.PrintToPDF(listTax, pp)
+                        Using sm As System.IO.Stream = print5121.PrintToPDF(listTax, pp)
 
-                        Dim fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
+                            Using fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
 
-                        Threading.Thread.Sleep(500)
-                        sm.Seek(0, IO.SeekOrigin.Begin)
-                        sm.CopyTo(fs)
+                                Threading.Thread.Sleep(500)
+                                sm.Seek(0, IO.SeekOrigin.Begin)
+                                sm.CopyTo(fs)
 
-                        fs.Close()
+                                fs.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(tempName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -550,15 +554,17 @@ Public Class PrintTax1099Int
                         pdfName = "INT_Copy_1.PDF"
                         tempName = PrintTaxForms.FileExistIncrementer(IO.Path.Combine(BaseVm.TempFolderPath, pdfName))
                         ' Copies 1 and 2 share one renderer and differ only in the file name.
-                        Dim sm As System.IO.Stream = print5122.PrintToPDF(listTax, pp)
+                        Using sm As System.IO.Stream = print5122.PrintToPDF(listTax, pp)
 
-                        Dim fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
+                            Using fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
 
-                        Threading.Thread.Sleep(500)
-                        sm.Seek(0, IO.SeekOrigin.Begin)
-                        sm.CopyTo(fs)
+                                Threading.Thread.Sleep(500)
+                                sm.Seek(0, IO.SeekOrigin.Begin)
+                                sm.CopyTo(fs)
 
-                        fs.Close()
+                                fs.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(tempName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -568,15 +574,17 @@ Public Class PrintTax1099Int
                     Try
                         pdfName = "INT_Copy_2.PDF"
                         tempName = PrintTaxForms.FileExistIncrementer(IO.Path.Combine(BaseVm.TempFolderPath, pdfName))
-                        Dim sm As System.IO.Stream = print5122.PrintToPDF(listTax, pp)
+                        Using sm As System.IO.Stream = print5122.PrintToPDF(listTax, pp)
 
-                        Dim fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
+                            Using fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
 
-                        Threading.Thread.Sleep(500)
-                        sm.Seek(0, IO.SeekOrigin.Begin)
-                        sm.CopyTo(fs)
+                                Threading.Thread.Sleep(500)
+                                sm.Seek(0, IO.SeekOrigin.Begin)
+                                sm.CopyTo(fs)
 
-                        fs.Close()
+                                fs.Close()
+                            End Using
+                        End Using
                         WebApiCall.OpenSite(tempName)
                     Catch ex As Exception
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Tax Form Viewing")
@@ -897,12 +905,14 @@ Public Class PrintTax1099Int
 
         If copy = "B" Then
             Dim p As New FireFormPDF.Forms2026.Print_5121_1099INT_2026_Backer
-            Dim sm As System.IO.Stream = p.PrintToPDF(listInstructions, pp)
-            Dim fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
+            Using sm As System.IO.Stream = p.PrintToPDF(listInstructions, pp)
+                Using fs As System.IO.FileStream = System.IO.File.Create(IO.Path.Combine(BaseVm.TempFolderPath, tempName))
 
-            sm.Seek(0, IO.SeekOrigin.Begin)
-            sm.CopyTo(fs)
-            fs.Close()
+                    sm.Seek(0, IO.SeekOrigin.Begin)
+                    sm.CopyTo(fs)
+                    fs.Close()
+                End Using
+            End Using
             WebApiCall.OpenSite(tempName)
         End If
 
