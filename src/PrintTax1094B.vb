@@ -248,6 +248,7 @@ Public Class PrintTax1094B
         Try
             Dim fields As PageMargins = cr.PrintOptions.PageMargins
             fields.topMargin = CType(topmargin, Integer)
+            fields.bottomMargin = CType(bottommargin, Integer)
             fields.leftMargin = CType(leftright, Integer)
             cr.PrintOptions.PrinterName = PrintTaxForms.GetPrinterName()
             cr.PrintOptions.ApplyPageMargins(fields)

@@ -274,6 +274,7 @@ Public Class PrintTax1094C
             Dim pm As PageMargins = cr.PrintOptions.PageMargins
 
             pm.topMargin = topmargin
+            pm.bottomMargin = bottommargin
             ' The leftright value sets only the left margin.
             pm.leftMargin = leftright
 
