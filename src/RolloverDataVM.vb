@@ -710,6 +710,8 @@ Public Class RolloverDataVM
             Next
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Import Payer Data", MyMsg.FlagType.Information, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+        Finally
+            connection.Close()
         End Try
     End Function
 
