@@ -157,8 +157,8 @@ Public Class RecipientVm
         End If
 
         ' From here to the end of the method TaxId holds the encrypted value, so the duplicate
-        ' check, the stored Description and the W-2C row all get ciphertext; the duplicate-check
-        ' returns below restore the plain value first.
+        ' check, the stored Description and the W-2C row all get ciphertext; the early returns
+        ' below restore the plain value first.
         TaxId = Utilities.DataEncryption.Encrypt(TaxId)
 
         Dim sqlParameterN(5) As SQLiteParameter
@@ -305,6 +305,7 @@ Public Class RecipientVm
                 End If
             Catch ex As Exception
                 errorList.Add("Programmer_Exception", $"Changes not saved due to an error :: {ex.Message}")
+                TaxId = DataEncryption.Decrypt(TaxId)
                 Return errorList
             End Try
 
