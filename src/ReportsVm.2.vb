@@ -358,7 +358,7 @@ Public Class ReportsVm
             Long.TryParse(payer, payerId)
 
             If tableName = String.Empty Then
-                strGetRecipientsForPayer = $"Select recip.RecipientEntityId As Id, bus.TaxId || ' | ' || ifnull(bus.EntityName2, '') ||  ' ' || ifnull(bus.PersNameFirst, '') || ' ' || ifnull(bus.PersNameLast, '') as TaxIdAndName from Recipient recip inner join BusinessEntity bus on recip.RecipientEntityId = bus.id where recip.FilerId = {payerId}"
+                strGetRecipientsForPayer = $"Select recip.RecipientEntityId As Id, ifnull(bus.TaxId, '') || ' | ' || ifnull(bus.EntityName2, '') ||  ' ' || ifnull(bus.PersNameFirst, '') || ' ' || ifnull(bus.PersNameLast, '') as TaxIdAndName from Recipient recip inner join BusinessEntity bus on recip.RecipientEntityId = bus.id where recip.FilerId = {payerId}"
             ElseIf tableName = "viewFormW2PerRecipientPerFiler" Or tableName = "viewForm1095BPerRecipientPerFiler" Then
                 ' These two views are read without R_NAME2. Each field is wrapped in ifnull, since in
                 ' SQLite a NULL operand makes the whole concatenation NULL.
@@ -366,7 +366,7 @@ Public Class ReportsVm
             Else
                 ' The alias is spelled TaxIdAndname, but DataTable column lookup ignores case when
                 ' there is no exact-case match, so the loop below still finds it.
-                strGetRecipientsForPayer = $"Select {tableName}.PERSID AS Id, {tableName}.R_SSN || ' | ' || ifnull({tableName}.R_NAME2, '') || ' ' || ifnull({tableName}.R_FNAME, '') || ' ' || ifnull({tableName}.R_LNAME, '') AS TaxIdAndname FROM {tableName} Where CompFedId = {payerId}"
+                strGetRecipientsForPayer = $"Select {tableName}.PERSID AS Id, ifnull({tableName}.R_SSN, '') || ' | ' || ifnull({tableName}.R_NAME2, '') || ' ' || ifnull({tableName}.R_FNAME, '') || ' ' || ifnull({tableName}.R_LNAME, '') AS TaxIdAndname FROM {tableName} Where CompFedId = {payerId}"
             End If
 
 
