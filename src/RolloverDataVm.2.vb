@@ -231,10 +231,10 @@ Public Class RolloverDataVm
 				End If
 			End If
 
-			' This runs for a blank status, for 'Multiple', and for any other status except
-			' 'Imported' and 'Not Now'. It resets Status to '', so the next call reaches the
-			' blank-status branch and returns the stored path again.
-			If priorYearImportstatus <> "Imported" AndAlso DataSource <> "NotFound" AndAlso priorYearImportstatus <> "Not Now" Then
+			' This runs for a blank status and for any other status except 'Imported', 'Multiple'
+			' and 'Not Now'. It resets Status to '', so the next call reaches the blank-status
+			' branch and returns the stored path again.
+			If priorYearImportstatus <> "Imported" AndAlso priorYearImportstatus <> "Multiple" AndAlso DataSource <> "NotFound" AndAlso priorYearImportstatus <> "Not Now" Then
 				' Step 1.
 				sqlString = "UPDATE Setting SET SoftwareTitle = '" & SqlText(projectName) & "', "
 				sqlString &= "PriorVersion_DirectoryName = '" & SqlText(DataSource) & "', "
