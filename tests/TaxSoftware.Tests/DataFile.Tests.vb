@@ -146,6 +146,22 @@ Public Class DataFileTests
     End Sub
 
     <Fact>
+    Public Sub PriorYearPayersRolledOverOneAtATimeEachKeepTheirStateId()
+        Dim prior = MakePriorYearFile()
+        Dim host As New MdiHostVm()
+        host.GetApplicationSettings()
+        host.CheckRegistration()
+        Dim rollover As New RolloverDataVm()
+        Dim payers = Link(rollover, prior)
+        For Each id In payers.Rows.Cast(Of DataRow).Select(Function(r) r("CompanyId").ToString()).ToArray()
+            rollover.CreateBusinessEntitySinglePayer(id)
+        Next
+
+        Assert.Equal({"CA", "TX"}, _data.Query("SELECT s.StateCode FROM StateCode s JOIN Filer f ON f.Id = s.FilerId ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Empty(_boxes.Texts)
+    End Sub
+
+    <Fact>
     Public Sub PriorYearRollsOverAllPayers()
         Dim prior = MakePriorYearFile()
         Dim host As New MdiHostVm()

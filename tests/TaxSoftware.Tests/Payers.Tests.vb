@@ -172,6 +172,15 @@ Public Class PayersTests
     End Sub
 
     <Fact>
+    Public Sub RecipientTurnedAwayAsADuplicateKeepsItsTinInPlainText()
+        Dim payer = LaunchTests.AddPayer(NewHost(), "Acme Supply", "12-3456780")
+        Assert.Empty(NewRecipient(payer, "Ann", "Lee", "401-22-3333").Update())
+        Dim dupe = NewRecipient(payer, "Ann", "Lee", "401-22-3333")
+        Assert.NotEmpty(dupe.Update())
+        Assert.Equal("401-22-3333", dupe.TaxId)
+    End Sub
+
+    <Fact>
     Public Sub RecipientIsValidReportsBadZipAndState()
         Dim payer = LaunchTests.AddPayer(NewHost(), "Acme Supply", "12-3456780")
         Dim recipient = NewRecipient(payer, "Ann", "Lee", "401-22-3333")

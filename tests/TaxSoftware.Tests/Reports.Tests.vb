@@ -167,6 +167,19 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
+    Public Sub ComboBoxesListEveryPayerForTheFormPlaceholderAndARecipientWithNoTaxId()
+        Dim reports As New ReportsVm(_host)
+        Dim cb As New ComboBox With {.BindingContext = New BindingContext()}
+        Dim items = Function() cb.Items.Cast(Of Object).Select(Function(item) cb.GetItemText(item).Trim()).ToArray()
+        reports.PayerList(cb, reports.SelectTaxForm)
+        Assert.Equal({"All Payers", "01  |   Acme Supply", "01  |   Blue Harbor"}, items())
+        _data.Query("UPDATE BusinessEntity SET TaxId = NULL WHERE PersNameLast = 'Park'")
+        reports.RecipientList(_payers(1).Id.ToString(), cb)
+        Assert.Equal({"All Recipients", "Lee Park"}, items())
+        Assert.Empty(_boxes.Texts)
+    End Sub
+
+    <Fact>
     Public Sub ExportCollectsBothPayersAndTheirRecipientsForTheExportReport()
         _data.Query("DROP TABLE TempExportPayer")
         Assert.False(_host.CheckExportTable())
