@@ -156,6 +156,7 @@ Public Class IrsForm3921VM
             param1(18) = New SqlParameter("@AccountNumber", AccountNumber)
             param1(34) = New SqlParameter("@IsEdit", IsEdit)
             Dim RecordsAffected As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm3921", param1)
+            If RecordsAffected > 0 Then TransId = TransactionId
             ' The saved message is shown only when a row was written and the form is not void.
             If RecordsAffected > 0 AndAlso IsVoid = False Then
                 MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "3921")

@@ -205,6 +205,7 @@ Public Class IrsForm1099AVM
 
             Dim returnVal As Integer
             returnVal = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099a", SqlPrms)
+            If returnVal > 0 Then Me.TransId = TransId
 
             ' The return value is the # of records affected >= 0.
             '   0 means no data was updated.

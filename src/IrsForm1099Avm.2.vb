@@ -155,6 +155,7 @@ Public Class IrsForm1099Avm
 
             If Not isAlreadyInDatabase Then
                 rowsAffected = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1099A, sqlParameters)
+                If rowsAffected > 0 Then TransId = maxTransaction.ToString()
             Else
                 rowsAffected = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateForm1099A, sqlParameters)
             End If

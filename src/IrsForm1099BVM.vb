@@ -265,6 +265,7 @@ Public Class IrsForm1099BVM
             params(43) = New SqlParameter("@IsEdit", isEdit)
 
             Dim rowsAffected As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099B", params)
+            If rowsAffected > 0 Then TransId = new_TransId
 
             ' Voided saves complete without a confirmation, and a save touching no rows shows
             ' nothing.

@@ -278,6 +278,7 @@ Public Class IrsForm1099BVm
             Dim result = 0
             If Not isUpdate Then
                 result = DbUtils.ExecuteSqLiteNonQuery(BaseVm.DataConnString, QueryBuilder.CreateForm1099B, insertCmdParameters)
+                If result > 0 Then TransId = transaction.ToString()
             Else
                 result = DbUtils.ExecuteSqLiteNonQuery(BaseVm.DataConnString, QueryBuilder.UpdateForm1099B, insertCmdParameters)
             End If

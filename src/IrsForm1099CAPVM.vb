@@ -272,6 +272,7 @@ Public Class IrsForm1099CAPVM
             ' The confirmation appears only when rows were affected and the form is not void,
             ' so voiding saves silently. Zero affected rows adds no entry to the dictionary.
             If LanraNix.Utilities.DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099CAP", sqlParams) > 0 Then
+                TransId = TransactionId
                 If Not IsVoid Then
                     MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "1099-CAP")
                 End If

@@ -170,6 +170,7 @@ Public Class IrsForm1099CVM : Inherits _BaseIrsFormVM
             sp(34) = New SqlClient.SqlParameter("@IsEdit", IsEdit)
 
             If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099C", sp) > 0 Then
+                TransId = ClientId
                 ' Voided forms are saved without a confirmation message.
                 If Not IsVoid Then
                     MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "1099-C")

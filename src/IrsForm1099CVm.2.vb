@@ -182,6 +182,7 @@ Public Class IrsForm1099CVm
 
             If (Not isUpdating) Then
                 recCount = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099C, sqlipParamList)
+                If recCount > 0 Then TransId = currentTransaction.ToString()
             Else
                 recCount = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1099C, sqlipParamList)
             End If

@@ -279,6 +279,7 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
 
             If (Not newRec) Then
                 counter = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm1099Cap, sqlParameters)
+                If counter > 0 Then TransId = key.ToString()
 
             Else
                 counter = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm1099Cap, sqlParameters)

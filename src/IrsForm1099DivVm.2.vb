@@ -230,6 +230,7 @@ Public Class IrsForm1099DivVm
 
 			If Not update Then
 				rowsAffected = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1099Div, sqlParams)
+				If rowsAffected > 0 Then TransId = transaction.ToString()
 			Else
 				rowsAffected = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateForm1099Div, sqlParams)
 			End If

@@ -493,6 +493,7 @@ Public Class IrsForm1099GVM
             param(33) = New SqlClient.SqlParameter("@IsEdit", IsEdit)
             ' The returned row count decides whether the confirmation appears.
             Dim i As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099G", param)
+            If i > 0 Then TransId = TransactionId
             If (i > 0) Then
                 ' Voided saves get no confirmation message.
                 If (Not IsVoid) Then

@@ -206,6 +206,7 @@ Public Class IrsForm1099GVm
             ' dictionary entry.
             If Not updateForm Then
                 retval = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099G, parameters)
+                If retval > 0 Then TransId = transaction.ToString()
             Else
                 retval = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1099G, parameters)
             End If

@@ -288,6 +288,7 @@ Public Class IrsForm1099IntVm
 
             If Not IsExistingRecord Then
                 qresult = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099Int, paramList)
+                If qresult > 0 Then TransId = transauto.ToString()
             Else
                 qresult = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1099Int, paramList)
             End If

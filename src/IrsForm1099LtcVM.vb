@@ -397,6 +397,7 @@ Public Class IrsForm1099LtcVM
 
 
             If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099LTC", params) > 0 Then
+                TransId = maxNum
                 ' Voided forms save without a confirmation message.
                 If Not IsVoid Then
                     MsgBox("Tax form saved.", , "1099-LTC")

@@ -205,6 +205,7 @@ Public Class IrsForm1099LtcVm
 
             If Not isEdit Then
                 rowCount = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm1099Ltc, sqlParam)
+                If rowCount > 0 Then TransId = tempTransId.ToString()
             Else
                 rowCount = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm1099Ltc, sqlParam)
             End If

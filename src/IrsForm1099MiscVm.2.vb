@@ -255,6 +255,7 @@ Public Class IrsForm1099MiscVm
 
             If (Not isUpdate) Then
                 retUpdate = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1099Misc, parameter)
+                If retUpdate > 0 Then TransId = trnsIndex.ToString()
             Else
                 retUpdate = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateForm1099Misc, parameter)
             End If

@@ -211,6 +211,7 @@ Public Class IrsForm1099NecVm
 
             If Not IsUpdate Then
                 ret = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1099Nec, p)
+                If ret > 0 Then TransId = maxTransKey.ToString()
             Else
                 ret = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateForm1099Nec, p)
             End If

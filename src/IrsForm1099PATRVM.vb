@@ -153,6 +153,7 @@ Public Class IrsForm1099PATRVM : Inherits _BaseIrsFormVM
          sqlParameters(33) = New SqlParameter("@IsEdit", blIsUpdate)
          Dim nRows As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099PATR", sqlParameters)
          If nRows > 0 Then
+            Me.TransId = TransId
             ' Voided forms save without a confirmation message.
             If Not IsVoid Then MsgBox("Tax form saved.", , "1099-PATR")
          End If

@@ -168,6 +168,7 @@ Public Class IrsForm1099PatrVm
 
             If Not existed Then
                 rowIns = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1099Patr, parameter)
+                If rowIns > 0 Then TransId = clientId.ToString()
             Else
                 rowIns = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateForm1099Patr, parameter)
             End If

@@ -197,6 +197,7 @@ Public Class IrsForm1099QVM
             sqlParameters(30) = New SqlClient.SqlParameter("@IsEdit", isEdit)
 
             Dim i As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099Q", sqlParameters)
+            If i > 0 Then TransId = transactionId
             ' The saved message appears only when the procedure reports affected rows, and
             ' never for a voided form.
             If i > 0 AndAlso Not IsVoid Then

@@ -181,6 +181,7 @@ Public Class IrsForm1099Qvm
             sqParms1099Q(19) = New SQLiteParameter("@FilerId", CurrFilerId)
             If Not IsUpdate Then
                 rowsAffected = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm1099Q, sqParms1099Q)
+                If rowsAffected > 0 Then TransId = irsFormId.ToString()
             Else
                 rowsAffected = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm1099Q, sqParms1099Q)
             End If

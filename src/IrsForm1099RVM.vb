@@ -232,6 +232,7 @@ Public Class IrsForm1099RVM
 			prms(42) = New SqlParameter("@IsEdit", IsEdit)
 			Dim RowsAffectedCnt As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099R", prms)
 			If RowsAffectedCnt > 0 Then
+				TransId = TransIdCreated
 				' Voided forms are saved without a confirmation.
 				If Me.IsVoid = False Then
 					MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "1099-R")

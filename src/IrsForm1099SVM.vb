@@ -191,6 +191,7 @@ Public Class IrsForm1099SVM
             ' empty; on failure it holds the exception message under one key.
             If (DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure,
                                                 "SaveForm1099S", Params) > 0) Then
+                TransId = TID
                 If Not IsVoid Then
                     MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "1099-S")
 

@@ -157,6 +157,7 @@ Public Class IrsForm1099SaVM
             Params(16) = New SqlClient.SqlParameter("@IsEdit", IsEdit)
 
             If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099SA", Params) > 0 Then
+                TransId = CurrentFormRecord
                 Dim Msg As String
                 ' Voided forms are saved without any message. Confirmation appears only for a
                 ' non-void form when rows were affected.

@@ -188,6 +188,7 @@ Public Class IrsForm1099SaVm
             Dim successno As Integer
             If (Not update) Then
                 successno = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm1099Sa, param)
+                If successno > 0 Then TransId = newTransId.ToString()
             Else
                 successno = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm1099Sa, param)
             End If

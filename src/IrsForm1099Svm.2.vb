@@ -221,6 +221,7 @@ Public Class IrsForm1099Svm
 
             If boolUpdateForm = False Then
                 rowsaffected = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099S, sqlParameters)
+                If rowsaffected > 0 Then TransId = transactionId.ToString()
             Else
                 rowsaffected = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1099S, sqlParameters)
             End If

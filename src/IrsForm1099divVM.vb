@@ -221,6 +221,7 @@ Public Class IrsForm1099divVM
             UserParameters(32) = New SqlClient.SqlParameter("@IsPrinted", "False")
             UserParameters(33) = New SqlClient.SqlParameter("@IsEdit", markFinished)
             Dim RetVal As Integer = LanraNix.Utilities.DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099DIV", UserParameters)
+            If RetVal > 0 Then TransId = actualClientId
             If RetVal > 0 Then
                 ' The saved message is not shown for void forms. Nothing is shown when the
                 ' procedure reports no affected rows.

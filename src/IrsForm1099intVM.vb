@@ -523,6 +523,7 @@ Public Class IrsForm1099intVM
             ' A voided form is saved without a confirmation. When no row is affected, no
             ' message is shown and the outcome stays empty.
             If Utilities.DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099INT", paramTax) > 0 Then
+                TransId = NewClientId
                 If Not IsVoid Then
                     MsgBox("Tax form saved.", , "1099-INT")
                 End If

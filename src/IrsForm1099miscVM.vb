@@ -228,8 +228,10 @@ Public Class IrsForm1099miscVM
             objParam(33) = New SqlClient.SqlParameter("@IsEFIle", "False")
             objParam(34) = New SqlClient.SqlParameter("@IsEdit", IsEdit)
 
+            Dim saved As Integer = DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099Misc", objParam)
+            If saved > 0 Then TransId = id
             ' Saving a void form shows no confirmation.
-            If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099Misc", objParam) > 0 AndAlso Not IsVoid Then
+            If saved > 0 AndAlso Not IsVoid Then
 
                 MsgBox("Tax form saved.", MsgBoxStyle.OkOnly, "1099-Misc")
             End If

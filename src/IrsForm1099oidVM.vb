@@ -466,6 +466,7 @@ Public Class IrsForm1099oidVM
 
 
       If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm1099OID", Params) > 0 Then
+        TransId = strClientId
         ' No confirmation is shown when voiding, and none is shown when the procedure reports
         ' zero rows affected.
         If Not (IsVoid) Then  'not show if we are voiding.

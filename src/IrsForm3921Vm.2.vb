@@ -192,6 +192,7 @@ Public Class IrsForm3921Vm
             values(18) = New SQLiteParameter("@FilerId", CurrFilerId)
             If Not isOk Then
                 result = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm3921, values)
+                If result > 0 Then TransId = transactionId.ToString()
             Else
                 result = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm3921, values)
             End If

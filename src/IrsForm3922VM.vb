@@ -215,6 +215,7 @@ Public Class IrsForm3922VM
             parameters(34) = New SqlClient.SqlParameter("@IsEdit", IsEdit)
 
             If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "SaveForm3922", parameters) > 0 Then
+                TransId = strLastId
                 ' The saved message is skipped for void forms. A blank or non-Boolean IsVoid
                 ' makes CBool throw, and that message ends up in the returned list.
                 If Not CBool(IsVoid) Then

@@ -176,6 +176,7 @@ Public Class IrsForm3922Vm
 
             If Not hasClientIdValue Then 'INSERT
                 r = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm3922, par)
+                If r > 0 Then TransId = newClientId.ToString()
             Else 'UPDATE
                 r = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm3922, par)
             End If
