@@ -141,6 +141,38 @@ Public Class Forms1099Tests
     End Sub
 
     <Theory>
+    <InlineData("IrsForm1099Avm", "IrsFormData1099A", "AmtBalance")>
+    <InlineData("IrsForm1099BVm", "IrsFormData1099b", "AmtProceeds")>
+    <InlineData("IrsForm1099CVm", "IrsFormData1099c", "AmtDebt")>
+    <InlineData("IrsForm1099CapVm", "IrsFormData1099Cap", "AmtAggregate")>
+    <InlineData("IrsForm1099DivVm", "IrsFormData1099Div", "TotalDividends")>
+    <InlineData("IrsForm1099GVm", "IrsFormData1099G", "AmtUnemployment")>
+    <InlineData("IrsForm1099IntVm", "IrsFormData1099Int", "InterestIncome")>
+    <InlineData("IrsForm1099LtcVm", "IrsFormData1099Ltc", "AmtGrossBenefits")>
+    <InlineData("IrsForm1099MiscVm", "IrsFormData1099Misc", "Rents")>
+    <InlineData("IrsForm1099NecVm", "IrsFormData1099Nec", "NonEmployeeCompensation")>
+    <InlineData("IrsForm1099oidVM", "IrsFormData1099Oid", "AmtOriginalIssue")>
+    <InlineData("IrsForm1099PatrVm", "IrsFormData1099Patr", "AmtPatronage")>
+    <InlineData("IrsForm1099Qvm", "IrsFormData1099Q", "AmtGrossDistribution")>
+    <InlineData("IrsForm1099Rvm", "IrsFormData1099R", "AmtGrossDistribution")>
+    <InlineData("IrsForm1099Svm", "IrsFormData1099S", "AmtGrossProceeds")>
+    <InlineData("IrsForm1099SaVm", "IrsFormData1099Sa", "AmtGrossDistribution")>
+    <InlineData("IrsForm3921Vm", "IrsFormData3921", "AmtExercisePrice")>
+    <InlineData("IrsForm3922Vm", "IrsFormData3922", "AmtFmvGrant")>
+    Public Sub NewFormSavedTwiceIsStoredOnce(vmType As String, formTable As String, amount As String)
+        Dim vm As Object = Activator.CreateInstance(GetType(BaseVm).Assembly.GetType("LanraNix.TaxSoftware.ViewModel." & vmType), _recipient)
+        vm.RetrieveTaxData(_recipient.Id, _payer.Id, "")
+        vm.RecipientId = _recipient.Id
+        vm.IsVoid = "False"
+        CallByName(vm, amount, CallType.Let, "100")
+        Assert.Empty(vm.UpdateTaxData())
+        CallByName(vm, amount, CallType.Let, "200")
+        Assert.Empty(vm.UpdateTaxData())
+        Assert.Equal(1, CInt(_data.Query($"SELECT COUNT(*) FROM {formTable}").Rows(0)(0)))
+        Assert.Equal("1", vm.TransId)
+    End Sub
+
+    <Theory>
     <InlineData("IrsForm1099Avm", "IsPrinted1099A")>
     <InlineData("IrsForm1099BVm", "IsPrinted1099B")>
     <InlineData("IrsForm1099BVm", "IsEfiled1099B")>
