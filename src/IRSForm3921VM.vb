@@ -113,21 +113,19 @@ Public Class IrsForm3921VM
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim _validate = New Dictionary(Of String, String)()
-        Dim TransactionId As String
-        ' ClientId is text, so sorting by length first keeps numeric order: with "9" and "10"
-        ' stored, "10" is picked and the next number is 11, where a plain text sort would pick
-        ' "9".
-        TransactionId = (From form In _Context.IrsFormData3921 Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
-        If String.IsNullOrWhiteSpace(TransactionId) Then
-            ' The string variable takes the number as "1", the first form for this recipient.
-            TransactionId = 1
-        Else
-            ' This runs outside the Try, so a ClientId that is not a whole number throws to the
-            ' caller instead of landing in the returned dictionary.
-            TransactionId = Integer.Parse(TransactionId) + 1
-        End If
-        Dim IsEdit As Boolean = False
         Try
+            Dim TransactionId As String
+            ' ClientId is text, so sorting by length first keeps numeric order: with "9" and "10"
+            ' stored, "10" is picked and the next number is 11, where a plain text sort would pick
+            ' "9".
+            TransactionId = (From form In _Context.IrsFormData3921 Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+            If String.IsNullOrWhiteSpace(TransactionId) Then
+                ' The string variable takes the number as "1", the first form for this recipient.
+                TransactionId = 1
+            Else
+                TransactionId = Integer.Parse(TransactionId) + 1
+            End If
+            Dim IsEdit As Boolean = False
             ' A set TransId marks an edit: the computed next number is discarded and the form
             ' keeps its existing ClientId.
             If Not String.IsNullOrWhiteSpace(TransId) Then

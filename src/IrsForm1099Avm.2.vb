@@ -115,17 +115,16 @@ Public Class IrsForm1099Avm
         Dim rowsAffected As Integer
         Dim updateResults As New Dictionary(Of String, String)
 
-        ' The next transaction number is one past the recipient's highest, or 1 when none exists;
-        ' a maximum of "4" gives 5. Integer.Parse runs outside the Try, so a non-numeric maximum
-        ' throws to the caller.
-        Dim maxTransaction As String = DataAccess.GetMaxTransaction("IrsFormData1099A", RecipientId)
-        If String.IsNullOrWhiteSpace(maxTransaction) Then
-            maxTransaction = 1
-        Else
-            maxTransaction = Integer.Parse(maxTransaction) + 1
-        End If
-        Dim isAlreadyInDatabase As Boolean = False
         Try
+            ' The next transaction number is one past the recipient's highest, or 1 when none exists;
+            ' a maximum of "4" gives 5.
+            Dim maxTransaction As String = DataAccess.GetMaxTransaction("IrsFormData1099A", RecipientId)
+            If String.IsNullOrWhiteSpace(maxTransaction) Then
+                maxTransaction = 1
+            Else
+                maxTransaction = Integer.Parse(maxTransaction) + 1
+            End If
+            Dim isAlreadyInDatabase As Boolean = False
             ' A non-blank TransId marks an existing record. It replaces the computed number, and
             ' the update query runs instead of the insert.
             If Not String.IsNullOrWhiteSpace(TransId) Then

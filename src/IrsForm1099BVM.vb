@@ -191,19 +191,19 @@ Public Class IrsForm1099BVM
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim dicResult As New Dictionary(Of String, String)
-        '1. generate new transaction Id - max number of client_id in the irsform data 
-        Dim new_TransId As String = (From form In _Context.IrsFormData1099b Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
-        ' With no saved transaction for this recipient the first id is "1". Otherwise the top
-        ' id plus one, e.g. "4" becomes "5". The Integer result is stored back as text.
-        If String.IsNullOrWhiteSpace(new_TransId) Then
-            new_TransId = 1
-        Else
-            new_TransId = Integer.Parse(new_TransId) + 1
-        End If
-
-        '1.1 'Fix for the CT-194, Reason: Duplicate record were being saved when there transactions with same CUSIP and amounts. Resolution: The below code forces an update on a blank transactions 
-        Dim isEdit As Boolean = False
         Try
+            '1. generate new transaction Id - max number of client_id in the irsform data 
+            Dim new_TransId As String = (From form In _Context.IrsFormData1099b Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+            ' With no saved transaction for this recipient the first id is "1". Otherwise the top
+            ' id plus one, e.g. "4" becomes "5". The Integer result is stored back as text.
+            If String.IsNullOrWhiteSpace(new_TransId) Then
+                new_TransId = 1
+            Else
+                new_TransId = Integer.Parse(new_TransId) + 1
+            End If
+
+            '1.1 'Fix for the CT-194, Reason: Duplicate record were being saved when there transactions with same CUSIP and amounts. Resolution: The below code forces an update on a blank transactions 
+            Dim isEdit As Boolean = False
             ' The id computed above is used only for new transactions. An existing TransId is
             ' reused and sent with @IsEdit True.
             If Not String.IsNullOrWhiteSpace(TransId) Then

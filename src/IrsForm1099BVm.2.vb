@@ -206,20 +206,18 @@ Public Class IrsForm1099BVm
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errResult As New Dictionary(Of String, String)
-        ' The new key is the recipient's highest key plus one; for example, a max of "4" gives
-        ' "5", and no rows gives "1".
-        Dim transaction As String = DataAccess.GetMaxTransaction("IrsFormData1099b", RecipientId)
-        If String.IsNullOrWhiteSpace(transaction) Then
-            transaction = CStr(1)
-        Else
-            ' Runs outside the Try block, so a non-numeric max key throws to the caller instead of
-            ' being added to the dictionary.
-            Dim tempTransaction As Integer = Integer.Parse(transaction) + 1
-            transaction = CStr(tempTransaction)
-        End If
-
-        Dim isUpdate As Boolean = False
         Try
+            ' The new key is the recipient's highest key plus one; for example, a max of "4" gives
+            ' "5", and no rows gives "1".
+            Dim transaction As String = DataAccess.GetMaxTransaction("IrsFormData1099b", RecipientId)
+            If String.IsNullOrWhiteSpace(transaction) Then
+                transaction = CStr(1)
+            Else
+                Dim tempTransaction As Integer = Integer.Parse(transaction) + 1
+                transaction = CStr(tempTransaction)
+            End If
+
+            Dim isUpdate As Boolean = False
             ' An existing TransId overrides the computed key and switches the save to an update.
             If Not String.IsNullOrWhiteSpace(TransId) Then
                 isUpdate = True

@@ -228,18 +228,16 @@ Public Class IrsForm1099CAPVM
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim exes = New Dictionary(Of String, String)
-        ' The next transaction number is the highest ClientId stored for this recipient plus
-        ' one. If the last is "4", this gives "5". With no forms it gives "1". Integer.Parse
-        ' runs outside the Try, so a non-numeric ClientId throws to the caller instead of
-        ' landing in the returned dictionary.
-        Dim TransactionId As String = (From form In _Context.IrsFormData1099Cap Where form.RecipientId = Me.RecipientId Select form.ClientId).AsEnumerable().OrderByDescending(Function(id) If(String.IsNullOrWhiteSpace(id), 0, Integer.Parse(id))).FirstOrDefault
-        If String.IsNullOrWhiteSpace(TransactionId) Then
-            TransactionId = 1
-        Else
-            TransactionId = Integer.Parse(TransactionId) + 1
-        End If
-        Dim isE As Boolean = False
         Try
+            ' The next transaction number is the highest ClientId stored for this recipient plus
+            ' one. If the last is "4", this gives "5". With no forms it gives "1".
+            Dim TransactionId As String = (From form In _Context.IrsFormData1099Cap Where form.RecipientId = Me.RecipientId Select form.ClientId).AsEnumerable().OrderByDescending(Function(id) If(String.IsNullOrWhiteSpace(id), 0, Integer.Parse(id))).FirstOrDefault
+            If String.IsNullOrWhiteSpace(TransactionId) Then
+                TransactionId = 1
+            Else
+                TransactionId = Integer.Parse(TransactionId) + 1
+            End If
+            Dim isE As Boolean = False
             ' A non-empty TransId means an existing form is being edited. Its number replaces
             ' the one computed above, and @IsEdit is sent as True.
             If Not String.IsNullOrWhiteSpace(Me.TransId) Then

@@ -121,23 +121,22 @@ Public Class IrsForm1099CVM : Inherits _BaseIrsFormVM
 
         Dim dic As New Dictionary(Of String, String)
 
-        Dim ClientId As String = (From form In _Context.IrsFormData1099c
-                                  Where form.RecipientId = Me.RecipientId
-                                  Order By form.ClientId.Length Descending, form.ClientId Descending
-                                  Take 1
-                                  Select LastClientId = form.ClientId).FirstOrDefault
-
-        ' The new ClientId is one more than the top stored ClientId for this recipient. For
-        ' example, "4" gives "5", and no stored form gives 1. Integer.Parse sits outside the Try,
-        ' so a non-numeric stored value raises to the caller.
-        If String.IsNullOrWhiteSpace(ClientId) Then
-            ClientId = 1
-        Else
-            ClientId = CStr(Integer.Parse(ClientId) + 1)
-        End If
-
-        Dim IsEdit As Boolean = False
         Try
+            Dim ClientId As String = (From form In _Context.IrsFormData1099c
+                                      Where form.RecipientId = Me.RecipientId
+                                      Order By form.ClientId.Length Descending, form.ClientId Descending
+                                      Take 1
+                                      Select LastClientId = form.ClientId).FirstOrDefault
+
+            ' The new ClientId is one more than the top stored ClientId for this recipient. For
+            ' example, "4" gives "5", and no stored form gives 1.
+            If String.IsNullOrWhiteSpace(ClientId) Then
+                ClientId = 1
+            Else
+                ClientId = CStr(Integer.Parse(ClientId) + 1)
+            End If
+
+            Dim IsEdit As Boolean = False
             ' A non-empty TransId means an edit of that form, so it replaces the computed ClientId
             ' and @IsEdit is sent as True.
             If Not String.IsNullOrWhiteSpace(Me.TransId) Then

@@ -137,20 +137,18 @@ Public Class IrsForm1099CVm
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errors As Dictionary(Of String, String) = New Dictionary(Of String, String)()
-        Dim recCount As Integer
-        ' The next transaction number is the recipient's highest stored value plus one. For
-        ' example, "4" gives "5", and with none stored it starts at "1". Integer.Parse runs
-        ' outside the Try, so a non-numeric stored value throws to the caller instead of landing
-        ' in the returned errors.
-        Dim currentTransaction As String = DataAccess.GetMaxTransaction("IrsFormData1099c", RecipientId)
-        If (String.IsNullOrWhiteSpace(currentTransaction)) Then
-            currentTransaction = CStr(1)
-        Else
-            currentTransaction = CStr(Integer.Parse(currentTransaction) + 1)
-        End If
-
-        Dim isUpdating = False
         Try
+            Dim recCount As Integer
+            ' The next transaction number is the recipient's highest stored value plus one. For
+            ' example, "4" gives "5", and with none stored it starts at "1".
+            Dim currentTransaction As String = DataAccess.GetMaxTransaction("IrsFormData1099c", RecipientId)
+            If (String.IsNullOrWhiteSpace(currentTransaction)) Then
+                currentTransaction = CStr(1)
+            Else
+                currentTransaction = CStr(Integer.Parse(currentTransaction) + 1)
+            End If
+
+            Dim isUpdating = False
             ' A non-empty TransId marks an existing form, so the save becomes an update under that
             ' id and the computed next number is dropped.
             If (Not String.IsNullOrWhiteSpace(TransId)) Then

@@ -232,20 +232,20 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
 
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim columnNameValueList = New Dictionary(Of String, String)
-        Dim key As String
-        Dim counter As Integer
-
-        ' The next key is the highest ClientId stored for this recipient plus one, e.g. "4" gives
-        ' "5"; with no row yet it starts at "1". The key is only used when TransId is empty.
-        key = Context.IrsFormData1099Cap.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
-        If String.IsNullOrWhiteSpace(key) Then
-            key = 1
-        Else
-            key = Integer.Parse(key) + 1
-        End If
-
-        Dim newRec As Boolean = False
         Try
+            Dim key As String
+            Dim counter As Integer
+
+            ' The next key is the highest ClientId stored for this recipient plus one, e.g. "4" gives
+            ' "5"; with no row yet it starts at "1". The key is only used when TransId is empty.
+            key = Context.IrsFormData1099Cap.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+            If String.IsNullOrWhiteSpace(key) Then
+                key = 1
+            Else
+                key = Integer.Parse(key) + 1
+            End If
+
+            Dim newRec As Boolean = False
             ' A non-empty TransId marks an existing form, so newRec becomes True, the update query
             ' runs and TransId is kept as the key. Otherwise the create query runs with the key
             ' computed above.

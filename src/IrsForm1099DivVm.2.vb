@@ -170,18 +170,17 @@ Public Class IrsForm1099DivVm
 	''' </summary>
 	Public Function UpdateTaxData() As Dictionary(Of String, String)
 		Dim dbMessage As New Dictionary(Of String, String)
-		Dim rowsAffected As Integer
-		' A new return gets the recipient's highest stored transaction number plus one, for
-		' example 4 becomes 5, or 1 when none exists. This runs outside the Try, so a non-numeric
-		' value throws to the caller.
-		Dim transaction As String = DataAccess.GetMaxTransaction("IrsFormData1099Div", RecipientId)
-		If String.IsNullOrWhiteSpace(transaction) Then
-			transaction = 1
-		Else
-			transaction = Integer.Parse(transaction) + 1
-		End If
-		Dim update As Boolean = False
 		Try
+			Dim rowsAffected As Integer
+			' A new return gets the recipient's highest stored transaction number plus one, for
+			' example 4 becomes 5, or 1 when none exists.
+			Dim transaction As String = DataAccess.GetMaxTransaction("IrsFormData1099Div", RecipientId)
+			If String.IsNullOrWhiteSpace(transaction) Then
+				transaction = 1
+			Else
+				transaction = Integer.Parse(transaction) + 1
+			End If
+			Dim update As Boolean = False
 			' A non-empty TransId means the return already exists; the row is updated under that
 			' number and the computed one is dropped.
 			If String.IsNullOrWhiteSpace(TransId) = False Then

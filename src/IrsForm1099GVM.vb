@@ -441,19 +441,17 @@ Public Class IrsForm1099GVM
         Dim methodResult As New Dictionary(Of String, String)()
 
 
-        ' The next form number is the highest ClientId among this recipient's 1099-G rows plus
-        ' one, or 1 when there are none. For example, a top value of "3" gives "4". This query
-        ' and the parse run before the Try, so a failure or a non-numeric ClientId throws to
-        ' the caller instead of being added to the returned dictionary.
-        Dim TransactionId As String = (From form In _Context.IrsFormData1099G Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
-        If (String.IsNullOrWhiteSpace(TransactionId)) Then
-            ' With implicit conversion this stores the string "1".
-            TransactionId = 1
-        Else
-            TransactionId = Integer.Parse(TransactionId) + 1
-        End If
-        Dim IsEdit As Boolean = False
         Try
+            ' The next form number is the highest ClientId among this recipient's 1099-G rows plus
+            ' one, or 1 when there are none. For example, a top value of "3" gives "4".
+            Dim TransactionId As String = (From form In _Context.IrsFormData1099G Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+            If (String.IsNullOrWhiteSpace(TransactionId)) Then
+                ' With implicit conversion this stores the string "1".
+                TransactionId = 1
+            Else
+                TransactionId = Integer.Parse(TransactionId) + 1
+            End If
+            Dim IsEdit As Boolean = False
             ' A non-blank TransId marks an edit of an existing form. Its number is kept, the
             ' computed next number is dropped, and IsEdit goes to SaveForm1099G.
             If (Not String.IsNullOrWhiteSpace(Me.TransId)) Then

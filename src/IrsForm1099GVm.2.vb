@@ -152,17 +152,16 @@ Public Class IrsForm1099GVm
     End Function
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim exceptions As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        ' The next ClientId is the recipient's highest transaction plus one. For example, a
-        ' max of "4" gives 5, and no forms gives 1. This runs outside the Try, so a
-        ' non-numeric max is thrown to the caller rather than returned in the dictionary.
-        Dim transaction = DataAccess.GetMaxTransaction(NameOf(LanraNix.TaxSoftware.Model.IrsFormData1099G), RecipientId)
-        If String.IsNullOrWhiteSpace(transaction) Then
-            transaction = 1
-        Else
-            transaction = Integer.Parse(transaction) + 1
-        End If
-        Dim updateForm = False
         Try
+            ' The next ClientId is the recipient's highest transaction plus one. For example, a
+            ' max of "4" gives 5, and no forms gives 1.
+            Dim transaction = DataAccess.GetMaxTransaction(NameOf(LanraNix.TaxSoftware.Model.IrsFormData1099G), RecipientId)
+            If String.IsNullOrWhiteSpace(transaction) Then
+                transaction = 1
+            Else
+                transaction = Integer.Parse(transaction) + 1
+            End If
+            Dim updateForm = False
             ' An existing TransId means an edit. The form keeps its own ClientId and the
             ' computed next number is discarded.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -218,22 +218,21 @@ Public Class IrsForm1099IntVm
 
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errList As New Dictionary(Of String, String)
-        Dim qresult As Integer
-
-        Dim transauto As String
-        ' The next number is one more than the highest stored for this recipient, or 1 when there
-        ' is none. For example, a max of "4" gives "5". This runs before the Try, so a non-numeric
-        ' value throws to the caller instead of landing in errList.
-        transauto = DataAccess.GetMaxTransaction("IrsFormData1099Int", RecipientId)
-        If String.IsNullOrWhiteSpace(transauto) Then
-            transauto = 1
-        Else
-            transauto = (Integer.Parse(transauto) + 1)
-        End If
-
-        Dim IsExistingRecord As Boolean = False
-
         Try
+            Dim qresult As Integer
+
+            Dim transauto As String
+            ' The next number is one more than the highest stored for this recipient, or 1 when there
+            ' is none. For example, a max of "4" gives "5".
+            transauto = DataAccess.GetMaxTransaction("IrsFormData1099Int", RecipientId)
+            If String.IsNullOrWhiteSpace(transauto) Then
+                transauto = 1
+            Else
+                transauto = (Integer.Parse(transauto) + 1)
+            End If
+
+            Dim IsExistingRecord As Boolean = False
+
             ' A non-blank TransId marks an existing form. It replaces the computed number and
             ' selects the update query.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -347,19 +347,18 @@ Public Class IrsForm1099LtcVM
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errors As New Dictionary(Of String, String)
-        ' A new form's ClientId is the recipient's highest stored ClientId plus one, so a stored
-        ' "4" gives 5. CInt needs that stored value to be numeric, and this step runs outside the
-        ' Try.
-        Dim maxNum = (From form In _Context.IrsFormData1099Ltc Where form.RecipientId = RecipientId Select form.ClientId).AsEnumerable().Where(Function(c) Not String.IsNullOrWhiteSpace(c)).OrderByDescending(Function(c) CInt(c)).FirstOrDefault()
-        ' No earlier form for this recipient, so numbering starts at 1. maxNum is a String here,
-        ' so the number is stored as text.
-        If String.IsNullOrWhiteSpace(maxNum) Then
-            maxNum = 1
-        Else
-            maxNum = CInt(maxNum) + 1
-        End If
-        Dim bEdit As Boolean = False
         Try
+            ' A new form's ClientId is the recipient's highest stored ClientId plus one, so a stored
+            ' "4" gives 5.
+            Dim maxNum = (From form In _Context.IrsFormData1099Ltc Where form.RecipientId = RecipientId Select form.ClientId).AsEnumerable().Where(Function(c) Not String.IsNullOrWhiteSpace(c)).OrderByDescending(Function(c) CInt(c)).FirstOrDefault()
+            ' No earlier form for this recipient, so numbering starts at 1. maxNum is a String here,
+            ' so the number is stored as text.
+            If String.IsNullOrWhiteSpace(maxNum) Then
+                maxNum = 1
+            Else
+                maxNum = CInt(maxNum) + 1
+            End If
+            Dim bEdit As Boolean = False
             ' A non-empty TransId means an existing form is being edited. Its own ClientId
             ' replaces the computed one, and @IsEdit tells the procedure to update rather than
             ' insert.

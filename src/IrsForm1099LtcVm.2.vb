@@ -145,26 +145,25 @@ Public Class IrsForm1099LtcVm
 
     Public Shadows Function UpdateTaxData() As Dictionary(Of String, String)
         Dim returnValue As New Dictionary(Of String, String)
-        Dim rowCount As Integer
-
-        ' The next ClientId is the highest ClientId stored for this recipient plus one. For
-        ' example, a highest of "3" gives "4", and no rows gives "1". Integer.Parse sits outside
-        ' the Try, so a non-numeric ClientId throws to the caller.
-        Dim tempTransId As String = (From form In Context.IrsFormData1099Ltc
-                                     Where form.RecipientId = RecipientId
-                                     Order By form.ClientId.Length Descending, form.ClientId Descending
-                                     Take 1
-                                     Select form.ClientId).FirstOrDefault
-
-        If String.IsNullOrWhiteSpace(tempTransId) Then
-            tempTransId = 1
-        Else
-            tempTransId = Integer.Parse(tempTransId) + 1
-        End If
-
-        Dim isEdit As Boolean = False
-
         Try
+            Dim rowCount As Integer
+
+            ' The next ClientId is the highest ClientId stored for this recipient plus one. For
+            ' example, a highest of "3" gives "4", and no rows gives "1".
+            Dim tempTransId As String = (From form In Context.IrsFormData1099Ltc
+                                         Where form.RecipientId = RecipientId
+                                         Order By form.ClientId.Length Descending, form.ClientId Descending
+                                         Take 1
+                                         Select form.ClientId).FirstOrDefault
+
+            If String.IsNullOrWhiteSpace(tempTransId) Then
+                tempTransId = 1
+            Else
+                tempTransId = Integer.Parse(tempTransId) + 1
+            End If
+
+            Dim isEdit As Boolean = False
+
 
             ' A non-blank TransId means an existing record is being edited. Its ClientId replaces
             ' the computed one, and the update query is used.

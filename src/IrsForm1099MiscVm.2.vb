@@ -190,21 +190,19 @@ Public Class IrsForm1099MiscVm
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim dict As New Dictionary(Of String, String)
 
-        Dim retUpdate As Integer
-
-        ' The next ClientId is this recipient's highest transaction plus one, with 1 when
-        ' there is none. For example, a maximum of "4" gives "5". This runs outside the Try,
-        ' so a non-numeric maximum makes Integer.Parse throw to the caller instead of landing
-        ' in the returned dictionary.
-        Dim trnsIndex As String = DataAccess.GetMaxTransaction("IrsFormData1099Misc", RecipientId)
-        If String.IsNullOrWhiteSpace(trnsIndex) Then
-            trnsIndex = 1
-        Else
-            trnsIndex = Integer.Parse(trnsIndex) + 1
-        End If
-        Dim isUpdate = False
-
         Try
+            Dim retUpdate As Integer
+
+            ' The next ClientId is this recipient's highest transaction plus one, with 1 when
+            ' there is none. For example, a maximum of "4" gives "5".
+            Dim trnsIndex As String = DataAccess.GetMaxTransaction("IrsFormData1099Misc", RecipientId)
+            If String.IsNullOrWhiteSpace(trnsIndex) Then
+                trnsIndex = 1
+            Else
+                trnsIndex = Integer.Parse(trnsIndex) + 1
+            End If
+            Dim isUpdate = False
+
             ' A non-blank TransId marks an existing form. Its id replaces the computed one and
             ' the update query runs instead of the insert.
             If (Not String.IsNullOrWhiteSpace(TransId)) Then

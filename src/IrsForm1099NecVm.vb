@@ -156,17 +156,17 @@ Public Class IrsForm1099NecVm
     End Function
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim resultDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)()
-        Dim ret As Integer
-        ' Example: if the highest existing key is "7", a new form gets "8". With no existing key
-        ' it gets "1".
-        Dim maxTransKey As String = DataAccess.GetMaxTransaction("IrsFormData1099Nec", RecipientId)
-        If String.IsNullOrWhiteSpace(maxTransKey) Then
-            maxTransKey = 1
-        Else
-            maxTransKey = Int32.Parse(maxTransKey) + 1
-        End If
-        Dim IsUpdate As Boolean = False
         Try
+            Dim ret As Integer
+            ' Example: if the highest existing key is "7", a new form gets "8". With no existing key
+            ' it gets "1".
+            Dim maxTransKey As String = DataAccess.GetMaxTransaction("IrsFormData1099Nec", RecipientId)
+            If String.IsNullOrWhiteSpace(maxTransKey) Then
+                maxTransKey = 1
+            Else
+                maxTransKey = Int32.Parse(maxTransKey) + 1
+            End If
+            Dim IsUpdate As Boolean = False
             ' A non-empty TransId marks this as an update: the computed key is dropped, and the
             ' existing key selects the row.
             If Not String.IsNullOrWhiteSpace(TransId) Then

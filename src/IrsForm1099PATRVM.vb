@@ -107,18 +107,16 @@ Public Class IrsForm1099PATRVM : Inherits _BaseIrsFormVM
     End Function
    Public Function UpdateTaxData() As Dictionary(Of String, String)
       Dim errors As New Dictionary(Of String, String)
-      ' The next ClientId is this recipient's top ClientId in IrsFormData1099PATR plus one. For
-      ' example, "4" gives 5, and with none found it starts at 1.
-      Dim TransId As String = (From form In _Context.IrsFormData1099PATR Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
-      If String.IsNullOrWhiteSpace(TransId) Then
-         TransId = 1
-      Else
-         ' Integer.Parse runs before the Try, so a non-numeric ClientId throws to the caller
-         ' instead of landing in errors.
-         TransId = Integer.Parse(TransId) + 1
-      End If
-      Dim blIsUpdate As Boolean = False
       Try
+         ' The next ClientId is this recipient's top ClientId in IrsFormData1099PATR plus one. For
+         ' example, "4" gives 5, and with none found it starts at 1.
+         Dim TransId As String = (From form In _Context.IrsFormData1099PATR Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+         If String.IsNullOrWhiteSpace(TransId) Then
+            TransId = 1
+         Else
+            TransId = Integer.Parse(TransId) + 1
+         End If
+         Dim blIsUpdate As Boolean = False
          'save or update CURRENT FORM
          If Not String.IsNullOrWhiteSpace(Me.TransId) Then
             blIsUpdate = True

@@ -117,17 +117,17 @@ Public Class IrsForm1099PatrVm
 
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim retValues As New Dictionary(Of String, String)
-        Dim rowIns As Integer
-        ' The new ClientId is one more than the highest stored for this recipient, so a maximum of
-        ' "4" gives "5" and no earlier return gives "1".
-        Dim clientId As String = DataAccess.GetMaxTransaction("IrsFormData1099Patr", RecipientId)
-        If String.IsNullOrWhiteSpace(clientId) Then
-            clientId = 1
-        Else
-            clientId = (Integer.Parse(clientId) + 1)
-        End If
-        Dim existed = False
         Try
+            Dim rowIns As Integer
+            ' The new ClientId is one more than the highest stored for this recipient, so a maximum of
+            ' "4" gives "5" and no earlier return gives "1".
+            Dim clientId As String = DataAccess.GetMaxTransaction("IrsFormData1099Patr", RecipientId)
+            If String.IsNullOrWhiteSpace(clientId) Then
+                clientId = 1
+            Else
+                clientId = (Integer.Parse(clientId) + 1)
+            End If
+            Dim existed = False
             ' A non-blank TransId means the return already exists, so its own id is kept and the
             ' update query runs instead of the insert.
             If Not String.IsNullOrWhiteSpace(TransId) Then

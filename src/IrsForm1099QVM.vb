@@ -147,20 +147,18 @@ Public Class IrsForm1099QVM
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim dict As New Dictionary(Of String, String)()
 
-        ' The next transaction number is the recipient's highest stored ClientId plus one. For
-        ' example, stored "4" gives "5", and no stored form gives "1". This runs before the
-        ' Try, so a non-numeric ClientId throws to the caller instead of being added to the
-        ' returned dictionary.
-        Dim transactionId As String = _Context.IrsFormData1099Q.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
-
-        If (String.IsNullOrWhiteSpace(transactionId)) Then
-            transactionId = 1
-        Else
-            transactionId = Integer.Parse(transactionId) + 1
-        End If
-
-        Dim isEdit As Boolean = False
         Try
+            ' The next transaction number is the recipient's highest stored ClientId plus one. For
+            ' example, stored "4" gives "5", and no stored form gives "1".
+            Dim transactionId As String = _Context.IrsFormData1099Q.Where(Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()
+
+            If (String.IsNullOrWhiteSpace(transactionId)) Then
+                transactionId = 1
+            Else
+                transactionId = Integer.Parse(transactionId) + 1
+            End If
+
+            Dim isEdit As Boolean = False
             ' A non-empty TransId means an existing form is being edited. It replaces the
             ' computed number and is sent as @IsEdit = True.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -134,20 +134,20 @@ Public Class IrsForm1099Qvm
 
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)()
-        Dim rowsAffected = 0
-        Dim irsFormId = (From form In Context.IrsFormData1099Q
-                        Where form.RecipientId = RecipientId
-                        Order By form.ClientId.Length Descending, form.ClientId Descending
-                        Select form.ClientId).Take(1).FirstOrDefault()
-        If String.IsNullOrWhiteSpace(irsFormId) Then
-            irsFormId = 1
-        Else
-            ' The next ClientId is one more than this recipient's highest stored ClientId, or 1
-            ' when the recipient has none; for example a highest id of "4" gives 5.
-            irsFormId = Integer.Parse(irsFormId) + 1
-        End If
-
         Try
+            Dim rowsAffected = 0
+            Dim irsFormId = (From form In Context.IrsFormData1099Q
+                            Where form.RecipientId = RecipientId
+                            Order By form.ClientId.Length Descending, form.ClientId Descending
+                            Select form.ClientId).Take(1).FirstOrDefault()
+            If String.IsNullOrWhiteSpace(irsFormId) Then
+                irsFormId = 1
+            Else
+                ' The next ClientId is one more than this recipient's highest stored ClientId, or 1
+                ' when the recipient has none; for example a highest id of "4" gives 5.
+                irsFormId = Integer.Parse(irsFormId) + 1
+            End If
+
             Dim IsUpdate As Boolean = False
             ' A non-blank TransId marks an existing form, so its id replaces the computed one and
             ' the update query runs instead of the insert.

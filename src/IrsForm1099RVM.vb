@@ -159,23 +159,21 @@ Public Class IrsForm1099RVM
     ''' </summary>
 	Public Function UpdateTaxData() As Dictionary(Of String, String)
 		Dim failedValidationItems As New Dictionary(Of String, String)
-		Dim TransIdCreated As String
-		' New forms are numbered per recipient: the top ClientId plus one, starting at 1 when none
-		' exist. For example, if the top is "4", the new form gets "5".
-		TransIdCreated = (From form In _Context.IrsFormData1099R
-		Where form.RecipientId = Me.RecipientId
-		Order By form.ClientId.Length Descending, form.ClientId Descending
-		Take 1 Select form.ClientId).FirstOrDefault()
-		If String.IsNullOrWhiteSpace(TransIdCreated) Then
-			TransIdCreated = 1
-		Else
-			' A non-numeric ClientId makes Parse throw here. This is outside the Try, so the
-			' exception reaches the caller instead of the returned dictionary.
-			TransIdCreated = Integer.Parse(TransIdCreated) + 1
-		End If
-
-		Dim IsEdit As Boolean = False
 		Try
+			Dim TransIdCreated As String
+			' New forms are numbered per recipient: the top ClientId plus one, starting at 1 when none
+			' exist. For example, if the top is "4", the new form gets "5".
+			TransIdCreated = (From form In _Context.IrsFormData1099R
+			Where form.RecipientId = Me.RecipientId
+			Order By form.ClientId.Length Descending, form.ClientId Descending
+			Take 1 Select form.ClientId).FirstOrDefault()
+			If String.IsNullOrWhiteSpace(TransIdCreated) Then
+				TransIdCreated = 1
+			Else
+				TransIdCreated = Integer.Parse(TransIdCreated) + 1
+			End If
+
+			Dim IsEdit As Boolean = False
 
 			' A non-empty TransId means an existing form. It keeps its own number, and @IsEdit is
 			' sent as True.

@@ -640,19 +640,17 @@ Public Class IrsForm1099Rvm
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errorDictionary As New Dictionary(Of String, String)
-        Dim returnValue As Integer
-        ' A new record gets the next transaction number after the highest one stored for this
-        ' recipient. A stored maximum of 4 gives 5, and no stored value gives 1. A non-numeric
-        ' maximum makes Integer.Parse throw here, before the Try, so the exception reaches the
-        ' caller rather than the returned dictionary.
-        Dim newTransId = DataAccess.GetMaxTransaction("IrsFormData1099R", RecipientId)
-        If String.IsNullOrWhiteSpace(newTransId) Then
-            newTransId = 1
-        Else
-            newTransId = Integer.Parse(newTransId) + 1
-        End If
-        Dim isUpdate = False
         Try
+            Dim returnValue As Integer
+            ' A new record gets the next transaction number after the highest one stored for this
+            ' recipient. A stored maximum of 4 gives 5, and no stored value gives 1.
+            Dim newTransId = DataAccess.GetMaxTransaction("IrsFormData1099R", RecipientId)
+            If String.IsNullOrWhiteSpace(newTransId) Then
+                newTransId = 1
+            Else
+                newTransId = Integer.Parse(newTransId) + 1
+            End If
+            Dim isUpdate = False
             ' A non-blank TransId means the form was saved before, so its row is updated under the
             ' same number and the computed number is discarded.
             If Not String.IsNullOrWhiteSpace(TransId) Then

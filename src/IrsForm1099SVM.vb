@@ -144,23 +144,21 @@ Public Class IrsForm1099SVM
     'calling this function).
     Function UpdateTaxData() As Dictionary(Of String, String)
         Dim results As New Dictionary(Of String, String)
-        ' The next client number comes from this recipient's highest existing ClientId: if the top
-        ' one is "4", the new form is saved as "5"; with no forms it starts at "1". A ClientId
-        ' that is not an integer makes Parse throw here, before the Try, so the caller gets the
-        ' exception.
-        Dim TID As String = (From form In _Context.IrsFormData1099S
-                            Where form.RecipientId = Me.RecipientId
-                            Order By form.ClientId.Length Descending, form.ClientId Descending
-                            Take 1
-                            Select form.ClientId).FirstOrDefault()
-        If String.IsNullOrWhiteSpace(TID) Then
-            TID = "1"
-        Else
-            TID = CStr(Integer.Parse(TID) + 1)
-        End If
-
-        Dim isEdit As Boolean = False
         Try
+            ' The next client number comes from this recipient's highest existing ClientId: if the top
+            ' one is "4", the new form is saved as "5"; with no forms it starts at "1".
+            Dim TID As String = (From form In _Context.IrsFormData1099S
+                                Where form.RecipientId = Me.RecipientId
+                                Order By form.ClientId.Length Descending, form.ClientId Descending
+                                Take 1
+                                Select form.ClientId).FirstOrDefault()
+            If String.IsNullOrWhiteSpace(TID) Then
+                TID = "1"
+            Else
+                TID = CStr(Integer.Parse(TID) + 1)
+            End If
+
+            Dim isEdit As Boolean = False
             ' A non-blank TransId overrides the computed number and marks the save as an edit of
             ' that existing form.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -116,17 +116,16 @@ Public Class IrsForm1099SaVM
     End Function
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim RetVal As New Dictionary(Of String, String)
-        ' The new ClientId is one more than this recipient's highest stored ClientId, so "3" gives
-        ' 4. A recipient with no saved form starts at 1. Integer.Parse sits outside the Try, so a
-        ' stored ClientId that is not a number throws to the caller.
-        Dim CurrentFormRecord = (From form In _Context.IrsFormData1099Sa Where form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
-        If String.IsNullOrWhiteSpace(CurrentFormRecord) Then
-            CurrentFormRecord = 1
-        Else
-            CurrentFormRecord = Integer.Parse(CurrentFormRecord) + 1
-        End If
-        Dim IsEdit As Boolean = False
         Try
+            ' The new ClientId is one more than this recipient's highest stored ClientId, so "3" gives
+            ' 4. A recipient with no saved form starts at 1.
+            Dim CurrentFormRecord = (From form In _Context.IrsFormData1099Sa Where form.RecipientId = RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+            If String.IsNullOrWhiteSpace(CurrentFormRecord) Then
+                CurrentFormRecord = 1
+            Else
+                CurrentFormRecord = Integer.Parse(CurrentFormRecord) + 1
+            End If
+            Dim IsEdit As Boolean = False
             ' A non-blank TransId means an existing record is being edited. Its ClientId replaces
             ' the computed one, and IsEdit tells the procedure to update rather than insert.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -137,26 +137,24 @@ Public Class IrsForm1099SaVm
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim errors As New Dictionary(Of String, String)
 
-        ' The next ClientId is the recipient's highest one plus one, e.g. last "4" gives "5";
-        ' with none it starts at "1".
-        Dim newTransId As String = (From form In Context.IrsFormData1099Sa
-                                    Where form.RecipientId = Me.RecipientId
-                                    Order By form.ClientId.Length Descending, form.ClientId Descending
-                                    Take 1
-                                    Select form.ClientId).FirstOrDefault
-
-        If (String.IsNullOrWhiteSpace(newTransId)) Then
-            newTransId = 1
-        Else
-            ' This runs outside the Try, so a non-numeric ClientId throws to the caller
-            ' instead of becoming an errors entry.
-            Dim lastId As Integer = Integer.Parse(newTransId)
-            newTransId = lastId + 1
-        End If
-
-        Dim update As Boolean = False
-
         Try
+            ' The next ClientId is the recipient's highest one plus one, e.g. last "4" gives "5";
+            ' with none it starts at "1".
+            Dim newTransId As String = (From form In Context.IrsFormData1099Sa
+                                        Where form.RecipientId = Me.RecipientId
+                                        Order By form.ClientId.Length Descending, form.ClientId Descending
+                                        Take 1
+                                        Select form.ClientId).FirstOrDefault
+
+            If (String.IsNullOrWhiteSpace(newTransId)) Then
+                newTransId = 1
+            Else
+                Dim lastId As Integer = Integer.Parse(newTransId)
+                newTransId = lastId + 1
+            End If
+
+            Dim update As Boolean = False
+
             ' An existing TransId means an update that keeps its own id, and the number
             ' computed above is discarded.
             If (Not String.IsNullOrWhiteSpace(Me.TransId)) Then

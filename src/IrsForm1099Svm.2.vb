@@ -168,20 +168,18 @@ Public Class IrsForm1099Svm
         ' Messaging queue. This dictionary returns messages to the UI.
         Dim dct As New Dictionary(Of String, String)
 
-        Dim rowsaffected As Integer
-        ' The next number is computed even for an existing form but only used for a new one. A
-        ' stored maximum of "7" gives "8", and no stored row gives "1". This parse runs before
-        ' the Try, so a non-numeric maximum throws to the caller instead of landing in the
-        ' returned dictionary.
-        Dim transactionId As String = DataAccess.GetMaxTransaction("IrsFormData1099S", Me.RecipientId)
-        If String.IsNullOrWhiteSpace(transactionId) Then
-            transactionId = 1
-        Else
-            transactionId = Integer.Parse(transactionId) + 1
-        End If
-
-        Dim boolUpdateForm As Boolean = False
         Try
+            Dim rowsaffected As Integer
+            ' The next number is computed even for an existing form but only used for a new one. A
+            ' stored maximum of "7" gives "8", and no stored row gives "1".
+            Dim transactionId As String = DataAccess.GetMaxTransaction("IrsFormData1099S", Me.RecipientId)
+            If String.IsNullOrWhiteSpace(transactionId) Then
+                transactionId = 1
+            Else
+                transactionId = Integer.Parse(transactionId) + 1
+            End If
+
+            Dim boolUpdateForm As Boolean = False
             ' A non-blank TransId means the form already exists, so it is updated under its
             ' own ClientId instead of inserted.
             If Not String.IsNullOrWhiteSpace(Me.TransId) Then

@@ -158,21 +158,19 @@ Public Class IrsForm1099divVM
     Public Function UpdateTaxData() As Collections.Generic.Dictionary(Of String, String)
 
         Dim errs As Collections.Generic.Dictionary(Of String, String) = New Collections.Generic.Dictionary(Of String, String)
-        ' The next ClientId is the highest stored ClientId for this recipient plus one. For
-        ' example, a top value of "4" gives "5", and no stored row gives "1". This runs outside
-        ' the Try, so a ClientId that is not numeric throws to the caller instead of going into
-        ' errs.
-        Dim clntRecord = (From form In _Context.IrsFormData1099Div Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
-        Dim actualClientId As String
-        If String.IsNullOrWhiteSpace(clntRecord) Then
-            actualClientId = 1
-        Else
-            actualClientId = Integer.Parse(clntRecord) + 1
-        End If
-
-        Dim markFinished As Boolean = False
-
         Try
+            ' The next ClientId is the highest stored ClientId for this recipient plus one. For
+            ' example, a top value of "4" gives "5", and no stored row gives "1".
+            Dim clntRecord = (From form In _Context.IrsFormData1099Div Where form.RecipientId = Me.RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault()
+            Dim actualClientId As String
+            If String.IsNullOrWhiteSpace(clntRecord) Then
+                actualClientId = 1
+            Else
+                actualClientId = Integer.Parse(clntRecord) + 1
+            End If
+
+            Dim markFinished As Boolean = False
+
             ' A non-blank TransId means an existing form is being edited. It replaces the computed
             ' ClientId and sends @IsEdit as True.
             If Not String.IsNullOrWhiteSpace(Me.TransId) Then

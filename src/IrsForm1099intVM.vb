@@ -456,21 +456,19 @@ Public Class IrsForm1099intVM
 
         Dim outcome As New Dictionary(Of String, String)()
 
-        ' The next ClientId is one past the highest stored for this payee, for example "3"
-        ' becomes 4. With no stored form it starts at 1. This lookup and the Integer.Parse run
-        ' outside the Try below, so their exceptions reach the caller instead of the outcome
-        ' dictionary.
-        Dim NewClientId As String = _Context.IrsFormData1099Int.Where(Function(form) form.RecipientId = Me.RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
-
-        If String.IsNullOrWhiteSpace(NewClientId) Then
-            NewClientId = 1
-        Else
-            NewClientId = Integer.Parse(NewClientId) + 1
-        End If
-
-        Dim IsEdit As Boolean = False
-
         Try
+            ' The next ClientId is one past the highest stored for this payee, for example "3"
+            ' becomes 4. With no stored form it starts at 1.
+            Dim NewClientId As String = _Context.IrsFormData1099Int.Where(Function(form) form.RecipientId = Me.RecipientId).OrderByDescending(Function(form) form.ClientId.Length).ThenByDescending(Function(form) form.ClientId).Take(1).Select(Function(form) form.ClientId).FirstOrDefault
+
+            If String.IsNullOrWhiteSpace(NewClientId) Then
+                NewClientId = 1
+            Else
+                NewClientId = Integer.Parse(NewClientId) + 1
+            End If
+
+            Dim IsEdit As Boolean = False
+
             ' A non-empty TransId means an existing form is being edited. Its id replaces the
             ' computed one, and @IsEdit tells the procedure to update rather than insert.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -168,20 +168,20 @@ Public Class IrsForm1099miscVM
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim validationErrors As New Dictionary(Of String, String)
-        ' A new form gets the recipient's highest existing ClientId plus one, or 1 when there
-        ' is none. For example, a highest value of "3" gives 4.
-        Dim id As String = (From form In _Context.IrsFormData1099Misc Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
-
-        If String.IsNullOrWhiteSpace(id) Then
-            id = 1
-        Else
-            id = Integer.Parse(id) + 1
-        End If
-
-        Dim IsEdit As Boolean = False
-
-
         Try
+            ' A new form gets the recipient's highest existing ClientId plus one, or 1 when there
+            ' is none. For example, a highest value of "3" gives 4.
+            Dim id As String = (From form In _Context.IrsFormData1099Misc Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+
+            If String.IsNullOrWhiteSpace(id) Then
+                id = 1
+            Else
+                id = Integer.Parse(id) + 1
+            End If
+
+            Dim IsEdit As Boolean = False
+
+
             ' A non-empty TransId means an existing form is being edited. Its ClientId is
             ' reused, @IsEdit becomes True, and the computed next id is dropped.
             If Not String.IsNullOrWhiteSpace(TransId) Then

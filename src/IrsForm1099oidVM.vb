@@ -400,25 +400,25 @@ Public Class IrsForm1099oidVM
   Public Function UpdateTaxData() As Dictionary(Of String, String)
     Dim errorList As New Dictionary(Of String, String)
 
-    Dim isExistingTaxRecord As Boolean
-    ' The new ClientId is the recipient's highest stored ClientId plus one; for example, "4"
-    ' gives "5", and no rows give "1".
-    Dim strClientId As String = (From form In _Context.IrsFormData1099Oid
-                                 Where form.RecipientId = RecipientId
-                                 Order By form.ClientId.Length Descending, form.ClientId Descending
-                                 Take 1
-                                 Select form.ClientId).FirstOrDefault()
-
-    If String.IsNullOrWhiteSpace(strClientId) Then
-      ' The Integer is converted implicitly, so strClientId holds the string "1".
-      strClientId = 1
-    Else
-      strClientId = Integer.Parse(strClientId) + 1
-    End If
-
-    isExistingTaxRecord = False
-
     Try
+      Dim isExistingTaxRecord As Boolean
+      ' The new ClientId is the recipient's highest stored ClientId plus one; for example, "4"
+      ' gives "5", and no rows give "1".
+      Dim strClientId As String = (From form In _Context.IrsFormData1099Oid
+                                   Where form.RecipientId = RecipientId
+                                   Order By form.ClientId.Length Descending, form.ClientId Descending
+                                   Take 1
+                                   Select form.ClientId).FirstOrDefault()
+
+      If String.IsNullOrWhiteSpace(strClientId) Then
+        ' The Integer is converted implicitly, so strClientId holds the string "1".
+        strClientId = 1
+      Else
+        strClientId = Integer.Parse(strClientId) + 1
+      End If
+
+      isExistingTaxRecord = False
+
       ' A non-empty TransId means an existing form is being edited; its ClientId replaces the
       ' computed one and @IsEdit is sent as True.
       If Not (String.IsNullOrWhiteSpace(TransId)) Then

@@ -149,19 +149,18 @@ Public Class IrsForm3921Vm
         Dim result = 0
         Dim errors As New Dictionary(Of String, String)
 
-        ' Next ClientId is the highest existing one for this recipient plus one, e.g. "4" gives
-        ' "5", or 1 when none exists. This runs outside the Try, so a non-numeric ClientId makes
-        ' Integer.Parse throw to the caller.
-        Dim transactionId As String = (From form In Context.IrsFormData3921 Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
-        If String.IsNullOrWhiteSpace(transactionId) Then
-            transactionId = 1
-        Else
-            transactionId = Integer.Parse(transactionId) + 1
-        End If
-
-        Dim isOk As Boolean = False
-        Dim values As SQLiteParameter()
         Try
+            ' Next ClientId is the highest existing one for this recipient plus one, e.g. "4" gives
+            ' "5", or 1 when none exists.
+            Dim transactionId As String = (From form In Context.IrsFormData3921 Where form.RecipientId = RecipientId Order By form.ClientId.Length Descending, form.ClientId Descending Take 1 Select form.ClientId).FirstOrDefault
+            If String.IsNullOrWhiteSpace(transactionId) Then
+                transactionId = 1
+            Else
+                transactionId = Integer.Parse(transactionId) + 1
+            End If
+
+            Dim isOk As Boolean = False
+            Dim values As SQLiteParameter()
             ' A non-empty TransId means an existing return is being edited. It keeps its id, the
             ' computed one is dropped, and the update query runs.
             If Not String.IsNullOrWhiteSpace(TransId) Then

@@ -161,24 +161,23 @@ Public Class IrsForm3922VM
 
         Dim ErrorCodeList As New Dictionary(Of String, String)
 
-        ' Next client number for this recipient. With none saved it is "1", and a last value
-        ' of "4" gives "5". This runs outside the Try, so a non-numeric last value throws to
-        ' the caller instead of landing in the returned list.
-        Dim strLastId As String = (From form In _Context.IrsFormData3922
-                                   Where form.RecipientId = Me.RecipientId
-                                   Order By form.ClientId.Length Descending, form.ClientId Descending
-                                   Select form.ClientId).Take(1).FirstOrDefault
-
-
-        If String.IsNullOrWhiteSpace(strLastId) Then
-            strLastId = 1
-        Else
-            strLastId = (Integer.Parse(strLastId) + 1).ToString
-        End If
-
-
-        Dim IsEdit As Boolean = False
         Try
+            ' Next client number for this recipient. With none saved it is "1", and a last value
+            ' of "4" gives "5".
+            Dim strLastId As String = (From form In _Context.IrsFormData3922
+                                       Where form.RecipientId = Me.RecipientId
+                                       Order By form.ClientId.Length Descending, form.ClientId Descending
+                                       Select form.ClientId).Take(1).FirstOrDefault
+
+
+            If String.IsNullOrWhiteSpace(strLastId) Then
+                strLastId = 1
+            Else
+                strLastId = (Integer.Parse(strLastId) + 1).ToString
+            End If
+
+
+            Dim IsEdit As Boolean = False
 
             ' A non-blank TransId means an existing record is being edited, so its id replaces
             ' the computed one and @IsEdit is sent as True.

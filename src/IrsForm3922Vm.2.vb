@@ -132,21 +132,21 @@ Public Class IrsForm3922Vm
     ''' </summary>
     Public Function UpdateTaxData() As Dictionary(Of String, String)
         Dim returnValue = New Dictionary(Of String, String)
-        ' Next ClientId is the recipient's highest ClientId plus one, e.g. highest "4" gives "5".
-        Dim newClientId As String = (From form In Context.IrsFormData3922
-                                 Where form.RecipientId = RecipientId
-                                 Order By form.ClientId.Length Descending, form.ClientId Descending).Take(1).Select(Of String)(Function(form) form.ClientId).FirstOrDefault
-
-        ' A recipient with no forms starts at ClientId "1".
-        If String.IsNullOrWhiteSpace(newClientId) Then
-            newClientId = 1
-        Else
-            newClientId = Integer.Parse(newClientId) + 1
-        End If
-        Dim r As Integer
-        Dim hasClientIdValue As Boolean = False
-
         Try
+            ' Next ClientId is the recipient's highest ClientId plus one, e.g. highest "4" gives "5".
+            Dim newClientId As String = (From form In Context.IrsFormData3922
+                                     Where form.RecipientId = RecipientId
+                                     Order By form.ClientId.Length Descending, form.ClientId Descending).Take(1).Select(Of String)(Function(form) form.ClientId).FirstOrDefault
+
+            ' A recipient with no forms starts at ClientId "1".
+            If String.IsNullOrWhiteSpace(newClientId) Then
+                newClientId = 1
+            Else
+                newClientId = Integer.Parse(newClientId) + 1
+            End If
+            Dim r As Integer
+            Dim hasClientIdValue As Boolean = False
+
             ' A non-blank TransId means an existing record, so its id is kept and the row is
             ' updated rather than inserted.
             If Not String.IsNullOrWhiteSpace(TransId) Then
