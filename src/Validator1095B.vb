@@ -134,6 +134,9 @@ Public Class Validator1095B
 
         ' "000-00-0000" counts as no TIN. Exactly one of TIN or DOB must be given, and the Else
         ' branch validates whichever one is present.
+        If formVm.RecipientDob = DefaultDate Then
+            formVm.RecipientDob = ""
+        End If
         If (String.IsNullOrEmpty(formVm.CurrRecipientVm.TaxId) OrElse
             formVm.CurrRecipientVm.TaxId = "000-00-0000") AndAlso
             String.IsNullOrEmpty(formVm.RecipientDob) Then
@@ -224,7 +227,7 @@ Public Class Validator1095B
 
 
         Dim name As String
-        ' The state, postal and territory checks run only when all six Part II fields are filled.
+        ' The state and postal checks run only when all six Part II fields are filled.
         If CheckFillPartTwo(formVm) = True Then
             name = ExcelUtil.CheckStateName(formVm.Country, formVm.EmployerState)
             ' A non-empty result that contains "St" is treated as a state error.
@@ -265,11 +268,11 @@ Public Class Validator1095B
                 formVm.EmployerPostal = IIf(String.IsNullOrEmpty(formVm.Postal.Trim), "", formVm.Country & "|" & formVm.Postal.Trim)
             End If
 
-            ' (30262) - Throw UI Error if 1095-B form State has an invalid code (AS, GU, MP, PR, VI)
-            If formVm.CurrRecipientVm.StateOrProvince = "AS" Or formVm.CurrRecipientVm.StateOrProvince = "GU" Or formVm.CurrRecipientVm.StateOrProvince = "MP" Or formVm.CurrRecipientVm.StateOrProvince = "PR" Or formVm.CurrRecipientVm.StateOrProvince = "VI" Then
-                RetErrors.Add("Valid State|STATE", "ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.")
-            End If
+        End If
 
+        ' (30262) - Throw UI Error if 1095-B form State has an invalid code (AS, GU, MP, PR, VI)
+        If formVm.CurrRecipientVm.StateOrProvince = "AS" Or formVm.CurrRecipientVm.StateOrProvince = "GU" Or formVm.CurrRecipientVm.StateOrProvince = "MP" Or formVm.CurrRecipientVm.StateOrProvince = "PR" Or formVm.CurrRecipientVm.StateOrProvince = "VI" Then
+            RetErrors.Add("Valid State|STATE", "ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.")
         End If
 
         Dim Any23 As Boolean
