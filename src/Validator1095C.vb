@@ -94,7 +94,7 @@ Public Class Validator1095C
         'part II
         If String.IsNullOrEmpty(formVm.StartMonth) Then
             RetErrors.Add("Validation StartMonth|MONTH_START", "Plan start month (MM) in Part II is required.  If there is no health plan under which coverage is offered to the employee, enter '00'.")
-        ElseIf Not IsNumeric(formVm.StartMonth) OrElse (CDbl(formVm.StartMonth) <> 0 AndAlso CDbl(formVm.StartMonth) > 12) Then
+        ElseIf Not IsNumeric(formVm.StartMonth) OrElse (CDbl(formVm.StartMonth) <> 0 AndAlso (CDbl(formVm.StartMonth) < 1 OrElse CDbl(formVm.StartMonth) > 12 OrElse CDbl(formVm.StartMonth) <> Math.Floor(CDbl(formVm.StartMonth)))) Then
             RetErrors.Add("Validation StartMonth|MONTH_START", "Plan Start Month is invalid.")
         End If
 
