@@ -22,7 +22,7 @@ Public Class Validator1099A
     ' returned values.
     formVm.Desc1 = CheckStringField35Chars(formVm.Desc1, "BOX6_1")
     formVm.Desc2 = CheckStringField35Chars(formVm.Desc2, "BOX6_2")
-    formVm.Desc3 = CheckStringField36Chars(formVm.Desc3, "BOX6_3")
+    formVm.Desc3 = CheckStringField35Chars(formVm.Desc3, "BOX6_3")
 
     SharedValidations(formVm)
 
