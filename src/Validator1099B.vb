@@ -348,15 +348,15 @@ Public Class Validator1099B : Inherits ValidatorBase
             Boxf7abOrfh = True
         End If
 
-        ' Only "1" counts as checked in this test, so a checkbox stored as "True" does not mark
-        ' the other boxes as used.
+        ' A checkbox stored as "1" or "True" counts as checked in this test and marks the other
+        ' boxes as used.
         If ((Not String.IsNullOrEmpty(formVm.DateAcquired) OrElse
                 Not String.IsNullOrEmpty(formVm.DateSold) OrElse
                 (ValidationList.IsValid1099BAmount(formVm.AmtProceeds) AndAlso Not String.IsNullOrEmpty(formVm.AmtProceeds)) OrElse
                 (IsValidIrsAmount(formVm.AmtCost) AndAlso Not String.IsNullOrEmpty(formVm.AmtCost)) OrElse
                 (IsValidIrsAmount(formVm.AmtMarketDiscount) AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount)) OrElse
-                (IsValidIrsAmount(formVm.AmtWashSales) AndAlso Not String.IsNullOrEmpty(formVm.AmtWashSales)) OrElse formVm.IsLongTerm = "1") Or formVm.IsShortTerm = "1" Or formVm.IsOrdinary = "1" Or formVm.IsNoncovered = "1" Or formVm.IsGrossProceeds = "1" Or formVm.IsNetProceeds = "1" Or
-                formVm.IsLossNotAllowed = "1" Or formVm.IsCollectibles = "1" Or formVm.IsQof = "1" Or formVm.IsIrsReported = "1" Or (IsValidIrsAmount(formVm.AmtBartering) AndAlso Not String.IsNullOrEmpty(formVm.AmtBartering)) Or
+                (IsValidIrsAmount(formVm.AmtWashSales) AndAlso Not String.IsNullOrEmpty(formVm.AmtWashSales)) OrElse (formVm.IsLongTerm = "1" OrElse formVm.IsLongTerm = "True")) Or (formVm.IsShortTerm = "1" OrElse formVm.IsShortTerm = "True") Or (formVm.IsOrdinary = "1" OrElse formVm.IsOrdinary = "True") Or (formVm.IsNoncovered = "1" OrElse formVm.IsNoncovered = "True") Or (formVm.IsGrossProceeds = "1" OrElse formVm.IsGrossProceeds = "True") Or (formVm.IsNetProceeds = "1" OrElse formVm.IsNetProceeds = "True") Or
+                (formVm.IsLossNotAllowed = "1" OrElse formVm.IsLossNotAllowed = "True") Or (formVm.IsCollectibles = "1" OrElse formVm.IsCollectibles = "True") Or (formVm.IsQof = "1" OrElse formVm.IsQof = "True") Or (formVm.IsIrsReported = "1" OrElse formVm.IsIrsReported = "True") Or (IsValidIrsAmount(formVm.AmtBartering) AndAlso Not String.IsNullOrEmpty(formVm.AmtBartering)) Or
                 Not String.IsNullOrWhiteSpace(formVm.Form8949Code)) Then ' Changes made as per RFCE-2093.
             Boxf8toFOrfcode = True
         End If
@@ -396,11 +396,11 @@ Public Class Validator1099B : Inherits ValidatorBase
             (ValidationList.IsValid1099BAmount(formVm.AmtProceeds) AndAlso Not String.IsNullOrEmpty(formVm.AmtProceeds) AndAlso Val(formVm.AmtProceeds) <> 0) OrElse
             (IsValidIrsAmount(formVm.AmtCost) AndAlso Not String.IsNullOrEmpty(formVm.AmtCost) AndAlso Val(formVm.AmtCost) > 0) OrElse
             (IsValidIrsAmount(formVm.AmtWashSales) AndAlso Not String.IsNullOrEmpty(formVm.AmtWashSales) AndAlso Val(formVm.AmtWashSales) > 0) OrElse
-            (IsValidIrsAmount(formVm.AmtMarketDiscount) AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount) AndAlso Val(formVm.AmtMarketDiscount) > 0) OrElse (formVm.IsLongTerm = "1")) Or
-            formVm.IsShortTerm = "1" Or formVm.IsOrdinary = "1" OrElse
-            formVm.IsNoncovered = "1" Or formVm.IsGrossProceeds = "1" Or formVm.IsNetProceeds = "1" OrElse
-            formVm.IsLossNotAllowed = "1" Or formVm.IsCollectibles = "1" Or formVm.IsQof = "1" OrElse
-            formVm.IsIrsReported = "1" OrElse
+            (IsValidIrsAmount(formVm.AmtMarketDiscount) AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount) AndAlso Val(formVm.AmtMarketDiscount) > 0) OrElse (formVm.IsLongTerm = "1" OrElse formVm.IsLongTerm = "True")) Or
+            (formVm.IsShortTerm = "1" OrElse formVm.IsShortTerm = "True") Or (formVm.IsOrdinary = "1" OrElse formVm.IsOrdinary = "True") OrElse
+            (formVm.IsNoncovered = "1" OrElse formVm.IsNoncovered = "True") Or (formVm.IsGrossProceeds = "1" OrElse formVm.IsGrossProceeds = "True") Or (formVm.IsNetProceeds = "1" OrElse formVm.IsNetProceeds = "True") OrElse
+            (formVm.IsLossNotAllowed = "1" OrElse formVm.IsLossNotAllowed = "True") Or (formVm.IsCollectibles = "1" OrElse formVm.IsCollectibles = "True") Or (formVm.IsQof = "1" OrElse formVm.IsQof = "True") OrElse
+            (formVm.IsIrsReported = "1" OrElse formVm.IsIrsReported = "True") OrElse
             (IsValidIrsAmount(formVm.AmtBartering) AndAlso Not String.IsNullOrEmpty(formVm.AmtBartering) AndAlso Val(formVm.AmtBartering) > 0) OrElse
             Not String.IsNullOrWhiteSpace(formVm.Form8949Code)) Then
             Boxf8toFOrfcode = True
