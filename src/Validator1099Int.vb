@@ -204,47 +204,47 @@ Public Class Validator1099Int
         ' The ID format is checked only for the listed direct-filing states and only when an ID is
         ' entered. A missing ID is reported further down. At most one branch matches, and the
         ' indexer replaces any earlier f16a message.
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso
+        If String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas), StringComparison.OrdinalIgnoreCase) AndAlso
            Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
            Not ValidationStateID.ValidArkansasID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidDelawareID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidKansasID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Massachusetts) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Massachusetts), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidMassachusettsID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Maine) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Maine), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidMaineID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Montana) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Montana), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidMontanaID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidNorthDakotaID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidRhodeIslandID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
                 "Please enter a valid Payer’s State Identification No. in Box 16a."
-        ElseIf formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin) AndAlso
+        ElseIf String.Equals(formVm.State1, EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) AndAlso
           Not ValidationStateID.ValidWisconsinID(formVm.StateIdNo1) Then
             RetErrors("Valid not full state information|f16a") =
