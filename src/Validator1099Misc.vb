@@ -228,83 +228,83 @@ Public Class Validator1099Misc
 		' listed states get a format check on the state number; any other state accepts any value.
 		' The Iowa, South Carolina and Virginia validators also receive the payer's tax ID, while
 		' Michigan receives an empty second argument.
-		If (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.OR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		If (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidOregonID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.AR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.AR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidArkansasID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.CO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.CO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidColoradoID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.DC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidWashingtonDcID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.DE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidDelawareID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.GA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidGeorgiaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.IA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidIowaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.IL) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IL) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidIllinoisID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidKansasID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidKentuckyID(formVm.StateId1) Then
 			' Kentucky's message alone differs, adding the six-digit padding hint.
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer's State No. in Box 17a. If your number has six digits, add three leading zeros to the beginning of the Payer's State No."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.LA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidLouisianaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidMassachusettsID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidMichiganID(formVm.StateId1, "") Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidMinnesotaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidMissouriID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidMississippiID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidMontanaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.ND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidNorthDakotaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.OK) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OK) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidOklahomaID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.RI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidRhodeIslandID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.SC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.UT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidUtahID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidVirginiaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidVermontID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
-		ElseIf (formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.WI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
+		ElseIf (formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1)) AndAlso
 			Not ValidationStateID.ValidWisconsinID(formVm.StateId1) Then
 			RetErrors("Valid not full state information|f17a") = "Please enter a valid Payer’s State No. in Box 17a."
 
