@@ -222,7 +222,7 @@ Public Class Validator1099R
         If Not String.IsNullOrEmpty(formVm.FirstYearOfRoth) Then
             If IsNumeric(formVm.FirstYearOfRoth) Then
                 If Replace(formVm.FirstYearOfRoth, "$", "").Length = 4 Then
-                    If Integer.Parse(formVm.FirstYearOfRoth) > BaseVm.SoftwareTaxYear Or Integer.Parse(formVm.FirstYearOfRoth) < BeginningYear Then
+                    If Val(formVm.FirstYearOfRoth) > BaseVm.SoftwareTaxYear Or Val(formVm.FirstYearOfRoth) < BeginningYear Then
                         RetErrors.Add("Validation Box 11|f11", "The year in Box 11 is incorrect.")
                     Else
                         If String.IsNullOrEmpty(formVm.AmtInsurance) Then
@@ -272,8 +272,8 @@ Public Class Validator1099R
             End If
         Else
             ' Any Box 7a code containing "C", such as "C", "CD" or "DC", requires Box 13.
-            ' DistributionCode is read here, so it must not be Nothing when Box 13 is blank.
-            If formVm.DistributionCode.Contains("C"c) Then
+            ' A blank DistributionCode is already reported as missing above.
+            If Not String.IsNullOrEmpty(formVm.DistributionCode) AndAlso formVm.DistributionCode.Contains("C"c) Then
                 RetErrors.Add("Validation Date format|rpaymentdate", "Box 13 date is required when Box 7a code is 'C'.")
             End If
         End If
