@@ -108,19 +108,19 @@ Public Class Validator1099S
 		End If
 
 		'Validations relating to Box 2, 8a, 8b, 8c and 8d
-		Dim SumBox2bc As Double
+		Dim SumBox2bc As Decimal
 		SumBox2bc = 0
 		' AndAlso binds tighter than OrElse, so the sum is taken when either box holds a valid
 		' amount. Val of a blank box is 0, so 2b = 60 with 2c blank gives 60.
 		If Not String.IsNullOrWhiteSpace(formVm.AmtCashProceeds) AndAlso IsValidIrsAmount(formVm.AmtCashProceeds, "") OrElse
 						Not String.IsNullOrWhiteSpace(formVm.AmtDigitalProceeds) AndAlso IsValidIrsAmount(formVm.AmtDigitalProceeds, "") Then
-			SumBox2bc = Val(formVm.AmtCashProceeds) + Val(formVm.AmtDigitalProceeds)
+			SumBox2bc = CDec(Val(formVm.AmtCashProceeds)) + CDec(Val(formVm.AmtDigitalProceeds))
 		End If
 
 		'If Box2a has a value, Box2a must be equal to the sum of Box2b + Box2c
 		If Not String.IsNullOrWhiteSpace(formVm.AmtGrossProceeds) AndAlso
 		   IsValidIrsAmount(formVm.AmtGrossProceeds, "") AndAlso
-		   Val(formVm.AmtGrossProceeds) <> SumBox2bc Then
+		   CDec(Val(formVm.AmtGrossProceeds)) <> SumBox2bc Then
 			' If neither 2b nor 2c is a valid amount, the sum stays 0 and any nonzero 2a fails. 2a
 			' = 100, 2b = 60, 2c = 40 passes.
 			RetErrors.Add("Valid not equal proceeds|f2b", "Total of Boxes 2b + 2c must be equal to Box 2a.")
