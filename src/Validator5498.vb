@@ -54,8 +54,8 @@ Public Class Validator5498
 		' Box 13c codes are checked against this list. Contains compares case-sensitively, so 'FD'
 		' passes and 'fd' fails.
 		Dim CodeAllowed15a() As String = {"FD", "PO", "SC", "EO13239", "EO12744", "EO13119", "PL106-21", "PL115-97"}
-		' Used to reject a Box 15b pair that repeats one capital letter, such as 'AA'. Contains
-		' compares case-sensitively.
+		' Used to reject a Box 15b pair that repeats one letter, such as 'AA'. Contains
+		' compares case-sensitively, so the code is upper-cased before the check.
 		Dim CodeAllowed14b() As String = {"AA", "BB", "CC", "DD", "EE", "FF", "GG"}
 		Dim postponeYears As Short
 		Dim datecurr As Date
@@ -236,7 +236,7 @@ Public Class Validator5498
 					Else
 						RetErrors("Validation Box 15Code|BOX15B") = "Box 15b should have code(s) from the following list: A, B, C, D, E, F, G or H."
 					End If
-				ElseIf CodeAllowed14b.Contains(formVm.CodeAsset) Then
+				ElseIf CodeAllowed14b.Contains(UCase(formVm.CodeAsset)) Then
 					RetErrors("Valid State Box7include|BOX15B") = "Valid values are required in Box 15b."
 				End If
 
