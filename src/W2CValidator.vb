@@ -89,14 +89,14 @@ Public Class W2CValidator : Inherits ValidatorBase
         formVm.TTOC1Correct = CheckTTOC(formVm.TTOC1Correct, "CORR_BOX14b_1")
         formVm.TTOC2Reported = CheckTTOC(formVm.TTOC2Reported, "PRE_BOX14b_2")
         formVm.TTOC2Correct = CheckTTOC(formVm.TTOC2Correct, "CORR_BOX14b_2")
-        formVm.StateId1Reported = CheckStateField(formVm.StateId1Reported, "PRE_STATE1")
-        formVm.StateId1Correct = CheckStateField(formVm.StateId1Correct, "CORR_STATE1")
-        formVm.StateId2Reported = CheckStateField(formVm.StateId2Reported, "PRE_STATE2")
-        formVm.StateId2Correct = CheckStateField(formVm.StateId2Correct, "CORR_STATE2")
-        formVm.StateCode1Reported = CheckIntField(formVm.StateCode1Reported, "PRE_ST_ID1")
-        formVm.StateCode1Correct = CheckIntField(formVm.StateCode1Correct, "CORR_ST_ID1")
-        formVm.StateCode2Reported = CheckIntField(formVm.StateCode2Reported, "PRE_ST_ID2")
-        formVm.StateCode2Correct = CheckIntField(formVm.StateCode2Correct, "CORR_ST_ID2")
+        formVm.StateId1Reported = CheckStateField(formVm.StateId1Reported, "PRE_ST_ID1")
+        formVm.StateId1Correct = CheckStateField(formVm.StateId1Correct, "CORR_ST_ID1")
+        formVm.StateId2Reported = CheckStateField(formVm.StateId2Reported, "PRE_ST_ID2")
+        formVm.StateId2Correct = CheckStateField(formVm.StateId2Correct, "CORR_ST_ID2")
+        formVm.StateCode1Reported = CheckIntField(formVm.StateCode1Reported, "PRE_STATE1")
+        formVm.StateCode1Correct = CheckIntField(formVm.StateCode1Correct, "CORR_STATE1")
+        formVm.StateCode2Reported = CheckIntField(formVm.StateCode2Reported, "PRE_STATE2")
+        formVm.StateCode2Correct = CheckIntField(formVm.StateCode2Correct, "CORR_STATE2")
         formVm.LocalityName1Reported = CheckStateField(formVm.LocalityName1Reported, "PRE_LC_NAME1")
         formVm.LocalityName1Correct = CheckStateField(formVm.LocalityName1Correct, "CORR_LC_NAME1")
         formVm.LocalityName2Reported = CheckStateField(formVm.LocalityName2Reported, "PRE_LC_NAME2")
@@ -140,7 +140,7 @@ Public Class W2CValidator : Inherits ValidatorBase
 
             ' The pattern requires the dashed 3-2-4 form, so an undashed nine-digit number is
             ' reported as invalid.
-            If Not Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") Then
+            If Not Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "^\d{3}-\d{2}-\d{4}$") Then
 
                 RetErrors.Add("Validation EmployerSSN|CORR_SSN", "Employee's SSN is invalid.")
 
@@ -149,13 +149,13 @@ Public Class W2CValidator : Inherits ValidatorBase
             ' The branches are tried in order and only the first match adds a message. Together
             ' with the check above, this means the CORR_SSN key is added at most once per run;
             ' this matters because Add cannot take a duplicate key.
-            If Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") AndAlso formVm.CurrRecipientVm.TaxId.StartsWith("9") AndAlso ValidationTaxId.IsValidEmployeeTaxId(formVm.CurrRecipientVm.TaxId, True, False) = "ITIN" Then
+            If Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "^\d{3}-\d{2}-\d{4}$") AndAlso formVm.CurrRecipientVm.TaxId.StartsWith("9") AndAlso ValidationTaxId.IsValidEmployeeTaxId(formVm.CurrRecipientVm.TaxId, True, False) = "ITIN" Then
                 RetErrors.Add("Validation EmployerSSN|CORR_SSN", "You have entered an invalid SSN. If the number you have entered is an ITIN, fill out form 1042-S.")
 
-            ElseIf Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") AndAlso formVm.CurrRecipientVm.TaxId.StartsWith("666") Then
+            ElseIf Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "^\d{3}-\d{2}-\d{4}$") AndAlso formVm.CurrRecipientVm.TaxId.StartsWith("666") Then
                 RetErrors.Add("Validation EmployerSSN|CORR_SSN", "You have entered an invalid SSN. If the number you have entered is an ITIN, fill out form 1042-S.")
 
-            ElseIf Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") AndAlso formVm.CurrRecipientVm.TaxId.StartsWith("000") Then
+            ElseIf Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "^\d{3}-\d{2}-\d{4}$") AndAlso formVm.CurrRecipientVm.TaxId.StartsWith("000") Then
 
                 ' Among numbers starting with "000", only the exact literal "000-00-0000" is left
                 ' without a message here.
