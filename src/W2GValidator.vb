@@ -68,11 +68,11 @@ Public Class W2GValidator
         If Integer.TryParse(formVm.WagerType.Replace("_", ""), testBox3) = True Or String.IsNullOrEmpty(formVm.WagerType) = True Then
             If Not String.IsNullOrEmpty(formVm.WagerType) Then
                 If Integer.Parse(formVm.WagerType.Replace("_", "")) < 0 Or Integer.Parse(formVm.WagerType.Replace("_", "")) > 9 Then
-                    RetErrors.Add("Validation BOX3 amount Valid|BOX1", "BOX3 is invaild.")
+                    RetErrors.Add("Validation BOX3 amount Valid|BOX3", "BOX3 is invaild.")
                 End If
             End If
         Else
-            RetErrors.Add("Validation BOX3 amount Valid|BOX1", "BOX3 is invaild.")
+            RetErrors.Add("Validation BOX3 amount Valid|BOX3", "BOX3 is invaild.")
         End If
 
 
