@@ -31,7 +31,7 @@ Public Class _1094CValidator
 
     Private Function checkBlankPartTwo(ByRef formVm As IrsForm1094CVM) As Boolean
         Dim retVal As Boolean
-        retVal = ((formVm.IsMemberALEgroup = False Or formVm.IsMemberALEgroup Is Nothing) And String.IsNullOrEmpty(formVm.TotalFormForALE) And formVm.IsQualifyingOffer = False And formVm.IsSection4980h = False And formVm.Is98percent = False And String.IsNullOrEmpty(formVm.ContactTitle))
+        retVal = ((formVm.IsMemberALEgroup = False Or formVm.IsMemberALEgroup Is Nothing) And String.IsNullOrEmpty(formVm.TotalFormForALE) And formVm.IsQualifyingOffer = False And formVm.IsSection4980h = False And formVm.Is98percent = False)
 
         Return retVal
     End Function
@@ -87,7 +87,7 @@ Public Class _1094CValidator
         If Not String.IsNullOrEmpty(formVm.ProviderEin) And Not ValidationTaxId.isValidTaxId(formVm.ProviderEin, False) Then RetErrors.Add("Validation SSN", "Line 10 EIN is invalid.")
 
         If checkProvider(formVm) Then
-            If String.IsNullOrEmpty(formVm.ProviderName) Or String.IsNullOrEmpty(formVm.ProviderEin) Or String.IsNullOrEmpty(formVm.ProviderStreet) Or String.IsNullOrEmpty(formVm.ProviderCity) Or String.IsNullOrEmpty(formVm.ProviderState) And String.IsNullOrEmpty(formVm.ProviderPostal) Or String.IsNullOrEmpty(formVm.ProviderContactName) Or String.IsNullOrEmpty(formVm.ProviderPhone) Then
+            If String.IsNullOrEmpty(formVm.ProviderName) Or String.IsNullOrEmpty(formVm.ProviderEin) Or String.IsNullOrEmpty(formVm.ProviderStreet) Or String.IsNullOrEmpty(formVm.ProviderCity) Or String.IsNullOrEmpty(formVm.ProviderState) Or String.IsNullOrEmpty(formVm.ProviderPostal) Or String.IsNullOrEmpty(formVm.ProviderContactName) Or String.IsNullOrEmpty(formVm.ProviderPhone) Then
                 RetErrors.Add("Validation Pro", "You are using Lines 9-16 and they are all required except for Line 11a.")
             End If
         End If
@@ -198,17 +198,25 @@ Public Class _1094CValidator
 
             ' A blank count is treated as 0. The test is skipped only when both boxes are
             ' blank. For example, C "10" and B "12" is an error, and C blank with B "3"
-            ' compares 0 < 3. Non-numeric text makes Integer.Parse throw FormatException.
+            ' compares 0 < 3. Non-numeric text is reported as an error.
             Dim lineC = If(String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount), 0, formVm.P3AllMonthsALEmemberCount)
             Dim lineB = If(String.IsNullOrEmpty(formVm.P3AllMonthsSection4980hCount), 0, formVm.P3AllMonthsSection4980hCount)
-            If Not (String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) And String.IsNullOrEmpty(formVm.P3AllMonthsSection4980hCount)) AndAlso Integer.Parse(lineC) < Integer.Parse(lineB) Then
+            Dim countC, countB As Integer
+            Dim numeric = Integer.TryParse(lineC.ToString(), countC) And Integer.TryParse(lineB.ToString(), countB)
+            If Not numeric Then
+                RetErrors.Add("Validation All Month number", "Line 23:  Part III boxes B and C must be whole numbers.")
+            ElseIf Not (String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) And String.IsNullOrEmpty(formVm.P3AllMonthsSection4980hCount)) AndAlso countC < countB Then
                 RetErrors.Add("Validation All Month", "Line 23:  Part III box B cannot be larger than box C.")
             End If
 
             For i As Integer = 0 To 11
                 lineC = If(String.IsNullOrEmpty(formVm.TotalALEList(i)), 0, formVm.TotalALEList(i))
                 lineB = If(String.IsNullOrEmpty(formVm.Section4980HList(i)), 0, formVm.Section4980HList(i))
-                If Not (String.IsNullOrEmpty(formVm.TotalALEList(i)) And String.IsNullOrEmpty(formVm.Section4980HList(i))) AndAlso Integer.Parse(lineC) < Integer.Parse(lineB) Then
+                Dim monthC, monthB As Integer
+                Dim monthNumeric = Integer.TryParse(lineC.ToString(), monthC) And Integer.TryParse(lineB.ToString(), monthB)
+                If Not monthNumeric Then
+                    RetErrors.Add("Validation " + (24 + i).ToString() + "MonthNumber", "Line " + (i + 24).ToString() + ":  Part III boxes B and C must be whole numbers.")
+                ElseIf Not (String.IsNullOrEmpty(formVm.TotalALEList(i)) And String.IsNullOrEmpty(formVm.Section4980HList(i))) AndAlso monthC < monthB Then
                     RetErrors.Add("Validation " + (24 + i).ToString() + "Month", "Line " + (i + 24).ToString() + ":  Part III box B cannot be larger than box C.")
                 End If
             Next
