@@ -238,8 +238,11 @@ Public Class _1095BValidator
             End If
 
         Next
-        ' Both branches share one key and message. At this point a placeholder DOB counts as
-        ' filled.
+        ' Both branches share one key and message. A placeholder DOB is cleared first so that it
+        ' counts as blank.
+        If formVm.RecipientDob = "MM/DD/YYYY" Then
+            formVm.RecipientDob = ""
+        End If
         If String.IsNullOrEmpty(formVm.CurrRecipientVm.TaxId) AndAlso String.IsNullOrEmpty(formVm.RecipientDob) Then
             RetErrors.Add("Validation tax id is ssn|rfin,TIN,BOX9_SSN,SSN", "SSN or DOB is required, not both.")
         ElseIf Not String.IsNullOrEmpty(formVm.RecipientDob) AndAlso Not String.IsNullOrEmpty(formVm.CurrRecipientVm.TaxId) Then
