@@ -16,13 +16,13 @@ Public Class _1099GValidator
     End Function
 
     Public Function ValidForm(ByRef formVm As IrsForm1099GVM) As Dictionary(Of String, String)
-        formVm.AmtUnemployment = CheckAmtField(formVm.AmtUnemployment, "BOX1", False)
-        formVm.AmtStateRefunds = CheckAmtField(formVm.AmtStateRefunds, "BOX2", False)
-        formVm.AmtFederalTax = CheckAmtField(formVm.AmtFederalTax, "BOX4", False)
-        formVm.AmtRTAA = CheckAmtField(formVm.AmtRTAA, "BOX5", False)
-        formVm.AmtGrants = CheckAmtField(formVm.AmtGrants, "BOX6", False)
-        formVm.AmtAgriculture = CheckAmtField(formVm.AmtAgriculture, "BOX7", False)
-        formVm.AmtMarketGain = CheckAmtField(formVm.AmtMarketGain, "BOX9", False)
+        formVm.AmtUnemployment = CheckAmtField(formVm.AmtUnemployment, "BOX1", formVm.IsCorrected)
+        formVm.AmtStateRefunds = CheckAmtField(formVm.AmtStateRefunds, "BOX2", formVm.IsCorrected)
+        formVm.AmtFederalTax = CheckAmtField(formVm.AmtFederalTax, "BOX4", formVm.IsCorrected)
+        formVm.AmtRTAA = CheckAmtField(formVm.AmtRTAA, "BOX5", formVm.IsCorrected)
+        formVm.AmtGrants = CheckAmtField(formVm.AmtGrants, "BOX6", formVm.IsCorrected)
+        formVm.AmtAgriculture = CheckAmtField(formVm.AmtAgriculture, "BOX7", formVm.IsCorrected)
+        formVm.AmtMarketGain = CheckAmtField(formVm.AmtMarketGain, "BOX9", formVm.IsCorrected)
         formVm.StateTaxWithheld1 = CheckAmtField(formVm.StateTaxWithheld1, "BOX11_1", False)
         formVm.StateTaxWithheld2 = CheckAmtField(formVm.StateTaxWithheld2, "BOX11_2", False)
         formVm.StateIDNo1 = CheckStateField(formVm.StateIDNo1, "BOX10B_1")
@@ -60,11 +60,11 @@ Public Class _1099GValidator
             End If
         End If
 
-        ' The first branch catches all-blank amounts. The second treats amounts that sum to zero
-        ' as none entered. For example, 100 in Box 1 and -100 in Box 2 sum to 0 and are rejected.
+        ' The first branch catches all-blank amounts. On forms that are not corrected, the second treats
+        ' amounts that sum to zero as none entered. For example, 100 in Box 1 and -100 in Box 2 sum to 0 and are rejected.
         If (String.IsNullOrEmpty(formVm.AmtUnemployment) = True) AndAlso (String.IsNullOrEmpty(formVm.AmtStateRefunds) = True) AndAlso (String.IsNullOrEmpty(formVm.AmtFederalTax) = True) AndAlso (String.IsNullOrEmpty(formVm.AmtRTAA) = True) AndAlso (String.IsNullOrEmpty(formVm.AmtGrants) = True) AndAlso (String.IsNullOrEmpty(formVm.AmtAgriculture) = True) AndAlso (String.IsNullOrEmpty(formVm.AmtMarketGain) = True) Then
             RetErrors.Add("Validation Amounts" & "|" & "BOX1", "Please enter at least one amount in Boxes:1,2,4,5,6,7,9" + isCorrectedMessage + ".")
-        ElseIf Val(formVm.AmtUnemployment) + Val(formVm.AmtStateRefunds) + Val(formVm.AmtFederalTax) + Val(formVm.AmtRTAA) + Val(formVm.AmtGrants) + Val(formVm.AmtAgriculture) + Val(formVm.AmtMarketGain) = 0 Then
+        ElseIf formVm.IsCorrected <> True AndAlso Val(formVm.AmtUnemployment) + Val(formVm.AmtStateRefunds) + Val(formVm.AmtFederalTax) + Val(formVm.AmtRTAA) + Val(formVm.AmtGrants) + Val(formVm.AmtAgriculture) + Val(formVm.AmtMarketGain) = 0 Then
             RetErrors.Add("Validation Amounts" & "|" & "BOX1", "Please enter at least one amount in Boxes:1,2,4,5,6,7,9" + isCorrectedMessage + ".")
         End If
         Try
