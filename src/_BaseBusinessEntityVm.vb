@@ -78,7 +78,7 @@ Public Class PersonVM
         Get
             ' Only the first character of NameMiddle is used. A middle name that is Nothing or
             ' empty adds nothing.
-            Return String.Format("{0}{1} {2} {3}", NameFirst, If(Not String.IsNullOrEmpty(NameMiddle), NameMiddle.Substring(0, 1), String.Empty), NameLast, NameSuffix)
+            Return String.Format("{0}{1} {2} {3}", NameFirst, If(Not String.IsNullOrEmpty(NameMiddle), " " & NameMiddle.Substring(0, 1), String.Empty), NameLast, NameSuffix)
         End Get
     End Property
 
