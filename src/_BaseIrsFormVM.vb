@@ -99,6 +99,22 @@ Public Class _BaseIrsFormVM
     Public Sub New(ByVal currentRecipientVm As RecipientVM)
         ' Sets the auto-property's backing field directly, which skips the property setter.
         _CurrRecipientVm = currentRecipientVm
+        FilerAddressLine1 = If(CurrRecipientVm?.ParentFilerVm?.EntityAddress?.AddressLine1, String.Empty)
+        FilerAddressLine2 = If(CurrRecipientVm?.ParentFilerVm?.EntityAddress?.AddressLine2, String.Empty)
+        FilerAddressCityStatePostalCode = If(CurrRecipientVm?.ParentFilerVm?.EntityAddress?.CityStateZip, String.Empty)
+        FilerEntityName1 = If(CurrRecipientVm?.ParentFilerVm?.EntityName1, String.Empty)
+        FilerEntityName2 = If(CurrRecipientVm?.ParentFilerVm?.EntityName2, String.Empty)
+        FilerPhone = If(CurrRecipientVm?.ParentFilerVm?.Phone?.Number, String.Empty)
+        FilerFederalTaxId = If(CurrRecipientVm?.ParentFilerVm?.TaxId, String.Empty)
+        RecipientTaxId = If(CurrRecipientVm?.TaxId, String.Empty)
+        RecipientEntityName1 = If(CurrRecipientVm?.EntityName1, String.Empty)
+        RecipientEntityName2 = If(CurrRecipientVm?.EntityName2, String.Empty)
+        RecipientNameFirst = If(CurrRecipientVm?.PersonNameFirst, String.Empty)
+        RecipientNameLast = If(CurrRecipientVm?.PersonNameLast, String.Empty)
+        RecipientNameMiddleInitial = If(CurrRecipientVm?.PersonNameMiddle, String.Empty)
+        RecipientNameSuffix = If(CurrRecipientVm?.PersonNameSuffix, String.Empty)
+        RecipientAddressCityStateCountryPostalCode = If(CurrRecipientVm?.EntityAddress?.CityStateZip, String.Empty)
+        RecipientAddressLines1And2 = If(CurrRecipientVm?.EntityAddress?.AddressLines1and2, String.Empty)
     End Sub
 
     ''' <summary>
