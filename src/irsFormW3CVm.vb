@@ -197,7 +197,7 @@ Public Class IrsFormW3CVm
     ''' <summary>
     ''' Sets NULL state codes and IDs in both state slots to empty strings. Each statement touches
     ''' only NULL rows, so running it again changes nothing. An exception skips the remaining
-    ''' statements without showing a message.
+    ''' statements and shows its message in a message box.
     ''' </summary>
     Public Sub UpdateNullStateValueW2C()
         Try
@@ -221,7 +221,7 @@ Public Class IrsFormW3CVm
             ctl.UpdateDetails(task)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, , "W-3C")
         End Try
     End Sub
 
