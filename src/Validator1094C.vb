@@ -275,12 +275,15 @@ Public Class Validator1094C
 			End If
 			If formVm.Is98Percent = False Then
 				' Empty counts default to 0 before parsing, so the check runs when either box
-				' is filled; for example, 23c "40" and 23b "45" fails. Non-numeric text makes
-				' Int32.Parse throw FormatException.
+				' is filled; for example, 23c "40" and 23b "45" fails. Non-numeric text is
+				' reported as an error.
 				Dim aleCount As Object = If(String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) = True, 0, formVm.P3AllMonthsALEmemberCount)
 				Dim empCount As Object = If(String.IsNullOrEmpty(formVm.P3AllMonthsSection4980HCount) = True, 0, formVm.P3AllMonthsSection4980HCount)
+				Dim countC, countB As Integer
 				If (String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) = True And String.IsNullOrEmpty(formVm.P3AllMonthsSection4980HCount) = True) = False Then
-					If Int32.Parse(aleCount) < Int32.Parse(empCount) Then
+					If Not (Int32.TryParse(aleCount.ToString(), countC) And Int32.TryParse(empCount.ToString(), countB)) Then
+						RetErrors.Add("Validation All Month number", "Line 23:  Part III boxes B and C must be whole numbers.")
+					ElseIf countC < countB Then
 						RetErrors.Add("Validation All Month", "Line 23:  Part III box B cannot be larger than box C.")
 					End If
 				End If
@@ -288,7 +291,9 @@ Public Class Validator1094C
 					Dim aleCountMonth As Object = If(String.IsNullOrEmpty(formVm.TotalALEList(index)) = True, 0, formVm.TotalALEList(index))
 					Dim empCountMonth As Object = If(String.IsNullOrEmpty(formVm.Section4980HList(index)) = True, 0, formVm.Section4980HList(index))
 					If (String.IsNullOrEmpty(formVm.TotalALEList(index)) = True And String.IsNullOrEmpty(formVm.Section4980HList(index)) = True) = False Then
-						If Int32.Parse(aleCountMonth) < Int32.Parse(empCountMonth) Then
+						If Not (Int32.TryParse(aleCountMonth.ToString(), countC) And Int32.TryParse(empCountMonth.ToString(), countB)) Then
+							RetErrors.Add("Validation " & 24 + index & "MonthNumber", "Line " & index + 24 & ":  Part III boxes B and C must be whole numbers.")
+						ElseIf countC < countB Then
 							RetErrors.Add("Validation " & 24 + index & "Month", "Line " & index + 24 & ":  Part III box B cannot be larger than box C.")
 						End If
 					End If

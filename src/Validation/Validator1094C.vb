@@ -297,18 +297,23 @@ Public Class Validator1094C
             Dim P3AllMonthsALEmembercounter = If(String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount), 0, formVm.P3AllMonthsALEmemberCount)
             Dim P3AllMonthsSection4980Hcounter = If(String.IsNullOrEmpty(formVm.P3AllMonthsSection4980HCount), 0, formVm.P3AllMonthsSection4980HCount)
 
-            ' A blank side counts as 0, and a non-blank side must be integer text or Integer.Parse
-            ' throws. For example, 23c = 5 and 23b = 7 fails because 5 < 7.
-            If Not (String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) And String.IsNullOrEmpty(formVm.P3AllMonthsSection4980HCount)) AndAlso
-                Integer.Parse(P3AllMonthsALEmembercounter) < Integer.Parse(P3AllMonthsSection4980Hcounter) Then
+            ' A blank side counts as 0, and a non-blank side that is not integer text is reported.
+            ' For example, 23c = 5 and 23b = 7 fails because 5 < 7.
+            Dim countC, countB As Integer
+            If Not (Integer.TryParse(P3AllMonthsALEmembercounter.ToString(), countC) And Integer.TryParse(P3AllMonthsSection4980Hcounter.ToString(), countB)) Then
+                RetErrors.Add("Validation All Month number", "Line 23:  Part III boxes B and C must be whole numbers.")
+            ElseIf Not (String.IsNullOrEmpty(formVm.P3AllMonthsALEmemberCount) And String.IsNullOrEmpty(formVm.P3AllMonthsSection4980HCount)) AndAlso
+                countC < countB Then
                 RetErrors.Add("Validation All Month", "Line 23:  Part III box B cannot be larger than box C.")
             End If
             For i As Integer = 0 To 11
                 Dim TotalALEcounter = If(String.IsNullOrEmpty(formVm.TotalALEList.Item(i)), 0, formVm.TotalALEList.Item(i))
                 Dim Section4980Hcounter = If(String.IsNullOrEmpty(formVm.Section4980HList.Item(i)), 0, formVm.Section4980HList.Item(i))
 
-                If Not (String.IsNullOrEmpty(formVm.TotalALEList.Item(i)) And String.IsNullOrEmpty(formVm.Section4980HList.Item(i))) AndAlso
-                    Integer.Parse(TotalALEcounter) < Integer.Parse(Section4980Hcounter) Then
+                If Not (Integer.TryParse(TotalALEcounter.ToString(), countC) And Integer.TryParse(Section4980Hcounter.ToString(), countB)) Then
+                    RetErrors.Add("Validation " & (24 + i) & "MonthNumber", "Line " & (i + 24) & ":  Part III boxes B and C must be whole numbers.")
+                ElseIf Not (String.IsNullOrEmpty(formVm.TotalALEList.Item(i)) And String.IsNullOrEmpty(formVm.Section4980HList.Item(i))) AndAlso
+                    countC < countB Then
                     RetErrors.Add("Validation " & (24 + i) & "Month", "Line " & (i + 24) & ":  Part III box B cannot be larger than box C.")
                 End If
             Next
