@@ -111,7 +111,7 @@ Public Class Validator1094C
             String.IsNullOrEmpty(formVm.ProviderEin) Or
             String.IsNullOrEmpty(formVm.ProviderStreet) Or
             String.IsNullOrEmpty(formVm.ProviderCity) Or
-            String.IsNullOrEmpty(formVm.ProviderState) And
+            String.IsNullOrEmpty(formVm.ProviderState) Or
             String.IsNullOrEmpty(formVm.ProviderPostal) Or
             (String.IsNullOrEmpty(formVm.ProviderContactFirstName) Or
             String.IsNullOrEmpty(formVm.ProviderContactLastName)) Or
