@@ -150,6 +150,9 @@ Namespace Validation
                 RetErrors("Validation Blank EmployeeLastName|LastName,LAST NAME") = "Last Name of responsible individual is required."
             End If
             'Validation:     Payer's Identification Number - LINE 2
+            If formVm.RecipientDob = DefaultDate Then
+                formVm.RecipientDob = ""
+            End If
             If String.IsNullOrEmpty(formVm.CurrRecipientVm.TaxId) OrElse
             formVm.CurrRecipientVm.TaxId = "000-00-0000" Then
                 'an employee may have SSN or date of birth, but not both
@@ -168,8 +171,6 @@ Namespace Validation
                 RetErrors.Add("Validation tax id is ssn|rfin,TIN,BOX9_TIN,SSN", "Either SSN (Box 2) or DOB (Box 3) is required, not both.")
             Else
                 If Not String.IsNullOrEmpty(formVm.RecipientDob) Then
-                    ' This clearing happens after the both-present test above, so that test still
-                    ' saw the original value.
                     If formVm.RecipientDob = DefaultDate Then
                         formVm.RecipientDob = ""
                     Else
