@@ -287,16 +287,15 @@ DOB_Validation:
                     formVm.Postal = formVm.Postal.Replace("-", String.Empty)
                     formVm.EmployerPostal = CStr(IIf(String.IsNullOrEmpty(formVm.Postal.Trim), "", formVm.Country & "|" & formVm.Postal.Trim))
                 End If
+            End If
 
-                ' This tests the recipient's address, not the employer's. It runs only when all
-                ' six employer fields are filled.
-                If formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "AS" Or
-                            formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "GU" Or
-                            formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "MP" Or
-                            formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "PR" Or
-                            formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "VI" Then 'checking against US territories state codes
-                    RetErrors.Add("Valid State|STATE", "ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.")
-                End If
+            ' This tests the recipient's address, not the employer's.
+            If formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "AS" Or
+                        formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "GU" Or
+                        formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "MP" Or
+                        formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "PR" Or
+                        formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "VI" Then 'checking against US territories state codes
+                RetErrors.Add("Valid State|STATE", "ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.")
             End If
 
 
