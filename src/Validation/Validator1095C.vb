@@ -308,8 +308,8 @@ Namespace Validation
             End If
 
 
-            ' 0 means no plan start month was entered; any other value must be 1 to 12.
-            If formVm.StartMonth <> 0 AndAlso (formVm.StartMonth < 1 Or formVm.StartMonth > 12) Then
+            ' 0 means no plan start month was entered; any other value must be a whole month, 1 to 12.
+            If formVm.StartMonth <> 0 AndAlso (formVm.StartMonth < 1 Or formVm.StartMonth > 12 Or formVm.StartMonth Mod 1 <> 0) Then
                 RetErrors.Add("Validation StartMonth|MONTH_START", "Plan Start Month is invalid. Must be between 1 and 12")
             End If
 
