@@ -205,6 +205,7 @@ Public Class ValidationTests
     ''' <summary>One rule of each form type's own (the form screen's validator), and the dates of 3921, 3922, 1099-CAP and 1099-LTC against the tax year's last day.</summary>
     <Theory>
     <InlineData("1094-C", "ContactTitle=", "Validation TitleName", "The title in Part II is required.")>
+    <InlineData("1094-C", "IsAuthoritative=True;P3AllMonthsALEmemberCount=ten", "Validation All Month number", "Line 23:  Part III boxes B and C must be whole numbers.")>
     <InlineData("1095-B", "OriginCoverage=", "Validation OriginCoverageALL|POLICY_ORIGIN", "One of the following codes is required in Box 8: A, B, C, D, E, F, or G.")>
     <InlineData("1095-C", "StartMonth=", "Validation StartMonth|MONTH_START", "Plan start month (MM) in Part II is required.  If there is no health plan under which coverage is offered to the employee, enter '00'.")>
     <InlineData("1096", "ContactName=", "Validation of ContactPerson", "Name of Person to Contact is required.")>
@@ -245,6 +246,16 @@ Public Class ValidationTests
         Dim validatorName = Cases(form)(2).Split(" "c)(0)
         Dim errors = If(Check(validatorName, "Valid", NewForm(form, boxes)), Check(validatorName, "ValidForm", NewForm(form, boxes)))
         Assert.Equal(message.Replace("{Y}", CStr(BaseVm.SoftwareTaxYear)), errors(key))
+    End Sub
+
+    ''' <summary>A 1095-B with the recipient's SSN and the form screen's placeholder date in Box 3 passes; a recipient in
+    ''' Puerto Rico is reported though Part II is blank.</summary>
+    <Fact>
+    Public Sub Form1095BPlaceholderDobPassesAndTerritoryIsReported()
+        Assert.Empty(Check("Validator1095B", "Valid", NewForm("1095-B", "RecipientDob=1/1/1900")))
+        Dim vm = NewForm("1095-B")
+        vm.CurrRecipientVm.StateOrProvince = "PR"
+        Assert.Equal("ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.", Check("Validator1095B", "Valid", vm)("Valid State|STATE"))
     End Sub
 
     ''' <summary>A W-3 for 250 forms or more passes but warns that the IRS wants them filed electronically.</summary>
