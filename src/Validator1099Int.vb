@@ -252,47 +252,47 @@ Public Class Validator1099Int
         End If
 
         ' Same format rules as for the first state row, applied to 15b/16b.
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso
+        If String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas), StringComparison.OrdinalIgnoreCase) AndAlso
            Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
            Not ValidationStateID.ValidArkansasID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidDelawareID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidKansasID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Massachusetts) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Massachusetts), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidMassachusettsID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Maine) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Maine), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidMaineID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Montana) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Montana), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidMontanaID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidNorthDakotaID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidRhodeIslandID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =
                 "Please enter a valid Payer’s State Identification No. in Box 16b."
-        ElseIf formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin) AndAlso
+        ElseIf String.Equals(formVm.State2, EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin), StringComparison.OrdinalIgnoreCase) AndAlso
           Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) AndAlso
           Not ValidationStateID.ValidWisconsinID(formVm.StateIdNo2) Then
             RetErrors("Valid not full state information|f16b") =

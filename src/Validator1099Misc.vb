@@ -369,82 +369,82 @@ Public Class Validator1099Misc
 		End If
 
 		' Same per-state format chain for the second state, keyed to f17b.
-		If (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.OR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		If (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidOregonID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.AR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.AR) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidArkansasID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.CO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.CO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidColoradoID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.DC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidWashingtonDcID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.DE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidDelawareID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.GA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidGeorgiaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.IA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidIowaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.IL) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IL) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidIllinoisID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidKansasID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidKentuckyID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer's State No. in Box 17b. If your number has six digits, add three leading zeros to the beginning of the Payer's State No."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.LA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidLouisianaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidMassachusettsID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidMichiganID(formVm.StateId2, "") Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidMinnesotaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidMissouriID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidMississippiID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidMontanaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.ND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidNorthDakotaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.OK) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OK) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidOklahomaID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.RI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidRhodeIslandID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.SC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SC) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.UT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidUtahID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidVirginiaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidVermontID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
-		ElseIf (formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.WI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
+		ElseIf (formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WI) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2)) AndAlso
 			Not ValidationStateID.ValidWisconsinID(formVm.StateId2) Then
 			RetErrors("Valid not full state information|f17b") = "Please enter a valid Payer’s State No. in Box 17b."
 		End If

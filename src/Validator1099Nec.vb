@@ -190,45 +190,44 @@ Public Class Validator1099Nec
                End If
            End If
 
-           ' The code is compared exactly as entered against the enum description, unlike the
-           ' database lookup above, which upper-cases it. So the state-number format checks run
-           ' only on an exact match. Each check is skipped when the state number is blank; blank
-           ' numbers are left to the completeness checks in this method.
-           If formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
+           ' The code is compared upper-cased against the enum description, like the database
+           ' lookup above. Each check is skipped when the state number is blank; blank numbers
+           ' are left to the completeness checks in this method.
+           If formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidOregonID(formVm.StateId1) Then
                    RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidArkansasID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidColoradoID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidWashingtonDcID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidDelawareID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidGeorgiaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    ' The Iowa, South Carolina and Virginia checks also take the payer's TaxId, so
                    ' a change to the payer's TIN can change whether Box 6a passes. The same holds
@@ -237,109 +236,109 @@ Public Class Validator1099Nec
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidIllinoisID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidKansasID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidLouisianaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidMassachusettsID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidMichiganID(formVm.StateId1, "") Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidMinnesotaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidMissouriID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidMississippiID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidMontanaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidNorthDakotaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.OKLAHOMA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OKLAHOMA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidOklahomaID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidRhodeIslandID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidVirginiaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidVermontID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidWisconsinID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
                    End If
                End If
-           ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
+           ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                    If Not ValidationStateID.ValidUtahID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a."
@@ -347,7 +346,7 @@ Public Class Validator1099Nec
                End If
            End If
 
-           If formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
+           If formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then ' Not required field
                    If Not ValidationStateID.ValidKentuckyID(formVm.StateId1) Then
                        RetErrors("Valid not full state information|f6a") = "Please enter a valid Payer's State No. in Box 6a. If your number has six digits, add three leading zeros to the beginning of the Payer's State No."
@@ -396,7 +395,7 @@ Public Class Validator1099Nec
                ' Virginia direct filing also needs Box 5a above zero, and Val reads blank text,
                ' or text with no leading number, as 0. This message uses the f6aNum key, so it
                ' can appear alongside the blank-field message above. The code is compared
-               ' upper-cased here, unlike the enum-description checks.
+               ' upper-cased here, like the enum-description checks.
                If formVm.StateCode1.ToUpper().Equals("VA") Then
                    If Not String.IsNullOrWhiteSpace(formVm.StateId1) Then
                        If String.IsNullOrWhiteSpace(formVm.StateTaxWithheld1) OrElse Val(formVm.StateTaxWithheld1) = 0 Then
@@ -414,116 +413,116 @@ Public Class Validator1099Nec
                    RetErrors("Valid not full state information|f6b") = "State in Box 6b is missing."
                End If
            End If
-           If formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
+           If formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidOregonID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidColoradoID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidDelawareID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidGeorgiaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) Then
                    If Not ValidationStateID.ValidIowaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                        RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                    End If
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidIllinoisID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidKansasID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidKentuckyID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer's State No. in Box 6b. If your number has six digits, add three leading zeros to the beginning of the Payer's State No."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidLouisianaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMassachusettsID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) Then
                    If Not ValidationStateID.ValidMichiganID(formVm.StateId2, "") Then
                        RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                    End If
                End If
 
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMinnesotaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMissouriID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMississippiID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMontanaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNorthDakotaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.OKLAHOMA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OKLAHOMA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidOklahomaID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidRhodeIslandID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) Then
                    If Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                        RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                    End If
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) Then
                    If Not ValidationStateID.ValidVirginiaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                        RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                    End If
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidVermontID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWisconsinID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
-           ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
+           ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
                If Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidUtahID(formVm.StateId2) Then
                    RetErrors("Valid not full state information|f6b") = "Please enter a valid Payer’s State No. in Box 6b."
                End If
