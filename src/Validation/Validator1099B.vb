@@ -163,8 +163,8 @@ Public Class Validator1099B : Inherits ValidatorBase
                 If Val(formVm.AmtCurrentOpenContract) Then blnAmt8t11 = True
             End If
             ' Proceeds count when nonzero, and cost, wash sales and market discount only when
-            ' above 0. Any date text counts, even one that does not parse. Checkboxes count only
-            ' as "1" here, not "True".
+            ' above 0. Any date text counts, even one that does not parse. Checkboxes count as
+            ' "1" or "True".
             If Not String.IsNullOrEmpty(formVm.DateAcquired) _
                 Or Not String.IsNullOrEmpty(formVm.DateSold) _
                 Or (ValidationList.IsValid1099BAmount(formVm.AmtProceeds) _
@@ -179,15 +179,15 @@ Public Class Validator1099B : Inherits ValidatorBase
                 Or (ValidationList.IsValidIrsAmount(formVm.AmtMarketDiscount) _
                         AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount) _
                         AndAlso Val(formVm.AmtMarketDiscount) > 0) _
-                Or formVm.IsLongTerm = "1" _
-                Or formVm.IsShortTerm = "1" _
-                Or formVm.IsOrdinary = "1" _
-                Or formVm.IsNoncovered = "1" _
-                Or formVm.IsGrossProceeds = "1" _
-                Or formVm.IsNetProceeds = "1" _
-                Or formVm.IsLossNotAllowed = "1" _
-                Or formVm.IsCollectibles = "1" _
-                Or formVm.IsQof = "1" _
+                Or formVm.IsLongTerm = "1" Or formVm.IsLongTerm = "True" _
+                Or formVm.IsShortTerm = "1" Or formVm.IsShortTerm = "True" _
+                Or formVm.IsOrdinary = "1" Or formVm.IsOrdinary = "True" _
+                Or formVm.IsNoncovered = "1" Or formVm.IsNoncovered = "True" _
+                Or formVm.IsGrossProceeds = "1" Or formVm.IsGrossProceeds = "True" _
+                Or formVm.IsNetProceeds = "1" Or formVm.IsNetProceeds = "True" _
+                Or formVm.IsLossNotAllowed = "1" Or formVm.IsLossNotAllowed = "True" _
+                Or formVm.IsCollectibles = "1" Or formVm.IsCollectibles = "True" _
+                Or formVm.IsQof = "1" Or formVm.IsQof = "True" _
                 Or Not String.IsNullOrWhiteSpace(formVm.Form8949Code) Then
                 blnAmt1b3Loss5t7 = True
             End If
@@ -307,15 +307,15 @@ Public Class Validator1099B : Inherits ValidatorBase
                             AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount)) _
                     Or (ValidationList.IsValidIrsAmount(formVm.AmtMarketDiscount) _
                             AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount)) _
-                    Or formVm.IsLongTerm = "1" _
-                    Or formVm.IsShortTerm = "1" _
-                    Or formVm.IsOrdinary = "1" _
-                    Or formVm.IsNoncovered = "1" _
-                    Or formVm.IsGrossProceeds = "1" _
-                    Or formVm.IsNetProceeds = "1" _
-                    Or formVm.IsLossNotAllowed = "1" _
-                    Or formVm.IsCollectibles = "1" _
-                    Or formVm.IsQof = "1" _
+                    Or formVm.IsLongTerm = "1" Or formVm.IsLongTerm = "True" _
+                    Or formVm.IsShortTerm = "1" Or formVm.IsShortTerm = "True" _
+                    Or formVm.IsOrdinary = "1" Or formVm.IsOrdinary = "True" _
+                    Or formVm.IsNoncovered = "1" Or formVm.IsNoncovered = "True" _
+                    Or formVm.IsGrossProceeds = "1" Or formVm.IsGrossProceeds = "True" _
+                    Or formVm.IsNetProceeds = "1" Or formVm.IsNetProceeds = "True" _
+                    Or formVm.IsLossNotAllowed = "1" Or formVm.IsLossNotAllowed = "True" _
+                    Or formVm.IsCollectibles = "1" Or formVm.IsCollectibles = "True" _
+                    Or formVm.IsQof = "1" Or formVm.IsQof = "True" _
                     Or Not String.IsNullOrWhiteSpace(formVm.Form8949Code) Then
                     Dim strMsg As String =
                             "You have entered amounts in Boxes 8-11; therefore Boxes 1b-3 and 5-7, and 'Applicable checkbox on Form 8949' should not be used."
