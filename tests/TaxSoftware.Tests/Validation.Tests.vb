@@ -188,8 +188,10 @@ Public Class ValidationTests
     <Theory>
     <InlineData("1099-NEC", "StateCode1=OR;StateIncome1=1200.00;StateTaxWithheld1=50.00", "StateId1", "01234567-8", "1234567-8", "Valid not full state information|f6a", "Please enter a valid Payer's State No. in Box 6a.")>
     <InlineData("1099-MISC", "StateCode1=AR;StateIncome1=900.00;StateTaxWithheld1=30.00", "StateId1", "12345678WHW", "12345678", "Valid not full state information|f17a", "Please enter a valid Payer’s State No. in Box 17a.")>
+    <InlineData("1099-MISC", "StateCode1=ar;StateIncome1=900.00;StateTaxWithheld1=30.00", "StateId1", "12345678WHW", "12345678", "Valid not full state information|f17a", "Please enter a valid Payer’s State No. in Box 17a.")>
     <InlineData("1099-G", "State1=UT;StateTaxWithheld1=40.00", "StateIdNo1", "12345678901WTH", "12345678901", "Valid not full state information|BOX11B_1", "Please enter a valid Payer’s State Identification No. in Box 11b.")>
     <InlineData("1099-INT", "State1=ME;StateTaxWithheld1=5.00", "StateIdNo1", "2468-1357", "1234-5678", "Valid not full state information|f16a", "Please enter a valid Payer’s State Identification No. in Box 16a.")>
+    <InlineData("1099-INT", "State1=me;StateTaxWithheld1=5.00", "StateIdNo1", "2468-1357", "1234-5678", "Valid not full state information|f16a", "Please enter a valid Payer’s State Identification No. in Box 16a.")>
     <InlineData("1099-R", "State1=VT;StateTaxWithheld1=200.00;StateDistribution1=5000.00", "StateIdNo1", "WHT12345678", "VT12345678", "Valid incorrect state information|f15a", "Please enter a valid Payer's State No. in Box 15a.")>
     <InlineData("W-2", "StateCode1=MN;StateWages1=40000.00;StateIncome1=2000.00", "StateId1", "7654321", "1234567", "Valid not full state information|f15a", "Please enter a valid Employer’s State ID Number in Box 15a.")>
     <InlineData("1099-B", "StateIdNo1=12345;StateTaxWithheld1=10.00", "State1", "TX", "ZZ", "Valid State|f14a", "State 'ZZ' is invalid.")>
@@ -214,6 +216,7 @@ Public Class ValidationTests
     <InlineData("1098-T", "AmtQualifiledReceived=", "Validation Box ALL|f1", "A value is required in at least one of Boxes 1, 4, 5, 6, or 10.")>
     <InlineData("1099-A", "Desc1=", "Validation no description BOX6|BOX6_1", "Description in Box 6 is required.")>
     <InlineData("1099-B", "PropertyDescription=", "Validation Box f1a|f1a", "Box 1a (Description of property) is required.")>
+    <InlineData("1099-B", "DateAcquired=;DateSold=;AmtProceeds=;AmtCost=;IsLongTerm=True;AmtAggregateProfit=100.00", "Validation Box ALL|f13", "If Boxes 8, 9, 10, and 11 are completed, then Boxes 1b-3, 5-7, 12-13, and 'Applicable checkbox on Form 8949' should not be used.")>
     <InlineData("1099-C", "EventCode=", "Valid not full code information|f6", "Please enter a code in Box 6.  Allowable codes are: A, B, C, D, E, F, G, and H.")>
     <InlineData("1099-CAP", "NumberOfShares=", "Validation Box 3 required|BOX3", "Box 3, No. of shares exchanged, is required.")>
     <InlineData("1099-CAP", "ExchangeDate=", "Valid not full date information|BOX1", "A date between 1/1/1900 and 12/31/{Y} is required in Box 1.")>
