@@ -189,9 +189,9 @@ Namespace Validation
                 ' and 6 blank give a limit of 1200, so Box 4 1200 passes and 1200.01 fails.
                 RetErrors.Add("Validation Box 4|f4", "Federal income tax withheld box 4 cannot be more the sum of amounts in box 1, 3, 5 and 6.")
             End If
-            ' The Box 11 year must be an integer when non-empty, or Int32.Parse throws. The
-            ' allowed range is BeginningYear to SoftwareTaxYear, inclusive.
-            If Not String.IsNullOrEmpty(formVm.FirstYearOfRoth) AndAlso (Int32.Parse(formVm.FirstYearOfRoth) > BaseVm.SoftwareTaxYear Or Int32.Parse(formVm.FirstYearOfRoth) < BeginningYear) Then
+            ' A non-empty Box 11 year must be a number from BeginningYear to SoftwareTaxYear,
+            ' inclusive. Text such as "20.5" or "$2025" is reported as incorrect.
+            If Not String.IsNullOrEmpty(formVm.FirstYearOfRoth) AndAlso (Not IsNumeric(formVm.FirstYearOfRoth) OrElse Val(formVm.FirstYearOfRoth) > BaseVm.SoftwareTaxYear Or Val(formVm.FirstYearOfRoth) < BeginningYear) Then
                 RetErrors.Add("Validation Box 11|f11", "The year in Box 11 is incorrect.")
             End If
 
