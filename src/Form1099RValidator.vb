@@ -90,7 +90,7 @@ Public Class Form1099RValidator
             End If
         End If
         ' The same test is used for the code, so an empty Box 7 reaches the required error.
-        If ValidationList.isValidIrsAmount(formVm.DistributionCode) Then
+        If ValidationList.isValidIrsAmount(If(formVm.DistributionCode, String.Empty)) Then
             If String.IsNullOrEmpty(formVm.DistributionCode) Then
                 RetErrors.Add("Validation Box 7|f7a", "Box 7 is required")
             End If
