@@ -231,6 +231,7 @@ Public Class ValidationTests
     <InlineData("1099-PATR", "IsCoop=X", "Validation box 13 Valid|BOX13", "Invalid value in Box 13.")>
     <InlineData("1099-Q", "AmtGrossDistribution=", "Validation Box 1 Valid|BOX1", "Amount in Box 1 is required.")>
     <InlineData("1099-R", "DistributionCode=", "Validation Box 7a Code Missing|f7a", "Box 7a (Distribution Code) is required.")>
+    <InlineData("1099-R", "FirstYearOfRoth=20.5", "Validation Box 11|f11", "The year in Box 11 is incorrect.")>
     <InlineData("1099-S", "AmtCashProceeds=100.00", "Valid not equal proceeds|f2b", "Total of Boxes 2b + 2c must be equal to Box 2a.")>
     <InlineData("1099-SA", "IsHsa=False", "Validation Box 5 Valid|Box5_HSA", "You must select one type of account in Box 5 - HSA, Archer MSA, or MA MSA.")>
     <InlineData("3921", "NumberOfShares=", "Validation Box 5 blank|BOX5", "Box 5, No. of shares transferred, is required.")>
@@ -276,6 +277,7 @@ Public Class ValidationTests
     <InlineData("W-2G", "ValidatorW2G", "StateName")>
     <InlineData("W-3", "W3Validator", "StateCode")>
     <InlineData("W-3C", "ValidatorW3C", "ReturnDate")>
+    <InlineData("1099-R", "Validator1099R", "DistributionCode")>
     Public Sub BoxNeverSetIsChecked(form As String, validatorName As String, box As String)
         Dim vm = NewForm(form)
         SetBox(vm, box, Nothing)
@@ -287,6 +289,13 @@ Public Class ValidationTests
     Public Sub W2LocalTaxEqualToLocalWagesPasses()
         Dim errors = Check("Validation.W2Validator", "Valid", NewForm("W-2", "LocalityName1=Austin;LocalWages1=500.00;LocalIncome1=500.00"))
         Assert.DoesNotContain("Validation Box 18a and Box 19a|f18a", errors.Keys)
+    End Sub
+
+    ''' <summary>1099-S Boxes 2b and 2c that add up to Box 2a in cents are equal to it.</summary>
+    <Fact>
+    Public Sub Proceeds1099SThatAddUpInCentsPass()
+        Dim errors = Check("Validator1099S", "Valid", NewForm("1099-S", "AmtGrossProceeds=1000.30;AmtCashProceeds=1000.10;AmtDigitalProceeds=0.20"))
+        Assert.DoesNotContain("Valid not equal proceeds|f2b", errors.Keys)
     End Sub
 
     ''' <summary>The payer screen's checks: e-mail (top-level domains from the data file), password, direct state filing.</summary>
