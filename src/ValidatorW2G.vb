@@ -63,7 +63,7 @@ Public Class ValidatorW2G : Inherits ValidatorBase
     Dim wagerType As Integer
     ' Underscores are stripped before parsing, so "4_" is read as 4. A failed parse leaves
     ' wagerType at 0, which keeps the Box 5 rule below from firing.
-    If Integer.TryParse(formVm.WagerType.Replace("_", ""), wagerType) AndAlso Not String.IsNullOrEmpty(formVm.WagerType) Then
+    If Not String.IsNullOrEmpty(formVm.WagerType) AndAlso Integer.TryParse(formVm.WagerType.Replace("_", ""), wagerType) Then
       If wagerType < 1 OrElse wagerType > 9 Then
         RetErrors.Add("Validation BOX3 amount Valid|BOX3", "A wager code is required in Box 3. Valid codes include 1, 2, 3, 4, 5, 6, 7, 8, or 9.")
       End If
