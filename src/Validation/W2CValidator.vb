@@ -126,14 +126,12 @@ Public Class W2CValidator : Inherits ValidatorBase
         ' Every message in this block uses the same key. The branches are arranged so that only
         ' one can fire per call.
         If Not String.IsNullOrEmpty(formVm.CurrRecipientVm.TaxId) Then
-            ' Neither this pattern nor the one below has anchors. Any text that contains a
-            ' ddd-dd-dddd run counts as formatted.
-            If Not Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") Then
+            If Not Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "^\d{3}-\d{2}-\d{4}$") Then
                 RetErrors.Add("Validation EmployerSSN|CORR_SSN", "Employee's SSN is invalid.")
             End If
             ' The prefix rules apply only to numbers that already matched the format above. This
             ' keeps them from adding a second message to a malformed number.
-            If Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") Then
+            If Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "^\d{3}-\d{2}-\d{4}$") Then
                 ' A leading 9 is rejected only when IsValidEmployeeTaxId returns "ITIN". Any other
                 ' result lets the number through this branch.
                 If formVm.CurrRecipientVm.TaxId.StartsWith("9") AndAlso ValidationTaxId.IsValidEmployeeTaxId(formVm.CurrRecipientVm.TaxId, True, False) = "ITIN" Then
