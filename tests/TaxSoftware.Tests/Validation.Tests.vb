@@ -275,6 +275,7 @@ Public Class ValidationTests
     <InlineData("W-2G", "Validation.ValidatorW2G", "StateName")>
     <InlineData("W-3", "Validation.W3Validator", "StateCode")>
     <InlineData("W-2G", "ValidatorW2G", "StateName")>
+    <InlineData("W-2G", "ValidatorW2G", "WagerType")>
     <InlineData("W-3", "W3Validator", "StateCode")>
     <InlineData("W-3C", "ValidatorW3C", "ReturnDate")>
     <InlineData("1099-R", "Validator1099R", "DistributionCode")>
@@ -282,6 +283,16 @@ Public Class ValidationTests
         Dim vm = NewForm(form)
         SetBox(vm, box, Nothing)
         Assert.NotNull(Check(validatorName, "Valid", vm))
+    End Sub
+
+    ''' <summary>A W-2c employee SSN with a digit more than the dashed 3-2-4 form is reported as invalid.</summary>
+    <Theory>
+    <InlineData("W2CValidator")>
+    <InlineData("Validation.W2CValidator")>
+    Public Sub W2cSsnWithAnExtraDigitIsInvalid(validatorName As String)
+        Dim vm = NewForm("W-2C")
+        vm.CurrRecipientVm.TaxId = "401-23-45678"
+        Assert.Equal("Employee's SSN is invalid.", Check(validatorName, "Valid", vm)("Validation EmployerSSN|CORR_SSN"))
     End Sub
 
     ''' <summary>Box 19a local tax equal to Box 18a local wages is allowed, as the message says.</summary>
