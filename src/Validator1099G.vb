@@ -152,24 +152,24 @@ Public Class Validator1099G
             End If
         End If
 
-        ' State1 is compared as stored, without the ToUpper used for the lookup, against each
+        ' State1 is compared upper-cased, as for the lookup, against each
         ' DirectStateFilingList description. At most one state can match. The GoTo after a
         ' failure only skips the remaining comparisons.
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidOregonID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidArkansasID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidColoradoID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
@@ -177,7 +177,7 @@ Public Class Validator1099G
         End If
 
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidGeorgiaID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
@@ -185,7 +185,7 @@ Public Class Validator1099G
         End If
 
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             ' Iowa, South Carolina and Virginia validate the state ID together with the
             ' payer's TaxId.
             If Not ValidationStateID.ValidIowaID(formVm.StateIdNo1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
@@ -194,14 +194,14 @@ Public Class Validator1099G
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidKansasID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidKentuckyID(formVm.StateIdNo1) Then
                 ' Kentucky has its own message. A six-digit ID such as 123456 is to be entered
                 ' as 000123456.
@@ -210,7 +210,7 @@ Public Class Validator1099G
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidLouisianaID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
@@ -218,21 +218,21 @@ Public Class Validator1099G
         End If
 
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidMassachusettsID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MAINE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MAINE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidMaineID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             ' Michigan passes an empty second argument rather than the payer's TaxId.
             If Not ValidationStateID.ValidMichiganID(formVm.StateIdNo1, "") Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
@@ -240,28 +240,28 @@ Public Class Validator1099G
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidMinnesotaID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidMontanaID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTH_DAKOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTH_DAKOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidNorthDakotaID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODE_ISLAND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODE_ISLAND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidRhodeIslandID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
@@ -269,35 +269,35 @@ Public Class Validator1099G
         End If
 
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTH_CAROLINA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTH_CAROLINA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidSouthCarolinaID(formVm.StateIdNo1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidUtahID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidVirginiaID(formVm.StateIdNo1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidVermontID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
             If Not ValidationStateID.ValidWisconsinID(formVm.StateIdNo1) Then
                 RetErrors("Valid not full state information|BOX11B_1") = "Please enter a valid Payer’s State Identification No. in Box 11b."
             End If
@@ -326,21 +326,21 @@ SkipValidation:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidOregonID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidArkansasID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidColoradoID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
@@ -348,7 +348,7 @@ SkipValidation:
         End If
 
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidGeorgiaID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
@@ -356,28 +356,28 @@ SkipValidation:
         End If
 
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidIowaID(formVm.StateIdNo2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidKansasID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidKentuckyID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer's State ID No. in Box 11b. If your number has six digits, add three leading zeros to the beginning of the Payer's State ID No."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidLouisianaID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
@@ -385,49 +385,49 @@ SkipValidation:
         End If
 
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidMassachusettsID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MAINE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MAINE) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidMaineID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidMichiganID(formVm.StateIdNo2, "") Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidMinnesotaID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidMontanaID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTH_DAKOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTH_DAKOTA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidNorthDakotaID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODE_ISLAND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODE_ISLAND) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidRhodeIslandID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
@@ -435,35 +435,35 @@ SkipValidation:
         End If
 
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTH_CAROLINA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTH_CAROLINA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidSouthCarolinaID(formVm.StateIdNo2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidUtahID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidVirginiaID(formVm.StateIdNo2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidVermontID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
                 GoTo SkipValidation2
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
             If Not ValidationStateID.ValidWisconsinID(formVm.StateIdNo2) Then
                 RetErrors("Valid not full state information|BOX11B_2") = "Please enter a valid Payer’s State Identification No. in Box 11b."
             End If

@@ -325,12 +325,10 @@ Public Class Validator1099R
 
         ' Checks the format of the Box 15a payer state number. The first validator that rejects
         ' the number jumps to Here1, which records one Box 15a error. If State1 matches no listed
-        ' state, or the number passes, GoTo Here2 skips that error. Each state is matched by an
-        ' exact, case-sensitive comparison with the enum description, unlike the uppercased
-        ' database lookup above. So the state code must already be in the description's case for a
-        ' format check to run. The Iowa, South Carolina and Virginia validators also receive the
-        ' payer's TaxId.
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
+        ' state, or the number passes, GoTo Here2 skips that error. Each state is matched upper-cased
+        ' against the enum description, like the database lookup above. The Iowa,
+        ' South Carolina and Virginia validators also receive the payer's TaxId.
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidArkansasID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -338,7 +336,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidColoradoID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -346,7 +344,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidWashingtonDcID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -354,7 +352,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidDelawareID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -362,7 +360,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidGeorgiaID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -370,7 +368,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidIowaID(formVm.StateIdNo1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                     GoTo Here1
@@ -378,7 +376,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidIllinoisID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -386,7 +384,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidKansasID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -394,7 +392,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidLouisianaID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -402,7 +400,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidMassachusettsID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -410,14 +408,14 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidMichiganID(formVm.StateIdNo1) Then
                     GoTo Here1
                 End If
             End If
         End If
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidMinnesotaID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -425,7 +423,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidMissouriID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -433,7 +431,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidMississippiID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -441,7 +439,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidMontanaID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -449,7 +447,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidNorthCarolinaID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -457,7 +455,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidNorthDakotaID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -465,7 +463,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidOregonID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -473,7 +471,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidRhodeIslandID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -481,7 +479,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidSouthCarolinaID(formVm.StateIdNo1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                     GoTo Here1
@@ -489,7 +487,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidUtahID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -497,7 +495,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidVirginiaID(formVm.StateIdNo1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                     GoTo Here1
@@ -505,7 +503,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidVermontID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -513,7 +511,7 @@ Public Class Validator1099R
             End If
         End If
 
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidWisconsinID(formVm.StateIdNo1) Then
                     GoTo Here1
@@ -531,7 +529,7 @@ Here2:
         ' Kentucky comes after both labels, so it runs on every path. Its message is written
         ' through the indexer under the same key as Here1, so it replaces a Box 15a format error
         ' instead of adding a second one.
-        If formVm.State1 = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
+        If formVm.State1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo1) Then
                 If Not ValidationStateID.ValidKentuckyID(formVm.StateIdNo1) Then
                     RetErrors("Valid incorrect state information|f15a") = "Please enter a valid Payer's State No. in Box 15a. If your number has six digits, add three leading zeros to the beginning of the Payer's State No."
@@ -590,7 +588,7 @@ Here2:
 
         ' The same format chain for Box 15b, using State2 and StateIdNo2. A rejected number jumps
         ' to Here3; otherwise the chain skips to Here4.
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ARKANSAS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidArkansasID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -598,7 +596,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.COLORADO) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidColoradoID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -606,7 +604,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WASHINGTONDC) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidWashingtonDcID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -614,7 +612,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DELAWARE) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidDelawareID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -622,7 +620,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.GEORGIA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidGeorgiaID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -630,7 +628,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.IOWA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidIowaID(formVm.StateIdNo2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                     GoTo Here3
@@ -638,7 +636,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.ILLINOIS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidIllinoisID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -646,7 +644,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KANSAS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidKansasID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -654,7 +652,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.LOUISIANA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidLouisianaID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -662,7 +660,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MASSACHUSETTS) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidMassachusettsID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -670,14 +668,14 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MICHIGAN) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidMichiganID(formVm.StateIdNo2) Then
                     GoTo Here3
                 End If
             End If
         End If
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MINNESOTA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidMinnesotaID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -685,7 +683,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSOURI) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidMissouriID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -693,7 +691,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MISSISSIPPI) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidMississippiID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -701,7 +699,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.MONTANA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidMontanaID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -709,7 +707,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHCAROLINA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidNorthCarolinaID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -717,7 +715,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NORTHDAKOTA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidNorthDakotaID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -725,7 +723,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.OREGON) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidOregonID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -733,7 +731,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RHODEISLAND) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidRhodeIslandID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -741,7 +739,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SOUTHCAROLINA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidSouthCarolinaID(formVm.StateIdNo2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                     GoTo Here3
@@ -749,7 +747,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.UTAH) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidUtahID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -757,7 +755,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VIRGINIA) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidVirginiaID(formVm.StateIdNo2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
                     GoTo Here3
@@ -765,7 +763,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.VERMONT) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidVermontID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -773,7 +771,7 @@ Here2:
             End If
         End If
 
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.WISCONSIN) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidWisconsinID(formVm.StateIdNo2) Then
                     GoTo Here3
@@ -790,7 +788,7 @@ Here3:
 Here4:
         ' Runs on every path, like the Box 15a Kentucky check, and overwrites the Here3 message
         ' that uses the same key.
-        If formVm.State2 = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
+        If formVm.State2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.KENTUCKY) Then
             If Not String.IsNullOrWhiteSpace(formVm.StateIdNo2) Then
                 If Not ValidationStateID.ValidKentuckyID(formVm.StateIdNo2) Then
                     RetErrors("Valid incorrect state information|f15b") = "Please enter a valid Payer's State No. in Box 15b. If your number has six digits, add three leading zeros to the beginning of the Payer's State No."

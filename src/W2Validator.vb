@@ -638,55 +638,55 @@ Public Class W2Validator
         End If
 
         'validate state id - SW-462
-        If formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.DistrictOfColumbia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId1) Then
+        If formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DistrictOfColumbia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Colorado) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidColoradoID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Colorado) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidColoradoID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidDelawareID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidDelawareID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Georgia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidGeorgiaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Georgia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidGeorgiaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Iowa) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidIowaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Iowa) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidIowaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Illinois) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidIllinoisID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Illinois) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidIllinoisID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidKansasID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidKansasID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Louisiana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidLouisianaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Louisiana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidLouisianaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Michigan) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMichiganID(formVm.StateId1, formId) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Michigan) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMichiganID(formVm.StateId1, formId) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Minnesota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMinnesotaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Minnesota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMinnesotaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Missouri) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMissouriID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Missouri) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMissouriID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Mississippi) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMississippiID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Mississippi) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMississippiID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Montana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMontanaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Montana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidMontanaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidNorthDakotaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidNorthDakotaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Nebraska) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidNebraskaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Nebraska) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidNebraskaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Oklahoma) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidOklahomaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Oklahoma) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidOklahomaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Pennsylvania) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidPennsylvaniaID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Pennsylvania) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidPennsylvaniaID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidRhodeIslandID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidRhodeIslandID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Utah) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidUtahID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Utah) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidUtahID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Virginia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidVirginiaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Virginia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidVirginiaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Vermont) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidVermontID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Vermont) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidVermontID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidWisconsinID(formVm.StateId1) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidWisconsinID(formVm.StateId1) Then
             GoTo AddStateIdErr
-        ElseIf formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.SouthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
+        ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SouthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId1, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 AddStateIdErr:
             RetErrors("Valid not full state information|f15a") = "Please enter a valid Employer’s State ID Number in Box 15a."
         End If
@@ -694,66 +694,66 @@ AddStateIdErr:
         ' Kentucky is checked outside the chain so it can give its own hint about leading zeros.
         ' It writes to the same key, but a state code matches only one state, so the two branches
         ' never both write for one box.
-        If formVm.StateCode1 = EnumUtil.GetEnumDescription(DirectStateFilingList.Kentucky) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidKentuckyID(formVm.StateId1) Then
+        If formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Kentucky) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidKentuckyID(formVm.StateId1) Then
             RetErrors("Valid not full state information|f15a") = "Please enter a valid Employer's State ID Number in Box 15a. If your number has six digits, add three leading zeros to the beginning of the Employer's State ID number."
         End If
 
         'validate state id - SW-462
-        If formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.DistrictOfColumbia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId2) Then
+        If formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DistrictOfColumbia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Colorado) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidColoradoID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Colorado) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidColoradoID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidDelawareID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Delaware) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidDelawareID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Georgia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidGeorgiaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Georgia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidGeorgiaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Iowa) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidIowaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Iowa) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidIowaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Illinois) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidIllinoisID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Illinois) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidIllinoisID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidKansasID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Kansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidKansasID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Louisiana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidLouisianaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Louisiana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidLouisianaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Michigan) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMichiganID(formVm.StateId2, formId) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Michigan) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMichiganID(formVm.StateId2, formId) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Minnesota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMinnesotaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Minnesota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMinnesotaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Missouri) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMissouriID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Missouri) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMissouriID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Mississippi) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMississippiID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Mississippi) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMississippiID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Montana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMontanaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Montana) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidMontanaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNorthCarolinaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNorthDakotaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.NorthDakota) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNorthDakotaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Nebraska) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNebraskaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Nebraska) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidNebraskaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Oklahoma) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidOklahomaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Oklahoma) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidOklahomaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Pennsylvania) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidPennsylvaniaID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Pennsylvania) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidPennsylvaniaID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidRhodeIslandID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.RhodeIsland) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidRhodeIslandID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Utah) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidUtahID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Utah) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidUtahID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Virginia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidVirginiaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Virginia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidVirginiaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Vermont) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidVermontID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Vermont) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidVermontID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWisconsinID(formVm.StateId2) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Wisconsin) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWisconsinID(formVm.StateId2) Then
             GoTo AddStateIdErr2
-        ElseIf formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.SouthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
+        ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.SouthCarolina) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidSouthCarolinaID(formVm.StateId2, formVm.CurrRecipientVm.ParentFilerVm.TaxId) Then
 AddStateIdErr2:
             RetErrors("Valid not full state information|f15b") = "Please enter a valid Employer’s State ID Number in Box 15b."
         End If
 
         'ValidKentuckyID
-        If formVm.StateCode2 = EnumUtil.GetEnumDescription(DirectStateFilingList.Kentucky) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidKentuckyID(formVm.StateId2) Then
+        If formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Kentucky) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidKentuckyID(formVm.StateId2) Then
             RetErrors("Valid not full state information|f15b") = "Please enter a valid Employer's State ID Number in Box 15b. If your number has six digits, add three leading zeros to the beginning of the Employer's State ID number."
         End If
 
