@@ -1,6 +1,6 @@
 Imports LanraNix.TaxSoftware.Enums
 
-''' <summary>J2, J3, J24, J25: the version update and its backup, upkeep, and the prior year's rollover.</summary>
+''' <summary>The version update and its backup, upkeep, and the prior year's rollover.</summary>
 Public Class DataFileTests
     Implements IDisposable
 

@@ -3,7 +3,7 @@ Imports System.Diagnostics
 Imports System.Net
 Imports System.Net.Sockets
 
-''' <summary>J17-J21: a payer's forms are e-filed to the e-file service replacement (stubs/EfileServer) on 127.0.0.1.</summary>
+''' <summary>A payer's forms are e-filed to the e-file service replacement (stubs/EfileServer) on 127.0.0.1.</summary>
 Public Class EfileTests
     Implements IDisposable
 

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Spreadsheet
 
-''' <summary>J12-J13: forms imported for a payer from the program's Excel templates; the rows that fail are kept as import errors, listed and cleared.</summary>
+''' <summary>Forms imported for a payer from the program's Excel templates; the rows that fail are kept as import errors, listed and cleared.</summary>
 Public Class ExcelImportTests
     Implements IDisposable
 

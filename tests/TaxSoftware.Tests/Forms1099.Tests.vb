@@ -1,4 +1,4 @@
-''' <summary>J8/J9: each 1099 form view model saves, reloads, edits and deletes a form, and the payer's 1096 follows.</summary>
+''' <summary>Each 1099 form view model saves, reloads, edits and deletes a form, and the payer's 1096 follows.</summary>
 Public Class Forms1099Tests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>J8-J10: the 1098, 3921/3922, 5498, W-2 and ACA form view models save, reload, edit and delete a form, and the
+''' <summary>The 1098, 3921/3922, 5498, W-2 and ACA form view models save, reload, edit and delete a form, and the
 ''' payer's summary (1096, W-3, W-3C, 1094) follows.</summary>
 Public Class FormsOtherTests
     Implements IDisposable

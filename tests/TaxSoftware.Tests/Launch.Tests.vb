@@ -1,4 +1,4 @@
-''' <summary>J1: the program's launch reads the look-up lists and the payers from the data file.</summary>
+''' <summary>The program's launch reads the look-up lists and the payers from the data file.</summary>
 Public Class LaunchTests
     Implements IDisposable
 

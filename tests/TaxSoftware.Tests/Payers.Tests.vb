@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports LanraNix.TaxSoftware.Enums
 Imports LanraNix.Utilities
 
-''' <summary>J4-J7: payers, recipients, the payer and recipient lists and the payer's state ID numbers.</summary>
+''' <summary>Payers, recipients, the payer and recipient lists and the payer's state ID numbers.</summary>
 Public Class PayersTests
     Implements IDisposable
 

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports CrystalDecisions.CrystalReports.Engine
 
-''' <summary>J15-J16: printing forms through the Crystal Reports classes; printer, alignment and print messages.</summary>
+''' <summary>Printing forms through the Crystal Reports classes; printer, alignment and print messages.</summary>
 Public Class PrintCrystalTests
     Implements IDisposable
 

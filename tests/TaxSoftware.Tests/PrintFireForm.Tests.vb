@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-''' <summary>J14: the FireForm print classes list a payer's forms, view copy B as a PDF in the program's Temp folder,
+''' <summary>The FireForm print classes list a payer's forms, view copy B as a PDF in the program's Temp folder,
 ''' print it to the printer folder, and flag the forms printed.</summary>
 Public Class PrintFireFormTests
     Implements IDisposable

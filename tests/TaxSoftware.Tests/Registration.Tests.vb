@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-''' <summary>J26-J31: registration stays in force; about box, deadlines, tutorial flag and the look-up lists.</summary>
+''' <summary>Registration stays in force; about box, deadlines, tutorial flag and the look-up lists.</summary>
 Public Class RegistrationTests
     Implements IDisposable
 

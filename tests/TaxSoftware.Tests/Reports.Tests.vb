@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports LanraNix.Utilities
 
-''' <summary>J22-J23: the reports read the forms, payers and recipients of two payers; the payer filter narrows them; the export collects both.</summary>
+''' <summary>The reports read the forms, payers and recipients of two payers; the payer filter narrows them; the export collects both.</summary>
 Public Class ReportsTests
     Implements IDisposable
 

@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>J11: each form type's validators pass a correct form and report each rule under the code's key and message.</summary>
+''' <summary>Each form type's validators pass a correct form and report each rule under the code's key and message.</summary>
 Public Class ValidationTests
     Implements IDisposable
 
