@@ -111,7 +111,7 @@ Public Class ReportsTests
         SaveForm(GetType(IrsForm1099NecVm), 0, "NonEmployeeCompensation", "100")
         SaveForm(GetType(IrsForm1099NecVm), 1, "NonEmployeeCompensation", "250")
         Assert.Equal({"Park", "Reyes"}, Report("Summary Report", "1099-NEC", "R_LNAME", sort:="TIN"))
-        Assert.Equal({"523-41-6789", "611-22-3344"}, ReportContainerVm.Dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(DataEncryption.Decrypt(r("R_SSN").ToString()))))
+        Assert.Equal({"523-41-6789", "611-22-3344"}, ReportContainerVm.Dt.Rows.Cast(Of DataRow).Select(Function(r) DataEncryption.Decrypt(r("R_SSN").ToString())))
     End Sub
 
     ''' <summary>The first payer's recipient has seven covered people, more than the first page holds; the second's has one.</summary>
