@@ -241,7 +241,6 @@ Public Class ExcelImportTests
         Assert.Equal("Please get the template and try again.", import.GetExcelData(lastYear, 3, table))
     End Sub
 
-    ''' <summary>Runs an older import's steps on the rows of a table for a payer, as OlderImportsSaveTheRowsOfATable does.</summary>
     ''' <summary>Runs a workbook of this tax year through the steps of an import, as its screen does.</summary>
     Private Sub ImportWorkbook(importType As Type, host As MdiHostVm, payer As FilerVm, sheet As String, instructionRows As Integer, rows As DataTable)
         Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
@@ -257,6 +256,7 @@ Public Class ExcelImportTests
         import.UpdateTaxForm(table)
     End Sub
 
+    ''' <summary>Runs an older import's steps on the rows of a table for a payer, as OlderImportsSaveTheRowsOfATable does.</summary>
     Private Shared Sub ImportRows(importType As Type, host As MdiHostVm, payer As FilerVm, values As String, columns As String)
         Dim import = CType(Activator.CreateInstance(importType, payer), _BaseExcelImport)
         importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
