@@ -13,8 +13,7 @@ Public Class LaunchTests
         payer.ContactPerson = "Pat Lee"
         payer.Phone.Number = "(555) 123-4567"
         payer.EntityAddress = New AddressInfo With {.AddressLine1 = "1 Main St", .City = "Austin", .StateOrProvince = "TX", .PostalCode = "78701", .CountryCode = "US"}
-        Dim errors = payer.Update()
-        Assert.Empty(errors)
+        Assert.Empty(payer.Update())
         Return payer
     End Function
 
