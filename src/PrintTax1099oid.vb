@@ -79,9 +79,9 @@ Public Class PrintTax1099Oid
                 ' The first 24 characters of each row hold the encrypted TaxId, which is
                 ' decrypted and swapped in place. A row shorter than 24 characters throws, and
                 ' the catch below shows the message.
-                Dim ssss = DtNotPrintRecipients.Rows(x)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim sfff = DataEncryption.Decrypt(ssss)
-                DtNotPrintRecipients.Rows(x)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(x)("TaxIdAndEntityName").ToString.Replace(ssss, sfff)
+                Dim encryptedTaxId = DtNotPrintRecipients.Rows(x)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
+                DtNotPrintRecipients.Rows(x)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(x)("TaxIdAndEntityName").ToString.Replace(encryptedTaxId, decryptedTaxId)
             Next
             Dim ds2 As New DataSet()
             ' The not-printed table goes in first and the printed one second, because the two
@@ -125,9 +125,9 @@ Public Class PrintTax1099Oid
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(strSql)
             For x = 0 To DtPrintedRecipients.Rows.Count - 1 Step 1
-                Dim ssss = DtPrintedRecipients.Rows(x)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim sfff = DataEncryption.Decrypt(ssss)
-                DtPrintedRecipients.Rows(x)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(x)("TaxIdAndEntityName").ToString.Replace(ssss, sfff)
+                Dim encryptedTaxId = DtPrintedRecipients.Rows(x)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
+                DtPrintedRecipients.Rows(x)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(x)("TaxIdAndEntityName").ToString.Replace(encryptedTaxId, decryptedTaxId)
             Next
             ds2.Tables.Add(DtPrintedRecipients)
             Dim bs1 As New System.Windows.Forms.BindingSource()
