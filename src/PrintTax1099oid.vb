@@ -334,10 +334,10 @@ Public Class PrintTax1099Oid
             ' DataSet.
             _dataset1.Tables.Add(ReportRows)
             cr.SetDataSource(_dataset1.Tables(0))
-            Dim pagesToPrint As Integer = 1
+            Dim copies As Integer = 1
 
             ' One copy, uncollated, all pages.
-            cr.PrintToPrinter(pagesToPrint, False, 0, 0)
+            cr.PrintToPrinter(copies, False, 0, 0)
             DtListbox.Clear()
             ' Cleared before removal so the next run starts with empty tables.
             ReportRows.Clear()
@@ -368,10 +368,10 @@ Public Class PrintTax1099Oid
             _dataset1.Tables.Clear()
             _dataset1.Tables.Add(ReportRows)
             cr.SetDataSource(_dataset1.Tables(0))
-            Dim pagesToPrint As Integer = 1
+            Dim copies As Integer = 1
 
             ' Start and end page 0 print every page of the report.
-            cr.PrintToPrinter(pagesToPrint, False, 0, 0)
+            cr.PrintToPrinter(copies, False, 0, 0)
 
             DtListbox.Clear()
             ReportRows.Clear()
