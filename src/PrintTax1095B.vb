@@ -143,21 +143,21 @@ Public Class PrintTax1095B
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(strSql)
 
             For iRow = 0 To DtNotPrintRecipients.Rows.Count - 1
-                Dim decrRecipName As String
+                Dim decryptedTaxId As String
                 Dim returnArray() As String
                 ' The query puts ' - ' after the TaxId, so the first piece is the encrypted
                 ' TaxId with a trailing space. A record with no TaxId gives just " ".
                 returnArray = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Split("-"c)
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
-                    decrRecipName = String.Empty
+                    decryptedTaxId = String.Empty
                     ' With no TaxId, the item shows only the text after the first hyphen: the
                     ' names, then the padded ClientId.
                     DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
-                    decrRecipName = DataEncryption.Decrypt(returnArray(0))
+                    decryptedTaxId = DataEncryption.Decrypt(returnArray(0))
                     ' Replace swaps the encrypted piece for its decrypted text and keeps the
                     ' rest of the line as the query built it.
-                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
+                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decryptedTaxId)
                 End If
             Next
 
@@ -201,16 +201,16 @@ Public Class PrintTax1095B
             DtPrintedRecipients = _currMdiHostVm.GetDetails(strSql)
 
             For iRow As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
-                Dim decrRecipName As String
+                Dim decryptedTaxId As String
                 Dim returnArray() As String
 
                 returnArray = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Split("-"c)
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
-                    decrRecipName = String.Empty
+                    decryptedTaxId = String.Empty
                     DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
-                    decrRecipName = DataEncryption.Decrypt(returnArray(0))
-                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
+                    decryptedTaxId = DataEncryption.Decrypt(returnArray(0))
+                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decryptedTaxId)
                 End If
             Next
 
@@ -295,13 +295,13 @@ Public Class PrintTax1095B
             For iRow = 0 To DtNotPrintRecipients.Rows.Count - 1
                 Dim returnArray() As String
                 returnArray = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Split("-"c)
-                Dim decrRecipName As String = String.Empty
+                Dim decryptedTaxId As String = String.Empty
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
-                    decrRecipName = String.Empty
+                    decryptedTaxId = String.Empty
                     DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
-                    decrRecipName = DataEncryption.Decrypt(returnArray(0))
-                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
+                    decryptedTaxId = DataEncryption.Decrypt(returnArray(0))
+                    DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decryptedTaxId)
                 End If
             Next
 
@@ -341,13 +341,13 @@ Public Class PrintTax1095B
             For iRow As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
                 Dim returnArray() As String
                 returnArray = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Split("-"c)
-                Dim decrRecipName As String = String.Empty
+                Dim decryptedTaxId As String = String.Empty
                 If String.IsNullOrEmpty(returnArray(0).ToString) Or returnArray(0).ToString = " " Then
-                    decrRecipName = String.Empty
+                    decryptedTaxId = String.Empty
                     DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Substring(returnArray(0).Length + 1)
                 Else
-                    decrRecipName = DataEncryption.Decrypt(returnArray(0))
-                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decrRecipName)
+                    decryptedTaxId = DataEncryption.Decrypt(returnArray(0))
+                    DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(iRow).Item("TaxIdAndEntityName").ToString.Replace(returnArray(0), decryptedTaxId)
                 End If
             Next
 

@@ -102,9 +102,9 @@ Public Class PrintTax1098
                 ' The display string starts with bus.TaxId, so its first 24 characters are
                 ' taken as the stored TaxId, decrypted and swapped back in. A string shorter
                 ' than 24 characters throws here, and the outer Catch shows the message.
-                Dim tempval As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim enc = DataEncryption.Decrypt(tempval)
-                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(tempval, enc)
+                Dim encryptedTaxId As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
+                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(encryptedTaxId, decryptedTaxId)
             Next
 
             Dim ds As New DataSet
@@ -155,9 +155,9 @@ Public Class PrintTax1098
             DtPrintedRecipients = _currMdiHostVm.GetDetails(Sql)
 
             For i = 0 To DtPrintedRecipients.Rows.Count - 1
-                Dim tempval As String = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim enc = DataEncryption.Decrypt(tempval)
-                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(tempval, enc)
+                Dim encryptedTaxId As String = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
+                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(encryptedTaxId, decryptedTaxId)
             Next
 
             ds.Tables.Add(DtPrintedRecipients)

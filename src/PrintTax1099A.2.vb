@@ -145,15 +145,15 @@ Public Class PrintTax1099A
 
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(sql)
             Dim tin As String 
-            Dim TinEncrypted As object
+            Dim TinDecrypted As object
 
             ' The first 24 characters of the display text are the stored TaxId. They are decrypted
             ' and swapped into the text, and the double space before EntityName2 is collapsed. A
             ' shorter string throws, and the catch below shows the error.
             For i As Integer = 0 To DtNotPrintRecipients.Rows.Count - 1
                 tin = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0,24)
-                TinEncrypted = DataEncryption.Decrypt(tin)
-                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(tin, TinEncrypted).Replace("  "," ")
+                TinDecrypted = DataEncryption.Decrypt(tin)
+                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(tin, TinDecrypted).Replace("  "," ")
             Next
 
             ' Both result tables go into this one DataSet. Tables(0) feeds the top list and
@@ -216,8 +216,8 @@ Public Class PrintTax1099A
             
             For i As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
                 tin = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0,24)
-                TinEncrypted = DataEncryption.Decrypt(tin)
-                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(tin, TinEncrypted).Replace("  "," ")
+                TinDecrypted = DataEncryption.Decrypt(tin)
+                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(tin, TinDecrypted).Replace("  "," ")
             Next
 
             dsTopListbox.Tables.Add(DtPrintedRecipients)

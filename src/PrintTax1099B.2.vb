@@ -137,11 +137,11 @@ Public Class PrintTax1099B
                 ' characters makes Substring throw, and the Catch then ends the method before
                 ' either list is bound.
                 Dim strTaxId As String = DtNotPrintRecipients.Rows(i).Item("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim businessId As Object = DataEncryption.Decrypt(strTaxId)
+                Dim decryptedTaxId As Object = DataEncryption.Decrypt(strTaxId)
                 ' Swaps the ciphertext for the decrypted TaxId, then collapses the double
                 ' spaces left by empty name parts. Replace makes one pass, so three spaces
                 ' become two.
-                DtNotPrintRecipients.Rows(i).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i).Item("TaxIdAndEntityName").ToString.Replace(strTaxId, businessId).Replace("  ", " ")
+                DtNotPrintRecipients.Rows(i).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i).Item("TaxIdAndEntityName").ToString.Replace(strTaxId, decryptedTaxId).Replace("  ", " ")
             Next
 
             Dim datasetForRes0 As New DataSet
@@ -195,8 +195,8 @@ Public Class PrintTax1099B
                 ' Same 24-character rule as the unprinted list. A throw here leaves the top
                 ' list bound and the bottom list unbound.
                 Dim strTaxId As String = DtPrintedRecipients.Rows(i).Item("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim businessId As Object = DataEncryption.Decrypt(strTaxId)
-                DtPrintedRecipients.Rows(i).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i).Item("TaxIdAndEntityName").ToString.Replace(strTaxId, businessId).Replace("  ", " ")
+                Dim decryptedTaxId As Object = DataEncryption.Decrypt(strTaxId)
+                DtPrintedRecipients.Rows(i).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i).Item("TaxIdAndEntityName").ToString.Replace(strTaxId, decryptedTaxId).Replace("  ", " ")
             Next
 
             datasetForRes0.Tables.Add(DtPrintedRecipients)

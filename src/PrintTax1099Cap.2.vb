@@ -127,7 +127,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
             Dim strMultispaces As System.String
             Dim strOrderBy As String = String.Empty
             Dim tableName As String
-            Dim strTaxIdAndEntityName As String
+            Dim strEncryptedTaxId As String
 
             ' ClientId stays at the end of the display text, 100 spaces after the names, so
             ' the row text still carries it.
@@ -183,9 +183,9 @@ Public Class PrintTax1099Cap : Inherits BaseVm
                 ' The concatenated column starts with the stored TaxId, and this treats its
                 ' first 24 characters as the encrypted value. A shorter value makes Substring
                 ' throw, and the outer catch ends the whole method after a message box.
-                strTaxIdAndEntityName = DtNotPrintRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim encryptedStr = DataEncryption.Decrypt(strTaxIdAndEntityName)
-                DtNotPrintRecipients.Rows(intIndex).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Replace(strTaxIdAndEntityName, encryptedStr)
+                strEncryptedTaxId = DtNotPrintRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedStr = DataEncryption.Decrypt(strEncryptedTaxId)
+                DtNotPrintRecipients.Rows(intIndex).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, decryptedStr)
 
             Next
 
@@ -246,9 +246,9 @@ Public Class PrintTax1099Cap : Inherits BaseVm
             'decript the ssn and fid
             For intIndex = 0 To DtPrintedRecipients.Rows.Count - 1
 
-                strTaxIdAndEntityName = DtPrintedRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim encryptedStr = DataEncryption.Decrypt(strTaxIdAndEntityName)
-                DtPrintedRecipients.Rows(intIndex).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Replace(strTaxIdAndEntityName, encryptedStr)
+                strEncryptedTaxId = DtPrintedRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedStr = DataEncryption.Decrypt(strEncryptedTaxId)
+                DtPrintedRecipients.Rows(intIndex).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(intIndex).Item("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, decryptedStr)
 
             Next
 
@@ -320,7 +320,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
             Dim strSql As String
             Dim strZip As String
             Dim strState As String
-            Dim encryptedString As String
+            Dim decryptedString As String
 
             ' "98" and "99" load no recipient rows. Only "98" has an effect here, flagging a
             ' void row for PrintTotal.
@@ -332,10 +332,10 @@ Public Class PrintTax1099Cap : Inherits BaseVm
                 DtListbox = _currMdiHostVm.GetDetails(strSql)
 
                 For intIndex = 0 To DtListbox.Rows.Count - 1
-                    encryptedString = DataEncryption.Decrypt(DtListbox.Rows(intIndex).Item("R_SSN").ToString)
-                    DtListbox.Rows(intIndex).Item("R_SSN") = encryptedString
-                    encryptedString = DataEncryption.Decrypt(DtListbox.Rows(intIndex).Item("FEDERALID").ToString)
-                    DtListbox.Rows(intIndex).Item("FEDERALID") = encryptedString
+                    decryptedString = DataEncryption.Decrypt(DtListbox.Rows(intIndex).Item("R_SSN").ToString)
+                    DtListbox.Rows(intIndex).Item("R_SSN") = decryptedString
+                    decryptedString = DataEncryption.Decrypt(DtListbox.Rows(intIndex).Item("FEDERALID").ToString)
+                    DtListbox.Rows(intIndex).Item("FEDERALID") = decryptedString
                     strZip = DtListbox.Rows(intIndex).Item("RecZip").ToString
                     ' A RecZip beginning with "CA" marks a row whose RecState code is swapped
                     ' for the province name from lkupStateOrProvinces.

@@ -194,15 +194,15 @@ Public Class PrintTax1099Ltc
 			End If
 
 			DtNotPrintRecipients = _currMdiHostVm.GetDetails(strSQL)
-			Dim strErrMsg As String
+			Dim strEncryptedTaxId As String
 			For i As Integer = 0 To DtNotPrintRecipients.Rows.Count - 1
 				' Treats the first 24 characters of the display text as the encrypted TaxId
 				' and swaps them for the decrypted value. A row shorter than 24 characters
 				' throws, the outer Catch shows the message, and neither list gets bound.
-				strErrMsg = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
-				Dim strDecryptedData = DataEncryption.Decrypt(strErrMsg)
+				strEncryptedTaxId = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
+				Dim strDecryptedData = DataEncryption.Decrypt(strEncryptedTaxId)
 				DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = _
-					DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strErrMsg, CStr(strDecryptedData))
+					DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, CStr(strDecryptedData))
 			Next
 			ds = New DataSet
 			ds.Tables.Add(DtNotPrintRecipients)
@@ -250,10 +250,10 @@ Public Class PrintTax1099Ltc
 
 			DtPrintedRecipients = _currMdiHostVm.GetDetails(strSQL)
 			For i As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
-				strErrMsg = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
-				Dim strDecryptedData = DataEncryption.Decrypt(strErrMsg)
+				strEncryptedTaxId = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
+				Dim strDecryptedData = DataEncryption.Decrypt(strEncryptedTaxId)
 				DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = _
-					DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strErrMsg, CStr(strDecryptedData))
+					DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, CStr(strDecryptedData))
 			Next
 
 			ds.Tables.Add(DtPrintedRecipients)

@@ -218,9 +218,9 @@ Public Class PrintTax1099Nec
                     ' The display string begins with the stored TaxId, taken here as its first 24
                     ' characters and decrypted. A value shorter than 24 characters throws, and the
                     ' Catch below shows the message, leaving the rest of the list setup undone.
-                    Dim entName As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
-                    Dim entNamedec As Object = DataEncryption.Decrypt(entName)
-                    DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(entName, entNamedec).Replace("  ", " ")
+                    Dim encryptedTaxId As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
+                    Dim decryptedTaxId As Object = DataEncryption.Decrypt(encryptedTaxId)
+                    DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId).Replace("  ", " ")
                 Next
 
                 ' ds.Tables(0) is the unprinted list and ds.Tables(1) the printed list, so the add
@@ -266,9 +266,9 @@ Public Class PrintTax1099Nec
                 DtPrintedRecipients = _currMdiHostVm.GetDetails(sqlText)
 
                 For i As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
-                    Dim entName As String = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
-                    Dim entNamedec As Object = DataEncryption.Decrypt(entName)
-                    DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(entName, entNamedec).Replace("  ", " ")
+                    Dim encryptedTaxId As String = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
+                    Dim decryptedTaxId As Object = DataEncryption.Decrypt(encryptedTaxId)
+                    DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId).Replace("  ", " ")
                 Next
                 ds.Tables.Add(DtPrintedRecipients)
 

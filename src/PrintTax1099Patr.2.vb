@@ -158,9 +158,9 @@ Public Class PrintTax1099Patr
                 ' decrypted value, then one pass turns double spaces into single spaces to close
                 ' the gaps left by empty name parts. A row shorter than 24 characters throws here,
                 ' and the outer handler shows the message.
-                Dim str As String = DtNotPrintRecipients.Rows(Rec)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim str2 As Object = DataEncryption.Decrypt(str)
-                DtNotPrintRecipients.Rows(Rec)("TaxIdAndEntityName") = Replace(DtNotPrintRecipients.Rows(Rec)("TaxIdAndEntityName").ToString, str, str2).Replace("  ", " ")
+                Dim encryptedTaxId As String = DtNotPrintRecipients.Rows(Rec)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId As Object = DataEncryption.Decrypt(encryptedTaxId)
+                DtNotPrintRecipients.Rows(Rec)("TaxIdAndEntityName") = Replace(DtNotPrintRecipients.Rows(Rec)("TaxIdAndEntityName").ToString, encryptedTaxId, decryptedTaxId).Replace("  ", " ")
             Next
             Dim ds = New DataSet
             ' The not-printed table must be added first, because it is read back as Tables(0) and
@@ -205,9 +205,9 @@ Public Class PrintTax1099Patr
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sql)
             'decrypt taxid for printed recipient box
             For Rec = 0 To DtPrintedRecipients.Rows.Count - 1
-                Dim str As String = DtPrintedRecipients.Rows(Rec)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim str2 As Object = DataEncryption.Decrypt(str)
-                DtPrintedRecipients.Rows(Rec)("TaxIdAndEntityName") = Replace(DtPrintedRecipients.Rows(Rec)("TaxIdAndEntityName").ToString, str, str2).Replace("  ", " ")
+                Dim encryptedTaxId As String = DtPrintedRecipients.Rows(Rec)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId As Object = DataEncryption.Decrypt(encryptedTaxId)
+                DtPrintedRecipients.Rows(Rec)("TaxIdAndEntityName") = Replace(DtPrintedRecipients.Rows(Rec)("TaxIdAndEntityName").ToString, encryptedTaxId, decryptedTaxId).Replace("  ", " ")
             Next
             ds.Tables.Add(DtPrintedRecipients)
 

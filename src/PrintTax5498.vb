@@ -84,7 +84,7 @@ Public Class PrintTax5498
             Dim join As String
             Dim sortstring As String
             Dim tiddb As String
-            Dim cname As Object
+            Dim decryptedTin As Object
             Dim blankspace As String
 
             join = String.Empty
@@ -134,9 +134,9 @@ Public Class PrintTax5498
                 ' decrypted and swapped back into the text; a value shorter than 24 characters
                 ' makes Substring throw, which ends in the message box below.
                 tiddb = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
-                cname = DataEncryption.Decrypt(tiddb)
+                decryptedTin = DataEncryption.Decrypt(tiddb)
                 DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") =
-                    DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(tiddb, CStr(cname))
+                    DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(tiddb, CStr(decryptedTin))
             Next
 
             Dim ds1 As New DataSet
@@ -198,9 +198,9 @@ Public Class PrintTax5498
 
             For i = 0 To DtPrintedRecipients.Rows.Count - 1
                 tiddb = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
-                cname = DataEncryption.Decrypt(tiddb)
+                decryptedTin = DataEncryption.Decrypt(tiddb)
                 DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") =
-                    DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(tiddb, CStr(cname))
+                    DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(tiddb, CStr(decryptedTin))
             Next
 
             ds1.Tables.Add(DtPrintedRecipients)
