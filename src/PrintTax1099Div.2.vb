@@ -306,7 +306,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
 
     Public Sub PrintTotal(ByRef payerId As String, ByRef transid As String)
         Dim Dt2Clone As DataTable
-        Dim strPayeeName As String
+        Dim strPayerName As String
         Dim strCount As String
 
         If Dt2.Rows.Count = 0 Then Exit Sub
@@ -316,7 +316,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
 
         Dt2Clone = Dt2.Copy
         Try
-            strPayeeName = Dt2Clone.Rows(0)("P_NAME").ToString + " " + Dt2Clone.Rows(0)("P_NAME2").ToString
+            strPayerName = Dt2Clone.Rows(0)("P_NAME").ToString + " " + Dt2Clone.Rows(0)("P_NAME2").ToString
             strCount = Dt2Clone.Rows.Count.ToString
             ' Compute returns DBNull when every value in the column is null, and its ToString is
             ' "". The If checks below then leave that box unset rather than printing 0.
@@ -341,7 +341,7 @@ Public Class PrintTax1099Div : Inherits BaseVM
             Dim amtSection897Capital As String = Dt2Clone.Compute("SUM(AmtSec897Capital)", "").ToString()
 
             Dim newrowToAdd As DataRow = Dt.NewRow()
-            newrowToAdd("P_NAME") = strPayeeName.Trim
+            newrowToAdd("P_NAME") = strPayerName.Trim
             newrowToAdd("P_NAME2") = String.Empty
             ' The address line carries the recipient count text, for example the
             ' NumberOfRecipients label followed by "3" for three collected rows.

@@ -311,7 +311,7 @@ Public Class PrintTax1099G
         Dim dtTwo As DataTable = Dt2.Copy()
         Try
             Dim row As DataRow
-            Dim payeeName = dtTwo.Rows(0)("P_NAME").ToString() & " " & dtTwo.Rows(0)("P_NAME2").ToString()
+            Dim payerName = dtTwo.Rows(0)("P_NAME").ToString() & " " & dtTwo.Rows(0)("P_NAME2").ToString()
             Dim numberOfForms = dtTwo.Rows.Count.ToString()
             Dim unemploymentCompensation As String = dtTwo.Compute("SUM(Unemployment)", "").ToString()
             Dim stateLocalTaxRefunds As String = dtTwo.Compute("SUM(StateRefunds)", "").ToString()
@@ -324,7 +324,7 @@ Public Class PrintTax1099G
             Dim stateTaxWithheld2 As String = dtTwo.Compute("SUM(StateTaxWithheld2)", "").ToString()
             row = Dt.NewRow
 
-            row("P_NAME") = payeeName.Trim()
+            row("P_NAME") = payerName.Trim()
             row("P_NAME2") = String.Empty
             row("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & numberOfForms
             If (unemploymentCompensation <> "") Then

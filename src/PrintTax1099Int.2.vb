@@ -357,7 +357,7 @@ Public Class PrintTax1099Int
         If Dt2.Rows.Count <> 0 AndAlso transid = "99" Then
             Dim dtPrintOneRecipient As DataTable = Dt2.Copy
             Try
-                Dim recId As String = dtPrintOneRecipient.Rows(0)("P_NAME").ToString + " " + dtPrintOneRecipient.Rows(0)("P_NAME2").ToString
+                Dim payerName As String = dtPrintOneRecipient.Rows(0)("P_NAME").ToString + " " + dtPrintOneRecipient.Rows(0)("P_NAME2").ToString
                 Dim sNoOfRecipnt As String = dtPrintOneRecipient.Rows.Count.ToString
 
                 ' SUM skips DBNull. For example 100.00, 250.50 and null sum to 350.50. With no
@@ -381,7 +381,7 @@ Public Class PrintTax1099Int
                 Dim newRow As DataRow
                 newRow = Dt.NewRow
 
-                newRow("P_NAME") = recId.Trim
+                newRow("P_NAME") = payerName.Trim
                 newRow("P_NAME2") = String.Empty
                 newRow("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients + " " + sNoOfRecipnt
                 If sumOf1 <> "" Then newRow("InterestIncome") = sumOf1

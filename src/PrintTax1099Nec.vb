@@ -490,10 +490,10 @@ Outahere:
         Dim dtTotal As DataTable = Dt2.Copy()
         Try
             _bVoid = True
-            Dim recipientName As String
+            Dim payerName As String
             Dim recipientCount As String
             Dim _1Ws As String, _2WS As String, _3WS As String, _4WS As String, _5WS As String, _6WS As String
-            recipientName = dtTotal.Rows(0).Item("P_NAME").ToString + " " + dtTotal.Rows(0).Item("P_NAME2").ToString
+            payerName = dtTotal.Rows(0).Item("P_NAME").ToString + " " + dtTotal.Rows(0).Item("P_NAME2").ToString
             recipientCount = dtTotal.Rows.Count.ToString
 
             ' Compute returns DBNull when a column has no non-null values, and its ToString is
@@ -506,7 +506,7 @@ Outahere:
             _5WS = dtTotal.Compute("SUM(STATEINC1)", "").ToString ' SUM State Income for Box A
             _6WS = dtTotal.Compute("SUM(STATEINC2)", "").ToString ' SUM State Income for Box B
             Dim tdr As DataRow = Dt.NewRow()
-            tdr("P_NAME") = recipientName.Trim
+            tdr("P_NAME") = payerName.Trim
             tdr("P_NAME2") = String.Empty
             ' The first address line carries the recipient count, as the label followed by " 2"
             ' for two recipients.

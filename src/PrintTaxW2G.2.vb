@@ -367,7 +367,7 @@ Public Class PrintTaxW2G
         Try
 
             ''/* Information to aid in completion  */
-            Dim RecipientsName As String = dt3.Rows(0).Item("P_NAME").ToString & " " & dt3.Rows(0).Item("P_NAME2").ToString
+            Dim PayerName As String = dt3.Rows(0).Item("P_NAME").ToString & " " & dt3.Rows(0).Item("P_NAME2").ToString
 
             Dim NumberOfRecipients As String = dt3.Rows.Count.ToString
 
@@ -381,7 +381,7 @@ Public Class PrintTaxW2G
 
             Dim summaryrow = Dt.NewRow
 
-            summaryrow("P_NAME") = RecipientsName.Trim
+            summaryrow("P_NAME") = PayerName.Trim
             summaryrow("P_NAME2") = String.Empty
 
             summaryrow("P_ADDRLN1") = Replace(PrintTaxForms.NumberOfRecipients, "recipients", "winners") & " " & NumberOfRecipients
