@@ -583,10 +583,10 @@ Public Class PrintTax1099A
             Dim myDataView2 As DataTable = Dt.Copy()
             _dataset1.Tables.Add(myDataView2)
 
-            ' The variable names are crossed, but the offset point still gets leftright as X and
+            ' The offset point gets leftright as X and
             ' topmargin as Y. A non-numeric margin throws and ends in the catch below.
-            Dim intTopMargin As Integer = CInt(leftright)
-            Dim intLeftMargin As Integer = CInt(topmargin)
+            Dim intLeftMargin As Integer = CInt(leftright)
+            Dim intTopMargin As Integer = CInt(topmargin)
 
             DtListbox.Clear()
             Dt.Clear()
@@ -598,7 +598,7 @@ Public Class PrintTax1099A
             Dim printParams = new FireFormPDF.PrintParameters()
             printParams.PrintType = GetPrintType(printOption)
             printParams.FormKind = GetFormKind()
-            printParams.PrePrintedOffset = new Point(intTopMargin, intLeftMargin)
+            printParams.PrePrintedOffset = new Point(intLeftMargin, intTopMargin)
             printParams.PrePrintedSizeOffset = new Point(0, 0)
 
             ' PrintIndex tells which slots get the default year field: 0 means all three, 12 means

@@ -633,8 +633,8 @@ Public Class PrintTax1099Q
             _dataset1.Tables.Add(dataDt)
             ' leftright feeds the X part and topmargin the Y part of PrePrintedOffset. CInt
             ' throws on non-numeric text, and the outer catch then sets BPrintError.
-            Dim topMgn As Integer = CInt(leftright)
-            Dim formInTray As Integer = CInt(topmargin)
+            Dim leftMgn As Integer = CInt(leftright)
+            Dim topMgn As Integer = CInt(topmargin)
             DtListbox.Clear()
             Dt.Clear()
 
@@ -644,7 +644,7 @@ Public Class PrintTax1099Q
             Dim param As New FireFormPDF.PrintParameters()
             param.PrintType = GetPrintType(printOption)
             param.FormKind = GetFormKind()
-            param.PrePrintedOffset = New System.Drawing.Point(topMgn, formInTray)
+            param.PrePrintedOffset = New System.Drawing.Point(leftMgn, topMgn)
             param.PrePrintedSizeOffset = New System.Drawing.Point(0, 0)
 
             If output = "View" Then

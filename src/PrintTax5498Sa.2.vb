@@ -675,8 +675,8 @@ Public Class PrintTax5498Sa
             _dataset1.Tables.Add(dtCurrent)
 
             'Add forms data 
-            Dim o As Integer = CInt(leftright)
-            Dim r As Integer = CInt(topmargin)
+            Dim leftOffset As Integer = CInt(leftright)
+            Dim topOffset As Integer = CInt(topmargin)
 
             DtListbox.Clear()
             Dt.Clear()
@@ -692,7 +692,7 @@ Public Class PrintTax5498Sa
             With prtParam
                 .PrintType = GetPrintType(printOption)
                 .FormKind = GetFormKind()
-                .PrePrintedOffset = New Point(o, r)
+                .PrePrintedOffset = New Point(leftOffset, topOffset)
                 .PrePrintedSizeOffset = New Point(0, 0)
             End With
             ' Only "View" writes a PDF and opens it; any other output value prints directly. A

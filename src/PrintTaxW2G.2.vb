@@ -464,8 +464,8 @@ Public Class PrintTaxW2G
             Dim testDT As DataTable = Dt.Copy()
             _dataset1.Tables.Add(testDT)
 
-            Dim a As Integer = CInt(leftright)
-            Dim b As Integer = CInt(topmargin)
+            Dim leftOffset As Integer = CInt(leftright)
+            Dim topOffset As Integer = CInt(topmargin)
 
             DtListbox.Clear()
             Dt.Clear()
@@ -477,7 +477,7 @@ Public Class PrintTaxW2G
             Dim para As PrintParameters = New PrintParameters() With {
                 .PrintType = GetPrintType(printOption),
                 .FormKind = GetFormKind(),
-                .PrePrintedOffset = New Drawing.Point(a, b),
+                .PrePrintedOffset = New Drawing.Point(leftOffset, topOffset),
                 .PrePrintedSizeOffset = New Drawing.Point(0, 0)
             }
 
