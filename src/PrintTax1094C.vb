@@ -168,12 +168,12 @@ Public Class PrintTax1094C
 
 
             borefiledata.Tables.Add(DtPrintedRecipients)
-            Dim bsourceNotPrintRecipientsCorrected As BindingSource = New BindingSource()
-            bsourceNotPrintRecipientsCorrected.DataSource = borefiledata.Tables(1)
+            Dim bsourcePrintedRecipients As BindingSource = New BindingSource()
+            bsourcePrintedRecipients.DataSource = borefiledata.Tables(1)
 
             lstbottom.ValueMember = "Id"
             lstbottom.DisplayMember = "TaxIdAndEntityName"
-            lstbottom.DataSource = bsourceNotPrintRecipientsCorrected
+            lstbottom.DataSource = bsourcePrintedRecipients
 
             lstbottom.SelectedIndex = -1
 
@@ -181,16 +181,16 @@ Public Class PrintTax1094C
             ' list, and only when searchtop is False.
             If searchtext <> "Search for Recipient" AndAlso searchtext <> "Search for Employee" AndAlso searchtop = False Then
                 ' Single quotes are doubled so the text stays inside the filter literal.
-                bsourceNotPrintRecipientsCorrected.Filter = "TaxIdAndEntityName Like '%" & If(searchtext, "").Replace("'", "''") & "%'"
+                bsourcePrintedRecipients.Filter = "TaxIdAndEntityName Like '%" & If(searchtext, "").Replace("'", "''") & "%'"
             Else
-                bsourceNotPrintRecipientsCorrected.RemoveFilter()
+                bsourcePrintedRecipients.RemoveFilter()
             End If
 
             If sorting = "TIN" OrElse sorting = "Select Sort Option" Then
                 ' The SQL order is by encrypted TaxId. This re-sorts both lists by their
                 ' display text, which now starts with the decrypted TIN.
                 bsourceNotPrintRecipients.Sort = "TaxIdAndEntityName ASC"
-                bsourceNotPrintRecipientsCorrected.Sort = "TaxIdAndEntityName ASC"
+                bsourcePrintedRecipients.Sort = "TaxIdAndEntityName ASC"
             End If
         Catch ex As Exception
             MsgBox(ex.Message())

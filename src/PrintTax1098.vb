@@ -42,14 +42,14 @@ Public Class PrintTax1098
     End Function
 
     Public Function GetFilers() As String
-        Dim state = From f In _Context.Filers Select f.Id
+        Dim filerIds = From f In _Context.Filers Select f.Id
 
         ' Cleared first so repeated calls do not duplicate filers. The query runs once for Any
         ' and again for the loop.
         Filers.Clear()
         ' An empty return means success. Otherwise the return is a message for the user.
-        If state.Any = False Then Return "There are no filers/payers"
-        For Each id As Integer In state
+        If filerIds.Any = False Then Return "There are no filers/payers"
+        For Each id As Integer In filerIds
             Filers.Add(New FilerVm(_currMdiHostVm, id))
         Next
         Return String.Empty

@@ -295,7 +295,7 @@ Public Class PrintTax1098E
             ' void record, and "99" is handled by PrintTotal.
             If transId <> "98" And transId <> "99" Then
                 Dim strSql As String
-                Dim address As String
+                Dim recZip As String
                 Dim stateFull As String
                 strSql = "select * from viewForm1098ePerRecipientPerFiler "
                 strSql = strSql + "Where CompFedId = " + SqlNumber(payerId) + " AND PERSID = " + SqlNumber(payeeId) + " AND ID_CLIENT = '" + Replace(transId, "'", "''") + "';"
@@ -308,12 +308,12 @@ Public Class PrintTax1098E
                     ' merged into Dt.
                     DtListbox.Rows(i)("R_SSN") = DataEncryption.Decrypt(DtListbox.Rows(i)("R_SSN").ToString)
                     DtListbox.Rows(i)("FEDERALID") = DataEncryption.Decrypt(DtListbox.Rows(i)("FEDERALID").ToString)
-                    address = DtListbox.Rows(i)("RecZip").ToString
-                    If Not String.IsNullOrEmpty(address.Trim) Then
-                        address = StringUtil.GetLeft(address, 2)
+                    recZip = DtListbox.Rows(i)("RecZip").ToString
+                    If Not String.IsNullOrEmpty(recZip.Trim) Then
+                        recZip = StringUtil.GetLeft(recZip, 2)
                         ' RecZip starts with the same country prefix that GetTaxData splits off.
                         ' For "CA", the stored state is replaced by ValidCanadaProvince's result.
-                        If address = "CA" Then
+                        If recZip = "CA" Then
                             stateFull = DtListbox.Rows(i)("RecState").ToString
                             DtListbox.Rows(i)("RecState") = BaseIrsFormVm.ValidCanadaProvince(stateFull)
                         End If

@@ -375,14 +375,14 @@ Public Class PrintTax1098T
                 Dim dt1 As DataTable = DtCombined.Copy()
                 Try
                     Dim VoidY As Boolean = True
-                    Dim p_name As String = "Total number of recipients "
+                    Dim totalLabel As String = "Total number of recipients "
                     ' The filer name is taken from the first combined row.
                     Dim employerName As String = dt1.Rows(0).Item("P_NAME").ToString
-                    Dim fax As String
+                    Dim recipientCount As String
                     ' This counts combined rows, not distinct recipients. The count goes into the
                     ' Phone column and the label into FilerCity, so the report shows them in filer
                     ' fields.
-                    fax = dt1.Rows.Count.ToString
+                    recipientCount = dt1.Rows.Count.ToString
 
                     ' SUM over a column holding only nulls gives DBNull, whose text is empty. The
                     ' checks below then leave that amount unset.
@@ -398,8 +398,8 @@ Public Class PrintTax1098T
                     row = DtPrintable.NewRow()
                     row("P_NAME") = employerName
                     row("P_NAME2") = String.Empty
-                    row("FilerCity") = p_name
-                    row("Phone") = fax
+                    row("FilerCity") = totalLabel
+                    row("Phone") = recipientCount
 
                     If Not stuition = "" Then row("Tuition") = stuition
                     If Not expenses = "" Then row("RelatedExpenses") = expenses

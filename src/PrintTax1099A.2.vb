@@ -355,16 +355,16 @@ Public Class PrintTax1099A
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Try
-            Dim sQry As String = String.Empty, tinCol As String = "R_SSN"
+            Dim sSsn As String = String.Empty, tinCol As String = "R_SSN"
             Dim sLast4 As String = String.Empty
             For i As Integer = 0 To Dt.Rows.Count - 1
-                sQry = Dt.Rows(i)(tinCol).ToString()
-                If Len(sQry) = 11 AndAlso sQry.Substring(0, 3) <> "000" Then
-                    sLast4 = "***-**-" & StringUtil.GetRight(sQry, 4)
-                ElseIf Len(sQry) = 10 AndAlso sQry.Substring(0, 2) <> "00" Then
-                    sLast4 = "**-***" & StringUtil.GetRight(sQry, 4)
+                sSsn = Dt.Rows(i)(tinCol).ToString()
+                If Len(sSsn) = 11 AndAlso sSsn.Substring(0, 3) <> "000" Then
+                    sLast4 = "***-**-" & StringUtil.GetRight(sSsn, 4)
+                ElseIf Len(sSsn) = 10 AndAlso sSsn.Substring(0, 2) <> "00" Then
+                    sLast4 = "**-***" & StringUtil.GetRight(sSsn, 4)
                 Else
-                    sLast4 = sQry
+                    sLast4 = sSsn
                 End If
                 Dt.Rows(i)(tinCol) = sLast4
             Next

@@ -374,7 +374,7 @@ finished:
         Try
             Dim PAYERS_name1 As String = dummy.Rows(0)("P_NAME").ToString + " " + dummy.Rows(0)("P_NAME2").ToString
 
-            Dim RespondingEnt1 As String = dummy.Rows.Count.ToString
+            Dim recipientCount As String = dummy.Rows.Count.ToString
             ' Compute returns DBNull when every value in the column is null, and ToString
             ' turns that into an empty string. Those totals are left null and print blank.
             Dim proceed As String = dummy.Compute("SUM(Proceeds)", "").ToString
@@ -397,7 +397,7 @@ finished:
             myrow("P_NAME2") = String.Empty
             ' The address line carries the recipient count; three gathered rows give the label
             ' followed by " 3".
-            myrow("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & RespondingEnt1
+            myrow("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & recipientCount
 
             If proceed <> "" Then
                 myrow("Proceeds") = proceed

@@ -94,12 +94,12 @@ Public Class PrintTax1099C
             Dim sqlState As String
             Dim tableId As String
             Dim orderby As String = String.Empty
-            Dim extraCriteria As String
+            Dim extraSpaces As String
             Dim ds As DataSet
             Dim bsTop As BindingSource
             Dim bsBottom As BindingSource
 
-            extraCriteria = PrintTaxForms.ExtraSpaces
+            extraSpaces = PrintTaxForms.ExtraSpaces
 
             ' "Select Sort Option" is the unselected placeholder and sorts like TIN. An unknown
             ' option adds no ORDER BY.
@@ -130,7 +130,7 @@ Public Class PrintTax1099C
             End If
 
             sqlState = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' || " _
-                        & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraCriteria & "' || " & tableId & ".ClientId as TaxIdAndEntityName " _
+                        & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & tableId & ".ClientId as TaxIdAndEntityName " _
                         & " From BusinessEntity bus, Recipient recip, " _
                         & tableId _
                         & " where recip.RecipientEntityId = bus.Id And " _
@@ -198,7 +198,7 @@ Public Class PrintTax1099C
 
             'selected form is already printed
             sqlState = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' || " _
-                     & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraCriteria & "' || " & tableId & ".ClientId as TaxIdAndEntityName " _
+                     & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & tableId & ".ClientId as TaxIdAndEntityName " _
                      & " From BusinessEntity bus, Recipient recip, " _
                      & tableId _
                      & " where recip.RecipientEntityId = bus.Id And  " _

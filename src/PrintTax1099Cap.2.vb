@@ -466,7 +466,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
         Dim dtTotal As DataTable = Dt2.Copy
 
         Try
-            Dim strSsn As String
+            Dim strRecipientCount As String
             Dim strPName As String
             Dim bIsCorrected As Boolean = False
             Dim dRow As DataRow
@@ -477,7 +477,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
 
             ' Row count, e.g. 3 recipients makes P_ADDRLN1 the NumberOfRecipients text
             ' followed by " 3".
-            strSsn = dtTotal.Rows.Count.ToString
+            strRecipientCount = dtTotal.Rows.Count.ToString
             Dim aggAmt As String
             Dim shares As String
             ' SUM over only null values gives DBNull, whose ToString is empty. The checks
@@ -490,7 +490,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
 
             dRow.Item("P_NAME") = strPName.Trim()
             dRow.Item("P_NAME2") = String.Empty
-            dRow.Item("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & strSsn
+            dRow.Item("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & strRecipientCount
             If aggAmt <> "" Then
                 dRow.Item("AmtAggregate") = aggAmt
             End If

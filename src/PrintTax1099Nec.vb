@@ -355,14 +355,14 @@ Outahere:
 
             For j As Integer = 0 To DtListbox.Rows.Count - 1
                 Dim ssnencrypt As String
-                Dim accn As String
+                Dim encryptedFederalId As String
 
                 ssnencrypt = (DtListbox.Rows(j)("R_SSN")).ToString()
                 ' The SSN and payer federal id are decrypted in place, so Dt holds plain values
                 ' for masking and printing.
                 DtListbox.Rows(j)("R_SSN") = DataEncryption.Decrypt(ssnencrypt)
-                accn = (DtListbox.Rows(j)("FEDERALID")).ToString
-                DtListbox.Rows(j)("FEDERALID") = DataEncryption.Decrypt(accn)
+                encryptedFederalId = (DtListbox.Rows(j)("FEDERALID")).ToString
+                DtListbox.Rows(j)("FEDERALID") = DataEncryption.Decrypt(encryptedFederalId)
 
                 ' This code is to change the Canada Province Codes to PDF Drop Down Field Values
                 ' do not process blanks
@@ -588,7 +588,7 @@ Outahere:
             Return
         End If
         Try
-            Dim numberOfCopies As Integer = 4 '2026 New
+            Dim yearDigits As Integer = 4 '2026 New
             Dim print_5110_1099NEC_2026_CopyA_Output As New Print_5110_1099NEC_2026_CopyA_Output
             Dim print_5111_1099NEC_2026_CopyB_Output As New Print_5111_1099NEC_2026_CopyB_Output
             Dim print_5112_1099NEC_2026_Copy2_Copy1_Output As New Print_5112_1099NEC_2026_Copy2_Copy1_Output
@@ -619,10 +619,10 @@ Outahere:
             ' fields of the sheet, and any other value fills only the second.
             If copy <> "B2" Then
                 If (PrintTaxForms.PrintIndex = 0) Then
-                    options.DefaultData.Add(New FieldDataInt With {.Name = "Calendar_year_#1", .Value = PrintTaxForms.GetYearFormat(numberOfCopies)})
-                    options.DefaultData.Add(New FieldDataInt With {.Name = "Calendar_year_#2", .Value = PrintTaxForms.GetYearFormat(numberOfCopies)})
+                    options.DefaultData.Add(New FieldDataInt With {.Name = "Calendar_year_#1", .Value = PrintTaxForms.GetYearFormat(yearDigits)})
+                    options.DefaultData.Add(New FieldDataInt With {.Name = "Calendar_year_#2", .Value = PrintTaxForms.GetYearFormat(yearDigits)})
                 Else
-                    options.DefaultData.Add(New FieldDataInt With {.Name = "Calendar_year_#2", .Value = PrintTaxForms.GetYearFormat(numberOfCopies)})
+                    options.DefaultData.Add(New FieldDataInt With {.Name = "Calendar_year_#2", .Value = PrintTaxForms.GetYearFormat(yearDigits)})
                 End If
             End If
 

@@ -89,14 +89,14 @@ Public Class PrintTax1099S
 
         Try
             Dim SQLStr As String
-            Dim FED As String
+            Dim spaces As String
             Dim Query As String = String.Empty
             Dim strSort As String = String.Empty
 
             Dim dsname As DataSet
             Dim bindingSrc As BindingSource
             Dim bindingSrc2 As BindingSource
-            FED = New String(" "c, 100)
+            spaces = New String(" "c, 100)
             If sorting = "Select Sort Option" Then
                 strSort = "ORDER BY bus.TaxId"
             End If
@@ -120,7 +120,7 @@ Public Class PrintTax1099S
             'NOT PRINTED
             '===============================================================================================================================================================
             SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
-                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
+                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And " _
                        & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 0 and recip.FilerId = " + CStr(Id)
 
@@ -165,7 +165,7 @@ Public Class PrintTax1099S
             'PRINTED
             '========================================================================================================================================================
             SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
-                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + FED + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
+                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And  " _
                        & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 1 and recip.FilerId = " + CStr(Id)
 

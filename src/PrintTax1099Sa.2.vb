@@ -380,7 +380,7 @@ Public Class PrintTax1099Sa
                 strPayeeQuery &= "Where CompFedId = " & payerId & " AND PERSID = " & payeeId & " AND ID_CLIENT = '" & Replace(transId, "'", "''") & "'"
                 DtListbox = _currMdiHostVm.GetDetails(strPayeeQuery)
 
-                Dim slckId As String
+                Dim recZip As String
                 Dim strState As String
 
                 For A = 0 To DtListbox.Rows.Count - 1
@@ -391,10 +391,10 @@ Public Class PrintTax1099Sa
                     DtListbox.Rows(A)("FEDERALID") = DataEncryption.Decrypt(DtListbox.Rows(A)("FEDERALID").ToString)
 
                     'Below is for Processing CA Provinces
-                    slckId = DtListbox.Rows(A)("RecZip").ToString
-                    If Not String.IsNullOrEmpty(slckId.Trim()) Then
-                        slckId = StringUtil.GetLeft(slckId, 2)
-                        If slckId = "CA" Then
+                    recZip = DtListbox.Rows(A)("RecZip").ToString
+                    If Not String.IsNullOrEmpty(recZip.Trim()) Then
+                        recZip = StringUtil.GetLeft(recZip, 2)
+                        If recZip = "CA" Then
                             'Determine Whether it is a  Canadatian Province
                             strState = DtListbox.Rows(A)("RecState").ToString
                             DtListbox.Rows(A)("RecState") = GetProvince(strState)
@@ -427,16 +427,16 @@ Public Class PrintTax1099Sa
     ''' </summary>
     Public Sub PrintLast4Ssn()
         Try
-            Dim a As String
+            Dim ssn As String
             Dim tmp As String = String.Empty
             For i = 0 To Dt.Rows.Count - 1
-                a = Dt.Rows(i)("R_SSN").ToString
+                ssn = Dt.Rows(i)("R_SSN").ToString
                 tmp = String.Empty
 
-                If Len(a) = 11 AndAlso a.Substring(0,3) <> "000" Then
-                    tmp = "***-**-" & StringUtil.GetRight(a, 4)
-                ElseIf Len(a) = 10 AndAlso a.Substring(0, 2) <> "00" Then
-                    tmp = "**-***" & StringUtil.GetRight(a, 4)
+                If Len(ssn) = 11 AndAlso ssn.Substring(0,3) <> "000" Then
+                    tmp = "***-**-" & StringUtil.GetRight(ssn, 4)
+                ElseIf Len(ssn) = 10 AndAlso ssn.Substring(0, 2) <> "00" Then
+                    tmp = "**-***" & StringUtil.GetRight(ssn, 4)
                 End If
 
                 Dt.Rows(i)("R_SSN") = tmp
@@ -529,7 +529,7 @@ Public Class PrintTax1099Sa
             ' The payer name for the totals row comes from the first accumulated row only.
             Dim strPlayerName As String = dtTmp.Rows(0)("P_NAME").ToString & " " & dtTmp.Rows(0)("P_NAME2").ToString
 
-            Dim i0 As String = dtTmp.Rows.Count.ToString
+            Dim recipientCount As String = dtTmp.Rows.Count.ToString
 
             ' SUM over no non-null values gives DBNull, whose text is "". In that case the column
             ' stays unset below.
@@ -543,7 +543,7 @@ Public Class PrintTax1099Sa
             drPayer("P_NAME2") = String.Empty
             ' The address line carries the recipient count. With 3 rows in Dt2 it reads
             ' NumberOfRecipients followed by " 3".
-            drPayer("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & i0
+            drPayer("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients & " " & recipientCount
             If sumGrossDistribution <> "" Then drPayer("GrossDistribution") = sumGrossDistribution
             If sumEarnings <> "" Then drPayer("Earnings") = sumEarnings
             If sumFairMaket <> "" Then drPayer("FairMaket") = sumFairMaket

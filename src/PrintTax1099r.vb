@@ -384,7 +384,7 @@ Skip:           PrintData.Rows(ctr)("R_SSN") = right4
 
         Try
             Dim isVoid As Boolean = True
-            Dim compname As String = "Total number of recipients "
+            Dim totalLabel As String = "Total number of recipients "
 
             Dim totalrecipients As String
 
@@ -437,7 +437,7 @@ Skip:           PrintData.Rows(ctr)("R_SSN") = right4
             ' recipient count, with IsVoid set True.
             row("P_NAME") = company
             row("P_NAME2") = String.Empty
-            row("FilerCity") = compname
+            row("FilerCity") = totalLabel
             row("Phone") = totalrecipients
 
             If Not AmtGrossDistribution = "" Then

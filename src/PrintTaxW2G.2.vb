@@ -290,8 +290,8 @@ Public Class PrintTaxW2G
                     Zip = StringUtil.GetLeft(Zip, 2)
                     ' Canadian Province check
                     If Zip = "CA" Then
-                        Dim strcaller = DtListbox.Rows(i)("RecState").ToString
-                        DtListbox.Rows(i)("RecState") = BaseIrsFormVm.ValidCanadaProvince(strcaller)
+                        Dim recipientState = DtListbox.Rows(i)("RecState").ToString
+                        DtListbox.Rows(i)("RecState") = BaseIrsFormVm.ValidCanadaProvince(recipientState)
                     End If
                 End If
 
