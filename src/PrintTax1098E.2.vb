@@ -782,7 +782,7 @@ Public Class PrintTax1098E
             If Not String.IsNullOrEmpty(INTEREST) Then
                 ' CDec throws on text it cannot convert, which ends the batch through the Catch in
                 ' Print1098E.
-                form1098E.Student_loan_interest_ = CDec(PrintTaxForms.GetNumber(INTEREST))
+                form1098E.Student_loan_interest_ = PrintTaxForms.GetNumber(INTEREST)
             End If
 
             irsForms.Add(form1098E)

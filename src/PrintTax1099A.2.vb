@@ -871,10 +871,10 @@ Public Class PrintTax1099A
             End If
             If (String.IsNullOrEmpty(Balance) = False) Then
                 ' GetNumber's result is converted with CDec, so it must be numeric text.
-                form1.Balance_principal_ = CDec(PrintTaxForms.GetNumber(Balance))
+                form1.Balance_principal_ = PrintTaxForms.GetNumber(Balance)
             End If
             If (String.IsNullOrEmpty(FairMarket) = False) Then
-                form1.Gross_proceeds_ = CDec(PrintTaxForms.GetNumber(FairMarket))
+                form1.Gross_proceeds_ = PrintTaxForms.GetNumber(FairMarket)
             End If
 
             If (String.IsNullOrEmpty(Description.Trim) = False) Then

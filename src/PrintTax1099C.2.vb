@@ -881,17 +881,17 @@ Public Class PrintTax1099C
                 printItem.Date_identifiable_ = CDate(sAmtEventDate) '//45
             End If
             If (Not String.IsNullOrEmpty(sAmtDebt)) Then
-                printItem.Amount_debt_discharged_ = CDec(PrintTaxForms.GetNumber(sAmtDebt)) '//46
+                printItem.Amount_debt_discharged_ = PrintTaxForms.GetNumber(sAmtDebt) '//46
             End If
             If (Not String.IsNullOrEmpty(sAmtInterest)) Then
-                printItem.Interest_included_ = CDec(PrintTaxForms.GetNumber(sAmtInterest)) '//47
+                printItem.Interest_included_ = PrintTaxForms.GetNumber(sAmtInterest) '//47
             End If
             If (Not String.IsNullOrEmpty(sDescription.Trim())) Then
                 printItem.Debt_description1_ = Trim$(sDescription) '//48
             End If
             printItem.Identifiable_event_code_ = sEventCode.Trim()
             If (Not String.IsNullOrEmpty(sAmtOther)) Then
-                printItem.Fair_market_value_ = CDec(PrintTaxForms.GetNumber(sAmtOther)) '//49
+                printItem.Fair_market_value_ = PrintTaxForms.GetNumber(sAmtOther) '//49
             End If
 
             data.Add(printItem)

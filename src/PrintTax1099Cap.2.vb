@@ -932,7 +932,7 @@ Public Class PrintTax1099Cap : Inherits BaseVm
 
             If Not String.IsNullOrEmpty(AmtAggregate) Then
                 ' GetNumber prepares the stored text for CDec before conversion.
-                payeeData.Aggregate_amount_ = CDec(PrintTaxForms.GetNumber(AmtAggregate))
+                payeeData.Aggregate_amount_ = PrintTaxForms.GetNumber(AmtAggregate)
             End If
             If Not String.IsNullOrEmpty(NumberOfShares) Then
                 ' Summed shares on a total row go through CInt as well. Text that is not a

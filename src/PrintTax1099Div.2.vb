@@ -744,66 +744,66 @@ Public Class PrintTax1099Div : Inherits BaseVM
             ' DBNull amounts read as "" and leave the box blank. Non-empty text is passed through
             ' GetNumber before CDec.
             If Not String.IsNullOrEmpty(amountTotalDividends) Then
-                objectEntity.Total_ordinary_dividends_ = CDec(PrintTaxForms.GetNumber(amountTotalDividends))
+                objectEntity.Total_ordinary_dividends_ = PrintTaxForms.GetNumber(amountTotalDividends)
             End If
             If Not String.IsNullOrEmpty(amountQualifiedDividends) Then
-                objectEntity.Qualified_dividends_ = CDec(PrintTaxForms.GetNumber(amountQualifiedDividends))
+                objectEntity.Qualified_dividends_ = PrintTaxForms.GetNumber(amountQualifiedDividends)
             End If
             If Not String.IsNullOrEmpty(amountTotalCapital) Then
-                objectEntity.capital_gain_distr_ = CDec(PrintTaxForms.GetNumber(amountTotalCapital))
+                objectEntity.capital_gain_distr_ = PrintTaxForms.GetNumber(amountTotalCapital)
             End If
             If Not String.IsNullOrEmpty(amountSec1250Gain) Then
-                objectEntity.Urecap_Sec_1250_ = CDec(PrintTaxForms.GetNumber(amountSec1250Gain))
+                objectEntity.Urecap_Sec_1250_ = PrintTaxForms.GetNumber(amountSec1250Gain)
             End If
             If Not String.IsNullOrEmpty(amountSec1202Gain) Then
-                objectEntity.Section_1202_gain_ = CDec(PrintTaxForms.GetNumber(amountSec1202Gain))
+                objectEntity.Section_1202_gain_ = PrintTaxForms.GetNumber(amountSec1202Gain)
             End If
             If Not String.IsNullOrEmpty(amountCollectibles) Then
-                objectEntity.Collectibles_gain_ = CDec((PrintTaxForms.GetNumber(amountCollectibles)))
+                objectEntity.Collectibles_gain_ = PrintTaxForms.GetNumber(amountCollectibles)
             End If
             If Not String.IsNullOrEmpty(amountSec897Ordinary) Then
-                objectEntity.Section_897_ordinary_dividends_ = CDec(PrintTaxForms.GetNumber(amountSec897Ordinary))
+                objectEntity.Section_897_ordinary_dividends_ = PrintTaxForms.GetNumber(amountSec897Ordinary)
             End If
             If Not String.IsNullOrEmpty(amountSec897Capital) Then
-                objectEntity.Section_897_capital_gain_ = CDec((PrintTaxForms.GetNumber(amountSec897Capital)))
+                objectEntity.Section_897_capital_gain_ = PrintTaxForms.GetNumber(amountSec897Capital)
             End If
             If Not String.IsNullOrEmpty(amountNonDividend) Then
-                objectEntity.Nondividend_distributions_ = CDec(PrintTaxForms.GetNumber(amountNonDividend))
+                objectEntity.Nondividend_distributions_ = PrintTaxForms.GetNumber(amountNonDividend)
             End If
             If Not String.IsNullOrEmpty(amountFederalTax) Then
-                objectEntity.Federal_tax_withheld_ = CDec(PrintTaxForms.GetNumber(amountFederalTax))
+                objectEntity.Federal_tax_withheld_ = PrintTaxForms.GetNumber(amountFederalTax)
             End If
             If Not String.IsNullOrEmpty(amountSection199A) Then
-                objectEntity.Section_199A_dividends_ = CDec(PrintTaxForms.GetNumber(amountSection199A))
+                objectEntity.Section_199A_dividends_ = PrintTaxForms.GetNumber(amountSection199A)
             End If
             If Not String.IsNullOrEmpty(amountExpenses) Then
-                objectEntity.Investment_expenses_ = CDec(PrintTaxForms.GetNumber(amountExpenses))
+                objectEntity.Investment_expenses_ = PrintTaxForms.GetNumber(amountExpenses)
             End If
             If Not String.IsNullOrEmpty(amountForeignTax) Then
-                objectEntity.Foreign_tax_paid_ = CDec(PrintTaxForms.GetNumber(amountForeignTax))
+                objectEntity.Foreign_tax_paid_ = PrintTaxForms.GetNumber(amountForeignTax)
             End If
             objectEntity.Foreign_country_USPossession_ = BaseIrsFormVm.GetIRSCountryName(countryPossession.Trim)
             If Not String.IsNullOrEmpty(amountCashLiquidation) Then
-                objectEntity.Cash_liquidation_distributions_ = CDec(PrintTaxForms.GetNumber(amountCashLiquidation))
+                objectEntity.Cash_liquidation_distributions_ = PrintTaxForms.GetNumber(amountCashLiquidation)
             End If
             If Not String.IsNullOrEmpty(amountNonCashLiquidation) Then
-                objectEntity.Noncash_liquidation_distributions_ = CDec(PrintTaxForms.GetNumber(amountNonCashLiquidation))
+                objectEntity.Noncash_liquidation_distributions_ = PrintTaxForms.GetNumber(amountNonCashLiquidation)
             End If
             If Not String.IsNullOrEmpty(amountExemptInterest) Then
-                objectEntity.Exempt_Interest_dividends_ = CDec(PrintTaxForms.GetNumber(amountExemptInterest))
+                objectEntity.Exempt_Interest_dividends_ = PrintTaxForms.GetNumber(amountExemptInterest)
             End If
             If Not String.IsNullOrEmpty(amountBondInterest) Then
-                objectEntity.bond_Interest_dividends_ = CDec(PrintTaxForms.GetNumber(amountBondInterest))
+                objectEntity.bond_Interest_dividends_ = PrintTaxForms.GetNumber(amountBondInterest)
             End If
             objectEntity.StatePayers_state_a1_ = state1.Trim
             objectEntity.StatePayers_state_no_A_ = stateIdNo1.Trim
             If Not String.IsNullOrEmpty(stateTaxWithheld1) Then
-                objectEntity.State_tax_withheld_A_ = CDec((PrintTaxForms.GetNumber(stateTaxWithheld1)))
+                objectEntity.State_tax_withheld_A_ = PrintTaxForms.GetNumber(stateTaxWithheld1)
             End If
             objectEntity.StatePayers_state_b1_ = state2.Trim
             objectEntity.StatePayers_state_no_B_ = stateIdNo2.Trim
             If Not String.IsNullOrEmpty(stateTaxWithheld2) Then
-                objectEntity.State_tax_withheld_B_ = CDec(PrintTaxForms.GetNumber(stateTaxWithheld2))
+                objectEntity.State_tax_withheld_B_ = PrintTaxForms.GetNumber(stateTaxWithheld2)
             End If
             taxDataArray.Add(objectEntity)
             MyMsg.FlushMemory()

@@ -742,41 +742,41 @@ Public Class PrintTax1099G
             End If
             form1099G._2nd_TIN_not_ = secondTinNotice
             If Not String.IsNullOrEmpty(unemployment) Then
-                form1099G.Unemployment_compensation_ = CDec(PrintTaxForms.GetNumber(unemployment))
+                form1099G.Unemployment_compensation_ = PrintTaxForms.GetNumber(unemployment)
             End If
             If Not String.IsNullOrEmpty(stateRefunds) Then
-                form1099G.StateLocal_Tax_RefundsCredits_ = CDec(PrintTaxForms.GetNumber(stateRefunds))
+                form1099G.StateLocal_Tax_RefundsCredits_ = PrintTaxForms.GetNumber(stateRefunds)
             End If
             If Not String.IsNullOrEmpty(box2TaxYear) Then
                 form1099G.Box2_amount_taxyear_ = CInt(box2TaxYear)
             End If
             If Not String.IsNullOrEmpty(federalTax) Then
-                form1099G.Federal_tax_withheld_ = CDec(PrintTaxForms.GetNumber(federalTax))
+                form1099G.Federal_tax_withheld_ = PrintTaxForms.GetNumber(federalTax)
             End If
             If Not String.IsNullOrEmpty(rtaa) Then
-                form1099G.RTAA_payments_ = CDec(PrintTaxForms.GetNumber(rtaa))
+                form1099G.RTAA_payments_ = PrintTaxForms.GetNumber(rtaa)
             End If
             If Not String.IsNullOrEmpty(grants) Then
-                form1099G.Taxable_grants_ = CDec(PrintTaxForms.GetNumber(grants))
+                form1099G.Taxable_grants_ = PrintTaxForms.GetNumber(grants)
             End If
             If Not String.IsNullOrEmpty(agriculture) Then
-                form1099G.Agriculture_payments_ = CDec(PrintTaxForms.GetNumber(agriculture))
+                form1099G.Agriculture_payments_ = PrintTaxForms.GetNumber(agriculture)
             End If
             If Not String.IsNullOrEmpty(marketGain) Then
-                form1099G.Market_gain_ = CDec(PrintTaxForms.GetNumber(marketGain))
+                form1099G.Market_gain_ = PrintTaxForms.GetNumber(marketGain)
             End If
             If Not String.IsNullOrEmpty(familyLeave) Then
-                form1099G.Family_leave_benefits_ = CDec(PrintTaxForms.GetNumber(familyLeave))
+                form1099G.Family_leave_benefits_ = PrintTaxForms.GetNumber(familyLeave)
             End If
             form1099G.State_a1_ = state1.Trim()
             form1099G.State_identification_a_ = stateIdNo1.Trim()
             If Not String.IsNullOrEmpty(stateTaxWithheld1) Then
-                form1099G.State_tax_withheld_a_ = CDec(PrintTaxForms.GetNumber(stateTaxWithheld1))
+                form1099G.State_tax_withheld_a_ = PrintTaxForms.GetNumber(stateTaxWithheld1)
             End If
             form1099G.State_b1_ = state2.Trim()
             form1099G.State_identification_b_ = stateIdNo2.Trim()
             If Not String.IsNullOrEmpty(stateTaxWithheld2) Then
-                form1099G.State_tax_withheld_b_ = CDec(PrintTaxForms.GetNumber(stateTaxWithheld2))
+                form1099G.State_tax_withheld_b_ = PrintTaxForms.GetNumber(stateTaxWithheld2)
             End If
             taxData.Add(form1099G)
             MyMsg.FlushMemory()

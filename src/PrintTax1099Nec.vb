@@ -933,11 +933,11 @@ Outahere:
             If Not String.IsNullOrEmpty(nonEmp) Then
                 ' GetNumber's result must convert to Decimal. A value CDec rejects throws out of
                 ' GetTaxData and fails the whole run in Print1099Nec's Catch.
-                f.Nonemployee_compensation_ = CDec(PrintTaxForms.GetNumber(nonEmp))
+                f.Nonemployee_compensation_ = PrintTaxForms.GetNumber(nonEmp)
             End If
 
             If Not String.IsNullOrEmpty(cashTips) Then
-                f.Tip_amount_ = CDec(PrintTaxForms.GetNumber(cashTips))
+                f.Tip_amount_ = PrintTaxForms.GetNumber(cashTips)
             End If
 
             If Not String.IsNullOrEmpty(ttoc1) Then
@@ -949,17 +949,17 @@ Outahere:
             End If
 
             If Not String.IsNullOrEmpty(ot) Then
-                f.Overtime_amount_ = CDec(PrintTaxForms.GetNumber(ot))
+                f.Overtime_amount_ = PrintTaxForms.GetNumber(ot)
             End If
 
             f.Payer_sales_5000_more = bdirsales
 
             If Not String.IsNullOrEmpty(parachute) Then
-                f.Excess_goldenparachute_payments_ = CDec(PrintTaxForms.GetNumber(parachute))
+                f.Excess_goldenparachute_payments_ = PrintTaxForms.GetNumber(parachute)
             End If
 
             If Not String.IsNullOrEmpty(fedTXWH) Then
-                f.Federal_tax_withheld_ = CDec(PrintTaxForms.GetNumber(fedTXWH))
+                f.Federal_tax_withheld_ = PrintTaxForms.GetNumber(fedTXWH)
             End If
 
             ' State codes and ids are always assigned, empty when absent, unlike the amounts.
@@ -967,20 +967,20 @@ Outahere:
             f.StatePayers_state_no_A_ = pstateID1.Trim
 
             If Not String.IsNullOrEmpty(statexinc1) Then
-                f.State_income_A_ = CDec(PrintTaxForms.GetNumber(statexinc1))
+                f.State_income_A_ = PrintTaxForms.GetNumber(statexinc1)
             End If
 
             If Not String.IsNullOrEmpty(statetx1) Then
-                f.State_tax_withheld_A_ = CDec(PrintTaxForms.GetNumber(statetx1))
+                f.State_tax_withheld_A_ = PrintTaxForms.GetNumber(statetx1)
             End If
             f.StatePayers_state_b1_ = pstate2.Trim
             f.StatePayers_state_no_B_ = pstateID2.Trim
 
             If Not String.IsNullOrEmpty(statexinc2) Then
-                f.State_income_B_ = CDec(PrintTaxForms.GetNumber(statexinc2))
+                f.State_income_B_ = PrintTaxForms.GetNumber(statexinc2)
             End If
             If Not String.IsNullOrEmpty(statetx2) Then
-                f.State_tax_withheld_B_ = CDec(PrintTaxForms.GetNumber(statetx2))
+                f.State_tax_withheld_B_ = PrintTaxForms.GetNumber(statetx2)
             End If
 
             output.Add(f)

@@ -945,40 +945,40 @@ Public Class PrintTax1099Patr
             ' Adjustment fills SSTB_items_. Amounts pass through GetNumber and then CDec, which
             ' throws on text it cannot convert.
             If Not String.IsNullOrEmpty(patronage) Then
-                formData.Patronage_dividends_ = CDec(PrintTaxForms.GetNumber(patronage))
+                formData.Patronage_dividends_ = PrintTaxForms.GetNumber(patronage)
             End If
             If Not String.IsNullOrEmpty(non) Then
-                formData.Nonpatronage_distributions_ = CDec(PrintTaxForms.GetNumber(non))
+                formData.Nonpatronage_distributions_ = PrintTaxForms.GetNumber(non)
             End If
             If Not String.IsNullOrEmpty(perunit) Then
-                formData.retain_allocations_ = CDec(PrintTaxForms.GetNumber(perunit))
+                formData.retain_allocations_ = PrintTaxForms.GetNumber(perunit)
             End If
             If Not String.IsNullOrEmpty(fed_tax) Then
-                formData.Fed_incometax_withheld_ = CDec(PrintTaxForms.GetNumber(fed_tax))
+                formData.Fed_incometax_withheld_ = PrintTaxForms.GetNumber(fed_tax)
             End If
             If Not String.IsNullOrEmpty(nonQualified) Then
-                formData.Redemption_nonqualified_notices_ = CDec(PrintTaxForms.GetNumber(nonQualified))
+                formData.Redemption_nonqualified_notices_ = PrintTaxForms.GetNumber(nonQualified)
             End If
             If Not String.IsNullOrEmpty(redemption) Then
-                formData.deduction_ = CDec(PrintTaxForms.GetNumber(redemption))
+                formData.deduction_ = PrintTaxForms.GetNumber(redemption)
             End If
             If Not String.IsNullOrEmpty(domestic) Then
-                formData.Qualified_payments_ = CDec(PrintTaxForms.GetNumber(domestic))
+                formData.Qualified_payments_ = PrintTaxForms.GetNumber(domestic)
             End If
             If Not String.IsNullOrEmpty(qualified) Then
-                formData.Qualified_items_ = CDec(PrintTaxForms.GetNumber(qualified))
+                formData.Qualified_items_ = PrintTaxForms.GetNumber(qualified)
             End If
             If Not String.IsNullOrEmpty(investment) Then
-                formData.Investment_credit_ = CDec(PrintTaxForms.GetNumber(investment))
+                formData.Investment_credit_ = PrintTaxForms.GetNumber(investment)
             End If
             If Not String.IsNullOrEmpty(work) Then
-                formData.Work_credit_ = CDec(PrintTaxForms.GetNumber(work))
+                formData.Work_credit_ = PrintTaxForms.GetNumber(work)
             End If
             If Not String.IsNullOrEmpty(adjustment) Then
-                formData.SSTB_items_ = CDec(PrintTaxForms.GetNumber(adjustment))
+                formData.SSTB_items_ = PrintTaxForms.GetNumber(adjustment)
             End If
             If Not String.IsNullOrEmpty(other) Then
-                formData._10a_Other_credits_ = CDec(PrintTaxForms.GetNumber(other))
+                formData._10a_Other_credits_ = PrintTaxForms.GetNumber(other)
             End If
 
             ' Stream the pages out, mimicking iterating pages

@@ -975,9 +975,9 @@ Public Class PrintTax1099Sa
             If Not String.IsNullOrEmpty(Account_number_) Then Print_5123_LSAA_1099SA_2022.Account_number_ = Account_number_
             If Not String.IsNullOrEmpty(Distribution_code_) Then Print_5123_LSAA_1099SA_2022.Distribution_code_ = Distribution_code_
 
-            If Not String.IsNullOrEmpty(Gross_distribution_) Then Print_5123_LSAA_1099SA_2022.Gross_distribution_ = CDec(PrintTaxForms.GetNumber(Gross_distribution_))
-            If Not String.IsNullOrEmpty(Earnings_on_excess_cont_) Then Print_5123_LSAA_1099SA_2022.Earnings_on_excess_cont_ = CDec(PrintTaxForms.GetNumber(Earnings_on_excess_cont_))
-            If Not String.IsNullOrEmpty(FMV_date_of_death_) Then Print_5123_LSAA_1099SA_2022.FMV_date_of_death_ = CDec(PrintTaxForms.GetNumber(FMV_date_of_death_))
+            If Not String.IsNullOrEmpty(Gross_distribution_) Then Print_5123_LSAA_1099SA_2022.Gross_distribution_ = PrintTaxForms.GetNumber(Gross_distribution_)
+            If Not String.IsNullOrEmpty(Earnings_on_excess_cont_) Then Print_5123_LSAA_1099SA_2022.Earnings_on_excess_cont_ = PrintTaxForms.GetNumber(Earnings_on_excess_cont_)
+            If Not String.IsNullOrEmpty(FMV_date_of_death_) Then Print_5123_LSAA_1099SA_2022.FMV_date_of_death_ = PrintTaxForms.GetNumber(FMV_date_of_death_)
             ' If several flags are true, the last one checked wins. Placeholder rows with all
             ' flags false leave the account type unset.
             If IsHSA Then Print_5123_LSAA_1099SA_2022.Type_of_account_ = FireFormInterfaces.Forms2022.e_1099_SAType_of_account_.ar1

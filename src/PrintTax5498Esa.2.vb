@@ -848,10 +848,10 @@ Public Class PrintTax5498Esa
             If Not String.IsNullOrEmpty(contributions) Then
                 ' If GetNumber returns text that is not numeric, CDec throws and the whole
                 ' print stops in the caller's catch.
-                f5498Esa.Coverdell_ESA_contributions_ = CDec(PrintTaxForms.GetNumber(contributions))
+                f5498Esa.Coverdell_ESA_contributions_ = PrintTaxForms.GetNumber(contributions)
             End If
             If Not String.IsNullOrEmpty(rollovercontributions) Then
-                f5498Esa.Rollover_contributions_ = CDec(PrintTaxForms.GetNumber(rollovercontributions))
+                f5498Esa.Rollover_contributions_ = PrintTaxForms.GetNumber(rollovercontributions)
             End If
             data.Add(f5498Esa)
             MyMsg.FlushMemory()

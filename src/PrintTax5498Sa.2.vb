@@ -951,19 +951,19 @@ Public Class PrintTax5498Sa
             End If
 
             If Not String.IsNullOrEmpty(iTotalContributions) Then
-                f.Archer_MSA_made_2018_ = CDec(PrintTaxForms.GetNumber(iTotalContributions))
+                f.Archer_MSA_made_2018_ = PrintTaxForms.GetNumber(iTotalContributions)
             End If
             If Not String.IsNullOrEmpty(iContributionCurrentYear) Then
-                f.Total_contributions_made_2018_ = CDec(PrintTaxForms.GetNumber(iContributionCurrentYear))
+                f.Total_contributions_made_2018_ = PrintTaxForms.GetNumber(iContributionCurrentYear)
             End If
             If Not String.IsNullOrEmpty(iContributionNextYear) Then
-                f.Total_contrib_2019_ = CDec(PrintTaxForms.GetNumber(iContributionNextYear))
+                f.Total_contrib_2019_ = PrintTaxForms.GetNumber(iContributionNextYear)
             End If
             If Not String.IsNullOrEmpty(iRollover) Then
-                f.Rollover_contributions_ = CDec(PrintTaxForms.GetNumber(iRollover))
+                f.Rollover_contributions_ = PrintTaxForms.GetNumber(iRollover)
             End If
             If Not String.IsNullOrEmpty(iFairMarket) Then
-                f.FMV_ = CDec(PrintTaxForms.GetNumber(iFairMarket))
+                f.FMV_ = PrintTaxForms.GetNumber(iFairMarket)
             End If
 
 
