@@ -120,7 +120,7 @@ Public Class PrintTax1094B
                     tin = String.Empty
                     DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = If(str.Length > 1, str(1), String.Empty)
                 Else
-                    tin = CType(str(0), String)
+                    tin = str(0)
                     tin = DataEncryption.Decrypt(tin)
                     DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(str(0), tin)
                 End If
@@ -153,7 +153,7 @@ Public Class PrintTax1094B
                     tin = String.Empty
                     DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName") = If(str.Length > 1, str(1), String.Empty)
                 Else
-                    tin = CType(str(0), String)
+                    tin = str(0)
                     tin = DataEncryption.Decrypt(tin)
                     DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i2)("TaxIdAndEntityName").ToString.Replace(str(0), tin)
                 End If

@@ -202,7 +202,7 @@ Public Class PrintTax1099Ltc
 				strEncryptedTaxId = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
 				Dim strDecryptedData = DataEncryption.Decrypt(strEncryptedTaxId)
 				DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = _
-					DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, CStr(strDecryptedData))
+					DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, strDecryptedData)
 			Next
 			ds = New DataSet
 			ds.Tables.Add(DtNotPrintRecipients)
@@ -253,7 +253,7 @@ Public Class PrintTax1099Ltc
 				strEncryptedTaxId = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
 				Dim strDecryptedData = DataEncryption.Decrypt(strEncryptedTaxId)
 				DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = _
-					DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, CStr(strDecryptedData))
+					DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(strEncryptedTaxId, strDecryptedData)
 			Next
 
 			ds.Tables.Add(DtPrintedRecipients)

@@ -102,7 +102,7 @@ Public Class PrintTax1099Misc
                 ' The encrypted TaxId is taken to be the first 24 characters, as it leads the
                 ' concatenated text. A shorter value makes Substring throw, and the outer handler
                 ' shows the message.
-                Dim encryptedTaxId = CStr(DtNotPrintRecipients.Rows(c).Item("TaxIdAndEntityName").ToString()).Substring(0, 24)
+                Dim encryptedTaxId = DtNotPrintRecipients.Rows(c).Item("TaxIdAndEntityName").ToString().Substring(0, 24)
                 Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
                 DtNotPrintRecipients.Rows(c).Item("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(c).Item("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId)
 
@@ -149,7 +149,7 @@ Public Class PrintTax1099Misc
             'This is for the encrypted field
             For c As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
 
-                Dim encryptedTaxId = CStr(DtPrintedRecipients.Rows(c).Item("TaxIdAndEntityName").ToString()).Substring(0, 24)
+                Dim encryptedTaxId = DtPrintedRecipients.Rows(c).Item("TaxIdAndEntityName").ToString().Substring(0, 24)
                 Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
                 DtPrintedRecipients.Rows(c).Item("TaxIdAndEntityName") = DtPrintedRecipients.Rows(c).Item("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId)
             Next

@@ -134,7 +134,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 				' TaxId. A shorter row throws, and the outer Catch shows the message.
 				Dim encryptedTaxId As String = DtNotPrintRecipients.Rows(j)("TaxIdAndEntityName").ToString().Substring(0, 24)
 				Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
-				DtNotPrintRecipients.Rows(j)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(j)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, CStr(decryptedTaxId))
+				DtNotPrintRecipients.Rows(j)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(j)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId)
 			Next
 
 
@@ -198,7 +198,7 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 			For j As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
 				Dim encryptedTaxId As String = DtPrintedRecipients.Rows(j)("TaxIdAndEntityName").ToString().Substring(0, 24)
 				Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
-				DtPrintedRecipients.Rows(j)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(j)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, CStr(decryptedTaxId))
+				DtPrintedRecipients.Rows(j)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(j)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId)
 			Next
 
 			ds.Tables.Add(DtPrintedRecipients)

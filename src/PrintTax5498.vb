@@ -502,7 +502,7 @@ Public Class PrintTax5498
     Public Sub Print5498Preprinted(ByRef cr As ReportDocument, ByRef topmargin As String,
                                    ByRef bottommargin As String, ByRef leftright As String, ByVal formatTwo As Boolean)
         Try
-            Dim margins As PageMargins = CType(cr.PrintOptions.PageMargins, PageMargins)
+            Dim margins As PageMargins = cr.PrintOptions.PageMargins
 
             Dim GroupHeaderSection1 As Section = cr.ReportDefinition.Sections("GroupHeaderSection1")
             Dim GroupFooterSection1 As Section = cr.ReportDefinition.Sections("GroupFooterSection1")
