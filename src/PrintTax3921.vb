@@ -86,7 +86,7 @@ Public Class PrintTax3921
             Dim blanks As String
             ' The display text has 100 spaces between the name and the ClientId. The ClientId
             ' is still part of the text, so the search filter can match it.
-            blanks = New String(" ", 100) 'bug fix for 2704
+            blanks = New String(" ", 100)
             ' If the sort text matches none of these options, strOrder stays empty and the
             ' query has no ORDER BY.
             If sorting = "Select Sort Option" Then
