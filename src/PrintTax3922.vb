@@ -71,9 +71,9 @@ ByRef lstbottom As ListBox, ByRef taxform As String, ByRef sorting As String, By
  ByRef isCorrected As Boolean, ByRef isEfiled As Integer, ByRef searchtop As Boolean) As String
 		Try
 			Dim sql As String = String.Empty ' For DB operation
-			Dim TaxIdAndEntityName1 As String ' Temporary storage
-			Dim TaxIdAndEntityName2 As String ' Temporary storage
-			Dim Tax As String ' Temporary storage
+			Dim sqlNotPrinted As String ' Temporary storage
+			Dim sqlPrinted As String ' Temporary storage
+			Dim formTable As String ' Temporary storage
 			Dim orderby As String = String.Empty
 
 			If sorting = "Select Sort Option" Then
@@ -96,37 +96,37 @@ ByRef lstbottom As ListBox, ByRef taxform As String, ByRef sorting As String, By
 				orderby = "ORDER BY bus.EntityName2"
 			End If
 
-			TaxIdAndEntityName1 = String.Empty
-			TaxIdAndEntityName2 = String.Empty
+			sqlNotPrinted = String.Empty
+			sqlPrinted = String.Empty
 
-			Tax = "IrsFormData3922"
-			If Tax = String.Empty Then Exit Function
+			formTable = "IrsFormData3922"
+			If formTable = String.Empty Then Exit Function
 			Dim s As String = New String(" "c, 100)
 
-			TaxIdAndEntityName1 =
+			sqlNotPrinted =
 "Select " &
 "recip.Id as Id, " &
 "bus.TaxId || ' - ' || " &
 "bus.PersNameLast || ' ' || " &
 "bus.PersNameFirst || ' ' || " &
 " bus.PersNameMiddle || '  ' || " &
-"bus.EntityName2 || '" & s & "' || " & Tax & ".ClientId as TaxIdAndEntityName " &
-" From BusinessEntity bus, Recipient recip, " & Tax &
+"bus.EntityName2 || '" & s & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+" From BusinessEntity bus, Recipient recip, " & formTable &
 " where recip.RecipientEntityId = bus.Id And " &
-Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId = " & Id
+formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & Id
 
 			If isCorrected Then
-				TaxIdAndEntityName1 = TaxIdAndEntityName1 + " And " & Tax & ".IsCorrected = 1 "
+				sqlNotPrinted = sqlNotPrinted + " And " & formTable & ".IsCorrected = 1 "
 			End If
 
 			' An isEfiled value of 2 means no IsEfile filter.
 			If isEfiled <> 2 Then
-				TaxIdAndEntityName1 = TaxIdAndEntityName1 + " And " & Tax & ".IsEfile = " & isEfiled & " " & orderby
+				sqlNotPrinted = sqlNotPrinted + " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
 			Else
-				TaxIdAndEntityName1 = TaxIdAndEntityName1 & " " & orderby
+				sqlNotPrinted = sqlNotPrinted & " " & orderby
 			End If
 
-			DtNotPrintRecipients = _currMdiHostVm.GetDetails(TaxIdAndEntityName1)
+			DtNotPrintRecipients = _currMdiHostVm.GetDetails(sqlNotPrinted)
 
 			' put back the TIN in the right format as there is a formating inconsistency...
 			For j As Integer = 0 To DtNotPrintRecipients.Rows.Count - 1
@@ -170,29 +170,29 @@ Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 0 and recip.FilerId 
 				bs.Sort = "TaxIdAndEntityName ASC"
 			End If
 
-			TaxIdAndEntityName2 =
+			sqlPrinted =
 			"Select " &
 			"recip.Id as Id, " &
 			"bus.TaxId || ' - ' || " &
 			"bus.PersNameLast || ' ' || " &
 			"bus.PersNameFirst || ' ' || " &
 			" bus.PersNameMiddle || '  ' || " &
-			"bus.EntityName2 || '" & s & "' || " & Tax & ".ClientId as TaxIdAndEntityName " &
+			"bus.EntityName2 || '" & s & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
 			" From BusinessEntity bus, Recipient recip, " &
-			Tax & " where recip.RecipientEntityId = bus.Id And " &
-			" " & Tax & ".RecipientId = recip.Id  And " & Tax & ".IsPrinted = 1 and recip.FilerId = " & Id
+			formTable & " where recip.RecipientEntityId = bus.Id And " &
+			" " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & Id
 
 			If isCorrected Then
-				TaxIdAndEntityName2 = TaxIdAndEntityName2 + " And " & Tax & ".IsCorrected = 1 "
+				sqlPrinted = sqlPrinted + " And " & formTable & ".IsCorrected = 1 "
 			End If
 
 			If isEfiled <> 2 Then
-				TaxIdAndEntityName2 = TaxIdAndEntityName2 + " And " & Tax & ".IsEfile = " & isEfiled & " " & orderby
+				sqlPrinted = sqlPrinted + " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
 			Else
-				TaxIdAndEntityName2 = TaxIdAndEntityName2 & " " & orderby
+				sqlPrinted = sqlPrinted & " " & orderby
 			End If
 
-			DtPrintedRecipients = _currMdiHostVm.GetDetails(TaxIdAndEntityName2)
+			DtPrintedRecipients = _currMdiHostVm.GetDetails(sqlPrinted)
 
 			' put back the TIN in the right format as there is a formating inconsistency...
 			For j As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
