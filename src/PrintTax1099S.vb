@@ -90,7 +90,7 @@ Public Class PrintTax1099S
         Try
             Dim SQLStr As String
             Dim spaces As String
-            Dim Query As String = String.Empty
+            Dim formTable As String = String.Empty
             Dim strSort As String = String.Empty
 
             Dim dsname As DataSet
@@ -113,22 +113,22 @@ Public Class PrintTax1099S
                 strSort = "ORDER BY bus.EntityName2"
             End If
 
-            Query = "IrsFormData1099s"
-            If Query = String.Empty Then Exit Function
+            formTable = "IrsFormData1099s"
+            If formTable = String.Empty Then Exit Function
 
             '===============================================================================================================================================================
             'NOT PRINTED
             '===============================================================================================================================================================
             SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
-                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
-                      & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And " _
-                       & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 0 and recip.FilerId = " + CStr(Id)
+                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + formTable + ".ClientId as TaxIdAndEntityName " _
+                      & " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id And " _
+                       & formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 0 and recip.FilerId = " + CStr(Id)
 
             If isCorrected = True Then
-                SQLStr = SQLStr + " And " + Query + ".IsCorrected = 1 "
+                SQLStr = SQLStr + " And " + formTable + ".IsCorrected = 1 "
             End If
             If isEfiled <> 2 Then
-                SQLStr = SQLStr + " And " + Query + ".IsEfile = " + CStr(isEfiled) & " " & strSort
+                SQLStr = SQLStr + " And " + formTable + ".IsEfile = " + CStr(isEfiled) & " " & strSort
             Else
                 SQLStr = SQLStr + " " + strSort
 
@@ -165,17 +165,17 @@ Public Class PrintTax1099S
             'PRINTED
             '========================================================================================================================================================
             SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
-                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + Query + ".ClientId as TaxIdAndEntityName " _
-                      & " From BusinessEntity bus, Recipient recip, " + Query + " where recip.RecipientEntityId = bus.Id And  " _
-                       & Query + ".RecipientId = recip.Id  And " + Query + ".IsPrinted = 1 and recip.FilerId = " + CStr(Id)
+                      & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + formTable + ".ClientId as TaxIdAndEntityName " _
+                      & " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id And  " _
+                       & formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 1 and recip.FilerId = " + CStr(Id)
 
             If isCorrected = True Then
-                SQLStr = SQLStr + " And " + Query + ".IsCorrected = 1 "
+                SQLStr = SQLStr + " And " + formTable + ".IsCorrected = 1 "
             End If
 
 
             If isEfiled <> 2 Then
-                SQLStr = SQLStr + " And " + Query + ".IsEfile = " + CStr(isEfiled) & " " & strSort
+                SQLStr = SQLStr + " And " + formTable + ".IsEfile = " + CStr(isEfiled) & " " & strSort
             Else
                 SQLStr = SQLStr + " " + strSort
             End If
