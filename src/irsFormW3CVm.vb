@@ -104,7 +104,7 @@ Public Class IrsFormW3CVm
             ' the previous payer.
             DtFiler.Clear()
             Dim sqlParameters(1) As SQLiteParameter
-            sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
+            sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
             ds = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.GetFilerInfo, sqlParameters)
             DtFiler = ds.Tables(0)
 
@@ -119,8 +119,8 @@ Public Class IrsFormW3CVm
         Try
             Dim sqlParameters(2) As SQLiteParameter
 
-            sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
-            sqlParameters(1) = New SQLiteParameter("@IsNotEfile", CType(notEfileFiling, Integer))
+            sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
+            sqlParameters(1) = New SQLiteParameter("@IsNotEfile", notEfileFiling)
             ds = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.GetW3CYearCorrectedByFiler, sqlParameters)
             ' On failure DtYearCorrected keeps whatever it held before, possibly Nothing.
             DtYearCorrected = ds.Tables(0)
@@ -135,8 +135,8 @@ Public Class IrsFormW3CVm
         Try
             Dim sqlParameters(2) As SQLiteParameter
 
-            sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
-            sqlParameters(1) = New SQLiteParameter("@YearCorrected", CType(yearCorrect, Integer))
+            sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
+            sqlParameters(1) = New SQLiteParameter("@YearCorrected", yearCorrect)
             ds = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.Getw3COtherDataByYear, sqlParameters)
             ' On failure DtOtherData keeps its previous value.
             DtOtherData = ds.Tables(0)
@@ -164,13 +164,13 @@ Public Class IrsFormW3CVm
         KvKeyFlagTemp = stateNameReported : KvValueFlagTemp = stateNumberReported
         Try
             Dim sqlParameters(6) As SQLiteParameter
-            sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
-            sqlParameters(1) = New SQLiteParameter("@IsNotEfile", CType(notEfileFiling, Integer))
-            sqlParameters(2) = New SQLiteParameter("@StateCodeCorrect", CType(stateNameCorrect, String))
-            sqlParameters(3) = New SQLiteParameter("@StateIdCorrect", CType(stateNumberCorrect, String))
-            sqlParameters(4) = New SQLiteParameter("@StateCodeReported", CType(stateNameReported, String))
-            sqlParameters(5) = New SQLiteParameter("@StateIdReported", CType(stateNumberReported, String))
-            sqlParameters(6) = New SQLiteParameter("@YearCorrected", CType(yearCorrect, Integer))
+            sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
+            sqlParameters(1) = New SQLiteParameter("@IsNotEfile", notEfileFiling)
+            sqlParameters(2) = New SQLiteParameter("@StateCodeCorrect", stateNameCorrect)
+            sqlParameters(3) = New SQLiteParameter("@StateIdCorrect", stateNumberCorrect)
+            sqlParameters(4) = New SQLiteParameter("@StateCodeReported", stateNameReported)
+            sqlParameters(5) = New SQLiteParameter("@StateIdReported", stateNumberReported)
+            sqlParameters(6) = New SQLiteParameter("@YearCorrected", yearCorrect)
             ' A correct state code of "X" skips building the temporary table and Box 12 sums, and
             ' runs the other-data query with the same parameter array instead.
             If stateNameCorrect <> "X" Then
@@ -242,9 +242,9 @@ Public Class IrsFormW3CVm
         Dim correctedLocalTax As String
         Try
             Dim sqlParameters(3) As SQLiteParameter
-            sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
-            sqlParameters(1) = New SQLiteParameter("@IsNotEfile", CType(notEfileFiling, Integer))
-            sqlParameters(2) = New SQLiteParameter("@YearCorrected", CType(yearToCorrect, Integer))
+            sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
+            sqlParameters(1) = New SQLiteParameter("@IsNotEfile", notEfileFiling)
+            sqlParameters(2) = New SQLiteParameter("@YearCorrected", yearToCorrect)
             ' The steps run in a fixed order. First the old temporary state data is cleared, then
             ' it is seeded and collected for this filer and year. Next the totals are read,
             ' written back as the initial total row, and the per-state list is selected last.
@@ -295,28 +295,28 @@ Public Class IrsFormW3CVm
         Try
 
             Dim sqlParameters(22) As SQLiteParameter
-            sqlParameters(0) = New SQLiteParameter("@IsSickPay", CType(Me.IsSickPay, Boolean))
-            sqlParameters(1) = New SQLiteParameter("@YearCorrected", CType(Me.YearCorrected, String))
-            sqlParameters(2) = New SQLiteParameter("@EmployerContactPerson", CType(Me.ContactPerson, String))
-            sqlParameters(3) = New SQLiteParameter("@EmployerPhoneNum", CType(Me.PhoneNum, String))
-            sqlParameters(4) = New SQLiteParameter("@OfficeOnly", CType(Me.OfficeOnly, String))
-            sqlParameters(5) = New SQLiteParameter("@EmployerFaxNum", CType(Me.FaxNum, String))
-            sqlParameters(6) = New SQLiteParameter("@EmployerEmailAddress", CType(Me.Email, String))
-            sqlParameters(7) = New SQLiteParameter("@KindOfPayer", CType(KindOfPayer, String))
-            sqlParameters(8) = New SQLiteParameter("@KindOfEmployer", CType(KindOfEmployer, String))
-            sqlParameters(9) = New SQLiteParameter("@EinCorrected", CType(Me.EinCorrect, String))
-            sqlParameters(10) = New SQLiteParameter("@EinReported", CType(Me.EinReported, String))
-            sqlParameters(11) = New SQLiteParameter("@ThirdPartyTaxReported", CType(Me.ThirdPartyTaxReported, String))
-            sqlParameters(12) = New SQLiteParameter("@ThirdPartyTaxCorrect", CType(Me.ThirdPartyTaxCorrect, String))
-            sqlParameters(13) = New SQLiteParameter("@EstablishmentReported", CType(Me.EstablishmentReported, String))
-            sqlParameters(14) = New SQLiteParameter("@EstablishmentCorrected", CType(Me.EstablishmentCorrect, String))
-            sqlParameters(15) = New SQLiteParameter("@Explanation1", CType(Me.Explanation1, String))
-            sqlParameters(16) = New SQLiteParameter("@Explanation2", CType(Me.Explanation2, String))
-            sqlParameters(17) = New SQLiteParameter("@IsYes", CType(Me.IsYes, Boolean))
-            sqlParameters(18) = New SQLiteParameter("@IsNo", CType(Me.IsNo, Boolean))
-            sqlParameters(19) = New SQLiteParameter("@ReturnDate", CType(Me.ReturnDate, String))
-            sqlParameters(20) = New SQLiteParameter("@Id", CType(Me.Id, Integer))
-            sqlParameters(21) = New SQLiteParameter("@FilerId", CType(Me.CurrRecipientVm.ParentFilerVm.Id, Integer))
+            sqlParameters(0) = New SQLiteParameter("@IsSickPay", Me.IsSickPay)
+            sqlParameters(1) = New SQLiteParameter("@YearCorrected", Me.YearCorrected)
+            sqlParameters(2) = New SQLiteParameter("@EmployerContactPerson", Me.ContactPerson)
+            sqlParameters(3) = New SQLiteParameter("@EmployerPhoneNum", Me.PhoneNum)
+            sqlParameters(4) = New SQLiteParameter("@OfficeOnly", Me.OfficeOnly)
+            sqlParameters(5) = New SQLiteParameter("@EmployerFaxNum", Me.FaxNum)
+            sqlParameters(6) = New SQLiteParameter("@EmployerEmailAddress", Me.Email)
+            sqlParameters(7) = New SQLiteParameter("@KindOfPayer", KindOfPayer)
+            sqlParameters(8) = New SQLiteParameter("@KindOfEmployer", KindOfEmployer)
+            sqlParameters(9) = New SQLiteParameter("@EinCorrected", Me.EinCorrect)
+            sqlParameters(10) = New SQLiteParameter("@EinReported", Me.EinReported)
+            sqlParameters(11) = New SQLiteParameter("@ThirdPartyTaxReported", Me.ThirdPartyTaxReported)
+            sqlParameters(12) = New SQLiteParameter("@ThirdPartyTaxCorrect", Me.ThirdPartyTaxCorrect)
+            sqlParameters(13) = New SQLiteParameter("@EstablishmentReported", Me.EstablishmentReported)
+            sqlParameters(14) = New SQLiteParameter("@EstablishmentCorrected", Me.EstablishmentCorrect)
+            sqlParameters(15) = New SQLiteParameter("@Explanation1", Me.Explanation1)
+            sqlParameters(16) = New SQLiteParameter("@Explanation2", Me.Explanation2)
+            sqlParameters(17) = New SQLiteParameter("@IsYes", Me.IsYes)
+            sqlParameters(18) = New SQLiteParameter("@IsNo", Me.IsNo)
+            sqlParameters(19) = New SQLiteParameter("@ReturnDate", Me.ReturnDate)
+            sqlParameters(20) = New SQLiteParameter("@Id", Me.Id)
+            sqlParameters(21) = New SQLiteParameter("@FilerId", Me.CurrRecipientVm.ParentFilerVm.Id)
 
             Dim rows As Integer
             rows = DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateFormW3C, sqlParameters)
@@ -358,10 +358,10 @@ Public Class IrsFormW3CVm
             Dim sumOfCorrected As Decimal
 
             Dim sqlParameters(4) As SQLiteParameter
-            sqlParameters(0) = New SQLiteParameter("@FilerId", CType(filerId, Integer))
-            sqlParameters(1) = New SQLiteParameter("@YearCorrected", CType(yearToCorrect, Integer))
-            sqlParameters(2) = New SQLiteParameter("@StateCodeCorrect", CType(stateNumberCorrect, String))
-            sqlParameters(3) = New SQLiteParameter("@StateCodeReported", CType(stateNumberReported, String))
+            sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
+            sqlParameters(1) = New SQLiteParameter("@YearCorrected", yearToCorrect)
+            sqlParameters(2) = New SQLiteParameter("@StateCodeCorrect", stateNumberCorrect)
+            sqlParameters(3) = New SQLiteParameter("@StateCodeReported", stateNumberReported)
             dt = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.CalculateBox12TempW3C, sqlParameters).Tables(0)
             ' Columns ending in 0 feed the reported total and columns ending in 1 feed the
             ' corrected total, each summed over all rows. Example: two rows with AmtA0 100 and 50
