@@ -79,7 +79,7 @@ Public Class IrsFormW3CVm
 
     ' The filing flag and state pair of the last RetrieveTaxData, which UpdateTaxData loads again.
     Private _isNotEfiling As Integer
-    Private KvKeyFlagFiler, KvValueFlagFiler, KvKeyFlagTemp, KvValueFlagTemp As String
+    Private _lastStateCodeCorrect, _lastStateIdCorrect, _lastStateCodeReported, _lastStateIdReported As String
 #End Region
 
 
@@ -160,8 +160,8 @@ Public Class IrsFormW3CVm
                                    ByRef yearCorrect As Integer) As DataTable
         Dim ds As DataSet
         _isNotEfiling = notEfileFiling
-        KvKeyFlagFiler = stateNameCorrect : KvValueFlagFiler = stateNumberCorrect
-        KvKeyFlagTemp = stateNameReported : KvValueFlagTemp = stateNumberReported
+        _lastStateCodeCorrect = stateNameCorrect : _lastStateIdCorrect = stateNumberCorrect
+        _lastStateCodeReported = stateNameReported : _lastStateIdReported = stateNumberReported
         Try
             Dim sqlParameters(6) As SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
@@ -327,7 +327,7 @@ Public Class IrsFormW3CVm
                 ' The reload rebuilds the temporary tables and refreshes DtTax. The returned table
                 ' is not used. A non-numeric YearCorrected fails the conversion to Integer here,
                 ' after the save message has already been shown, and ends up in errDic.
-                Dim dt = RetrieveTaxData(CurrRecipientVm.ParentFilerVm.Id, _isNotEfiling, KvKeyFlagFiler, KvValueFlagFiler, KvKeyFlagTemp, KvValueFlagTemp, YearCorrected)
+                Dim dt = RetrieveTaxData(CurrRecipientVm.ParentFilerVm.Id, _isNotEfiling, _lastStateCodeCorrect, _lastStateIdCorrect, _lastStateCodeReported, _lastStateIdReported, YearCorrected)
 
             End If
         Catch ex As Exception
@@ -342,7 +342,7 @@ Public Class IrsFormW3CVm
     ''' Sums the Box 12 amounts for one filer, year and pair of state codes, then writes the
     ''' reported and corrected totals with UpdateTempW3CBox12.
     ''' </summary>
-    Private Sub CalculateTempBox12(ByRef filerId As Integer, ByRef stateNumberCorrect As String, ByRef stateNumberReported As String, ByRef yearToCorrect As Integer)
+    Private Sub CalculateTempBox12(ByRef filerId As Integer, ByRef correctStateCode As String, ByRef reportedStateCode As String, ByRef yearToCorrect As Integer)
         Try
             Dim dt As DataTable
             Dim sum1 As Decimal
@@ -360,8 +360,8 @@ Public Class IrsFormW3CVm
             Dim sqlParameters(4) As SQLiteParameter
             sqlParameters(0) = New SQLiteParameter("@FilerId", filerId)
             sqlParameters(1) = New SQLiteParameter("@YearCorrected", yearToCorrect)
-            sqlParameters(2) = New SQLiteParameter("@StateCodeCorrect", stateNumberCorrect)
-            sqlParameters(3) = New SQLiteParameter("@StateCodeReported", stateNumberReported)
+            sqlParameters(2) = New SQLiteParameter("@StateCodeCorrect", correctStateCode)
+            sqlParameters(3) = New SQLiteParameter("@StateCodeReported", reportedStateCode)
             dt = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.CalculateBox12TempW3C, sqlParameters).Tables(0)
             ' Columns ending in 0 feed the reported total and columns ending in 1 feed the
             ' corrected total, each summed over all rows. Example: two rows with AmtA0 100 and 50
