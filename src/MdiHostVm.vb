@@ -49,7 +49,7 @@ Public Class MdiHostVm
          _ListOfCountries = value
       End Set
    End Property
-   ' US: 77264: this property will contain a list of valid Ein prefixes
+   ' this property will contain a list of valid Ein prefixes
    Private _ListOfEinValidationPrefixes As List(Of EinValidPrefixInfo) = New List(Of EinValidPrefixInfo)()
    Public Property ListOfEinValidationPrefixes As List(Of EinValidPrefixInfo)
       Get
@@ -62,10 +62,9 @@ Public Class MdiHostVm
 
    Public Property DateTimeOfLastDataRetrieval As DateTime
 
-   ' US: 33384
    Public TaxSoftware As String
     Public TaxForm As String
-    ' US: 92364 to know the sorting column
+    ' to know the sorting column
     Public TopColIndex As Integer = -1
 
     Public IsEfileAvailable As Boolean = True
@@ -194,7 +193,7 @@ Public Class MdiHostVm
       Return PositionalSoftwareVersion
    End Function
 
-   ' US: 23929: to show a dialog to user if no internet connection
+   ' to show a dialog to user if no internet connection
    Public Function InternetConnection() As String
       Return "In order to e-file your forms, you must have Internet Access to ensure that you have the latest updates." + Microsoft.VisualBasic.vbCrLf + Microsoft.VisualBasic.vbCrLf +
              "If you have further questions please contact customer support."
@@ -385,7 +384,6 @@ Public Class MdiHostVm
          ' refresh payers with the new bindinglist
          Filers.Clear()
 
-         ' US: 92364
          If TopColIndex = -1 Then
             ' Only TopColIndex values -1, 1 and 2 refill the list. Any other value leaves Filers
             ' empty after the clear.
@@ -421,7 +419,7 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' US13655 Check the setting "Option to E-file"
+   ' Check the setting "Option to E-file"
    Public Function CheckOptionToEfile() As Boolean
       ' Starts True, so a missing Preparer row or read error also reports True. Otherwise only
       ' "NotNow" gives True.
@@ -444,7 +442,7 @@ Public Class MdiHostVm
       Return bStatus
    End Function
 
-   ' US13655 CHeck EFile PopUp
+   ' Check EFile PopUp
    Public Function CheckEfilePopUp() As Boolean
       ' As with CheckOptionToEfile, an error leaves the default True in place.
       Dim bStatus As Boolean = True
@@ -509,7 +507,6 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' US:5334
    Public Function GetDistinctRecords(ByVal dt As DataTable, ByVal columns As String()) As DataTable
       ' Works through DefaultView, so any RowFilter or Sort already set on the view applies. Rows
       ' count as duplicates when all the listed columns match.
@@ -650,7 +647,7 @@ Public Class MdiHostVm
       list.Insert(0, blankObject)
    End Sub
 
-   ' Jira 30034 Display tutorial message 
+   ' Display tutorial message
    Public Function DisplayTutorial() As Boolean
       Dim res As Boolean = False
 
@@ -683,7 +680,7 @@ Public Class MdiHostVm
       MsgBox("Pre-printed option will be available in an upcoming release.", vbInformation, "Print Tax Form")
    End Sub
 
-   ' #50406. This is a procedure to clean up the temp folder -    Added 2/2020
+   ' This is a procedure to clean up the temp folder -    Added 2/2020
    Public Function CleanUpTempFolder() As Boolean
       Try
          ' The Where filter keeps only names that end exactly in the extension. EndsWith is
@@ -752,7 +749,6 @@ Public Class MdiHostVm
       Return result
    End Function
 
-   ' Jira 22460
    'This function will be done different way for other OS.
    Public Function IsInternetConnected() As Boolean
 
@@ -913,7 +909,7 @@ Public Class MdiHostVm
       Return result
    End Function
 
-   ' modified matching all case US: 8812
+   ' modified matching all case
    Public Function ReadValue(ByVal section As String, ByVal key As String, ByVal iniPath As String) As String
       ' GetPrivateProfileString is given a 20-character buffer, so it returns at most 19
       ' characters. Longer values are cut off. The "No Key" default and the mode names compared by
@@ -997,7 +993,7 @@ Public Class MdiHostVm
       Return site
    End Function
 
-   ' #23402: Determine a web service exist - needed for check internet connection
+   ' Determine a web service exist - needed for check internet connection
    Public Function IsWebServiceExist() As Boolean
       Dim bRes As Boolean = False
       If System.IO.File.Exists(EfileQaPath) Then
@@ -1008,14 +1004,13 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' Jira 11711
    Public Sub CheckEfileInfoExist()
       If Not System.IO.File.Exists(EfileInfoPath) Then
          CreateEfileInfo(EfileInfoPath)
       End If
    End Sub
 
-   ' save the email address to Preparer table - Project X - US: 11472
+   ' save the email address to Preparer table - Project X
    Public Sub UpdatePreparerEmail(ByRef email As String)
       ' The email is embedded as a SQL literal with single quotes doubled.
       Dim query As String = "UPDATE Preparer SET PreparerEmail = '" + Replace(email, "'", "''") + "' WHERE PreparerEntityId = 1;"
@@ -1033,7 +1028,7 @@ Public Class MdiHostVm
       UpdateDetails(query)
    End Sub
 
-   ' create the text file contain the login information for e-file 1 - US: 11472
+   ' create the text file contain the login information for e-file 1
    Private Sub CreateEfileInfo(ByRef filename As String)
 
       Try
@@ -1064,7 +1059,6 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' US:11472
    Public Function RetrieveEfileAccount() As String
       Dim result As String = String.Empty
 
@@ -1096,10 +1090,9 @@ Public Class MdiHostVm
       Return result
    End Function
 
-   Public Sub CreateSqLiteTables() ' Task 27199
+   Public Sub CreateSqLiteTables()
    End Sub
 
-   ' 42060
    Public Function CheckExportTable() As Boolean
       Dim bRes As Boolean = True
       Try
@@ -1118,12 +1111,10 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' Jira 24767
    Public Sub DeleteExportPayer()
 
    End Sub
 
-   ' 42060
    Public Sub CreateExportPayerTable()
       UpdateDetails(QueryBuilder.CreateExportPayer())
 
@@ -1131,10 +1122,10 @@ Public Class MdiHostVm
       UpdateDetails(QueryBuilder.ResetBusinessEntityExport())
    End Sub
 
-   Public Sub UpdateSqLiteViews() ' Task 27199
+   Public Sub UpdateSqLiteViews()
    End Sub
 
-   ' create new test websites for development - QA ACA version  - 47652
+   ' create new test websites for development - QA ACA version
    Public Sub UpdateTestSites()
    End Sub
 
@@ -1158,7 +1149,7 @@ Public Class MdiHostVm
       Return result
    End Function
 
-   ' 24855: create more columns for table 1098
+   ' create more columns for table 1098
    Public Function CheckTable1098() As Boolean
       Dim bRes As Boolean = True
       Dim tableLength As Integer = 0
@@ -1179,11 +1170,10 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' 24855: create more columns for table 1099
+   ' create more columns for table 1099
    Public Sub CreateTable1098()
    End Sub
 
-   ' TaxRight 1098E, TaxRight1098T: 36906, LT: 26355
    Public Function CheckTable1099B() As Boolean
       Dim bRes As Boolean = True
 
@@ -1201,9 +1191,7 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' TaxRight 1099B: 25759, CTC #2803
    Public Sub CreateTable1099B()
-      ' items 26823, 51258
       Try
          UpdateDetails(QueryBuilder.ModifyTable1099B())
 
@@ -1213,7 +1201,7 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' Add new D2S field in table 1099G - 63291 - 2021.1.1
+   ' Add new D2S field in table 1099G - 2021.1.1
    Public Function CheckD2SinTable1099G() As Boolean
       Dim res As Boolean = DbUtils.CheckIfColumnExists(DataConnString, "IrsFormData1099G", "IsStateFiling1")
 
@@ -1240,7 +1228,6 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' 25573 - 2021.1.1
    Public Function CheckNewFieldInTable1099Misc() As Boolean
       Dim bRes As Boolean = DbUtils.CheckIfColumnExists(DataConnString, "IrsFormData1099Misc", "AmtCashTips")
 
@@ -1269,7 +1256,6 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' 61104, 63899 - 2021.1.1
    Public Function CheckNewFieldInTable1099R() As Boolean
       Dim bRes As Boolean = DbUtils.CheckIfColumnExists(DataConnString, "IrsFormData1099R", "IsTrumpAccount")
 
@@ -1285,7 +1271,6 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' 61104, 66715, 66988, 77104 - 2021.1.1
    Public Function CheckNewFieldInTable1099S() As Boolean
       Dim bRes As Boolean = DbUtils.CheckIfColumnExists(DataConnString, "IrsFormData1099S", "AmtCashProceeds")
 
@@ -1309,7 +1294,6 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' 51595 - 2021.1.1
    Public Function CheckTTOCinTableW2() As Boolean
       Dim bRes As Boolean = DbUtils.CheckIfColumnExists(DataConnString, "IrsFormDataW2", "TTOC1")
 
@@ -1335,20 +1319,17 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   ' 58909 - 2021.1.1, "Name" column in the Payer table will have both the names - "BusinessName" and "AnotherBusinessName" for filers for SelfCompliance
+   ' 2021.1.1, "Name" column in the Payer table will have both the names - "BusinessName" and "AnotherBusinessName" for filers for SelfCompliance
    Public Sub ArrangePayerNameIfSelfComp()
       UpdateDetails(QueryBuilder.ArrangePayerNameIfSelfComp)
    End Sub
 
-   ' TaxRight1099INT: 19741; LT: 25354
    Public Sub ModifyTable1099INT()
    End Sub
 
-   ' TaxRight 1099B checkbox - 27082, 1099LTC: 16611
    Public Sub Create1099Ltctable()
    End Sub
 
-   ' TaxRight1099PATR: 28156, LT: 26354
    Public Function CheckTable1099Patr() As Boolean
       Dim bRes As Boolean = True
       Try
@@ -1368,16 +1349,14 @@ Public Class MdiHostVm
    Public Sub ModifyTable1099Patr()
    End Sub
 
-   ' TaxRight1099 AB: 19779, LT: 16413, CTC 2553
    Public Sub ModifyView5498()
 
    End Sub
 
-   ' CTC #2803
    Public Sub ModifyTotalsView()
    End Sub
 
-   ' ACA 63637 to modify table 1095C
+   ' ACA: to modify table 1095C
    Public Function Check1095Table() As Boolean
       Dim bRes As Boolean = True
       Try
@@ -1400,20 +1379,19 @@ Public Class MdiHostVm
       UpdateDetails(QueryBuilder.CreateView1095C())
    End Sub
 
-   ' Jira 22522
    ' update to add the new state ids to the state id status table
    Public Sub UpdateTableWithStateId()
    End Sub
 
-   ' #81623  a temp solution
-   ' update to add the new state id number to Tax table - #83
+   ' a temp solution
+   ' update to add the new state id number to Tax table
    Public Sub RetrieveTaxTableWithStateId()
       ' update the state ids to Tax table
       UpdateDetails(QueryBuilder.UpdateTaxTableWithStateId())
 
       'the source data is not accurate in terms of state id number
       'so we have to update manually here
-      'for QA 2023.1.4 release - US:111771, 2024-05-28
+      'for QA 2023.1.4 release, 2024-05-28
       DeleteBlankBusinessEntityPayer()
       ' The state-specific removals run after blank payer entities are deleted and before the null
       ' reset and the Kentucky id update.
@@ -1458,12 +1436,10 @@ Public Class MdiHostVm
       DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.RemoveBlankStateId, Nothing)
 
 
-      ' 3/20/2024 - User Story: 105359
       CleanupStateIdTable()
 
    End Sub
 
-   ' TaxRight Jira: 21935, 12-18-2018; LaserLink 16844
    Public Sub Update1099NecAlignment()
       Try
          Dim sqlCommand As String = "Select * FROM FormAlignment;"
@@ -1483,7 +1459,6 @@ Public Class MdiHostVm
       UpdateDetails(QueryBuilder.FillUpDeadLines())
    End Sub
 
-   ' Bug 2803
    ' 1095B
    Public Function Check1094Table() As Boolean
       Dim bRes As Boolean = True
@@ -1526,7 +1501,6 @@ Public Class MdiHostVm
       UpdateDetails(QueryBuilder.CreateTitleVersionInSetting())
    End Sub
 
-   ' #81623
    ' check if the software version is different from the Preparer table
    Public Function IsDifferentVersion(ByRef softwareversion As String) As Boolean
       Dim bRes As Boolean = False
@@ -1551,7 +1525,6 @@ Public Class MdiHostVm
       Return bRes
    End Function
 
-   ' #81623
    ' update the software version in Preparer table
    Public Function UpdateTitleVersion(ByRef version As String) As String
       Try
@@ -1565,7 +1538,7 @@ Public Class MdiHostVm
       Return Nothing
    End Function
 
-   ' removing blank records (recipient and filers) from the Payerbusinessentity - 2024.1.1 - US# 111223
+   ' removing blank records (recipient and filers) from the Payerbusinessentity - 2024.1.1
 	Public Shared Function DeleteBlankBusinessEntityPayer() As String
 		Try
 			DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.DeleteBlankPayerBusinessEntity, Nothing)
@@ -1574,7 +1547,7 @@ Public Class MdiHostVm
 
 		Return Nothing
 	End Function
-   ' removing recipients that does not match with the payer - 2024.1.1 - US# 111223
+   ' removing recipients that does not match with the payer - 2024.1.1
    Public Shared Function DeleteUnMatchedRecipients() As String
       Try
          DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.DeleteUnMatchedRecipients, Nothing)
@@ -1594,7 +1567,7 @@ Public Class MdiHostVm
       Return Nothing
    End Function
 
-   ' removing Connecticut direct filing records - 2024.1.1 - US# 111223
+   ' removing Connecticut direct filing records - 2024.1.1
    Public Shared Function RemoveConnecticutDirectFiling() As String
       Try
          DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.RemoveConnecticutFiling, Nothing)
@@ -1604,7 +1577,7 @@ Public Class MdiHostVm
       Return Nothing
    End Function
 
-   ' removing Maryland direct file records - US# 111223
+   ' removing Maryland direct file records
    Public Shared Function RemoveMarylandDirectFiling() As String
       Try
          DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.RemoveMarylandFiling, Nothing)
@@ -1614,7 +1587,7 @@ Public Class MdiHostVm
       Return Nothing
    End Function
 
-   ' removing Idaho direct file records US# 111223
+   ' removing Idaho direct file records
    Public Shared Function RemoveIdahoDirectFiling() As String
       Try
          DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.RemoveIdahoFiling, Nothing)
@@ -1624,7 +1597,7 @@ Public Class MdiHostVm
       Return Nothing
    End Function
 
-	' removing Massachusetts filing records US# 111223
+	' removing Massachusetts filing records
 	Public Shared Function RemoveMassachusettsFiling() As String
 		Try
 			DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.RemoveMassachusettsFiling, Nothing)
@@ -1656,7 +1629,7 @@ Public Class MdiHostVm
       Return Nothing
    End Function
 
-   ' US:13655 check if the Option to efile table is created
+   ' check if the Option to efile table is created
    Public Function IsExistedOptionToEfile() As Boolean
       Dim bResult As Boolean = True
 
@@ -1683,7 +1656,6 @@ Public Class MdiHostVm
    Public Sub SplitInsured1099Ltc()
    End Sub
 
-   ' Jira 22522
    ' check if the state ids have been fixed in StateId table yet
    Public Function CheckStateIdStatus() As Boolean
       Dim bRes As Boolean = True
@@ -1738,7 +1710,7 @@ Public Class MdiHostVm
 		End Try
 
 	End Sub
-	' US: 111555, Task: 112692. this is for TopDomain
+	' this is for TopDomain
 	Public Function CheckTopDomainTable() As Boolean
       Dim bRes As Boolean = True
 
@@ -1762,7 +1734,7 @@ Public Class MdiHostVm
 
    End Sub
 
-   ' Jira 68147, to backup the database before using label feature
+   ' to backup the database before using label feature
    Public Sub BackupDatabasePriorUpdate()
       Try
          Dim tempDbName As String = Replace(CurrentDb, ".db", "")
@@ -1790,7 +1762,6 @@ Public Class MdiHostVm
       End Try
    End Sub
 
-   '62635
    Private Function TotalColumns(ByVal tableName As String) As Integer
       Dim total As Integer = 0
 
@@ -1808,7 +1779,7 @@ Public Class MdiHostVm
       Return total
    End Function
 
-   ' check the web site name - US:5762 & US:5250
+   ' check the web site name
    Public Function IsQAUpdateSite() As Boolean
       Try
          If GetTestWebSite("Update") = "QA_UPDATE" Then
@@ -1821,7 +1792,7 @@ Public Class MdiHostVm
       End Try
    End Function
 
-   ' check the web site  US:17310
+   ' check the web site
    Public Function IsQAPrint() As Boolean
       Try
          If GetTestWebSite("Print") = "QA_PRINT" Then
@@ -1834,7 +1805,7 @@ Public Class MdiHostVm
       End Try
    End Function
 
-   'Jira 24534: Obtain the width of the combobox dropdowns when opened
+   'Obtain the width of the combobox dropdowns when opened
    Public Function DropDownWidth(myCombo As ComboBox) As Integer
       Dim maxWidth As Integer = 0, temp As Integer = 0
       For Each obj In myCombo.Items
