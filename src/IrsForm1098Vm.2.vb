@@ -115,7 +115,6 @@ Public Class IrsForm1098Vm
 
             DtFiler.Clear()
 
-            'Fix for Bug 20294 display correct form number
             Dim params(2) As SQLite.SQLiteParameter
             params(0) = New SQLite.SQLiteParameter("@ClientId", TransId)
             params(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
@@ -138,7 +137,6 @@ Public Class IrsForm1098Vm
 
             DtFiler.Clear()
 
-            'Fix for Bug 20294 display correct form number
             Dim params(2) As SQLite.SQLiteParameter
             params(0) = New SQLite.SQLiteParameter("@ClientId", TransId)
             params(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
