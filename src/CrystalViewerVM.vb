@@ -591,7 +591,6 @@ Public Class CrystalViewerVM
 		Else
 			isSuccess = False
 		End If
-		isSuccess = isSuccess
 		Return isSuccess
 	End Function
 

@@ -438,7 +438,6 @@ Public Class MdiHostVm
       Catch ex As Exception
          MsgBox(ex.Message, vbExclamation, "Option To Efile")
       End Try
-      bStatus = bStatus
       Return bStatus
    End Function
 
@@ -460,7 +459,6 @@ Public Class MdiHostVm
       Catch ex As Exception
          MsgBox(ex.Message, vbExclamation, "Efile Popup")
       End Try
-      bStatus = bStatus
       Return bStatus
    End Function
 
@@ -605,7 +603,6 @@ Public Class MdiHostVm
       Catch ex As Exception
          Return False
       End Try
-      bExist = bExist
       Return bExist
    End Function
 
@@ -666,7 +663,6 @@ Public Class MdiHostVm
       Catch ex As Exception
       End Try
 
-      res = res
       Return res
    End Function
 
@@ -887,7 +883,6 @@ Public Class MdiHostVm
          res = String.Empty
       End Try
 
-      res = res
       Return res
    End Function
 
@@ -905,7 +900,6 @@ Public Class MdiHostVm
          End If
       Next
 
-      result = result
       Return result
    End Function
 
@@ -1000,7 +994,6 @@ Public Class MdiHostVm
          bRes = True
       End If
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1107,7 +1100,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1166,7 +1158,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1187,7 +1178,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1342,7 +1332,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1369,7 +1358,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1472,7 +1460,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1493,7 +1480,6 @@ Public Class MdiHostVm
          bResult = False
       End Try
 
-      bResult = bResult
       Return bResult
    End Function
 
@@ -1521,7 +1507,6 @@ Public Class MdiHostVm
          bRes = True
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1643,7 +1628,6 @@ Public Class MdiHostVm
          bResult = False
       End Try
 
-      bResult = bResult
       Return bResult
    End Function
 
@@ -1670,7 +1654,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1726,7 +1709,6 @@ Public Class MdiHostVm
          bRes = False
       End Try
 
-      bRes = bRes
       Return bRes
    End Function
 
@@ -1775,7 +1757,6 @@ Public Class MdiHostVm
 
       End Try
 
-      total = total
       Return total
    End Function
 

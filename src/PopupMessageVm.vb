@@ -37,7 +37,6 @@ Public Class PopupMessageVm
             Else
                 bResult = False
             End If
-            bResult = bResult
         Catch ex As Exception
 
         End Try
@@ -57,7 +56,6 @@ Public Class PopupMessageVm
             Else
                 bResult = False
             End If
-            bResult = bResult
         Catch ex As Exception
         End Try
         Return bResult
