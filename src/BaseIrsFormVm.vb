@@ -245,8 +245,7 @@ Public Class BaseIrsFormVm
             ' Only the input is upper-cased, so codes in the table must be stored in upper
             ' case to match. Any exception ends in the Catch, which returns the code as given.
             Dim countryname As EnumerableRowCollection(Of String) = From r In dt Where r.Field(Of String)("Code") = code.ToUpper Select r.Field(Of String)("ShortName")
-            Dim nameIS As String = countryname.FirstOrDefault.ToString
-            Return nameIS
+            Return countryname.FirstOrDefault.ToString
         Catch ex As Exception
             Return code
         End Try
@@ -259,8 +258,7 @@ Public Class BaseIrsFormVm
             ' Only the input is upper-cased, so table codes must be stored in upper case. Any
             ' exception returns the code as given.
             Dim countryname As EnumerableRowCollection(Of String) = From r In dt Where r.Field(Of String)("Code") = countryCode.ToUpper Select r.Field(Of String)("Name")
-            Dim nameIS As String = countryname.FirstOrDefault.ToString
-            Return nameIS
+            Return countryname.FirstOrDefault.ToString
         Catch ex As Exception
             Return countryCode
         End Try

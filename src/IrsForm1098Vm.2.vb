@@ -120,8 +120,7 @@ Public Class IrsForm1098Vm
             params(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
 
             DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IsPrinted1098, params).Tables(0)
-            Dim printed As String = DtFiler.Rows(0).Item("IsPrinted").ToString()
-            Return printed
+            Return DtFiler.Rows(0).Item("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, vbApplicationModal + vbOKOnly, form)
             Return "False"
@@ -142,8 +141,7 @@ Public Class IrsForm1098Vm
             params(1) = New SQLite.SQLiteParameter("@RecipientId", RecipientId)
 
             DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.IseFiled1098, params).Tables(0)
-            Dim printed As String = DtFiler.Rows(0).Item("IsEFile").ToString()
-            Return printed
+            Return DtFiler.Rows(0).Item("IsEFile").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, vbApplicationModal + vbOKOnly, form)
             Return "False"

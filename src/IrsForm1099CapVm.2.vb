@@ -173,9 +173,8 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
         Try
             ' An unknown code makes FirstOrDefault return Nothing, and ToString then throws. The
             ' catch returns the code itself, e.g. "XX" stays "XX".
-            Dim country = Context.lkupCountries.Where(Function(form) form.Code = countryCode).Select(Function(form) form.Name).FirstOrDefault().ToString()
+            Return Context.lkupCountries.Where(Function(form) form.Code = countryCode).Select(Function(form) form.Name).FirstOrDefault().ToString()
 
-            Return country
         Catch ex As Exception
             Return countryCode
         End Try

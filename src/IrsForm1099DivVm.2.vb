@@ -282,7 +282,6 @@ Public Class IrsForm1099DivVm
 	End Sub
 
 	Public Function SecondStateDataMessage() As String
-		Dim msg As String = QueryBuilder.SecondSateInfoMessage
-		Return msg
+		Return QueryBuilder.SecondSateInfoMessage
 	End Function
 End Class

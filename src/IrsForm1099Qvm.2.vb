@@ -69,10 +69,9 @@ Public Class IrsForm1099Qvm
 
     Public Function GetCountry(countryCode As String) As String
         Try
-            Dim country = (From form In Context.lkupCountries
+            Return (From form In Context.lkupCountries
                            Where form.Code = countryCode
                            Select form.Name).FirstOrDefault.ToString()
-            Return country
         Catch
             ' A code with no matching country makes ToString fail on Nothing, so the code itself
             ' is returned.

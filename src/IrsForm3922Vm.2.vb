@@ -33,8 +33,7 @@ Public Class IrsForm3922Vm
     ''' </summary>
     Public Function GetCountry(countryCode As String) As String
         Try
-            Dim result = (From form In Context.lkupCountries Where form.Code = countryCode).FirstOrDefault.Name.ToString()
-            Return result
+            Return (From form In Context.lkupCountries Where form.Code = countryCode).FirstOrDefault.Name.ToString()
         Catch ex As Exception
             Return countryCode
         End Try

@@ -123,8 +123,7 @@ Public Class IrsForm5498EsaVm
             parameters(0) = New SQLiteParameter("@ClientId", TransId)
             parameters(1) = New SQLiteParameter("@RecipientId", RecipientId)
             dtFlag = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.IsPrinted5498Esa, parameters).Tables(0)
-            Dim resultant As String = dtFlag.Rows(0)("IsPrinted").ToString()
-            Return resultant
+            Return dtFlag.Rows(0)("IsPrinted").ToString()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, form)
             Return "False"

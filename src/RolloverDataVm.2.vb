@@ -507,8 +507,7 @@ Public Class RolloverDataVm
 			' the message text.
 			If DtEfile.Rows.Count = 0 Then
 				accessEfile = Nothing
-				Dim result As String = "This DB file is not a correct database."
-				Return result
+				Return "This DB file is not a correct database."
 			End If
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Import Prior Year Data")
@@ -537,8 +536,7 @@ Public Class RolloverDataVm
 			End Using
 			If DtFormAlignments.Rows.Count = 0 Then
 				accessEfile = Nothing
-				Dim result As String = "This DB file is not a correct database."
-				Return result
+				Return "This DB file is not a correct database."
 			End If
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Import Prior Year Data")
