@@ -384,7 +384,7 @@ Public Class ReportsVm
                 Else
                     ' The segment passed to Decrypt keeps the space before the separator. For
                     ' "abc= | Ann", the text "abc= " is decrypted and then replaced.
-                    Dim firstDecrypt As String = CStr(DataEncryption.Decrypt(firstAndLast(0)))
+                    Dim firstDecrypt As String = DataEncryption.Decrypt(firstAndLast(0))
                     DtRecipientsPerPayer.Rows(r)("TaxIdAndName") = DtRecipientsPerPayer.Rows(r)("TaxIdAndName").ToString().Replace(firstAndLast(0), firstDecrypt)
                 End If
             Next
