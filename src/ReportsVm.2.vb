@@ -376,16 +376,16 @@ Public Class ReportsVm
             ' rewritten so the combo shows it in plain text.
             For r As Integer = 0 To DtRecipientsPerPayer.Rows.Count - 1
                 Dim taxIdName = DtRecipientsPerPayer.Rows(r)("TaxIdAndName").ToString
-                Dim firstAndLast() As String = taxIdName.Split({"|"c}, StringSplitOptions.None)
+                Dim taxIdAndNameParts() As String = taxIdName.Split({"|"c}, StringSplitOptions.None)
                 ' An empty tax ID gives " | Ann Lee", which splits to " " and " Ann Lee". Only the
                 ' name part is then shown.
-                If (String.IsNullOrEmpty(firstAndLast(0).ToString()) Or firstAndLast(0).ToString() = " ") Then
-                    DtRecipientsPerPayer.Rows(r)("TaxIdAndName") = firstAndLast(1)
+                If (String.IsNullOrEmpty(taxIdAndNameParts(0).ToString()) Or taxIdAndNameParts(0).ToString() = " ") Then
+                    DtRecipientsPerPayer.Rows(r)("TaxIdAndName") = taxIdAndNameParts(1)
                 Else
                     ' The segment passed to Decrypt keeps the space before the separator. For
                     ' "abc= | Ann", the text "abc= " is decrypted and then replaced.
-                    Dim firstDecrypt As String = DataEncryption.Decrypt(firstAndLast(0))
-                    DtRecipientsPerPayer.Rows(r)("TaxIdAndName") = DtRecipientsPerPayer.Rows(r)("TaxIdAndName").ToString().Replace(firstAndLast(0), firstDecrypt)
+                    Dim decryptedTaxId As String = DataEncryption.Decrypt(taxIdAndNameParts(0))
+                    DtRecipientsPerPayer.Rows(r)("TaxIdAndName") = DtRecipientsPerPayer.Rows(r)("TaxIdAndName").ToString().Replace(taxIdAndNameParts(0), decryptedTaxId)
                 End If
             Next
 
