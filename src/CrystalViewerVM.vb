@@ -64,22 +64,22 @@ Public Class CrystalViewerVM
 	''' </summary>
 	Public Function LoadReport() As Boolean
 		Dim isSuccess As Boolean = True
-		Dim _whereString As String
+		Dim _secondSortColumn As String
 		Dim _orderString As String
-		' Despite its name, _whereString holds the secondary sort column, appended after this
+		' _secondSortColumn holds the secondary sort column, appended after this
 		' clause. For example, "Last Name" yields " ORDER BY CompFedId, R_LNAME". Any other
 		' value falls back to R_SSN.
 		_orderString = " ORDER BY CompFedId"
 		If StrSort = "TIN" Then
-			_whereString = ", R_SSN"
+			_secondSortColumn = ", R_SSN"
 		ElseIf StrSort = "First Name" Then
-			_whereString = ", R_FNAME"
+			_secondSortColumn = ", R_FNAME"
 		ElseIf StrSort = "Last Name" Then
-			_whereString = ", R_LNAME"
+			_secondSortColumn = ", R_LNAME"
 		ElseIf StrSort = "Company Name" Then
-			_whereString = ", R_NAME2"
+			_secondSortColumn = ", R_NAME2"
 		Else
-			_whereString = ", R_SSN"
+			_secondSortColumn = ", R_SSN"
 		End If
 		' An empty StrCopy means a database-backed report. Otherwise the rows come from a
 		' print table that has already been prepared.
@@ -162,7 +162,7 @@ Public Class CrystalViewerVM
 								summaryFilters.Add("@PersId", StrRecipient)
 							End If
 						End If
-						_sql &= _orderString & _whereString
+						_sql &= _orderString & _secondSortColumn
 						ReportData = GetReportData(_sql, summaryFilters)
 						' R_SSN is stored encrypted, so sorting in SQL would order by
 						' ciphertext. The values are decrypted here, sorted as text, then
@@ -316,7 +316,7 @@ Public Class CrystalViewerVM
 					Dim payerFilters As New Dictionary(Of String, String)
 					If Not StrWhere = "0" Then
 						' The ORDER BY is added only together with the payer filter.
-						_sql &= "Where CompFedId = @CompFedId" & _orderString & _whereString
+						_sql &= "Where CompFedId = @CompFedId" & _orderString & _secondSortColumn
 						payerFilters.Add("@CompFedId", StrWhere)
 					End If
 
@@ -330,7 +330,7 @@ Public Class CrystalViewerVM
 
 					Dim companyFilters As New Dictionary(Of String, String)
 					If Not StrWhere = "0" Then
-						_sql &= "Where CompFedId = @CompFedId" & _orderString & _whereString
+						_sql &= "Where CompFedId = @CompFedId" & _orderString & _secondSortColumn
 						companyFilters.Add("@CompFedId", StrWhere)
 					End If
 
