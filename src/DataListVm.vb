@@ -231,7 +231,7 @@ Public Class DataListVm
         ' " matches "ann" and also "smith ann", because matches can cross field boundaries. An
         ' empty search matches every row, since the joined string is never empty. hasText must not
         ' be Nothing.
-        Dim dff = _currMdiHostVm.GetDetails(ssql) _
+        Dim matchingRows = _currMdiHostVm.GetDetails(ssql) _
             .AsEnumerable.Where(Function(i) (DataEncryption.Decrypt(i("RecipientTIN")).ToString +
                                        " " + i("RecipientLastName").ToLower +
                                        " " + i("RecipientFirstName").ToLower +
@@ -249,14 +249,14 @@ Public Class DataListVm
 
         Dim newRow As DataRow
 
-        For i As Integer = 0 To dff.Count - 1
+        For i As Integer = 0 To matchingRows.Count - 1
             newRow = dt.NewRow
-            newRow("Id") = dff(i)("Id").ToString
-            newRow("RecipientTIN") = DataEncryption.Decrypt(dff(i)("RecipientTIN")).ToString
-            newRow("RecipientFirstName") = dff(i)("RecipientFirstName").ToString
-            newRow("RecipientLastName") = dff(i)("RecipientLastName").ToString
-            newRow("RecipientCompanyName") = dff(i)("RecipientCompanyName").ToString
-            newRow("RecipId") = dff(i)("RecipId").ToString
+            newRow("Id") = matchingRows(i)("Id").ToString
+            newRow("RecipientTIN") = DataEncryption.Decrypt(matchingRows(i)("RecipientTIN")).ToString
+            newRow("RecipientFirstName") = matchingRows(i)("RecipientFirstName").ToString
+            newRow("RecipientLastName") = matchingRows(i)("RecipientLastName").ToString
+            newRow("RecipientCompanyName") = matchingRows(i)("RecipientCompanyName").ToString
+            newRow("RecipId") = matchingRows(i)("RecipId").ToString
             dt.Rows.Add(newRow)
         Next
 
@@ -368,7 +368,7 @@ Public Class DataListVm
         ' Voided forms are hidden for every form type except ACAFormW2C.
         If SelectedIrsForm <> IrsFormType.ACAFormW2C Then ssql &= " and irs.IsVoid=0"
 
-        Dim dff = _currMdiHostVm.GetDetails(ssql).
+        Dim matchingRows = _currMdiHostVm.GetDetails(ssql).
             AsEnumerable.Where(Function(i) (DataEncryption.Decrypt(i("RecipientTIN")).ToString +
                                        " " + i("RecipientLastName").ToLower +
                                        " " + i("RecipientFirstName").ToLower +
@@ -384,23 +384,23 @@ Public Class DataListVm
         dt.Columns.Add("ClientId")
 
         Dim newRow As DataRow
-        For i As Integer = 0 To dff.Count - 1
+        For i As Integer = 0 To matchingRows.Count - 1
             newRow = dt.NewRow
-            newRow("Id") = dff(i)("Id").ToString
-            newRow("RecipId") = dff(i)("RecipId").ToString
-            newRow("ClientId") = dff(i)("ClientId").ToString
-            newRow("RecipientCompanyName") = dff(i)("RecipientCompanyName").ToString
+            newRow("Id") = matchingRows(i)("Id").ToString
+            newRow("RecipId") = matchingRows(i)("RecipId").ToString
+            newRow("ClientId") = matchingRows(i)("ClientId").ToString
+            newRow("RecipientCompanyName") = matchingRows(i)("RecipientCompanyName").ToString
             ' If the correction has no first name, the row shows the recipient's own TIN and names
             ' instead of the Corr_ values. This also replaces any Corr_SSN on that row. Both TIN
             ' columns are stored encrypted.
-            If String.IsNullOrEmpty(dff(i)("RecipientFirstName").ToString) Then
-                newRow("RecipientTIN") = DataEncryption.Decrypt(dff(i)("BRecipientTIN")).ToString
-                newRow("RecipientFirstName") = dff(i)("BRecipientFirstName").ToString
-                newRow("RecipientLastName") = dff(i)("BRecipientLastName").ToString
+            If String.IsNullOrEmpty(matchingRows(i)("RecipientFirstName").ToString) Then
+                newRow("RecipientTIN") = DataEncryption.Decrypt(matchingRows(i)("BRecipientTIN")).ToString
+                newRow("RecipientFirstName") = matchingRows(i)("BRecipientFirstName").ToString
+                newRow("RecipientLastName") = matchingRows(i)("BRecipientLastName").ToString
             Else
-                newRow("RecipientTIN") = DataEncryption.Decrypt(dff(i)("RecipientTIN")).ToString
-                newRow("RecipientFirstName") = dff(i)("RecipientFirstName").ToString
-                newRow("RecipientLastName") = dff(i)("RecipientLastName").ToString
+                newRow("RecipientTIN") = DataEncryption.Decrypt(matchingRows(i)("RecipientTIN")).ToString
+                newRow("RecipientFirstName") = matchingRows(i)("RecipientFirstName").ToString
+                newRow("RecipientLastName") = matchingRows(i)("RecipientLastName").ToString
             End If
             dt.Rows.Add(newRow)
         Next
@@ -425,7 +425,7 @@ Public Class DataListVm
             ssql &= " and irs.IsVoid=0"
         End If
 
-        Dim dff = _currMdiHostVm.GetDetails(ssql).
+        Dim matchingRows = _currMdiHostVm.GetDetails(ssql).
             AsEnumerable.Where(Function(i) (DataEncryption.Decrypt(i("RecipientTIN")).ToString +
                                        " " + i("RecipientLastName").ToLower +
                                        " " + i("RecipientFirstName").ToLower +
@@ -442,15 +442,15 @@ Public Class DataListVm
 
         Dim newRow As DataRow
 
-        For i As Integer = 0 To dff.Count - 1
+        For i As Integer = 0 To matchingRows.Count - 1
             newRow = dt.NewRow
-            newRow("Id") = dff(i)("Id").ToString
-            newRow("RecipientTIN") = DataEncryption.Decrypt(dff(i)("RecipientTIN")).ToString
-            newRow("RecipientFirstName") = dff(i)("RecipientFirstName").ToString
-            newRow("RecipientLastName") = dff(i)("RecipientLastName").ToString
-            newRow("RecipientCompanyName") = dff(i)("RecipientCompanyName").ToString
-            newRow("RecipId") = dff(i)("RecipId").ToString
-            newRow("ClientId") = dff(i)("ClientId").ToString
+            newRow("Id") = matchingRows(i)("Id").ToString
+            newRow("RecipientTIN") = DataEncryption.Decrypt(matchingRows(i)("RecipientTIN")).ToString
+            newRow("RecipientFirstName") = matchingRows(i)("RecipientFirstName").ToString
+            newRow("RecipientLastName") = matchingRows(i)("RecipientLastName").ToString
+            newRow("RecipientCompanyName") = matchingRows(i)("RecipientCompanyName").ToString
+            newRow("RecipId") = matchingRows(i)("RecipId").ToString
+            newRow("ClientId") = matchingRows(i)("ClientId").ToString
             dt.Rows.Add(newRow)
         Next
 
