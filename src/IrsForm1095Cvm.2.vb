@@ -615,12 +615,12 @@ Public Class IrsForm1095Cvm
             transaction = CStr(Integer.Parse(transaction) + 1)
         End If
 
-        Dim isnew As Boolean = False
+        Dim isExisting As Boolean = False
         Try
-            ' isnew is True when an id already exists, and that path runs UpdateForm1095C with
+            ' isExisting is True when an id already exists, and that path runs UpdateForm1095C with
             ' TransId. The computed next id is used only when creating.
             If Not String.IsNullOrWhiteSpace(TransId) Then
-                isnew = True
+                isExisting = True
                 transaction = TransId
             End If
 
@@ -746,7 +746,7 @@ Public Class IrsForm1095Cvm
             sqlParameters(405) = New SQLiteParameter("@FilerId", Me.CurrFilerId)
             sqlParameters(406) = New SQLiteParameter("@CurrentAge", Me.CurrentAge)
 
-            If isnew = False Then
+            If isExisting = False Then
                 retval = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1095C, sqlParameters)
             Else
                 retval = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm1095C, sqlParameters)

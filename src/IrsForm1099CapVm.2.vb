@@ -244,12 +244,12 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
                 key = Integer.Parse(key) + 1
             End If
 
-            Dim newRec As Boolean = False
-            ' A non-empty TransId marks an existing form, so newRec becomes True, the update query
+            Dim isExisting As Boolean = False
+            ' A non-empty TransId marks an existing form, so isExisting becomes True, the update query
             ' runs and TransId is kept as the key. Otherwise the create query runs with the key
             ' computed above.
             If Not String.IsNullOrWhiteSpace(TransId) Then
-                newRec = True
+                isExisting = True
                 key = TransId
             End If
 
@@ -276,7 +276,7 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
             ' Otherwise the form and the 1096 refresh use filer 0.
             sqlParameters(15) = New SQLiteParameter("@FilerId", CurrFilerId)
 
-            If (Not newRec) Then
+            If (Not isExisting) Then
                 counter = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm1099Cap, sqlParameters)
                 If counter > 0 Then TransId = key.ToString()
 

@@ -159,12 +159,12 @@ Public Class IrsForm3921Vm
                 transactionId = Integer.Parse(transactionId) + 1
             End If
 
-            Dim isOk As Boolean = False
+            Dim isUpdate As Boolean = False
             Dim values As SQLiteParameter()
             ' A non-empty TransId means an existing return is being edited. It keeps its id, the
             ' computed one is dropped, and the update query runs.
             If Not String.IsNullOrWhiteSpace(TransId) Then
-                isOk = True
+                isUpdate = True
                 transactionId = TransId 'get transaction Id
             End If
 
@@ -189,7 +189,7 @@ Public Class IrsForm3921Vm
             values(16) = New SQLiteParameter("@IsCorrected", IsCorrected)
             values(17) = New SQLiteParameter("@AccountNumber", AccountNumber)
             values(18) = New SQLiteParameter("@FilerId", CurrFilerId)
-            If Not isOk Then
+            If Not isUpdate Then
                 result = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm3921, values)
                 If result > 0 Then TransId = transactionId.ToString()
             Else

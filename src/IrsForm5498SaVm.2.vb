@@ -147,13 +147,13 @@ Public Class IrsForm5498SaVm
             lastTransId = Integer.Parse(lastTransId) + 1
         End If
 
-        Dim isNewTaxForm As Boolean = False
+        Dim isExistingTaxForm As Boolean = False
 
         Try
             ' When TransId is set, that id is kept and the update query runs below; otherwise the
             ' computed id is used with the create query.
             If Not String.IsNullOrWhiteSpace(TransId) Then
-                isNewTaxForm = True
+                isExistingTaxForm = True
                 lastTransId = TransId
             End If
 
@@ -179,7 +179,7 @@ Public Class IrsForm5498SaVm
             sqlparams(16) = New SQLiteParameter("@IsPrinted", 0)
             sqlparams(17) = New SQLiteParameter("@FilerId", CurrFilerId)
 
-            If Not isNewTaxForm Then
+            If Not isExistingTaxForm Then
                 rowsaffected = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.CreateForm5498Sa, sqlparams)
             Else
                 rowsaffected = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.UpdateForm5498Sa, sqlparams)
