@@ -434,7 +434,7 @@ Public Class IrsForm1094Cvm
     ''' Update Exception" with the message.
     ''' </summary>
     Function UpdateTaxData() As Dictionary(Of String, String)
-        Dim dictionaryOfState As New Dictionary(Of String, String)
+        Dim errors As New Dictionary(Of String, String)
         Try
             ' -1 marks a return not yet stored. Any other value is sent as @Id, so it must
             ' identify an existing row for the update to take effect.
@@ -784,11 +784,11 @@ Public Class IrsForm1094Cvm
         Catch ex As Exception
             ' Only one entry can be added, because the Catch runs at most once per call. Callers
             ' check for an empty dictionary to detect success.
-            dictionaryOfState.Add("Database Update Exception", ex.Message)
+            errors.Add("Database Update Exception", ex.Message)
         End Try
         ' The success message box has already been shown by this point. The caller only needs to
         ' report the returned errors.
-        Return dictionaryOfState
+        Return errors
     End Function
 
 End Class

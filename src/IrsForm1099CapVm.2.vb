@@ -230,7 +230,7 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
     End Function
 
     Public Function UpdateTaxData() As Dictionary(Of String, String)
-        Dim columnNameValueList = New Dictionary(Of String, String)
+        Dim errors = New Dictionary(Of String, String)
         Try
             Dim key As String
             Dim counter As Integer
@@ -295,9 +295,9 @@ Public Class IrsForm1099CapVm :Inherits BaseIrsFormVm
         Catch ex As Exception
             ' Failures are returned rather than shown, so an empty dictionary means no exception
             ' was raised.
-            columnNameValueList.Add("Database Update Exception", ex.Message)
+            errors.Add("Database Update Exception", ex.Message)
         End Try
-        Return columnNameValueList
+        Return errors
     End Function
 
     Private Sub UpdateTax1096()
