@@ -305,7 +305,7 @@ Public Class IrsForm1099oidVM
   End Sub
   Public Overrides Function Delete() As String
     Try
-      Dim tblName As String
+      Dim message As String
       Dim Params(3) As SqlParameter
       Params(0) = New SqlParameter("@FormTable", FormTableName)
       Params(1) = New SqlParameter("@ClientId", TransId)
@@ -313,8 +313,8 @@ Public Class IrsForm1099oidVM
       ' The confirmation appears only when at least one row was deleted; zero rows deleted
       ' produces no message.
       If DBUtils.ExecuteNonQuery(DBConnString, CommandType.StoredProcedure, "DeleteFormByRecipient", Params) > 0 Then
-        tblName = "Tax form deleted."
-        StringUtil.RetVar = MyMsg.xMsgBox(tblName, "1099-OID", MyMsg.FlagType.mmsgInformation, MyMsg.DefaultButton.DefaultButton3,
+        message = "Tax form deleted."
+        StringUtil.RetVar = MyMsg.xMsgBox(message, "1099-OID", MyMsg.FlagType.mmsgInformation, MyMsg.DefaultButton.DefaultButton3,
                       0, 0, String.Empty, String.Empty, "OK", Nothing, 0)
       End If
     Catch ex As Exception
@@ -427,7 +427,7 @@ Public Class IrsForm1099oidVM
       End If
 
       Dim Params(33) As SqlParameter
-      Dim tblName As String
+      Dim message As String
 
       Params(1) = New SqlParameter("@AccountNumber", AccountNumber)
       Params(2) = New SqlParameter("@IsFATCA", IsFATCA)
@@ -470,8 +470,8 @@ Public Class IrsForm1099oidVM
         ' No confirmation is shown when voiding, and none is shown when the procedure reports
         ' zero rows affected.
         If Not (IsVoid) Then  'not show if we are voiding.
-          tblName = "Tax form saved."
-          MsgBox(tblName, , "1099-OID")
+          message = "Tax form saved."
+          MsgBox(message, , "1099-OID")
         End If
       End If
     Catch ex As Exception
