@@ -210,17 +210,17 @@ Public Class IrsForm3922Vm
 
 
 
-            Dim z = DbUtils.ExecuteSqLiteDataset(DbConnString, getForm).Tables(0)
+            Dim dtForm3922 = DbUtils.ExecuteSqLiteDataset(DbConnString, getForm).Tables(0)
             ' With no 3922 forms left for this filer, the 1096 entry flagged IsFiled3922 is
             ' deleted.
-            If z.Rows.Count() = 0 Then
-                Dim rez = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.DeleteTax1096(CurrFilerId, "IsFiled3922"), par)
+            If dtForm3922.Rows.Count() = 0 Then
+                Dim delete1096 = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.DeleteTax1096(CurrFilerId, "IsFiled3922"), par)
             Else
                 Dim getTax1096filing = "Select * From IrsFormData1096 WHERE FilerId = " & CurrFilerId & " AND IsFiled3922 = 1;"
-                Dim zz = DbUtils.ExecuteSqLiteDataset(DbConnString, getTax1096filing).Tables(0)
+                Dim dt1096 = DbUtils.ExecuteSqLiteDataset(DbConnString, getTax1096filing).Tables(0)
                 ' An existing 1096 row flagged for 3922 is updated instead of being created a
                 ' second time.
-                If zz.Rows.Count > 0 Then
+                If dt1096.Rows.Count > 0 Then
                     Dim update1096 = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Update1096("IsFiled3922"))
                 Else
                     Dim create1096 = DbUtils.ExecuteSqLiteNonQuery(DbConnString, QueryBuilder.Create1096("IsFiled3922"))
