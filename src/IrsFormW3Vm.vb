@@ -91,21 +91,21 @@ Public Class IrsFormW3Vm
                                     ByRef stateCodeName As String, ByRef stateTaxId As String) As DataTable
         Try
             'Retrieve data for Employment info to display in associated views
-            Dim deleteState As Integer
+            Dim isNotEfile As Integer
             ' Swaps 1 and 0 for @IsNotEfile, so 1 becomes 0 and 0 becomes 1. 2 and any other value
             ' pass through unchanged.
             If notEfileFiling = 1 Then
-                deleteState = notEfileFiling - 1
+                isNotEfile = notEfileFiling - 1
             ElseIf notEfileFiling = 0 Then
-                deleteState = notEfileFiling + 1
+                isNotEfile = notEfileFiling + 1
             Else
-                deleteState = notEfileFiling
+                isNotEfile = notEfileFiling
             End If
             DtTax.Clear()
             Dim dsTax As DataSet
             Dim parameters = New SQLiteParameter() {
                 New SQLiteParameter("@FilerId", filerId),
-                New SQLiteParameter("@IsNotEfile", deleteState),
+                New SQLiteParameter("@IsNotEfile", isNotEfile),
                 New SQLiteParameter("@StateCode", stateCodeName),
                 New SQLiteParameter("@StateId", stateTaxId),
                 Nothing
@@ -137,18 +137,18 @@ Public Class IrsFormW3Vm
 
         Try
             'Retrieve data for Employment info to display in associated views
-            Dim deleteState As Integer
+            Dim isNotEfile As Integer
             If notEfileFiling = 1 Then
-                deleteState = notEfileFiling - 1
+                isNotEfile = notEfileFiling - 1
             ElseIf notEfileFiling = 0 Then
-                deleteState = notEfileFiling + 1
+                isNotEfile = notEfileFiling + 1
             Else
-                deleteState = notEfileFiling
+                isNotEfile = notEfileFiling
             End If
 
             Dim parameters = New SQLiteParameter() {
                 New SQLiteParameter("@FilerId", filerId),
-                New SQLiteParameter("@IsNotEfile", deleteState),
+                New SQLiteParameter("@IsNotEfile", isNotEfile),
                 Nothing
             }
             ' Order matters: the temporary data is emptied, the total row is created, state rows
@@ -158,7 +158,7 @@ Public Class IrsFormW3Vm
             'Create initial Total state records
             DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateInitalTotalStateData, parameters)
             'Collect State Data
-            If deleteState <> 2 Then
+            If isNotEfile <> 2 Then
                 DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CollectStateDataByFilerByMethod, parameters)
             Else
                 DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CollectStateDataByFiler, parameters)
@@ -171,7 +171,7 @@ Public Class IrsFormW3Vm
             Dim stateTax As String = statedata.Rows(0).Item("StateTax").ToString
             Dim localWages As String = statedata.Rows(0).Item("LocalWages").ToString
             Dim localTax As String = statedata.Rows(0).Item("LocalTax").ToString
-            Dim statesaralyparameters = New SQLiteParameter() {
+            Dim stateTotalParameters = New SQLiteParameter() {
                 New SQLiteParameter("@StateWages", stateWages),
                 New SQLiteParameter("@StateTax", stateTax),
                 New SQLiteParameter("@LocalWages", localWages),
@@ -180,7 +180,7 @@ Public Class IrsFormW3Vm
             }
             ' The sums pass as strings taken from ToString, so a DBNull total is sent as an empty
             ' string.
-            DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateInitalTotalStateData, statesaralyparameters)
+            DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.UpdateInitalTotalStateData, stateTotalParameters)
             Dim dsTaxStates As DataSet = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.GetW3TaxStatesByFiler, parameters)
             DtTaxStates = dsTaxStates.Tables(0)
             ' Two rows are the total row plus one state. Blanking only changes the in-memory
