@@ -785,10 +785,10 @@ Public Class IrsForm1095Cvm
 
 
             If DtRecip.Rows.Count > 0 Then
-                Dim firList As DataRow = DtRecip.Rows(0)
+                Dim firstRow As DataRow = DtRecip.Rows(0)
                 ' CountTotal must be integer text. Anything else throws and is reported by the
                 ' message box below.
-                Dim totalCount As Integer = Integer.Parse(firList("CountTotal").ToString())
+                Dim totalCount As Integer = Integer.Parse(firstRow("CountTotal").ToString())
                 'UPDATE FORMCOUNT 
                 'IF FORMCOUNT ALL EQUAL 0 -1-- DELETE THT HEADER
                 'OTHERWISE UPDATE THE COUNT 

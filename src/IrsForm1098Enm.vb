@@ -64,8 +64,8 @@ Public Class IrsForm1098Enm
         Try
             ' FirstOrDefault yields Nothing for an unknown code, and ToString then throws, so the
             ' catch returns the code itself.
-            Dim form = (From country As lkupCountry In Context.lkupCountries Where country.Code = countryCode Select country.Name).FirstOrDefault()
-            Return form.ToString()
+            Dim countryName = (From country As lkupCountry In Context.lkupCountries Where country.Code = countryCode Select country.Name).FirstOrDefault()
+            Return countryName.ToString()
         Catch e As Exception
             Return countryCode
         End Try

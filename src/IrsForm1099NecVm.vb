@@ -106,13 +106,13 @@ Public Class IrsForm1099NecVm
             Dim p(1) As SQLiteParameter 'SQLite
             p(0) = New SQLiteParameter("@FilerId", filerId)
             DtFiler = DbUtils.ExecuteSqLiteDataset(DataConnString, QueryBuilder.GetFilerInfo, p).Tables(0)
-            Dim statesNameDto As StateCodeVm
-            statesNameDto = New StateCodeVm()
-            statesNameDto.Filerld = filerId
+            Dim stateLookUp As StateCodeVm
+            stateLookUp = New StateCodeVm()
+            stateLookUp.Filerld = filerId
             ' Only the first state row is used. StateCode2 and StateId2 are not touched here.
-            If statesNameDto.GetStateCode().Rows.Count > 0 Then
-                StateCode1 = statesNameDto.GetStateCode().Rows(0)("StateCode").ToString()
-                StateId1 = statesNameDto.GetStateCode().Rows(0)("StateID").ToString()
+            If stateLookUp.GetStateCode().Rows.Count > 0 Then
+                StateCode1 = stateLookUp.GetStateCode().Rows(0)("StateCode").ToString()
+                StateId1 = stateLookUp.GetStateCode().Rows(0)("StateID").ToString()
             Else
                 StateCode1 = String.Empty
                 StateId1 = String.Empty

@@ -186,7 +186,7 @@ Public Class IrsForm5498Vm
 	'/// </summary>
 	Public Function UpdateTaxData() As Dictionary(Of String, String)
 		Dim dict As New Dictionary(Of String, String)()
-		Dim n As Integer
+		Dim rowsAffected As Integer
 		' A new return gets the next transaction number for this recipient: the stored maximum
 		' plus one, or 1 when none exists. For example, a maximum of "7" gives "8".
 		Dim strMaxTransaction As String = DataAccess.GetMaxTransaction("IrsFormData5498", RecipientId)
@@ -243,14 +243,14 @@ Public Class IrsForm5498Vm
 			sqlParameterList(31) = New SQLite.SQLiteParameter("@IsPrinted", 0)
 			sqlParameterList(32) = New SQLite.SQLiteParameter("@FilerId", CurrFilerId)
 			If Not hasTransaction Then
-				n = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm5498, sqlParameterList)
+				rowsAffected = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm5498, sqlParameterList)
 			Else
-				n = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm5498, sqlParameterList)
+				rowsAffected = DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateForm5498, sqlParameterList)
 			End If
 
 			' The saved message and the 1096 rebuild happen only when a row changed and the
 			' return is not void.
-			If n > 0 AndAlso Not IsVoid Then
+			If rowsAffected > 0 AndAlso Not IsVoid Then
 				Dim result = MsgBox(QueryBuilder.TaxformSaved, MsgBoxStyle.ApplicationModal, "Form 5498")
 				UpdateTax1096()
 

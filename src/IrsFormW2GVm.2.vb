@@ -222,11 +222,11 @@ Public Class IrsFormW2GVm
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.DeleteTemp1096, Nothing)
             DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CalculateTemp1096W2G, sqlparam)
             Dim Query = "Select * From viewFormW2gPerRecipientPerFiler WHERE CompFedId = @FilerId"
-            Dim dsTax1096 = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, Query, sqlparam)
+            Dim dsFormsW2g = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, Query, sqlparam)
             Dim sql As String
             ' If the filer has no W-2G left, its W-2G transmittal is removed instead of being
             ' rebuilt.
-            If dsTax1096.Tables(0).Rows.Count = 0 Then
+            If dsFormsW2g.Tables(0).Rows.Count = 0 Then
                 sql = QueryBuilder.DeleteTax1096(CurrFilerId, "IsFiledW2g")
                 DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, sql, sqlparam)
             Else

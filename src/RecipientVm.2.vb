@@ -340,7 +340,7 @@ Public Class RecipientVm
     Public Overrides Function Delete() As String
         ' Id and BusinessEntityId are copied first, and the forms are deleted by recipient Id
         ' while the link and entity rows use the entity id.
-        Dim id1 = Id
+        Dim recipientId = Id
         Dim entityId = BusinessEntityId
         Dim filerId = ParentFilerVm.Id
         Try
@@ -348,7 +348,7 @@ Public Class RecipientVm
             Utilities.DbUtils.ExecuteSqLiteNonQuery(DataConnString, Utilities.QueryBuilder.UpdateNullValueBusinessEntity, Nothing)
 
             Dim sqlParameter1(1) As SQLiteParameter
-            sqlParameter1(0) = New SQLiteParameter("@RecipientEntityId", id1)
+            sqlParameter1(0) = New SQLiteParameter("@RecipientEntityId", recipientId)
             Utilities.DbUtils.ExecuteSqLiteNonQuery(DataConnString, Utilities.QueryBuilder.DeleteAllFormsOfRecipient, sqlParameter1)
 
             Dim sqlParameter(2) As SQLiteParameter

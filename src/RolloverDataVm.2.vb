@@ -95,7 +95,7 @@ Public Class RolloverDataVm
 		Return PriorYearVersion
 	End Function
 	Public Overrides Function DisplayPriorYearLocation() As String
-		Dim line4 As String = String.Empty
+		Dim location As String = String.Empty
 		Dim sqlString = "SELECT SoftwareTitle, PriorVersion_DirectoryName, Status from Setting WHERE SoftwareId = 1;"
 		Dim dtImportLine = CurrMdiHostVm.GetDetails(sqlString)
 		' Rows(0) assumes the Setting row exists. This returns the stored path unless Status is
@@ -104,12 +104,12 @@ Public Class RolloverDataVm
 		Dim priorYear = dtImportLine.Rows(0)("PriorVersion_DirectoryName").ToString()
 		Dim status = dtImportLine.Rows(0)("Status").ToString()
 		If (Trim(priorYear) <> "" AndAlso status <> "Multiple") Then
-			line4 = Trim(priorYear)
+			location = Trim(priorYear)
 		End If
 		If Trim(priorYear) = String.Empty AndAlso title = "NoName" Then
-			line4 = "Not Found"
+			location = "Not Found"
 		End If
-		Return line4
+		Return location
 	End Function
 	''' <summary>
 	''' Get ready to gather data from prior year database.

@@ -22,7 +22,7 @@ Namespace Forms.Popups
 			Dim t As Thread = New Thread(New ThreadStart(AddressOf UpdateTask))
 			Dim e As New ValueEventArgs
 			t.Start()
-			Dim x As Integer = 0
+			Dim progress As Integer = 0
 			Do
 				Thread.Sleep(1000)
 				If t.ThreadState = ThreadState.Stopped Then
@@ -30,14 +30,14 @@ Namespace Forms.Popups
 					OnValueChanged(e)
 					Exit Do
 				Else
-					e.Value = x
+					e.Value = progress
 					OnValueChanged(e)
-					x = x + 20
+					progress = progress + 20
 				End If
 
-			Loop While x <= 80
+			Loop While progress <= 80
 
-			' The value is still 80 only when the worker outlived all five steps: x reached 100
+			' The value is still 80 only when the worker outlived all five steps: progress reached 100
 			' and the loop condition failed. It waits for the worker before reporting 100.
 			If e.Value = 80 Then
                 t.Join()
