@@ -571,12 +571,12 @@ Public Class IrsForm1099Rvm
             ' if the query fails. Without this call or a direct assignment, CurrFilerId stays 0.
             CurrFilerId = filerId
 
-            Dim deleteParam(3) As SQLiteParameter
+            Dim retrieveParam(3) As SQLiteParameter
 
-            deleteParam(0) = New SQLiteParameter("@RecipientId", recipId)
-            deleteParam(1) = New SQLiteParameter("@FilerId", filerId)
-            deleteParam(2) = New SQLiteParameter("@ClientId", transaction)
-            DtTax = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.Retrieve1099R, deleteParam).Tables(0)
+            retrieveParam(0) = New SQLiteParameter("@RecipientId", recipId)
+            retrieveParam(1) = New SQLiteParameter("@FilerId", filerId)
+            retrieveParam(2) = New SQLiteParameter("@ClientId", transaction)
+            DtTax = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.Retrieve1099R, retrieveParam).Tables(0)
         Catch ex As Exception
             MsgBox(ex.Message, , "1099-R")
         End Try
@@ -594,10 +594,10 @@ Public Class IrsForm1099Rvm
             ' This clears the same table object returned by RetrieveTaxData, so a caller holding
             ' that result loses its rows.
             DtTax.Clear()
-            Dim deleteParam(2) As SQLiteParameter
-            deleteParam(0) = New SQLiteParameter("@FilerId", filerId)
-            deleteParam(1) = New SQLiteParameter("@RecipientId", recipId)
-            DtTax = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.GetRecipientByFilerAndRecipient, deleteParam).Tables(0)
+            Dim retrieveParam(2) As SQLiteParameter
+            retrieveParam(0) = New SQLiteParameter("@FilerId", filerId)
+            retrieveParam(1) = New SQLiteParameter("@RecipientId", recipId)
+            DtTax = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.GetRecipientByFilerAndRecipient, retrieveParam).Tables(0)
         Catch ex As Exception
             MsgBox(ex.Message, , "1099-R")
         End Try
