@@ -135,8 +135,7 @@ Public Class ExcelImport1095Cvm
             ' DtImportedExcel is a DataTable that contains all the rows in the Excel import
             ' Check if DtImportedExcel is initialized and contains the expected number of instruction rows
             If DtImportedExcel Is Nothing OrElse DtImportedExcel.Rows.Count < CountOfInstructionRows Then
-                Dim str111 As String = String.Format("Error in {0}: The Excel import datatable object is not set or does not have enough rows", "RemoveImportInstructionRows")
-                Return str111
+                Return String.Format("Error in {0}: The Excel import datatable object is not set or does not have enough rows", "RemoveImportInstructionRows")
             End If
 
             ' Iterate through the rows in reverse order and remove the instruction rows
@@ -153,8 +152,7 @@ Public Class ExcelImport1095Cvm
     Protected Overrides Function CreateImportDataTableFields() As String
 
         If DtImportedExcel Is Nothing Then
-            Dim str111 As String = String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataTableFields")
-            Return str111
+            Return String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataTableFields")
         End If
 
         ' The check on Error makes the columns be added only once. A second call on the same table

@@ -795,9 +795,7 @@ Public Class ExcelImport1098Vm
         End With
         Dim _1098Validator As New Form1098Validator
 
-        Dim errors = _1098Validator.ValidImport(_1098)
-
-        Return errors
+        Return _1098Validator.ValidImport(_1098)
     End Function
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         Dim DateConv As DateTime

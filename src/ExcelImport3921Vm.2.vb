@@ -151,11 +151,9 @@ Public Class ExcelImport3921Vm
     End Function
 
     Protected Overrides Function RemoveImportInstructionRows() As String
-        Dim strErrorMessage As String
         Try
             If DtImportedExcel Is Nothing OrElse DtImportedExcel.Rows.Count < CountOfInstructionRows Then
-                strErrorMessage = String.Format("Error in {0}: The Excel import datatable object is not set or does not have enough rows", "RemoveImportInstructionRows")
-                Return strErrorMessage
+                Return String.Format("Error in {0}: The Excel import datatable object is not set or does not have enough rows", "RemoveImportInstructionRows")
             End If
             ' With CountOfInstructionRows = 2 this start index is 0, so the loop removes only
             ' the first row. It counts down so that each RemoveAt leaves the lower indexes
@@ -172,9 +170,7 @@ Public Class ExcelImport3921Vm
 
     Protected Overrides Function CreateImportDataTableFields() As String
         If DtImportedExcel Is Nothing Then
-            Dim strErrorMessage As String
-            strErrorMessage = String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataTableFields")
-            Return strErrorMessage
+            Return String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataTableFields")
         End If
 
         ' All extra columns are added together, so checking for "Error" alone keeps a repeated
@@ -235,9 +231,7 @@ Public Class ExcelImport3921Vm
 
     Protected Overrides Function CreateImportDataErrors() As String
         If DtImportedExcel Is Nothing Then
-            Dim strErrorMessage As String
-            strErrorMessage = String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataErrors")
-            Return strErrorMessage
+            Return String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataErrors")
         End If
 
         ' Adds the columns GetImportErrorData fills. Checking for "Error" keeps repeated calls
@@ -881,8 +875,7 @@ Public Class ExcelImport3921Vm
 
         MyMsg.FlushMemory()
         Dim validator = New Validator3921()
-        Dim errors As Dictionary(Of String, String) = validator.ValidImport(m_Form3921VM)
-        Return errors
+        Return validator.ValidImport(m_Form3921VM)
     End Function
 
 End Class

@@ -766,8 +766,6 @@ Public Class ExcelImport5498SaVM
 
         ' Result Of Each Data Input Error Key New Failed Data
         Dim Key As String = String.Empty
-        ' Result Of Each Data Input Error Key 
-        Dim validationErrors As New Dictionary(Of String, String)
         Dim vm As New RecipientVM(_currMdiHostVm, CurrFilerVm, 0)
 
         vm.TaxId = drImportedExcel("TIN").ToString
@@ -865,8 +863,6 @@ Public Class ExcelImport5498SaVM
         End If
 
         Dim validator As New LanraNix.TaxSoftware.ViewModel.Validation.FormValidation._5498SaValidator
-        validationErrors = validator.ValidImport(frm)
-
-        Return validationErrors
+        Return validator.ValidImport(frm)
     End Function
 End Class

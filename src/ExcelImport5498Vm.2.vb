@@ -813,9 +813,7 @@ Public Class ExcelImport5498Vm
         End With
         ' Perform the validation
         Dim valid5498 = New Validator5498
-        Dim errorMessage = valid5498.ValidImport(irsForm5498)
-
-        Return errorMessage
+        Return valid5498.ValidImport(irsForm5498)
 
     End Function
 

@@ -768,7 +768,6 @@ Public Class ExcelImportW2Gvm
         Dim rcVm As RecipientVM
         Dim w2 As IrsFormW2GVM
         Dim valFields As W2GValidator
-        Dim errors As Dictionary(Of String, String)
         rcVm = New RecipientVM(_currMdiHostVm, CurrFilerVm, Nothing)
 
         rcVm.TaxId = drImportedExcel("BOX9_SSN").ToString
@@ -812,9 +811,7 @@ Public Class ExcelImportW2Gvm
 
         valFields = New W2GValidator
         ' The returned keys must follow the "x|Field1,Field2" form that ValidateExcelData splits.
-        errors = valFields.ValidImport(w2)
-
-        Return errors
+        Return valFields.ValidImport(w2)
 
     End Function
 
