@@ -494,7 +494,7 @@ Public Class ExcelImport1095BVM
             For rowCounter As Integer = cnt1099RError To 0 Step -1
                 countRecord = countRecord + 1
                 error1099RToBeAdded = New ErrorExcel()
-                error1099RToBeAdded.FilerId = CInt(Me.CurrFilerVm.Id.ToString())
+                error1099RToBeAdded.FilerId = Me.CurrFilerVm.Id
                 error1099RToBeAdded.RecordCountPerFiler = countRecord
                 error1099RToBeAdded.FirstName = Me.DtError.Rows(rowCounter)("FIRST NAME").ToString()
                 error1099RToBeAdded.LastName = Me.DtError.Rows(rowCounter)("LAST NAME").ToString()

@@ -499,7 +499,7 @@ Public Class ExcelImport1099DivVm
                 intRecordCounterPerFiler += 1
 
                 Dim InsertValue As New ErrorExcel
-                InsertValue.FilerId = CInt(CurrFilerVm.Id.ToString)
+                InsertValue.FilerId = CurrFilerVm.Id
                 InsertValue.RecordCountPerFiler = intRecordCounterPerFiler
                 InsertValue.TaxId = DtError.Rows(RowCounter)("rfin").ToString
                 InsertValue.FirstName = DtError.Rows(RowCounter)("rname1").ToString

@@ -421,7 +421,7 @@ Public Class ExcelImport1099IntVm
             Thread.Sleep(100)
         Catch ex As Exception
             Dim ErrorMessage As String = ex.Message
-            StringUtil.RetVar = MyMsg.xMsgBox(ErrorMessage, "Excel Data Validation", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, CInt(0), CInt(0), Nothing, Nothing, "OK", Nothing, 0)
+            StringUtil.RetVar = MyMsg.xMsgBox(ErrorMessage, "Excel Data Validation", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
             Return ErrorMessage
         End Try
 
@@ -465,7 +465,7 @@ Public Class ExcelImport1099IntVm
 
         Catch ex As Exception
             Dim ErrorMessage As String = ex.Message
-            StringUtil.RetVar = MyMsg.xMsgBox(ErrorMessage, "Excel Data Error", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, CInt(0), CInt(0), Nothing, Nothing, "OK", Nothing, 0)
+            StringUtil.RetVar = MyMsg.xMsgBox(ErrorMessage, "Excel Data Error", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
         End Try
         Return String.Empty
     End Function
@@ -680,7 +680,7 @@ Public Class ExcelImport1099IntVm
 
         Catch ex As Exception
             Dim myMeassage As String = ex.Message
-            StringUtil.RetVar = MyMsg.xMsgBox(myMeassage, "Save Recipient Records", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, CInt(0), CInt(0), Nothing, Nothing, "OK", Nothing, 0)
+            StringUtil.RetVar = MyMsg.xMsgBox(myMeassage, "Save Recipient Records", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
         End Try
         If ErrDict.Count > 0 Then
             Return ErrDict
@@ -779,7 +779,7 @@ Public Class ExcelImport1099IntVm
 
         Catch ex As Exception
             Dim myMeassage As String = ex.Message
-            StringUtil.RetVar = MyMsg.xMsgBox(myMeassage, "Save Recipient Records", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, CInt(0), CInt(0), Nothing, Nothing, "OK", Nothing, 0)
+            StringUtil.RetVar = MyMsg.xMsgBox(myMeassage, "Save Recipient Records", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
         End Try
         If ErrDict.Count > 0 Then
             Return ErrDict
@@ -842,7 +842,7 @@ Public Class ExcelImport1099IntVm
                 If String.IsNullOrWhiteSpace(c) Then
                     strMaxCount = 1
                 Else
-                    strMaxCount = CInt(Integer.Parse(c) + 1)
+                    strMaxCount = Integer.Parse(c) + 1
                 End If
 
                 Dim error1() As String = drImportedExcel.ToString.Split("|")
@@ -895,7 +895,7 @@ Public Class ExcelImport1099IntVm
 
         Catch ex As Exception
             Dim myMessage As String = ex.Message
-            StringUtil.RetVar = MyMsg.xMsgBox(myMessage, "Save Tax Data", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, CInt(0), CInt(0), Nothing, Nothing, "OK", Nothing, 0)
+            StringUtil.RetVar = MyMsg.xMsgBox(myMessage, "Save Tax Data", MyMsg.FlagType.msgError, MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
             Return Nothing
         End Try
         Return Nothing

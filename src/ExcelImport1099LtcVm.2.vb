@@ -438,7 +438,7 @@ Public Class ExcelImport1099LtcVm
         ' only the current import.
         Context.ErrorExcels.RemoveRange(
         From x In Context.ErrorExcels
-        Where DirectCast(x.FilerId, Long) = CType(Me, BaseExcelImport).FilerId)
+        Where x.FilerId = FilerId)
 
         Context.SaveChanges()
 
@@ -511,26 +511,26 @@ Public Class ExcelImport1099LtcVm
                             .EntityAddress.StateOrProvince = UCase(StringUtil.GetLeft(excelRow("STATE"), 2)).Trim
                             .EntityAddress.PostalCode = StringUtil.GetLeft(excelRow("ZIP"), 10).Trim
                         Else
-                            StrZipResult = StringUtil.GetLeft(excelRow("Province"), CType(25, Integer)).ToLower.Trim
+                            StrZipResult = StringUtil.GetLeft(excelRow("Province"), 25).ToLower.Trim
                             ' The province is lower-cased, then title-cased with en-US rules
                             ' ("ontario" becomes "Ontario") before GetProvince maps it. This
                             ' makes the result independent of the machine's culture.
                             .EntityAddress.StateOrProvince = GetProvince(StringUtil.GetLeft(excelRow("CountryCode"), 2).ToUpper, txtInfo.ToTitleCase(StrZipResult))
-                            .EntityAddress.PostalCode = StringUtil.GetLeft(excelRow("POSTALCODE"), CType(15, Integer))
+                            .EntityAddress.PostalCode = StringUtil.GetLeft(excelRow("POSTALCODE"), 15)
                         End If
                         .Phone.Number = StringUtil.GetLeft(excelRow("PHONE"), 15).Trim
-                        .TaxId = StringUtil.GetLeft(excelRow("TIN"), CType(11, Integer)).Trim
-                        .PersonNameLast = StringUtil.GetLeft(excelRow("LASTNAME"), CType(40, Integer)).Trim
-                        .PersonNameFirst = StringUtil.GetLeft(excelRow("FIRSTNAME"), CType(40, Integer)).Trim
-                        .PersonNameMiddle = StringUtil.GetLeft(excelRow("MIDNAME"), CType(1, Integer)).Trim
-                        .PersonNameSuffix = StringUtil.GetLeft(excelRow("SUFFIX"), CType(3, Integer)).Trim
+                        .TaxId = StringUtil.GetLeft(excelRow("TIN"), 11).Trim
+                        .PersonNameLast = StringUtil.GetLeft(excelRow("LASTNAME"), 40).Trim
+                        .PersonNameFirst = StringUtil.GetLeft(excelRow("FIRSTNAME"), 40).Trim
+                        .PersonNameMiddle = StringUtil.GetLeft(excelRow("MIDNAME"), 1).Trim
+                        .PersonNameSuffix = StringUtil.GetLeft(excelRow("SUFFIX"), 3).Trim
                         ' Same key layout as in DeleteExcelErrorData, but each part is
                         ' truncated and trimmed first. It becomes the recipient's Description,
                         ' which the next lookup matches against.
-                        Dim fullName As String = tempTIN + " " + StringUtil.GetLeft(excelRow("FIRSTNAME"), CType(40, Integer)).Trim + " " + StringUtil.GetLeft(excelRow("LASTNAME"), CType(40, Integer)).Trim + " " + StringUtil.GetLeft(excelRow("NAME2"), CType(40, Integer)).Trim
+                        Dim fullName As String = tempTIN + " " + StringUtil.GetLeft(excelRow("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(excelRow("LASTNAME"), 40).Trim + " " + StringUtil.GetLeft(excelRow("NAME2"), 40).Trim
                         .Description = fullName.Trim
                     End With
-                    Dim fullname2 As String = tempTIN + " " + StringUtil.GetLeft(excelRow("FIRSTNAME"), CType(40, Integer)).Trim + " " + StringUtil.GetLeft(excelRow("LASTNAME"), CType(40, Integer)).Trim + " " + StringUtil.GetLeft(excelRow("NAME2"), CType(40, Integer)).Trim
+                    Dim fullname2 As String = tempTIN + " " + StringUtil.GetLeft(excelRow("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(excelRow("LASTNAME"), 40).Trim + " " + StringUtil.GetLeft(excelRow("NAME2"), 40).Trim
                     fullname2 = fullname2.Trim
                     Dim paramInfo(2) As SQLiteParameter
                     paramInfo(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
@@ -621,17 +621,17 @@ Public Class ExcelImport1099LtcVm
                             .EntityAddress.StateOrProvince = UCase(StringUtil.GetLeft(excelRow("STATE"), 2)).Trim
                             .EntityAddress.PostalCode = StringUtil.GetLeft(excelRow("ZIP"), 10).Trim
                         Else
-                            strZip = StringUtil.GetLeft(excelRow("Province"), CType(25, Integer)).ToLower.Trim
+                            strZip = StringUtil.GetLeft(excelRow("Province"), 25).ToLower.Trim
                             .EntityAddress.StateOrProvince = GetProvince(StringUtil.GetLeft(excelRow("CountryCode"), 2).ToUpper, txtInfo.ToTitleCase(strZip))
-                            .EntityAddress.PostalCode = StringUtil.GetLeft(excelRow("POSTALCODE"), CType(15, Integer)).Trim
+                            .EntityAddress.PostalCode = StringUtil.GetLeft(excelRow("POSTALCODE"), 15).Trim
                         End If
                         .Phone.Number = StringUtil.GetLeft(excelRow("PHONE"), 15).Trim
-                        .TaxId = StringUtil.GetLeft(excelRow("TIN"), CType(11, Integer)).Trim
-                        .PersonNameLast = StringUtil.GetLeft(excelRow("LASTNAME"), CType(40, Integer)).Trim
-                        .PersonNameFirst = StringUtil.GetLeft(excelRow("FIRSTNAME"), CType(40, Integer)).Trim
-                        .PersonNameMiddle = StringUtil.GetLeft(excelRow("MIDNAME"), CType(1, Integer)).Trim
-                        .PersonNameSuffix = StringUtil.GetLeft(excelRow("SUFFIX"), CType(3, Integer)).Trim
-                        fullName = tempTIN + " " + StringUtil.GetLeft(excelRow("FIRSTNAME"), CType(40, Integer)).Trim + " " + StringUtil.GetLeft(excelRow("LASTNAME"), CType(40, Integer)).Trim + " " + StringUtil.GetLeft(excelRow("NAME2"), CType(40, Integer)).Trim
+                        .TaxId = StringUtil.GetLeft(excelRow("TIN"), 11).Trim
+                        .PersonNameLast = StringUtil.GetLeft(excelRow("LASTNAME"), 40).Trim
+                        .PersonNameFirst = StringUtil.GetLeft(excelRow("FIRSTNAME"), 40).Trim
+                        .PersonNameMiddle = StringUtil.GetLeft(excelRow("MIDNAME"), 1).Trim
+                        .PersonNameSuffix = StringUtil.GetLeft(excelRow("SUFFIX"), 3).Trim
+                        fullName = tempTIN + " " + StringUtil.GetLeft(excelRow("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(excelRow("LASTNAME"), 40).Trim + " " + StringUtil.GetLeft(excelRow("NAME2"), 40).Trim
                         .Description = fullName.Trim
                     End With
                     Dim paramInfo(2) As SQLiteParameter

@@ -459,7 +459,7 @@ Public Class ExcelImport1099OidVm
                 count = count + 1
                 errorExcelRecord = New ErrorExcel()
 
-                errorExcelRecord.FilerId = CInt(CurrFilerVm.Id.ToString)
+                errorExcelRecord.FilerId = CurrFilerVm.Id
                 errorExcelRecord.RecordCountPerFiler = count
                 errorExcelRecord.TaxId = DtError.Rows(cntPerFiler)("TIN").ToString
                 errorExcelRecord.FirstName = DtError.Rows(cntPerFiler)("FIRSTNAME").ToString

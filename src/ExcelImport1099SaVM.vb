@@ -483,7 +483,7 @@ Public Class ExcelImport1099SaVM
             For i = n To 0 Step -1
                 cnt = cnt + 1
                 ErrorExcelVar = New ErrorExcel
-                ErrorExcelVar.FilerId = CInt(CurrFilerVm.Id.ToString)
+                ErrorExcelVar.FilerId = CurrFilerVm.Id
                 ErrorExcelVar.RecordCountPerFiler = cnt
                 ErrorExcelVar.TaxId = DtError.Rows(i)("TIN").ToString
                 ErrorExcelVar.FirstName = DtError.Rows(i)("FIRSTNAME").ToString

@@ -581,7 +581,7 @@ Public Class ExcelImport1099bVm
             Do While i >= 0
                 j = j + 1
                 InsertRow = New ErrorExcel()
-                InsertRow.FilerId = CInt(CurrFilerVm.Id.ToString())
+                InsertRow.FilerId = CurrFilerVm.Id
                 InsertRow.RecordCountPerFiler = j
                 InsertRow.TaxId = DtError.Rows(i)("rfin").ToString
                 InsertRow.FirstName = DtError.Rows(i)("rname1").ToString
@@ -1034,29 +1034,29 @@ Public Class ExcelImport1099bVm
         Dim irsFORM1099BVm As New IrsForm1099BVM(currRecipientVm)
         irsFORM1099BVm.FORM8949Code = drImportedExcel("f8949").ToString
         irsFORM1099BVm.AccountNumber = drImportedExcel("raccountno").ToString
-        irsFORM1099BVm.PropertyDescription = GetLeft(CType(drImportedExcel("f1a").ToString(), Object), 41)
+        irsFORM1099BVm.PropertyDescription = GetLeft(drImportedExcel("f1a").ToString(), 41)
         irsFORM1099BVm.CUSIP = drImportedExcel("cusip").ToString
         irsFORM1099BVm.DateAcquired = GetDateTimeStr(drImportedExcel("f1b_date").ToString)
         irsFORM1099BVm.DateSold = GetDateTimeStr(drImportedExcel("f1c_date").ToString)
-        irsFORM1099BVm.AmtProceeds = GetLeft(CType(drImportedExcel("f1d").ToString(), Object), 14)
-        irsFORM1099BVm.AmtCost = GetLeft(CType(drImportedExcel("f1e").ToString(), Object), 14)
-        irsFORM1099BVm.AmtMarketDiscount = GetLeft(CType(drImportedExcel("f1f").ToString(), Object), 14)
-        irsFORM1099BVm.AmtWashSales = GetLeft(CType(drImportedExcel("f1g").ToString(), Object), 14)
+        irsFORM1099BVm.AmtProceeds = GetLeft(drImportedExcel("f1d").ToString(), 14)
+        irsFORM1099BVm.AmtCost = GetLeft(drImportedExcel("f1e").ToString(), 14)
+        irsFORM1099BVm.AmtMarketDiscount = GetLeft(drImportedExcel("f1f").ToString(), 14)
+        irsFORM1099BVm.AmtWashSales = GetLeft(drImportedExcel("f1g").ToString(), 14)
 
-        irsFORM1099BVm.AmtFederalTax = GetLeft(CType(drImportedExcel("f4").ToString(), Object), 14)
+        irsFORM1099BVm.AmtFederalTax = GetLeft(drImportedExcel("f4").ToString(), 14)
 
-        irsFORM1099BVm.AmtCurrentClosedContract = GetLeft(CType(drImportedExcel("f8").ToString(), Object), 14)
-        irsFORM1099BVm.AmtPriorOpenContract = GetLeft(CType(drImportedExcel("f9").ToString(), Object), 14)
-        irsFORM1099BVm.AmtCurrentOpenContract = GetLeft(CType(drImportedExcel("f10").ToString(), Object), 14)
-        irsFORM1099BVm.AmtAggregateProfit = GetLeft(CType(drImportedExcel("f11").ToString(), Object), 14)
-        irsFORM1099BVm.AmtBartering = GetLeft(CType(drImportedExcel("f13").ToString(), Object), 14)
+        irsFORM1099BVm.AmtCurrentClosedContract = GetLeft(drImportedExcel("f8").ToString(), 14)
+        irsFORM1099BVm.AmtPriorOpenContract = GetLeft(drImportedExcel("f9").ToString(), 14)
+        irsFORM1099BVm.AmtCurrentOpenContract = GetLeft(drImportedExcel("f10").ToString(), 14)
+        irsFORM1099BVm.AmtAggregateProfit = GetLeft(drImportedExcel("f11").ToString(), 14)
+        irsFORM1099BVm.AmtBartering = GetLeft(drImportedExcel("f13").ToString(), 14)
 
         irsFORM1099BVm.State1 = drImportedExcel("f14a").ToString
         irsFORM1099BVm.State2 = drImportedExcel("f14b").ToString
-        irsFORM1099BVm.StateIdNo1 = GetLeft(CType(drImportedExcel("f15a").ToString(), Object), 16)
-        irsFORM1099BVm.StateIdNo2 = GetLeft(CType(drImportedExcel("f15b").ToString(), Object), 16)
-        irsFORM1099BVm.StateTaxWithheld1 = GetLeft(CType(drImportedExcel("f16a").ToString(), Object), 14)
-        irsFORM1099BVm.StateTaxWithheld2 = GetLeft(CType(drImportedExcel("f16b").ToString(), Object), 14)
+        irsFORM1099BVm.StateIdNo1 = GetLeft(drImportedExcel("f15a").ToString(), 16)
+        irsFORM1099BVm.StateIdNo2 = GetLeft(drImportedExcel("f15b").ToString(), 16)
+        irsFORM1099BVm.StateTaxWithheld1 = GetLeft(drImportedExcel("f16a").ToString(), 14)
+        irsFORM1099BVm.StateTaxWithheld2 = GetLeft(drImportedExcel("f16b").ToString(), 14)
 
         ' Boolean.Parse throws unless BooleanCheck returns True or False text. The exception
         ' reaches the handler in ValidateExcelData, which then ends validation of the remaining

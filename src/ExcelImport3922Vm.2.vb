@@ -413,7 +413,7 @@ Public Class ExcelImport3922Vm
             For index As Integer = DtError.Rows.Count - 1 To 0 Step -1
                 recordCountPerFiler = recordCountPerFiler + 1
                 errorExcelItem = New ErrorExcel
-                errorExcelItem.FilerId = CType(CurrFilerVm.Id.ToString, Long)
+                errorExcelItem.FilerId = CurrFilerVm.Id
                 errorExcelItem.RecordCountPerFiler = recordCountPerFiler
                 errorExcelItem.TaxId = DtError.Rows(index)("TIN").ToString
                 errorExcelItem.FirstName = DtError.Rows(index)("FIRSTNAME").ToString
