@@ -22,13 +22,11 @@ Public Module ExcelUtil
     Public Function CheckTaxId(ByVal strInput As String, ByVal TaxIdType As String) As String
         Dim strScratch As String
         Dim strError As String = Nothing
-        ' CR75618
         If strInput = "" Then
             'Invalid Tax Id 
             strError = TaxIdType & " is required."
             Return strError
         End If
-        'CR75618
         strScratch = Replace(strInput, "-", "")
         ' Dashes are removed before this test, so "12-3456789" and "123-45-6789" both reduce
         ' to the nine digits "123456789" and pass on to the format checks.
@@ -71,7 +69,6 @@ Public Module ExcelUtil
         Return strError
 
     End Function
-    ''' CR76033
     ''' <summary>
     ''' This function will validate State Name.
     ''' </summary>
@@ -91,7 +88,6 @@ Public Module ExcelUtil
         End If
         Return strError
     End Function
-    ''' CR76033
     ''' <summary>
     ''' This function will validate Zip Code.
     ''' </summary>
@@ -132,7 +128,6 @@ Public Module ExcelUtil
         End If
         Return strError
     End Function
-    ''' CR76033
     ''' <summary>
     ''' This function will validate Province.
     ''' </summary>
@@ -153,7 +148,6 @@ Public Module ExcelUtil
         End If
         Return strError
     End Function
-    ''' CR76033
     ''' <summary>
     ''' This function will validate Postal Code.
     ''' </summary>
@@ -163,12 +157,10 @@ Public Module ExcelUtil
     ''' <remarks></remarks>
     Public Function CheckPostalCode(strCountry As String, strPostal As String) As String
         Dim strError As String
-        'CR65507
         strError = strPostal
         If UCase(strCountry) = "CA" Then
             If strPostal = String.Empty Then
                 strError = "Postal code is invalid."
-                'CR65757
             ElseIf (strPostal & "").Length > 7 Or Not Regex.IsMatch(strPostal, "^[ABCEGHJKLMNPRSTVXY]{1}\d{1}[A-Z]{1} *\d{1}[A-Z]{1}\d{1}$") Then
                 strError = "Postal code is invalid."
             End If
@@ -178,7 +170,6 @@ Public Module ExcelUtil
         Return strError
     End Function
 
-    ''' Cr76350
     ''' <summary>
     ''' This function will validate State Info.
     ''' </summary>
@@ -189,7 +180,6 @@ Public Module ExcelUtil
     ''' <remarks></remarks>
     Public Function CheckStateInfo(strStateId As String, strStateNumber As String, strIncomeTax As String) As String
         Dim strError As String
-        'Cr65507
         strError = strStateNumber
         ' The comparison is on text, so only the exact string "0.00" counts as zero. Text such
         ' as "0" still triggers the checks.
@@ -209,7 +199,6 @@ Public Module ExcelUtil
         Return strError
     End Function
 
-    'CR80438
     Public Function AmountValid(ByRef strAmount As String, strColumn As String) As String
         Dim strError As String = Nothing
         If strAmount = "" Then
@@ -249,7 +238,6 @@ Public Module ExcelUtil
     Public Function BooleanCheck(ByVal strIn As String) As String
         ' strIn must not be Nothing, because Trim is called on it.
         Dim strScratch As String
-        'CR64711
         If UCase(strIn.Trim) = "TRUE" Then
             strScratch = "True"
         Else
