@@ -489,29 +489,29 @@ Public Class ExcelImport1099IntVm
         Next
 
 
-        Dim gm1 As String = String.Empty
-        Dim gm2 As String = String.Empty
-        Dim gm3 As String = String.Empty
-        Dim gm4 As String = String.Empty
+        Dim taxId As String = String.Empty
+        Dim firstName As String = String.Empty
+        Dim lastName As String = String.Empty
+        Dim companyName As String = String.Empty
 
         Try
             For x As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                gm1 = DtImportedExcel.Rows(x)("rfin").ToString
-                gm2 = DtImportedExcel.Rows(x)("rname1").ToString
-                gm3 = DtImportedExcel.Rows(x)("LastName").ToString
-                gm4 = DtImportedExcel.Rows(x)("CompanyName").ToString
+                taxId = DtImportedExcel.Rows(x)("rfin").ToString
+                firstName = DtImportedExcel.Rows(x)("rname1").ToString
+                lastName = DtImportedExcel.Rows(x)("LastName").ToString
+                companyName = DtImportedExcel.Rows(x)("CompanyName").ToString
                 ' The key joins tax id, first, last and company name with single spaces, and
                 ' only the ends are trimmed. For example, "111", "A", "" and "C" give "111 A
                 ' C".
-                Dim GatewayUniqueKey As String = gm1 & " " & gm2 & " " & gm3 & " " & gm4
+                Dim recipientKey As String = taxId & " " & firstName & " " & lastName & " " & companyName
 
-                GatewayUniqueKey = GatewayUniqueKey.Trim()
+                recipientKey = recipientKey.Trim()
                 Dim Params2(2) As SqlParameter
                 Params2(0) = New SqlParameter("@FilerId", Me.CurrFilerVm.Id)
-                Params2(1) = New SqlParameter("@Number", GatewayUniqueKey)
+                Params2(1) = New SqlParameter("@Number", recipientKey)
 
-                Dim DtGetImportError As DataTable = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", Params2).Tables(0)
-                If DtGetImportError.Rows.Count > 0 Then
+                Dim dtRecipient As DataTable = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", Params2).Tables(0)
+                If dtRecipient.Rows.Count > 0 Then
                     ' Rows marked "2" fail the "1" check in Modify and Update.
                     DtImportedExcel.Rows(x)("Error") = "2"
                 End If
@@ -796,26 +796,26 @@ Public Class ExcelImport1099IntVm
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
-            Dim gm1 As String
-            Dim gm2 As String
-            Dim gm3 As String
-            Dim gm4 As String
+            Dim encryptedTaxId As String
+            Dim firstName As String
+            Dim lastName As String
+            Dim companyName As String
 
             For x As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                gm1 = DataEncryption.Encrypt(DtImportedExcel(x)("rfin").ToString)
-                gm2 = DtImportedExcel(x)("rname1").ToString
-                gm3 = DtImportedExcel(x)("LastName").ToString
-                gm4 = DtImportedExcel(x)("CompanyName").ToString
-                Dim GatewayUniqueKey As String = gm1 & " " & gm2 & " " & gm3 & " " & gm4
+                encryptedTaxId = DataEncryption.Encrypt(DtImportedExcel(x)("rfin").ToString)
+                firstName = DtImportedExcel(x)("rname1").ToString
+                lastName = DtImportedExcel(x)("LastName").ToString
+                companyName = DtImportedExcel(x)("CompanyName").ToString
+                Dim recipientKey As String = encryptedTaxId & " " & firstName & " " & lastName & " " & companyName
 
-                GatewayUniqueKey = GatewayUniqueKey.Trim()
+                recipientKey = recipientKey.Trim()
                 Dim Params2(2) As SqlParameter
                 Params2(0) = New SqlParameter("@FilerId", Me.CurrFilerVm.Id)
-                Params2(1) = New SqlParameter("@Number", GatewayUniqueKey)
+                Params2(1) = New SqlParameter("@Number", recipientKey)
 
-                Dim DtGetImportError As DataTable = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", Params2).Tables(0)
-                If DtGetImportError.Rows.Count > 0 Then
-                    Me.DtImportedExcel(x)("Error") = DtGetImportError.Rows(0)(0)
+                Dim dtRecipient As DataTable = DBUtils.ExecuteDataset(Me.DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", Params2).Tables(0)
+                If dtRecipient.Rows.Count > 0 Then
+                    Me.DtImportedExcel(x)("Error") = dtRecipient.Rows(0)(0)
 
                 End If
             Next
