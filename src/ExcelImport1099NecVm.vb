@@ -496,9 +496,9 @@ Public Class ExcelImport1099NecVm
     End Function
 
     Public Overrides Function DeleteExcelErrorData(ByRef excelDataTable As DataTable) As String
-        Dim businessStreetLine1 As String
-        Dim businessStreetLine2 As String
-        Dim businessCity As String
+        Dim firstName As String
+        Dim lastName As String
+        Dim companyName As String
 
         'Check Excel data -  all data
         'remove rows with errors
@@ -515,22 +515,21 @@ Public Class ExcelImport1099NecVm
         Try
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim businessTin As String = DtImportedExcel.Rows(i)("rfin").ToString.Trim
-                businessStreetLine1 = DtImportedExcel.Rows(i)("rname1").ToString.Trim
-                businessStreetLine2 = DtImportedExcel.Rows(i)("LastName").ToString.Trim
-                businessCity = DtImportedExcel.Rows(i)("CompanyName").ToString.Trim
+                firstName = DtImportedExcel.Rows(i)("rname1").ToString.Trim
+                lastName = DtImportedExcel.Rows(i)("LastName").ToString.Trim
+                companyName = DtImportedExcel.Rows(i)("CompanyName").ToString.Trim
                 ' This key must equal the Description that Modify stores for a new recipient:
                 ' the encrypted TIN, first name, last name and company name, joined by single
                 ' spaces and trimmed. A change to the parts, their order or the separators on
                 ' one side stops existing recipients from being found, and they are inserted
-                ' again as new. Here businessStreetLine1, businessStreetLine2 and businessCity
-                ' hold the first name, last name and company name.
-                Dim businessName As String = DataEncryption.Encrypt(businessTin) & " " & businessStreetLine1 & " " & businessStreetLine2 & " " & businessCity
+                ' again as new.
+                Dim recipientKey As String = DataEncryption.Encrypt(businessTin) & " " & firstName & " " & lastName & " " & companyName
 
-                businessName = businessName.Trim()
+                recipientKey = recipientKey.Trim()
                 ' Check if the recipient is an existing recipient
                 Dim sqlLiteParameters(2) As SQLiteParameter
                 sqlLiteParameters(0) = New SQLiteParameter("@FilerId", DtImportedExcel.Rows(i)("FilerId").ToString())
-                sqlLiteParameters(1) = New SQLiteParameter("@Number", businessName) ' for some reason the excel import can add a trailing space to the business name so we will remove it
+                sqlLiteParameters(1) = New SQLiteParameter("@Number", recipientKey) ' for some reason the excel import can add a trailing space to the recipient key so we will remove it
                 Dim ds As DataSet = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.GetRecipientIdByFilerAndDescription, sqlLiteParameters)
                 ' With no match the row stays "1", and Modify inserts it as a new recipient.
                 If ds.Tables(0).Rows.Count > 0 Then
