@@ -214,7 +214,7 @@ Public Class ExcelImport1099Rvm
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Try
 
-            Dim rphone As String
+            Dim accountNo As String
             Dim CheckCode As String
             Dim StateCode As String
             For currentRow As Integer = 0 To DtImportedExcel.Rows.Count - 1
@@ -236,9 +236,8 @@ Public Class ExcelImport1099Rvm
                 StateCode = DtImportedExcel.Rows(currentRow)("rstate").ToString().ToUpper()
                 DtImportedExcel.Rows(currentRow)("rstate") = StateCode
 
-                ' rphone holds the account number here.
-                rphone = DtImportedExcel.Rows(currentRow)("raccountno").ToString().ToUpper().Trim()
-                DtImportedExcel.Rows(currentRow)("raccountno") = rphone
+                accountNo = DtImportedExcel.Rows(currentRow)("raccountno").ToString().ToUpper().Trim()
+                DtImportedExcel.Rows(currentRow)("raccountno") = accountNo
 
                 CheckCode = DtImportedExcel.Rows(currentRow)("rfatca").ToString().ToUpper()
                 DtImportedExcel.Rows(currentRow)("rfatca") = ExcelUtil.BooleanCheck(CheckCode)
@@ -550,39 +549,37 @@ Public Class ExcelImport1099Rvm
                         DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.NewRecipient, args)
                     End If
                 ElseIf drImportedExcel("Error") = "2" Then
-                    Dim tid1 As Object = drImportedExcel("ExistId")
+                    Dim existId As Object = drImportedExcel("ExistId")
                     Dim ProvinceName1 As String
-                    Dim taxid1, phone1 As String
+                    Dim stateOrProvince, postalCode As String
                     Dim CountryCode1 As String
 
                     ' For existing recipients, only the address, country and phone are
-                    ' updated; names and TIN stay as stored. Here taxid1 holds the state or
-                    ' province and phone1 the postal code, bound to @AddressStateOrProvince
-                    ' and @AddressPostalCode below.
+                    ' updated; names and TIN stay as stored.
                     If StringUtil.GetLeft(drImportedExcel("CountryCode"), 2).ToLower = "us" Then
-                        taxid1 = UCase(StringUtil.GetLeft(drImportedExcel("rstate"), 2))
-                        phone1 = StringUtil.GetLeft(drImportedExcel("rzip"), 10).Trim()
+                        stateOrProvince = UCase(StringUtil.GetLeft(drImportedExcel("rstate"), 2))
+                        postalCode = StringUtil.GetLeft(drImportedExcel("rzip"), 10).Trim()
                         CountryCode1 = "US"
                     Else
                         ProvinceName1 = StringUtil.GetLeft(drImportedExcel("Province"), 25).ToLower().Trim()
-                        taxid1 = GetProvince(StringUtil.GetLeft(drImportedExcel("CountryCode"), 2).ToUpper(), myTI.ToTitleCase(ProvinceName1))
-                        phone1 = UCase(StringUtil.GetLeft(drImportedExcel("PostalCode"), 15)).Trim()
+                        stateOrProvince = GetProvince(StringUtil.GetLeft(drImportedExcel("CountryCode"), 2).ToUpper(), myTI.ToTitleCase(ProvinceName1))
+                        postalCode = UCase(StringUtil.GetLeft(drImportedExcel("PostalCode"), 15)).Trim()
                         CountryCode1 = StringUtil.GetLeft(drImportedExcel("CountryCode"), 2).Trim().ToUpper()
                     End If
 
-                    Dim phone2 As String = StringUtil.GetLeft(drImportedExcel("rphone"), 20).Trim()
+                    Dim phone As String = StringUtil.GetLeft(drImportedExcel("rphone"), 20).Trim()
                     If CountryCode1 = "US" OrElse CountryCode1 = "CA" Then
-                        If phone2.Length > 0 Then phone2 = StringUtil.NorthAmericaPhoneNumber(phone2)
+                        If phone.Length > 0 Then phone = StringUtil.NorthAmericaPhoneNumber(phone)
                     End If
                     Dim args(9) As SQLiteParameter
                     args(0) = New SQLiteParameter("@AddressStreetLine1", StringUtil.GetLeft(drImportedExcel("raddress1"), 40).Trim())
                     args(1) = New SQLiteParameter("@AddressStreetLine2", StringUtil.GetLeft(drImportedExcel("raddress2"), 40).Trim())
                     args(2) = New SQLiteParameter("@AddressCity", StringUtil.GetLeft(drImportedExcel("rcity"), 40).Trim())
-                    args(3) = New SQLiteParameter("@AddressStateOrProvince", taxid1)
+                    args(3) = New SQLiteParameter("@AddressStateOrProvince", stateOrProvince)
                     args(4) = New SQLiteParameter("@AddressCountryCode", UCase(StringUtil.GetLeft(drImportedExcel("CountryCode"), 2).Trim()))
-                    args(5) = New SQLiteParameter("@AddressPostalCode", phone1)
-                    args(6) = New SQLiteParameter("@Phone", phone2)
-                    args(7) = New SQLiteParameter("@Id", tid1)
+                    args(5) = New SQLiteParameter("@AddressPostalCode", postalCode)
+                    args(6) = New SQLiteParameter("@Phone", phone)
+                    args(7) = New SQLiteParameter("@Id", existId)
                     args(8) = New SQLiteParameter("@ControlId", String.Empty)
 
                     DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.UpdateRecipBusinessEntityImport, args)
