@@ -191,9 +191,9 @@ Public Class ExcelImport1099PatrVm
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Try
-            Dim TaxId As String
-            Dim cntType As String
-            Dim acntType As String
+            Dim flagText As String
+            Dim stateCode As String
+            Dim accountNo As String
             For row As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 'Set the empty error to 
                 Me.StrErrorResult.Clear()
@@ -202,17 +202,17 @@ Public Class ExcelImport1099PatrVm
                 If (DtImportedExcel.Rows(row)("CountryCode").ToString() = String.Empty) Then DtImportedExcel.Rows(row)("CountryCode") = "US" Else DtImportedExcel.Rows(row)("CountryCode") = BaseIrsFormVm.ValidCountryCode(DtImportedExcel.Rows(row)("CountryCode").ToString())
                 ' State and account number are upper-cased in the table itself, so every later
                 ' step sees the normalised values.
-                cntType = DtImportedExcel.Rows(row)("rstate").ToString().ToUpper
-                DtImportedExcel.Rows(row)("rstate") = cntType
-                acntType = DtImportedExcel.Rows(row)("ACCOUNT_NO").ToString().ToUpper.Trim()
-                DtImportedExcel.Rows(row)("ACCOUNT_NO") = acntType
+                stateCode = DtImportedExcel.Rows(row)("rstate").ToString().ToUpper
+                DtImportedExcel.Rows(row)("rstate") = stateCode
+                accountNo = DtImportedExcel.Rows(row)("ACCOUNT_NO").ToString().ToUpper.Trim()
+                DtImportedExcel.Rows(row)("ACCOUNT_NO") = accountNo
 
                 ' TIN_2 and BOX13 are normalised before validation. UpdateTaxForm later maps
                 ' "", "0" or "FALSE" to "0", and "1" or "TRUE" to "1".
-                TaxId = DtImportedExcel.Rows(row)("TIN_2").ToString().ToUpper()
-                DtImportedExcel.Rows(row)("TIN_2") = ExcelUtil.BooleanCheck(TaxId)
-                TaxId = DtImportedExcel.Rows(row)("BOX13").ToString().ToUpper()
-                DtImportedExcel.Rows(row)("BOX13") = ExcelUtil.BooleanCheck(TaxId)
+                flagText = DtImportedExcel.Rows(row)("TIN_2").ToString().ToUpper()
+                DtImportedExcel.Rows(row)("TIN_2") = ExcelUtil.BooleanCheck(flagText)
+                flagText = DtImportedExcel.Rows(row)("BOX13").ToString().ToUpper()
+                DtImportedExcel.Rows(row)("BOX13") = ExcelUtil.BooleanCheck(flagText)
                 Dim dicrt = ValidateFields(DtImportedExcel.Rows(row))
                 For Each parentKey As KeyValuePair(Of String, String) In dicrt
                     Dim strKey As String = parentKey.Key
@@ -540,10 +540,10 @@ Public Class ExcelImport1099PatrVm
                     Dim IsSecondTaxIdNoticed1 As String = String.Empty
                     ' "FALSE" is exactly five characters, so the cut to 5 keeps it whole. Any
                     ' value outside the listed ones leaves the flag as an empty string.
-                    Dim orst1 As String = StringUtil.GetLeft(UCase(drImportedExcel("TIN_2").ToString()), 5)
-                    If orst1 = "" OrElse orst1 = "0" OrElse orst1 = "FALSE" Then
+                    Dim secondTinNoticeText As String = StringUtil.GetLeft(UCase(drImportedExcel("TIN_2").ToString()), 5)
+                    If secondTinNoticeText = "" OrElse secondTinNoticeText = "0" OrElse secondTinNoticeText = "FALSE" Then
                         IsSecondTaxIdNoticed1 = "0"
-                    ElseIf orst1 = "1" OrElse orst1 = "TRUE" Then
+                    ElseIf secondTinNoticeText = "1" OrElse secondTinNoticeText = "TRUE" Then
                         IsSecondTaxIdNoticed1 = "1"
                     End If
                     parmOneTwoFourTax(2) = New SQLiteParameter("@IsSecondTaxIdNoticed", IsSecondTaxIdNoticed1)
@@ -570,10 +570,10 @@ Public Class ExcelImport1099PatrVm
                     Dim IsCoop1 As String = String.Empty
                     ' Same mapping as TIN_2: "", "0" or "FALSE" become "0", and "1" or "TRUE"
                     ' become "1"; anything else stays empty.
-                    Dim orst2 As String = StringUtil.GetLeft(UCase(drImportedExcel("BOX13").ToString()), 5)
-                    If orst2 = "" OrElse orst2 = "0" OrElse orst2 = "FALSE" Then
+                    Dim coopText As String = StringUtil.GetLeft(UCase(drImportedExcel("BOX13").ToString()), 5)
+                    If coopText = "" OrElse coopText = "0" OrElse coopText = "FALSE" Then
                         IsCoop1 = "0"
-                    ElseIf orst2 = "1" OrElse orst2 = "TRUE" Then
+                    ElseIf coopText = "1" OrElse coopText = "TRUE" Then
                         IsCoop1 = "1"
                     End If
                     parmOneTwoFourTax(23) = New SQLiteParameter("@IsCoop", IsCoop1)
