@@ -88,7 +88,7 @@ Public Class ExcelImport1095BVM
             Dim tempFolderName As String = My.Application.Info.DirectoryPath & "\" & strTempFolder & "\"
             FileCopy(excelFileLocation, tempFolderName & "excel.xlsx")
             tempFolderName = tempFolderName & "excel.xlsx"
-            Dim template1099RTitle As String
+            Dim packageTitle As String
             Dim MySpreadsheet As SpreadsheetDocument
             Try
                 MySpreadsheet = SpreadsheetDocument.Open(tempFolderName, False)
@@ -98,16 +98,16 @@ Public Class ExcelImport1095BVM
             End Try
             ' The package Title is the template check: Nothing means the workbook was not made
             ' from the template.
-            template1099RTitle = MySpreadsheet.PackageProperties.Title
+            packageTitle = MySpreadsheet.PackageProperties.Title
 
-            If template1099RTitle Is Nothing Then
+            If packageTitle Is Nothing Then
                 MySpreadsheet.Close()
                 Return "Please get the template and try again."
             Else
                 MySpreadsheet.Close()
                 ' Only a title containing the software tax year is accepted. Any other template gets
                 ' the same "get the template" message.
-                If template1099RTitle.ToString().Contains(BaseVm.SoftwareTaxYear.ToString) Then
+                If packageTitle.ToString().Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     ' Reset to "FH" before appending so repeated imports do not stack row
                     ' numbers. With 100 records requested and 9 instruction rows, the range
                     ' ends at FH109.

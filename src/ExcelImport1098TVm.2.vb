@@ -51,13 +51,13 @@ Public Class ExcelImport1098TVm
 
             ' The template is recognized only by its document Title containing the software tax
             ' year. A file without a Title, or with another year, is rejected.
-            Dim greeting As String = doc.PackageProperties.Title
+            Dim packageTitle As String = doc.PackageProperties.Title
 
-            If greeting IsNot Nothing Then
+            If packageTitle IsNot Nothing Then
                 ' Closed here because ReadExcelFile opens the same temp copy again.
                 doc.Dispose()
 
-                If greeting.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
+                If packageTitle.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     ' The rows to read cover the instruction block plus the records. For example,
                     ' 100 records gives 109 rows.
                     TotalRows = countOfRecords + CountOfInstructionRows

@@ -89,13 +89,13 @@ Public Class ExcelImport1099Qvm
                 Return "This Excel file is not a corrrect file."
             End Try
 
-            Dim Info As String = objSDoc.PackageProperties.Title
-            If Info IsNot Nothing Then
+            Dim packageTitle As String = objSDoc.PackageProperties.Title
+            If packageTitle IsNot Nothing Then
                 ' The Open XML handle is closed before the OLE DB provider opens the same file.
                 objSDoc.Close()
                 ' Only workbooks whose package Title contains the software tax year are accepted. A
                 ' workbook with no Title is rejected at the Else below.
-                If Info.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
+                If packageTitle.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "Z"
                     ' The row range covers the requested records plus the instruction rows.
                     ' Example: 50 records and 1 instruction row give EndCell "Z51" and the query

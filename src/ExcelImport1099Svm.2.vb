@@ -55,21 +55,21 @@ Public Class ExcelImport1099Svm
             tempExcelPath = BaseVm.TempFolderPath & "excel.xlsx"
 
             ' Check If Title Of The Excel File Is Correct Or Not
-            Dim desc As String
+            Dim packageTitle As String
             Dim doc As SpreadsheetDocument
             Try
                 doc = SpreadsheetDocument.Open(tempExcelPath, False)
             Catch ex As Exception
                 Return "This Excel file is not a correct file."
             End Try
-            desc = doc.PackageProperties.Title
-            If Not desc Is Nothing Then
+            packageTitle = doc.PackageProperties.Title
+            If Not packageTitle Is Nothing Then
                 ' The package is closed before ReadExcelFile opens the same copy again.
                 doc.Dispose()
                 ' The template is accepted only when its document Title property contains the
                 ' software's tax year. A template for another year, or a file with no Title,
                 ' is rejected before any rows are read.
-                If desc.ToString().Contains(BaseVm.SoftwareTaxYear.ToString()) Then
+                If packageTitle.ToString().Contains(BaseVm.SoftwareTaxYear.ToString()) Then
 
                     ' The read size covers the data rows plus the instruction rows at the top
                     ' of the sheet. For example, 100 records give 109 rows to read.

@@ -90,7 +90,7 @@ Public Class ExcelImportW2Gvm
 
             'Make sure this is a correct excel file
             Dim doc As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument
-            Dim LibVersion As String
+            Dim packageTitle As String
             ' Opening the copy with the Open XML SDK only proves it is a spreadsheet package. The
             ' template check is the Title test below.
             Try
@@ -98,14 +98,14 @@ Public Class ExcelImportW2Gvm
             Catch ex As Exception
                 Return "This Excel file is not a corrrect file."
             End Try
-            LibVersion = doc.PackageProperties.Title
-            If LibVersion IsNot Nothing Then
+            packageTitle = doc.PackageProperties.Title
+            If packageTitle IsNot Nothing Then
                 ' Released before OLE DB opens the same copy.
                 doc.Close()
 
                 ' Only workbooks whose Title property contains the software tax year are read. A
                 ' missing Title or any other Title returns the "get the template" message.
-                If LibVersion.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
+                If packageTitle.ToString.Contains(BaseVm.SoftwareTaxYear.ToString) Then
                     EndCell = "AE"
                     ' The range covers the header row plus the requested rows. For example, 50
                     ' requested records with 1 instruction row gives "AE51", so A1:AE51 is read.
