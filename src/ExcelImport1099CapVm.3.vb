@@ -869,8 +869,8 @@ ByRef excelDataTable As DataTable
         End With
 
         LanraNix.Utilities.MyMsg.FlushMemory()
-        Dim dd As New Validator1099Cap
-        Return dd.ValidImport(iRs1099CapVm)
+        Dim validator As New Validator1099Cap
+        Return validator.ValidImport(iRs1099CapVm)
 
     End Function
 

@@ -781,9 +781,9 @@ Public Class ExcelImport1099Svm
 
         MyMsg.FlushMemory()
 
-        Dim val As New Validator1099S
+        Dim validator As New Validator1099S
 
-        Return val.ValidImport(f1099)
+        Return validator.ValidImport(f1099)
     End Function
 
     Private Function RollBackBusinessEntity(drImport As DataRow) As String
