@@ -389,7 +389,7 @@ Public Class ExcelImport1099GVm
     Public Overrides Function Modify(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim newCols As New Dictionary(Of String, String)
         Dim province As String
-        Dim errorText As TextInfo = New CultureInfo("en-US", False).TextInfo
+        Dim usTextInfo As TextInfo = New CultureInfo("en-US", False).TextInfo
         Try
             Dim newPayer As New PersonVM
             For Each row As Object In DtImportedExcel.Rows
@@ -424,7 +424,7 @@ Public Class ExcelImport1099GVm
                             ' unchanged; "BRITISH COLUMBIA" becomes "British Columbia" before
                             ' the GetProvince lookup with the country code.
                             province = StringUtil.GetLeft(row("Province"), 25).ToLower().Trim()
-                            .StateOrProvince = GetProvince(StringUtil.GetLeft(row("CountryCode"), 2).ToUpper(), errorText.ToTitleCase(province))
+                            .StateOrProvince = GetProvince(StringUtil.GetLeft(row("CountryCode"), 2).ToUpper(), usTextInfo.ToTitleCase(province))
                             .PostalCode = UCase(StringUtil.GetLeft(row("PostalCode"), 15)).Trim()
                         End If
 
@@ -506,7 +506,7 @@ Public Class ExcelImport1099GVm
                         country = "US"
                     Else
                         province = StringUtil.GetLeft(row("Province"), 25).ToLower().Trim()
-                        state = GetProvince(StringUtil.GetLeft(row("CountryCode"), 2).ToUpper(), errorText.ToTitleCase(province))
+                        state = GetProvince(StringUtil.GetLeft(row("CountryCode"), 2).ToUpper(), usTextInfo.ToTitleCase(province))
                         zip = UCase(StringUtil.GetLeft(row("PostalCode"), 15)).Trim()
                         country = StringUtil.GetLeft(row("CountryCode"), 2).Trim().ToUpper()
                     End If
@@ -675,7 +675,7 @@ Public Class ExcelImport1099GVm
     Private Function ValidateFields(ByVal drImportedExcel As DataRow) As Dictionary(Of String, String)
         Dim Recipient As New RecipientVm(_CurrMdiHostVm, CurrFilerVm, 0)
         Dim province As String
-        Dim errorText As TextInfo = New CultureInfo("en-US", False).TextInfo
+        Dim usTextInfo As TextInfo = New CultureInfo("en-US", False).TextInfo
         Recipient.TaxId = drImportedExcel("rfin").ToString().Trim()
         Recipient.PersonNameFirst = drImportedExcel("rname1").ToString().Trim()
         Recipient.PersonNameMiddle = drImportedExcel("MiddleName").ToString().Trim()
@@ -696,7 +696,7 @@ Public Class ExcelImport1099GVm
         Else
             province = drImportedExcel("Province").ToString().ToLower().Trim()
             ' Non-US provinces are only title-cased here, with no GetProvince lookup.
-            Recipient.StateOrProvince = errorText.ToTitleCase(province)
+            Recipient.StateOrProvince = usTextInfo.ToTitleCase(province)
             Recipient.PostalCode = drImportedExcel("PostalCode").ToString().Trim()
         End If
 
