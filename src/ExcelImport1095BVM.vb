@@ -442,11 +442,11 @@ Public Class ExcelImport1095BVM
         For rowCounter As Integer = 0 To Me.DtImportedExcel.Rows.Count - 1
             Me.DtImportedExcel.Rows(rowCounter)("Error") = "1"
         Next
-        Dim objEId_Excel As String = String.Empty
+        Dim objSSN_Excel As String = String.Empty
         Dim objFName_Excel As String = String.Empty
         Dim objLName_Excel As String = String.Empty
         Dim objResultTable As String = String.Empty
-        Dim objSSN As String = String.Empty
+        Dim recipientKey As String = String.Empty
         Try
             For rowCounter As Integer = 0 To Me.DtImportedExcel.Rows.Count - 1
                 objFName_Excel = Me.DtImportedExcel(rowCounter)("FIRST NAME").ToString
@@ -455,15 +455,15 @@ Public Class ExcelImport1095BVM
                 ' This key must match the one Modify and Update build: "SSN First Last", or "
                 ' First Last" with a leading space when SSN is empty.
                 If Not String.IsNullOrEmpty(Me.DtImportedExcel(rowCounter)("SSN").ToString()) Then
-                    objEId_Excel = Me.DtImportedExcel(rowCounter)("SSN").ToString
+                    objSSN_Excel = Me.DtImportedExcel(rowCounter)("SSN").ToString
 
-                    objSSN = objEId_Excel & " " & objFName_Excel & " " & objLName_Excel
+                    recipientKey = objSSN_Excel & " " & objFName_Excel & " " & objLName_Excel
                 Else
-                    objSSN = " " & objFName_Excel & " " & objLName_Excel
+                    recipientKey = " " & objFName_Excel & " " & objLName_Excel
                 End If
                 Dim sqlParameters(2) As SqlParameter
                 sqlParameters(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
-                sqlParameters(1) = New SqlParameter("@Number", objSSN)
+                sqlParameters(1) = New SqlParameter("@Number", recipientKey)
                 Dim dsRecipient As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParameters)
 
                 If dsRecipient.Tables(0).Rows.Count > 0 Then
@@ -681,22 +681,22 @@ Public Class ExcelImport1095BVM
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
-            Dim objEId_Excel As String
+            Dim objSSN_Excel As String
             Dim objFName_Excel As String
             Dim objLName_Excel As String
-            Dim objSSN As String
+            Dim recipientKey As String
             For rowCounter As Integer = 0 To Me.DtImportedExcel.Rows.Count - 1
                 objFName_Excel = Me.DtImportedExcel(rowCounter)("FIRST NAME").ToString
                 objLName_Excel = Me.DtImportedExcel(rowCounter)("LAST NAME").ToString
                 If Not String.IsNullOrEmpty(Me.DtImportedExcel(rowCounter)("SSN").ToString()) Then
-                    objEId_Excel = DataEncryption.Encrypt(Me.DtImportedExcel(rowCounter)("SSN").ToString)
-                    objSSN = objEId_Excel & " " & objFName_Excel & " " & objLName_Excel
+                    objSSN_Excel = DataEncryption.Encrypt(Me.DtImportedExcel(rowCounter)("SSN").ToString)
+                    recipientKey = objSSN_Excel & " " & objFName_Excel & " " & objLName_Excel
                 Else
-                    objSSN = " " & objFName_Excel & " " & objLName_Excel
+                    recipientKey = " " & objFName_Excel & " " & objLName_Excel
                 End If
                 Dim sqlParameters(2) As SqlParameter
                 sqlParameters(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
-                sqlParameters(1) = New SqlParameter("@Number", objSSN)
+                sqlParameters(1) = New SqlParameter("@Number", recipientKey)
                 Dim dt As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParameters).Tables(0)
                 ' The first column of the result is the recipient id, as in Modify and Update.
                 If dt.Rows.Count > 0 Then

@@ -469,15 +469,15 @@ Public Class ExcelImport1099Qvm
         Dim varFirstName As String = String.Empty
         Dim varLastName As String = String.Empty
         Dim varNameAddress As String = String.Empty
-        Dim varMidlleName As String = String.Empty
+        Dim varName2 As String = String.Empty
         Try
             For rowIndex = 0 To DtImportedExcel.Rows.Count - 1
                 varSSN = DtImportedExcel.Rows(rowIndex)("TIN").ToString
                 varFirstName = DtImportedExcel.Rows(rowIndex)("FIRSTNAME").ToString
                 varLastName = DtImportedExcel.Rows(rowIndex)("LASTNAME").ToString
-                varMidlleName = DtImportedExcel.Rows(rowIndex)("NAME2").ToString
+                varName2 = DtImportedExcel.Rows(rowIndex)("NAME2").ToString
 
-                Dim strCurrent As String = varSSN + " " + varFirstName + " " + varLastName + " " + varMidlleName
+                Dim strCurrent As String = varSSN + " " + varFirstName + " " + varLastName + " " + varName2
                 strCurrent = strCurrent.Trim()
 
                 Dim param(2) As SqlParameter

@@ -371,7 +371,7 @@ Public Class ExcelImport5498Vm
         Next
         Try
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                Dim ss = DtImportedExcel.Rows(i)("rfin").ToString().Trim
+                Dim tin = DtImportedExcel.Rows(i)("rfin").ToString().Trim
                 rname1 = StringUtil.GetLeft(DtImportedExcel.Rows(i)("rname1").ToString, 40).Trim
                 lastName = StringUtil.GetLeft(DtImportedExcel.Rows(i)("LastName").ToString, 40).Trim
                 name2 = StringUtil.GetLeft(DtImportedExcel.Rows(i)("CompanyName").ToString, 40).Trim
@@ -381,7 +381,7 @@ Public Class ExcelImport5498Vm
                 ' layout, so both must stay in step. For example, TIN T with "Ann", "Lee" and no
                 ' company gives "Enc(T) Ann Lee " before the trim and "Enc(T) Ann Lee" after. With
                 ' no first or last name, the inner double spaces stay.
-                Dim number As String = DataEncryption.Encrypt(ss) & " " & rname1 & " " & lastName & " " & name2
+                Dim number As String = DataEncryption.Encrypt(tin) & " " & rname1 & " " & lastName & " " & name2
                 number = number.Trim()
                 'check if already exist
                 Dim params1(2) As SQLiteParameter

@@ -383,7 +383,7 @@ Public Class ExcelImportW2Gvm
         For x As Integer = 0 To DtImportedExcel.Rows.Count - 1
             DtImportedExcel.Rows(x).Item("Error") = "1"
         Next
-        Dim bes As String = String.Empty
+        Dim taxId As String = String.Empty
         Dim First As String = String.Empty
         Dim Last As String = String.Empty
         Dim Mid As String = String.Empty
@@ -392,13 +392,13 @@ Public Class ExcelImportW2Gvm
 
         Try
             For x As Integer = 0 To DtImportedExcel.Rows.Count - 1
-                bes = DtImportedExcel.Rows(x).Item("BOX9_SSN").ToString
+                taxId = DtImportedExcel.Rows(x).Item("BOX9_SSN").ToString
                 First = DtImportedExcel.Rows(x).Item("FIRSTNAME").ToString
                 Last = DtImportedExcel.Rows(x).Item("LASTNAME").ToString
                 ' The key is the SSN, first name and last name joined by single spaces and
                 ' trimmed. SSN here is always empty, so the trailing space is trimmed off. The
                 ' same key is built in Modify, Update and PrepareData.
-                Dim val As String = bes + " " + First + " " + Last + " " + SSN
+                Dim val As String = taxId + " " + First + " " + Last + " " + SSN
                 val = val.Trim
                 Dim objParamList(2) As SqlParameter
                 objParamList(0) = New SqlParameter("@FilerId", CurrFilerVm.Id)
