@@ -438,7 +438,7 @@ ByRef excelDataTable As DataTable
             For currRowCtr As Integer = excelRowCount To 0 Step -1
                 recordCountPerFiler += 1
                 errorExcel = New ErrorExcel
-                errorExcel.FilerId = CLng(CurrFilerVm.Id.ToString)
+                errorExcel.FilerId = CurrFilerVm.Id
                 errorExcel.RecordCountPerFiler = recordCountPerFiler
                 errorExcel.TaxId = DtError.Rows(currRowCtr)("TIN").ToString
                 errorExcel.FirstName = DtError.Rows(currRowCtr)("FIRSTNAME").ToString
