@@ -485,26 +485,26 @@ Public Class ExcelImport1095BVM
         _Context.ErrorExcels.RemoveRange(_Context.ErrorExcels.Where(Function(x) x.FilerId = Me.CurrFilerVm.Id))
         _Context.SaveChanges()
         Try
-            Dim cnt1099RError As Integer = Me.DtError.Rows.Count - 1
+            Dim lastErrorRow As Integer = Me.DtError.Rows.Count - 1
             Dim countRecord As Integer = 0
-            Dim error1099RToBeAdded As ErrorExcel
+            Dim errorExcel As ErrorExcel
             ' Walks DtError from the last row, so RecordCountPerFiler 1 goes to the last error
             ' row. With 3 rows, row 2 gets 1 and row 0 gets 3. Each row is saved on its own,
             ' so a failure midway leaves the earlier ones stored.
-            For rowCounter As Integer = cnt1099RError To 0 Step -1
+            For rowCounter As Integer = lastErrorRow To 0 Step -1
                 countRecord = countRecord + 1
-                error1099RToBeAdded = New ErrorExcel()
-                error1099RToBeAdded.FilerId = Me.CurrFilerVm.Id
-                error1099RToBeAdded.RecordCountPerFiler = countRecord
-                error1099RToBeAdded.FirstName = Me.DtError.Rows(rowCounter)("FIRST NAME").ToString()
-                error1099RToBeAdded.LastName = Me.DtError.Rows(rowCounter)("LAST NAME").ToString()
-                error1099RToBeAdded.Address1 = Me.DtError.Rows(rowCounter)("ADDRESS").ToString()
-                error1099RToBeAdded.City = Me.DtError.Rows(rowCounter)("CITY").ToString()
-                error1099RToBeAdded.State = Me.DtError.Rows(rowCounter)("STATE").ToString()
-                error1099RToBeAdded.Zip = Me.DtError.Rows(rowCounter)("POSTALCODE").ToString()
-                error1099RToBeAdded.FileType = Me.DtError.Rows(rowCounter)("FileType").ToString()
-                error1099RToBeAdded.ValidationError = Me.DtError.Rows(rowCounter)("Error").ToString()
-                _Context.ErrorExcels.Add(error1099RToBeAdded)
+                errorExcel = New ErrorExcel()
+                errorExcel.FilerId = Me.CurrFilerVm.Id
+                errorExcel.RecordCountPerFiler = countRecord
+                errorExcel.FirstName = Me.DtError.Rows(rowCounter)("FIRST NAME").ToString()
+                errorExcel.LastName = Me.DtError.Rows(rowCounter)("LAST NAME").ToString()
+                errorExcel.Address1 = Me.DtError.Rows(rowCounter)("ADDRESS").ToString()
+                errorExcel.City = Me.DtError.Rows(rowCounter)("CITY").ToString()
+                errorExcel.State = Me.DtError.Rows(rowCounter)("STATE").ToString()
+                errorExcel.Zip = Me.DtError.Rows(rowCounter)("POSTALCODE").ToString()
+                errorExcel.FileType = Me.DtError.Rows(rowCounter)("FileType").ToString()
+                errorExcel.ValidationError = Me.DtError.Rows(rowCounter)("Error").ToString()
+                _Context.ErrorExcels.Add(errorExcel)
                 If (_Context.ChangeTracker.HasChanges()) Then
                     _Context.SaveChanges()
                 End If

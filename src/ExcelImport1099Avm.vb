@@ -554,7 +554,7 @@ Public Class ExcelImport1099Avm
         _Context.SaveChanges()
 
         Try
-            Dim type As ErrorExcel
+            Dim errorExcel As ErrorExcel
 
             Dim count As Integer = 0
             ' Walks DtError back to front, so RecordCountPerFiler numbers the rows in reverse.
@@ -562,22 +562,22 @@ Public Class ExcelImport1099Avm
             For rowVariable = DtError.Rows.Count - 1 To 0 Step -1
                 count = count + 1
 
-                type = New ErrorExcel
-                type.FilerId = CurrFilerVm.Id.ToString
-                type.RecordCountPerFiler = count
-                type.TaxId = DtError.Rows(rowVariable)("TIN").ToString
-                type.FirstName = DtError.Rows(rowVariable)("FIRSTNAME").ToString
-                type.LastName = DtError.Rows(rowVariable)("LASTNAME").ToString
-                type.Address1 = DtError.Rows(rowVariable)("ADDRESS1").ToString
-                type.Address2 = DtError.Rows(rowVariable)("ADDRESS2").ToString
-                type.CompanyName = DtError.Rows(rowVariable)("NAME2").ToString
-                type.City = DtError.Rows(rowVariable)("CITY").ToString
-                type.State = DtError.Rows(rowVariable)("STATE").ToString
-                type.Zip = DtError.Rows(rowVariable)("ZIP").ToString
-                type.FileType = DtError.Rows(rowVariable)("FileType").ToString
-                type.ValidationError = DtError.Rows(rowVariable)("Error").ToString
+                errorExcel = New ErrorExcel
+                errorExcel.FilerId = CurrFilerVm.Id.ToString
+                errorExcel.RecordCountPerFiler = count
+                errorExcel.TaxId = DtError.Rows(rowVariable)("TIN").ToString
+                errorExcel.FirstName = DtError.Rows(rowVariable)("FIRSTNAME").ToString
+                errorExcel.LastName = DtError.Rows(rowVariable)("LASTNAME").ToString
+                errorExcel.Address1 = DtError.Rows(rowVariable)("ADDRESS1").ToString
+                errorExcel.Address2 = DtError.Rows(rowVariable)("ADDRESS2").ToString
+                errorExcel.CompanyName = DtError.Rows(rowVariable)("NAME2").ToString
+                errorExcel.City = DtError.Rows(rowVariable)("CITY").ToString
+                errorExcel.State = DtError.Rows(rowVariable)("STATE").ToString
+                errorExcel.Zip = DtError.Rows(rowVariable)("ZIP").ToString
+                errorExcel.FileType = DtError.Rows(rowVariable)("FileType").ToString
+                errorExcel.ValidationError = DtError.Rows(rowVariable)("Error").ToString
 
-                _Context.ErrorExcels.Add(type)
+                _Context.ErrorExcels.Add(errorExcel)
 
                 ' Saves after each row. A failure midway leaves the earlier rows saved, and
                 ' the old rows for this filer are already deleted.
