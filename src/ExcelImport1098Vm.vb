@@ -246,8 +246,8 @@ Public Class ExcelImport1098Vm
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Dim row As Integer
         Try
-            Dim CountOfRecordsRequested As Integer = DtImportedExcel.Rows.Count - 1
-            For row = 0 To CountOfRecordsRequested
+            Dim lastRowIndex As Integer = DtImportedExcel.Rows.Count - 1
+            For row = 0 To lastRowIndex
                 StrErrorResult.Clear()
                 ' The error text for a row is "Error |" plus each message followed by "|",
                 ' e.g. "Error |A|B|". GetImportErrorData picks rows by the leading "Error". A

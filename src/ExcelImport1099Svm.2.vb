@@ -299,11 +299,11 @@ Public Class ExcelImport1099Svm
                 strAccountnumber = DtImportedExcel.Rows(intCount).Item("raccountno").ToString().ToUpper().Trim()
                 DtImportedExcel.Rows(intCount).Item("raccountno") = strAccountnumber
 
-                Dim strBoolF3Fp1 As String = DtImportedExcel.Rows(intCount).Item("f6_bit").ToString().ToUpper()
-                DtImportedExcel.Rows(intCount).Item("f6_bit") = ExcelUtil.BooleanCheck(strBoolF3Fp1)
+                Dim strF6Bit As String = DtImportedExcel.Rows(intCount).Item("f6_bit").ToString().ToUpper()
+                DtImportedExcel.Rows(intCount).Item("f6_bit") = ExcelUtil.BooleanCheck(strF6Bit)
 
-                Dim strBoolFFp1 As String = DtImportedExcel.Rows(intCount).Item("f7_bit").ToString().ToUpper()
-                DtImportedExcel.Rows(intCount).Item("f7_bit") = ExcelUtil.BooleanCheck(strBoolFFp1)
+                Dim strF7Bit As String = DtImportedExcel.Rows(intCount).Item("f7_bit").ToString().ToUpper()
+                DtImportedExcel.Rows(intCount).Item("f7_bit") = ExcelUtil.BooleanCheck(strF7Bit)
 
                 Dim dictionaryResult As Dictionary(Of String, String) = ValidateFields(DtImportedExcel.Rows(intCount))
                 For Each keyValue As KeyValuePair(Of String, String) In dictionaryResult

@@ -475,14 +475,14 @@ Public Class ExcelImport5498Vm
                         ' This must match the lookup string built in DeleteExcelErrorData.
                         ' Otherwise a re-import will not find the recipient and will insert it
                         ' again.
-                        Dim rfin As String = cleanRFIN & " " &
+                        Dim recipientKey As String = cleanRFIN & " " &
                             StringUtil.GetLeft(row("rname1"), 40).Trim & " " &
                             StringUtil.GetLeft(row("LastName"), 40).Trim & " " &
                             StringUtil.GetLeft(row("CompanyName"), 40).Trim
 
-                        rfin = rfin.Trim()
+                        recipientKey = recipientKey.Trim()
 
-                        .Description = rfin
+                        .Description = recipientKey
                     End With
                     Dim params(16) As SQLiteParameter
                     params(0) = New SQLiteParameter("@EntityName2", person1.EntityName2)

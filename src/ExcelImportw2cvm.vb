@@ -764,8 +764,8 @@ Public Class ExcelImportw2cvm
                 ' The Error column must hold the recipient id by this point. Text that is not
                 ' an integer makes Integer.Parse throw, and the Catch then stops the loop.
                 ' Forms already created for earlier rows stay in the database.
-                Dim ClientId = Trim(drExcelTable("Error").ToString())
-                Dim recId As Integer = Integer.Parse(ClientId)
+                Dim recipientIdText = Trim(drExcelTable("Error").ToString())
+                Dim recId As Integer = Integer.Parse(recipientIdText)
 
                 ' Forms are numbered per recipient. With no form yet the new ClientId is 1;
                 ' otherwise it is the ClientId of the recipient's newest form plus 1.
