@@ -328,7 +328,7 @@ Public Class ExcelImport1099IntVm
                 StrErrorResult.Append("Error |")
 
 
-                '003: populate default country for US EN import
+                'populate default country for US EN import
                 If DtImportedExcel.Rows(x)("CountryCode").ToString = String.Empty Then
                     ' An empty country is treated as US. This sends the row to the rstate/rzip
                     ' fields rather than Province/PostalCode in ValidateFields and in the
