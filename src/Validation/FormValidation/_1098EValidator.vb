@@ -13,12 +13,12 @@ Public Class _1098EValidator
     End Function
     Public Function ValidForm(ByRef formVm As IrsForm1098EVM)
         formVm.AmtLoanInterest = CheckAmtField(formVm.AmtLoanInterest, "BOX1", False)
-        Dim foobar As String = String.Empty
-        If formVm.IsCorrected = True Then foobar = " or box 1 should be zero"
+        Dim correctedSuffix As String = String.Empty
+        If formVm.IsCorrected = True Then correctedSuffix = " or box 1 should be zero"
         If formVm.IsBoolean = False Then RetErrors.Add("Validation Box 2|BOX2", "Box 2 is invalid.")
         ' The suffix is added only for corrected forms, giving "Please provide an amount in box 1
         ' or box 1 should be zero."
-        If String.IsNullOrEmpty(formVm.AmtLoanInterest) Then RetErrors.Add("Validation Box 1|BOX1", "Please provide an amount in box 1" + foobar + ".")
+        If String.IsNullOrEmpty(formVm.AmtLoanInterest) Then RetErrors.Add("Validation Box 1|BOX1", "Please provide an amount in box 1" + correctedSuffix + ".")
 
         'Validate Recipient SSN
         If Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}") Then

@@ -20,8 +20,8 @@ Public Class _1099CValidator
         formVm.AmtFairMarket = CheckAmtField(formVm.AmtFairMarket, "f7", False)
         formVm.Description1 = CheckStringField(formVm.Description1, "f4a")
         formVm.Description2 = CheckStringField(formVm.Description2, "f4b")
-        Dim foobar As String = String.Empty
-        If formVm.IsCorrected = True Then foobar = " or all amount boxes should be zero"
+        Dim correctedSuffix As String = String.Empty
+        If formVm.IsCorrected = True Then correctedSuffix = " or all amount boxes should be zero"
         ' Empty text matches, and so does one of these letters, e.g. "a". EventCode must not
         ' be Nothing.
         If Not Regex.IsMatch(formVm.EventCode, "(^[a-hA-H]?$)") Then
@@ -53,7 +53,7 @@ Public Class _1099CValidator
 
         'Validate Box2
         If String.IsNullOrWhiteSpace(formVm.AmtDebt) And String.IsNullOrWhiteSpace(formVm.AmtInterest) And String.IsNullOrWhiteSpace(formVm.AmtFairMarket) Then
-            RetErrors.Add("Valid not full state information|f2", "Please enter at least one amount in Box 2, 3 or 7" + foobar + ".")
+            RetErrors.Add("Valid not full state information|f2", "Please enter at least one amount in Box 2, 3 or 7" + correctedSuffix + ".")
         End If
         ' Either description line satisfies Box 4.
         If String.IsNullOrWhiteSpace(formVm.Description1) And String.IsNullOrWhiteSpace(formVm.Description2) Then
