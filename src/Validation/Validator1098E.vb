@@ -23,8 +23,8 @@ Namespace Validation
                 ' In a correction, Box 1 must still hold an amount, and zero counts. The message
                 ' is keyed to the correction box rather than to BOX1.
                 If Not ValidationList.CheckAmtZero(formVm.AmtLoanInterest.Trim) Then
-                    Dim k = "An amount in Box 1 is required.  You can enter $0 for an amount."
-                    RetErrors.Add("Validation Correction|fCorrect", k)
+                    Dim correctionMessage = "An amount in Box 1 is required.  You can enter $0 for an amount."
+                    RetErrors.Add("Validation Correction|fCorrect", correctionMessage)
                 End If
             Else
                 If String.IsNullOrEmpty(formVm.AmtLoanInterest) Then

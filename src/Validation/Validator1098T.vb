@@ -15,7 +15,7 @@ Namespace Validation
         'Validates form info
         Public Function ValidForm(ByRef formVm As IrsForm1098Tvm) As Dictionary(Of String, String)
 
-            Dim k As String = String.Empty
+            Dim correctionMessage As String = String.Empty
 
             formVm.AmtQualifiledReceived = CheckAmtField(formVm.AmtQualifiledReceived, "f1", formVm.IsCorrected, "")
             formVm.AmtAdjustmentsYear = CheckAmtField(formVm.AmtAdjustmentsYear, "f4", formVm.IsCorrected, "")
@@ -31,8 +31,8 @@ Namespace Validation
                   Not ValidationList.CheckAmtZero(formVm.AmtScholarships.Trim) AndAlso
                   Not ValidationList.CheckAmtZero(formVm.AmtAdjustCsholarships.Trim) AndAlso
                   Not ValidationList.CheckAmtZero(formVm.AmtInsrefund.Trim) Then
-                    k = "Please enter an amount in corrected box. The corrected amount could be zero."
-                    RetErrors.Add("Validation Correction|fCorrect", k)
+                    correctionMessage = "Please enter an amount in corrected box. The corrected amount could be zero."
+                    RetErrors.Add("Validation Correction|fCorrect", correctionMessage)
                 End If
             Else
                 ' Outside a correction, at least one of boxes 1, 4, 5, 6 and 10 must be non-empty.
@@ -41,7 +41,7 @@ Namespace Validation
                     String.IsNullOrEmpty(formVm.AmtAdjustmentsYear) And String.IsNullOrEmpty(formVm.AmtScholarships) And
                     String.IsNullOrEmpty(formVm.AmtInsrefund) And String.IsNullOrEmpty(formVm.AmtAdjustCsholarships) Then
                     ' Keyed to f1, though the rule covers all five boxes.
-                    RetErrors.Add("Validation Box ALL|f1", "An amount is required in at least one of the boxes (1, 4, 5, 6, 10)" + k + ".")
+                    RetErrors.Add("Validation Box ALL|f1", "An amount is required in at least one of the boxes (1, 4, 5, 6, 10)" + correctionMessage + ".")
                 End If
             End If
 

@@ -15,7 +15,7 @@ Namespace Validation
         End Function
         'Validates form info
         Public Function ValidForm(ByRef formVm As IrsForm1099Avm) As Dictionary(Of String, String)
-            Dim k As String = String.Empty
+            Dim correctionMessage As String = String.Empty
             formVm.AmtBalance = CheckAmtField(formVm.AmtBalance, "BOX2", formVm.IsCorrected, "")
             formVm.AmtFairMarket = CheckAmtField(formVm.AmtFairMarket, "BOX4", formVm.IsCorrected, "")
             formVm.Desc1 = CheckStringField35Chars(formVm.Desc1, "BOX6_1")
@@ -44,8 +44,8 @@ Namespace Validation
             ' least one of them must be non-empty.
             If formVm.IsCorrected Then
                 If Not ValidationList.CheckAmtZero(formVm.AmtBalance.Trim) AndAlso Not ValidationList.CheckAmtZero(formVm.AmtFairMarket.Trim) Then
-                    k = "Please enter an amount in Box 2 and/or Box 4. You can enter $0 for an amount."
-                    RetErrors.Add("Validation Correction|fCorrect", k)
+                    correctionMessage = "Please enter an amount in Box 2 and/or Box 4. You can enter $0 for an amount."
+                    RetErrors.Add("Validation Correction|fCorrect", correctionMessage)
                 End If
             Else
                 If String.IsNullOrEmpty(formVm.AmtBalance) AndAlso String.IsNullOrEmpty(formVm.AmtFairMarket) Then
