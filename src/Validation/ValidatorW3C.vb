@@ -100,7 +100,7 @@ Public Class ValidatorW3C
         formVm.AmtLocalTaxReported = CheckAmtField(formVm.AmtLocalTaxReported, "BOX19", False, "")
         formVm.AmtLocalTaxCorrect = CheckAmtField(formVm.AmtLocalTaxCorrect, "BOX19", False, "")
 
-        Dim dummyDate As Date
+        Dim returnDate As Date
 
         Dim minDate As Date = Date.Parse(FirstDayOf1900)
 
@@ -109,11 +109,11 @@ Public Class ValidatorW3C
         ' required when IsYes is set.
         If formVm.ReturnDate Is Nothing OrElse (formVm.ReturnDate.Trim.Length = 10 Or formVm.ReturnDate.Trim.Length = 8 Or formVm.ReturnDate.Trim.Length = 9 Or formVm.ReturnDate.Trim.Length = 0) Then
             If Not String.IsNullOrEmpty(formVm.ReturnDate) Then
-                If Date.TryParse(formVm.ReturnDate, dummyDate) = False Then
+                If Date.TryParse(formVm.ReturnDate, returnDate) = False Then
                     RetErrors.Add("Validation Return Date format", "Invalid date format for Return Date.")
                 Else
                     ' Dates earlier than minDate are rejected. minDate itself is accepted.
-                    If Date.Compare(dummyDate, minDate) < 0 Then
+                    If Date.Compare(returnDate, minDate) < 0 Then
                         RetErrors.Add("Validation Return Date format", "Return Date must be after 01/01/1900.")
                     End If
                 End If
