@@ -373,20 +373,20 @@ Namespace Validation
 			If ((Not String.IsNullOrEmpty(formVm.CodeD)) AndAlso ValidationList.IsValidIrsAmount(formVm.AmtD) AndAlso String.IsNullOrEmpty(formVm.AmtD)) Or (String.IsNullOrEmpty(formVm.CodeD) AndAlso ValidationList.IsValidIrsAmount(formVm.AmtD) AndAlso Not String.IsNullOrEmpty(formVm.AmtD)) Then RetErrors.Add("Validation Box 12dFT|f12d2", "For Box 12D both Code and amount must be entered.")
 
 			Dim w2Codes = System.Enum.GetValues(GetType(W2Box12CodesEnum))
-			Dim testList As New List(Of String)
+			Dim validBox12Codes As New List(Of String)
 			For Each w2 As W2Box12CodesEnum In w2Codes
 				' The enum member with value 0 maps to "" so a blank Box 12 code is accepted.
 				' Codes are upper-cased before the lookup, so the enum names must be upper case to
 				' match.
-				If w2 = 0 Then testList.Add("") Else testList.Add(w2.ToString())
+				If w2 = 0 Then validBox12Codes.Add("") Else validBox12Codes.Add(w2.ToString())
 			Next
 
 			MyMsg.FlushMemory()
 			' CodeA to CodeD must be non-null here, because ToUpper is called on each.
-			If Not testList.Contains(formVm.CodeA.ToUpper) Then RetErrors.Add("Validation CodeA|f12a1", "Box 12a Code is invalid.")
-			If Not testList.Contains(formVm.CodeB.ToUpper) Then RetErrors.Add("Validation CodeB|f12b1", "Box 12b Code is invalid.")
-			If Not testList.Contains(formVm.CodeC.ToUpper) Then RetErrors.Add("Validation CodeC|f12c1", "Box 12c Code is invalid.")
-			If Not testList.Contains(formVm.CodeD.ToUpper) Then RetErrors.Add("Validation CodeD|f12d1", "Box 12d Code is invalid.")
+			If Not validBox12Codes.Contains(formVm.CodeA.ToUpper) Then RetErrors.Add("Validation CodeA|f12a1", "Box 12a Code is invalid.")
+			If Not validBox12Codes.Contains(formVm.CodeB.ToUpper) Then RetErrors.Add("Validation CodeB|f12b1", "Box 12b Code is invalid.")
+			If Not validBox12Codes.Contains(formVm.CodeC.ToUpper) Then RetErrors.Add("Validation CodeC|f12c1", "Box 12c Code is invalid.")
+			If Not validBox12Codes.Contains(formVm.CodeD.ToUpper) Then RetErrors.Add("Validation CodeD|f12d1", "Box 12d Code is invalid.")
 
 			'Validations for Box No. 12A, 12B, 12C and 12D.
 			'1.  12b cannot be filled in, unless 12a is filled.
