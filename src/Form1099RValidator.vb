@@ -25,7 +25,7 @@ Public Class Form1099RValidator
     Public Function ValidForm(ByRef formVm As IrsForm1099RVM) As Dictionary(Of String, String)
         ' These are the accepted Box 7 codes. Contains compares exactly, so "1d" does not
         ' match "1D".
-        Dim str() As String = {"1", "18", "1B", "1D", "1K", "1L", "1P", "2", "28", "2B", "2D", "2K", "2P", "3", "3D", "4", "48", "4A", "4B", "4D", "4G", "4H", "4K", "4L", "4P", "5", "6", "6W", "7", "7A", "7B", "7D", "7K", "8", "81", "82", "84", "8B", "8J", "8K", "9", "A4", "A", "A7", "B", "B1", "B2", "B4", "B7", "B8", "BG", "BL", "BP", "BU", "D", "D1", "D2", "D3", "D4", "D7", "E", "F", "G", "G4", "GB", "GK", "H", "H4", "J", "J8", "JP", "K", "K1", "K2", "K4", "K7", "K8", "KG", "L", "L1", "L4", "LB", "N", "P", "P1", "P2", "P4", "PB", "PJ", "Q", "R", "S", "T", "U", "UB", "W", "-W6"}
+        Dim distributionCodeList() As String = {"1", "18", "1B", "1D", "1K", "1L", "1P", "2", "28", "2B", "2D", "2K", "2P", "3", "3D", "4", "48", "4A", "4B", "4D", "4G", "4H", "4K", "4L", "4P", "5", "6", "6W", "7", "7A", "7B", "7D", "7K", "8", "81", "82", "84", "8B", "8J", "8K", "9", "A4", "A", "A7", "B", "B1", "B2", "B4", "B7", "B8", "BG", "BL", "BP", "BU", "D", "D1", "D2", "D3", "D4", "D7", "E", "F", "G", "G4", "GB", "GK", "H", "H4", "J", "J8", "JP", "K", "K1", "K2", "K4", "K7", "K8", "KG", "L", "L1", "L4", "LB", "N", "P", "P1", "P2", "P4", "PB", "PJ", "Q", "R", "S", "T", "U", "UB", "W", "-W6"}
 
         ' Each checked amount is written back before the relational checks below read it.
         formVm.AmtGrossDistribution = CheckAmtField(formVm.AmtGrossDistribution, "f1", True)
@@ -77,7 +77,7 @@ Public Class Form1099RValidator
         End If
 
         If String.IsNullOrEmpty(formVm.DistributionCode) = False Then
-            If Not str.Contains(formVm.DistributionCode) Then
+            If Not distributionCodeList.Contains(formVm.DistributionCode) Then
                 RetErrors.Add("Valid State Box7include|f7a", "Box 7 is invalid.")
             End If
         End If
