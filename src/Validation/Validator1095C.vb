@@ -87,13 +87,13 @@ Namespace Validation
             Dim coverageMandatory As Boolean = True
             ' These counters let each cross-month message be raised for the first qualifying month
             ' only, so a code repeated over several months gives one entry.
-            Dim i As Integer = 0
-            Dim s As Integer = 0
-            Dim y As Integer = 0
-            Dim sh As Integer = 0
-            Dim cf As Integer = 0
-            Dim cg As Integer = 0
-            Dim chb As Integer = 0
+            Dim invalidCodeCount As Integer = 0
+            Dim missingContributionCount As Integer = 0
+            Dim code1FCount As Integer = 0
+            Dim code1HCount As Integer = 0
+            Dim code1ACount As Integer = 0
+            Dim code1GCount As Integer = 0
+            Dim code1G2CCount As Integer = 0
 
             ' Part 2 Match State in Address
 
@@ -378,37 +378,37 @@ Namespace Validation
 
                 End If
                 If Not String.IsNullOrEmpty(formVm.CoverageList(sh4980)) Then
-                    ' While i is 0, an unrecognised code is reported and i becomes 1. Later
+                    ' While invalidCodeCount is 0, an unrecognised code is reported and it becomes 1. Later
                     ' months, whatever their code, then go to the Else checks instead.
-                    If ((i = 0 AndAlso formVm.CoverageList(sh4980) <> "1A") And formVm.CoverageList(sh4980) <> "1B" And formVm.CoverageList(sh4980) <> "1C" And formVm.CoverageList(sh4980) <> "1D" And formVm.CoverageList(sh4980) <> "1E" And formVm.CoverageList(sh4980) <> "1F" And formVm.CoverageList(sh4980) <> "1G" And formVm.CoverageList(sh4980) <> "1H" And formVm.CoverageList(sh4980) <> "1J" And formVm.CoverageList(sh4980) <> "1K") Then
+                    If ((invalidCodeCount = 0 AndAlso formVm.CoverageList(sh4980) <> "1A") And formVm.CoverageList(sh4980) <> "1B" And formVm.CoverageList(sh4980) <> "1C" And formVm.CoverageList(sh4980) <> "1D" And formVm.CoverageList(sh4980) <> "1E" And formVm.CoverageList(sh4980) <> "1F" And formVm.CoverageList(sh4980) <> "1G" And formVm.CoverageList(sh4980) <> "1H" And formVm.CoverageList(sh4980) <> "1J" And formVm.CoverageList(sh4980) <> "1K") Then
                         RetErrors.Add("Validation Offer of" & sh4980 & " Coverage|CODE_14_ALL", "Offer of Coverage does not match the allowed Codes.")
-                        i += 1
+                        invalidCodeCount += 1
                     Else
                         ' 1G with 2C in the same month is reported for the first such month only.
-                        If ((chb = 0 AndAlso formVm.CoverageList(sh4980) = "1G") And formVm.Section4980HList(sh4980) = "2C") Then
+                        If ((code1G2CCount = 0 AndAlso formVm.CoverageList(sh4980) = "1G") And formVm.Section4980HList(sh4980) = "2C") Then
                             RetErrors.Add("Validation Offer of" & sh4980 & " Coverage|CODE_14_ALL", "Code 2C cannot be used for Line 16 when Code 1G is used for Line 14.")
-                            chb += 1
+                            code1G2CCount += 1
                         End If
                         'Validation 4980H Line 16 with line 15, The minimal value entered for line 15 must be entered or 0.00
-                        If ((cf = 0 AndAlso formVm.CoverageList(sh4980) = "1A") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
+                        If ((code1ACount = 0 AndAlso formVm.CoverageList(sh4980) = "1A") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
                             RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, or 1H is entered, Line 15 must be left blank."
-                            cf += 1
+                            code1ACount += 1
                         End If
-                        If ((y = 0 AndAlso formVm.CoverageList(sh4980) = "1F") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
+                        If ((code1FCount = 0 AndAlso formVm.CoverageList(sh4980) = "1F") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
                             RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, or 1H is entered, Line 15 must be left blank."
-                            y += 1
+                            code1FCount += 1
                         End If
-                        If ((cg = 0 AndAlso formVm.CoverageList(sh4980) = "1G") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
+                        If ((code1GCount = 0 AndAlso formVm.CoverageList(sh4980) = "1G") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
                             RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, or 1H is entered, Line 15 must be left blank."
-                            cg += 1
+                            code1GCount += 1
                         End If
-                        If ((sh = 0 AndAlso formVm.CoverageList(sh4980) = "1H") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
+                        If ((code1HCount = 0 AndAlso formVm.CoverageList(sh4980) = "1H") And Not String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
                             RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, or 1H is entered, Line 15 must be left blank."
-                            sh += 1
+                            code1HCount += 1
                         End If
-                        If ((s = 0 AndAlso (formVm.CoverageList(sh4980) <> "1A" And formVm.CoverageList(sh4980) <> "1F" And formVm.CoverageList(sh4980) <> "1G" And formVm.CoverageList(sh4980) <> "1H")) And String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
+                        If ((missingContributionCount = 0 AndAlso (formVm.CoverageList(sh4980) <> "1A" And formVm.CoverageList(sh4980) <> "1F" And formVm.CoverageList(sh4980) <> "1G" And formVm.CoverageList(sh4980) <> "1H")) And String.IsNullOrEmpty(formVm.ContributionList(sh4980))) Then
                             RetErrors.Add("Validation Offer of" & sh4980 & " Coverage|CODE_14_ALL", " Line 15 All 12 months or all individual months are required. If Employee Required Contribution is zero, enter '0.00'.")
-                            s += 1
+                            missingContributionCount += 1
                         End If
                     End If
 
