@@ -300,20 +300,20 @@ DOB_Validation:
 
 
             ' primary covered individual is empty, iterate rows and check for non empty row. if there is non empty row, then primary error
-            Dim c1, c2, c3, c4, c5, c6 As Boolean
+            Dim firstNameBlank, middleNameBlank, lastNameBlank, suffixBlank, ssnBlank, dobBlank As Boolean
             ' Index 0 is read without a count check, so every row list must have at least one
             ' entry.
-            c1 = String.IsNullOrEmpty(formVm.FNameList(0))
-            c2 = String.IsNullOrEmpty(formVm.MNameList(0))
-            c3 = String.IsNullOrEmpty(formVm.LNameList(0))
-            c4 = String.IsNullOrEmpty(formVm.SuffixList(0))
-            c5 = String.IsNullOrEmpty(formVm.SsnList(0))
-            c6 = String.IsNullOrEmpty(formVm.DobList(0))
+            firstNameBlank = String.IsNullOrEmpty(formVm.FNameList(0))
+            middleNameBlank = String.IsNullOrEmpty(formVm.MNameList(0))
+            lastNameBlank = String.IsNullOrEmpty(formVm.LNameList(0))
+            suffixBlank = String.IsNullOrEmpty(formVm.SuffixList(0))
+            ssnBlank = String.IsNullOrEmpty(formVm.SsnList(0))
+            dobBlank = String.IsNullOrEmpty(formVm.DobList(0))
 
             ' check every month is also False for the primary row
             Dim monthlyCheck As Int64 = 0
             ' Only row 0 is tested here, and checkMonth receives index 0 through monthlyCheck.
-            If c1 And c2 And c3 And c4 And c5 And c6 And formVm.CheckAllMonthList(0) = False And Not checkMonth(monthlyCheck, formVm) Then
+            If firstNameBlank And middleNameBlank And lastNameBlank And suffixBlank And ssnBlank And dobBlank And formVm.CheckAllMonthList(0) = False And Not checkMonth(monthlyCheck, formVm) Then
                 RetErrors("Validation Part3|PART4_23A_a") = "At least one covered individual is required in Line 23."
             End If
 
@@ -323,7 +323,7 @@ DOB_Validation:
             ' DobList, CheckAllMonthList and CheckMonthList must each have at least as many
             ' entries.
             For d = 0 To formVm.FNameList.Count - 1 Step 1
-                ' A DOB equal to DefaultDate counts as blank from here on. c1 to c6 for row 0 were
+                ' A DOB equal to DefaultDate counts as blank from here on. The blank flags for row 0 were
                 ' taken before this clearing.
                 If formVm.DobList(d) = DefaultDate Then
                     formVm.DobList(d) = ""
