@@ -156,7 +156,7 @@ Public Class Validator1095B
                     If Not Date.TryParse(formVm.RecipientDob, parseDate) Then
                         RetErrors.Add("Validation employee DOB|DOB", "Box 3: Invalid date format for DOB.")
                     ElseIf (parseDate.Year + 120 < BaseVm.SoftwareTaxYear OrElse parseDate > lastDate) Then
-                        Dim startYear As Integer = CInt(BaseVm.SoftwareTaxYear - 120)
+                        Dim startYear As Integer = BaseVm.SoftwareTaxYear - 120
                         RetErrors.Add("Validation employee DOB|DOB", "Box 3: Please enter a valid DOB between the years " & startYear.ToString & " and " & BaseVm.SoftwareTaxYear.ToString & ".")
                     End If
                 Else
@@ -421,7 +421,7 @@ Public Class Validator1095B
                         If Not Date.TryParse(formVm.DobList(a), parseDate) Then
                             RetErrors("Validation " & (a + 23) & "DOB|PART4_" & (a + 23) & "C") = "Line " & (a + 23) & ": Invalid date format for DOB."
                         ElseIf (parseDate.Year + 120 < BaseVm.SoftwareTaxYear OrElse parseDate > lastDate) Then
-                            Dim startYear As Integer = CInt(BaseVm.SoftwareTaxYear - 120)
+                            Dim startYear As Integer = BaseVm.SoftwareTaxYear - 120
                             RetErrors.Add("Validation " & (a + 23) & "DOB|PART4_" & (a + 23) & "C", "Line " & (a + 23) & ": Please enter a valid DOB between the years " & startYear.ToString & " and " & BaseVm.SoftwareTaxYear.ToString & ".")
                         End If
                     End If

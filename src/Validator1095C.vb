@@ -483,7 +483,7 @@ Public Class Validator1095C
                     End If
 
                     If reg1.IsMatch(formVm.ZipCodeList(i11)) OrElse ext.IsMatch(formVm.ZipCodeList(i11)) Then
-                        If CStr(tempCheck2).Count <> 20 AndAlso formVm.ZipCodeList(i11).Count <> 5 Then
+                        If tempCheck2.Count <> 20 AndAlso formVm.ZipCodeList(i11).Count <> 5 Then
                             If i11 = 0 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_JAN", "Line 17 ZIP code (January) allows 5 numerics.")
                             ElseIf i11 = 1 Then
@@ -684,7 +684,7 @@ Public Class Validator1095C
                                     ' A birth year exactly 120 years before SoftwareTaxYear
                                     ' passes. A year 121 years before fails, as does any date
                                     ' after maxDate1.
-                                    Dim oldestYear = CInt(BaseVm.SoftwareTaxYear - 120)
+                                    Dim oldestYear = BaseVm.SoftwareTaxYear - 120
 
                                     RetErrors.Add("Validation " & CStr(i19 + 18) & "DOB|PART3_" & CStr(i19 + 18) & "C", "Line " & CStr(i19 + 18) & ": Please enter a valid DOB between the years " & oldestYear.ToString() & " and " & BaseVm.SoftwareTaxYear.ToString() & ".")
                                 End If

@@ -157,7 +157,7 @@ Public Class Validator5498
 
 		If Not String.IsNullOrEmpty(formVm.YearPostponed) Then
 			' Short.TryParse fails on non-digits and on values beyond 32767.
-			If Not Short.TryParse(formVm.YearPostponed.ToString, postponeYears) Then
+			If Not Short.TryParse(formVm.YearPostponed, postponeYears) Then
 				RetErrors("Invalid numeric value|BOX13B") = "Invalid year in Box 13b."
 			ElseIf postponeYears < BeginningYear OrElse
 					postponeYears > BaseVm.SoftwareTaxYear - 1 Then

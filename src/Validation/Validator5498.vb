@@ -90,7 +90,7 @@ Public Class Validator5498
             ' Long parses long digit strings without failing. The accepted range is 1900 to
             ' SoftwareTaxYear inclusive.
             Dim tempYr As Long
-            If Not Long.TryParse(formVm.YearPostponed.ToString, tempYr) Then
+            If Not Long.TryParse(formVm.YearPostponed, tempYr) Then
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Invalid year format for Box 13b.")
             ElseIf tempYr < 1900 Then
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Box 13b must be after 1900.")

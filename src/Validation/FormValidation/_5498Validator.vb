@@ -90,7 +90,7 @@ Public Class _5498Validator
 
         If Not String.IsNullOrEmpty(formVm.YearPostponed) Then
             Dim number As Long
-            If Not Long.TryParse(formVm.YearPostponed.ToString(), number) Then
+            If Not Long.TryParse(formVm.YearPostponed, number) Then
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Invalid year format for BOX13B.")
             Else
                 ' The accepted range is 1900 through 2017 inclusive.
