@@ -72,7 +72,7 @@ Public Class _1099GValidator
             ' Text such as "2017a" or whitespace makes Integer.Parse throw, and the Catch turns
             ' that into the "invaild" message.
             If Not String.IsNullOrEmpty(formVm.Box2TaxYear) Then
-                If Integer.Parse(formVm.Box2TaxYear) > 2017 Or Integer.Parse(formVm.Box2TaxYear) < 1900 Then
+                If Integer.Parse(formVm.Box2TaxYear) > 2017 Or Integer.Parse(formVm.Box2TaxYear) < BeginningYear Then
                     RetErrors.Add("Validation Box 3" & "|" & "BOX3", "Please enter a correct year in Box3.")
                 End If
             End If

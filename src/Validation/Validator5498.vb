@@ -92,7 +92,7 @@ Public Class Validator5498
             Dim tempYr As Long
             If Not Long.TryParse(formVm.YearPostponed, tempYr) Then
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Invalid year format for Box 13b.")
-            ElseIf tempYr < 1900 Then
+            ElseIf tempYr < BeginningYear Then
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Box 13b must be after 1900.")
             ElseIf tempYr > BaseVm.SoftwareTaxYear Then
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Box 13b cannot be greater than current year.")

@@ -94,7 +94,7 @@ Public Class _5498Validator
                 RetErrors.Add("Validation YearPostponed format|BOX13B", "Invalid year format for BOX13B.")
             Else
                 ' The accepted range is 1900 through 2017 inclusive.
-                If number < 1900 Then
+                If number < BeginningYear Then
                     RetErrors.Add("Validation YearPostponed format|BOX13B", "Box 13b must be after 1900.")
 
                 End If
