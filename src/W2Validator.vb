@@ -164,8 +164,6 @@ Public Class W2Validator
             RetErrors.Add("Validation Control Number|raccountno", "Box d must contain up to 20 characters and only 'space', '-' or '/'.")
         End If
 
-        'Tax Year 2019 - W2 Ending validations SW-110
-        'Start RS-93 - Form W-2 e-file Program Edit Check Changes for Tax Year 2023
         Dim stEmployer As String = formVm.CurrRecipientVm.ParentFilerVm.StateOrProvince
         Dim stEmployee As String = formVm.CurrRecipientVm.CountryCode
         Dim stEmployeeState As String = formVm.CurrRecipientVm.StateOrProvince
@@ -201,9 +199,8 @@ Public Class W2Validator
                 RetErrors.Add("Validation EmployeeState AS|rstate", W2NotAvailTerritories)
             End If
         End If
-        'End RS-93 - Form W-2 e-file Program Edit Check Changes for Tax Year 2023
 
-        ' At least 1 Amount needs to be entered in certain boxes SW-634
+        ' At least 1 Amount needs to be entered in certain boxes
         If String.IsNullOrEmpty(formVm.Wages) AndAlso
             String.IsNullOrEmpty(formVm.SsWages) AndAlso
             String.IsNullOrEmpty(formVm.MedicareWagesTips) AndAlso
@@ -233,7 +230,6 @@ Public Class W2Validator
             RetErrors.Add("Validation Amounts|f1", "An amount needs to be entered in at least one of the following Boxes: 1, 3, 5, 12a, 14a, 16, or 18.")
         End If
 
-        'MV-2226 - W2 Validation changes SE-577-13919
         If formVm.CurrRecipientVm.ParentFilerVm.KindOfPayer = EnumUtil.GetEnumDescription(KindOfPayerEnum.HouseholdEmployer) AndAlso
             IsValidIrsAmount(formVm.SsWages, "") AndAlso
             IsValidIrsAmount(formVm.SsTips, "") AndAlso
@@ -459,7 +455,7 @@ Public Class W2Validator
         End If
 
 
-        ' Validate Duplicate Box 12 Codes SW-110
+        ' Validate Duplicate Box 12 Codes
         If Not String.IsNullOrEmpty(formVm.CodeA) AndAlso Not String.IsNullOrEmpty(formVm.CodeB) Then
             If formVm.CodeA.ToUpper = formVm.CodeB.ToUpper Then
                 RetErrors.Add("Duplicate CodeAB|f12a1", "The Box 12a Code cannot use the same code as the Box 12b Code.")
@@ -567,7 +563,7 @@ Public Class W2Validator
             RetErrors.Add("Duplicate TTOC|f14b_1", "Box 14b cannot have the same Treasury Tipped Occupation Code (TTOC) entered in both boxes.")
         End If
 
-        ' Validate state ID Numbers - SW-376
+        ' Validate state ID Numbers
 
         ' Validate state State code A
         Dim params5(1) As SQLite.SQLiteParameter
@@ -637,7 +633,7 @@ Public Class W2Validator
             End If
         End If
 
-        'validate state id - SW-462
+        'validate state id
         If formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DistrictOfColumbia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId1) Then
             GoTo AddStateIdErr
         ElseIf formVm.StateCode1.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId1) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId1) Then
@@ -698,7 +694,7 @@ AddStateIdErr:
             RetErrors("Valid not full state information|f15a") = "Please enter a valid Employer's State ID Number in Box 15a. If your number has six digits, add three leading zeros to the beginning of the Employer's State ID number."
         End If
 
-        'validate state id - SW-462
+        'validate state id
         If formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.DistrictOfColumbia) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidWashingtonDcID(formVm.StateId2) Then
             GoTo AddStateIdErr2
         ElseIf formVm.StateCode2.ToUpper() = EnumUtil.GetEnumDescription(DirectStateFilingList.Arkansas) AndAlso Not String.IsNullOrWhiteSpace(formVm.StateId2) AndAlso Not ValidationStateID.ValidArkansasID(formVm.StateId2) Then
@@ -759,12 +755,12 @@ AddStateIdErr2:
 
 
         ' Validate State Code 1
-        If Not String.IsNullOrEmpty(formVm.StateCode1) AndAlso Not W2Territory(formVm.StateCode1) Then 'SW-464 - states don't have Q kind of payer
+        If Not String.IsNullOrEmpty(formVm.StateCode1) AndAlso Not W2Territory(formVm.StateCode1) Then 'states don't have Q kind of payer
             RetErrors("Validation StateCodeA|f15a") = "Please enter a valid State Code in Box 15a."
         End If
 
         ' Validate State Code 2
-        If Not String.IsNullOrEmpty(formVm.StateCode2) AndAlso Not W2Territory(formVm.StateCode2) Then ' SW-464 states don't have Q kind of payer
+        If Not String.IsNullOrEmpty(formVm.StateCode2) AndAlso Not W2Territory(formVm.StateCode2) Then ' states don't have Q kind of payer
             RetErrors("Validation StateCodeB|f15b") = "Please enter a valid State Code in Box 15b."
         End If
 
