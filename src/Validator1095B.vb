@@ -270,7 +270,7 @@ Public Class Validator1095B
 
         End If
 
-        ' (30262) - Throw UI Error if 1095-B form State has an invalid code (AS, GU, MP, PR, VI)
+        ' Throw UI Error if 1095-B form State has an invalid code (AS, GU, MP, PR, VI)
         If formVm.CurrRecipientVm.StateOrProvince = "AS" Or formVm.CurrRecipientVm.StateOrProvince = "GU" Or formVm.CurrRecipientVm.StateOrProvince = "MP" Or formVm.CurrRecipientVm.StateOrProvince = "PR" Or formVm.CurrRecipientVm.StateOrProvince = "VI" Then
             RetErrors.Add("Valid State|STATE", "ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.")
         End If
@@ -398,7 +398,7 @@ Public Class Validator1095B
                     If formVm.CheckAllMonthList(a) = True And CheckMonth(i, formVm) = True Then
                         RetErrors.Add("Validation " & (a + 23) & "Part4Allmonth|PART4_" & (a + 23) & "D", "Line " & (a + 23) & ": Only complete one column, either (d) Covered all 12 months or (e) Months of Coverage for each covered individual listed in column (a) Name of Covered Individual.")
                     End If
-                    '(19398) If any is empty Then invalid message should be CLEAR and not RED whenever 1095-B/1095-C has any validations failed.
+                    'If any is empty Then invalid message should be CLEAR and not RED whenever 1095-B/1095-C has any validations failed.
                     If formVm.CheckAllMonthList(a) = False And CheckMonth(i, formVm) = False Then
                         RetErrors.Add("Validation " & (a + 23) & "Part4Month|PART4_" & (a + 23) & "D", "Line " & (a + 23) & ": You must select either box (d) (Covered all 12 months) or box (e) (Months of Coverage) for each covered individual listed in box (a) to indicate the duration of coverage.")
                     End If
@@ -442,7 +442,7 @@ Public Class Validator1095B
             End If
 
         Next
-        '(19398) If any is empty Then invalid message should be CLEAR and not RED whenever 1095-B/1095-C has any validations failed.
+        'If any is empty Then invalid message should be CLEAR and not RED whenever 1095-B/1095-C has any validations failed.
         If (bl = True And check <> False) Or (bl = False And check <> False) Then
             RetErrors("Validation Part3|PART4_23A_a") = "At least one row in Part IV (Line 23) is required."
         End If

@@ -357,13 +357,13 @@ Public Class Validator1099B : Inherits ValidatorBase
                 (IsValidIrsAmount(formVm.AmtMarketDiscount) AndAlso Not String.IsNullOrEmpty(formVm.AmtMarketDiscount)) OrElse
                 (IsValidIrsAmount(formVm.AmtWashSales) AndAlso Not String.IsNullOrEmpty(formVm.AmtWashSales)) OrElse (formVm.IsLongTerm = "1" OrElse formVm.IsLongTerm = "True")) Or (formVm.IsShortTerm = "1" OrElse formVm.IsShortTerm = "True") Or (formVm.IsOrdinary = "1" OrElse formVm.IsOrdinary = "True") Or (formVm.IsNoncovered = "1" OrElse formVm.IsNoncovered = "True") Or (formVm.IsGrossProceeds = "1" OrElse formVm.IsGrossProceeds = "True") Or (formVm.IsNetProceeds = "1" OrElse formVm.IsNetProceeds = "True") Or
                 (formVm.IsLossNotAllowed = "1" OrElse formVm.IsLossNotAllowed = "True") Or (formVm.IsCollectibles = "1" OrElse formVm.IsCollectibles = "True") Or (formVm.IsQof = "1" OrElse formVm.IsQof = "True") Or (formVm.IsIrsReported = "1" OrElse formVm.IsIrsReported = "True") Or (IsValidIrsAmount(formVm.AmtBartering) AndAlso Not String.IsNullOrEmpty(formVm.AmtBartering)) Or
-                Not String.IsNullOrWhiteSpace(formVm.Form8949Code)) Then ' Changes made as per RFCE-2093.
+                Not String.IsNullOrWhiteSpace(formVm.Form8949Code)) Then
             Boxf8toFOrfcode = True
         End If
 
         If Boxf8toFOrfcode Then
             ' Boxes 8-11 should not be used together with the other boxes.
-            If Boxf7abOrfh Then 'changes made for the RFCE-2093
+            If Boxf7abOrfh Then
                 RetErrors.Add("Validation Box ALL|f13", "If Boxes 8, 9, 10, and 11 are completed, then Boxes 1b-3, 5-7, 12-13, and 'Applicable checkbox on Form 8949' should not be used.")
             End If
         End If

@@ -354,7 +354,7 @@ Public Class Validator1099Nec
                End If
            End If
 
-           ' Must have State Tax Withheld that is greater than $0 if VA & Direct-to-State is selected as per requirement DT-40014
+           ' Must have State Tax Withheld that is greater than $0 if VA & Direct-to-State is selected
            If Not formVm.IsStateFiling1 Then ' if 1099 form refers 6a state or is Multi-State (one 1099 form referring 2 states)
                ' Without direct filing, a valid Box 5a requires the Box 6a state, the state
                ' number and Box 7a. A Box 5a that is filled but fails IsValidIrsAmount falls to

@@ -129,7 +129,7 @@ Public Class Validator1099S
 		Dim AllBox8doesHaveValues As Boolean
 		AllBox8doesHaveValues = False
 
-		'All Boxes 8 elements must be either blank or filled out regardless of whether the form is corrected gray box error #56
+		'All Boxes 8 elements must be either blank or filled out regardless of whether the form is corrected
 		If Not String.IsNullOrWhiteSpace(formVm.DigitalAssetCode) AndAlso Not String.IsNullOrWhiteSpace(formVm.DigitalAssetName) AndAlso
 		   Not String.IsNullOrWhiteSpace(formVm.DigitalAssetNumber) Then
 			AllBox8doesHaveValues = True
@@ -217,7 +217,6 @@ Public Class Validator1099S
 			Else
 				If Val(formVm.DigitalAssetNumber) = 0 AndAlso IsValidIrsAmount(formVm.AmtDigitalProceeds, "") _
 								AndAlso Val(formVm.AmtDigitalProceeds) > 0 Then
-					'gray box error #55
 					RetErrors.Add("Validation Box 8c|f8c", "Box 8c must be greater than zero when Box 2c has an amount greater than zero.")
 				End If
 
@@ -225,17 +224,15 @@ Public Class Validator1099S
 				' filled and exactly zero. A blank or positive 8c is reported.
 				If (formVm.IsCorrected AndAlso Not String.IsNullOrWhiteSpace(formVm.AmtDigitalProceeds) AndAlso IsValidIrsAmount(formVm.AmtDigitalProceeds, "")) Then
 					If (Val(formVm.AmtDigitalProceeds) = 0 AndAlso Val(formVm.DigitalAssetNumber) > 0) Then
-						'gray box error #57
 						RetErrors.Add("Validation Box 8c|f8c", "Box 8c must be zero when amount in Box 2c has a value of zero.")
 
 					End If
 				End If
 			End If
 		Else
-			'gray box 1099s #62 When box 2c is zeroed out of - Box8c should be mandatory field
+			'When box 2c is zeroed out of - Box8c should be mandatory field
 			If (formVm.IsCorrected AndAlso Not String.IsNullOrWhiteSpace(formVm.AmtDigitalProceeds) AndAlso IsValidIrsAmount(formVm.AmtDigitalProceeds, "")) Then
 				If (Val(formVm.AmtDigitalProceeds) = 0) Then
-					'gray box error #57
 					RetErrors.Add("Validation Box 8c|f8c", "Box 8c must be zero when amount in Box 2c has a value of zero.")
 				End If
 			End If

@@ -164,7 +164,7 @@ Public Class Validator1094C
                 Case Else
                     RetErrors.Add("Validation line23a", "Please complete lines 23a or 24a-35a.")
             End Select
-            ''testcase 36-38 CHECKED BOX 19    line 20
+            ''CHECKED BOX 19    line 20
             If String.IsNullOrEmpty(formVm.TotalFormForALE) Then
                 RetErrors.Add("Validation Line 20", "Line 20 is required.")
             End If

@@ -256,7 +256,7 @@ DOB_Validation:
             ' Part II Employer Sponsored Coverage
             If checkFillPartTwo(formVm) Then
                 Dim localError As String
-                '#11: check state
+                'check state
                 localError = ExcelUtil.CheckStateName(formVm.Country, formVm.EmployerState)
                 ' CheckStateName reports a state problem only when its result contains "St". Any
                 ' other text is ignored.
@@ -273,7 +273,7 @@ DOB_Validation:
                         End If
                     End If
                 End If
-                '#13: check if US, if yes check zipcode
+                'check if US, if yes check zipcode
                 localError = ExcelUtil.CheckZipCode(formVm.Country, formVm.Postal)
                 If localError.Length > 0 AndAlso localError.Contains("Zip") Then 'Check Zip Code
                     RetErrors("Validation Zip invalid|EMPLOYER_POSTAL") = "Line 15 ZIP code is invalid."

@@ -45,7 +45,7 @@ Namespace Validation
             formVm.StateIdNo1 = CheckStateField(formVm.StateIdNo1, "BOX10B_1")
             formVm.StateIdNo2 = CheckStateField(formVm.StateIdNo2, "BOX10B_2")
 
-            ' CR-677 Correction show corrected amount Box 1
+            ' Correction show corrected amount Box 1
             Dim errorMessage As String = String.Empty
             ' On corrected forms this text is appended to the Box 1 message, which then reads
             ' "...7, or 9. You can enter $0 for an amount."
@@ -147,7 +147,7 @@ Namespace Validation
                 End If
             End If
 
-            ' SE-1099-37 Check Year
+            ' Check Year
             Try
                 ' Box2TaxYear is reported under field BOX3. The year must lie between
                 ' BeginningYear and BaseVm.SoftwareTaxYear, and both bounds are inclusive. Text

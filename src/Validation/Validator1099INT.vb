@@ -254,7 +254,6 @@ Namespace Validation
             ' Any rule placed after this line would be skipped when both tables are missing.
             If dsState.Tables(0) Is Nothing And dsState2.Tables(0) Is Nothing Then Exit Sub
 
-            'Change state code error to NO: 4103 SE-1318
             If dsState.Tables(0).Rows.Count < 1 And Not String.IsNullOrEmpty(formVm.State1) Then
                 ' The lookup uses the upper-cased code, but the message shows the code as the user
                 ' typed it.

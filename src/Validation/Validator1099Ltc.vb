@@ -32,7 +32,7 @@ Namespace Validation
             formVm.InsuredAddress1 = CheckStringField(formVm.InsuredAddress1, "INSURED_ADDRESS1")
             formVm.InsuredCity = CheckCityField(formVm.InsuredCity, "INSURED_CITY")
 
-            ' CR-677 Correction show corrected amount Box 1
+            ' Correction show corrected amount Box 1
             Dim errorMessage = String.Empty
             ' On a corrected form this text replaces the whole Box 1 message rather than being
             ' appended to it.
@@ -41,7 +41,6 @@ Namespace Validation
             End If
 
 
-            ' SE-83
             Dim dateCertifiedParsed As Date
             ' FirstDayOf1900 and LastDayOfTheYear are read with Date.Parse. Each must parse under
             ' the current culture, or this line throws before any date is checked.
@@ -61,7 +60,7 @@ Namespace Validation
             End If
 
 
-            ' SE-90 Validate InsuredTaxId(insured tin) is required.
+            ' Validate InsuredTaxId(insured tin) is required.
             If String.IsNullOrEmpty(formVm.InsuredTaxId) Then
                 ' The TIN is required in every case. The indexer is used instead of Add because
                 ' the insured blocks below set this same key again. The indexer overwrites the
@@ -293,7 +292,7 @@ Namespace Validation
                                         "Invalid date format for Date Certified.")
             End If
 
-            ' SE-150 check if one of the Box 3 checkbox is entered and then Date Certified is required, otherwise error
+            ' check if one of the Box 3 checkbox is entered and then Date Certified is required, otherwise error
             If formVm.IsPerDiem AndAlso formVm.IsReimbursed Then
                 ' Checking both boxes is an error, while checking neither is allowed.
                 RetErrors.Add("Validation PerDiem|BOX3_PERDIEM",
