@@ -70,17 +70,17 @@ Public Class Validator1099B : Inherits ValidatorBase
         Dim enumValues As Array = [Enum].GetValues(GetType(Enums._99BCodesEnum))
         ' The accepted codes are the enum names, with NoValue mapped to "", so a blank code is
         ' accepted.
-        Dim xlist = New List(Of String)
+        Dim form8949Codes = New List(Of String)
         For Each value As Enums._99BCodesEnum In enumValues
             If value = Enums._99BCodesEnum.NoValue Then
-                xlist.Add("")
+                form8949Codes.Add("")
             Else
-                xlist.Add(value.ToString)
+                form8949Codes.Add(value.ToString)
             End If
         Next
         ' Any exception during the lookup reports the same message instead of stopping validation.
         Try
-            If Not (xlist.Contains(formVm.Form8949Code.ToUpper)) _
+            If Not (form8949Codes.Contains(formVm.Form8949Code.ToUpper)) _
                 Then RetErrors.Add("Validation FORM8949Code|f8949", "Applicable check box on Form 8949 is invalid.")
 
         Catch ex As Exception
