@@ -711,9 +711,9 @@ Namespace Validation.FormValidation
 
 			' Builds the accepted Box 12 codes from the enum member names. The member with value 0
 			' is mapped to the empty string, so a blank code passes.
-			Dim corr As Array = [Enum].GetValues(GetType(W2Box12CodesEnum))
+			Dim w2Codes As Array = [Enum].GetValues(GetType(W2Box12CodesEnum))
 			Dim W2Box12CodesEnumList As New List(Of String)()
-			For Each box12 As W2Box12CodesEnum In corr
+			For Each box12 As W2Box12CodesEnum In w2Codes
 				If box12 = 0 Then
 					W2Box12CodesEnumList.Add("")
 				Else
