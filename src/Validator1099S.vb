@@ -203,12 +203,12 @@ Public Class Validator1099S
 		End If
 
 		'Box 8c Digital Asset Number of Units
-		Dim thesubString As String = "^[+]?[0-9]{0,32}([.][0-9]{0,10})?$"
+		Dim digitalAssetNumberPattern As String = "^[+]?[0-9]{0,32}([.][0-9]{0,10})?$"
 		If Not String.IsNullOrWhiteSpace(formVm.DigitalAssetNumber) Then
 			If Not IsNumeric(formVm.DigitalAssetNumber) Then
 				RetErrors.Add("Validation Box 8c|f8c", "Box 8c has an invalid value.")
 
-			ElseIf Not System.Text.RegularExpressions.Regex.IsMatch(formVm.DigitalAssetNumber, thesubString) Then
+			ElseIf Not System.Text.RegularExpressions.Regex.IsMatch(formVm.DigitalAssetNumber, digitalAssetNumberPattern) Then
 
 				' Also reached for a minus sign, an exponent such as '1e3', or a thousands
 				' separator, which IsNumeric accepts and the pattern does not.
