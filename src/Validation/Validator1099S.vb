@@ -43,7 +43,7 @@ Namespace Validation
             formVm.AmtRealEstateTax = CheckAmtField(formVm.AmtRealEstateTax, "f6", formVm.IsCorrected, "")
 
             Dim fromDateObject As DateTime
-            Dim validDateWasEntered As DateTime = DateTime.Parse(FirstDayOf1800)
+            Dim earliestDate As DateTime = DateTime.Parse(FirstDayOf1800)
             Dim errmsg As String = String.Empty
 
             ' On a corrected form a blank closing date is accepted. Only non-blank text that fails
@@ -69,7 +69,7 @@ Namespace Validation
                     If (DateTime.Compare(formVm.ClosingDate, Convert.ToDateTime(LastDayOfTheYear)) > 0) Then
                         RetErrors.Add("Validation Box 1Max|f1_date", "Please enter a date between 1/1/1800 and 12/31/2019.")
                     Else
-                        If (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                        If (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
                             RetErrors.Add("Validation Box 1 format|f1_date", "Please enter a date between 1/1/1800 and 12/31/2019.")
                         End If
 
@@ -114,7 +114,7 @@ Namespace Validation
 
                             Else
 
-                                If (DateTime.Compare(valueFormaDay, validDateWasEntered) < 0) Then
+                                If (DateTime.Compare(valueFormaDay, earliestDate) < 0) Then
 
                                     RetErrors.Add("Validation Box 1|f1_date", "Please enter a date between 1/1/1800 and 12/31/2019.")
 

@@ -44,7 +44,7 @@ Namespace Validation
 
 
             ' check date information vali december 31 2019 and greater
-            Dim validDateWasEntered As DateTime = DateTime.Parse(FirstDayOf1900)
+            Dim earliestDate As DateTime = DateTime.Parse(FirstDayOf1900)
             ' This form uses FirstDayOf1900, not the 1800 bound used for 1099-S.
             Dim valueForLastDay As DateTime = DateTime.Parse(LastDayOfTheYear)
             Dim fromDateObject As DateTime
@@ -72,7 +72,7 @@ Namespace Validation
 
                         RetErrors.Add("Validation Box 1Max|BOX1", "Date Option Granted has to be on or before 12/31/2019.")
 
-                    ElseIf DateTime.Compare(fromDateObject, validDateWasEntered) < 0 Then
+                    ElseIf DateTime.Compare(fromDateObject, earliestDate) < 0 Then
 
                         ' This shares its key with the unparseable case. The two cannot both
                         ' occur, because one needs TryParse to fail and this needs it to succeed.
@@ -99,7 +99,7 @@ Namespace Validation
 
                         RetErrors.Add("Validation Box 2Max|BOX2", "Date Option exercised has to be on or before 12/31/2019.")
 
-                    ElseIf (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                    ElseIf (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
 
                         RetErrors.Add("Validation Box 2 format|BOX2", "Date Option exercised must be after 01/01/1900.")
 
@@ -128,7 +128,7 @@ Namespace Validation
                     Else
                         ' At most one of these branches runs, so the shared key is added only once
                         ' per date.
-                        If (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                        If (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
                             RetErrors.Add("Valid not full date information|BOX1", "Date Option Granted must be after 01/01/1900.")
 
                         ElseIf (DateTime.Compare(fromDateObject, valueForLastDay) > 0) Then
@@ -154,7 +154,7 @@ Namespace Validation
                     If Not DateTime.TryParse(formVm.DateExercised, fromDateObject) Then
                         RetErrors.Add("Valid not full date information|BOX2", "Date Option exercised is invalid.")
                     Else
-                        If (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                        If (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
                             RetErrors.Add("Valid not full date information|BOX2", "Date Option exercised must be after 01/01/1900.")
 
                         ElseIf (DateTime.Compare(fromDateObject, valueForLastDay) > 0) Then

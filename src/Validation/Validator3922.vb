@@ -43,7 +43,7 @@ Namespace Validation
             formVm.AmtDeterminedOption = CheckAmtField(formVm.AmtDeterminedOption, "BOX8", formVm.IsCorrected, "")
 
             ' Check date information validade December 31 2019 and greater
-            Dim validDateWasEntered As DateTime = DateTime.Parse(FirstDayOf1900)
+            Dim earliestDate As DateTime = DateTime.Parse(FirstDayOf1900)
             ' Both bounds are parsed once and reused for every date on this form.
             Dim valueForLastDay As DateTime = DateTime.Parse(LastDayOfTheYear)
             Dim fromDateObject As DateTime
@@ -69,7 +69,7 @@ Namespace Validation
 
                         RetErrors.Add("Validation Box 1Max|BOX1", "Date Option Granted has to be on or before 12/31/2019.")
 
-                    ElseIf DateTime.Compare(fromDateObject, validDateWasEntered) < 0 Then
+                    ElseIf DateTime.Compare(fromDateObject, earliestDate) < 0 Then
 
                         ' This shares the format key with the unparseable case. They are
                         ' exclusive, because one needs TryParse to fail and this needs it to
@@ -99,7 +99,7 @@ Namespace Validation
 
                         RetErrors.Add("Validation Box 2Max|BOX2", "Date Option exercised has to be on or before 12/31/2019.")
 
-                    ElseIf (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                    ElseIf (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
 
                         RetErrors.Add("Validation Box 2 format|BOX2", "Date Option exercised must be after 01/01/1900.")
 
@@ -124,7 +124,7 @@ Namespace Validation
 
                         RetErrors.Add("Validation Box 7Max|BOX7", "Date legal title was transferred has to be on or before 12/31/2019.")
 
-                    ElseIf (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                    ElseIf (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
 
                         RetErrors.Add("Validation Box 7 format|BOX7", "Date legal title was transferred must be after 01/01/1900.")
 
@@ -161,7 +161,7 @@ Namespace Validation
                     If Not DateTime.TryParse(formVm.Dategranted, fromDateObject) Then
                         RetErrors.Add("Valid not full date information|BOX1", "Date Option Granted is invalid.")
                     Else
-                        If (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                        If (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
                             RetErrors.Add("Valid not full date information|BOX1", "Date Option Granted must be after 01/01/1900.")
 
                         ElseIf (DateTime.Compare(fromDateObject, valueForLastDay) > 0) Then
@@ -188,7 +188,7 @@ Namespace Validation
                     If Not DateTime.TryParse(formVm.DateExercised, fromDateObject) Then
                         RetErrors.Add("Valid not full date information|BOX2", "Date Option exercised is invalid.")
                     Else
-                        If (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                        If (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
                             RetErrors.Add("Valid not full date information|BOX2", "Date Option exercised must be after 01/01/1900.")
 
                         ElseIf (DateTime.Compare(fromDateObject, valueForLastDay) > 0) Then
@@ -215,7 +215,7 @@ Namespace Validation
                     If Not DateTime.TryParse(formVm.DateTransferred, fromDateObject) Then
                         RetErrors.Add("Valid not full date information|BOX7", "Date legal title was transferred is invalid.")
                     Else
-                        If (DateTime.Compare(fromDateObject, validDateWasEntered) < 0) Then
+                        If (DateTime.Compare(fromDateObject, earliestDate) < 0) Then
                             RetErrors.Add("Valid not full date information|BOX7", "Date legal title was transferred must be after 01/01/1900.")
 
                         ElseIf (DateTime.Compare(fromDateObject, valueForLastDay) > 0) Then
