@@ -106,15 +106,15 @@ Namespace Validation
                         Else
                             ' TryParse already succeeded on this same non-empty text, so this
                             ' conversion uses a value known to parse.
-                            Dim valueFormaDay As DateTime = Convert.ToDateTime(formVm.ClosingDate)
+                            Dim closingDate As DateTime = Convert.ToDateTime(formVm.ClosingDate)
 
-                            If (DateTime.Compare(valueFormaDay, Convert.ToDateTime(LastDayOfTheYear)) > 0) Then
+                            If (DateTime.Compare(closingDate, Convert.ToDateTime(LastDayOfTheYear)) > 0) Then
 
                                 RetErrors.Add("Validation Box 1|f1_date", "Please enter a date between 1/1/1800 and 12/31/2019.")
 
                             Else
 
-                                If (DateTime.Compare(valueFormaDay, earliestDate) < 0) Then
+                                If (DateTime.Compare(closingDate, earliestDate) < 0) Then
 
                                     RetErrors.Add("Validation Box 1|f1_date", "Please enter a date between 1/1/1800 and 12/31/2019.")
 
