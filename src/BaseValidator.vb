@@ -28,12 +28,12 @@ Public Class ValidatorW3C
    ''' Both empty or both filled add nothing. Entries go in through Add, so a key already in
    ''' RetErrors raises ArgumentException.
    ''' </summary>
-   Private Function ValidPreAndCorr(pre As String, cor As String, message1 As String, message2 As String, message3 As String, message4 As String)
+   Private Function ValidPreAndCorr(pre As String, cor As String, missingPreKey As String, missingPreMessage As String, missingCorKey As String, missingCorMessage As String)
       If String.IsNullOrEmpty(pre) AndAlso Not String.IsNullOrEmpty(cor) Then
-         RetErrors.Add(message1, message2)
+         RetErrors.Add(missingPreKey, missingPreMessage)
       End If
       If Not String.IsNullOrEmpty(pre) AndAlso String.IsNullOrEmpty(cor) Then
-         RetErrors.Add(message3, message4)
+         RetErrors.Add(missingCorKey, missingCorMessage)
       End If
       Return RetErrors
    End Function

@@ -18,19 +18,19 @@ Public Class W3cValidator
     End Function
 
     ''' <summary>
-    ''' Flags a box pair that is filled on one side only. message1 and message3 are the error keys;
-    ''' message2 and message4 are their texts. IsNullOrEmpty is used, so a value of spaces counts as
+    ''' Flags a box pair that is filled on one side only. missingPreKey and missingCorKey are the error keys;
+    ''' missingPreMessage and missingCorMessage are their texts. IsNullOrEmpty is used, so a value of spaces counts as
     ''' filled. Always returns Nothing.
     ''' </summary>
-    Private Function ValidPreAndCorr(ByVal Pre As String, ByVal Cor As String, ByVal message1 As String,
-                                     ByVal message2 As String, ByVal message3 As String, ByVal message4 As String)
-        'If (Pre is nothing and Cor is something) add message1
-        'If (Pre is something and Cor is nothing) add message3
+    Private Function ValidPreAndCorr(ByVal Pre As String, ByVal Cor As String, ByVal missingPreKey As String,
+                                     ByVal missingPreMessage As String, ByVal missingCorKey As String, ByVal missingCorMessage As String)
+        'If (Pre is nothing and Cor is something) add missingPreKey
+        'If (Pre is something and Cor is nothing) add missingCorKey
         If String.IsNullOrEmpty(Pre) AndAlso Not String.IsNullOrEmpty(Cor) Then
-            RetErrors.Add(message1, message2)
+            RetErrors.Add(missingPreKey, missingPreMessage)
         End If
         If Not String.IsNullOrEmpty(Pre) AndAlso String.IsNullOrEmpty(Cor) Then
-            RetErrors.Add(message3, message4)
+            RetErrors.Add(missingCorKey, missingCorMessage)
         End If
         Return Nothing
     End Function
