@@ -262,22 +262,22 @@ Namespace Validation.FormValidation
 			' Val returns 0 for blank or non-numeric text, so an empty box adds nothing to the
 			' sum. Val also stops at the first character it can't read, so "1,000" reads as 1.
 			' Example: 120,000 in Box 3 plus 8,000 in Box 7 gives 128,000, which is flagged.
-			If Val(formVm.SSwagesReported) + Val(formVm.SStipsReported) > Convert.ToDouble(Convert.ToDecimal(127200.0)) Then
+			If Val(formVm.SSwagesReported) + Val(formVm.SStipsReported) > 127200.0 Then
 				RetErrors.Add("Validation Box 3 and 7 Reported|PRE_BOX3", "Social Security Wage (Previously Reported Box 3) + Social Security Tips (Previously Reported Box 7) must not be more than $127,200.00.")
 			End If
 
 
-			If Val(formVm.SSwagesCorrect) + Val(formVm.SStipsCorrect) > Convert.ToDouble(Convert.ToDecimal(127200.0)) Then
+			If Val(formVm.SSwagesCorrect) + Val(formVm.SStipsCorrect) > 127200.0 Then
 				RetErrors.Add("Validation Box 3 and 7 Correct|CORR_BOX3", "Social Security Wage (Corrected Box 3) + Social Security Tips (Corrected Box 7) must not be more than $127,200.00.")
 			End If
 
 			' 7,886.40 equals 127,200 × 0.062, so this cap is tied to the wage cap above and both
 			' numbers have to change together.
-			If Val(formVm.SStaxReported) > Convert.ToDouble(Convert.ToDecimal(7886.40)) Then
+			If Val(formVm.SStaxReported) > 7886.40 Then
 				RetErrors.Add("Validation Box 4PRE|PRE_BOX4", "Social Security Tax withheld (Reported Box 4) cannot exceed $7,886.40.")
 			End If
 
-			If Val(formVm.SStaxCorrect) > Convert.ToDouble(Convert.ToDecimal(7886.40)) Then
+			If Val(formVm.SStaxCorrect) > 7886.40 Then
 				RetErrors.Add("Validation Box 4CORR|CORR_BOX4", "Social Security Tax withheld (Correct Box 4) cannot exceed $7,886.40.")
 			End If
 
