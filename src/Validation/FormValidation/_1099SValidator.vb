@@ -26,7 +26,7 @@ Namespace Validation.FormValidation
             Dim DateTran As DateTime
             ' Dates before 01/01/1900 are rejected. That day itself is allowed, because only a
             ' negative comparison fails.
-            Dim InvalidDate As DateTime = DateTime.Parse("1900-1-1")
+            Dim earliestDate As DateTime = DateTime.Parse("1900-1-1")
 
             ' After trimming, only lengths 0, 8, 9 or 10 pass this gate, e.g. "1/1/2017" (8) and
             ' "12/31/2017" (10). "Dec 31, 2017" is rejected here even though it parses. Parsing
@@ -41,7 +41,7 @@ Namespace Validation.FormValidation
                         ' The upper bound is fixed at 12/31/2017, inclusive.
                         If DateTime.Compare(Date_Transfered, Convert.ToDateTime("2017-12-31")) > 0 Then
                             RetErrors.Add("Validation Box 1|f1_date", "Date of closing must not be blank and must not be after 12/31/2017.")
-                        ElseIf DateTime.Compare(Date_Transfered, InvalidDate) < 0 Then
+                        ElseIf DateTime.Compare(Date_Transfered, earliestDate) < 0 Then
                             RetErrors.Add("Validation Box 1|f1_date", "Date of closing must be after 01/01/1900.")
                         End If
                     End If

@@ -52,7 +52,7 @@ Namespace Validation.FormValidation
 
 
             Dim DateTran As DateTime
-            Dim InvalidDate As DateTime = DateTime.Parse("1900-1-1")
+            Dim earliestDate As DateTime = DateTime.Parse("1900-1-1")
 
             ' After trimming, only lengths 0, 8, 9 or 10 pass, e.g. "12/31/2017" is 10. A blank
             ' date adds no error. A non-blank date either fails to parse and gets a format error,
@@ -67,7 +67,7 @@ Namespace Validation.FormValidation
                     Dim Date_Transfered As Date = Convert.ToDateTime(formVm.Dategranted)
                     If DateTime.Compare(Date_Transfered, Convert.ToDateTime("2017-12-31")) > 0 Then
                         RetErrors.Add("Validation Box 1|BOX1", "Box 1 cannot be later than 12/31/2017.")
-                    ElseIf DateTime.Compare(Date_Transfered, InvalidDate) < 0 Then
+                    ElseIf DateTime.Compare(Date_Transfered, earliestDate) < 0 Then
                         RetErrors.Add("Validation Box 1 format|BOX1", "Box 1 must be after 01/01/1900.")
                     End If
 
@@ -87,7 +87,7 @@ Namespace Validation.FormValidation
                     Dim Date_Transfered As Date = Convert.ToDateTime(formVm.DateExercised)
                     If DateTime.Compare(Date_Transfered, Convert.ToDateTime("2017-12-31")) > 0 Then
                         RetErrors.Add("Validation Box 2|BOX2", "Box 2 cannot be later than 12/31/2017.")
-                    ElseIf DateTime.Compare(Date_Transfered, InvalidDate) < 0 Then
+                    ElseIf DateTime.Compare(Date_Transfered, earliestDate) < 0 Then
                         RetErrors.Add("Validation Box 2 format|BOX2", "Box 2 must be after 01/01/1900.")
                     End If
 

@@ -41,7 +41,7 @@ Namespace Validation.FormValidation
 
 
             Dim DateTran As DateTime
-            Dim InvalidDate As DateTime = DateTime.Parse("1900-1-1")
+            Dim earliestDate As DateTime = DateTime.Parse("1900-1-1")
             ' Same SSN rule as 3921: a TaxId that contains ddd-dd-dddd anywhere and starts with 9
             ' is rejected.
             If (Regex.IsMatch(formVm.CurrRecipientVm.TaxId, "\d{3}-\d{2}-\d{4}")) Then
@@ -65,7 +65,7 @@ Namespace Validation.FormValidation
                     Dim Date_Transfered As Date = Convert.ToDateTime(formVm.DateTransferred)
                     If DateTime.Compare(Date_Transfered, Convert.ToDateTime("2017-12-31")) > 0 Then
                         RetErrors.Add("Validation Box 7|BOX7", "Box 7 cannot be later than 12/31/2017.")
-                    ElseIf DateTime.Compare(Date_Transfered, InvalidDate) < 0 Then
+                    ElseIf DateTime.Compare(Date_Transfered, earliestDate) < 0 Then
                         RetErrors.Add("Validation Box 7 format|BOX7", "Box 7 must be after 01/01/1900.")
                     End If
 
@@ -84,7 +84,7 @@ Namespace Validation.FormValidation
                     Dim Date_Transfered As Date = Convert.ToDateTime(formVm.Dategranted)
                     If DateTime.Compare(Date_Transfered, Convert.ToDateTime("2017-12-31")) > 0 Then
                         RetErrors.Add("Validation Box 1|BOX1", "Box 1 cannot be later than 12/31/2017.")
-                    ElseIf DateTime.Compare(Date_Transfered, InvalidDate) < 0 Then
+                    ElseIf DateTime.Compare(Date_Transfered, earliestDate) < 0 Then
                         RetErrors.Add("Validation Box 1 format|BOX1", "Box 1 must be after 01/01/1900.")
                     End If
                 End If
@@ -102,7 +102,7 @@ Namespace Validation.FormValidation
                     Dim Date_Transfered As Date = Convert.ToDateTime(formVm.DateExercised)
                     If DateTime.Compare(Date_Transfered, Convert.ToDateTime("2017-12-31")) > 0 Then
                         RetErrors.Add("Validation Box 2|BOX2", "Box 2 cannot be later than 12/31/2017.")
-                    ElseIf DateTime.Compare(Date_Transfered, InvalidDate) < 0 Then
+                    ElseIf DateTime.Compare(Date_Transfered, earliestDate) < 0 Then
                         RetErrors.Add("Validation Box 2 format|BOX2", "Box 2 must be after 01/01/1900.")
                     End If
                 End If
