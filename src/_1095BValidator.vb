@@ -145,8 +145,8 @@ Public Class _1095BValidator
 
         ' DOBs are accepted from 1900-01-01 through 2017-12-31, both inclusive. Dates parsed
         ' without a time are midnight, so 2017-12-31 passes.
-        Dim newdate1 As DateTime = DateTime.Parse("1900-1-1")
-        Dim newdate2 As DateTime = DateTime.Parse("2017-12-31")
+        Dim earliestDob As DateTime = DateTime.Parse("1900-1-1")
+        Dim latestDob As DateTime = DateTime.Parse("2017-12-31")
         Dim allSectElank As Boolean = True
         ' State codes are compared exactly, so lowercase codes are not caught.
         If formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "AS" Or formVm.CurrRecipientVm.EntityAddress.StateOrProvince = "GU" Or
@@ -214,10 +214,10 @@ Public Class _1095BValidator
                     ' uses the current culture.
                     If formVm.DOBList(uLoop).Length = 10 Or formVm.DOBList(uLoop).Length = 8 Or formVm.DOBList(uLoop).Length = 9 Then
                         If DateTime.TryParse(formVm.DOBList(uLoop), dt) Then
-                            If dt < newdate1 Then
+                            If dt < earliestDob Then
                                 RetErrors.Add("Validation " & uLoop + 23 & "DOB|PART4_" & uLoop + 23 & "C", "Line " & uLoop + 23 & ": DOB must be after 01/01/1900.")
                             End If
-                            If dt > newdate2 Then
+                            If dt > latestDob Then
                                 RetErrors.Add("Validation " & uLoop + 23 & "DOB|PART4_" & uLoop + 23 & "C", "Line " & uLoop + 23 & ": DOB must be before 01/01/2018.")
                             End If
                         Else
@@ -255,9 +255,9 @@ Public Class _1095BValidator
                     Dim vmDate As DateTime
                     If Not DateTime.TryParse(formVm.RecipientDob, vmDate) Then
                         RetErrors.Add("Validation employee DOB|DOB", "Employee's Date of Birth: Invalid date format for DOB.")
-                    ElseIf vmDate < newdate1 Then
+                    ElseIf vmDate < earliestDob Then
                         RetErrors.Add("Validation employee DOB|DOB", "Employee's Date of Birth: DOB must be after 01/01/1900.")
-                    ElseIf vmDate > newdate2 Then
+                    ElseIf vmDate > latestDob Then
                         RetErrors.Add("Validation employee DOB|DOB", "Employee's Date of Birth: DOB must be before 01/01/2018.")
                     End If
                 Else
