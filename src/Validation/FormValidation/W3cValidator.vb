@@ -108,7 +108,7 @@ Public Class W3cValidator
 
         'Validate Return-Date
         Dim returnDTChk As Date
-        Dim testvalReturnDate As Date = Date.Parse("1900-1-1")
+        Dim earliestReturnDate As Date = Date.Parse("1900-1-1")
         ' Length gate before parsing. After trimming, 8 to 10 characters covers forms such as
         ' "1/1/2000" (8) through "12/31/2000" (10); 0 means left blank, which is allowed.
         ' A ReturnDate never set (Nothing) counts as blank. A value of only spaces
@@ -119,7 +119,7 @@ Public Class W3cValidator
                 ' the machine settings.
                 If Not Date.TryParse(formVm.ReturnDate, returnDTChk) Then
                     RetErrors.Add("Validation Return Date format", "Invalid date format for Return Date.")
-                ElseIf Date.Compare(returnDTChk, testvalReturnDate) < 0 Then
+                ElseIf Date.Compare(returnDTChk, earliestReturnDate) < 0 Then
                     RetErrors.Add("Validation Return Date format", "Return Date must be after 01/01/1900.")
                 End If
             End If
