@@ -292,7 +292,6 @@ Public Class EfileTax1099C : Inherits BaseVm
                 End If
                 crec5 = _dataset1.Tables(0).Rows(indx).Item("Phone").ToString
                 crec6 = _dataset1.Tables(0).Rows(indx).Item("CompContactName").ToString
-                '2023 Enh 77879
                 Dim crec8 As String = _dataset1.Tables(0).Rows(indx).Item("CompContactEmail").ToString
                 Dim cstrRecipientTIN As String = _dataset1.Tables(0).Rows(indx).Item("R_SSN").ToString            'SSN
                 Dim cstrFirstName_II As String = _dataset1.Tables(0).Rows(indx).Item("R_FNAME").ToString    'First name
@@ -316,7 +315,6 @@ Public Class EfileTax1099C : Inherits BaseVm
                     cstrState_II = cstrCity_II
                 End If
                 Dim cstrRecipientTelephoneNumber_II As String = _dataset1.Tables(0).Rows(indx).Item("RecPhone").ToString
-                '2023 Enh 77879
                 Dim cstrRecipientEmail As String = _dataset1.Tables(0).Rows(indx).Item("RecEmail").ToString
                 ' The column text is converted to Boolean, so "True", "False" or numeric text
                 ' work. An empty or DBNull value gives "", which throws.
@@ -357,7 +355,6 @@ Public Class EfileTax1099C : Inherits BaseVm
                 If Not String.IsNullOrEmpty(crec6) Then
                     form1099.CREDITORS_contact_name_ = crec6
                 End If
-                '2023 Enh 77879
                 If Not String.IsNullOrEmpty(crec8) Then
                     form1099.Creditors_email_ = crec8
                 End If
@@ -380,7 +377,6 @@ Public Class EfileTax1099C : Inherits BaseVm
                 If Not String.IsNullOrEmpty(cstrRecipientTelephoneNumber_II) Then
                     form1099.Recipient_phone_ = cstrRecipientTelephoneNumber_II.Trim
                 End If
-                '2023 Enh 77879
                 If Not String.IsNullOrEmpty(cstrRecipientEmail) Then
                     form1099.Recipient_email_ = cstrRecipientEmail.Trim
                 End If
