@@ -151,7 +151,7 @@ Public Class EfileTax1099Div
             _dataset1.Tables(0).Clear()
             Return fileName
         Catch ex As Exception
-            MsgBox(ex.Message, 16, "Prepare Tax Data")
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Prepare Tax Data")
             Dt.Clear()
             MyMsg.FlushMemory()
             BaseExcelExport.WriteLog("1099-DIV Create Data List", ex.Message, ex.StackTrace, If(ex.InnerException IsNot Nothing, ex.InnerException.Message, String.Empty))

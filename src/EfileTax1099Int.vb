@@ -138,7 +138,7 @@ Public Class EfileTax1099Int
 			Dim strListSql = formQuery
 			Return strListSql
 		Catch ex As Exception
-			MsgBox(ex.Message, 48, "Get Recipients")
+			MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Get Recipients")
 			Return Nothing
 		End Try
 	End Function
@@ -239,7 +239,7 @@ Public Class EfileTax1099Int
 
 			Return fileName
 		Catch ex As Exception
-			MsgBox(ex.Message, 16, "Prepare Tax Data")
+			MsgBox(ex.Message, MsgBoxStyle.Critical, "Prepare Tax Data")
 			BPrintError = True
 			DtListbox.Clear()
 			Dt.Clear() 'clear datatable
