@@ -1295,11 +1295,7 @@ Partial Public Class EfileFormsVm
 
     Private Function Generate1094CExcel() As String
         Dim objTax1094C = New EfileTax1094C
-        ' This local shadows the DataFileName property, so the property keeps the 1095-C
-        ' spreadsheet name.
-        Dim DataFileName As String = objTax1094C.Efile1094C()
-
-        Return DataFileName
+        Return objTax1094C.Efile1094C()
     End Function
 
     Private Function StartUploadDataProcess(ByRef apiSite As String, ByRef clientSite As String, ByRef dataFile As String, ByRef formType As String) As String

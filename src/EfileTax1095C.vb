@@ -103,8 +103,7 @@ Public Class EfileTax1095C
             strSql1 &= " GROUP BY f.Id, bus.EntityName1;"
             Return strSql1
         Catch ex As Exception
-            Dim errorMessage As String = ex.Message
-            MsgBox(errorMessage)
+            MsgBox(ex.Message)
             Return Nothing
         End Try
     End Function
@@ -153,8 +152,7 @@ Public Class EfileTax1095C
 
             Return strSql1
         Catch ex As Exception
-            Dim errorMessage As String = ex.Message
-            MsgBox(errorMessage, MsgBoxStyle.Exclamation, "Get Recipients")
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Get Recipients")
             Return Nothing
         End Try
     End Function

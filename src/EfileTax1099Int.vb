@@ -105,8 +105,7 @@ Public Class EfileTax1099Int
 			' A filer with several recipients or forms joins to many rows, so this grouping
 			' returns one row per filer.
 			formQuery = formQuery & " GROUP BY f.Id, EntityName1;"
-			Dim strListSql = formQuery
-			Return strListSql
+			Return formQuery
 		Catch ex As Exception
 			MsgBox(ex.Message)
 			Return Nothing
@@ -135,8 +134,7 @@ Public Class EfileTax1099Int
 			Else
 				formQuery = formQuery & " ORDER BY bus.TaxId"
 			End If
-			Dim strListSql = formQuery
-			Return strListSql
+			Return formQuery
 		Catch ex As Exception
 			MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Get Recipients")
 			Return Nothing
