@@ -438,7 +438,7 @@ Public Class EfileTax1095C
                 ' when assigned. For example, "12 Main St" and "" give "12 Main St". The
                 ' result is sent only when the first line is non-blank, so a second line on
                 ' its own is never sent.
-                R_ADDR = CStr(recAddress1 & " " & recAddress2)
+                R_ADDR = recAddress1 & " " & recAddress2
                 recCity = _dataset1.Tables(0).Rows(i)("RecCity").ToString()
                 recState = _dataset1.Tables(0).Rows(i)("RecState").ToString()
                 recZip = _dataset1.Tables(0).Rows(i)("RecZip").ToString()
