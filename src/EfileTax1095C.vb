@@ -251,7 +251,7 @@ Public Class EfileTax1095C
                 EfileFormsVm.Result1095C = GetTaxData(_dataset1.Tables(0).Rows.Count)
             End If
             Return "Step 1 of 2 process"
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             ' This is the only assignment to BPrintError in this class, and it only ever sets
             ' True. Because the field is Shared, the flag stays set for every instance;
             ' nothing here resets it.
