@@ -229,8 +229,8 @@ Public Class EfileTax1098
             If taxDataList Is Nothing Then
                 Throw New InvalidOperationException("1098 tax data could not be collected. See the log for details.")
             End If
-            Dim ex As New ExportExcelData()
-            ex.Export(taxDataList, filePath, Nothing, Nothing)
+            Dim exporter As New ExportExcelData()
+            exporter.Export(taxDataList, filePath, Nothing, Nothing)
 
             MyMsg.FlushMemory()
 
