@@ -285,13 +285,13 @@ Public Class EfileTax1098E
         Dim interestAmount As String
 
         ' Create 1098-E form interfaces in list collection
-        Dim tc As Short = Convert.ToInt16(SoftwareTaxYear)
+        Dim taxYear As Short = Convert.ToInt16(SoftwareTaxYear)
         Try
 
             For i = 0 To numberOfForms - 1
                 ' tax is late-bound, so the property names below are resolved only at run time. A
                 ' misspelled name fails during export, not at compile time.
-                Dim tax As Object = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(tc, "I_1098_E")
+                Dim tax As Object = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(taxYear, "I_1098_E")
 
                 tin = _dataset1.Tables(0).Rows(i).Item("FEDERALID").ToString
                 firstName = _dataset1.Tables(0).Rows(i).Item("P_firstname").ToString
