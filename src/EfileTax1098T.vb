@@ -272,11 +272,11 @@ Public Class EfileTax1098T
     Private Function GetTaxData(ByVal numberOfForms As Integer) As List(Of Object)
 
         Dim forms As New Generic.List(Of Object)
-        Dim address2 As String = String.Empty
-        Dim recAddress2 As String = String.Empty
+        Dim filerCountry As String = String.Empty
+        Dim recCountry As String = String.Empty
 
         ' The software tax year picks which year's form class is created.
-        Dim desiredType As Int16 = Convert.ToInt16(BaseVm.SoftwareTaxYear)
+        Dim taxYear As Int16 = Convert.ToInt16(BaseVm.SoftwareTaxYear)
         Dim taxForm As Object = Nothing
         Dim ein As String
         Dim filerName1 As String
@@ -290,7 +290,7 @@ Public Class EfileTax1098T
 
         Dim contactName As String
         Dim contactEmail As String
-        Dim rFEIN As String
+        Dim rTin As String
         Dim rFname As String
         Dim rMname As String
         Dim rLname As String
@@ -319,9 +319,9 @@ Public Class EfileTax1098T
         Try
             For number = 0 To numberOfForms - 1
                 'Create new instance
-                taxForm = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(desiredType, "I_1098_T")
-                address2 = String.Empty
-                recAddress2 = String.Empty
+                taxForm = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(taxYear, "I_1098_T")
+                filerCountry = String.Empty
+                recCountry = String.Empty
 
                 'Set the filer values
                 ein = _dataset1.Tables(0).Rows(number)("FEDERALID").ToString()
@@ -336,8 +336,8 @@ Public Class EfileTax1098T
                 ' gives country "US" and zip "12345". A non-empty zip shorter than four characters
                 ' makes Remove throw, which aborts the batch.
                 If Not String.IsNullOrEmpty(filerZip.Trim()) Then
-                    address2 = StringUtil.GetLeft(filerZip, 4)
-                    address2 = Replace(address2, ", ", "")
+                    filerCountry = StringUtil.GetLeft(filerZip, 4)
+                    filerCountry = Replace(filerCountry, ", ", "")
                     filerZip = filerZip.Remove(0, 4)
                 End If
 
@@ -346,7 +346,7 @@ Public Class EfileTax1098T
                 contactEmail = _dataset1.Tables(0).Rows(number)("CompContactEmail").ToString()
 
                 'Set the Recipient values
-                rFEIN = _dataset1.Tables(0).Rows(number)("R_SSN").ToString()
+                rTin = _dataset1.Tables(0).Rows(number)("R_SSN").ToString()
                 rFname = _dataset1.Tables(0).Rows(number)("R_FNAME").ToString()
                 rMname = _dataset1.Tables(0).Rows(number)("R_MNAME").ToString()
                 rLname = _dataset1.Tables(0).Rows(number)("R_LNAME").ToString()
@@ -358,8 +358,8 @@ Public Class EfileTax1098T
                 rZip = _dataset1.Tables(0).Rows(number)("RecZip").ToString()
 
                 If Not String.IsNullOrEmpty(rZip.Trim()) Then
-                    recAddress2 = StringUtil.GetLeft(rZip, 4)
-                    recAddress2 = Replace(recAddress2, ", ", "")
+                    recCountry = StringUtil.GetLeft(rZip, 4)
+                    recCountry = Replace(recCountry, ", ", "")
                     rZip = rZip.Remove(0, 4)
                 End If
 
@@ -409,8 +409,8 @@ Public Class EfileTax1098T
                 If Not String.IsNullOrEmpty(filerState) Then
                     taxForm.FILERS_state_ = filerState.Trim()
                 End If
-                If Not String.IsNullOrEmpty(address2) Then
-                    taxForm.FILERS_country_ = address2.Trim()
+                If Not String.IsNullOrEmpty(filerCountry) Then
+                    taxForm.FILERS_country_ = filerCountry.Trim()
                 End If
                 If Not String.IsNullOrEmpty(filerZip) Then
                     taxForm.FILERS_zip_ = filerZip.Trim()
@@ -424,8 +424,8 @@ Public Class EfileTax1098T
                 If Not String.IsNullOrEmpty(contactEmail) Then
                     taxForm.FILERS_email_ = contactEmail
                 End If
-                If Not String.IsNullOrEmpty(rFEIN) Then
-                    taxForm.STUDENTS_TIN_ = rFEIN
+                If Not String.IsNullOrEmpty(rTin) Then
+                    taxForm.STUDENTS_TIN_ = rTin
                 End If
                 taxForm.TIN_verification_ = isValidSsn
                 If Not String.IsNullOrEmpty(rFname.Trim()) Then
@@ -454,8 +454,8 @@ Public Class EfileTax1098T
                 If Not String.IsNullOrEmpty(rState) Then
                     taxForm.STUDENTS_state_ = rState.Trim()
                 End If
-                If Not String.IsNullOrEmpty(recAddress2) Then
-                    taxForm.STUDENTS_country_ = recAddress2.Trim()
+                If Not String.IsNullOrEmpty(recCountry) Then
+                    taxForm.STUDENTS_country_ = recCountry.Trim()
                 End If
 
                 If Not String.IsNullOrEmpty(rZip) Then
