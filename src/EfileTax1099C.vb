@@ -247,8 +247,8 @@ Public Class EfileTax1099C : Inherits BaseVm
     Private Function GetTaxData(numberOfForms As Integer) As List(Of Object)
         Dim list As List(Of Object) = New List(Of Object)
         Dim csect1, csect1a, csect1b As String
-        Dim cZip1 As String = String.Empty
-        Dim cZip2 As String = String.Empty
+        Dim creditorCountry As String = String.Empty
+        Dim debtorCountry As String = String.Empty
         Dim crec As String
         Dim crec1, crec1a, crec1b As String
         Dim crec3 As String
@@ -268,8 +268,8 @@ Public Class EfileTax1099C : Inherits BaseVm
         Dim bDebtorLiable As Boolean
         Try
             For indx = 0 To numberOfForms - 1
-                cZip1 = String.Empty
-                cZip2 = String.Empty
+                creditorCountry = String.Empty
+                debtorCountry = String.Empty
                 ' The form object is created for the tax year and late-bound, so the field
                 ' names below must exist on that year's I_1099_C type.
                 Dim form1099 As Object = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(TaxYear, "I_1099_C")
@@ -286,8 +286,8 @@ Public Class EfileTax1099C : Inherits BaseVm
                 ' 12345" gives "US" for the country and "12345" for the ZIP. A non-blank value
                 ' shorter than four characters makes Remove throw and ends the batch.
                 If Not String.IsNullOrEmpty(crec4.Trim) Then                      'Zip code
-                    cZip1 = StringUtil.GetLeft(crec4, 4)
-                    cZip1 = Replace(cZip1, ", ", "")
+                    creditorCountry = StringUtil.GetLeft(crec4, 4)
+                    creditorCountry = Replace(creditorCountry, ", ", "")
                     crec4 = crec4.Remove(0, 4)
                 End If
                 crec5 = _dataset1.Tables(0).Rows(indx).Item("Phone").ToString
@@ -306,8 +306,8 @@ Public Class EfileTax1099C : Inherits BaseVm
                 Dim cstrZipcode_II As String = _dataset1.Tables(0).Rows(indx).Item("RecZip").ToString                'Zip code
                 ' Same country-prefix split as the creditor ZIP.
                 If Not String.IsNullOrEmpty(cstrZipcode_II.Trim) Then
-                    cZip2 = StringUtil.GetLeft(cstrZipcode_II, 4)
-                    cZip2 = Replace(cZip2, ", ", "")
+                    debtorCountry = StringUtil.GetLeft(cstrZipcode_II, 4)
+                    debtorCountry = Replace(debtorCountry, ", ", "")
                     cstrZipcode_II = cstrZipcode_II.Remove(0, 4)
                 End If
                 ' A blank state takes the city value instead.
@@ -347,7 +347,7 @@ Public Class EfileTax1099C : Inherits BaseVm
                 form1099.CREDITORS_state_ = crec3.Trim
                 ' The country field takes the prefix split from the ZIP, not a separate
                 ' column.
-                form1099.CREDITORS_country_ = cZip1.Trim
+                form1099.CREDITORS_country_ = creditorCountry.Trim
                 form1099.CREDITORS_ZIP_code_ = crec4.Trim
                 form1099.CREDITORS_telephone_number_ = crec5
                 ' Optional fields are set only when they have a value, so the form keeps its
@@ -372,7 +372,7 @@ Public Class EfileTax1099C : Inherits BaseVm
                 End If
                 form1099.DEBTORS_city_ = cstrCity_II.Trim
                 form1099.DEBTORS_state_ = cstrState_II.Trim
-                form1099.DEBTORS_country_ = cZip2.Trim
+                form1099.DEBTORS_country_ = debtorCountry.Trim
                 form1099.DEBTORS_ZIP_ = cstrZipcode_II.Trim
                 If Not String.IsNullOrEmpty(cstrRecipientTelephoneNumber_II) Then
                     form1099.Recipient_phone_ = cstrRecipientTelephoneNumber_II.Trim
