@@ -197,8 +197,8 @@ Public Class EfileTax1099G
             If taxData Is Nothing Then
                 Throw New InvalidOperationException("1099-G tax data could not be collected. See the log for details.")
             End If
-            Dim se = New ExportExcelData()
-            se.Export(taxData, path1, Nothing, Nothing)
+            Dim exporter = New ExportExcelData()
+            exporter.Export(taxData, path1, Nothing, Nothing)
             MyMsg.FlushMemory()
             ' The fixed target name is overwritten on every run, so only the latest export
             ' stays in the e-file folder.
