@@ -262,8 +262,8 @@ Public Class EfileTax1099G
 
         Dim AcctNo As String
         Dim TIN_2 As Boolean
-        Dim Tax As String
-        Dim StateTax As String
+        Dim Unemployment As String
+        Dim StateRefunds As String
         Dim Taxyear As String
         Dim FTax As String
         Dim RTAA As String
@@ -345,8 +345,8 @@ Public Class EfileTax1099G
 
                 AcctNo = _dataset1.Tables(0).Rows(i).Item("ACCT_NO").ToString()
                 TIN_2 = _dataset1.Tables(0).Rows(i).Item("TIN_2").ToString()
-                Tax = _dataset1.Tables(0).Rows(i).Item("Unemployment").ToString()
-                StateTax = _dataset1.Tables(0).Rows(i).Item("StateRefunds").ToString()
+                Unemployment = _dataset1.Tables(0).Rows(i).Item("Unemployment").ToString()
+                StateRefunds = _dataset1.Tables(0).Rows(i).Item("StateRefunds").ToString()
                 Taxyear = _dataset1.Tables(0).Rows(i).Item("Box2TaxYear").ToString()
                 FTax = _dataset1.Tables(0).Rows(i).Item("FederalTax").ToString()
                 RTAA = _dataset1.Tables(0).Rows(i).Item("RTAA").ToString()
@@ -429,8 +429,8 @@ Public Class EfileTax1099G
                 item._2nd_TIN_not_ = TIN_2
                 ' Amounts go through PrintTaxForms.GetNumber. An empty column leaves the
                 ' form's default amount unchanged.
-                If Not String.IsNullOrEmpty(Tax) Then item.Unemployment_compensation_ = PrintTaxForms.GetNumber(Tax)
-                If Not String.IsNullOrEmpty(StateTax) Then item.StateLocal_Tax_RefundsCredits_ = PrintTaxForms.GetNumber(StateTax)
+                If Not String.IsNullOrEmpty(Unemployment) Then item.Unemployment_compensation_ = PrintTaxForms.GetNumber(Unemployment)
+                If Not String.IsNullOrEmpty(StateRefunds) Then item.StateLocal_Tax_RefundsCredits_ = PrintTaxForms.GetNumber(StateRefunds)
 
                 ' The Box 2 tax year is passed as text, without conversion.
                 If Not String.IsNullOrEmpty(Taxyear) Then item.Box2_amount_taxyear_ = Taxyear
