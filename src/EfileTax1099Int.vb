@@ -213,19 +213,19 @@ Public Class EfileTax1099Int
 			Dim fileName As String = Path.Combine(UserTempPath, "1099INT-" & EfileSpreadsheet)
 
 			'Create List of Record object
-			Dim tempInt As New List(Of Object)
+			Dim records As New List(Of Object)
 			' When GetTaxData fails it logs the error and returns Nothing, and this call is
 			' repeated once.
-			tempInt = GetTaxData(_dataset1.Tables(0).Rows.Count)
-			If tempInt Is Nothing Then
-				tempInt = GetTaxData(_dataset1.Tables(0).Rows.Count)
+			records = GetTaxData(_dataset1.Tables(0).Rows.Count)
+			If records Is Nothing Then
+				records = GetTaxData(_dataset1.Tables(0).Rows.Count)
 			End If
-			If tempInt Is Nothing Then
+			If records Is Nothing Then
 				Throw New InvalidOperationException("The 1099-INT filing records could not be created.")
 			End If
 			'Create new spreadsheet and save to disk
 			Dim export As New ExportExcelData
-			export.Export(tempInt, fileName, Nothing, Nothing)
+			export.Export(records, fileName, Nothing, Nothing)
 
 			'copy file from the temp folder to the e-file folder
 			MyMsg.FlushMemory
