@@ -270,7 +270,7 @@ Public Class EfileTax1099Int
            Dim IsCorrected As Boolean
            Dim isFatca As Boolean
            Dim Tin_2 As Boolean
-           Dim acctNum, recRtn, InterestIncome, EarlyWithdrawal, USSavingsAndTreas, FederalIncome, Investment As String
+           Dim acctNum, payerRtn, InterestIncome, EarlyWithdrawal, USSavingsAndTreas, FederalIncome, Investment As String
            Dim ForeignTax, ForeignOrUSpossession, TaxExempt, SpecifiedPrivate, MarketDiscount, BondPremium, BondPremiumOnTreasury As String
            Dim BondPremiumOnTaxExempt, TaxExemptAndCUSIPNo As String
            Dim State1, StateIndNo1, StateWithheld1, state2, StateIndNo2, StateWithheld2 As String
@@ -345,7 +345,7 @@ Public Class EfileTax1099Int
                    isFatca = CBool(_dataset1.Tables(0).Rows(x)("FATCA").ToString())
                    Tin_2 = CBool(_dataset1.Tables(0).Rows(x)("TIN_2").ToString())
                    acctNum = _dataset1.Tables(0).Rows(x)("ACCT_NO").ToString()
-                   recRtn = _dataset1.Tables(0).Rows(x)("PayerRTN").ToString()
+                   payerRtn = _dataset1.Tables(0).Rows(x)("PayerRTN").ToString()
                    InterestIncome = _dataset1.Tables(0).Rows(x)("InterestIncome").ToString()
                    EarlyWithdrawal = _dataset1.Tables(0).Rows(x)("EarlyWithdrawal").ToString()
                    USSavingsAndTreas = _dataset1.Tables(0).Rows(x)("USSavingsAndTreas").ToString()
@@ -429,7 +429,7 @@ Public Class EfileTax1099Int
                    End If
 
                    'Set IRS data
-                   rec.Payers_RTN_a_ = recRtn.Trim()
+                   rec.Payers_RTN_a_ = payerRtn.Trim()
                    ' Money fields go through PrintTaxForms.GetNumber only when the text is
                    ' non-empty. Empty amounts leave the record's default value.
                    If Not String.IsNullOrEmpty(InterestIncome) Then
