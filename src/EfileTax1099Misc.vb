@@ -209,8 +209,8 @@ Public Class EfileTax1099Misc
             If propsList Is Nothing Then
                 Throw New InvalidOperationException("1099-MISC tax data could not be collected. See the log for details.")
             End If
-            Dim expoImpo As New ExportExcelData() 'ImportExport.Efile.ExportExcelData
-            expoImpo.Export(propsList, tempExcelFile, Nothing, Nothing)
+            Dim exporter As New ExportExcelData() 'ImportExport.Efile.ExportExcelData
+            exporter.Export(propsList, tempExcelFile, Nothing, Nothing)
             ' Overwrites any earlier spreadsheet of this name in the e-file folder. The temp
             ' copy is kept and its path is returned.
             File.Copy(tempExcelFile, Path.Combine(EfileFolderPath, excelFilename), True)
