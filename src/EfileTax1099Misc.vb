@@ -315,7 +315,7 @@ Public Class EfileTax1099Misc
                 Dim dsCorrected As Boolean = _dataset1.Tables(0).Rows(i)("IsCorrected").ToString()
                 '    Data fields specific to this form
                 Dim drFATCAFlag As Boolean = _dataset1.Tables(0).Rows(i)("FATCA").ToString()
-                Dim drBkWB As Boolean = _dataset1.Tables(0).Rows(i)("TIN_2").ToString()
+                Dim drSecondTinNotice As Boolean = _dataset1.Tables(0).Rows(i)("TIN_2").ToString()
                 Dim drAcctNum = _dataset1.Tables(0).Rows(i)("ACCT_NO").ToString()
                 Dim dsRents = _dataset1.Tables(0).Rows(i)("RENTS").ToString()
                 Dim dsRoyalty = _dataset1.Tables(0).Rows(i)("ROYALTY").ToString()
@@ -336,15 +336,15 @@ Public Class EfileTax1099Misc
                 Dim dsISCPartIVAmount = _dataset1.Tables(0).Rows(i)("Income409A").ToString()
 
                 '----    State information (for States 1 and 2)
-                Dim dsStateTaxWithheldFlag1 As Boolean = _dataset1.Tables(0).Rows(i)("IsStateFiling1").ToString()
+                Dim dsStateFilingFlag1 As Boolean = _dataset1.Tables(0).Rows(i)("IsStateFiling1").ToString()
                 Dim dsStateAbbrEtc1 = _dataset1.Tables(0).Rows(i)("P_STATE1").ToString()
-                Dim dsPayersState1 = _dataset1.Tables(0).Rows(i)("P_STATEID1").ToString()
+                Dim dsPayersStateNo1 = _dataset1.Tables(0).Rows(i)("P_STATEID1").ToString()
                 Dim dsSIn1 = _dataset1.Tables(0).Rows(i)("STATEINC1").ToString()
                 Dim dsSTTx1 = _dataset1.Tables(0).Rows(i)("STATETX1").ToString()
 
-                Dim dsStateTaxWithheldFlag2 As Boolean = _dataset1.Tables(0).Rows(i)("IsStateFiling2").ToString()
+                Dim dsStateFilingFlag2 As Boolean = _dataset1.Tables(0).Rows(i)("IsStateFiling2").ToString()
                 Dim dsStateAbbrEtc2 = _dataset1.Tables(0).Rows(i)("P_STATE2").ToString()
-                Dim dsPayersState2 = _dataset1.Tables(0).Rows(i)("P_STATEID2").ToString()
+                Dim dsPayersStateNo2 = _dataset1.Tables(0).Rows(i)("P_STATEID2").ToString()
                 Dim dsSIn2 = _dataset1.Tables(0).Rows(i)("STATEINC2").ToString()
                 Dim dsSTTx2 = _dataset1.Tables(0).Rows(i)("STATETX2").ToString()
 
@@ -395,7 +395,7 @@ Public Class EfileTax1099Misc
                 This1099Misc.CORRECTED_() = dsCorrected
                 '    Data fields specific to this form
                 This1099Misc.FATCA_filing_requirement_() = drFATCAFlag
-                This1099Misc._2nd_TIN_not_() = drBkWB
+                This1099Misc._2nd_TIN_not_() = drSecondTinNotice
                 If String.IsNullOrEmpty(drAcctNum) = False Then This1099Misc.Account_number_() = drAcctNum.Trim
                 ' Amounts are converted only when the column is non-empty. An empty column
                 ' leaves that box at the form's own value.
@@ -419,16 +419,16 @@ Public Class EfileTax1099Misc
                 If String.IsNullOrEmpty(drOvertimeAmount) = False Then This1099Misc.Overtime_amount_() = PrintTaxForms.GetNumber(drOvertimeAmount)
 
                 '----    State information (for States 1 and 2)
-                This1099Misc.State_filing_a_() = dsStateTaxWithheldFlag1
+                This1099Misc.State_filing_a_() = dsStateFilingFlag1
 
                 This1099Misc.StatePayers_state_a1_() = dsStateAbbrEtc1.Trim
-                This1099Misc.StatePayers_state_no_A_() = dsPayersState1.Trim
+                This1099Misc.StatePayers_state_no_A_() = dsPayersStateNo1.Trim
                 If String.IsNullOrEmpty(dsSIn1) = False Then This1099Misc.State_income_A_() = PrintTaxForms.GetNumber(dsSIn1)
                 If String.IsNullOrEmpty(dsSTTx1) = False Then This1099Misc.State_tax_withheld_A_() = PrintTaxForms.GetNumber(dsSTTx1)
 
-                This1099Misc.State_filing_b_() = dsStateTaxWithheldFlag2
+                This1099Misc.State_filing_b_() = dsStateFilingFlag2
                 This1099Misc.StatePayers_state_b1_() = dsStateAbbrEtc2.Trim
-                This1099Misc.StatePayers_state_no_B_() = dsPayersState2.Trim
+                This1099Misc.StatePayers_state_no_B_() = dsPayersStateNo2.Trim
                 If String.IsNullOrEmpty(dsSIn2) = False Then This1099Misc.State_income_B_() = PrintTaxForms.GetNumber(dsSIn2)
                 If String.IsNullOrEmpty(dsSTTx2) = False Then This1099Misc.State_tax_withheld_B_() = PrintTaxForms.GetNumber(dsSTTx2)
 
