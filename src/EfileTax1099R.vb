@@ -247,11 +247,11 @@ Public Class EfileTax1099R
     Private Function GetTaxData(ByVal numberOfForms As Integer) As List(Of Object)
         Dim result As New List(Of Object)
         Dim payerTin, payerFirstName, payerLastName, payerName1, payerStreet1, payerStreet2, payerCity, payerState, payerZCode As String
-        Dim companyPostalCode As String = String.Empty
+        Dim payerCountry As String = String.Empty
         Dim payerPhone, payerContactName, payerContactEmail As String
         Dim recipientTIN, recipientFirstName, recipientMiddleName, recipientLastName, recipientSuffix, recipientName1 As String
         Dim recipientAddr1, recipientAddr2, recipientCity, recipientState, recipientZip As String
-        Dim recipientCompPostalCode As String = String.Empty
+        Dim recipientCountry As String = String.Empty
         Dim recipientPhone, recipientEmail As String
         Dim isVoid, isCorrected, isffatca As Boolean
         Dim grossDistribution, taxableDistribution, capitalGain, federalIncome, employeeContribution, netUnrealized, distributionCode, distributionAmount, otherAmount, otherPercent, percentDistribution, totalContribution As String
@@ -277,10 +277,10 @@ Public Class EfileTax1099R
                 payerCity = _dataset1.Tables(0).Rows(i)("FilerCity").ToString
                 payerState = _dataset1.Tables(0).Rows(i)("FilerState").ToString
                 payerZCode = _dataset1.Tables(0).Rows(i)("FilerZip").ToString
-                companyPostalCode = String.Empty
+                payerCountry = String.Empty
                 If Not String.IsNullOrEmpty(payerZCode.Trim) Then
-                    companyPostalCode = StringUtil.GetLeft(payerZCode, 4)
-                    companyPostalCode = Replace(companyPostalCode, ", ", "")
+                    payerCountry = StringUtil.GetLeft(payerZCode, 4)
+                    payerCountry = Replace(payerCountry, ", ", "")
                     ' Remove(0, 4) drops the first four characters, so a non-blank ZIP shorter
                     ' than four characters throws and the whole batch returns Nothing. For "US,
                     ' 12345" the postal code becomes "12345", and the leading four characters,
@@ -301,10 +301,10 @@ Public Class EfileTax1099R
                 recipientCity = _dataset1.Tables(0).Rows(i)("RecCity").ToString
                 recipientState = _dataset1.Tables(0).Rows(i)("RecState").ToString
                 recipientZip = _dataset1.Tables(0).Rows(i)("RecZip").ToString
-                recipientCompPostalCode = String.Empty
+                recipientCountry = String.Empty
                 If Not String.IsNullOrEmpty(recipientZip.Trim) Then
-                    recipientCompPostalCode = StringUtil.GetLeft(recipientZip, 4)
-                    recipientCompPostalCode = Replace(recipientCompPostalCode, ", ", "")
+                    recipientCountry = StringUtil.GetLeft(recipientZip, 4)
+                    recipientCountry = Replace(recipientCountry, ", ", "")
                     ' Same split as the payer ZIP: the first four characters feed the country
                     ' field and the rest is the ZIP, so a non-blank value under four characters
                     ' fails the batch.
@@ -375,7 +375,7 @@ Public Class EfileTax1099R
                 End If
                 e1099RR.PAYERS_city_ = payerCity.Trim
                 e1099RR.PAYERS_state_ = payerState.Trim
-                e1099RR.PAYERS_country_ = companyPostalCode.Trim
+                e1099RR.PAYERS_country_ = payerCountry.Trim
                 e1099RR.PAYERS_postal_code_ = payerZCode.Trim
                 e1099RR.PAYERS_telephone_no_ = payerPhone
                 If Not String.IsNullOrEmpty(payerContactName) Then
@@ -396,7 +396,7 @@ Public Class EfileTax1099R
                 e1099RR.RECIPIENTS_street_address_2_ = recipientAddr2.Trim
                 e1099RR.RECIPIENTS_city_ = recipientCity.Trim
                 e1099RR.RECIPIENTS_state_ = recipientState.Trim
-                e1099RR.RECIPIENTS_country_ = recipientCompPostalCode.Trim
+                e1099RR.RECIPIENTS_country_ = recipientCountry.Trim
                 e1099RR.RECIPIENTS_ZIP_ = recipientZip.Trim
                 If Not String.IsNullOrEmpty(recipientPhone) Then
                     e1099RR.Recipient_phone_ = recipientPhone.Trim
