@@ -254,7 +254,7 @@ Public Class EfileTax1099R
         Dim recipientCountry As String = String.Empty
         Dim recipientPhone, recipientEmail As String
         Dim isVoid, isCorrected, isffatca As Boolean
-        Dim grossDistribution, taxableDistribution, capitalGain, federalIncome, employeeContribution, netUnrealized, distributionCode, distributionAmount, otherAmount, otherPercent, percentDistribution, totalContribution As String
+        Dim grossDistribution, taxableDistribution, capitalGain, federalIncome, employeeContribution, netUnrealized, distributionCode, excessEarnings, otherAmount, otherPercent, percentDistribution, totalContribution As String
         Dim stTaxWithheld1, stTaxWithheld2, state1, state2, stateID1, stateID2, stateDistribution1, stateDistribution2 As String
         Dim localTaxHeld1, localTaxHeld2, local1, local2, localDistribution1, localDistribution2 As String
         Dim amountAllocableToIRR, firstDesignatedYearOfRothContribution, dateOfPayment As String
@@ -331,7 +331,7 @@ Public Class EfileTax1099R
                 employeeContribution = _dataset1.Tables(0).Rows(i)("AmtInsurance").ToString
                 netUnrealized = _dataset1.Tables(0).Rows(i)("AmtSecurities").ToString
                 distributionCode = _dataset1.Tables(0).Rows(i)("DistributionCode").ToString
-                distributionAmount = _dataset1.Tables(0).Rows(i)("AmtEarningsExcess").ToString
+                excessEarnings = _dataset1.Tables(0).Rows(i)("AmtEarningsExcess").ToString
                 otherAmount = _dataset1.Tables(0).Rows(i)("AmtOther").ToString
                 otherPercent = _dataset1.Tables(0).Rows(i)("PercentOther").ToString
                 percentDistribution = _dataset1.Tables(0).Rows(i)("YourPercentage").ToString
@@ -435,8 +435,8 @@ Public Class EfileTax1099R
                 If Not String.IsNullOrEmpty(distributionCode) Then
                     e1099RR.Distribution_codes1_ = distributionCode.Trim
                 End If
-                If Not String.IsNullOrEmpty(distributionAmount) Then
-                    e1099RR.Earnings_on_excess_contrib_ = PrintTaxForms.GetNumber(distributionAmount)
+                If Not String.IsNullOrEmpty(excessEarnings) Then
+                    e1099RR.Earnings_on_excess_contrib_ = PrintTaxForms.GetNumber(excessEarnings)
                 End If
                 If Not String.IsNullOrEmpty(otherAmount) Then
                     e1099RR.Other_ = PrintTaxForms.GetNumber(otherAmount)
