@@ -306,7 +306,7 @@ Public Class EfileTax1095B
         Dim strRState As String
         Dim strRPostal As String
         Dim strCountryCode As String = String.Empty
-        Dim strREinCountryCode As String = String.Empty
+        Dim strFCountryCode As String = String.Empty
         Dim strREmpEin As String
         Dim strREmpName1 As String
         Dim strREmpName2 As String
@@ -518,11 +518,11 @@ Public Class EfileTax1095B
                 ' characters makes Remove throw and fails the batch. A prefix whose comma is
                 ' not followed by a space keeps the comma.
                 If Not String.IsNullOrEmpty(strFPostal) Then
-                    strREinCountryCode = StringUtil.GetLeft(strFPostal, 4)
-                    strREinCountryCode = Replace(strREinCountryCode, ", ", "")
+                    strFCountryCode = StringUtil.GetLeft(strFPostal, 4)
+                    strFCountryCode = Replace(strFCountryCode, ", ", "")
                     strFPostal = strFPostal.Remove(0, 4)
                 Else
-                    strREinCountryCode = String.Empty
+                    strFCountryCode = String.Empty
                 End If
 
                 ' Dataset columns L23 to L40 and Is23 to Is40 map in order to covered-person
@@ -608,7 +608,7 @@ Public Class EfileTax1095B
 
                 If Not String.IsNullOrEmpty(strFState.Trim()) Then formData.Issuer_State_province_ = strFState.Trim()
 
-                If Not String.IsNullOrEmpty(strREinCountryCode.Trim()) Then formData.Issuer_Country_code_ = strREinCountryCode.Trim()
+                If Not String.IsNullOrEmpty(strFCountryCode.Trim()) Then formData.Issuer_Country_code_ = strFCountryCode.Trim()
 
                 If Not String.IsNullOrEmpty(strFPostal.Trim()) Then formData.Issuer_Zipcode_ = strFPostal.Trim()
 
