@@ -213,8 +213,8 @@ Public Class EfileTax5498
     ''' </summary>
     Public Sub Prepare5498()
         'set databaserecord for Recipient SSN and FEDERALID
-        Dim numberOfForms As Integer = Dt.Rows.Count - 1
-        For i As Integer = 0 To numberOfForms
+        Dim lastRowIndex As Integer = Dt.Rows.Count - 1
+        For i As Integer = 0 To lastRowIndex
             Dt.Rows(i)("R_SSN") = DataEncryption.Decrypt(Dt.Rows(i)("R_SSN").ToString)
             Dt.Rows(i)("FEDERALID") = DataEncryption.Decrypt(Dt.Rows(i)("FEDERALID").ToString)
         Next i
