@@ -215,7 +215,7 @@ Public Class EfileTaxW2
             Dim fileName As String = "W2_forEfile.xlsx"
             ' The spreadsheet is first written under the user temp path, and only the copy
             ' below lands in the e-file folder.
-            Dim excelSettingsFile As String = Path.Combine(UserTempPath, "W2-" & EfileSpreadsheet)
+            Dim tempSpreadsheetPath As String = Path.Combine(UserTempPath, "W2-" & EfileSpreadsheet)
             Dim newExcelExport As ExportExcelData = New ExportExcelData()
 
             Dim efileDataList As New List(Of Object)
@@ -228,15 +228,15 @@ Public Class EfileTaxW2
                 Throw New InvalidOperationException("W-2 tax data could not be collected. See the log for details.")
             End If
 
-            newExcelExport.Export(efileDataList, excelSettingsFile, Nothing, Nothing)
+            newExcelExport.Export(efileDataList, tempSpreadsheetPath, Nothing, Nothing)
             MyMsg.FlushMemory()
 
             ' Overwrite is True, so each run replaces the W2_forEfile.xlsx left by the
             ' previous run.
-            File.Copy(excelSettingsFile, Path.Combine(EfileFolderPath, fileName), True)
+            File.Copy(tempSpreadsheetPath, Path.Combine(EfileFolderPath, fileName), True)
             _dataset1.Tables(0).Clear()
 
-            Return excelSettingsFile
+            Return tempSpreadsheetPath
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Prepare Tax Data")
             BPrintError = True
