@@ -266,7 +266,7 @@ Public Class EfileTaxW2
         Dim txtBox5 As String
         Dim txtBox6 As String
         Dim txtBox7 As String
-        Dim txtBox8 As String = String.Empty
+        Dim txtEmployerCountry As String = String.Empty
         Dim txtBox9 As String
         Dim txtBox10_11 As String
         Dim txtBox12 As String
@@ -342,10 +342,10 @@ Public Class EfileTaxW2
                 ' country code, and the rest stays as the zip. For example, "US, 12345" gives
                 ' "US" and " 12345", which is trimmed to "12345" when assigned. A non-blank
                 ' value shorter than 4 characters makes Remove throw.
-                txtBox8 = String.Empty
+                txtEmployerCountry = String.Empty
                 If Not String.IsNullOrEmpty(txtBox7.Trim) Then
-                    txtBox8 = StringUtil.GetLeft(txtBox7, 4)
-                    txtBox8 = Replace(txtBox8, ", ", "")
+                    txtEmployerCountry = StringUtil.GetLeft(txtBox7, 4)
+                    txtEmployerCountry = Replace(txtEmployerCountry, ", ", "")
                     txtBox7 = txtBox7.Remove(0, 4)
                 End If
                 txtBox9 = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfPayer").ToString
@@ -446,7 +446,7 @@ Public Class EfileTaxW2
                 formItemW2.Employers_address_2_ = txtBox4.Trim
                 formItemW2.Employers_city_ = txtBox5.Trim
                 formItemW2.Employers_state_ = txtBox6.Trim
-                formItemW2.Employers_country_code_ = txtBox8.Trim
+                formItemW2.Employers_country_code_ = txtEmployerCountry.Trim
                 formItemW2.Employers_ZIP_code_ = txtBox7.Trim
                 formItemW2.Payers_phone_ = txtBox12.Trim
                 formItemW2.Employers_contact_name_ = txtBox13.Trim
