@@ -292,7 +292,7 @@ Public Class EfileTaxW2
         Dim txtBox1_1_6 As String
         Dim txtBox1_6 As String
         Dim txtBox1_7 As String
-        Dim txtBox1_8 As String
+        Dim txtAmtA As String
         Dim txtAmtB As String
 
         Dim chkVoidInd As Boolean
@@ -307,7 +307,7 @@ Public Class EfileTaxW2
         Dim txtBox16_1_17 As String
         Dim txtBox16_1_14 As String
         Dim txtBox16_1_16 As String
-        Dim txtBox16_1_18 As String
+        Dim txtAmtC As String
 
         Dim chkstatutoryemployee As Boolean
         Dim chkretirementplan As Boolean
@@ -317,7 +317,7 @@ Public Class EfileTaxW2
         Dim txtOtherBox12_2 As String
         Dim txtOtherBox12_3 As String
         Dim TxtBox12Code1 As String
-        Dim TxtBox12Code2 As String
+        Dim txtAmtD As String
         ' This line runs outside the Try. A SoftwareTaxYear that does not convert to Int16
         ' therefore throws to EfileW2's handler instead of returning Nothing. The year chooses
         ' which form class GetNewFromInterfaceName creates.
@@ -397,13 +397,13 @@ Public Class EfileTaxW2
                 txtBox16_1_14 = _dataset1.Tables(0).Rows(intRowCount)("DEP_BENF").ToString
                 txtBox16_1_16 = _dataset1.Tables(0).Rows(intRowCount)("NON_PLAN").ToString
                 txtBox19 = _dataset1.Tables(0).Rows(intRowCount)("CodeA").ToString
-                txtBox1_8 = _dataset1.Tables(0).Rows(intRowCount)("AmtA").ToString
+                txtAmtA = _dataset1.Tables(0).Rows(intRowCount)("AmtA").ToString
                 txtBox20 = _dataset1.Tables(0).Rows(intRowCount)("CodeB").ToString
                 txtAmtB = _dataset1.Tables(0).Rows(intRowCount)("AmtB").ToString
                 txtBox21 = _dataset1.Tables(0).Rows(intRowCount)("CodeC").ToString
-                txtBox16_1_18 = _dataset1.Tables(0).Rows(intRowCount)("AmtC").ToString
+                txtAmtC = _dataset1.Tables(0).Rows(intRowCount)("AmtC").ToString
                 TxtBox12Code1 = _dataset1.Tables(0).Rows(intRowCount)("CodeD").ToString
-                TxtBox12Code2 = _dataset1.Tables(0).Rows(intRowCount)("AmtD").ToString
+                txtAmtD = _dataset1.Tables(0).Rows(intRowCount)("AmtD").ToString
 
                 ' The numbering crosses over here. OtherLine1 reaches Other_a_ through
                 ' txtOtherBox12_3, and OtherLine3 reaches Other_c_. OtherAmtLine1 to 3 also
@@ -484,13 +484,13 @@ Public Class EfileTaxW2
                 If Not String.IsNullOrEmpty(txtBox16_1_14) Then formItemW2.Dependent_care_benefits_ = PrintTaxForms.GetNumber(txtBox16_1_14)
                 If Not String.IsNullOrEmpty(txtBox16_1_16) Then formItemW2.Nonqualified_457_ = PrintTaxForms.GetNumber(txtBox16_1_16)
                 formItemW2._12_code_a_ = txtBox19.Trim()
-                If Not String.IsNullOrEmpty(txtBox1_8) Then formItemW2._12_amt_a_ = PrintTaxForms.GetNumber(txtBox1_8)
+                If Not String.IsNullOrEmpty(txtAmtA) Then formItemW2._12_amt_a_ = PrintTaxForms.GetNumber(txtAmtA)
                 formItemW2._12_code_b_ = txtBox20.Trim()
                 If Not String.IsNullOrEmpty(txtAmtB) Then formItemW2._12_amt_b_ = PrintTaxForms.GetNumber(txtAmtB)
                 formItemW2._12_code_c_ = txtBox21.Trim()
-                If Not String.IsNullOrEmpty(txtBox16_1_18) Then formItemW2._12_amt_c_ = PrintTaxForms.GetNumber(txtBox16_1_18)
+                If Not String.IsNullOrEmpty(txtAmtC) Then formItemW2._12_amt_c_ = PrintTaxForms.GetNumber(txtAmtC)
                 formItemW2._12_code_d_ = TxtBox12Code1.Trim()
-                If Not String.IsNullOrEmpty(TxtBox12Code2) Then formItemW2._12_amt_d_ = PrintTaxForms.GetNumber(TxtBox12Code2)
+                If Not String.IsNullOrEmpty(txtAmtD) Then formItemW2._12_amt_d_ = PrintTaxForms.GetNumber(txtAmtD)
                 formItemW2.Other_a_ = txtOtherBox12_3.Trim()
                 formItemW2.Other_b_ = txtOtherBox12_2.Trim()
                 formItemW2.Other_c_ = txtOtherBox12_1.Trim()
