@@ -1125,8 +1125,8 @@ Partial Public Class EfileFormsVm
     ''' </summary>
     Public Sub ResetDataTable(ByRef formtype As String)
         If formtype = "1099-MISC" Then
-            Dim id = New EfileTax1099Misc
-            id.ClearDtTable()
+            Dim imisc = New EfileTax1099Misc
+            imisc.ClearDtTable()
         ElseIf formtype = "1099-NEC" Then
             Dim inec = New EfileTax1099Nec
             inec.ClearDtTable()
@@ -1146,8 +1146,8 @@ Partial Public Class EfileFormsVm
             Dim ic = New EfileTax1099C
             ic.ClearDtTable()
         ElseIf formtype = "1099-DIV" Then
-            Dim isd = New EfileTax1099Div
-            isd.ClearDtTable()
+            Dim idiv = New EfileTax1099Div
+            idiv.ClearDtTable()
         ElseIf formtype = "1099-INT" Then
             Dim iint = New EfileTax1099Int
             iint.ClearDtTable()
@@ -1173,14 +1173,14 @@ Partial Public Class EfileFormsVm
             Dim i1095 = New EfileTax1095C
             i1095.ClearDtTable()
         ElseIf formtype = "1094-C" Then
-            Dim i1095 = New EfileTax1094C
-            i1095.ClearDtTable()
+            Dim i1094 = New EfileTax1094C
+            i1094.ClearDtTable()
         End If
     End Sub
     Public Sub PrepareTaxData(ByRef formtype As String)
         If formtype = "1099-MISC" Then
-            Dim id = New EfileTax1099Misc
-            id.Prepare1099Misc()
+            Dim imisc = New EfileTax1099Misc
+            imisc.Prepare1099Misc()
         ElseIf formtype = "1099-NEC" Then
             Dim inec = New EfileTax1099Nec
             inec.Prepare1099Nec()
@@ -1200,8 +1200,8 @@ Partial Public Class EfileFormsVm
             Dim ic = New EfileTax1099C
             ic.Prepare1099C()
         ElseIf formtype = "1099-DIV" Then
-            Dim isd = New EfileTax1099Div
-            isd.Prepare1099Div()
+            Dim idiv = New EfileTax1099Div
+            idiv.Prepare1099Div()
         ElseIf formtype = "1099-INT" Then
             Dim iint = New EfileTax1099Int
             iint.Prepare1099Int()
@@ -1227,8 +1227,8 @@ Partial Public Class EfileFormsVm
             Dim i1095 = New EfileTax1095C
             i1095.Prepare1095C()
         ElseIf formtype = "1094-C" Then
-            Dim i1095 = New EfileTax1094C
-            i1095.Prepare1094C()
+            Dim i1094 = New EfileTax1094C
+            i1094.Prepare1094C()
         End If
     End Sub
     Private Function GenerateTaxDataExcel(ByRef form As String, ByRef softwarekey As String) As String
