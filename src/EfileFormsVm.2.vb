@@ -771,8 +771,8 @@ Partial Public Class EfileFormsVm
             Dim binReader As New BinaryReader(fStream)
             ' The whole file is read at once, and Convert.ToInt32 throws for files of 2 GB or
             ' more. Base64 output is four thirds of the input size, so 300 KB becomes 400 KB.
-            Dim pdfContents As Byte() = binReader.ReadBytes(Convert.ToInt32(fStream.Length))
-            ConvertFileToBase64 = Convert.ToBase64String(pdfContents)
+            Dim fileContents As Byte() = binReader.ReadBytes(Convert.ToInt32(fStream.Length))
+            ConvertFileToBase64 = Convert.ToBase64String(fileContents)
             binReader.Close()
         End If
 
