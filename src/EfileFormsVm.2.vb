@@ -663,8 +663,8 @@ Partial Public Class EfileFormsVm
 
             ' This clears the spreadsheet left in the user temp folder under the name from the
             ' previous run.
-            Dim p As String() = Directory.GetFiles(BaseVm.UserTempPath, BaseVm.EfileSpreadsheet, SearchOption.TopDirectoryOnly)
-            For Each file As String In p
+            Dim tempSpreadsheets As String() = Directory.GetFiles(BaseVm.UserTempPath, BaseVm.EfileSpreadsheet, SearchOption.TopDirectoryOnly)
+            For Each file As String In tempSpreadsheets
                 IO.File.Delete(file)
             Next
 
