@@ -246,13 +246,13 @@ Public Class EfileTax1099C : Inherits BaseVm
     ''' </summary>
     Private Function GetTaxData(numberOfForms As Integer) As List(Of Object)
         Dim list As List(Of Object) = New List(Of Object)
-        Dim csect1, csect1a, csect1b As String
+        Dim creditorTin, creditorFirstName, creditorLastName As String
         Dim creditorCountry As String = String.Empty
         Dim debtorCountry As String = String.Empty
-        Dim crec As String
-        Dim crec1, crec1a, crec1b As String
-        Dim crec3 As String
-        Dim crec4, crec5, crec6 As String
+        Dim creditorName1 As String
+        Dim creditorAddress1, creditorAddress2, creditorCity As String
+        Dim creditorState As String
+        Dim creditorZip, creditorPhone, creditorContact As String
         Dim indx As Integer
         Dim cstrAccount_No As String
         Dim cstrDtIdentifiable As String
@@ -273,26 +273,26 @@ Public Class EfileTax1099C : Inherits BaseVm
                 ' The form object is created for the tax year and late-bound, so the field
                 ' names below must exist on that year's I_1099_C type.
                 Dim form1099 As Object = FireFormInterfaces.FireFormTypes.GetNewFromInterfaceName(TaxYear, "I_1099_C")
-                csect1 = _dataset1.Tables(0).Rows(indx).Item("FEDERALID").ToString               'TIN
-                csect1a = _dataset1.Tables(0).Rows(indx).Item("P_firstname").ToString            'First name
-                csect1b = _dataset1.Tables(0).Rows(indx).Item("P_lastname").ToString             'Last name
-                crec = _dataset1.Tables(0).Rows(indx).Item("P_NAME2").ToString                   'Business name
-                crec1 = _dataset1.Tables(0).Rows(indx).Item("P_ADDRLN1").ToString
-                crec1a = _dataset1.Tables(0).Rows(indx).Item("P_ADDRLN2").ToString     'Address line 2
-                crec1b = _dataset1.Tables(0).Rows(indx).Item("FilerCity").ToString
-                crec3 = _dataset1.Tables(0).Rows(indx).Item("FilerState").ToString
-                crec4 = _dataset1.Tables(0).Rows(indx).Item("FilerZip").ToString
+                creditorTin = _dataset1.Tables(0).Rows(indx).Item("FEDERALID").ToString               'TIN
+                creditorFirstName = _dataset1.Tables(0).Rows(indx).Item("P_firstname").ToString            'First name
+                creditorLastName = _dataset1.Tables(0).Rows(indx).Item("P_lastname").ToString             'Last name
+                creditorName1 = _dataset1.Tables(0).Rows(indx).Item("P_NAME2").ToString                   'Business name
+                creditorAddress1 = _dataset1.Tables(0).Rows(indx).Item("P_ADDRLN1").ToString
+                creditorAddress2 = _dataset1.Tables(0).Rows(indx).Item("P_ADDRLN2").ToString     'Address line 2
+                creditorCity = _dataset1.Tables(0).Rows(indx).Item("FilerCity").ToString
+                creditorState = _dataset1.Tables(0).Rows(indx).Item("FilerState").ToString
+                creditorZip = _dataset1.Tables(0).Rows(indx).Item("FilerZip").ToString
                 ' The stored ZIP carries a four-character country prefix. For example "US,
                 ' 12345" gives "US" for the country and "12345" for the ZIP. A non-blank value
                 ' shorter than four characters makes Remove throw and ends the batch.
-                If Not String.IsNullOrEmpty(crec4.Trim) Then                      'Zip code
-                    creditorCountry = StringUtil.GetLeft(crec4, 4)
+                If Not String.IsNullOrEmpty(creditorZip.Trim) Then                      'Zip code
+                    creditorCountry = StringUtil.GetLeft(creditorZip, 4)
                     creditorCountry = Replace(creditorCountry, ", ", "")
-                    crec4 = crec4.Remove(0, 4)
+                    creditorZip = creditorZip.Remove(0, 4)
                 End If
-                crec5 = _dataset1.Tables(0).Rows(indx).Item("Phone").ToString
-                crec6 = _dataset1.Tables(0).Rows(indx).Item("CompContactName").ToString
-                Dim crec8 As String = _dataset1.Tables(0).Rows(indx).Item("CompContactEmail").ToString
+                creditorPhone = _dataset1.Tables(0).Rows(indx).Item("Phone").ToString
+                creditorContact = _dataset1.Tables(0).Rows(indx).Item("CompContactName").ToString
+                Dim creditorEmail As String = _dataset1.Tables(0).Rows(indx).Item("CompContactEmail").ToString
                 Dim cstrRecipientTIN As String = _dataset1.Tables(0).Rows(indx).Item("R_SSN").ToString            'SSN
                 Dim cstrFirstName_II As String = _dataset1.Tables(0).Rows(indx).Item("R_FNAME").ToString    'First name
                 Dim cstrMiddleName_II As String = _dataset1.Tables(0).Rows(indx).Item("R_MNAME").ToString   'Middle name
@@ -335,28 +335,28 @@ Public Class EfileTax1099C : Inherits BaseVm
                 cstrFairMarketValue = _dataset1.Tables(0).Rows(indx).Item("Market").ToString                                'Fair Market Value
 
                 'mappings from fields in the form1099 view (views/viewForm1099) 
-                form1099.CREDITORS_federal_ID_no_ = csect1
+                form1099.CREDITORS_federal_ID_no_ = creditorTin
                 ' Names and business names are cut to 40 characters, the middle name to 1 and
                 ' the suffix to 4.
-                form1099.CREDITORS_firstname_ = StringUtil.GetLeft(csect1a.Trim, 40)
-                form1099.CREDITORS_lastname_ = StringUtil.GetLeft(csect1b.Trim, 40)
-                form1099.CREDITORS_Name1_ = StringUtil.GetLeft(crec.Trim, 40)
-                form1099.CREDITORS_address1_ = crec1.Trim
-                form1099.CREDITORS_address2_ = crec1a.Trim
-                form1099.CREDITORS_city_ = crec1b.Trim
-                form1099.CREDITORS_state_ = crec3.Trim
+                form1099.CREDITORS_firstname_ = StringUtil.GetLeft(creditorFirstName.Trim, 40)
+                form1099.CREDITORS_lastname_ = StringUtil.GetLeft(creditorLastName.Trim, 40)
+                form1099.CREDITORS_Name1_ = StringUtil.GetLeft(creditorName1.Trim, 40)
+                form1099.CREDITORS_address1_ = creditorAddress1.Trim
+                form1099.CREDITORS_address2_ = creditorAddress2.Trim
+                form1099.CREDITORS_city_ = creditorCity.Trim
+                form1099.CREDITORS_state_ = creditorState.Trim
                 ' The country field takes the prefix split from the ZIP, not a separate
                 ' column.
                 form1099.CREDITORS_country_ = creditorCountry.Trim
-                form1099.CREDITORS_ZIP_code_ = crec4.Trim
-                form1099.CREDITORS_telephone_number_ = crec5
+                form1099.CREDITORS_ZIP_code_ = creditorZip.Trim
+                form1099.CREDITORS_telephone_number_ = creditorPhone
                 ' Optional fields are set only when they have a value, so the form keeps its
                 ' own default otherwise.
-                If Not String.IsNullOrEmpty(crec6) Then
-                    form1099.CREDITORS_contact_name_ = crec6
+                If Not String.IsNullOrEmpty(creditorContact) Then
+                    form1099.CREDITORS_contact_name_ = creditorContact
                 End If
-                If Not String.IsNullOrEmpty(crec8) Then
-                    form1099.Creditors_email_ = crec8
+                If Not String.IsNullOrEmpty(creditorEmail) Then
+                    form1099.Creditors_email_ = creditorEmail
                 End If
                 form1099.DEBTORS_TIN_ = cstrRecipientTIN
                 form1099.DEBTORS_Name1_ = StringUtil.GetLeft(cstrFirstName_II.Trim, 40)
