@@ -95,14 +95,14 @@ Public Class Validator1095B
     ''' CheckMonthList(i) must hold at least 12 entries.
     ''' </summary>
     Private Function CheckMonth(ByRef i As Long, ByRef formVm As IrsForm1095BVm) As Boolean
-        Dim fill As Boolean = False
+        Dim anyMonthTicked As Boolean = False
         For a As Integer = 0 To 11
             If formVm.CheckMonthList(i)(a) Then
-                fill = True
+                anyMonthTicked = True
             End If
         Next
 
-        Return fill
+        Return anyMonthTicked
     End Function
 
     Public Function ValidForm(ByRef formVm As IrsForm1095BVm)
@@ -112,9 +112,9 @@ Public Class Validator1095B
         ' validation stops.
         Dim lastDate As Date = Date.Parse(LastDayOfTaxYear)
         Dim ZipCheck As String
-        Dim bl As Boolean = True
+        Dim laterLinesBlank As Boolean = True
         Dim Regex_checkname As Regex
-        Dim check As Boolean = True
+        Dim line23Blank As Boolean = True
 
         ' In each key, the text after "|" lists the field names the message is attached to.
         If (formVm.ExsitingCount > 0) Then
@@ -275,14 +275,14 @@ Public Class Validator1095B
             RetErrors.Add("Valid State|STATE", "ACA Forms cannot be filed with these states: AS, GU, MP, PR and VI.")
         End If
 
-        Dim Any23 As Boolean
-        ' Any23 is True when row 0 has any name, SSN, DOB or the all-months box. The month boxes
+        Dim line23FieldsFilled As Boolean
+        ' It is True when row 0 has any name, SSN, DOB or the all-months box. The month boxes
         ' are tested separately.
-        Any23 = IIf(String.IsNullOrEmpty(formVm.FNameList(0)) And String.IsNullOrEmpty(formVm.MNameList(0)) And String.IsNullOrEmpty(formVm.LNameList(0)) And String.IsNullOrEmpty(formVm.SsnList(0)) And String.IsNullOrEmpty(formVm.DobList(0)) And formVm.CheckAllMonthList(0) = False, False, True)
+        line23FieldsFilled = IIf(String.IsNullOrEmpty(formVm.FNameList(0)) And String.IsNullOrEmpty(formVm.MNameList(0)) And String.IsNullOrEmpty(formVm.LNameList(0)) And String.IsNullOrEmpty(formVm.SsnList(0)) And String.IsNullOrEmpty(formVm.DobList(0)) And formVm.CheckAllMonthList(0) = False, False, True)
 
         Dim i As Long = 0
         ' Row 0 with nothing entered and no month ticked means no covered individual at all.
-        If Any23 = False And CheckMonth(i, formVm) = False Then
+        If line23FieldsFilled = False And CheckMonth(i, formVm) = False Then
             RetErrors("Validation Part3|PART4_23A_a") = "At least one row in Part IV (Line 23) is required."
         End If
 
@@ -300,10 +300,10 @@ Public Class Validator1095B
                 formVm.DobList(a) = ""
             End If
             If a = 0 Then
-                Dim any As Boolean
-                any = IIf(Not String.IsNullOrEmpty(formVm.FNameList(0)) Or Not String.IsNullOrEmpty(formVm.MNameList(0)) Or Not String.IsNullOrEmpty(formVm.LNameList(0)) Or Not String.IsNullOrEmpty(formVm.SsnList(0)) Or Not String.IsNullOrEmpty(formVm.DobList(0)) Or formVm.CheckAllMonthList(0), True, False)
+                Dim fieldsFilled As Boolean
+                fieldsFilled = IIf(Not String.IsNullOrEmpty(formVm.FNameList(0)) Or Not String.IsNullOrEmpty(formVm.MNameList(0)) Or Not String.IsNullOrEmpty(formVm.LNameList(0)) Or Not String.IsNullOrEmpty(formVm.SsnList(0)) Or Not String.IsNullOrEmpty(formVm.DobList(0)) Or formVm.CheckAllMonthList(0), True, False)
                 i = 0
-                If any = True Or CheckMonth(i, formVm) = True Then
+                If fieldsFilled = True Or CheckMonth(i, formVm) = True Then
                     'Middle Name
                     If formVm.MNameList(0).Trim.Length > 1 Then
                         RetErrors.Add("Validation" & 23 & " Part4Mname|PART4_" & 23 & "A_b", "Line 23: Middle Name can not be more than 1 characters.")
@@ -352,12 +352,12 @@ Public Class Validator1095B
                     If formVm.CheckAllMonthList(0) = False And CheckMonth(i, formVm) = False Then
                         RetErrors.Add("Validation " & 23 & "Part4Month|PART4_" & 23 & "D", "Line 23: You must select either box (d) (Covered all 12 months) or box (e) (Months of Coverage) for each covered individual listed in box (a) to indicate the duration of coverage.")
                     End If
-                    check = False
+                    line23Blank = False
                 End If
             ElseIf a > 0 Then
-                Dim any As Boolean = IIf(Not String.IsNullOrEmpty(formVm.FNameList(a)) Or Not String.IsNullOrEmpty(formVm.MNameList(a)) Or Not String.IsNullOrEmpty(formVm.LNameList(a)) Or Not String.IsNullOrEmpty(formVm.SsnList(a)) Or Not String.IsNullOrEmpty(formVm.DobList(a)) Or formVm.CheckAllMonthList(a), True, False)
+                Dim fieldsFilled As Boolean = IIf(Not String.IsNullOrEmpty(formVm.FNameList(a)) Or Not String.IsNullOrEmpty(formVm.MNameList(a)) Or Not String.IsNullOrEmpty(formVm.LNameList(a)) Or Not String.IsNullOrEmpty(formVm.SsnList(a)) Or Not String.IsNullOrEmpty(formVm.DobList(a)) Or formVm.CheckAllMonthList(a), True, False)
                 i = a
-                If any = True Or CheckMonth(i, formVm) = True Then
+                If fieldsFilled = True Or CheckMonth(i, formVm) = True Then
                     'Middle Name
                     If formVm.MNameList(a).Trim.Length > 1 Then
                         RetErrors.Add("Validation" & (a + 23) & " Part4Mname|PART4_" & (a + 23) & "A_b", "Line " & (a + 23) & ": Middle Name can not be more than 1 characters.")
@@ -402,7 +402,7 @@ Public Class Validator1095B
                     If formVm.CheckAllMonthList(a) = False And CheckMonth(i, formVm) = False Then
                         RetErrors.Add("Validation " & (a + 23) & "Part4Month|PART4_" & (a + 23) & "D", "Line " & (a + 23) & ": You must select either box (d) (Covered all 12 months) or box (e) (Months of Coverage) for each covered individual listed in box (a) to indicate the duration of coverage.")
                     End If
-                    bl = False
+                    laterLinesBlank = False
                 End If
 
             End If
@@ -443,7 +443,7 @@ Public Class Validator1095B
 
         Next
         'If any is empty Then invalid message should be CLEAR and not RED whenever 1095-B/1095-C has any validations failed.
-        If (bl = True And check <> False) Or (bl = False And check <> False) Then
+        If (laterLinesBlank = True And line23Blank <> False) Or (laterLinesBlank = False And line23Blank <> False) Then
             RetErrors("Validation Part3|PART4_23A_a") = "At least one row in Part IV (Line 23) is required."
         End If
         Return RetErrors

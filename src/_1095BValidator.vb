@@ -118,9 +118,9 @@ Public Class _1095BValidator
 
         ' Only row 0 is tested here. This runs before the loop clears the "MM/DD/YYYY"
         ' placeholder, so a row 0 holding only that placeholder counts as filled.
-        Dim flNull As Boolean = (String.IsNullOrEmpty(formVm.FNameList(0)) And String.IsNullOrEmpty(formVm.MNameList(0)) And String.IsNullOrEmpty(formVm.LNameList(0)) And
+        Dim line23FieldsBlank As Boolean = (String.IsNullOrEmpty(formVm.FNameList(0)) And String.IsNullOrEmpty(formVm.MNameList(0)) And String.IsNullOrEmpty(formVm.LNameList(0)) And
                 String.IsNullOrEmpty(formVm.SuffixList(0)) And String.IsNullOrEmpty(formVm.SSNList(0)) And String.IsNullOrEmpty(formVm.DOBList(0))) And formVm.checkAllMonthList(0) = False
-        If flNull = True And checkMonth(0, formVm) = False Then
+        If line23FieldsBlank = True And checkMonth(0, formVm) = False Then
             RetErrors.Add("Validation Part3|EMPLOYER_STATE", "At least one covered individual is required in Line 23.")
         End If
 
@@ -161,11 +161,11 @@ Public Class _1095BValidator
             If formVm.DOBList(uLoop) = "MM/DD/YYYY" Then
                 formVm.DOBList(uLoop) = ""
             End If
-            Dim Secblk As Boolean = (Not String.IsNullOrEmpty(formVm.FNameList(uLoop)) Or Not String.IsNullOrEmpty(formVm.MNameList(uLoop)) Or Not String.IsNullOrEmpty(formVm.LNameList(uLoop)) Or Not String.IsNullOrEmpty(formVm.SuffixList(uLoop)) Or Not String.IsNullOrEmpty(formVm.SSNList(uLoop)) Or Not String.IsNullOrEmpty(formVm.DOBList(uLoop)) Or formVm.checkAllMonthList(uLoop))
+            Dim fieldsFilled As Boolean = (Not String.IsNullOrEmpty(formVm.FNameList(uLoop)) Or Not String.IsNullOrEmpty(formVm.MNameList(uLoop)) Or Not String.IsNullOrEmpty(formVm.LNameList(uLoop)) Or Not String.IsNullOrEmpty(formVm.SuffixList(uLoop)) Or Not String.IsNullOrEmpty(formVm.SSNList(uLoop)) Or Not String.IsNullOrEmpty(formVm.DOBList(uLoop)) Or formVm.checkAllMonthList(uLoop))
 
             ' Blank rows skip the field checks. The DOB and SSN checks below still run on every
             ' row but act only on non-empty values.
-            If Secblk = True Or checkMonth(uLoop, formVm) = True Then
+            If fieldsFilled = True Or checkMonth(uLoop, formVm) = True Then
 
                 ' Trim throws on Nothing, so name and suffix entries of an active row must be
                 ' strings.

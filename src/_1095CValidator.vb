@@ -120,9 +120,9 @@ Public Class _1095CValidator
                 ' A row counts as entered if any name, SSN or DOB field is filled or any month
                 ' box is checked. Blank rows skip the required-field checks, but their DOB and
                 ' SSN still go through the format checks below.
-                Dim first As Boolean = (Not String.IsNullOrEmpty(formVm.FNameList(i))) Or (Not String.IsNullOrEmpty(formVm.MNameList(i))) Or (Not String.IsNullOrEmpty(formVm.LNameList(i))) Or (Not String.IsNullOrEmpty(formVm.SuffixList(i))) Or (Not String.IsNullOrEmpty(formVm.SSNList(i))) Or (Not String.IsNullOrEmpty(formVm.DOBList(i))) Or formVm.checkAllMonthList(i)
-                Dim sec As Boolean = checkMonth(i, formVm)
-                If first Or sec Then
+                Dim fieldsFilled As Boolean = (Not String.IsNullOrEmpty(formVm.FNameList(i))) Or (Not String.IsNullOrEmpty(formVm.MNameList(i))) Or (Not String.IsNullOrEmpty(formVm.LNameList(i))) Or (Not String.IsNullOrEmpty(formVm.SuffixList(i))) Or (Not String.IsNullOrEmpty(formVm.SSNList(i))) Or (Not String.IsNullOrEmpty(formVm.DOBList(i))) Or formVm.checkAllMonthList(i)
+                Dim anyMonthTicked As Boolean = checkMonth(i, formVm)
+                If fieldsFilled Or anyMonthTicked Then
                     If formVm.MNameList(i).Trim.Length > 1 Then
                         RetErrors.Add("Validation" & i + 17 & " Part3Mname|PART3_" & i + 17 & "A_b", "Line " & i + 17 & ": Middle Name can not be more than 1 characters.")
                     End If
