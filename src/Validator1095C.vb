@@ -242,50 +242,50 @@ Public Class Validator1095C
         End If
 
 
-        For i13 As Integer = 0 To 11 Step 1
+        For monthIndex As Integer = 0 To 11 Step 1
 
-            If Not String.IsNullOrEmpty(formVm.CoverageList(i13)) Then
+            If Not String.IsNullOrEmpty(formVm.CoverageList(monthIndex)) Then
 
-                If line14ErrorA = 0 AndAlso Not checkCodeFourteenAllowedList.Contains(formVm.CoverageList(i13)) Then
+                If line14ErrorA = 0 AndAlso Not checkCodeFourteenAllowedList.Contains(formVm.CoverageList(monthIndex)) Then
                     ' The month index keeps keys distinct, though line14ErrorA lets only the first
                     ' unknown code through.
-                    RetErrors.Add("Validation Offer of" & CStr(i13) & " Coverage|CODE_14_ALL", "Line 14 - Offer of Coverage does not match the allowed Codes.")
+                    RetErrors.Add("Validation Offer of" & CStr(monthIndex) & " Coverage|CODE_14_ALL", "Line 14 - Offer of Coverage does not match the allowed Codes.")
                     line14ErrorA += 1
                 Else
-                    If line14ErrorB = 0 AndAlso formVm.CoverageList(i13) = "1G" And formVm.Section4980HList(i13) = "2C" Then
-                        RetErrors.Add("Validation Offer of" & CStr(i13) & " Coverage|CODE_14_ALL", "Do not enter code 2C for any month on Line 16 if code 1G is entered on Line 14.")
+                    If line14ErrorB = 0 AndAlso formVm.CoverageList(monthIndex) = "1G" And formVm.Section4980HList(monthIndex) = "2C" Then
+                        RetErrors.Add("Validation Offer of" & CStr(monthIndex) & " Coverage|CODE_14_ALL", "Do not enter code 2C for any month on Line 16 if code 1G is entered on Line 14.")
                         line14ErrorB += 1
                     End If
 
-                    If line14Error1A = 0 AndAlso formVm.CoverageList(i13) = "1A" And Not String.IsNullOrEmpty(formVm.ContributionList(i13)) Then ' case 1A
+                    If line14Error1A = 0 AndAlso formVm.CoverageList(monthIndex) = "1A" And Not String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then ' case 1A
                         RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, 1H, 1R, or 1S is entered, Line 15 must be left blank."
                         line14Error1A += 1
                     End If
 
-                    If line14Error1F = 0 AndAlso formVm.CoverageList(i13) = "1F" And Not String.IsNullOrEmpty(formVm.ContributionList(i13)) Then ' case 1F
+                    If line14Error1F = 0 AndAlso formVm.CoverageList(monthIndex) = "1F" And Not String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then ' case 1F
                         RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, 1H, 1R, or 1S is entered, Line 15 must be left blank."
                         line14Error1F += 1
                     End If
-                    If line14Error1G = 0 AndAlso formVm.CoverageList(i13) = "1G" And Not String.IsNullOrEmpty(formVm.ContributionList(i13)) Then ' case 1G
+                    If line14Error1G = 0 AndAlso formVm.CoverageList(monthIndex) = "1G" And Not String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then ' case 1G
                         RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, 1H, 1R, or 1S is entered, Line 15 must be left blank."
                         line14Error1G += 1
                     End If
 
-                    If line14Error1H = 0 AndAlso formVm.CoverageList(i13) = "1H" And Not String.IsNullOrEmpty(formVm.ContributionList(i13)) Then ' case 1H
+                    If line14Error1H = 0 AndAlso formVm.CoverageList(monthIndex) = "1H" And Not String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then ' case 1H
                         RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, 1H, 1R, or 1S is entered, Line 15 must be left blank."
                         line14Error1H += 1
                     End If
-                    If line14Error1R = 0 AndAlso formVm.CoverageList(i13) = "1R" And Not String.IsNullOrEmpty(formVm.ContributionList(i13)) Then ' case 1R
+                    If line14Error1R = 0 AndAlso formVm.CoverageList(monthIndex) = "1R" And Not String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then ' case 1R
                         RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, 1H, 1R, or 1S is entered, Line 15 must be left blank."
                         line14Error1R += 1
                     End If
 
-                    If line14Error1S = 0 AndAlso formVm.CoverageList(i13) = "1S" And Not String.IsNullOrEmpty(formVm.ContributionList(i13)) Then ' case 1S
+                    If line14Error1S = 0 AndAlso formVm.CoverageList(monthIndex) = "1S" And Not String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then ' case 1S
                         RetErrors("Validation InvalidCode|CODE_14_ALL") = "If Line 14 code 1A, 1F, 1G, 1H, 1R, or 1S is entered, Line 15 must be left blank."
                         line14Error1S += 1
                     End If
 
-                    If line14ErrorD = 0 AndAlso formVm.CoverageList(i13) <> "1A" And formVm.CoverageList(i13) <> "1F" And formVm.CoverageList(i13) <> "1G" And formVm.CoverageList(i13) <> "1H" And formVm.CoverageList(i13) <> "1R" And formVm.CoverageList(i13) <> "1S" And String.IsNullOrEmpty(formVm.ContributionList(i13)) Then
+                    If line14ErrorD = 0 AndAlso formVm.CoverageList(monthIndex) <> "1A" And formVm.CoverageList(monthIndex) <> "1F" And formVm.CoverageList(monthIndex) <> "1G" And formVm.CoverageList(monthIndex) <> "1H" And formVm.CoverageList(monthIndex) <> "1R" And formVm.CoverageList(monthIndex) <> "1S" And String.IsNullOrEmpty(formVm.ContributionList(monthIndex)) Then
                         RetErrors("Validation InvalidCode|AMT_15_JAN") = "Complete Line 15 if code 1B, 1C, 1D, 1E, 1J, 1K, 1L, 1M, 1N, 1O, 1P, 1Q, 1T, or 1U is entered on Line 14 either under 'All 12 Months' or in any of the monthly boxes Jan through Dec."
                         RetErrors("Validation InvalidCode|AMT_15_FEB") = "If the employee is offered coverage but the Employee Required Contribution is zero, enter '0.00' and do not leave Line 15 blank."
                         line14ErrorD += 1
@@ -295,9 +295,9 @@ Public Class Validator1095C
             End If
 
 
-            If Not String.IsNullOrEmpty(formVm.Section4980HList(i13)) Then
-                If formVm.Section4980HList(i13) <> "2A" And formVm.Section4980HList(i13) <> "2B" And formVm.Section4980HList(i13) <> "2C" And formVm.Section4980HList(i13) <> "2D" And formVm.Section4980HList(i13) <> "2E" And formVm.Section4980HList(i13) <> "2F" And formVm.Section4980HList(i13) <> "2G" And formVm.Section4980HList(i13) <> "2H" Then
-                    RetErrors.Add("Validation 4980 Safe Harbor" & CStr(i13) & "|CODE_16_JAN", "Either enter the applicable code (2A, 2B, 2C, 2D, 2E, 2F, 2G, 2H) under 'All 12 Months' or in January through December or leave Line 16 blank if no code applies.")
+            If Not String.IsNullOrEmpty(formVm.Section4980HList(monthIndex)) Then
+                If formVm.Section4980HList(monthIndex) <> "2A" And formVm.Section4980HList(monthIndex) <> "2B" And formVm.Section4980HList(monthIndex) <> "2C" And formVm.Section4980HList(monthIndex) <> "2D" And formVm.Section4980HList(monthIndex) <> "2E" And formVm.Section4980HList(monthIndex) <> "2F" And formVm.Section4980HList(monthIndex) <> "2G" And formVm.Section4980HList(monthIndex) <> "2H" Then
+                    RetErrors.Add("Validation 4980 Safe Harbor" & CStr(monthIndex) & "|CODE_16_JAN", "Either enter the applicable code (2A, 2B, 2C, 2D, 2E, 2F, 2G, 2H) under 'All 12 Months' or in January through December or leave Line 16 blank if no code applies.")
                 End If
 
             End If
@@ -447,66 +447,66 @@ Public Class Validator1095C
             End If
         Else
             ' Monthly ZIPs are checked only when the "All 12 Months" ZIP is empty.
-            For i11 As Integer = 0 To 11 Step 1
-                If Not String.IsNullOrEmpty(formVm.ZipCodeList(i11)) Then
+            For monthIndex As Integer = 0 To 11 Step 1
+                If Not String.IsNullOrEmpty(formVm.ZipCodeList(monthIndex)) Then
 
-                    Dim tempCheck2 As String = ExcelUtil.CheckZipCode("US", formVm.ZipCodeList(i11))
+                    Dim tempCheck2 As String = ExcelUtil.CheckZipCode("US", formVm.ZipCodeList(monthIndex))
                     If tempCheck2.Length > 0 Then
                         If System.Text.RegularExpressions.Regex.IsMatch(tempCheck2, "[a-z]|[A-Z]") Then
-                            If i11 = 0 Then
+                            If monthIndex = 0 Then
                                 RetErrors("Validation ZIP Code|ZIPCODE_17_JAN") = "Line 17 ZIP code (January) is invalid."
-                            ElseIf i11 = 1 Then
+                            ElseIf monthIndex = 1 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_FEB", "Line 17 ZIP code (February) is invalid.")
-                            ElseIf i11 = 2 Then
+                            ElseIf monthIndex = 2 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_MAR", "Line 17 ZIP code (March) is invalid.")
-                            ElseIf i11 = 3 Then
+                            ElseIf monthIndex = 3 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_APR", "Line 17 ZIP code (April) is invalid.")
-                            ElseIf i11 = 4 Then
+                            ElseIf monthIndex = 4 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_MAY", "Line 17 ZIP code (May) is invalid.")
-                            ElseIf i11 = 5 Then
+                            ElseIf monthIndex = 5 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_JUNE", "Line 17 ZIP code (June) is invalid.")
-                            ElseIf i11 = 6 Then
+                            ElseIf monthIndex = 6 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_JULY", "Line 17 ZIP code (July) is invalid.")
-                            ElseIf i11 = 7 Then
+                            ElseIf monthIndex = 7 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_AUG", "Line 17 ZIP code (August) is invalid.")
-                            ElseIf i11 = 8 Then
+                            ElseIf monthIndex = 8 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_SEPT", "Line 17 ZIP code (September) is invalid.")
-                            ElseIf i11 = 9 Then
+                            ElseIf monthIndex = 9 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_OCT", "Line 17 ZIP code (October) is invalid.")
-                            ElseIf i11 = 10 Then
+                            ElseIf monthIndex = 10 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_NOV", "Line 17 ZIP code (November) is invalid.")
-                            ElseIf i11 = 11 Then
+                            ElseIf monthIndex = 11 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_DEC", "Line 17 ZIP code (December) is invalid.")
                             End If
 
                         End If
                     End If
 
-                    If reg1.IsMatch(formVm.ZipCodeList(i11)) OrElse ext.IsMatch(formVm.ZipCodeList(i11)) Then
-                        If tempCheck2.Count <> 20 AndAlso formVm.ZipCodeList(i11).Count <> 5 Then
-                            If i11 = 0 Then
+                    If reg1.IsMatch(formVm.ZipCodeList(monthIndex)) OrElse ext.IsMatch(formVm.ZipCodeList(monthIndex)) Then
+                        If tempCheck2.Count <> 20 AndAlso formVm.ZipCodeList(monthIndex).Count <> 5 Then
+                            If monthIndex = 0 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_JAN", "Line 17 ZIP code (January) allows 5 numerics.")
-                            ElseIf i11 = 1 Then
+                            ElseIf monthIndex = 1 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_FEB", "Line 17 ZIP code (February) allows 5 numerics.")
-                            ElseIf i11 = 2 Then
+                            ElseIf monthIndex = 2 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_MAR", "Line 17 ZIP code (March) allows 5 numerics.")
-                            ElseIf i11 = 3 Then
+                            ElseIf monthIndex = 3 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_APR", "Line 17 ZIP code (April) allows 5 numerics.")
-                            ElseIf i11 = 4 Then
+                            ElseIf monthIndex = 4 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_MAY", "Line 17 ZIP code (May) allows 5 numerics.")
-                            ElseIf i11 = 5 Then
+                            ElseIf monthIndex = 5 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_JUNE", "Line 17 ZIP code (June) allows 5 numerics.")
-                            ElseIf i11 = 6 Then
+                            ElseIf monthIndex = 6 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_JULY", "Line 17 ZIP code (July) allows 5 numerics.")
-                            ElseIf i11 = 7 Then
+                            ElseIf monthIndex = 7 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_AUG", "Line 17 ZIP code (August) allows 5 numerics.")
-                            ElseIf i11 = 8 Then
+                            ElseIf monthIndex = 8 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_SEPT", "Line 17 ZIP code (September) allows 5 numerics.")
-                            ElseIf i11 = 9 Then
+                            ElseIf monthIndex = 9 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_OCT", "Line 17 ZIP code (October) allows 5 numerics.")
-                            ElseIf i11 = 10 Then
+                            ElseIf monthIndex = 10 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_NOV", "Line 17 ZIP code (November) allows 5 numerics.")
-                            ElseIf i11 = 11 Then
+                            ElseIf monthIndex = 11 Then
                                 RetErrors.Add("Validation ZIP Code|ZIPCODE_17_DEC", "Line 17 ZIP code (December) allows 5 numerics.")
                             End If
 
@@ -562,14 +562,14 @@ Public Class Validator1095C
         ' in use is an error.
         If formVm.IsCoverage Then
 
-            For i19 As Integer = 0 To formVm.FNameList.Count - 1
+            For rowIndex As Integer = 0 To formVm.FNameList.Count - 1
 
-                If formVm.DobList(i19) = DefaultDate Then
-                    formVm.DobList(i19) = ""
+                If formVm.DobList(rowIndex) = DefaultDate Then
+                    formVm.DobList(rowIndex) = ""
                 End If
 
 
-                If i19 = 0 Then
+                If rowIndex = 0 Then
                     ' A row is validated only when it is in use, meaning any name, SSN or DOB is
                     ' entered or any month box is checked. Blank rows are skipped.
                     If Not String.IsNullOrEmpty(formVm.FNameList(0)) Or Not String.IsNullOrEmpty(formVm.MNameList(0)) Or Not String.IsNullOrEmpty(formVm.LNameList(0)) Or Not String.IsNullOrEmpty(formVm.SsnList(0)) Or Not String.IsNullOrEmpty(formVm.DobList(0)) Or formVm.CheckAllMonthList(0) Or CheckMonth(0, formVm) Then
@@ -616,46 +616,46 @@ Public Class Validator1095C
                         emptyEntriesInRowByMonthP3 = False
                     End If
 
-                ElseIf i19 > 0 Then
+                ElseIf rowIndex > 0 Then
 
-                    If Not String.IsNullOrEmpty(formVm.FNameList(i19)) Or Not String.IsNullOrEmpty(formVm.MNameList(i19)) Or Not String.IsNullOrEmpty(formVm.LNameList(i19)) Or Not String.IsNullOrEmpty(formVm.SsnList(i19)) Or Not String.IsNullOrEmpty(formVm.DobList(i19)) Or formVm.CheckAllMonthList(i19) Or CheckMonth(i19, formVm) Then
-                        If formVm.MNameList(i19).Trim.Length > 1 Then RetErrors.Add("Validation " & CStr(i19 + 18) & " Part3Mname|PART3_" & CStr(i19 + 18) & "A_b", "Line " & CStr(i19 + 18) & ": Middle Name can not be more than 1 characters.")
-                        If formVm.LNameList(i19).Trim.Length > 20 Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & " Part3LnameL|PART3_" & CStr(i19 + 18) & "A_c", "Line " & CStr(i19 + 18) & ": Last Name can not be more than 20 characters.")
-                        ElseIf Not alphanumericRegex.IsMatch(formVm.LNameList(i19)) OrElse (formVm.LNameList(i19).Contains("--")) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3LnameL|PART3_" & CStr(i19 + 18) & "A_c", "Line " & CStr(i19 + 18) & ": Last Name may only contain A-Z, hyphens, and space.")
+                    If Not String.IsNullOrEmpty(formVm.FNameList(rowIndex)) Or Not String.IsNullOrEmpty(formVm.MNameList(rowIndex)) Or Not String.IsNullOrEmpty(formVm.LNameList(rowIndex)) Or Not String.IsNullOrEmpty(formVm.SsnList(rowIndex)) Or Not String.IsNullOrEmpty(formVm.DobList(rowIndex)) Or formVm.CheckAllMonthList(rowIndex) Or CheckMonth(rowIndex, formVm) Then
+                        If formVm.MNameList(rowIndex).Trim.Length > 1 Then RetErrors.Add("Validation " & CStr(rowIndex + 18) & " Part3Mname|PART3_" & CStr(rowIndex + 18) & "A_b", "Line " & CStr(rowIndex + 18) & ": Middle Name can not be more than 1 characters.")
+                        If formVm.LNameList(rowIndex).Trim.Length > 20 Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & " Part3LnameL|PART3_" & CStr(rowIndex + 18) & "A_c", "Line " & CStr(rowIndex + 18) & ": Last Name can not be more than 20 characters.")
+                        ElseIf Not alphanumericRegex.IsMatch(formVm.LNameList(rowIndex)) OrElse (formVm.LNameList(rowIndex).Contains("--")) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3LnameL|PART3_" & CStr(rowIndex + 18) & "A_c", "Line " & CStr(rowIndex + 18) & ": Last Name may only contain A-Z, hyphens, and space.")
                         End If
 
-                        If formVm.FNameList(i19).Trim.Length > 20 Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3FnameL|PART3_" & CStr(i19 + 18) & "A_a", "Line " & CStr(i19 + 18) & ": First Name can not be more than 20 characters.")
-                        ElseIf Not alphanumericRegex.IsMatch(formVm.FNameList(i19)) OrElse (formVm.FNameList(i19).Contains("--")) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3FnameL|PART3_" & CStr(i19 + 18) & "A_a", "Line " & CStr(i19 + 18) & ": First Name may only contain A-Z, hyphens, and space.")
+                        If formVm.FNameList(rowIndex).Trim.Length > 20 Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3FnameL|PART3_" & CStr(rowIndex + 18) & "A_a", "Line " & CStr(rowIndex + 18) & ": First Name can not be more than 20 characters.")
+                        ElseIf Not alphanumericRegex.IsMatch(formVm.FNameList(rowIndex)) OrElse (formVm.FNameList(rowIndex).Contains("--")) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3FnameL|PART3_" & CStr(rowIndex + 18) & "A_a", "Line " & CStr(rowIndex + 18) & ": First Name may only contain A-Z, hyphens, and space.")
                         End If
 
-                        If String.IsNullOrEmpty(formVm.LNameList(i19)) Then
-                            RetErrors.Add("Validation" & CStr(i19 + 18) & " Part3Lname|PART3_" & CStr(i19 + 18) & "A_c", "Line " & CStr(i19 + 18) & ": Last Name is required.")
+                        If String.IsNullOrEmpty(formVm.LNameList(rowIndex)) Then
+                            RetErrors.Add("Validation" & CStr(rowIndex + 18) & " Part3Lname|PART3_" & CStr(rowIndex + 18) & "A_c", "Line " & CStr(rowIndex + 18) & ": Last Name is required.")
 
                         End If
-                        If String.IsNullOrEmpty(formVm.FNameList(i19)) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3Fname|PART3_" & CStr(i19 + 18) & "A_a", "Line " & CStr(i19 + 18) & ": First Name is required.")
+                        If String.IsNullOrEmpty(formVm.FNameList(rowIndex)) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3Fname|PART3_" & CStr(rowIndex + 18) & "A_a", "Line " & CStr(rowIndex + 18) & ": First Name is required.")
                         End If
 
-                        If String.IsNullOrEmpty(formVm.SsnList(i19)) And String.IsNullOrEmpty(formVm.DobList(i19)) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3SSn|PART3_" & CStr(i19 + 18) & "B", "Line " & CStr(i19 + 18) & ": SSN/other TIN or DOB is required.")
-
-                        End If
-
-                        If (Not String.IsNullOrEmpty(formVm.SsnList(i19)) AndAlso formVm.SsnList(i19) <> "000-00-0000") And Not String.IsNullOrEmpty(formVm.DobList(i19)) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part4DOB|PART3_" & CStr(i19 + 18) & "C", "Line " & CStr(i19 + 18) & ": Either SSN/other TIN or DOB is required, not both.")
+                        If String.IsNullOrEmpty(formVm.SsnList(rowIndex)) And String.IsNullOrEmpty(formVm.DobList(rowIndex)) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3SSn|PART3_" & CStr(rowIndex + 18) & "B", "Line " & CStr(rowIndex + 18) & ": SSN/other TIN or DOB is required.")
 
                         End If
 
-                        If formVm.CheckAllMonthList(i19) And CheckMonth(i19, formVm) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3Allmonth|PART3_" & CStr(i19 + 18) & "D", "Line " & CStr(i19 + 18) & ": Please check either 'All 12 Months' or one or more individual months, not both.")
+                        If (Not String.IsNullOrEmpty(formVm.SsnList(rowIndex)) AndAlso formVm.SsnList(rowIndex) <> "000-00-0000") And Not String.IsNullOrEmpty(formVm.DobList(rowIndex)) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part4DOB|PART3_" & CStr(rowIndex + 18) & "C", "Line " & CStr(rowIndex + 18) & ": Either SSN/other TIN or DOB is required, not both.")
 
                         End If
-                        If Not formVm.CheckAllMonthList(i19) And Not CheckMonth(i19, formVm) Then
-                            RetErrors.Add("Validation " & CStr(i19 + 18) & "Part3Month|PART3_" & CStr(i19 + 18) & "D", "Line " & CStr(i19 + 18) & ": Either 'All 12 Months' or one or more individual months must be checked.")
+
+                        If formVm.CheckAllMonthList(rowIndex) And CheckMonth(rowIndex, formVm) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3Allmonth|PART3_" & CStr(rowIndex + 18) & "D", "Line " & CStr(rowIndex + 18) & ": Please check either 'All 12 Months' or one or more individual months, not both.")
+
+                        End If
+                        If Not formVm.CheckAllMonthList(rowIndex) And Not CheckMonth(rowIndex, formVm) Then
+                            RetErrors.Add("Validation " & CStr(rowIndex + 18) & "Part3Month|PART3_" & CStr(rowIndex + 18) & "D", "Line " & CStr(rowIndex + 18) & ": Either 'All 12 Months' or one or more individual months must be checked.")
 
 
                         End If
@@ -666,18 +666,18 @@ Public Class Validator1095C
 
                 ' DOB
                 Try
-                    If Not String.IsNullOrEmpty(formVm.DobList(i19)) Then
+                    If Not String.IsNullOrEmpty(formVm.DobList(rowIndex)) Then
                         ' DOB text must be 8 to 10 characters before it is parsed, from 1/1/YYYY
                         ' (8) up to MM/DD/YYYY (10).
-                        If (formVm.DobList(i19).Length < 8) OrElse (formVm.DobList(i19).Length > 10) Then
-                            RetErrors("Validation " & CStr(i19 + 18) & "DOB|PART3_" & CStr(i19 + 18) & "C") = "Line " & CStr(i19 + 18) & ": Invalid date format for DOB."
+                        If (formVm.DobList(rowIndex).Length < 8) OrElse (formVm.DobList(rowIndex).Length > 10) Then
+                            RetErrors("Validation " & CStr(rowIndex + 18) & "DOB|PART3_" & CStr(rowIndex + 18) & "C") = "Line " & CStr(rowIndex + 18) & ": Invalid date format for DOB."
                         End If
 
-                        If (formVm.DobList(i19).Length = 10 OrElse formVm.DobList(i19).Length = 8 OrElse formVm.DobList(i19).Length = 9) Then
+                        If (formVm.DobList(rowIndex).Length = 10 OrElse formVm.DobList(rowIndex).Length = 8 OrElse formVm.DobList(rowIndex).Length = 9) Then
                             Dim DOB As Date
 
-                            If Not Date.TryParse(formVm.DobList(i19), DOB) Then
-                                RetErrors("Validation " & CStr(i19 + 18) & "DOB|PART3_" & CStr(i19 + 18) & "C") = "Line " & CStr(i19 + 18) & ": Invalid date format for DOB."
+                            If Not Date.TryParse(formVm.DobList(rowIndex), DOB) Then
+                                RetErrors("Validation " & CStr(rowIndex + 18) & "DOB|PART3_" & CStr(rowIndex + 18) & "C") = "Line " & CStr(rowIndex + 18) & ": Invalid date format for DOB."
                             Else
                                 ' filing date the last day of the tax year check
                                 If DOB.Year + 120 < BaseVm.SoftwareTaxYear OrElse DOB > maxDate1 Then
@@ -686,7 +686,7 @@ Public Class Validator1095C
                                     ' after maxDate1.
                                     Dim oldestYear = BaseVm.SoftwareTaxYear - 120
 
-                                    RetErrors.Add("Validation " & CStr(i19 + 18) & "DOB|PART3_" & CStr(i19 + 18) & "C", "Line " & CStr(i19 + 18) & ": Please enter a valid DOB between the years " & oldestYear.ToString() & " and " & BaseVm.SoftwareTaxYear.ToString() & ".")
+                                    RetErrors.Add("Validation " & CStr(rowIndex + 18) & "DOB|PART3_" & CStr(rowIndex + 18) & "C", "Line " & CStr(rowIndex + 18) & ": Please enter a valid DOB between the years " & oldestYear.ToString() & " and " & BaseVm.SoftwareTaxYear.ToString() & ".")
                                 End If
                             End If
                         End If
@@ -694,23 +694,23 @@ Public Class Validator1095C
                 Catch ex As Exception
                     ' Any exception in the DOB checks above becomes the invalid-format message
                     ' under the same key, replacing any earlier one.
-                    RetErrors("Validation " & CStr(i19 + 18) & "DOB|PART3_" & CStr(i19 + 18) & "C") = "Line " & CStr(i19 + 18) & ": Invalid date format for DOB."
+                    RetErrors("Validation " & CStr(rowIndex + 18) & "DOB|PART3_" & CStr(rowIndex + 18) & "C") = "Line " & CStr(rowIndex + 18) & ": Invalid date format for DOB."
                 End Try
 
                 ' SSN
-                If Not String.IsNullOrEmpty(formVm.SsnList(i19)) Then
+                If Not String.IsNullOrEmpty(formVm.SsnList(rowIndex)) Then
                     ' Length 11 is nine digits plus the two hyphens of NNN-NN-NNNN. The format is
                     ' checked only after the length matches.
-                    If formVm.SsnList(i19).Length <> 11 Then
-                        RetErrors.Add("Validation " & CStr(i19 + 18) & " SSN|PART3_" & CStr(i19 + 18) & "B", "Line " & CStr(i19 + 18) & ": SSN/other TIN must contain 9 digits.")
-                    ElseIf Not ValidationTaxId.IsValidTaxId(formVm.SsnList(i19), True, False) Then
-                        RetErrors("Validation " & CStr(i19 + 18) & "SSN|PART3_" & CStr(i19 + 18) & "B") = "Line " & CStr(i19 + 18) & ": Invalid SSN/other TIN."
-                    ElseIf formVm.SsnList(i19) = "000-00-0000" AndAlso formVm.DobList(i19).Trim.Length = 0 Then
-                        RetErrors("Validation " & CStr(i19 + 18) & "SSN|PART3_" & CStr(i19 + 18) & "B") = "Line " & CStr(i19 + 18) & ": SSN/other TIN or DOB is required."
+                    If formVm.SsnList(rowIndex).Length <> 11 Then
+                        RetErrors.Add("Validation " & CStr(rowIndex + 18) & " SSN|PART3_" & CStr(rowIndex + 18) & "B", "Line " & CStr(rowIndex + 18) & ": SSN/other TIN must contain 9 digits.")
+                    ElseIf Not ValidationTaxId.IsValidTaxId(formVm.SsnList(rowIndex), True, False) Then
+                        RetErrors("Validation " & CStr(rowIndex + 18) & "SSN|PART3_" & CStr(rowIndex + 18) & "B") = "Line " & CStr(rowIndex + 18) & ": Invalid SSN/other TIN."
+                    ElseIf formVm.SsnList(rowIndex) = "000-00-0000" AndAlso formVm.DobList(rowIndex).Trim.Length = 0 Then
+                        RetErrors("Validation " & CStr(rowIndex + 18) & "SSN|PART3_" & CStr(rowIndex + 18) & "B") = "Line " & CStr(rowIndex + 18) & ": SSN/other TIN or DOB is required."
                     End If
                 End If
 
-            Next i19
+            Next rowIndex
 
             If emptyEntriesInRowP3 AndAlso emptyEntriesInRowByMonthP3 <> False Then
                 RetErrors.Add("Validation Part3|PART3_18A_a", "At least Line 18 is required in Part III.")
