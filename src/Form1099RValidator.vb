@@ -48,9 +48,9 @@ Public Class Form1099RValidator
         formVm.Local1 = CheckStateField(formVm.Local1, "f16a")
         formVm.Local2 = CheckStateField(formVm.Local2, "f16b")
 
-        Dim Commentsneeded As String = String.Empty
+        Dim correctedSuffix As String = String.Empty
         If (formVm.IsCorrected) Then
-            Commentsneeded = " or box 1 should be zero"
+            correctedSuffix = " or box 1 should be zero"
         End If
 
         ' ToUpper throws on Nothing, so State1 and State2 must be at least empty strings.
@@ -86,7 +86,7 @@ Public Class Form1099RValidator
         ' and reaches the required error.
         If ValidationList.isValidIrsAmount(formVm.AmtGrossDistribution) Then
             If String.IsNullOrEmpty(formVm.AmtGrossDistribution) Then
-                RetErrors.Add("Validation Box 1|f1", "Box 1 is required" + Commentsneeded + ".")
+                RetErrors.Add("Validation Box 1|f1", "Box 1 is required" + correctedSuffix + ".")
             End If
         End If
         ' The same test is used for the code, so an empty Box 7 reaches the required error.

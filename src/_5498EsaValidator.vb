@@ -32,9 +32,9 @@ Public Class _5498EsaValidator
         formVm.ESA = CheckAmtField(formVm.ESA, "BOX1", False)
         formVm.Rollover = CheckAmtField(formVm.Rollover, "BOX2", False)
 
-        Dim Commentsneeded As String = String.Empty
+        Dim correctedSuffix As String = String.Empty
         If (formVm.IsCorrected) Then
-            Commentsneeded = " or all amounts should be zero"
+            correctedSuffix = " or all amounts should be zero"
         End If
         ' The text before the bar tells apart two errors on BOX1: an existing record and a
         ' duplicate row in the import.
@@ -53,7 +53,7 @@ Public Class _5498EsaValidator
 
         ' The error is raised only when both Box 1 and Box 2 are empty. One amount is enough.
         If String.IsNullOrEmpty(formVm.ESA) And String.IsNullOrEmpty(formVm.Rollover) Then
-            RetErrors.Add("Validation Box 1|BOX1", "Please enter an amount in Box 1 and/or Box 2" + Commentsneeded + ".")
+            RetErrors.Add("Validation Box 1|BOX1", "Please enter an amount in Box 1 and/or Box 2" + correctedSuffix + ".")
         End If
 
     End Sub
