@@ -425,20 +425,20 @@ Namespace Validation.FormValidation
 				End If
 			End If
 			' This is the same Box 14 total as above, computed again for the state-tax limits.
-			Dim B14Val16_17 As Double = 0
-			If IsNumeric(formVm.OtherLine1Correct) Then B14Val16_17 += Double.Parse(formVm.OtherLine1Correct)
-			If IsNumeric(formVm.OtherLine2Correct) Then B14Val16_17 += Double.Parse(formVm.OtherLine2Correct)
-			If IsNumeric(formVm.OtherLine3Correct) Then B14Val16_17 += Double.Parse(formVm.OtherLine3Correct)
+			Dim box14Total As Double = 0
+			If IsNumeric(formVm.OtherLine1Correct) Then box14Total += Double.Parse(formVm.OtherLine1Correct)
+			If IsNumeric(formVm.OtherLine2Correct) Then box14Total += Double.Parse(formVm.OtherLine2Correct)
+			If IsNumeric(formVm.OtherLine3Correct) Then box14Total += Double.Parse(formVm.OtherLine3Correct)
 
 			' Skipped when state wages are blank or zero, so a state tax with no state wages is
 			' not limited here. Example: wages 2,000 and a Box 14 total of 500 allow state tax up
 			' to 2,500, and 2,600 is flagged.
-			If Not String.IsNullOrEmpty(formVm.AmtStateTax1Correct) AndAlso Val(formVm.AmtStateWages1Correct) <> 0 AndAlso Val(formVm.AmtStateTax1Correct) > Val(formVm.AmtStateWages1Correct) + B14Val16_17 Then
+			If Not String.IsNullOrEmpty(formVm.AmtStateTax1Correct) AndAlso Val(formVm.AmtStateWages1Correct) <> 0 AndAlso Val(formVm.AmtStateTax1Correct) > Val(formVm.AmtStateWages1Correct) + box14Total Then
 				RetErrors.Add("Validation Box 16a and Box 17a|CORR_ST_TAX1", "Amounts in Box 17_1 Correct Information cannot be larger than amounts in Box 16_1 + Box14 Correct Information.")
 			End If
 
 			' The same limit applies to the second state line, with the same Box 14 total added.
-			If Not String.IsNullOrEmpty(formVm.AmtStateTax2Correct) AndAlso Val(formVm.AmtStateWages2Correct) <> 0 AndAlso Val(formVm.AmtStateTax2Correct) > Val(formVm.AmtStateWages2Correct) + B14Val16_17 Then
+			If Not String.IsNullOrEmpty(formVm.AmtStateTax2Correct) AndAlso Val(formVm.AmtStateWages2Correct) <> 0 AndAlso Val(formVm.AmtStateTax2Correct) > Val(formVm.AmtStateWages2Correct) + box14Total Then
 				RetErrors.Add("Validation Box 16b and Box 17b|CORR_ST_TAX2", "Amounts in Box 17_2 Correct Information cannot be larger than amounts in Box 16_2 + Box14 Correct Information.")
 			End If
 
