@@ -62,10 +62,10 @@ Public Class W2GValidator
         Dim Min As DateTime = DateTime.Parse("1900-1-1")
         Dim Max As DateTime = DateTime.Parse(LastDayOfTaxYear)
 
-        Dim testBox3 As Integer
+        Dim wagerTypeNumber As Integer
         ' Underscores are removed before parsing. Empty passes; a non-integer or a value outside 0
         ' to 9 fails.
-        If Integer.TryParse(formVm.WagerType.Replace("_", ""), testBox3) = True Or String.IsNullOrEmpty(formVm.WagerType) = True Then
+        If Integer.TryParse(formVm.WagerType.Replace("_", ""), wagerTypeNumber) = True Or String.IsNullOrEmpty(formVm.WagerType) = True Then
             If Not String.IsNullOrEmpty(formVm.WagerType) Then
                 If Integer.Parse(formVm.WagerType.Replace("_", "")) < 0 Or Integer.Parse(formVm.WagerType.Replace("_", "")) > 9 Then
                     RetErrors.Add("Validation BOX3 amount Valid|BOX3", "BOX3 is invaild.")
