@@ -488,7 +488,7 @@ Public MustInherit Class ValidationStateID
         ' for example 11-0000-X.
         Const _REGEX_Kansas_NotIssued As String = "^(11)-[0-9]{4}-[a-zA-Z]{1}$"
 
-        Dim Kansas As String
+        Dim embeddedEin As String
         Dim _regexKansas As New Regex(_REGEX_Kansas)
         Dim _regexKansas_NonIssued As New Regex(_REGEX_Kansas_NotIssued)
 
@@ -504,17 +504,17 @@ Public MustInherit Class ValidationStateID
                 ' This takes the nine digits after 036- and puts a dash after the second one,
                 ' so 036-451234567F-01 gives 45-1234567, the dashed layout the dummy list
                 ' uses.
-                Kansas = inputStateId.Substring(4, 9)
-                Kansas = Kansas.Insert(2, "-")
+                embeddedEin = inputStateId.Substring(4, 9)
+                embeddedEin = embeddedEin.Insert(2, "-")
 
                 ' The result is a string, not a Boolean, and only "Invalid" or "False" counts
                 ' as failure.
-                Dim result = ValidationTaxId.IsValidEmployeeTaxId(Kansas, False, False)
+                Dim result = ValidationTaxId.IsValidEmployeeTaxId(embeddedEin, False, False)
                 If result = "Invalid" OrElse result = "False" Then
                     Return False
                 End If
 
-                If _InvalidValues1.Contains(Kansas) Then
+                If _InvalidValues1.Contains(embeddedEin) Then
                     Return False
                 End If
 
@@ -657,10 +657,10 @@ Public MustInherit Class ValidationStateID
             ' prefix.
             ValidMaineID = True
             Dim tempState = inputStateId.Substring(0, 2)
-            Dim temp982 = inputStateId.Substring(0, 9)
+            Dim firstNineDigits = inputStateId.Substring(0, 9)
             If _2digitSowOnearray.Contains(tempState) Then
                 ValidMaineID = False
-            ElseIf _v2020AddedvaluesNotAllowed.Contains(temp982) Then
+            ElseIf _v2020AddedvaluesNotAllowed.Contains(firstNineDigits) Then
                 ValidMaineID = False
             End If
         End If
