@@ -63,8 +63,8 @@ Namespace Forms.Popups
 				Dim script As String = sr.ReadToEnd
                 Try
                     DBUtils.ExecuteLongQuery(connStr, script)
-                Catch aa As Exception
-					Dim err As String = aa.Message
+                Catch ex As Exception
+					Dim err As String = ex.Message
                 End Try
 				sr.Close()
 
@@ -107,8 +107,8 @@ Namespace Forms.Popups
 				Dim script As String = sr.ReadToEnd
                 Try
                     DBUtils.ExecuteLongQuery(connStr, script)
-                Catch aa As Exception
-                    Dim err As String = aa.Message
+                Catch ex As Exception
+                    Dim err As String = ex.Message
                 End Try
                 sr.Close()
             End If
