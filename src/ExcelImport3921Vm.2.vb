@@ -462,12 +462,12 @@ Public Class ExcelImport3921Vm
                 ' spaces. Trim only affects the ends, so TIN "12", no first name and last name
                 ' "B" give "12  B" with two spaces. Modify, Update and PrepareData build the
                 ' same key and must stay in step with it.
-                Dim accountStr = strTIN + " " + strFIRSTNAME + " " + strLASTNAME
-                accountStr = accountStr.Trim()
+                Dim recipientKey = strTIN + " " + strFIRSTNAME + " " + strLASTNAME
+                recipientKey = recipientKey.Trim()
 
                 Dim sqlParameters(2) As SQLiteParameter
                 sqlParameters(0) = New SQLiteParameter("@FilerId", DtImportedExcel.Rows(iLoop).Item("FilerId").ToString)
-                sqlParameters(1) = New SQLiteParameter("@Number", accountStr)
+                sqlParameters(1) = New SQLiteParameter("@Number", recipientKey)
                 Dim ds As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParameters)
 
                 If ds.Tables(0).Rows.Count > 0 Then
@@ -543,7 +543,7 @@ Public Class ExcelImport3921Vm
             For Each row In DtImportedExcel.Rows
                 Dim strTaxId As String
                 Dim currRecipientVm As RecipientVm
-                Dim accountStr As String
+                Dim recipientKey As String
                 ' Only rows that DeleteExcelErrorData marked as new ("1") and that carry the
                 ' ClientId set in ValidateExcelData are saved here.
                 If row("Error") = "1" AndAlso row("ClientId") = "1" Then
@@ -573,17 +573,17 @@ Public Class ExcelImport3921Vm
                         .PersonNameMiddle = StringUtil.GetLeft(row("MIDNAME"), 1).Trim
                         .PersonNameSuffix = StringUtil.GetLeft(row("SUFFIX"), 3).Trim
 
-                        accountStr = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
-                        .Description = accountStr.Trim()
+                        recipientKey = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
+                        .Description = recipientKey.Trim()
                     End With
 
                     ' Check duplication records
-                    accountStr = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
-                    accountStr = accountStr.Trim()
+                    recipientKey = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
+                    recipientKey = recipientKey.Trim()
 
                     Dim sqlParameters(2) As SQLiteParameter
                     sqlParameters(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
-                    sqlParameters(1) = New SQLiteParameter("@Number", accountStr)
+                    sqlParameters(1) = New SQLiteParameter("@Number", recipientKey)
                     Dim ds As DataTable = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParameters).Tables(0)
 
                     If ds.Rows.Count > 0 Then
@@ -614,7 +614,7 @@ Public Class ExcelImport3921Vm
                             ' key. The id that query returns becomes the row's Error value and
                             ' the recipient's Id.
                             sqlParametersFullNameChk(0) = New SQLiteParameter("@RecipientEntityId", ds1.Tables(0).Rows(0)(0))
-                            sqlParametersFullNameChk(1) = New SQLiteParameter("@FullName", accountStr)
+                            sqlParametersFullNameChk(1) = New SQLiteParameter("@FullName", recipientKey)
                             Dim ds3 As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, sqlParametersFullNameChk)
                             DtImportedExcel(rowIndex)("Error") = ds3.Tables(0).Rows(0)(0)
                             currRecipientVm.Id = ds3.Tables(0).Rows(0)(0)
@@ -660,7 +660,7 @@ Public Class ExcelImport3921Vm
             For Each row In DtImportedExcel.Rows
                 Dim strTaxId As String
                 Dim currRecipientVm As RecipientVm
-                Dim accountStr As String
+                Dim recipientKey As String
                 If row("Error") = "1" AndAlso row("ClientId") = "1" Then
                     strTaxId = StringUtil.GetLeft(row("TIN"), 11).Trim
                     currRecipientVm = New RecipientVm(_CurrMdiHostVm, CurrFilerVm, 0)
@@ -685,14 +685,14 @@ Public Class ExcelImport3921Vm
                         .PersonNameMiddle = StringUtil.GetLeft(row("MIDNAME"), 1).Trim
                         .PersonNameSuffix = StringUtil.GetLeft(row("SUFFIX"), 3).Trim
 
-                        accountStr = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
-                        .Description = accountStr.Trim()
+                        recipientKey = strTaxId + " " + StringUtil.GetLeft(row("FIRSTNAME"), 40).Trim + " " + StringUtil.GetLeft(row("LASTNAME"), 40).Trim
+                        .Description = recipientKey.Trim()
                     End With
-                    accountStr = accountStr.Trim()
+                    recipientKey = recipientKey.Trim()
 
                     Dim sqlParameters(2) As SQLiteParameter
                     sqlParameters(0) = New SQLiteParameter("@FilerId", CurrFilerVm.Id)
-                    sqlParameters(1) = New SQLiteParameter("@Number", accountStr)
+                    sqlParameters(1) = New SQLiteParameter("@Number", recipientKey)
                     Dim ds = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParameters)
                     Dim dt As DataTable = ds.Tables(0)
                     If dt.Rows.Count > 0 Then
@@ -711,7 +711,7 @@ Public Class ExcelImport3921Vm
                         If ds1.Tables(0).Rows.Count > 0 Then
                             Dim sqlParametersFullNameChk(2) As SQLiteParameter
                             sqlParametersFullNameChk(0) = New SQLiteParameter("@RecipientEntityId", ds1.Tables(0).Rows(0)(0))
-                            sqlParametersFullNameChk(1) = New SQLiteParameter("@FullName", accountStr)
+                            sqlParametersFullNameChk(1) = New SQLiteParameter("@FullName", recipientKey)
                             Dim ds3 As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, sqlParametersFullNameChk)
                             DtImportedExcel(rowIndex)("Error") = ds3.Tables(0).Rows(0)(0)
                             currRecipientVm.Id = ds3.Tables(0).Rows(0)(0)
@@ -751,12 +751,12 @@ Public Class ExcelImport3921Vm
                 strTaxId = DtImportedExcel.Rows(iLoop).Item("TIN").ToString.Trim
                 strFirstName = DtImportedExcel.Rows(iLoop).Item("FIRSTNAME").ToString.Trim
                 strLastName = DtImportedExcel.Rows(iLoop).Item("LASTNAME").ToString.Trim
-                Dim accountStr = strTaxId + " " + strFirstName + " " + strLastName
-                accountStr = accountStr.Trim()
+                Dim recipientKey = strTaxId + " " + strFirstName + " " + strLastName
+                recipientKey = recipientKey.Trim()
 
                 Dim sqlParameters(2) As SQLiteParameter
                 sqlParameters(0) = New SQLiteParameter("@FilerId", FilerId)
-                sqlParameters(1) = New SQLiteParameter("@Number", accountStr)
+                sqlParameters(1) = New SQLiteParameter("@Number", recipientKey)
                 Dim dt As DataTable = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, sqlParameters).Tables(0)
                 If dt.Rows.Count > 0 Then
                     ' Stores the recipient id in Error for every row whose Number already
