@@ -391,14 +391,14 @@ Public Class ExcelImport1099GVm
         Dim province As String
         Dim usTextInfo As TextInfo = New CultureInfo("en-US", False).TextInfo
         Try
-            Dim newPayer As New PersonVM
+            Dim newRecipient As New PersonVM
             For Each row As Object In DtImportedExcel.Rows
                 ' "1" creates a business entity and links it to this filer as a recipient. "2"
                 ' updates the entity in ExistId. Rows with any other value are left alone.
                 If (row("Error") = "1") Then
                     Dim _TaxId As String = DataEncryption.Encrypt(StringUtil.GetLeft(row("rfin"), 11).Trim())
-                    newPayer = New PersonVM
-                    With newPayer
+                    newRecipient = New PersonVM
+                    With newRecipient
 
                         ' The TIN is cut to 11 characters before the length check, and only a
                         ' length of 10 marks it as not an SSN. "12-3456789" is 10 long and
@@ -454,21 +454,21 @@ Public Class ExcelImport1099GVm
                     End With
 
                     Dim parameters(16) As SQLiteParameter
-                    parameters(0) = New SQLiteParameter("@EntityName2", newPayer.EntityName2)
+                    parameters(0) = New SQLiteParameter("@EntityName2", newRecipient.EntityName2)
                     parameters(1) = New SQLiteParameter("@EntityType", "P")
                     parameters(2) = New SQLiteParameter("@TaxId", _TaxId)
-                    parameters(3) = New SQLiteParameter("@PersonNameLast", newPayer.PersonNameLast)
-                    parameters(4) = New SQLiteParameter("@PersonNameFirst", newPayer.PersonNameFirst)
-                    parameters(5) = New SQLiteParameter("@PersonNameMiddle", newPayer.PersonNameMiddle)
-                    parameters(6) = New SQLiteParameter("@PersonNameSuffix", newPayer.PersonNameSuffix)
-                    parameters(7) = New SQLiteParameter("@AddressStreetLine1", newPayer.AddressLine1)
-                    parameters(8) = New SQLiteParameter("@AddressStreetLine2", newPayer.AddressLine2)
-                    parameters(9) = New SQLiteParameter("@AddressCity", newPayer.City)
-                    parameters(10) = New SQLiteParameter("@AddressStateOrProvince", newPayer.StateOrProvince)
-                    parameters(11) = New SQLiteParameter("@AddressPostalCode", newPayer.PostalCode)
-                    parameters(12) = New SQLiteParameter("@AddressCountryCode", newPayer.CountryCode)
-                    parameters(13) = New SQLiteParameter("@Phone", newPayer.Phone.Number)
-                    parameters(14) = New SQLiteParameter("@IsSSN", newPayer.IsTaxIdSsn)
+                    parameters(3) = New SQLiteParameter("@PersonNameLast", newRecipient.PersonNameLast)
+                    parameters(4) = New SQLiteParameter("@PersonNameFirst", newRecipient.PersonNameFirst)
+                    parameters(5) = New SQLiteParameter("@PersonNameMiddle", newRecipient.PersonNameMiddle)
+                    parameters(6) = New SQLiteParameter("@PersonNameSuffix", newRecipient.PersonNameSuffix)
+                    parameters(7) = New SQLiteParameter("@AddressStreetLine1", newRecipient.AddressLine1)
+                    parameters(8) = New SQLiteParameter("@AddressStreetLine2", newRecipient.AddressLine2)
+                    parameters(9) = New SQLiteParameter("@AddressCity", newRecipient.City)
+                    parameters(10) = New SQLiteParameter("@AddressStateOrProvince", newRecipient.StateOrProvince)
+                    parameters(11) = New SQLiteParameter("@AddressPostalCode", newRecipient.PostalCode)
+                    parameters(12) = New SQLiteParameter("@AddressCountryCode", newRecipient.CountryCode)
+                    parameters(13) = New SQLiteParameter("@Phone", newRecipient.Phone.Number)
+                    parameters(14) = New SQLiteParameter("@IsSSN", newRecipient.IsTaxIdSsn)
                     parameters(15) = New SQLiteParameter("@ControlId", String.Empty)
 
                     DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.NewImportBusinessRecipient, parameters)
@@ -480,14 +480,14 @@ Public Class ExcelImport1099GVm
                     ' The new Id is found by first name, last name, company name and encrypted
                     ' TIN. When nothing is found, no recipient row links this entity to the
                     ' filer.
-                    Dim recipientId = DataAccess.GetNewlyCreatedID(newPayer.PersonNameFirst, newPayer.PersonNameLast, newPayer.EntityName2, _TaxId)
+                    Dim recipientId = DataAccess.GetNewlyCreatedID(newRecipient.PersonNameFirst, newRecipient.PersonNameLast, newRecipient.EntityName2, _TaxId)
 
                     'Insert into recipient table'
                     If Not String.IsNullOrEmpty(recipientId) Then
                         Dim parameters1(3) As SQLiteParameter
                         parameters1(0) = New SQLiteParameter("@RecipientId", recipientId)
                         parameters1(1) = New SQLiteParameter("@FilerId", FilerId)
-                        parameters1(2) = New SQLiteParameter("@Description", newPayer.Description)
+                        parameters1(2) = New SQLiteParameter("@Description", newRecipient.Description)
 
                         DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.NewRecipient, parameters1)
                     End If
