@@ -500,8 +500,8 @@ Public Class ExcelImport1099LtcVm
                     ' 2 for country; 10 for ZIP; 15 for postal code and phone; 1 for middle
                     ' initial; 3 for suffix.
                     Dim tempTIN As String = StringUtil.GetLeft(excelRow("TIN"), 11).Trim
-                    Dim payerMV As New RecipientVm(Me._CurrMdiHostVm, CurrFilerVm, 0)
-                    With payerMV
+                    Dim recipient As New RecipientVm(Me._CurrMdiHostVm, CurrFilerVm, 0)
+                    With recipient
                         .EntityName2 = StringUtil.GetLeft(excelRow("NAME2"), 40).Trim
                         .EntityAddress.AddressLine1 = StringUtil.GetLeft(excelRow("ADDRESS1"), 40).Trim
                         .EntityAddress.AddressLine2 = StringUtil.GetLeft(excelRow("ADDRESS2"), 40).Trim
@@ -540,9 +540,9 @@ Public Class ExcelImport1099LtcVm
                         ' The recipient id replaces the status flag in "Error". UpdateTaxForm
                         ' reads it back with CInt.
                         excelRow.Item("Error") = dtSearch.Rows(0).Item(0)
-                        payerMV.Id = dtSearch.Rows(0).Item(0)
-                        payerMV.BusinessEntityId = dtSearch.Rows(0).Item(1)
-                        result = payerMV.Update()
+                        recipient.Id = dtSearch.Rows(0).Item(0)
+                        recipient.BusinessEntityId = dtSearch.Rows(0).Item(1)
+                        result = recipient.Update()
                         dtSearch.Dispose()
                     Else
                         Dim paramInfoApp(5) As SQLiteParameter
@@ -570,14 +570,14 @@ Public Class ExcelImport1099LtcVm
                             ' recipient id is then read from the first returned row.
                             Dim dsSaveRecipient As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, paramInfoUpdate)
                             excelRow.Item("Error") = dsSaveRecipient.Tables(0).Rows(0).Item(0)
-                            payerMV.Id = dsSaveRecipient.Tables(0).Rows(0).Item(0)
-                            payerMV.BusinessEntityId = dsResult.Tables(0).Rows(0).Item(0)
+                            recipient.Id = dsSaveRecipient.Tables(0).Rows(0).Item(0)
+                            recipient.BusinessEntityId = dsResult.Tables(0).Rows(0).Item(0)
                             dsResult.Tables(0).Dispose()
                             dsSaveRecipient.Tables(0).Dispose()
                         End If
                         ' When neither lookup matched, Id stays 0 from the constructor and
                         ' Update runs with that value.
-                        result = payerMV.Update()
+                        result = recipient.Update()
                     End If
                     inx += 1
                     MyMsg.FlushMemory()
@@ -609,9 +609,9 @@ Public Class ExcelImport1099LtcVm
             For Each excelRow As DataRow In DtImportedExcel.Rows
                 If excelRow("Error") = "1" AndAlso excelRow("ClientId") = "1" Then
                     Dim tempTIN As String = StringUtil.GetLeft(excelRow("TIN"), 11).Trim
-                    Dim payerMV As New RecipientVm(Me._CurrMdiHostVm, CurrFilerVm, 0)
+                    Dim recipient As New RecipientVm(Me._CurrMdiHostVm, CurrFilerVm, 0)
                     Dim fullName As String
-                    With payerMV
+                    With recipient
                         .EntityName2 = StringUtil.GetLeft(excelRow("NAME2"), 40).Trim
                         .EntityAddress.AddressLine1 = StringUtil.GetLeft(excelRow("ADDRESS1"), 40).Trim
                         .EntityAddress.AddressLine2 = StringUtil.GetLeft(excelRow("ADDRESS2"), 40).Trim
@@ -640,9 +640,9 @@ Public Class ExcelImport1099LtcVm
                     Dim dtSearch As DataTable = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientIdByFilerAndNo, paramInfo).Tables(0)
                     If dtSearch.Rows.Count > 0 Then
                         excelRow.Item("Error") = dtSearch.Rows(0).Item(0)
-                        payerMV.Id = dtSearch.Rows(0).Item(0)
-                        payerMV.BusinessEntityId = dtSearch.Rows(0).Item(1)
-                        result = payerMV.Update()
+                        recipient.Id = dtSearch.Rows(0).Item(0)
+                        recipient.BusinessEntityId = dtSearch.Rows(0).Item(1)
+                        result = recipient.Update()
                     Else
                         Dim paramInfoApp(5) As SQLiteParameter
                         paramInfoApp(0) = New SQLiteParameter("@TaxId", DataEncryption.Encrypt(tempTIN))
@@ -662,12 +662,12 @@ Public Class ExcelImport1099LtcVm
                             paramInfoUpdate(1) = New SQLiteParameter("@FullName", fullName.Trim)
                             Dim dsSaveRecipient As DataSet = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.UpdateRecipient, paramInfoUpdate)
                             excelRow.Item("Error") = dsSaveRecipient.Tables(0).Rows(0).Item(0)
-                            payerMV.Id = dsSaveRecipient.Tables(0).Rows(0).Item(0)
-                            payerMV.BusinessEntityId = dsResult.Tables(0).Rows(0).Item(0)
+                            recipient.Id = dsSaveRecipient.Tables(0).Rows(0).Item(0)
+                            recipient.BusinessEntityId = dsResult.Tables(0).Rows(0).Item(0)
                             dsResult.Tables(0).Dispose()
                             dsSaveRecipient.Tables(0).Dispose()
                         End If
-                        result = payerMV.Update()
+                        result = recipient.Update()
                     End If
                     inx += 1
                     MyMsg.FlushMemory()
@@ -856,40 +856,40 @@ Public Class ExcelImport1099LtcVm
     ''' 13 when stored.
     ''' </summary>
     Private Function ValidateFields(drImportedExcel As DataRow) As Dictionary(Of String, String)
-        Dim payer As New RecipientVm(Me._CurrMdiHostVm, CurrFilerVm, 0)
+        Dim recipient As New RecipientVm(Me._CurrMdiHostVm, CurrFilerVm, 0)
         Dim strZipResult As String
         Dim txtInfo As Globalization.TextInfo
         'Get current culture info
         Dim cultInfo As CultureInfo = New CultureInfo("en-US", False)
         'Get text info which we use to get proper text casing
         txtInfo = cultInfo.TextInfo
-        payer.TaxId = drImportedExcel("TIN").ToString.Trim
-        payer.PersonNameFirst = drImportedExcel("FIRSTNAME").ToString.Trim
-        payer.PersonNameMiddle = drImportedExcel("MIDNAME").ToString.Trim
-        payer.PersonNameLast = drImportedExcel("LASTNAME").ToString.Trim
-        payer.PersonNameSuffix = drImportedExcel("SUFFIX").ToString.Trim
-        payer.EntityAddress = New AddressInfo
-        payer.EntityAddress.AddressLine1 = drImportedExcel("ADDRESS1").ToString.Trim
-        payer.EntityAddress.AddressLine2 = drImportedExcel("ADDRESS2").ToString.Trim
-        payer.EntityAddress.City = drImportedExcel("CITY").ToString.Trim
-        payer.EntityAddress.CountryCode = drImportedExcel("COUNTRYCODE").ToString.Trim
-        payer.EntityName2 = drImportedExcel("NAME2").ToString.Trim
-        payer.Phone.Number = drImportedExcel("PHONE").ToString
+        recipient.TaxId = drImportedExcel("TIN").ToString.Trim
+        recipient.PersonNameFirst = drImportedExcel("FIRSTNAME").ToString.Trim
+        recipient.PersonNameMiddle = drImportedExcel("MIDNAME").ToString.Trim
+        recipient.PersonNameLast = drImportedExcel("LASTNAME").ToString.Trim
+        recipient.PersonNameSuffix = drImportedExcel("SUFFIX").ToString.Trim
+        recipient.EntityAddress = New AddressInfo
+        recipient.EntityAddress.AddressLine1 = drImportedExcel("ADDRESS1").ToString.Trim
+        recipient.EntityAddress.AddressLine2 = drImportedExcel("ADDRESS2").ToString.Trim
+        recipient.EntityAddress.City = drImportedExcel("CITY").ToString.Trim
+        recipient.EntityAddress.CountryCode = drImportedExcel("COUNTRYCODE").ToString.Trim
+        recipient.EntityName2 = drImportedExcel("NAME2").ToString.Trim
+        recipient.Phone.Number = drImportedExcel("PHONE").ToString
         ' The state/ZIP versus province/postal choice follows the country code that
         ' ValidateExcelData has already normalised. Blank codes have become "US" by this
         ' point.
-        If UCase(payer.EntityAddress.CountryCode) = "US" Then
-            payer.EntityAddress.StateOrProvince = drImportedExcel("STATE").ToString.Trim
-            payer.EntityAddress.PostalCode = drImportedExcel("ZIP").ToString.Trim
+        If UCase(recipient.EntityAddress.CountryCode) = "US" Then
+            recipient.EntityAddress.StateOrProvince = drImportedExcel("STATE").ToString.Trim
+            recipient.EntityAddress.PostalCode = drImportedExcel("ZIP").ToString.Trim
         Else
             strZipResult = drImportedExcel("PROVINCE").ToString.ToLower.Trim
             ' Title-cased with en-US rules, matching the province handling used when
             ' recipients are saved.
-            payer.EntityAddress.StateOrProvince = txtInfo.ToTitleCase(strZipResult)
-            payer.EntityAddress.PostalCode = drImportedExcel("POSTALCODE").ToString.Trim
+            recipient.EntityAddress.StateOrProvince = txtInfo.ToTitleCase(strZipResult)
+            recipient.EntityAddress.PostalCode = drImportedExcel("POSTALCODE").ToString.Trim
         End If
 
-        Dim form As New IrsForm1099LtcVm(payer) With {
+        Dim form As New IrsForm1099LtcVm(recipient) With {
             .AccountNumber = drImportedExcel("ACCOUNT_NO").ToString.Trim,
             .AmtGrossBenefits = StringUtil.GetLeft(drImportedExcel("BOX1").ToString(), 16),
             .AmtDeathBenefits = StringUtil.GetLeft(drImportedExcel("BOX2").ToString(), 16),
