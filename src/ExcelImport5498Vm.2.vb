@@ -626,35 +626,35 @@ Public Class ExcelImport5498Vm
                     createParams(7) = New SQLiteParameter("@AmtLifeInsurance", CheckImportAmt(StringUtil.GetLeft(row("BOX6"), 16)))
 
                     Dim isIraRes = String.Empty
-                    Dim res1 = StringUtil.GetLeft(UCase(row("BOX7_IRA").ToString()), 5)
+                    Dim iraText = StringUtil.GetLeft(UCase(row("BOX7_IRA").ToString()), 5)
 
                     ' Empty, "0" and "FALSE" map to "0", and "1" and "TRUE" map to "1". Any other
                     ' text stays an empty string and is left for UpdateBoolean5498 after the loop.
-                    If (res1 = "" OrElse res1 = "0" OrElse res1 = "FALSE") Then
+                    If (iraText = "" OrElse iraText = "0" OrElse iraText = "FALSE") Then
                         isIraRes = "0"
-                    ElseIf (res1 = "1" OrElse res1 = "TRUE") Then
+                    ElseIf (iraText = "1" OrElse iraText = "TRUE") Then
                         isIraRes = "1"
                     End If
 
                     createParams(8) = New SQLiteParameter("@IsIRA", isIraRes)
 
                     Dim isSepRes = String.Empty
-                    Dim res2 = StringUtil.GetLeft(UCase(row("BOX7_SEP").ToString()), 5)
+                    Dim sepText = StringUtil.GetLeft(UCase(row("BOX7_SEP").ToString()), 5)
 
-                    If (res2 = "" OrElse res2 = "0" OrElse res2 = "FALSE") Then
+                    If (sepText = "" OrElse sepText = "0" OrElse sepText = "FALSE") Then
                         isSepRes = "0"
-                    ElseIf (res2 = "1" OrElse res2 = "TRUE") Then
+                    ElseIf (sepText = "1" OrElse sepText = "TRUE") Then
                         isSepRes = "1"
                     End If
 
                     createParams(9) = New SQLiteParameter("@IsSEP", isSepRes)
 
                     Dim isSimpleRes = String.Empty
-                    Dim res3 = StringUtil.GetLeft(UCase(row("BOX7_SIMPLE").ToString()), 5)
+                    Dim simpleText = StringUtil.GetLeft(UCase(row("BOX7_SIMPLE").ToString()), 5)
 
-                    If (res3 = "" OrElse res3 = "0" OrElse res3 = "FALSE") Then
+                    If (simpleText = "" OrElse simpleText = "0" OrElse simpleText = "FALSE") Then
                         isSimpleRes = "0"
-                    ElseIf (res3 = "1" OrElse res3 = "TRUE") Then
+                    ElseIf (simpleText = "1" OrElse simpleText = "TRUE") Then
                         isSimpleRes = "1"
                     End If
 
@@ -662,11 +662,11 @@ Public Class ExcelImport5498Vm
 
 
                     Dim isRothIraRes = String.Empty
-                    Dim res4 = StringUtil.GetLeft(UCase(row("BOX7_ROTH_IRA").ToString()), 5)
+                    Dim rothIraText = StringUtil.GetLeft(UCase(row("BOX7_ROTH_IRA").ToString()), 5)
 
-                    If (res4 = "" OrElse res4 = "0" OrElse res4 = "FALSE") Then
+                    If (rothIraText = "" OrElse rothIraText = "0" OrElse rothIraText = "FALSE") Then
                         isRothIraRes = "0"
-                    ElseIf (res4 = "1" OrElse res4 = "TRUE") Then
+                    ElseIf (rothIraText = "1" OrElse rothIraText = "TRUE") Then
                         isRothIraRes = "1"
                     End If
 
@@ -676,11 +676,11 @@ Public Class ExcelImport5498Vm
                     createParams(14) = New SQLiteParameter("@AmtRothIRA", CheckImportAmt(StringUtil.GetLeft(row("BOX10"), 16)))
 
                     Dim isRMDRes = String.Empty
-                    Dim res5 = StringUtil.GetLeft(UCase(row("BOX11").ToString()), 5)
+                    Dim rmdText = StringUtil.GetLeft(UCase(row("BOX11").ToString()), 5)
 
-                    If (res5 = "" OrElse res5 = "0" OrElse res5 = "FALSE") Then
+                    If (rmdText = "" OrElse rmdText = "0" OrElse rmdText = "FALSE") Then
                         isRMDRes = "0"
-                    ElseIf (res5 = "1" OrElse res5 = "TRUE") Then
+                    ElseIf (rmdText = "1" OrElse rmdText = "TRUE") Then
                         isRMDRes = "1"
                     End If
                     createParams(15) = New SQLiteParameter("@IsRMD", isRMDRes)
