@@ -316,12 +316,12 @@ Public Class ExcelImport1099IntVm
         ' Validates every row in place, drops rows that have no name, and fills the fixed
         ' defaults. An exception shows a message box and stops processing of all remaining
         ' rows.
-        Dim s As String
+        Dim flagText As String
         Try
-            Dim x As Integer
-            Dim n As Integer = DtImportedExcel.Rows.Count - 1
-            x = 0
-            While x <= n
+            Dim rowIndex As Integer
+            Dim lastRowIndex As Integer = DtImportedExcel.Rows.Count - 1
+            rowIndex = 0
+            While rowIndex <= lastRowIndex
                 ' Reset for each row. A row that has validation messages ends up with "Error
                 ' |msg1|msg2|".
                 StrErrorResult.Clear()
@@ -329,23 +329,23 @@ Public Class ExcelImport1099IntVm
 
 
                 'populate default country for US EN import
-                If DtImportedExcel.Rows(x)("CountryCode").ToString = String.Empty Then
+                If DtImportedExcel.Rows(rowIndex)("CountryCode").ToString = String.Empty Then
                     ' An empty country is treated as US. This sends the row to the rstate/rzip
                     ' fields rather than Province/PostalCode in ValidateFields and in the
                     ' recipient save.
-                    DtImportedExcel.Rows(x)("CountryCode") = "US"
+                    DtImportedExcel.Rows(rowIndex)("CountryCode") = "US"
                 Else
-                    DtImportedExcel.Rows(x)("CountryCode") = GetCountry(DtImportedExcel.Rows(x)("CountryCode").ToString)
+                    DtImportedExcel.Rows(rowIndex)("CountryCode") = GetCountry(DtImportedExcel.Rows(rowIndex)("CountryCode").ToString)
                 End If
 
-                s = DtImportedExcel.Rows(x)("rfatca").ToString.ToUpper()
+                flagText = DtImportedExcel.Rows(rowIndex)("rfatca").ToString.ToUpper()
                 ' Values are upper-cased before ExcelUtil.BooleanCheck normalizes them.
-                DtImportedExcel.Rows(x)("rfatca") = ExcelUtil.BooleanCheck(s)
+                DtImportedExcel.Rows(rowIndex)("rfatca") = ExcelUtil.BooleanCheck(flagText)
 
-                s = DtImportedExcel.Rows(x)("r2notice").ToString.ToUpper()
-                DtImportedExcel.Rows(x)("r2notice") = ExcelUtil.BooleanCheck(s)
+                flagText = DtImportedExcel.Rows(rowIndex)("r2notice").ToString.ToUpper()
+                DtImportedExcel.Rows(rowIndex)("r2notice") = ExcelUtil.BooleanCheck(flagText)
 
-                Dim dic As Dictionary(Of String, String) = Me.ValidateFields(DtImportedExcel.Rows(x))
+                Dim dic As Dictionary(Of String, String) = Me.ValidateFields(DtImportedExcel.Rows(rowIndex))
 
                 For Each kv As KeyValuePair(Of String, String) In dic
                     ' Keys must contain "|". The text after the first "|" is a comma-separated
@@ -359,58 +359,58 @@ Public Class ExcelImport1099IntVm
                             ' whole accumulated text each time.
                             StrValidationResult = kv.Value
                             StrErrorResult.Append(StrValidationResult & "|")
-                            DtImportedExcel.Rows(x)("Error") = StrErrorResult
+                            DtImportedExcel.Rows(rowIndex)("Error") = StrErrorResult
                         End If
                     Next
                 Next
 
-                If DtImportedExcel.Rows(x)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(x)("LastName").ToString = String.Empty AndAlso
-                    DtImportedExcel.Rows(x)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(x)("Error").ToString = String.Empty Then
+                If DtImportedExcel.Rows(rowIndex)("rname1").ToString = String.Empty AndAlso DtImportedExcel.Rows(rowIndex)("LastName").ToString = String.Empty AndAlso
+                    DtImportedExcel.Rows(rowIndex)("CompanyName").ToString = String.Empty AndAlso DtImportedExcel.Rows(rowIndex)("Error").ToString = String.Empty Then
 
                     ' A row with no first, last or company name and no validation message is
                     ' marked "Blank". The placeholder names never reach the database, because
                     ' these rows are removed below.
-                    DtImportedExcel.Rows(x)("Error") = "Blank"
-                    DtImportedExcel.Rows(x)("rfin") = "Blank"
-                    DtImportedExcel.Rows(x)("rname1") = "Name_Missing"
-                    DtImportedExcel.Rows(x)("CompanyName") = "Name_Missing"
+                    DtImportedExcel.Rows(rowIndex)("Error") = "Blank"
+                    DtImportedExcel.Rows(rowIndex)("rfin") = "Blank"
+                    DtImportedExcel.Rows(rowIndex)("rname1") = "Name_Missing"
+                    DtImportedExcel.Rows(rowIndex)("CompanyName") = "Name_Missing"
 
                 End If
-                x += 1
+                rowIndex += 1
 
             End While
 
             Thread.Sleep(100)
 
-            x = DtImportedExcel.Rows.Count - 1
+            rowIndex = DtImportedExcel.Rows.Count - 1
 
             'Delete blank record
-            While (x >= 0)
+            While (rowIndex >= 0)
                 ' Walks backwards so that RemoveAt does not shift rows that have not been
                 ' checked yet.
-                If DtImportedExcel.Rows(x)("Error").ToString = "Blank" Then
-                    DtImportedExcel.Rows.RemoveAt(x)
+                If DtImportedExcel.Rows(rowIndex)("Error").ToString = "Blank" Then
+                    DtImportedExcel.Rows.RemoveAt(rowIndex)
                 End If
 
-                x = x - 1
+                rowIndex = rowIndex - 1
             End While
 
-            Dim y As Integer = DtImportedExcel.Rows.Count - 1
-            x = 0
-            While (x <= y)
+            Dim lastKeptRowIndex As Integer = DtImportedExcel.Rows.Count - 1
+            rowIndex = 0
+            While (rowIndex <= lastKeptRowIndex)
                 ' The same defaults go on every remaining row. ClientId "1" is what Modify and
                 ' Update require before they process a row.
-                DtImportedExcel.Rows(x)("IsVoid") = "False"
-                DtImportedExcel.Rows(x)("IsCorrected") = "False"
-                DtImportedExcel.Rows(x)("TaxYear") = "2017"
-                DtImportedExcel.Rows(x)("IsPrinted") = "False"
-                DtImportedExcel.Rows(x)("ClientId") = "1"
-                DtImportedExcel.Rows(x)("IsEfile") = "False"
-                DtImportedExcel.Rows(x)("IsFinished") = "True"
-                DtImportedExcel.Rows(x)("FilerId") = Me.CurrFilerVm.Id
+                DtImportedExcel.Rows(rowIndex)("IsVoid") = "False"
+                DtImportedExcel.Rows(rowIndex)("IsCorrected") = "False"
+                DtImportedExcel.Rows(rowIndex)("TaxYear") = "2017"
+                DtImportedExcel.Rows(rowIndex)("IsPrinted") = "False"
+                DtImportedExcel.Rows(rowIndex)("ClientId") = "1"
+                DtImportedExcel.Rows(rowIndex)("IsEfile") = "False"
+                DtImportedExcel.Rows(rowIndex)("IsFinished") = "True"
+                DtImportedExcel.Rows(rowIndex)("FilerId") = Me.CurrFilerVm.Id
                 ' The value is the worksheet name, "1099INT".
-                DtImportedExcel.Rows(x)("FileType") = NameOfExcelWorksheet
-                x += 1
+                DtImportedExcel.Rows(rowIndex)("FileType") = NameOfExcelWorksheet
+                rowIndex += 1
             End While
 
             'Sort by TaxID
