@@ -91,7 +91,7 @@ Public Class ExcelImport1099IntVm
     ''' </summary>
     Public Function GetCountry(CountryCode As String) As String
         Try
-            Dim x = (From form In _Context.lkupCountries
+            Dim countryName = (From form In _Context.lkupCountries
             Where form.Code = CountryCode
             Select form.Name).FirstOrDefault.ToString
 

@@ -170,16 +170,16 @@ Public Class ExcelImport1099SaVM
     ''' ToString throws, so the Catch returns an empty string; a failed query does the same.
     ''' </summary>
     Public Function GetCountry(CountryCode As String) As String
-        Dim x As String = CountryCode
+        Dim matchedCode As String = CountryCode
         Try
-            x = (From form In _Context.lkupCountries _
+            matchedCode = (From form In _Context.lkupCountries _
                  Where form.Code = CountryCode _
                  Select form.Code).FirstOrDefault.ToString
 
         Catch ex As Exception
             Return String.Empty
         End Try
-        Return x
+        Return matchedCode
     End Function
     Protected Overrides Function RemoveImportInstructionRows() As String
 
