@@ -213,8 +213,8 @@ Public Class ExcelImport1099PatrVm
                 DtImportedExcel.Rows(row)("TIN_2") = ExcelUtil.BooleanCheck(flagText)
                 flagText = DtImportedExcel.Rows(row)("BOX13").ToString().ToUpper()
                 DtImportedExcel.Rows(row)("BOX13") = ExcelUtil.BooleanCheck(flagText)
-                Dim dicrt = ValidateFields(DtImportedExcel.Rows(row))
-                For Each parentKey As KeyValuePair(Of String, String) In dicrt
+                Dim validationMessages = ValidateFields(DtImportedExcel.Rows(row))
+                For Each parentKey As KeyValuePair(Of String, String) In validationMessages
                     Dim strKey As String = parentKey.Key
                     ' Each key must contain a "|". The text after it is a comma-separated list
                     ' of column names. A key without "|" throws, and validation of the
@@ -377,7 +377,7 @@ Public Class ExcelImport1099PatrVm
         Return BaseExcelImport.SaveToErrorExcelWithName2(Me.DtError, FilerId)
     End Function
     Public Overrides Function Modify(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
-        Dim dicrt As New Dictionary(Of String, String)
+        Dim errorMessages As New Dictionary(Of String, String)
         Dim Province As String
         ' A fixed en-US TextInfo keeps title casing independent of the user's culture.
         Dim tInfo As TextInfo = New CultureInfo("en-US", False).TextInfo
@@ -502,9 +502,9 @@ Public Class ExcelImport1099PatrVm
             Next
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Save Recipient Records")
-            dicrt("Save Recipient Records") = ex.Message
+            errorMessages("Save Recipient Records") = ex.Message
         End Try
-        If dicrt.Count > 0 Then Return dicrt Else Return Nothing
+        If errorMessages.Count > 0 Then Return errorMessages Else Return Nothing
     End Function
     Public Overrides Sub PrepareData()
         Dim result As String = BaseExcelImport.PrepareDataWithName2(DtImportedExcel, CurrFilerVm.Id)
