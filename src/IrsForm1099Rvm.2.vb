@@ -607,10 +607,10 @@ Public Class IrsForm1099Rvm
     Public Function IsPrinted1099R(ByRef form As String) As String
         Try
             Dim dtFlag As DataTable
-            Dim filerParam(2) As SQLiteParameter
-            filerParam(0) = New SQLiteParameter("@ClientId", TransId)
-            filerParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099R, filerParam).Tables(0)
+            Dim formKeyParam(2) As SQLiteParameter
+            formKeyParam(0) = New SQLiteParameter("@ClientId", TransId)
+            formKeyParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IsPrinted1099R, formKeyParam).Tables(0)
             ' A missing row throws inside the Try, which shows a message box and yields "False".
             ' The returned text is the stored value as it is, not a normalised Boolean.
             Return dtFlag.Rows(0).Item("IsPrinted").ToString
@@ -624,10 +624,10 @@ Public Class IrsForm1099Rvm
     Public Function IsEfiled1099R(ByRef form As String) As String
         Try
             Dim dtFlag As DataTable
-            Dim filerParam(2) As SQLiteParameter
-            filerParam(0) = New SQLiteParameter("@ClientId", TransId)
-            filerParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
-            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099R, filerParam).Tables(0)
+            Dim formKeyParam(2) As SQLiteParameter
+            formKeyParam(0) = New SQLiteParameter("@ClientId", TransId)
+            formKeyParam(1) = New SQLiteParameter("@RecipientId", RecipientId)
+            dtFlag = DbUtils.ExecuteSqLiteDataset(Base.DataConnString, QueryBuilder.IseFiled1099R, formKeyParam).Tables(0)
             ' A missing row behaves the same way as in IsPrinted1099R.
             Return dtFlag.Rows(0).Item("IsEFile").ToString
         Catch ex As Exception
