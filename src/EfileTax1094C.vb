@@ -865,278 +865,278 @@ Public Class EfileTax1094C
 
 
                 '' Part IV Other Entities with Controlling or Relevant Entity Interest
-                Dim able36 As String = _dataset1.Tables(0).Rows(i).Item("P4L36Name").ToString
-                Dim easb36 As String = _dataset1.Tables(0).Rows(i).Item("P4L36EIN").ToString
+                Dim memberName36 As String = _dataset1.Tables(0).Rows(i).Item("P4L36Name").ToString
+                Dim memberEin36 As String = _dataset1.Tables(0).Rows(i).Item("P4L36EIN").ToString
 
-                Dim able37 As String = _dataset1.Tables(0).Rows(i).Item("P4L37Name").ToString
-                Dim easb37 As String = _dataset1.Tables(0).Rows(i).Item("P4L37EIN").ToString
+                Dim memberName37 As String = _dataset1.Tables(0).Rows(i).Item("P4L37Name").ToString
+                Dim memberEin37 As String = _dataset1.Tables(0).Rows(i).Item("P4L37EIN").ToString
 
-                Dim able38 As String = _dataset1.Tables(0).Rows(i).Item("P4L38Name").ToString
-                Dim easb38 As String = _dataset1.Tables(0).Rows(i).Item("P4L38EIN").ToString
+                Dim memberName38 As String = _dataset1.Tables(0).Rows(i).Item("P4L38Name").ToString
+                Dim memberEin38 As String = _dataset1.Tables(0).Rows(i).Item("P4L38EIN").ToString
 
-                Dim able39 As String = _dataset1.Tables(0).Rows(i).Item("P4L39Name").ToString
-                Dim easb39 As String = _dataset1.Tables(0).Rows(i).Item("P4L39EIN").ToString
+                Dim memberName39 As String = _dataset1.Tables(0).Rows(i).Item("P4L39Name").ToString
+                Dim memberEin39 As String = _dataset1.Tables(0).Rows(i).Item("P4L39EIN").ToString
 
-                Dim able40 As String = _dataset1.Tables(0).Rows(i).Item("P4L40Name").ToString
-                Dim easb40 As String = _dataset1.Tables(0).Rows(i).Item("P4L40EIN").ToString
+                Dim memberName40 As String = _dataset1.Tables(0).Rows(i).Item("P4L40Name").ToString
+                Dim memberEin40 As String = _dataset1.Tables(0).Rows(i).Item("P4L40EIN").ToString
 
-                Dim able41 As String = _dataset1.Tables(0).Rows(i).Item("P4L41Name").ToString
-                Dim easb41 As String = _dataset1.Tables(0).Rows(i).Item("P4L41EIN").ToString
+                Dim memberName41 As String = _dataset1.Tables(0).Rows(i).Item("P4L41Name").ToString
+                Dim memberEin41 As String = _dataset1.Tables(0).Rows(i).Item("P4L41EIN").ToString
 
-                Dim able42 As String = _dataset1.Tables(0).Rows(i).Item("P4L42Name").ToString
-                Dim easb42 As String = _dataset1.Tables(0).Rows(i).Item("P4L42EIN").ToString
+                Dim memberName42 As String = _dataset1.Tables(0).Rows(i).Item("P4L42Name").ToString
+                Dim memberEin42 As String = _dataset1.Tables(0).Rows(i).Item("P4L42EIN").ToString
 
-                Dim able43 As String = _dataset1.Tables(0).Rows(i).Item("P4L43Name").ToString
-                Dim easb43 As String = _dataset1.Tables(0).Rows(i).Item("P4L43EIN").ToString
+                Dim memberName43 As String = _dataset1.Tables(0).Rows(i).Item("P4L43Name").ToString
+                Dim memberEin43 As String = _dataset1.Tables(0).Rows(i).Item("P4L43EIN").ToString
 
-                Dim able44 As String = _dataset1.Tables(0).Rows(i).Item("P4L44Name").ToString
-                Dim easb44 As String = _dataset1.Tables(0).Rows(i).Item("P4L44EIN").ToString
+                Dim memberName44 As String = _dataset1.Tables(0).Rows(i).Item("P4L44Name").ToString
+                Dim memberEin44 As String = _dataset1.Tables(0).Rows(i).Item("P4L44EIN").ToString
 
-                Dim able45 As String = _dataset1.Tables(0).Rows(i).Item("P4L45Name").ToString
-                Dim easb45 As String = _dataset1.Tables(0).Rows(i).Item("P4L45EIN").ToString
+                Dim memberName45 As String = _dataset1.Tables(0).Rows(i).Item("P4L45Name").ToString
+                Dim memberEin45 As String = _dataset1.Tables(0).Rows(i).Item("P4L45EIN").ToString
 
-                Dim able46 As String = _dataset1.Tables(0).Rows(i).Item("P4L46Name").ToString
-                Dim easb46 As String = _dataset1.Tables(0).Rows(i).Item("P4L46EIN").ToString
+                Dim memberName46 As String = _dataset1.Tables(0).Rows(i).Item("P4L46Name").ToString
+                Dim memberEin46 As String = _dataset1.Tables(0).Rows(i).Item("P4L46EIN").ToString
 
-                Dim able47 As String = _dataset1.Tables(0).Rows(i).Item("P4L47Name").ToString
-                Dim easb47 As String = _dataset1.Tables(0).Rows(i).Item("P4L47EIN").ToString
+                Dim memberName47 As String = _dataset1.Tables(0).Rows(i).Item("P4L47Name").ToString
+                Dim memberEin47 As String = _dataset1.Tables(0).Rows(i).Item("P4L47EIN").ToString
 
-                Dim able48 As String = _dataset1.Tables(0).Rows(i).Item("P4L48Name").ToString
-                Dim easb48 As String = _dataset1.Tables(0).Rows(i).Item("P4L48EIN").ToString
+                Dim memberName48 As String = _dataset1.Tables(0).Rows(i).Item("P4L48Name").ToString
+                Dim memberEin48 As String = _dataset1.Tables(0).Rows(i).Item("P4L48EIN").ToString
 
-                Dim able49 As String = _dataset1.Tables(0).Rows(i).Item("P4L49Name").ToString
-                Dim easb49 As String = _dataset1.Tables(0).Rows(i).Item("P4L49EIN").ToString
+                Dim memberName49 As String = _dataset1.Tables(0).Rows(i).Item("P4L49Name").ToString
+                Dim memberEin49 As String = _dataset1.Tables(0).Rows(i).Item("P4L49EIN").ToString
 
-                Dim able50 As String = _dataset1.Tables(0).Rows(i).Item("P4L50Name").ToString
-                Dim easb50 As String = _dataset1.Tables(0).Rows(i).Item("P4L50EIN").ToString
+                Dim memberName50 As String = _dataset1.Tables(0).Rows(i).Item("P4L50Name").ToString
+                Dim memberEin50 As String = _dataset1.Tables(0).Rows(i).Item("P4L50EIN").ToString
 
-                Dim able51 As String = _dataset1.Tables(0).Rows(i).Item("P4L51Name").ToString
-                Dim easb51 As String = _dataset1.Tables(0).Rows(i).Item("P4L51EIN").ToString
+                Dim memberName51 As String = _dataset1.Tables(0).Rows(i).Item("P4L51Name").ToString
+                Dim memberEin51 As String = _dataset1.Tables(0).Rows(i).Item("P4L51EIN").ToString
 
-                Dim able52 As String = _dataset1.Tables(0).Rows(i).Item("P4L52Name").ToString
-                Dim easb52 As String = _dataset1.Tables(0).Rows(i).Item("P4L52EIN").ToString
+                Dim memberName52 As String = _dataset1.Tables(0).Rows(i).Item("P4L52Name").ToString
+                Dim memberEin52 As String = _dataset1.Tables(0).Rows(i).Item("P4L52EIN").ToString
 
-                Dim able53 As String = _dataset1.Tables(0).Rows(i).Item("P4L53Name").ToString
-                Dim easb53 As String = _dataset1.Tables(0).Rows(i).Item("P4L53EIN").ToString
+                Dim memberName53 As String = _dataset1.Tables(0).Rows(i).Item("P4L53Name").ToString
+                Dim memberEin53 As String = _dataset1.Tables(0).Rows(i).Item("P4L53EIN").ToString
 
-                Dim able54 As String = _dataset1.Tables(0).Rows(i).Item("P4L54Name").ToString
-                Dim easb54 As String = _dataset1.Tables(0).Rows(i).Item("P4L54EIN").ToString
+                Dim memberName54 As String = _dataset1.Tables(0).Rows(i).Item("P4L54Name").ToString
+                Dim memberEin54 As String = _dataset1.Tables(0).Rows(i).Item("P4L54EIN").ToString
 
-                Dim able55 As String = _dataset1.Tables(0).Rows(i).Item("P4L55Name").ToString
-                Dim easb55 As String = _dataset1.Tables(0).Rows(i).Item("P4L55EIN").ToString
+                Dim memberName55 As String = _dataset1.Tables(0).Rows(i).Item("P4L55Name").ToString
+                Dim memberEin55 As String = _dataset1.Tables(0).Rows(i).Item("P4L55EIN").ToString
 
-                Dim able56 As String = _dataset1.Tables(0).Rows(i).Item("P4L56Name").ToString
-                Dim easb56 As String = _dataset1.Tables(0).Rows(i).Item("P4L56EIN").ToString
+                Dim memberName56 As String = _dataset1.Tables(0).Rows(i).Item("P4L56Name").ToString
+                Dim memberEin56 As String = _dataset1.Tables(0).Rows(i).Item("P4L56EIN").ToString
 
-                Dim able57 As String = _dataset1.Tables(0).Rows(i).Item("P4L57Name").ToString
-                Dim easb57 As String = _dataset1.Tables(0).Rows(i).Item("P4L57EIN").ToString
+                Dim memberName57 As String = _dataset1.Tables(0).Rows(i).Item("P4L57Name").ToString
+                Dim memberEin57 As String = _dataset1.Tables(0).Rows(i).Item("P4L57EIN").ToString
 
-                Dim able58 As String = _dataset1.Tables(0).Rows(i).Item("P4L58Name").ToString
-                Dim easb58 As String = _dataset1.Tables(0).Rows(i).Item("P4L58EIN").ToString
+                Dim memberName58 As String = _dataset1.Tables(0).Rows(i).Item("P4L58Name").ToString
+                Dim memberEin58 As String = _dataset1.Tables(0).Rows(i).Item("P4L58EIN").ToString
 
-                Dim able59 As String = _dataset1.Tables(0).Rows(i).Item("P4L59Name").ToString
-                Dim easb59 As String = _dataset1.Tables(0).Rows(i).Item("P4L59EIN").ToString
+                Dim memberName59 As String = _dataset1.Tables(0).Rows(i).Item("P4L59Name").ToString
+                Dim memberEin59 As String = _dataset1.Tables(0).Rows(i).Item("P4L59EIN").ToString
 
-                Dim able60 As String = _dataset1.Tables(0).Rows(i).Item("P4L60Name").ToString
-                Dim easb60 As String = _dataset1.Tables(0).Rows(i).Item("P4L60EIN").ToString
+                Dim memberName60 As String = _dataset1.Tables(0).Rows(i).Item("P4L60Name").ToString
+                Dim memberEin60 As String = _dataset1.Tables(0).Rows(i).Item("P4L60EIN").ToString
 
-                Dim able61 As String = _dataset1.Tables(0).Rows(i).Item("P4L61Name").ToString
-                Dim easb61 As String = _dataset1.Tables(0).Rows(i).Item("P4L61EIN").ToString
+                Dim memberName61 As String = _dataset1.Tables(0).Rows(i).Item("P4L61Name").ToString
+                Dim memberEin61 As String = _dataset1.Tables(0).Rows(i).Item("P4L61EIN").ToString
 
-                Dim able62 As String = _dataset1.Tables(0).Rows(i).Item("P4L62Name").ToString
-                Dim easb62 As String = _dataset1.Tables(0).Rows(i).Item("P4L62EIN").ToString
+                Dim memberName62 As String = _dataset1.Tables(0).Rows(i).Item("P4L62Name").ToString
+                Dim memberEin62 As String = _dataset1.Tables(0).Rows(i).Item("P4L62EIN").ToString
 
-                Dim able63 As String = _dataset1.Tables(0).Rows(i).Item("P4L63Name").ToString
-                Dim easb63 As String = _dataset1.Tables(0).Rows(i).Item("P4L63EIN").ToString
+                Dim memberName63 As String = _dataset1.Tables(0).Rows(i).Item("P4L63Name").ToString
+                Dim memberEin63 As String = _dataset1.Tables(0).Rows(i).Item("P4L63EIN").ToString
 
-                Dim able64 As String = _dataset1.Tables(0).Rows(i).Item("P4L64Name").ToString
-                Dim easb64 As String = _dataset1.Tables(0).Rows(i).Item("P4L64EIN").ToString
+                Dim memberName64 As String = _dataset1.Tables(0).Rows(i).Item("P4L64Name").ToString
+                Dim memberEin64 As String = _dataset1.Tables(0).Rows(i).Item("P4L64EIN").ToString
 
-                Dim able65 As String = _dataset1.Tables(0).Rows(i).Item("P4L65Name").ToString
-                Dim easb65 As String = _dataset1.Tables(0).Rows(i).Item("P4L65EIN").ToString
+                Dim memberName65 As String = _dataset1.Tables(0).Rows(i).Item("P4L65Name").ToString
+                Dim memberEin65 As String = _dataset1.Tables(0).Rows(i).Item("P4L65EIN").ToString
 
-                If Not String.IsNullOrEmpty(able36.Trim) Then
-                    Irs1094CYear.Other_Name36_1_ = able36
+                If Not String.IsNullOrEmpty(memberName36.Trim) Then
+                    Irs1094CYear.Other_Name36_1_ = memberName36
                 End If
-                If Not String.IsNullOrEmpty(easb36.Trim) Then
-                    Irs1094CYear.Other_EIN_36_ = easb36
+                If Not String.IsNullOrEmpty(memberEin36.Trim) Then
+                    Irs1094CYear.Other_EIN_36_ = memberEin36
                 End If
-                If Not String.IsNullOrEmpty(able37.Trim) Then
-                    Irs1094CYear.Other_Name37_1_ = able37
+                If Not String.IsNullOrEmpty(memberName37.Trim) Then
+                    Irs1094CYear.Other_Name37_1_ = memberName37
                 End If
-                If Not String.IsNullOrEmpty(easb37.Trim) Then
-                    Irs1094CYear.Other_EIN_37_ = easb37
+                If Not String.IsNullOrEmpty(memberEin37.Trim) Then
+                    Irs1094CYear.Other_EIN_37_ = memberEin37
                 End If
-                If Not String.IsNullOrEmpty(able38.Trim) Then
-                    Irs1094CYear.Other_Name38_1_ = able38
+                If Not String.IsNullOrEmpty(memberName38.Trim) Then
+                    Irs1094CYear.Other_Name38_1_ = memberName38
                 End If
-                If Not String.IsNullOrEmpty(easb38.Trim) Then
-                    Irs1094CYear.Other_EIN_38_ = easb38
+                If Not String.IsNullOrEmpty(memberEin38.Trim) Then
+                    Irs1094CYear.Other_EIN_38_ = memberEin38
                 End If
-                If Not String.IsNullOrEmpty(able39.Trim) Then
-                    Irs1094CYear.Other_Name39_1_ = able39
+                If Not String.IsNullOrEmpty(memberName39.Trim) Then
+                    Irs1094CYear.Other_Name39_1_ = memberName39
                 End If
-                If Not String.IsNullOrEmpty(easb39.Trim) Then
-                    Irs1094CYear.Other_EIN_39_ = easb39
+                If Not String.IsNullOrEmpty(memberEin39.Trim) Then
+                    Irs1094CYear.Other_EIN_39_ = memberEin39
                 End If
-                If Not String.IsNullOrEmpty(able40.Trim) Then
-                    Irs1094CYear.Other_Name40_1_ = able40
+                If Not String.IsNullOrEmpty(memberName40.Trim) Then
+                    Irs1094CYear.Other_Name40_1_ = memberName40
                 End If
-                If Not String.IsNullOrEmpty(easb40.Trim) Then
-                    Irs1094CYear.Other_EIN_40_ = easb40
+                If Not String.IsNullOrEmpty(memberEin40.Trim) Then
+                    Irs1094CYear.Other_EIN_40_ = memberEin40
                 End If
-                If Not String.IsNullOrEmpty(able41.Trim) Then
-                    Irs1094CYear.Other_Name41_1_ = able41
+                If Not String.IsNullOrEmpty(memberName41.Trim) Then
+                    Irs1094CYear.Other_Name41_1_ = memberName41
                 End If
-                If Not String.IsNullOrEmpty(easb41.Trim) Then
-                    Irs1094CYear.Other_EIN_41_ = easb41
+                If Not String.IsNullOrEmpty(memberEin41.Trim) Then
+                    Irs1094CYear.Other_EIN_41_ = memberEin41
                 End If
-                If Not String.IsNullOrEmpty(able42.Trim) Then
-                    Irs1094CYear.Other_Name42_1_ = able42
+                If Not String.IsNullOrEmpty(memberName42.Trim) Then
+                    Irs1094CYear.Other_Name42_1_ = memberName42
                 End If
-                If Not String.IsNullOrEmpty(easb42.Trim) Then
-                    Irs1094CYear.Other_EIN_42_ = easb42
+                If Not String.IsNullOrEmpty(memberEin42.Trim) Then
+                    Irs1094CYear.Other_EIN_42_ = memberEin42
                 End If
-                If Not String.IsNullOrEmpty(able43.Trim) Then
-                    Irs1094CYear.Other_Name43_1_ = able43
+                If Not String.IsNullOrEmpty(memberName43.Trim) Then
+                    Irs1094CYear.Other_Name43_1_ = memberName43
                 End If
-                If Not String.IsNullOrEmpty(easb43.Trim) Then
-                    Irs1094CYear.Other_EIN_43_ = easb43
+                If Not String.IsNullOrEmpty(memberEin43.Trim) Then
+                    Irs1094CYear.Other_EIN_43_ = memberEin43
                 End If
-                If Not String.IsNullOrEmpty(able44.Trim) Then
-                    Irs1094CYear.Other_Name44_1_ = able44
+                If Not String.IsNullOrEmpty(memberName44.Trim) Then
+                    Irs1094CYear.Other_Name44_1_ = memberName44
                 End If
-                If Not String.IsNullOrEmpty(easb44.Trim) Then
-                    Irs1094CYear.Other_EIN_44_ = easb44
+                If Not String.IsNullOrEmpty(memberEin44.Trim) Then
+                    Irs1094CYear.Other_EIN_44_ = memberEin44
                 End If
-                If Not String.IsNullOrEmpty(able45.Trim) Then
-                    Irs1094CYear.Other_Name45_1_ = able45
+                If Not String.IsNullOrEmpty(memberName45.Trim) Then
+                    Irs1094CYear.Other_Name45_1_ = memberName45
                 End If
-                If Not String.IsNullOrEmpty(easb45.Trim) Then
-                    Irs1094CYear.Other_EIN_45_ = easb45
+                If Not String.IsNullOrEmpty(memberEin45.Trim) Then
+                    Irs1094CYear.Other_EIN_45_ = memberEin45
                 End If
-                If Not String.IsNullOrEmpty(able46.Trim) Then
-                    Irs1094CYear.Other_Name46_1_ = able46
+                If Not String.IsNullOrEmpty(memberName46.Trim) Then
+                    Irs1094CYear.Other_Name46_1_ = memberName46
                 End If
-                If Not String.IsNullOrEmpty(easb46.Trim) Then
-                    Irs1094CYear.Other_EIN_46_ = easb46
+                If Not String.IsNullOrEmpty(memberEin46.Trim) Then
+                    Irs1094CYear.Other_EIN_46_ = memberEin46
                 End If
-                If Not String.IsNullOrEmpty(able47.Trim) Then
-                    Irs1094CYear.Other_Name47_1_ = able47
+                If Not String.IsNullOrEmpty(memberName47.Trim) Then
+                    Irs1094CYear.Other_Name47_1_ = memberName47
                 End If
-                If Not String.IsNullOrEmpty(easb47.Trim) Then
-                    Irs1094CYear.Other_EIN_47_ = easb47
+                If Not String.IsNullOrEmpty(memberEin47.Trim) Then
+                    Irs1094CYear.Other_EIN_47_ = memberEin47
                 End If
-                If Not String.IsNullOrEmpty(able48.Trim) Then
-                    Irs1094CYear.Other_Name48_1_ = able48
+                If Not String.IsNullOrEmpty(memberName48.Trim) Then
+                    Irs1094CYear.Other_Name48_1_ = memberName48
                 End If
-                If Not String.IsNullOrEmpty(easb48.Trim) Then
-                    Irs1094CYear.Other_EIN_48_ = easb48
+                If Not String.IsNullOrEmpty(memberEin48.Trim) Then
+                    Irs1094CYear.Other_EIN_48_ = memberEin48
                 End If
-                If Not String.IsNullOrEmpty(able49.Trim) Then
-                    Irs1094CYear.Other_Name49_1_ = able49
+                If Not String.IsNullOrEmpty(memberName49.Trim) Then
+                    Irs1094CYear.Other_Name49_1_ = memberName49
                 End If
-                If Not String.IsNullOrEmpty(easb49.Trim) Then
-                    Irs1094CYear.Other_EIN_49_ = easb49
+                If Not String.IsNullOrEmpty(memberEin49.Trim) Then
+                    Irs1094CYear.Other_EIN_49_ = memberEin49
                 End If
-                If Not String.IsNullOrEmpty(able50.Trim) Then
-                    Irs1094CYear.Other_Name50_1_ = able50
+                If Not String.IsNullOrEmpty(memberName50.Trim) Then
+                    Irs1094CYear.Other_Name50_1_ = memberName50
                 End If
-                If Not String.IsNullOrEmpty(easb50.Trim) Then
-                    Irs1094CYear.Other_EIN_50_ = easb50
+                If Not String.IsNullOrEmpty(memberEin50.Trim) Then
+                    Irs1094CYear.Other_EIN_50_ = memberEin50
                 End If
-                If Not String.IsNullOrEmpty(able51.Trim) Then
-                    Irs1094CYear.Other_Name51_1_ = able51
+                If Not String.IsNullOrEmpty(memberName51.Trim) Then
+                    Irs1094CYear.Other_Name51_1_ = memberName51
                 End If
-                If Not String.IsNullOrEmpty(easb51.Trim) Then
-                    Irs1094CYear.Other_EIN_51_ = easb51
+                If Not String.IsNullOrEmpty(memberEin51.Trim) Then
+                    Irs1094CYear.Other_EIN_51_ = memberEin51
                 End If
 
-                If Not String.IsNullOrEmpty(able52.Trim) Then
-                    Irs1094CYear.Other_Name52_1_ = able52
+                If Not String.IsNullOrEmpty(memberName52.Trim) Then
+                    Irs1094CYear.Other_Name52_1_ = memberName52
                 End If
-                If Not String.IsNullOrEmpty(easb52.Trim) Then
-                    Irs1094CYear.Other_EIN_52_ = easb52
+                If Not String.IsNullOrEmpty(memberEin52.Trim) Then
+                    Irs1094CYear.Other_EIN_52_ = memberEin52
                 End If
-                If Not String.IsNullOrEmpty(able53.Trim) Then
-                    Irs1094CYear.Other_Name53_1_ = able53
+                If Not String.IsNullOrEmpty(memberName53.Trim) Then
+                    Irs1094CYear.Other_Name53_1_ = memberName53
                 End If
-                If Not String.IsNullOrEmpty(easb53.Trim) Then
-                    Irs1094CYear.Other_EIN_53_ = easb53
+                If Not String.IsNullOrEmpty(memberEin53.Trim) Then
+                    Irs1094CYear.Other_EIN_53_ = memberEin53
                 End If
-                If Not String.IsNullOrEmpty(able54.Trim) Then
-                    Irs1094CYear.Other_Name54_1_ = able54
+                If Not String.IsNullOrEmpty(memberName54.Trim) Then
+                    Irs1094CYear.Other_Name54_1_ = memberName54
                 End If
-                If Not String.IsNullOrEmpty(easb54.Trim) Then
-                    Irs1094CYear.Other_EIN_54_ = easb54
+                If Not String.IsNullOrEmpty(memberEin54.Trim) Then
+                    Irs1094CYear.Other_EIN_54_ = memberEin54
                 End If
-                If Not String.IsNullOrEmpty(able55.Trim) Then
-                    Irs1094CYear.Other_Name55_1_ = able55
+                If Not String.IsNullOrEmpty(memberName55.Trim) Then
+                    Irs1094CYear.Other_Name55_1_ = memberName55
                 End If
-                If Not String.IsNullOrEmpty(easb55.Trim) Then
-                    Irs1094CYear.Other_EIN_55_ = easb55
+                If Not String.IsNullOrEmpty(memberEin55.Trim) Then
+                    Irs1094CYear.Other_EIN_55_ = memberEin55
                 End If
-                If Not String.IsNullOrEmpty(able56.Trim) Then
-                    Irs1094CYear.Other_Name56_1_ = able56
+                If Not String.IsNullOrEmpty(memberName56.Trim) Then
+                    Irs1094CYear.Other_Name56_1_ = memberName56
                 End If
-                If Not String.IsNullOrEmpty(easb56.Trim) Then
-                    Irs1094CYear.Other_EIN_56_ = easb56
+                If Not String.IsNullOrEmpty(memberEin56.Trim) Then
+                    Irs1094CYear.Other_EIN_56_ = memberEin56
                 End If
-                If Not String.IsNullOrEmpty(able57.Trim) Then
-                    Irs1094CYear.Other_Name57_1_ = able57
+                If Not String.IsNullOrEmpty(memberName57.Trim) Then
+                    Irs1094CYear.Other_Name57_1_ = memberName57
                 End If
-                If Not String.IsNullOrEmpty(easb57.Trim) Then
-                    Irs1094CYear.Other_EIN_57_ = easb57
+                If Not String.IsNullOrEmpty(memberEin57.Trim) Then
+                    Irs1094CYear.Other_EIN_57_ = memberEin57
                 End If
-                If Not String.IsNullOrEmpty(able58.Trim) Then
-                    Irs1094CYear.Other_Name58_1_ = able58
+                If Not String.IsNullOrEmpty(memberName58.Trim) Then
+                    Irs1094CYear.Other_Name58_1_ = memberName58
                 End If
-                If Not String.IsNullOrEmpty(easb58.Trim) Then
-                    Irs1094CYear.Other_EIN_58_ = easb58
+                If Not String.IsNullOrEmpty(memberEin58.Trim) Then
+                    Irs1094CYear.Other_EIN_58_ = memberEin58
                 End If
-                If Not String.IsNullOrEmpty(able59.Trim) Then
-                    Irs1094CYear.Other_Name59_1_ = able59
+                If Not String.IsNullOrEmpty(memberName59.Trim) Then
+                    Irs1094CYear.Other_Name59_1_ = memberName59
                 End If
-                If Not String.IsNullOrEmpty(easb59.Trim) Then
-                    Irs1094CYear.Other_EIN_59_ = easb59
+                If Not String.IsNullOrEmpty(memberEin59.Trim) Then
+                    Irs1094CYear.Other_EIN_59_ = memberEin59
                 End If
-                If Not String.IsNullOrEmpty(able60.Trim) Then
-                    Irs1094CYear.Other_Name60_1_ = able60
+                If Not String.IsNullOrEmpty(memberName60.Trim) Then
+                    Irs1094CYear.Other_Name60_1_ = memberName60
                 End If
-                If Not String.IsNullOrEmpty(easb60.Trim) Then
-                    Irs1094CYear.Other_EIN_60_ = easb60
+                If Not String.IsNullOrEmpty(memberEin60.Trim) Then
+                    Irs1094CYear.Other_EIN_60_ = memberEin60
                 End If
-                If Not String.IsNullOrEmpty(able61.Trim) Then
-                    Irs1094CYear.Other_Name61_1_ = able61
+                If Not String.IsNullOrEmpty(memberName61.Trim) Then
+                    Irs1094CYear.Other_Name61_1_ = memberName61
                 End If
-                If Not String.IsNullOrEmpty(easb61.Trim) Then
-                    Irs1094CYear.Other_EIN_61_ = easb61
+                If Not String.IsNullOrEmpty(memberEin61.Trim) Then
+                    Irs1094CYear.Other_EIN_61_ = memberEin61
                 End If
-                If Not String.IsNullOrEmpty(able62.Trim) Then
-                    Irs1094CYear.Other_Name62_1_ = able62
+                If Not String.IsNullOrEmpty(memberName62.Trim) Then
+                    Irs1094CYear.Other_Name62_1_ = memberName62
                 End If
-                If Not String.IsNullOrEmpty(easb62.Trim) Then
-                    Irs1094CYear.Other_EIN_62_ = easb62
+                If Not String.IsNullOrEmpty(memberEin62.Trim) Then
+                    Irs1094CYear.Other_EIN_62_ = memberEin62
                 End If
-                If Not String.IsNullOrEmpty(able63.Trim) Then
-                    Irs1094CYear.Other_Name63_1_ = able63
+                If Not String.IsNullOrEmpty(memberName63.Trim) Then
+                    Irs1094CYear.Other_Name63_1_ = memberName63
                 End If
-                If Not String.IsNullOrEmpty(easb63.Trim) Then
-                    Irs1094CYear.Other_EIN_63_ = easb63
+                If Not String.IsNullOrEmpty(memberEin63.Trim) Then
+                    Irs1094CYear.Other_EIN_63_ = memberEin63
                 End If
-                If Not String.IsNullOrEmpty(able64.Trim) Then
-                    Irs1094CYear.Other_Name64_1_ = able64
+                If Not String.IsNullOrEmpty(memberName64.Trim) Then
+                    Irs1094CYear.Other_Name64_1_ = memberName64
                 End If
-                If Not String.IsNullOrEmpty(easb64.Trim) Then
+                If Not String.IsNullOrEmpty(memberEin64.Trim) Then
 
-                    Irs1094CYear.Other_EIN_64_ = easb64
+                    Irs1094CYear.Other_EIN_64_ = memberEin64
                 End If
-                If Not String.IsNullOrEmpty(able65.Trim) Then
-                    Irs1094CYear.Other_Name65_1_ = able65
+                If Not String.IsNullOrEmpty(memberName65.Trim) Then
+                    Irs1094CYear.Other_Name65_1_ = memberName65
                 End If
-                If Not String.IsNullOrEmpty(easb65.Trim) Then
+                If Not String.IsNullOrEmpty(memberEin65.Trim) Then
 
-                    Irs1094CYear.Other_EIN_65_ = easb65
+                    Irs1094CYear.Other_EIN_65_ = memberEin65
                 End If
 
                 ' A form is added only after every field assignment succeeds. A throw on any row
