@@ -338,7 +338,7 @@ Public Class EfileTax1094C
             For i As Integer = 0 To numberOfForms - 1 '                                    <---- For each form
                 ' A new form object is created for every row, so no field set for one filer
                 ' carries into the next form.
-                Dim Irs1094CYear As Object = FireFormTypes.GetNewFromInterfaceName(taxYear, "I_1094_C")
+                Dim form1094C As Object = FireFormTypes.GetNewFromInterfaceName(taxYear, "I_1094_C")
                 ' CType from text accepts "True" and "False", and numeric text, where nonzero is
                 ' True. A DBNull column gives "", which throws InvalidCastException and fails the
                 ' whole batch. The same applies to the other CType reads below.
@@ -417,107 +417,107 @@ Public Class EfileTax1094C
                     ' From here on, most fields are assigned only when the source is non-empty, so
                     ' a blank column leaves the form type's default in place. Checks that use Trim
                     ' also skip whitespace-only text. The others pass it through.
-                    Irs1094CYear.Employer_identification_number_ = federalid
+                    form1094C.Employer_identification_number_ = federalid
                 End If
                 If Not String.IsNullOrEmpty(fname.Trim) Then
                     ' The two name parts are joined with a space and not trimmed. For example,
                     ' "Acme" with an empty second name gives "Acme ".
-                    Irs1094CYear.ALE_Name_ = fname & " " & fname2
+                    form1094C.ALE_Name_ = fname & " " & fname2
                 End If
                 If Not String.IsNullOrEmpty(faddr.Trim) Then
-                    Irs1094CYear.ALE_Address_ = faddr
+                    form1094C.ALE_Address_ = faddr
                 End If
                 If Not String.IsNullOrEmpty(faddr2.Trim) Then
-                    Irs1094CYear.ALE_Address_2 = faddr2
+                    form1094C.ALE_Address_2 = faddr2
                 End If
                 If Not String.IsNullOrEmpty(fcity.Trim) Then
-                    Irs1094CYear.ALE_City_ = fcity
+                    form1094C.ALE_City_ = fcity
                 End If
                 If Not String.IsNullOrEmpty(fstate) Then
-                    Irs1094CYear.State_province_ = fstate
+                    form1094C.State_province_ = fstate
                 End If
                 If Not String.IsNullOrEmpty(fcountry) Then
-                    Irs1094CYear.ALE_Country_ = fcountry
+                    form1094C.ALE_Country_ = fcountry
                 End If
                 If Not String.IsNullOrEmpty(fzip) Then
-                    Irs1094CYear.ALE_zipcode_ = fzip
+                    form1094C.ALE_zipcode_ = fzip
                 End If
                 If Not String.IsNullOrEmpty(tphone) Then
-                    Irs1094CYear.ALE_Phone_Number_ = tphone
+                    form1094C.ALE_Phone_Number_ = tphone
                 End If
                 If Not String.IsNullOrEmpty(fcontactfname) Then
-                    Irs1094CYear.Contact_Name_First_Name_ = fcontactfname.Trim
+                    form1094C.Contact_Name_First_Name_ = fcontactfname.Trim
                 End If
                 ' Middle initial, last name and suffix are assigned every time, so an empty column
                 ' writes "" rather than keeping the default.
-                Irs1094CYear.Contact_Middle_Initial_ = fcontactmi.Trim
-                Irs1094CYear.Contact_Last_Name_ = fcontactlname.Trim
-                Irs1094CYear.Contact_Suffix_ = fcontactsuffix.Trim
+                form1094C.Contact_Middle_Initial_ = fcontactmi.Trim
+                form1094C.Contact_Last_Name_ = fcontactlname.Trim
+                form1094C.Contact_Suffix_ = fcontactsuffix.Trim
                 If Not String.IsNullOrEmpty(contactphone) Then
-                    Irs1094CYear.Contact_telephone_number_ = contactphone
+                    form1094C.Contact_telephone_number_ = contactphone
                 End If
 
                 ' Designated Government Entity
                 If Not String.IsNullOrEmpty(iea) Then
-                    Irs1094CYear.Designated_EIN_ = iea
+                    form1094C.Designated_EIN_ = iea
                 End If
                 If Not String.IsNullOrEmpty(ieaName1.Trim) Then
                     ' The joined name is trimmed, so the empty ieaName2 adds no trailing space
                     ' here.
-                    Irs1094CYear.Designated_Name_ = (ieaName1 & " " & ieaName2).Trim
+                    form1094C.Designated_Name_ = (ieaName1 & " " & ieaName2).Trim
                 End If
                 If Not String.IsNullOrEmpty(eaaddr.Trim) Then
-                    Irs1094CYear.Designated_Address_ = eaaddr.Trim
+                    form1094C.Designated_Address_ = eaaddr.Trim
                 End If
                 If Not String.IsNullOrEmpty(eacity) Then
-                    Irs1094CYear.Designated_Govt_Entity_City_Town_ = eacity
+                    form1094C.Designated_Govt_Entity_City_Town_ = eacity
                 End If
                 If Not String.IsNullOrEmpty(eacountry) Then
-                    Irs1094CYear.Designated_Govt_Entity_Country_code_ = eacountry
+                    form1094C.Designated_Govt_Entity_Country_code_ = eacountry
                 End If
                 If Not String.IsNullOrEmpty(eastate) Then
-                    Irs1094CYear.Designated_Govt_Entity_State_Province_ = eastate
+                    form1094C.Designated_Govt_Entity_State_Province_ = eastate
                 End If
                 If Not String.IsNullOrEmpty(eazip) Then
-                    Irs1094CYear.ZIP_code_ = eazip
+                    form1094C.ZIP_code_ = eazip
                 End If
                 If Not String.IsNullOrEmpty(eafname) Then
-                    Irs1094CYear.Govt_Entity_First_name_ = eafname
+                    form1094C.Govt_Entity_First_name_ = eafname
                 End If
                 If Not String.IsNullOrEmpty(eami) Then
-                    Irs1094CYear.Govt_Entity_Middle_name_ = eami
+                    form1094C.Govt_Entity_Middle_name_ = eami
                 End If
                 If Not String.IsNullOrEmpty(eales) Then
-                    Irs1094CYear.Govt_Entity_Last_name_ = eales
+                    form1094C.Govt_Entity_Last_name_ = eales
                 End If
                 If Not String.IsNullOrEmpty(easuf) Then
-                    Irs1094CYear.Govt_Entity_Sufix_ = easuf
+                    form1094C.Govt_Entity_Sufix_ = easuf
                 End If
                 If Not String.IsNullOrEmpty(eaphone) Then
-                    Irs1094CYear.Designated_Contact_phone_ = eaphone
+                    form1094C.Designated_Contact_phone_ = eaphone
                 End If
 
                 ' Part II   ALE Member Information
                 If Not String.IsNullOrEmpty(totalCount.Trim) Then
-                    Irs1094CYear.Number_forms_transmittal_ = totalCount
+                    form1094C.Number_forms_transmittal_ = totalCount
                 End If
                 ' Authoritative_ is assigned every time, whatever the value.
-                Irs1094CYear.Authoritative_ = isAuth
+                form1094C.Authoritative_ = isAuth
                 If Not String.IsNullOrEmpty(aleTotalCount.Trim) Then
-                    Irs1094CYear.Total_forms_on_behalf_ = aleTotalCount
+                    form1094C.Total_forms_on_behalf_ = aleTotalCount
                 End If
                 ' At most one of the Yes and No group boxes is set, and only for the exact texts
                 ' "True" or "False".
                 If aleGroup = "False" Then
-                    Irs1094CYear.ALE_member_of_AggALE_Group_No_ = True
+                    form1094C.ALE_member_of_AggALE_Group_No_ = True
                 End If
                 If aleGroup = "True" Then
-                    Irs1094CYear.ALE_member_of_AggALE_Group_Yes_ = True
+                    form1094C.ALE_member_of_AggALE_Group_Yes_ = True
                 End If
                 ' Both offer-method flags are assigned every time, from the Boolean conversions
                 ' above.
-                Irs1094CYear.Qualifying_Offer_Method_ = isQO
-                Irs1094CYear._98_Offer_Method_ = is98
+                form1094C.Qualifying_Offer_Method_ = isQO
+                form1094C._98_Offer_Method_ = is98
 
                 ' Part III   Applicable Large Employer Member Information 
 
@@ -597,126 +597,126 @@ Public Class EfileTax1094C
                 ' A MEC value of "True" ticks Yes and "False" ticks No. Empty or any other text
                 ' leaves both unticked. Every monthly block below follows the same rule.
                 If has12MonthsMECoffer = "True" Then
-                    Irs1094CYear._12Month_MEC_Yes_ = True
+                    form1094C._12Month_MEC_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(has12MonthsMECoffer) Then
                     If has12MonthsMECoffer = "False" Then
-                        Irs1094CYear._12Month_MEC_No_ = True
+                        form1094C._12Month_MEC_No_ = True
                     End If
                 End If
 
                 ' Part III   Applicable Large Employer Member Information 
                 If Not String.IsNullOrEmpty(totalFtePerMonth.Trim) Then
-                    Irs1094CYear._12Months_ALE_Member_FTE_Cnt_ = totalFtePerMonth
+                    form1094C._12Months_ALE_Member_FTE_Cnt_ = totalFtePerMonth
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeePerMonth.Trim) Then
-                    Irs1094CYear._12Months_Total_Employee_Cnt_ = totalEmployeePerMonth
+                    form1094C._12Months_Total_Employee_Cnt_ = totalEmployeePerMonth
                 End If
                 If Not String.IsNullOrEmpty(has12MonthsALE) Then
                     ' The aggregated-group indicator is passed as raw text and is not converted to
                     ' Boolean.
-                    Irs1094CYear._12Months_Aggregated_Group_Ind_ = has12MonthsALE
+                    form1094C._12Months_Aggregated_Group_Ind_ = has12MonthsALE
                 End If
 
                 ' JAN
 
                 If hasJanMECoffer = "True" Then
-                    Irs1094CYear.Jan_MEC_Offer_Yes_ = True
+                    form1094C.Jan_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasJanMECoffer) Then
                     If hasJanMECoffer = "False" Then
-                        Irs1094CYear.Jan_MEC_Offer_No_ = True
+                        form1094C.Jan_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteJan.Trim) Then
-                    Irs1094CYear.Jan_ALE_Member_FTE_Cnt_ = totalFteJan
+                    form1094C.Jan_ALE_Member_FTE_Cnt_ = totalFteJan
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeJan.Trim) Then
-                    Irs1094CYear.Jan_Total_Employee_Cnt_ = totalEmployeeJan
+                    form1094C.Jan_Total_Employee_Cnt_ = totalEmployeeJan
                 End If
                 If Not String.IsNullOrEmpty(hasJanALE) Then
-                    Irs1094CYear.Jan_Aggregated_Group_Ind_ = hasJanALE
+                    form1094C.Jan_Aggregated_Group_Ind_ = hasJanALE
                 End If
 
                 ' FEB
 
                 If hasFebMECoffer = "True" Then
-                    Irs1094CYear.Feb_MEC_Offer_Yes_ = True
+                    form1094C.Feb_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasFebMECoffer) Then
                     If hasFebMECoffer = "False" Then
-                        Irs1094CYear.Feb_MEC_Offer_No_ = True
+                        form1094C.Feb_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteFeb.Trim) Then
-                    Irs1094CYear.Feb_ALE_Member_FTE_Cnt_ = totalFteFeb
+                    form1094C.Feb_ALE_Member_FTE_Cnt_ = totalFteFeb
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeFeb.Trim) Then
-                    Irs1094CYear.Feb_Total_Employee_Cnt_ = totalEmployeeFeb
+                    form1094C.Feb_Total_Employee_Cnt_ = totalEmployeeFeb
                 End If
                 If Not String.IsNullOrEmpty(hasFebALE) Then
-                    Irs1094CYear.Feb_Aggregated_Group_Ind_ = hasFebALE
+                    form1094C.Feb_Aggregated_Group_Ind_ = hasFebALE
                 End If
 
                 'MAR
 
                 If hasMarMECoffer = "True" Then
-                    Irs1094CYear.Mar_MEC_Offer_Yes_ = True
+                    form1094C.Mar_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasMarMECoffer) Then
                     If hasMarMECoffer = "False" Then
-                        Irs1094CYear.Mar_MEC_Offer_No_ = True
+                        form1094C.Mar_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteMar.Trim) Then
-                    Irs1094CYear.Mar_ALE_Member_FTE_Cnt_ = totalFteMar
+                    form1094C.Mar_ALE_Member_FTE_Cnt_ = totalFteMar
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeMar.Trim) Then
-                    Irs1094CYear.Mar_Total_Employee_Cnt_ = totalEmployeeMar
+                    form1094C.Mar_Total_Employee_Cnt_ = totalEmployeeMar
                 End If
                 If Not String.IsNullOrEmpty(hasMarALE) Then
-                    Irs1094CYear.Mar_Aggregated_Group_Ind_ = hasMarALE
+                    form1094C.Mar_Aggregated_Group_Ind_ = hasMarALE
                 End If
 
                 'April
 
                 If hasAprMECoffer = "True" Then
-                    Irs1094CYear.Apr_MEC_Offer_Yes_ = True
+                    form1094C.Apr_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasAprMECoffer) Then
                     If hasAprMECoffer = "False" Then
-                        Irs1094CYear.Apr_MEC_Offer_No_ = True
+                        form1094C.Apr_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteApr.Trim) Then
-                    Irs1094CYear.Apr_ALE_Member_FTE_Cnt_ = totalFteApr
+                    form1094C.Apr_ALE_Member_FTE_Cnt_ = totalFteApr
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeApr.Trim) Then
-                    Irs1094CYear.Apr_Total_Employee_Cnt_ = totalEmployeeApr
+                    form1094C.Apr_Total_Employee_Cnt_ = totalEmployeeApr
                 End If
                 If Not String.IsNullOrEmpty(hasAprALE) Then
                     ' This month's property name ends in _1, unlike the other months. Since the
                     ' names are late bound, they must match the form type exactly.
-                    Irs1094CYear.Apr_Aggregated_Group_Ind_1 = hasAprALE
+                    form1094C.Apr_Aggregated_Group_Ind_1 = hasAprALE
                 End If
 
                 'MAY
 
                 If hasMayMECoffer = "True" Then
-                    Irs1094CYear.May_MEC_Offer_Yes_ = True
+                    form1094C.May_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasMayMECoffer) Then
                     If hasMayMECoffer = "False" Then
-                        Irs1094CYear.May_MEC_Offer_No_ = True
+                        form1094C.May_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteMay.Trim) Then
-                    Irs1094CYear.May_ALE_Member_FTE_Cnt_ = totalFteMay
+                    form1094C.May_ALE_Member_FTE_Cnt_ = totalFteMay
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeMay.Trim) Then
-                    Irs1094CYear.May_Total_Employee_Cnt_ = totalEmployeeMay
+                    form1094C.May_Total_Employee_Cnt_ = totalEmployeeMay
                 End If
                 If Not String.IsNullOrEmpty(hasMayALE) Then
-                    Irs1094CYear.May_Aggregated_Group_Ind_ = hasMayALE
+                    form1094C.May_Aggregated_Group_Ind_ = hasMayALE
                 End If
 
                 'JUNE
@@ -724,143 +724,143 @@ Public Class EfileTax1094C
                 If hasJunMECoffer = "True" Then
                     ' June uses the June_ prefix for the MEC boxes but Jun_ for the counts and
                     ' indicator. Both spellings must exist on the form type.
-                    Irs1094CYear.June_MEC_Offer_Yes_ = True
+                    form1094C.June_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasJunMECoffer) Then
                     If hasJunMECoffer = "False" Then
-                        Irs1094CYear.June_MEC_Offer_No_ = True
+                        form1094C.June_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteJun.Trim) Then
-                    Irs1094CYear.Jun_ALE_Member_FTE_Cnt_ = totalFteJun
+                    form1094C.Jun_ALE_Member_FTE_Cnt_ = totalFteJun
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeJun.Trim) Then
-                    Irs1094CYear.Jun_Total_Employee_Cnt_ = totalEmployeeJun
+                    form1094C.Jun_Total_Employee_Cnt_ = totalEmployeeJun
                 End If
                 If Not String.IsNullOrEmpty(hasJunALE) Then
-                    Irs1094CYear.Jun_Aggregated_Group_Ind_ = hasJunALE
+                    form1094C.Jun_Aggregated_Group_Ind_ = hasJunALE
                 End If
 
                 'JUL
 
                 If hasJulMECoffer = "True" Then
-                    Irs1094CYear.Jul_MEC_Offer_Yes_ = True
+                    form1094C.Jul_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasJulMECoffer) Then
                     If hasJulMECoffer = "False" Then
-                        Irs1094CYear.Jul_MEC_Offer_No_ = True
+                        form1094C.Jul_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteJul.Trim) Then
-                    Irs1094CYear.Jul_ALE_Member_FTE_Cnt_ = totalFteJul
+                    form1094C.Jul_ALE_Member_FTE_Cnt_ = totalFteJul
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeJul.Trim) Then
-                    Irs1094CYear.Jul_Total_Employee_Cnt_ = totalEmployeeJul
+                    form1094C.Jul_Total_Employee_Cnt_ = totalEmployeeJul
                 End If
                 If Not String.IsNullOrEmpty(hasJulALE) Then
-                    Irs1094CYear.Jul_Aggregated_Group_Ind_ = hasJulALE
+                    form1094C.Jul_Aggregated_Group_Ind_ = hasJulALE
                 End If
 
                 'AUG
 
                 If hasAugMECoffer = "True" Then
-                    Irs1094CYear.Aug_MEC_Offer_Yes_ = True
+                    form1094C.Aug_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasAugMECoffer) Then
                     If hasAugMECoffer = "False" Then
-                        Irs1094CYear.Aug_MEC_Offer_No_ = True
+                        form1094C.Aug_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteAug.Trim) Then
-                    Irs1094CYear.Aug_ALE_Member_FTE_Cnt_ = totalFteAug
+                    form1094C.Aug_ALE_Member_FTE_Cnt_ = totalFteAug
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeAug.Trim) Then
-                    Irs1094CYear.Aug_Total_Employee_Cnt_ = totalEmployeeAug
+                    form1094C.Aug_Total_Employee_Cnt_ = totalEmployeeAug
                 End If
                 If Not String.IsNullOrEmpty(hasAugALE) Then
                     ' As with April, this indicator property ends in _1.
-                    Irs1094CYear.Aug_Aggregated_Group_Ind_1 = hasAugALE
+                    form1094C.Aug_Aggregated_Group_Ind_1 = hasAugALE
                 End If
 
                 'SEP
 
                 If hasSepMECoffer = "True" Then
                     ' September properties use the Sept_ prefix.
-                    Irs1094CYear.Sept_MEC_Offer_Yes_ = True
+                    form1094C.Sept_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasSepMECoffer) Then
                     If hasSepMECoffer = "False" Then
-                        Irs1094CYear.Sept_MEC_Offer_No_ = True
+                        form1094C.Sept_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteSep.Trim) Then
-                    Irs1094CYear.Sept_ALE_Member_FTE_Cnt_ = totalFteSep
+                    form1094C.Sept_ALE_Member_FTE_Cnt_ = totalFteSep
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeSep.Trim) Then
-                    Irs1094CYear.Sept_Total_Employee_Cnt_ = totalEmployeeSep
+                    form1094C.Sept_Total_Employee_Cnt_ = totalEmployeeSep
                 End If
                 If Not String.IsNullOrEmpty(hasSepALE) Then
-                    Irs1094CYear.Sept_Aggregated_Group_Ind_ = hasSepALE
+                    form1094C.Sept_Aggregated_Group_Ind_ = hasSepALE
                 End If
 
                 'OCT
 
                 If hasOctMECoffer = "True" Then
-                    Irs1094CYear.Oct_MEC_Offer_Yes_ = True
+                    form1094C.Oct_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasOctMECoffer) Then
                     If hasOctMECoffer = "False" Then
-                        Irs1094CYear.Oct_MEC_Offer_No_ = True
+                        form1094C.Oct_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteOct.Trim) Then
-                    Irs1094CYear.Oct_ALE_Member_FTE_Cnt_ = totalFteOct
+                    form1094C.Oct_ALE_Member_FTE_Cnt_ = totalFteOct
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeOct.Trim) Then
-                    Irs1094CYear.Oct_Total_Employee_Cnt_ = totalEmployeeOct
+                    form1094C.Oct_Total_Employee_Cnt_ = totalEmployeeOct
                 End If
                 If Not String.IsNullOrEmpty(hasOctALE) Then
-                    Irs1094CYear.Oct_Aggregated_Group_Ind_ = hasOctALE
+                    form1094C.Oct_Aggregated_Group_Ind_ = hasOctALE
                 End If
 
                 'NOV
 
                 If hasNovMECoffer = "True" Then
-                    Irs1094CYear.Nov_MEC_Offer_Yes_ = True
+                    form1094C.Nov_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasNovMECoffer) Then
                     If hasNovMECoffer = "False" Then
-                        Irs1094CYear.Nov_MEC_Offer_No_ = True
+                        form1094C.Nov_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteNov.Trim) Then
-                    Irs1094CYear.Nov_ALE_Member_FTE_Cnt_ = totalFteNov
+                    form1094C.Nov_ALE_Member_FTE_Cnt_ = totalFteNov
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeNov.Trim) Then
-                    Irs1094CYear.Nov_Total_Employee_Cnt_ = totalEmployeeNov
+                    form1094C.Nov_Total_Employee_Cnt_ = totalEmployeeNov
                 End If
                 If Not String.IsNullOrEmpty(hasNovALE) Then
-                    Irs1094CYear.Nov_Aggregated_Group_Ind_ = hasNovALE
+                    form1094C.Nov_Aggregated_Group_Ind_ = hasNovALE
                 End If
 
                 'DEC
 
                 If hasDecMECoffer = "True" Then
-                    Irs1094CYear.Dec_MEC_Offer_Yes_ = True
+                    form1094C.Dec_MEC_Offer_Yes_ = True
                 ElseIf Not String.IsNullOrEmpty(hasDecMECoffer) Then
                     If hasDecMECoffer = "False" Then
-                        Irs1094CYear.Dec_MEC_Offer_No_ = True
+                        form1094C.Dec_MEC_Offer_No_ = True
                     End If
                 End If
 
                 If Not String.IsNullOrEmpty(totalFteDec.Trim) Then
-                    Irs1094CYear.Dec_ALE_Member_FTE_Cnt_ = totalFteDec
+                    form1094C.Dec_ALE_Member_FTE_Cnt_ = totalFteDec
                 End If
                 If Not String.IsNullOrEmpty(totalEmployeeDec.Trim) Then
-                    Irs1094CYear.Dec_Total_Employee_Cnt_ = totalEmployeeDec
+                    form1094C.Dec_Total_Employee_Cnt_ = totalEmployeeDec
                 End If
                 If Not String.IsNullOrEmpty(hasDecALE) Then
-                    Irs1094CYear.Dec_Aggregated_Group_Ind_ = hasDecALE
+                    form1094C.Dec_Aggregated_Group_Ind_ = hasDecALE
                 End If
 
 
@@ -956,193 +956,193 @@ Public Class EfileTax1094C
                 Dim memberEin65 As String = _dataset1.Tables(0).Rows(i).Item("P4L65EIN").ToString
 
                 If Not String.IsNullOrEmpty(memberName36.Trim) Then
-                    Irs1094CYear.Other_Name36_1_ = memberName36
+                    form1094C.Other_Name36_1_ = memberName36
                 End If
                 If Not String.IsNullOrEmpty(memberEin36.Trim) Then
-                    Irs1094CYear.Other_EIN_36_ = memberEin36
+                    form1094C.Other_EIN_36_ = memberEin36
                 End If
                 If Not String.IsNullOrEmpty(memberName37.Trim) Then
-                    Irs1094CYear.Other_Name37_1_ = memberName37
+                    form1094C.Other_Name37_1_ = memberName37
                 End If
                 If Not String.IsNullOrEmpty(memberEin37.Trim) Then
-                    Irs1094CYear.Other_EIN_37_ = memberEin37
+                    form1094C.Other_EIN_37_ = memberEin37
                 End If
                 If Not String.IsNullOrEmpty(memberName38.Trim) Then
-                    Irs1094CYear.Other_Name38_1_ = memberName38
+                    form1094C.Other_Name38_1_ = memberName38
                 End If
                 If Not String.IsNullOrEmpty(memberEin38.Trim) Then
-                    Irs1094CYear.Other_EIN_38_ = memberEin38
+                    form1094C.Other_EIN_38_ = memberEin38
                 End If
                 If Not String.IsNullOrEmpty(memberName39.Trim) Then
-                    Irs1094CYear.Other_Name39_1_ = memberName39
+                    form1094C.Other_Name39_1_ = memberName39
                 End If
                 If Not String.IsNullOrEmpty(memberEin39.Trim) Then
-                    Irs1094CYear.Other_EIN_39_ = memberEin39
+                    form1094C.Other_EIN_39_ = memberEin39
                 End If
                 If Not String.IsNullOrEmpty(memberName40.Trim) Then
-                    Irs1094CYear.Other_Name40_1_ = memberName40
+                    form1094C.Other_Name40_1_ = memberName40
                 End If
                 If Not String.IsNullOrEmpty(memberEin40.Trim) Then
-                    Irs1094CYear.Other_EIN_40_ = memberEin40
+                    form1094C.Other_EIN_40_ = memberEin40
                 End If
                 If Not String.IsNullOrEmpty(memberName41.Trim) Then
-                    Irs1094CYear.Other_Name41_1_ = memberName41
+                    form1094C.Other_Name41_1_ = memberName41
                 End If
                 If Not String.IsNullOrEmpty(memberEin41.Trim) Then
-                    Irs1094CYear.Other_EIN_41_ = memberEin41
+                    form1094C.Other_EIN_41_ = memberEin41
                 End If
                 If Not String.IsNullOrEmpty(memberName42.Trim) Then
-                    Irs1094CYear.Other_Name42_1_ = memberName42
+                    form1094C.Other_Name42_1_ = memberName42
                 End If
                 If Not String.IsNullOrEmpty(memberEin42.Trim) Then
-                    Irs1094CYear.Other_EIN_42_ = memberEin42
+                    form1094C.Other_EIN_42_ = memberEin42
                 End If
                 If Not String.IsNullOrEmpty(memberName43.Trim) Then
-                    Irs1094CYear.Other_Name43_1_ = memberName43
+                    form1094C.Other_Name43_1_ = memberName43
                 End If
                 If Not String.IsNullOrEmpty(memberEin43.Trim) Then
-                    Irs1094CYear.Other_EIN_43_ = memberEin43
+                    form1094C.Other_EIN_43_ = memberEin43
                 End If
                 If Not String.IsNullOrEmpty(memberName44.Trim) Then
-                    Irs1094CYear.Other_Name44_1_ = memberName44
+                    form1094C.Other_Name44_1_ = memberName44
                 End If
                 If Not String.IsNullOrEmpty(memberEin44.Trim) Then
-                    Irs1094CYear.Other_EIN_44_ = memberEin44
+                    form1094C.Other_EIN_44_ = memberEin44
                 End If
                 If Not String.IsNullOrEmpty(memberName45.Trim) Then
-                    Irs1094CYear.Other_Name45_1_ = memberName45
+                    form1094C.Other_Name45_1_ = memberName45
                 End If
                 If Not String.IsNullOrEmpty(memberEin45.Trim) Then
-                    Irs1094CYear.Other_EIN_45_ = memberEin45
+                    form1094C.Other_EIN_45_ = memberEin45
                 End If
                 If Not String.IsNullOrEmpty(memberName46.Trim) Then
-                    Irs1094CYear.Other_Name46_1_ = memberName46
+                    form1094C.Other_Name46_1_ = memberName46
                 End If
                 If Not String.IsNullOrEmpty(memberEin46.Trim) Then
-                    Irs1094CYear.Other_EIN_46_ = memberEin46
+                    form1094C.Other_EIN_46_ = memberEin46
                 End If
                 If Not String.IsNullOrEmpty(memberName47.Trim) Then
-                    Irs1094CYear.Other_Name47_1_ = memberName47
+                    form1094C.Other_Name47_1_ = memberName47
                 End If
                 If Not String.IsNullOrEmpty(memberEin47.Trim) Then
-                    Irs1094CYear.Other_EIN_47_ = memberEin47
+                    form1094C.Other_EIN_47_ = memberEin47
                 End If
                 If Not String.IsNullOrEmpty(memberName48.Trim) Then
-                    Irs1094CYear.Other_Name48_1_ = memberName48
+                    form1094C.Other_Name48_1_ = memberName48
                 End If
                 If Not String.IsNullOrEmpty(memberEin48.Trim) Then
-                    Irs1094CYear.Other_EIN_48_ = memberEin48
+                    form1094C.Other_EIN_48_ = memberEin48
                 End If
                 If Not String.IsNullOrEmpty(memberName49.Trim) Then
-                    Irs1094CYear.Other_Name49_1_ = memberName49
+                    form1094C.Other_Name49_1_ = memberName49
                 End If
                 If Not String.IsNullOrEmpty(memberEin49.Trim) Then
-                    Irs1094CYear.Other_EIN_49_ = memberEin49
+                    form1094C.Other_EIN_49_ = memberEin49
                 End If
                 If Not String.IsNullOrEmpty(memberName50.Trim) Then
-                    Irs1094CYear.Other_Name50_1_ = memberName50
+                    form1094C.Other_Name50_1_ = memberName50
                 End If
                 If Not String.IsNullOrEmpty(memberEin50.Trim) Then
-                    Irs1094CYear.Other_EIN_50_ = memberEin50
+                    form1094C.Other_EIN_50_ = memberEin50
                 End If
                 If Not String.IsNullOrEmpty(memberName51.Trim) Then
-                    Irs1094CYear.Other_Name51_1_ = memberName51
+                    form1094C.Other_Name51_1_ = memberName51
                 End If
                 If Not String.IsNullOrEmpty(memberEin51.Trim) Then
-                    Irs1094CYear.Other_EIN_51_ = memberEin51
+                    form1094C.Other_EIN_51_ = memberEin51
                 End If
 
                 If Not String.IsNullOrEmpty(memberName52.Trim) Then
-                    Irs1094CYear.Other_Name52_1_ = memberName52
+                    form1094C.Other_Name52_1_ = memberName52
                 End If
                 If Not String.IsNullOrEmpty(memberEin52.Trim) Then
-                    Irs1094CYear.Other_EIN_52_ = memberEin52
+                    form1094C.Other_EIN_52_ = memberEin52
                 End If
                 If Not String.IsNullOrEmpty(memberName53.Trim) Then
-                    Irs1094CYear.Other_Name53_1_ = memberName53
+                    form1094C.Other_Name53_1_ = memberName53
                 End If
                 If Not String.IsNullOrEmpty(memberEin53.Trim) Then
-                    Irs1094CYear.Other_EIN_53_ = memberEin53
+                    form1094C.Other_EIN_53_ = memberEin53
                 End If
                 If Not String.IsNullOrEmpty(memberName54.Trim) Then
-                    Irs1094CYear.Other_Name54_1_ = memberName54
+                    form1094C.Other_Name54_1_ = memberName54
                 End If
                 If Not String.IsNullOrEmpty(memberEin54.Trim) Then
-                    Irs1094CYear.Other_EIN_54_ = memberEin54
+                    form1094C.Other_EIN_54_ = memberEin54
                 End If
                 If Not String.IsNullOrEmpty(memberName55.Trim) Then
-                    Irs1094CYear.Other_Name55_1_ = memberName55
+                    form1094C.Other_Name55_1_ = memberName55
                 End If
                 If Not String.IsNullOrEmpty(memberEin55.Trim) Then
-                    Irs1094CYear.Other_EIN_55_ = memberEin55
+                    form1094C.Other_EIN_55_ = memberEin55
                 End If
                 If Not String.IsNullOrEmpty(memberName56.Trim) Then
-                    Irs1094CYear.Other_Name56_1_ = memberName56
+                    form1094C.Other_Name56_1_ = memberName56
                 End If
                 If Not String.IsNullOrEmpty(memberEin56.Trim) Then
-                    Irs1094CYear.Other_EIN_56_ = memberEin56
+                    form1094C.Other_EIN_56_ = memberEin56
                 End If
                 If Not String.IsNullOrEmpty(memberName57.Trim) Then
-                    Irs1094CYear.Other_Name57_1_ = memberName57
+                    form1094C.Other_Name57_1_ = memberName57
                 End If
                 If Not String.IsNullOrEmpty(memberEin57.Trim) Then
-                    Irs1094CYear.Other_EIN_57_ = memberEin57
+                    form1094C.Other_EIN_57_ = memberEin57
                 End If
                 If Not String.IsNullOrEmpty(memberName58.Trim) Then
-                    Irs1094CYear.Other_Name58_1_ = memberName58
+                    form1094C.Other_Name58_1_ = memberName58
                 End If
                 If Not String.IsNullOrEmpty(memberEin58.Trim) Then
-                    Irs1094CYear.Other_EIN_58_ = memberEin58
+                    form1094C.Other_EIN_58_ = memberEin58
                 End If
                 If Not String.IsNullOrEmpty(memberName59.Trim) Then
-                    Irs1094CYear.Other_Name59_1_ = memberName59
+                    form1094C.Other_Name59_1_ = memberName59
                 End If
                 If Not String.IsNullOrEmpty(memberEin59.Trim) Then
-                    Irs1094CYear.Other_EIN_59_ = memberEin59
+                    form1094C.Other_EIN_59_ = memberEin59
                 End If
                 If Not String.IsNullOrEmpty(memberName60.Trim) Then
-                    Irs1094CYear.Other_Name60_1_ = memberName60
+                    form1094C.Other_Name60_1_ = memberName60
                 End If
                 If Not String.IsNullOrEmpty(memberEin60.Trim) Then
-                    Irs1094CYear.Other_EIN_60_ = memberEin60
+                    form1094C.Other_EIN_60_ = memberEin60
                 End If
                 If Not String.IsNullOrEmpty(memberName61.Trim) Then
-                    Irs1094CYear.Other_Name61_1_ = memberName61
+                    form1094C.Other_Name61_1_ = memberName61
                 End If
                 If Not String.IsNullOrEmpty(memberEin61.Trim) Then
-                    Irs1094CYear.Other_EIN_61_ = memberEin61
+                    form1094C.Other_EIN_61_ = memberEin61
                 End If
                 If Not String.IsNullOrEmpty(memberName62.Trim) Then
-                    Irs1094CYear.Other_Name62_1_ = memberName62
+                    form1094C.Other_Name62_1_ = memberName62
                 End If
                 If Not String.IsNullOrEmpty(memberEin62.Trim) Then
-                    Irs1094CYear.Other_EIN_62_ = memberEin62
+                    form1094C.Other_EIN_62_ = memberEin62
                 End If
                 If Not String.IsNullOrEmpty(memberName63.Trim) Then
-                    Irs1094CYear.Other_Name63_1_ = memberName63
+                    form1094C.Other_Name63_1_ = memberName63
                 End If
                 If Not String.IsNullOrEmpty(memberEin63.Trim) Then
-                    Irs1094CYear.Other_EIN_63_ = memberEin63
+                    form1094C.Other_EIN_63_ = memberEin63
                 End If
                 If Not String.IsNullOrEmpty(memberName64.Trim) Then
-                    Irs1094CYear.Other_Name64_1_ = memberName64
+                    form1094C.Other_Name64_1_ = memberName64
                 End If
                 If Not String.IsNullOrEmpty(memberEin64.Trim) Then
 
-                    Irs1094CYear.Other_EIN_64_ = memberEin64
+                    form1094C.Other_EIN_64_ = memberEin64
                 End If
                 If Not String.IsNullOrEmpty(memberName65.Trim) Then
-                    Irs1094CYear.Other_Name65_1_ = memberName65
+                    form1094C.Other_Name65_1_ = memberName65
                 End If
                 If Not String.IsNullOrEmpty(memberEin65.Trim) Then
 
-                    Irs1094CYear.Other_EIN_65_ = memberEin65
+                    form1094C.Other_EIN_65_ = memberEin65
                 End If
 
                 ' A form is added only after every field assignment succeeds. A throw on any row
                 ' discards the forms already built, because the Catch returns Nothing for the
                 ' whole batch.
-                ResultList.Add(Irs1094CYear)
+                ResultList.Add(form1094C)
 
                 ' Force garbage collection to fight memory leak
                 MyMsg.FlushMemory()
