@@ -259,19 +259,19 @@ Public Class EfileTaxW2
     Private Function GetTaxData(ByVal numberOfForms As Integer) As List(Of Object)
         Dim efileDataList As New List(Of Object)
 
-        Dim txtBox1_9 As String
-        Dim txtBox2 As String
-        Dim txtBox3 As String
-        Dim txtBox4 As String
-        Dim txtBox5 As String
-        Dim txtBox6 As String
-        Dim txtBox7 As String
+        Dim txtEmployerId As String
+        Dim txtEmployerName As String
+        Dim txtEmployerAddress1 As String
+        Dim txtEmployerAddress2 As String
+        Dim txtEmployerCity As String
+        Dim txtEmployerState As String
+        Dim txtEmployerZip As String
         Dim txtEmployerCountry As String = String.Empty
-        Dim txtBox9 As String
-        Dim txtBox10_11 As String
-        Dim txtBox12 As String
-        Dim txtBox13 As String
-        Dim txtBox14 As String
+        Dim txtKindOfPayer As String
+        Dim txtKindOfEmployer As String
+        Dim txtEmployerPhone As String
+        Dim txtEmployerContactName As String
+        Dim txtEmployerEmail As String
         Dim txtBox19 As String
         Dim txtBox20 As String
         Dim txtBox21 As String
@@ -279,19 +279,19 @@ Public Class EfileTaxW2
         Dim txtBox16 As String
         Dim txtBox17 As String
 
-        Dim txtBox1_10 As String
-        Dim txtBox1_11 As String
-        Dim txtBox1_12 As String
-        Dim txtBox1_13 As String
-        Dim txtBox1_14 As String
-        Dim txtBox1_15 As String
-        Dim txtBox1_16 As String
-        Dim txtBox1_17 As String
-        Dim txtBox1_18 As String
+        Dim txtRecFirstName As String
+        Dim txtRecMiddleName As String
+        Dim txtRecLastName As String
+        Dim txtRecSuffix As String
+        Dim txtRecAddress1 As String
+        Dim txtRecAddress2 As String
+        Dim txtRecCity As String
+        Dim txtRecState As String
+        Dim txtRecZip As String
         Dim txtRecCountry As String = String.Empty
-        Dim txtBox1_1_6 As String
-        Dim txtBox1_6 As String
-        Dim txtBox1_7 As String
+        Dim txtRecSsn As String
+        Dim txtRecPhone As String
+        Dim txtRecEmail As String
         Dim txtAmtA As String
         Dim txtAmtB As String
 
@@ -331,52 +331,52 @@ Public Class EfileTaxW2
                 ' run time.
                 Dim formItemW2 As Object = FireFormTypes.GetNewFromInterfaceName(year, "IW_2")
 
-                txtBox1_9 = _dataset1.Tables(0).Rows(intRowCount)("FEDERALID").ToString
-                txtBox2 = _dataset1.Tables(0).Rows(intRowCount)("P_NAME").ToString
-                txtBox3 = _dataset1.Tables(0).Rows(intRowCount)("P_ADDRLN1").ToString
-                txtBox4 = _dataset1.Tables(0).Rows(intRowCount)("P_ADDRLN2").ToString
-                txtBox5 = _dataset1.Tables(0).Rows(intRowCount)("FilerCity").ToString
-                txtBox6 = _dataset1.Tables(0).Rows(intRowCount)("FilerState").ToString
-                txtBox7 = _dataset1.Tables(0).Rows(intRowCount)("FilerZip").ToString
+                txtEmployerId = _dataset1.Tables(0).Rows(intRowCount)("FEDERALID").ToString
+                txtEmployerName = _dataset1.Tables(0).Rows(intRowCount)("P_NAME").ToString
+                txtEmployerAddress1 = _dataset1.Tables(0).Rows(intRowCount)("P_ADDRLN1").ToString
+                txtEmployerAddress2 = _dataset1.Tables(0).Rows(intRowCount)("P_ADDRLN2").ToString
+                txtEmployerCity = _dataset1.Tables(0).Rows(intRowCount)("FilerCity").ToString
+                txtEmployerState = _dataset1.Tables(0).Rows(intRowCount)("FilerState").ToString
+                txtEmployerZip = _dataset1.Tables(0).Rows(intRowCount)("FilerZip").ToString
                 ' The first 4 characters of the zip column, with ", " removed, become the
                 ' country code, and the rest stays as the zip. For example, "US, 12345" gives
                 ' "US" and " 12345", which is trimmed to "12345" when assigned. A non-blank
                 ' value shorter than 4 characters makes Remove throw.
                 txtEmployerCountry = String.Empty
-                If Not String.IsNullOrEmpty(txtBox7.Trim) Then
-                    txtEmployerCountry = StringUtil.GetLeft(txtBox7, 4)
+                If Not String.IsNullOrEmpty(txtEmployerZip.Trim) Then
+                    txtEmployerCountry = StringUtil.GetLeft(txtEmployerZip, 4)
                     txtEmployerCountry = Replace(txtEmployerCountry, ", ", "")
-                    txtBox7 = txtBox7.Remove(0, 4)
+                    txtEmployerZip = txtEmployerZip.Remove(0, 4)
                 End If
-                txtBox9 = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfPayer").ToString
-                txtBox10_11 = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfEmployer").ToString
-                txtBox12 = _dataset1.Tables(0).Rows(intRowCount)("Phone").ToString
-                txtBox13 = _dataset1.Tables(0).Rows(intRowCount)("CompContactName").ToString
-                txtBox14 = _dataset1.Tables(0).Rows(intRowCount)("CompContactEmail").ToString
+                txtKindOfPayer = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfPayer").ToString
+                txtKindOfEmployer = _dataset1.Tables(0).Rows(intRowCount)("CompKindOfEmployer").ToString
+                txtEmployerPhone = _dataset1.Tables(0).Rows(intRowCount)("Phone").ToString
+                txtEmployerContactName = _dataset1.Tables(0).Rows(intRowCount)("CompContactName").ToString
+                txtEmployerEmail = _dataset1.Tables(0).Rows(intRowCount)("CompContactEmail").ToString
 
-                txtBox1_1_6 = _dataset1.Tables(0).Rows(intRowCount)("R_SSN").ToString
-                txtBox1_10 = _dataset1.Tables(0).Rows(intRowCount)("R_FNAME").ToString
-                txtBox1_11 = _dataset1.Tables(0).Rows(intRowCount)("R_MNAME").ToString
-                txtBox1_12 = _dataset1.Tables(0).Rows(intRowCount)("R_LNAME").ToString
-                txtBox1_13 = _dataset1.Tables(0).Rows(intRowCount)("R_SUFFIX").ToString
-                txtBox1_14 = _dataset1.Tables(0).Rows(intRowCount)("RecAddress1").ToString
-                txtBox1_15 = _dataset1.Tables(0).Rows(intRowCount)("RecAddress2").ToString
-                txtBox1_16 = _dataset1.Tables(0).Rows(intRowCount)("RecCity").ToString
-                txtBox1_17 = _dataset1.Tables(0).Rows(intRowCount)("RecState").ToString
-                txtBox1_18 = _dataset1.Tables(0).Rows(intRowCount)("RecZip").ToString
+                txtRecSsn = _dataset1.Tables(0).Rows(intRowCount)("R_SSN").ToString
+                txtRecFirstName = _dataset1.Tables(0).Rows(intRowCount)("R_FNAME").ToString
+                txtRecMiddleName = _dataset1.Tables(0).Rows(intRowCount)("R_MNAME").ToString
+                txtRecLastName = _dataset1.Tables(0).Rows(intRowCount)("R_LNAME").ToString
+                txtRecSuffix = _dataset1.Tables(0).Rows(intRowCount)("R_SUFFIX").ToString
+                txtRecAddress1 = _dataset1.Tables(0).Rows(intRowCount)("RecAddress1").ToString
+                txtRecAddress2 = _dataset1.Tables(0).Rows(intRowCount)("RecAddress2").ToString
+                txtRecCity = _dataset1.Tables(0).Rows(intRowCount)("RecCity").ToString
+                txtRecState = _dataset1.Tables(0).Rows(intRowCount)("RecState").ToString
+                txtRecZip = _dataset1.Tables(0).Rows(intRowCount)("RecZip").ToString
                 ' The employee zip is split the same way, and the 4-character prefix feeds
                 ' Employees_country_.
                 txtRecCountry = String.Empty
-                If Not String.IsNullOrEmpty(txtBox1_18.Trim) Then
-                    txtRecCountry = StringUtil.GetLeft(txtBox1_18, 4)
+                If Not String.IsNullOrEmpty(txtRecZip.Trim) Then
+                    txtRecCountry = StringUtil.GetLeft(txtRecZip, 4)
                     txtRecCountry = Replace(txtRecCountry, ", ", "")
-                    txtBox1_18 = txtBox1_18.Remove(0, 4)
+                    txtRecZip = txtRecZip.Remove(0, 4)
                 End If
-                If String.IsNullOrEmpty(txtBox1_17.Trim) Then
-                    txtBox1_17 = txtBox1_16
+                If String.IsNullOrEmpty(txtRecState.Trim) Then
+                    txtRecState = txtRecCity
                 End If
-                txtBox1_6 = _dataset1.Tables(0).Rows(intRowCount)("RecPhone").ToString
-                txtBox1_7 = _dataset1.Tables(0).Rows(intRowCount)("RecEmail").ToString
+                txtRecPhone = _dataset1.Tables(0).Rows(intRowCount)("RecPhone").ToString
+                txtRecEmail = _dataset1.Tables(0).Rows(intRowCount)("RecEmail").ToString
 
                 ' Assigning a string to a Boolean uses VB conversion: "True" and "False"
                 ' convert, but a null column gives "", which throws InvalidCastException and
@@ -439,33 +439,33 @@ Public Class EfileTaxW2
                 Dim TxtBox6Locality As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName2").ToString
 
                 formItemW2.VOID_ = chkVoidInd
-                formItemW2.Employer_ID_number_ = txtBox1_9
+                formItemW2.Employer_ID_number_ = txtEmployerId
                 ' The employer name is trimmed first and then cut to at most 40 characters.
-                formItemW2.Employers_Name_ = StringUtil.GetLeft(txtBox2.Trim(), 40)
-                formItemW2.Employers_address_1_ = txtBox3.Trim
-                formItemW2.Employers_address_2_ = txtBox4.Trim
-                formItemW2.Employers_city_ = txtBox5.Trim
-                formItemW2.Employers_state_ = txtBox6.Trim
+                formItemW2.Employers_Name_ = StringUtil.GetLeft(txtEmployerName.Trim(), 40)
+                formItemW2.Employers_address_1_ = txtEmployerAddress1.Trim
+                formItemW2.Employers_address_2_ = txtEmployerAddress2.Trim
+                formItemW2.Employers_city_ = txtEmployerCity.Trim
+                formItemW2.Employers_state_ = txtEmployerState.Trim
                 formItemW2.Employers_country_code_ = txtEmployerCountry.Trim
-                formItemW2.Employers_ZIP_code_ = txtBox7.Trim
-                formItemW2.Payers_phone_ = txtBox12.Trim
-                formItemW2.Employers_contact_name_ = txtBox13.Trim
-                formItemW2.Payer_email_ = txtBox14.Trim
+                formItemW2.Employers_ZIP_code_ = txtEmployerZip.Trim
+                formItemW2.Payers_phone_ = txtEmployerPhone.Trim
+                formItemW2.Employers_contact_name_ = txtEmployerContactName.Trim
+                formItemW2.Payer_email_ = txtEmployerEmail.Trim
                 ' The employer ID and SSN are not trimmed; they go out exactly as PrepareW2
                 ' decrypted them.
-                formItemW2.Employee_social_number_ = txtBox1_1_6
-                formItemW2.Employees_first_name_ = txtBox1_10.Trim
-                formItemW2.Employees_initial_ = txtBox1_11.Trim
-                formItemW2.Employees_last_name_ = txtBox1_12.Trim
-                formItemW2.Employees_suffix_ = txtBox1_13.Trim
-                formItemW2.Employees_address_1_ = txtBox1_14.Trim
-                formItemW2.Employees_address_2_ = txtBox1_15.Trim
-                formItemW2.Employees_city_ = txtBox1_16.Trim()
-                formItemW2.Employees_state_ = txtBox1_17.Trim()
-                formItemW2.Employees_ZIP_code_ = txtBox1_18.Trim
+                formItemW2.Employee_social_number_ = txtRecSsn
+                formItemW2.Employees_first_name_ = txtRecFirstName.Trim
+                formItemW2.Employees_initial_ = txtRecMiddleName.Trim
+                formItemW2.Employees_last_name_ = txtRecLastName.Trim
+                formItemW2.Employees_suffix_ = txtRecSuffix.Trim
+                formItemW2.Employees_address_1_ = txtRecAddress1.Trim
+                formItemW2.Employees_address_2_ = txtRecAddress2.Trim
+                formItemW2.Employees_city_ = txtRecCity.Trim()
+                formItemW2.Employees_state_ = txtRecState.Trim()
+                formItemW2.Employees_ZIP_code_ = txtRecZip.Trim
                 formItemW2.Employees_country_ = txtRecCountry.Trim
-                formItemW2.Recipient_phone_ = txtBox1_6.Trim
-                formItemW2.Recipient_email_ = txtBox1_7.Trim
+                formItemW2.Recipient_phone_ = txtRecPhone.Trim
+                formItemW2.Recipient_email_ = txtRecEmail.Trim
                 formItemW2.Control_number_ = txtBox16_1_7.Trim()
                 formItemW2.Retirement_plan_ = chkretirementplan
                 formItemW2.Statutory_employee_ = chkstatutoryemployee
@@ -520,33 +520,33 @@ Public Class EfileTaxW2
 
                 ' Any other text, including empty, leaves Kind_of_Payer_ at the new form
                 ' item's value.
-                If txtBox9 = "941 (Regular)" Then
+                If txtKindOfPayer = "941 (Regular)" Then
                     formItemW2.Kind_of_Payer_ = "R"
-                ElseIf txtBox9 = "943 (Agricultural)" Then
+                ElseIf txtKindOfPayer = "943 (Agricultural)" Then
                     formItemW2.Kind_of_Payer_ = "A"
-                ElseIf txtBox9 = "944 (Annual)" Then
+                ElseIf txtKindOfPayer = "944 (Annual)" Then
                     formItemW2.Kind_of_Payer_ = "F"
-                ElseIf txtBox9 = "Military" Then
+                ElseIf txtKindOfPayer = "Military" Then
                     formItemW2.Kind_of_Payer_ = "M"
-                ElseIf txtBox9 = "Railroad (CT-1)" Then
+                ElseIf txtKindOfPayer = "Railroad (CT-1)" Then
                     formItemW2.Kind_of_Payer_ = "X"
-                ElseIf txtBox9 = "Medicare Govt. Emp." Then
+                ElseIf txtKindOfPayer = "Medicare Govt. Emp." Then
                     formItemW2.Kind_of_Payer_ = "Q"
-                ElseIf txtBox9 = "Household Employer" Then
+                ElseIf txtKindOfPayer = "Household Employer" Then
                     formItemW2.Kind_of_Payer_ = "H"
                 End If
 
                 ' Any other text, including empty, leaves Kind_of_Employer_ at the new form
                 ' item's value.
-                If txtBox10_11 = "None Apply" Then
+                If txtKindOfEmployer = "None Apply" Then
                     formItemW2.Kind_of_Employer_ = "N"
-                ElseIf txtBox10_11 = "Federal govt." Then
+                ElseIf txtKindOfEmployer = "Federal govt." Then
                     formItemW2.Kind_of_Employer_ = "F"
-                ElseIf txtBox10_11 = "State/local non-501c" Then
+                ElseIf txtKindOfEmployer = "State/local non-501c" Then
                     formItemW2.Kind_of_Employer_ = "S"
-                ElseIf txtBox10_11 = "State/local 501c" Then
+                ElseIf txtKindOfEmployer = "State/local 501c" Then
                     formItemW2.Kind_of_Employer_ = "Y"
-                ElseIf txtBox10_11 = "501c non-govt." Then
+                ElseIf txtKindOfEmployer = "501c non-govt." Then
                     formItemW2.Kind_of_Employer_ = "T"
                 End If
 
