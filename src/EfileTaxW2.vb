@@ -296,17 +296,17 @@ Public Class EfileTaxW2
         Dim txtAmtB As String
 
         Dim chkVoidInd As Boolean
-        Dim txtBox16_1_7 As String
-        Dim txtBox16_1_8 As String
-        Dim txtBox16_1_9 As String
-        Dim txtBox16_1_10 As String
-        Dim txtBox16_1_11 As String
-        Dim txtBox16_1_12 As String
-        Dim txtBox16_1_13 As String
-        Dim txtBox16_1_15 As String
-        Dim txtBox16_1_17 As String
-        Dim txtBox16_1_14 As String
-        Dim txtBox16_1_16 As String
+        Dim txtControlNumber As String
+        Dim txtWages As String
+        Dim txtFederalTaxWithheld As String
+        Dim txtSocialSecurityWages As String
+        Dim txtSocialSecurityTaxWithheld As String
+        Dim txtMedicareWages As String
+        Dim txtMedicareTaxWithheld As String
+        Dim txtSocialSecurityTips As String
+        Dim txtAllocatedTips As String
+        Dim txtDependentCareBenefits As String
+        Dim txtNonqualifiedPlans As String
         Dim txtAmtC As String
 
         Dim chkstatutoryemployee As Boolean
@@ -385,17 +385,17 @@ Public Class EfileTaxW2
                 chkstatutoryemployee = _dataset1.Tables(0).Rows(intRowCount)("IsStatutoryEmployee").ToString
                 chkretirementplan = _dataset1.Tables(0).Rows(intRowCount)("IsRetirementPlan").ToString
                 chkthirdpartysickpay = _dataset1.Tables(0).Rows(intRowCount)("IsThirdPartySickPay").ToString
-                txtBox16_1_7 = _dataset1.Tables(0).Rows(intRowCount)("ACCT_NO").ToString
-                txtBox16_1_8 = _dataset1.Tables(0).Rows(intRowCount)("Wages").ToString
-                txtBox16_1_9 = _dataset1.Tables(0).Rows(intRowCount)("FEDTX_WH").ToString
-                txtBox16_1_10 = _dataset1.Tables(0).Rows(intRowCount)("SS_WAGES").ToString
-                txtBox16_1_11 = _dataset1.Tables(0).Rows(intRowCount)("SSTX_WH").ToString
-                txtBox16_1_12 = _dataset1.Tables(0).Rows(intRowCount)("MED_WAGES").ToString
-                txtBox16_1_13 = _dataset1.Tables(0).Rows(intRowCount)("MEDTX_WH").ToString
-                txtBox16_1_15 = _dataset1.Tables(0).Rows(intRowCount)("SS_TIPS").ToString
-                txtBox16_1_17 = _dataset1.Tables(0).Rows(intRowCount)("ALLOC_TIPS").ToString
-                txtBox16_1_14 = _dataset1.Tables(0).Rows(intRowCount)("DEP_BENF").ToString
-                txtBox16_1_16 = _dataset1.Tables(0).Rows(intRowCount)("NON_PLAN").ToString
+                txtControlNumber = _dataset1.Tables(0).Rows(intRowCount)("ACCT_NO").ToString
+                txtWages = _dataset1.Tables(0).Rows(intRowCount)("Wages").ToString
+                txtFederalTaxWithheld = _dataset1.Tables(0).Rows(intRowCount)("FEDTX_WH").ToString
+                txtSocialSecurityWages = _dataset1.Tables(0).Rows(intRowCount)("SS_WAGES").ToString
+                txtSocialSecurityTaxWithheld = _dataset1.Tables(0).Rows(intRowCount)("SSTX_WH").ToString
+                txtMedicareWages = _dataset1.Tables(0).Rows(intRowCount)("MED_WAGES").ToString
+                txtMedicareTaxWithheld = _dataset1.Tables(0).Rows(intRowCount)("MEDTX_WH").ToString
+                txtSocialSecurityTips = _dataset1.Tables(0).Rows(intRowCount)("SS_TIPS").ToString
+                txtAllocatedTips = _dataset1.Tables(0).Rows(intRowCount)("ALLOC_TIPS").ToString
+                txtDependentCareBenefits = _dataset1.Tables(0).Rows(intRowCount)("DEP_BENF").ToString
+                txtNonqualifiedPlans = _dataset1.Tables(0).Rows(intRowCount)("NON_PLAN").ToString
                 txtBox19 = _dataset1.Tables(0).Rows(intRowCount)("CodeA").ToString
                 txtAmtA = _dataset1.Tables(0).Rows(intRowCount)("AmtA").ToString
                 txtBox20 = _dataset1.Tables(0).Rows(intRowCount)("CodeB").ToString
@@ -466,23 +466,23 @@ Public Class EfileTaxW2
                 formItemW2.Employees_country_ = txtRecCountry.Trim
                 formItemW2.Recipient_phone_ = txtRecPhone.Trim
                 formItemW2.Recipient_email_ = txtRecEmail.Trim
-                formItemW2.Control_number_ = txtBox16_1_7.Trim()
+                formItemW2.Control_number_ = txtControlNumber.Trim()
                 formItemW2.Retirement_plan_ = chkretirementplan
                 formItemW2.Statutory_employee_ = chkstatutoryemployee
                 formItemW2.Thirdparty_sick_pay_ = chkthirdpartysickpay
                 ' An amount is set only when its column text is non-empty, so GetNumber never
                 ' sees empty text. An empty or null column leaves the property at whatever
                 ' value a new form item holds.
-                If Not String.IsNullOrEmpty(txtBox16_1_8) Then formItemW2.Wages_tips_other_ = PrintTaxForms.GetNumber(txtBox16_1_8)
-                If Not String.IsNullOrEmpty(txtBox16_1_9) Then formItemW2.Federal_tax_withheld_ = PrintTaxForms.GetNumber(txtBox16_1_9)
-                If Not String.IsNullOrEmpty(txtBox16_1_10) Then formItemW2.Social_security_wages_ = PrintTaxForms.GetNumber(txtBox16_1_10)
-                If Not String.IsNullOrEmpty(txtBox16_1_11) Then formItemW2.Social_security_withheld_ = PrintTaxForms.GetNumber(txtBox16_1_11)
-                If Not String.IsNullOrEmpty(txtBox16_1_12) Then formItemW2.Medicare_wages_tips_ = PrintTaxForms.GetNumber(txtBox16_1_12)
-                If Not String.IsNullOrEmpty(txtBox16_1_13) Then formItemW2.Medicare_tax_withheld_ = PrintTaxForms.GetNumber(txtBox16_1_13)
-                If Not String.IsNullOrEmpty(txtBox16_1_15) Then formItemW2.Social_security_tips_ = PrintTaxForms.GetNumber(txtBox16_1_15)
-                If Not String.IsNullOrEmpty(txtBox16_1_17) Then formItemW2.Allocated_tips_ = PrintTaxForms.GetNumber(txtBox16_1_17)
-                If Not String.IsNullOrEmpty(txtBox16_1_14) Then formItemW2.Dependent_care_benefits_ = PrintTaxForms.GetNumber(txtBox16_1_14)
-                If Not String.IsNullOrEmpty(txtBox16_1_16) Then formItemW2.Nonqualified_457_ = PrintTaxForms.GetNumber(txtBox16_1_16)
+                If Not String.IsNullOrEmpty(txtWages) Then formItemW2.Wages_tips_other_ = PrintTaxForms.GetNumber(txtWages)
+                If Not String.IsNullOrEmpty(txtFederalTaxWithheld) Then formItemW2.Federal_tax_withheld_ = PrintTaxForms.GetNumber(txtFederalTaxWithheld)
+                If Not String.IsNullOrEmpty(txtSocialSecurityWages) Then formItemW2.Social_security_wages_ = PrintTaxForms.GetNumber(txtSocialSecurityWages)
+                If Not String.IsNullOrEmpty(txtSocialSecurityTaxWithheld) Then formItemW2.Social_security_withheld_ = PrintTaxForms.GetNumber(txtSocialSecurityTaxWithheld)
+                If Not String.IsNullOrEmpty(txtMedicareWages) Then formItemW2.Medicare_wages_tips_ = PrintTaxForms.GetNumber(txtMedicareWages)
+                If Not String.IsNullOrEmpty(txtMedicareTaxWithheld) Then formItemW2.Medicare_tax_withheld_ = PrintTaxForms.GetNumber(txtMedicareTaxWithheld)
+                If Not String.IsNullOrEmpty(txtSocialSecurityTips) Then formItemW2.Social_security_tips_ = PrintTaxForms.GetNumber(txtSocialSecurityTips)
+                If Not String.IsNullOrEmpty(txtAllocatedTips) Then formItemW2.Allocated_tips_ = PrintTaxForms.GetNumber(txtAllocatedTips)
+                If Not String.IsNullOrEmpty(txtDependentCareBenefits) Then formItemW2.Dependent_care_benefits_ = PrintTaxForms.GetNumber(txtDependentCareBenefits)
+                If Not String.IsNullOrEmpty(txtNonqualifiedPlans) Then formItemW2.Nonqualified_457_ = PrintTaxForms.GetNumber(txtNonqualifiedPlans)
                 formItemW2._12_code_a_ = txtBox19.Trim()
                 If Not String.IsNullOrEmpty(txtAmtA) Then formItemW2._12_amt_a_ = PrintTaxForms.GetNumber(txtAmtA)
                 formItemW2._12_code_b_ = txtBox20.Trim()
