@@ -272,9 +272,9 @@ Public Class EfileTaxW2
         Dim txtEmployerPhone As String
         Dim txtEmployerContactName As String
         Dim txtEmployerEmail As String
-        Dim txtBox19 As String
-        Dim txtBox20 As String
-        Dim txtBox21 As String
+        Dim txtCodeA As String
+        Dim txtCodeB As String
+        Dim txtCodeC As String
         Dim txtBox15 As String
         Dim txtBox16 As String
         Dim txtBox17 As String
@@ -316,7 +316,7 @@ Public Class EfileTaxW2
         Dim txtOtherBox12_1 As String
         Dim txtOtherBox12_2 As String
         Dim txtOtherBox12_3 As String
-        Dim TxtBox12Code1 As String
+        Dim txtCodeD As String
         Dim txtAmtD As String
         ' This line runs outside the Try. A SoftwareTaxYear that does not convert to Int16
         ' therefore throws to EfileW2's handler instead of returning Nothing. The year chooses
@@ -396,13 +396,13 @@ Public Class EfileTaxW2
                 txtAllocatedTips = _dataset1.Tables(0).Rows(intRowCount)("ALLOC_TIPS").ToString
                 txtDependentCareBenefits = _dataset1.Tables(0).Rows(intRowCount)("DEP_BENF").ToString
                 txtNonqualifiedPlans = _dataset1.Tables(0).Rows(intRowCount)("NON_PLAN").ToString
-                txtBox19 = _dataset1.Tables(0).Rows(intRowCount)("CodeA").ToString
+                txtCodeA = _dataset1.Tables(0).Rows(intRowCount)("CodeA").ToString
                 txtAmtA = _dataset1.Tables(0).Rows(intRowCount)("AmtA").ToString
-                txtBox20 = _dataset1.Tables(0).Rows(intRowCount)("CodeB").ToString
+                txtCodeB = _dataset1.Tables(0).Rows(intRowCount)("CodeB").ToString
                 txtAmtB = _dataset1.Tables(0).Rows(intRowCount)("AmtB").ToString
-                txtBox21 = _dataset1.Tables(0).Rows(intRowCount)("CodeC").ToString
+                txtCodeC = _dataset1.Tables(0).Rows(intRowCount)("CodeC").ToString
                 txtAmtC = _dataset1.Tables(0).Rows(intRowCount)("AmtC").ToString
-                TxtBox12Code1 = _dataset1.Tables(0).Rows(intRowCount)("CodeD").ToString
+                txtCodeD = _dataset1.Tables(0).Rows(intRowCount)("CodeD").ToString
                 txtAmtD = _dataset1.Tables(0).Rows(intRowCount)("AmtD").ToString
 
                 ' The numbering crosses over here. OtherLine1 reaches Other_a_ through
@@ -483,13 +483,13 @@ Public Class EfileTaxW2
                 If Not String.IsNullOrEmpty(txtAllocatedTips) Then formItemW2.Allocated_tips_ = PrintTaxForms.GetNumber(txtAllocatedTips)
                 If Not String.IsNullOrEmpty(txtDependentCareBenefits) Then formItemW2.Dependent_care_benefits_ = PrintTaxForms.GetNumber(txtDependentCareBenefits)
                 If Not String.IsNullOrEmpty(txtNonqualifiedPlans) Then formItemW2.Nonqualified_457_ = PrintTaxForms.GetNumber(txtNonqualifiedPlans)
-                formItemW2._12_code_a_ = txtBox19.Trim()
+                formItemW2._12_code_a_ = txtCodeA.Trim()
                 If Not String.IsNullOrEmpty(txtAmtA) Then formItemW2._12_amt_a_ = PrintTaxForms.GetNumber(txtAmtA)
-                formItemW2._12_code_b_ = txtBox20.Trim()
+                formItemW2._12_code_b_ = txtCodeB.Trim()
                 If Not String.IsNullOrEmpty(txtAmtB) Then formItemW2._12_amt_b_ = PrintTaxForms.GetNumber(txtAmtB)
-                formItemW2._12_code_c_ = txtBox21.Trim()
+                formItemW2._12_code_c_ = txtCodeC.Trim()
                 If Not String.IsNullOrEmpty(txtAmtC) Then formItemW2._12_amt_c_ = PrintTaxForms.GetNumber(txtAmtC)
-                formItemW2._12_code_d_ = TxtBox12Code1.Trim()
+                formItemW2._12_code_d_ = txtCodeD.Trim()
                 If Not String.IsNullOrEmpty(txtAmtD) Then formItemW2._12_amt_d_ = PrintTaxForms.GetNumber(txtAmtD)
                 formItemW2.Other_a_ = txtOtherBox12_3.Trim()
                 formItemW2.Other_b_ = txtOtherBox12_2.Trim()
