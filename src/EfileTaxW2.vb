@@ -275,9 +275,9 @@ Public Class EfileTaxW2
         Dim txtCodeA As String
         Dim txtCodeB As String
         Dim txtCodeC As String
-        Dim txtBox15 As String
-        Dim txtBox16 As String
-        Dim txtBox17 As String
+        Dim txtOtherAmtA As String
+        Dim txtOtherAmtB As String
+        Dim txtOtherAmtC As String
 
         Dim txtRecFirstName As String
         Dim txtRecMiddleName As String
@@ -313,9 +313,9 @@ Public Class EfileTaxW2
         Dim chkretirementplan As Boolean
         Dim chkthirdpartysickpay As Boolean
 
-        Dim txtOtherBox12_1 As String
-        Dim txtOtherBox12_2 As String
-        Dim txtOtherBox12_3 As String
+        Dim txtOtherC As String
+        Dim txtOtherB As String
+        Dim txtOtherA As String
         Dim txtCodeD As String
         Dim txtAmtD As String
         ' This line runs outside the Try. A SoftwareTaxYear that does not convert to Int16
@@ -405,16 +405,16 @@ Public Class EfileTaxW2
                 txtCodeD = _dataset1.Tables(0).Rows(intRowCount)("CodeD").ToString
                 txtAmtD = _dataset1.Tables(0).Rows(intRowCount)("AmtD").ToString
 
-                ' The numbering crosses over here. OtherLine1 reaches Other_a_ through
-                ' txtOtherBox12_3, and OtherLine3 reaches Other_c_. OtherAmtLine1 to 3 also
+                ' OtherLine1 reaches Other_a_ through txtOtherA, and so on up to OtherLine3
+                ' and Other_c_. OtherAmtLine1 to 3 (txtOtherAmtA to txtOtherAmtC) also
                 ' map to a to c, so each description stays paired with its amount.
-                txtOtherBox12_3 = _dataset1.Tables(0).Rows(intRowCount)("OtherLine1").ToString
-                txtOtherBox12_2 = _dataset1.Tables(0).Rows(intRowCount)("OtherLine2").ToString
-                txtOtherBox12_1 = _dataset1.Tables(0).Rows(intRowCount)("OtherLine3").ToString
+                txtOtherA = _dataset1.Tables(0).Rows(intRowCount)("OtherLine1").ToString
+                txtOtherB = _dataset1.Tables(0).Rows(intRowCount)("OtherLine2").ToString
+                txtOtherC = _dataset1.Tables(0).Rows(intRowCount)("OtherLine3").ToString
 
-                txtBox15 = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine1").ToString
-                txtBox16 = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine2").ToString
-                txtBox17 = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine3").ToString
+                txtOtherAmtA = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine1").ToString
+                txtOtherAmtB = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine2").ToString
+                txtOtherAmtC = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine3").ToString
 
                 Dim TxtBox5TtocCheckbox As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC1").ToString
                 Dim TxtBox5TtocCheckbox1 As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC2").ToString
@@ -491,12 +491,12 @@ Public Class EfileTaxW2
                 If Not String.IsNullOrEmpty(txtAmtC) Then formItemW2._12_amt_c_ = PrintTaxForms.GetNumber(txtAmtC)
                 formItemW2._12_code_d_ = txtCodeD.Trim()
                 If Not String.IsNullOrEmpty(txtAmtD) Then formItemW2._12_amt_d_ = PrintTaxForms.GetNumber(txtAmtD)
-                formItemW2.Other_a_ = txtOtherBox12_3.Trim()
-                formItemW2.Other_b_ = txtOtherBox12_2.Trim()
-                formItemW2.Other_c_ = txtOtherBox12_1.Trim()
-                If Not String.IsNullOrEmpty(txtBox15) Then formItemW2.Other_amt_a_ = PrintTaxForms.GetNumber(txtBox15)
-                If Not String.IsNullOrEmpty(txtBox16) Then formItemW2.Other_amt_b_ = PrintTaxForms.GetNumber(txtBox16)
-                If Not String.IsNullOrEmpty(txtBox17) Then formItemW2.Other_amt_c_ = PrintTaxForms.GetNumber(txtBox17)
+                formItemW2.Other_a_ = txtOtherA.Trim()
+                formItemW2.Other_b_ = txtOtherB.Trim()
+                formItemW2.Other_c_ = txtOtherC.Trim()
+                If Not String.IsNullOrEmpty(txtOtherAmtA) Then formItemW2.Other_amt_a_ = PrintTaxForms.GetNumber(txtOtherAmtA)
+                If Not String.IsNullOrEmpty(txtOtherAmtB) Then formItemW2.Other_amt_b_ = PrintTaxForms.GetNumber(txtOtherAmtB)
+                If Not String.IsNullOrEmpty(txtOtherAmtC) Then formItemW2.Other_amt_c_ = PrintTaxForms.GetNumber(txtOtherAmtC)
                 formItemW2.TTOC_1_ = TxtBox5TtocCheckbox.Trim()
                 formItemW2.TTOC_2_ = TxtBox5TtocCheckbox1.Trim()
                 ' There are two state and local slots: columns ending in 1 fill the _a_
