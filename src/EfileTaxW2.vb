@@ -416,27 +416,27 @@ Public Class EfileTaxW2
                 txtOtherAmtB = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine2").ToString
                 txtOtherAmtC = _dataset1.Tables(0).Rows(intRowCount)("OtherAmtLine3").ToString
 
-                Dim TxtBox5TtocCheckbox As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC1").ToString
-                Dim TxtBox5TtocCheckbox1 As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC2").ToString
+                Dim txtTtoc1 As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC1").ToString
+                Dim txtTtoc2 As String = _dataset1.Tables(0).Rows(intRowCount)("TTOC2").ToString
 
-                Dim TxtBox5State As String = _dataset1.Tables(0).Rows(intRowCount)("StateCode1").ToString
-                Dim TxtBox5StateEmplrId As String = _dataset1.Tables(0).Rows(intRowCount)("StateId1").ToString
+                Dim txtStateA As String = _dataset1.Tables(0).Rows(intRowCount)("StateCode1").ToString
+                Dim txtStateIdA As String = _dataset1.Tables(0).Rows(intRowCount)("StateId1").ToString
                 ' The state filing flags follow the same string-to-Boolean rule, so a null
                 ' column throws.
                 Dim chkstatefiling1 As Boolean = _dataset1.Tables(0).Rows(intRowCount)("IsStateFiling1").ToString
-                Dim TxtBox15StateWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateWages1").ToString
-                Dim TxtBox16StateIncomeTax As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateIncome1").ToString
-                Dim TxtBox17LocalWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalWages1").ToString
-                Dim TxtBox18Local As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalIncome1").ToString
-                Dim TxtBox19Locality As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName1").ToString
-                Dim TxtBox19State As String = _dataset1.Tables(0).Rows(intRowCount)("StateCode2").ToString
-                Dim TxtBox19StateEmployerIdNum As String = _dataset1.Tables(0).Rows(intRowCount)("StateId2").ToString
+                Dim txtStateWagesA As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateWages1").ToString
+                Dim txtStateIncomeTaxA As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateIncome1").ToString
+                Dim txtLocalWagesA As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalWages1").ToString
+                Dim txtLocalIncomeTaxA As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalIncome1").ToString
+                Dim txtLocalityA As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName1").ToString
+                Dim txtStateB As String = _dataset1.Tables(0).Rows(intRowCount)("StateCode2").ToString
+                Dim txtStateIdB As String = _dataset1.Tables(0).Rows(intRowCount)("StateId2").ToString
                 Dim chkstatefiling2 As Boolean = _dataset1.Tables(0).Rows(intRowCount)("IsStateFiling2").ToString
-                Dim TxtBox2StateWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateWages2").ToString
-                Dim TxtBox3StateIncomeTax As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateIncome2").ToString
-                Dim TxtBox4LocalWages As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalWages2").ToString
-                Dim TxtBox5Local As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalIncome2").ToString
-                Dim TxtBox6Locality As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName2").ToString
+                Dim txtStateWagesB As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateWages2").ToString
+                Dim txtStateIncomeTaxB As String = _dataset1.Tables(0).Rows(intRowCount)("AmtStateIncome2").ToString
+                Dim txtLocalWagesB As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalWages2").ToString
+                Dim txtLocalIncomeTaxB As String = _dataset1.Tables(0).Rows(intRowCount)("AmtLocalIncome2").ToString
+                Dim txtLocalityB As String = _dataset1.Tables(0).Rows(intRowCount)("LocalityName2").ToString
 
                 formItemW2.VOID_ = chkVoidInd
                 formItemW2.Employer_ID_number_ = txtEmployerId
@@ -497,26 +497,26 @@ Public Class EfileTaxW2
                 If Not String.IsNullOrEmpty(txtOtherAmtA) Then formItemW2.Other_amt_a_ = PrintTaxForms.GetNumber(txtOtherAmtA)
                 If Not String.IsNullOrEmpty(txtOtherAmtB) Then formItemW2.Other_amt_b_ = PrintTaxForms.GetNumber(txtOtherAmtB)
                 If Not String.IsNullOrEmpty(txtOtherAmtC) Then formItemW2.Other_amt_c_ = PrintTaxForms.GetNumber(txtOtherAmtC)
-                formItemW2.TTOC_1_ = TxtBox5TtocCheckbox.Trim()
-                formItemW2.TTOC_2_ = TxtBox5TtocCheckbox1.Trim()
+                formItemW2.TTOC_1_ = txtTtoc1.Trim()
+                formItemW2.TTOC_2_ = txtTtoc2.Trim()
                 ' There are two state and local slots: columns ending in 1 fill the _a_
                 ' properties, and columns ending in 2 fill the _b_ properties.
                 formItemW2.State_filing_a_ = chkstatefiling1
-                formItemW2.StatePayers_state_a1_ = TxtBox5State.Trim()
-                formItemW2.Employers_state_ID_no_a_ = TxtBox5StateEmplrId.Trim()
-                If Not String.IsNullOrEmpty(TxtBox15StateWages) Then formItemW2.State_wages_tips_a_ = PrintTaxForms.GetNumber(TxtBox15StateWages)
-                If Not String.IsNullOrEmpty(TxtBox16StateIncomeTax) Then formItemW2.State_income_tax_a_ = PrintTaxForms.GetNumber(TxtBox16StateIncomeTax)
-                If Not String.IsNullOrEmpty(TxtBox17LocalWages) Then formItemW2.Local_wages_tips_a_ = PrintTaxForms.GetNumber(TxtBox17LocalWages)
-                If Not String.IsNullOrEmpty(TxtBox18Local) Then formItemW2.Local_income_tax_a_ = PrintTaxForms.GetNumber(TxtBox18Local)
-                formItemW2.Locality_name_a_ = TxtBox19Locality.Trim()
+                formItemW2.StatePayers_state_a1_ = txtStateA.Trim()
+                formItemW2.Employers_state_ID_no_a_ = txtStateIdA.Trim()
+                If Not String.IsNullOrEmpty(txtStateWagesA) Then formItemW2.State_wages_tips_a_ = PrintTaxForms.GetNumber(txtStateWagesA)
+                If Not String.IsNullOrEmpty(txtStateIncomeTaxA) Then formItemW2.State_income_tax_a_ = PrintTaxForms.GetNumber(txtStateIncomeTaxA)
+                If Not String.IsNullOrEmpty(txtLocalWagesA) Then formItemW2.Local_wages_tips_a_ = PrintTaxForms.GetNumber(txtLocalWagesA)
+                If Not String.IsNullOrEmpty(txtLocalIncomeTaxA) Then formItemW2.Local_income_tax_a_ = PrintTaxForms.GetNumber(txtLocalIncomeTaxA)
+                formItemW2.Locality_name_a_ = txtLocalityA.Trim()
                 formItemW2.State_filing_b_ = chkstatefiling2
-                formItemW2.StatePayers_state_b1_ = TxtBox19State.Trim()
-                formItemW2.Employers_state_ID_no_b_ = TxtBox19StateEmployerIdNum.Trim()
-                If Not String.IsNullOrEmpty(TxtBox2StateWages) Then formItemW2.State_wages_tips_b_ = PrintTaxForms.GetNumber(TxtBox2StateWages)
-                If Not String.IsNullOrEmpty(TxtBox3StateIncomeTax) Then formItemW2.State_income_tax_b_ = PrintTaxForms.GetNumber(TxtBox3StateIncomeTax)
-                If Not String.IsNullOrEmpty(TxtBox4LocalWages) Then formItemW2.Local_wages_tips_b_ = PrintTaxForms.GetNumber(TxtBox4LocalWages)
-                If Not String.IsNullOrEmpty(TxtBox5Local) Then formItemW2.Local_income_tax_b_ = PrintTaxForms.GetNumber(TxtBox5Local)
-                formItemW2.Locality_name_b_ = TxtBox6Locality.Trim()
+                formItemW2.StatePayers_state_b1_ = txtStateB.Trim()
+                formItemW2.Employers_state_ID_no_b_ = txtStateIdB.Trim()
+                If Not String.IsNullOrEmpty(txtStateWagesB) Then formItemW2.State_wages_tips_b_ = PrintTaxForms.GetNumber(txtStateWagesB)
+                If Not String.IsNullOrEmpty(txtStateIncomeTaxB) Then formItemW2.State_income_tax_b_ = PrintTaxForms.GetNumber(txtStateIncomeTaxB)
+                If Not String.IsNullOrEmpty(txtLocalWagesB) Then formItemW2.Local_wages_tips_b_ = PrintTaxForms.GetNumber(txtLocalWagesB)
+                If Not String.IsNullOrEmpty(txtLocalIncomeTaxB) Then formItemW2.Local_income_tax_b_ = PrintTaxForms.GetNumber(txtLocalIncomeTaxB)
+                formItemW2.Locality_name_b_ = txtLocalityB.Trim()
 
                 ' Any other text, including empty, leaves Kind_of_Payer_ at the new form
                 ' item's value.
