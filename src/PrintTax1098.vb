@@ -64,7 +64,7 @@ Public Class PrintTax1098
 
             Dim Sql As String
             Dim tempstr As String
-            Dim strnames As String = String.Empty
+            Dim formTable As String = String.Empty
             Dim orderby As String = String.Empty
 
             ' The 100 spaces separate the name part from ClientId within the same display
@@ -77,21 +77,21 @@ Public Class PrintTax1098
             If sorting = "Last Name" Then orderby = "ORDER BY bus.PersNameLast"
             If sorting = "Company Name" Then orderby = "ORDER BY bus.EntityName2"
 
-            strnames = "IrsFormData1098"
+            formTable = "IrsFormData1098"
 
-            If strnames = String.Empty Then Exit Function
+            If formTable = String.Empty Then Exit Function
 
             Sql = "Select recip.Id as Id, " & _
                     "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & tempstr & "' || " & _
-                    strnames & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strnames & " where recip.RecipientEntityId = bus.Id " & _
-                    "And " & strnames & ".RecipientId = recip.Id  " & _
-                    "And " & strnames & ".IsPrinted = 0 and recip.FilerId = " & id
+                    formTable & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " & _
+                    "And " & formTable & ".RecipientId = recip.Id  " & _
+                    "And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & id
 
-            If isCorrected Then Sql = Sql & " And " & strnames & ".IsCorrected = 1 "
+            If isCorrected Then Sql = Sql & " And " & formTable & ".IsCorrected = 1 "
 
             ' The value 2 means no IsEfile filter. Any other value must match IsEfile exactly.
             If isEfiled <> 2 Then
-                Sql = Sql & " And " & strnames & ".IsEfile = " & isEfiled & " " & orderby
+                Sql = Sql & " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
             Else
                 Sql = Sql & " " & orderby
             End If
@@ -140,14 +140,14 @@ Public Class PrintTax1098
 
             Sql = "Select recip.Id as Id, " & _
                    "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & tempstr & "' || " & _
-                   strnames & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strnames & " where recip.RecipientEntityId = bus.Id " & _
-                   "And  " & strnames & ".RecipientId = recip.Id  " & _
-                   "And " & strnames & ".IsPrinted = 1 and recip.FilerId = " & id
+                   formTable & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " & _
+                   "And  " & formTable & ".RecipientId = recip.Id  " & _
+                   "And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id
 
-            If isCorrected Then Sql = Sql & " And " & strnames & ".IsCorrected = 1 "
+            If isCorrected Then Sql = Sql & " And " & formTable & ".IsCorrected = 1 "
 
             If isEfiled <> 2 Then
-                Sql = Sql & " And " & strnames & ".IsEfile = " & isEfiled & " " & orderby
+                Sql = Sql & " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
             Else
                 Sql = Sql & " " & orderby
             End If

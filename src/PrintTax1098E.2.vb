@@ -92,7 +92,7 @@ Public Class PrintTax1098E
             Dim strQuery As String
             Dim orderBy As String
             Dim extraSpaces As String
-            Dim whereField As String
+            Dim formTable As String
             orderBy = String.Empty
             extraSpaces = PrintTaxForms.ExtraSpaces
             ' Reset as needed to blackbox require "order by" clauses.
@@ -114,8 +114,8 @@ Public Class PrintTax1098E
             If sorting = "Company Name" Then
                 orderBy = " ORDER BY bus.EntityName2"
             End If
-            whereField = "IrsFormData1098E"
-            If whereField = String.Empty Then
+            formTable = "IrsFormData1098E"
+            If formTable = String.Empty Then
                 Return strTax
             End If
 
@@ -123,21 +123,21 @@ Public Class PrintTax1098E
             ' Not printed recipients
             strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || " &
                        "IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || " &
-                       "IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & whereField & ".ClientId as TaxIdAndEntityName  " &
-                       "From BusinessEntity bus, Recipient recip, " & whereField &
-                       " where recip.RecipientEntityId = bus.Id And " & whereField & ".RecipientId = recip.Id  And " &
-                       whereField & ".IsPrinted = 0 and recip.FilerId = " & id
+                       "IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & formTable & ".ClientId as TaxIdAndEntityName  " &
+                       "From BusinessEntity bus, Recipient recip, " & formTable &
+                       " where recip.RecipientEntityId = bus.Id And " & formTable & ".RecipientId = recip.Id  And " &
+                       formTable & ".IsPrinted = 0 and recip.FilerId = " & id
 
             If isCorrected = True Then
-                strQuery &= " And " & whereField & ".IsCorrected = 1 "
+                strQuery &= " And " & formTable & ".IsCorrected = 1 "
             Else
-                strQuery &= " And " & whereField & ".IsCorrected = 0 "
+                strQuery &= " And " & formTable & ".IsCorrected = 0 "
             End If
 
             ' An isEfiled value of 2 includes both e-filed and paper records. orderBy must remain
             ' the last clause appended.
             If isEfiled <> 2 Then
-                strQuery &= " And " & whereField & ".IsEfile = " & isEfiled & " " & orderBy
+                strQuery &= " And " & formTable & ".IsEfile = " & isEfiled & " " & orderBy
             Else
                 strQuery &= orderBy
             End If
@@ -191,17 +191,17 @@ Public Class PrintTax1098E
             ' Printed recipients
             strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || " &
                        "IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || " &
-                       "IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & whereField & ".ClientId as TaxIdAndEntityName  " &
-                       "From BusinessEntity bus, Recipient recip, " & whereField &
-                       " where recip.RecipientEntityId = bus.Id And  " & whereField & ".RecipientId = recip.Id  And " &
-                       whereField & ".IsPrinted = 1 and recip.FilerId = " & id
+                       "IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & formTable & ".ClientId as TaxIdAndEntityName  " &
+                       "From BusinessEntity bus, Recipient recip, " & formTable &
+                       " where recip.RecipientEntityId = bus.Id And  " & formTable & ".RecipientId = recip.Id  And " &
+                       formTable & ".IsPrinted = 1 and recip.FilerId = " & id
             If isCorrected = True Then
-                strQuery &= " And " & whereField & ".IsCorrected = 1 "
+                strQuery &= " And " & formTable & ".IsCorrected = 1 "
             Else
-                strQuery &= " And " & whereField & ".IsCorrected = 0 "
+                strQuery &= " And " & formTable & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                strQuery &= " And " & whereField & ".IsEfile = " & isEfiled & " " & orderBy
+                strQuery &= " And " & formTable & ".IsEfile = " & isEfiled & " " & orderBy
             Else
                 strQuery &= orderBy
             End If

@@ -89,22 +89,22 @@ Public Class PrintTax1099G
                 sortBy = " ORDER BY bus.EntityName2"
             End If
 
-            Dim irsTax As String = "IrsFormData1099g"
-            If irsTax = String.Empty Then
+            Dim formTable As String = "IrsFormData1099g"
+            If formTable = String.Empty Then
                 Return Nothing
             End If
 
 
-            searchCriteriaTop = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & irsTax & ".ClientId as TaxIdAndEntityName " &
-                                     " From BusinessEntity bus, Recipient recip, " & irsTax & " where recip.RecipientEntityId = bus.Id And " & irsTax & ".RecipientId = recip.Id " &
-                                     " And " & irsTax & ".IsPrinted = 0 and recip.FilerId = " & id
+            searchCriteriaTop = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+                                     " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And " & formTable & ".RecipientId = recip.Id " &
+                                     " And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & id
             If isCorrected Then
-                searchCriteriaTop += " And " & irsTax & ".IsCorrected = 1 "
+                searchCriteriaTop += " And " & formTable & ".IsCorrected = 1 "
             Else
-                searchCriteriaTop += " And " & irsTax & ".IsCorrected = 0 "
+                searchCriteriaTop += " And " & formTable & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                searchCriteriaTop += " And " & irsTax & ".IsEfile = " & isEfiled & " " &
+                searchCriteriaTop += " And " & formTable & ".IsEfile = " & isEfiled & " " &
                                 sortBy
             Else
                 searchCriteriaTop += sortBy
@@ -135,17 +135,17 @@ Public Class PrintTax1099G
                 bindingSource1.Sort = "TaxIdAndEntityName ASC"
             End If
 
-            searchCriteriaBottom = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & irsTax & ".ClientId as TaxIdAndEntityName " &
-                                   " From BusinessEntity bus, Recipient recip, " & irsTax & " where recip.RecipientEntityId = bus.Id And " &
-                                   " " & irsTax & ".RecipientId = recip.Id " &
-                                   " And " & irsTax & ".IsPrinted = 1 and recip.FilerId = " & id
+            searchCriteriaBottom = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+                                   " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And " &
+                                   " " & formTable & ".RecipientId = recip.Id " &
+                                   " And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id
             If isCorrected Then
-                searchCriteriaBottom += " And " & irsTax & ".IsCorrected = 1 "
+                searchCriteriaBottom += " And " & formTable & ".IsCorrected = 1 "
             Else
-                searchCriteriaBottom += " And " & irsTax & ".IsCorrected = 0 "
+                searchCriteriaBottom += " And " & formTable & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                searchCriteriaBottom += " And " & irsTax & ".IsEfile = " & isEfiled & " " &
+                searchCriteriaBottom += " And " & formTable & ".IsEfile = " & isEfiled & " " &
                                         sortBy
             Else
                 searchCriteriaBottom += sortBy

@@ -189,25 +189,25 @@ Public Class PrintTax1099Nec
             If sorting = "Company Name" Then
                 strOrderBy = " ORDER BY bus.EntityName2"
             End If
-            Dim quartervar As String = "IrsFormData1099Nec"
-            ' The table name is spliced into the SQL text, so quartervar must remain a fixed table
+            Dim formTable As String = "IrsFormData1099Nec"
+            ' The table name is spliced into the SQL text, so formTable must remain a fixed table
             ' name.
-            If quartervar <> String.Empty Then
-                sqlText = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" + extraSpaces + "' || " + quartervar + ".ClientId as TaxIdAndEntityName " _
-                 & " From BusinessEntity bus, Recipient recip, " + quartervar + " where recip.RecipientEntityId = bus.Id And " _
-                 & quartervar + ".RecipientId = recip.Id  And " + quartervar + ".IsPrinted = 0 and recip.FilerId = " & id
+            If formTable <> String.Empty Then
+                sqlText = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" + extraSpaces + "' || " + formTable + ".ClientId as TaxIdAndEntityName " _
+                 & " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id And " _
+                 & formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 0 and recip.FilerId = " & id
 
                 ' Corrected and original forms are listed separately; only rows matching
                 ' isCorrected appear.
                 If isCorrected = True Then
-                    sqlText += " And " + quartervar + ".IsCorrected = 1 "
+                    sqlText += " And " + formTable + ".IsCorrected = 1 "
                 Else
-                    sqlText += " And " + quartervar + ".IsCorrected = 0 "
+                    sqlText += " And " + formTable + ".IsCorrected = 0 "
                 End If
                 ' An isEfiled of 2 lists rows whatever their IsEfile value. Any other value must
                 ' match IsEfile exactly.
                 If isEfiled <> 2 Then
-                    sqlText += " And " + quartervar + ".IsEfile = " & isEfiled & " " + strOrderBy
+                    sqlText += " And " + formTable + ".IsEfile = " & isEfiled & " " + strOrderBy
                 Else
                     sqlText += strOrderBy
                 End If
@@ -250,16 +250,16 @@ Public Class PrintTax1099Nec
                     bindingSource1.Sort = "TaxIdAndEntityName ASC"
                 End If
 
-                sqlText = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" + extraSpaces + "' || " + quartervar + ".ClientId as TaxIdAndEntityName " _
-                 & " From BusinessEntity bus, Recipient recip, " + quartervar + " where recip.RecipientEntityId = bus.Id And  " _
-                 & quartervar + ".RecipientId = recip.Id  And " + quartervar + ".IsPrinted = 1 and recip.FilerId = " & id
+                sqlText = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" + extraSpaces + "' || " + formTable + ".ClientId as TaxIdAndEntityName " _
+                 & " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id And  " _
+                 & formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 1 and recip.FilerId = " & id
                 If isCorrected = True Then
-                    sqlText += " And " + quartervar + ".IsCorrected = 1 "
+                    sqlText += " And " + formTable + ".IsCorrected = 1 "
                 Else
-                    sqlText += " And " + quartervar + ".IsCorrected = 0 "
+                    sqlText += " And " + formTable + ".IsCorrected = 0 "
                 End If
                 If isEfiled <> 2 Then
-                    sqlText += " And " + quartervar + ".IsEfile = " & isEfiled & " " + strOrderBy
+                    sqlText += " And " + formTable + ".IsEfile = " & isEfiled & " " + strOrderBy
                 Else
                     sqlText += strOrderBy
                 End If

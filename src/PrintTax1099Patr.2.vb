@@ -129,21 +129,21 @@ Public Class PrintTax1099Patr
                 orderby = " ORDER BY bus.EntityName2"
             End If
 
-            Dim t As String = "IrsFormData1099Patr"
-            If t = String.Empty Then Exit Try
+            Dim formTable As String = "IrsFormData1099Patr"
+            If formTable = String.Empty Then Exit Try
 
-            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & space & "' || " & t & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & t &
-                " where recip.RecipientEntityId = bus.Id And " & t & ".RecipientId = recip.Id  And " & t & ".IsPrinted = 0 and recip.FilerId = " & CStr(id)
+            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & formTable &
+                " where recip.RecipientEntityId = bus.Id And " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & CStr(id)
 
             If isCorrected Then
-                sql = sql & " And " & t & ".IsCorrected = 1 "
+                sql = sql & " And " & formTable & ".IsCorrected = 1 "
             Else
-                sql = sql & " And " & t & ".IsCorrected = 0 "
+                sql = sql & " And " & formTable & ".IsCorrected = 0 "
             End If
             ' An isEfiled of 2 means no IsEfile filter. The corrected filter is always applied,
             ' either 1 or 0.
             If isEfiled <> 2 Then
-                sql = sql & " And " & t & ".IsEfile = " & isEfiled & " " & orderby
+                sql = sql & " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
             Else
                 sql = sql & orderby
             End If
@@ -188,16 +188,16 @@ Public Class PrintTax1099Patr
                 bs.Sort = "TaxIdAndEntityName ASC"
             End If
 
-            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & space & "' || " & t & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & t &
-                " where recip.RecipientEntityId = bus.Id And  " & t & ".RecipientId = recip.Id  And " & t & ".IsPrinted = 1 and recip.FilerId = " & CStr(id)
+            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & formTable &
+                " where recip.RecipientEntityId = bus.Id And  " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & CStr(id)
 
             If isCorrected Then
-                sql = sql & " And " & t & ".IsCorrected = 1 "
+                sql = sql & " And " & formTable & ".IsCorrected = 1 "
             Else
-                sql = sql & " And " & t & ".IsCorrected = 0 "
+                sql = sql & " And " & formTable & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                sql = sql & " And " & t & ".IsEfile = " & isEfiled & " " & orderby
+                sql = sql & " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
             Else
                 sql = sql & orderby
             End If

@@ -174,26 +174,26 @@ Public Class PrintTax1099Q
             If sorting = "Company Name" Then
                 Order = " ORDER BY bus.EntityName2"
             End If
-            Dim IrsFormData As String = "IrsFormData1099Q"
+            Dim formTable As String = "IrsFormData1099Q"
 
-            If IrsFormData <> String.Empty Then
+            If formTable <> String.Empty Then
                 whereClause = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
-                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + IrsFormData + ".ClientId as TaxIdAndEntityName " + _
-                    " From BusinessEntity bus, Recipient recip, " + IrsFormData + " where recip.RecipientEntityId = bus.Id " + _
-                    "And " + IrsFormData + ".RecipientId = recip.Id  And " + IrsFormData + ".IsPrinted = 0 and recip.FilerId = " & id
+                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + formTable + ".ClientId as TaxIdAndEntityName " + _
+                    " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id " + _
+                    "And " + formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 0 and recip.FilerId = " & id
 
                 ' Corrected and original forms are always listed separately; there is no
                 ' option for both.
                 If isCorrected Then
-                    whereClause = whereClause + " And " + IrsFormData + ".IsCorrected = 1 "
+                    whereClause = whereClause + " And " + formTable + ".IsCorrected = 1 "
                 Else
-                    whereClause = whereClause + " And " + IrsFormData + ".IsCorrected = 0 "
+                    whereClause = whereClause + " And " + formTable + ".IsCorrected = 0 "
                 End If
 
                 ' isEfiled = 2 drops the IsEfile condition and lists e-filed and non-e-filed
                 ' forms together; any other value must equal the stored IsEfile value.
                 If Not isEfiled = 2 Then
-                    whereClause = whereClause + " And " + IrsFormData + ".IsEfile = " & isEfiled & " " & Order
+                    whereClause = whereClause + " And " + formTable + ".IsEfile = " & isEfiled & " " & Order
                 Else
                     whereClause = whereClause + Order
                 End If
@@ -244,18 +244,18 @@ Public Class PrintTax1099Q
                 End If
 
                 sqlprocesstable = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
-             " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + IrsFormData + ".ClientId as TaxIdAndEntityName " + _
-                 " From BusinessEntity bus, Recipient recip, " + IrsFormData + " where recip.RecipientEntityId = bus.Id " + _
-                 "And  " + IrsFormData + ".RecipientId = recip.Id  And " + IrsFormData + ".IsPrinted = 1 and recip.FilerId = " & id
+             " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + formTable + ".ClientId as TaxIdAndEntityName " + _
+                 " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id " + _
+                 "And  " + formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 1 and recip.FilerId = " & id
 
                 If isCorrected Then
-                    sqlprocesstable = sqlprocesstable + " And " + IrsFormData + ".IsCorrected = 1 "
+                    sqlprocesstable = sqlprocesstable + " And " + formTable + ".IsCorrected = 1 "
                 Else
-                    sqlprocesstable = sqlprocesstable + " And " + IrsFormData + ".IsCorrected = 0 "
+                    sqlprocesstable = sqlprocesstable + " And " + formTable + ".IsCorrected = 0 "
                 End If
 
                 If Not isEfiled = 2 Then
-                    sqlprocesstable = sqlprocesstable + " And " + IrsFormData + ".IsEfile = " & isEfiled & " " & Order
+                    sqlprocesstable = sqlprocesstable + " And " + formTable + ".IsEfile = " & isEfiled & " " & Order
                 Else
                     sqlprocesstable = sqlprocesstable + Order
                 End If

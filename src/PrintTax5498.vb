@@ -81,13 +81,13 @@ Public Class PrintTax5498
 
         Try
             Dim str As String
-            Dim join As String
+            Dim formTable As String
             Dim sortstring As String
             Dim tiddb As String
             Dim decryptedTin As Object
             Dim blankspace As String
 
-            join = String.Empty
+            formTable = String.Empty
             sortstring = String.Empty
             blankspace = New String(" "c, 100)
 
@@ -97,9 +97,9 @@ Public Class PrintTax5498
             If sorting = "Last Name" Then sortstring = "ORDER BY bus.PersNameLast"
             If sorting = "Company Name" Then sortstring = "ORDER BY bus.EntityName2"
 
-            join = "IrsFormData5498"
+            formTable = "IrsFormData5498"
 
-            If join = String.Empty Then
+            If formTable = String.Empty Then
                 Exit Function
             End If
 
@@ -108,20 +108,20 @@ Public Class PrintTax5498
             str = _
                 "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " &
                 " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blankspace & "' || " & _
-                join & ".ClientId as TaxIdAndEntityName  " &
-                "From BusinessEntity bus, Recipient recip, " & join & " " &
+                formTable & ".ClientId as TaxIdAndEntityName  " &
+                "From BusinessEntity bus, Recipient recip, " & formTable & " " &
                 "where recip.RecipientEntityId = bus.Id And " & _
-                join & ".RecipientId = recip.Id  And " & join & ".IsPrinted = 0 " &
+                formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 0 " &
                 "and recip.FilerId = " & CStr(Id)
 
             ' Added before the sort clause so that ORDER BY stays at the end of the query.
             If isCorrected Then
-                str = str & " And " & join & ".IsCorrected = 1 "
+                str = str & " And " & formTable & ".IsCorrected = 1 "
             End If
 
             ' 2 means no IsEfile filter; any other value is compared with IsEfile as it is.
             If isEfiled <> 2 Then
-                str = str & " And " & join & ".IsEfile = " & isEfiled & " " & sortstring
+                str = str & " And " & formTable & ".IsEfile = " & isEfiled & " " & sortstring
             Else
                 str = str & " " & sortstring
             End If
@@ -177,18 +177,18 @@ Public Class PrintTax5498
             str = _
                 "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " &
                 " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blankspace & "' || " & _
-                join & ".ClientId as TaxIdAndEntityName  " &
-                "From BusinessEntity bus, Recipient recip, " & join & " " &
+                formTable & ".ClientId as TaxIdAndEntityName  " &
+                "From BusinessEntity bus, Recipient recip, " & formTable & " " &
                 "where recip.RecipientEntityId = bus.Id And " & _
-                " " & join & ".RecipientId = recip.Id  And " & join & ".IsPrinted = 1 " &
+                " " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 1 " &
                 "and recip.FilerId = " & CStr(Id)
 
             If isCorrected Then
-                str = str & " And " & join & ".IsCorrected = 1 "
+                str = str & " And " & formTable & ".IsCorrected = 1 "
             End If
 
             If isEfiled <> 2 Then
-                str = str & " And " & join & ".IsEfile = " & isEfiled & " " & sortstring
+                str = str & " And " & formTable & ".IsEfile = " & isEfiled & " " & sortstring
             Else
                 str = str & " " & sortstring
             End If

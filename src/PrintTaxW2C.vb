@@ -93,7 +93,7 @@ Public Class PrintTaxW2C
         Try
             Dim searchRec As String
             Dim space As String
-            Dim filerType As String = String.Empty
+            Dim formTable As String = String.Empty
             Dim sorted As String = String.Empty
             space = New String(" "c, 100)
             ' Any sort value not listed leaves sorted empty, so the query has no ORDER BY.
@@ -113,16 +113,16 @@ Public Class PrintTaxW2C
                 sorted = "ORDER BY bus.EntityName2"
             End If
 
-            filerType = "IrsFormDataW2C"
-            If filerType = String.Empty Then Exit Function
+            formTable = "IrsFormDataW2C"
+            If formTable = String.Empty Then Exit Function
             ' In SQL, '||' with a NULL gives NULL, and only Corr_MI is wrapped in ifnull. A
             ' missing corrected SSN or name makes RecipientTaxIdAndEntityName NULL.
             searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
-                    "bus.PersNameMiddle || '" & space & "' || " & filerType & ".ClientId as TaxIdAndEntityName , " &
-                    filerType & ".Corr_SSN  || ' - ' || " & filerType & ".Corr_LastName  || ' ' ||" & filerType & ".Corr_FirstName  || ' ' || " &
-                    "ifnull(" & filerType & ".Corr_MI,'') || '" & space & "' || " & filerType & ".ClientId as RecipientTaxIdAndEntityName  " &
-                    " From BusinessEntity bus, Recipient recip, " & filerType & " where recip.RecipientEntityId = bus.Id " &
-                    "And " & filerType & ".RecipientId = recip.Id  And " & filerType & ".IsPrinted = 0 and recip.FilerId = " & id
+                    "bus.PersNameMiddle || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName , " &
+                    formTable & ".Corr_SSN  || ' - ' || " & formTable & ".Corr_LastName  || ' ' ||" & formTable & ".Corr_FirstName  || ' ' || " &
+                    "ifnull(" & formTable & ".Corr_MI,'') || '" & space & "' || " & formTable & ".ClientId as RecipientTaxIdAndEntityName  " &
+                    " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " &
+                    "And " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & id
 
             ' The year filter is applied only when the text is exactly four characters. Any
             ' other length is ignored without notice.
@@ -167,11 +167,11 @@ Public Class PrintTaxW2C
 
             ' Same query as above, except that it selects rows with IsPrinted = 1.
             searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
-                     "bus.PersNameMiddle || '" & space & "' || " & filerType & ".ClientId as TaxIdAndEntityName , " &
-                     filerType & ".Corr_SSN  || ' - ' || " & filerType & ".Corr_LastName  || ' ' ||" & filerType & ".Corr_FirstName  || ' ' || " &
-                     "ifnull(" & filerType & ".Corr_MI,'') || '" & space & "' || " & filerType & ".ClientId as RecipientTaxIdAndEntityName  " &
-                     " From BusinessEntity bus, Recipient recip, " & filerType & " where recip.RecipientEntityId = bus.Id " &
-                     "And  " & filerType & ".RecipientId = recip.Id  And " & filerType & ".IsPrinted = 1 and recip.FilerId = " & id
+                     "bus.PersNameMiddle || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName , " &
+                     formTable & ".Corr_SSN  || ' - ' || " & formTable & ".Corr_LastName  || ' ' ||" & formTable & ".Corr_FirstName  || ' ' || " &
+                     "ifnull(" & formTable & ".Corr_MI,'') || '" & space & "' || " & formTable & ".ClientId as RecipientTaxIdAndEntityName  " &
+                     " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " &
+                     "And  " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id
 
             If yearCorrected <> String.Empty Then
                 If Len(yearCorrected) = 4 Then searchRec = searchRec & " AND (yearCorrected = '" & Replace(yearCorrected, "'", "''") & "')"
