@@ -69,8 +69,8 @@ Public Class PrintTax1099G
                                               searchtext As String, ByRef isCorrected As Boolean, ByRef isEfiled As Integer, ByRef searchtop As Boolean) As String
         Dim retVal As String = String.Empty
         Try
-            Dim searchCriteriaTop As String
-            Dim searchCriteriaBottom As String
+            Dim sqlNotPrinted As String
+            Dim sqlPrinted As String
             Dim extra As String = PrintTaxForms.ExtraSpaces
             Dim sortBy As String = String.Empty
             If sorting = "Select Sort Option" Then
@@ -95,21 +95,21 @@ Public Class PrintTax1099G
             End If
 
 
-            searchCriteriaTop = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+            sqlNotPrinted = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
                                      " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And " & formTable & ".RecipientId = recip.Id " &
                                      " And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & id
             If isCorrected Then
-                searchCriteriaTop += " And " & formTable & ".IsCorrected = 1 "
+                sqlNotPrinted += " And " & formTable & ".IsCorrected = 1 "
             Else
-                searchCriteriaTop += " And " & formTable & ".IsCorrected = 0 "
+                sqlNotPrinted += " And " & formTable & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                searchCriteriaTop += " And " & formTable & ".IsEfile = " & isEfiled & " " &
+                sqlNotPrinted += " And " & formTable & ".IsEfile = " & isEfiled & " " &
                                 sortBy
             Else
-                searchCriteriaTop += sortBy
+                sqlNotPrinted += sortBy
             End If
-            DtNotPrintRecipients = _currMdiHostVm.GetDetails(searchCriteriaTop)
+            DtNotPrintRecipients = _currMdiHostVm.GetDetails(sqlNotPrinted)
             For i As Integer = 0 To DtNotPrintRecipients.Rows.Count - 1
                 Dim inputTaxId As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
                 Dim decrypttaxId = DataEncryption.Decrypt(inputTaxId)
@@ -135,22 +135,22 @@ Public Class PrintTax1099G
                 bindingSource1.Sort = "TaxIdAndEntityName ASC"
             End If
 
-            searchCriteriaBottom = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+            sqlPrinted = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' ||  IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extra & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
                                    " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And " &
                                    " " & formTable & ".RecipientId = recip.Id " &
                                    " And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id
             If isCorrected Then
-                searchCriteriaBottom += " And " & formTable & ".IsCorrected = 1 "
+                sqlPrinted += " And " & formTable & ".IsCorrected = 1 "
             Else
-                searchCriteriaBottom += " And " & formTable & ".IsCorrected = 0 "
+                sqlPrinted += " And " & formTable & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                searchCriteriaBottom += " And " & formTable & ".IsEfile = " & isEfiled & " " &
+                sqlPrinted += " And " & formTable & ".IsEfile = " & isEfiled & " " &
                                         sortBy
             Else
-                searchCriteriaBottom += sortBy
+                sqlPrinted += sortBy
             End If
-            DtPrintedRecipients = _currMdiHostVm.GetDetails(searchCriteriaBottom)
+            DtPrintedRecipients = _currMdiHostVm.GetDetails(sqlPrinted)
             For j As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
                 Dim inputTaxId As String = DtPrintedRecipients.Rows(j)("TaxIdAndEntityName").ToString.Substring(0, 24)
                 Dim decrypttaxId = DataEncryption.Decrypt(inputTaxId)
