@@ -355,28 +355,28 @@ Public Class PrintTax1099Int
         ' into Dt2. The payer name comes from the first gathered row, and P_ADDRLN1 carries the
         ' row count after the NumberOfRecipients label.
         If Dt2.Rows.Count <> 0 AndAlso transid = "99" Then
-            Dim dtPrintOneRecipient As DataTable = Dt2.Copy
+            Dim gatheredRows As DataTable = Dt2.Copy
             Try
-                Dim payerName As String = dtPrintOneRecipient.Rows(0)("P_NAME").ToString + " " + dtPrintOneRecipient.Rows(0)("P_NAME2").ToString
-                Dim sNoOfRecipnt As String = dtPrintOneRecipient.Rows.Count.ToString
+                Dim payerName As String = gatheredRows.Rows(0)("P_NAME").ToString + " " + gatheredRows.Rows(0)("P_NAME2").ToString
+                Dim sNoOfRecipnt As String = gatheredRows.Rows.Count.ToString
 
                 ' SUM skips DBNull. For example 100.00, 250.50 and null sum to 350.50. With no
                 ' non-null values Compute returns DBNull, ToString gives "", and the column is
                 ' left unset.
-                Dim sumOf1 As String = dtPrintOneRecipient.Compute("SUM(InterestIncome)", "").ToString
-                Dim sumOf2 As String = dtPrintOneRecipient.Compute("SUM(EarlyWithdrawal)", "").ToString
-                Dim sumOf3 As String = dtPrintOneRecipient.Compute("SUM(USSavingsAndTreas)", "").ToString
-                Dim sumOf4 As String = dtPrintOneRecipient.Compute("SUM(FederalIncome)", "").ToString
-                Dim sumOf5 As String = dtPrintOneRecipient.Compute("SUM(Investment)", "").ToString
-                Dim sumOf6 As String = dtPrintOneRecipient.Compute("SUM(ForeignTax)", "").ToString
-                Dim sumOf7 As String = dtPrintOneRecipient.Compute("SUM(TaxExempt)", "").ToString
-                Dim sumOf8 As String = dtPrintOneRecipient.Compute("SUM(SpecifiedPrivate)", "").ToString
-                Dim sumOf9 As String = dtPrintOneRecipient.Compute("SUM(MarketDiscount)", "").ToString
-                Dim sumOf10 As String = dtPrintOneRecipient.Compute("SUM(BondPremium)", "").ToString
-                Dim sumOf11 As String = dtPrintOneRecipient.Compute("SUM(BondPremiumOnTreasury)", "").ToString
-                Dim sumOf12 As String = dtPrintOneRecipient.Compute("SUM(BondPremiumOnTaxExempt)", "").ToString
-                Dim sumOf13 As String = dtPrintOneRecipient.Compute("SUM(StateTaxWithheld1)", "").ToString
-                Dim sumOf14 As String = dtPrintOneRecipient.Compute("SUM(StateTaxWithheld2)", "").ToString
+                Dim sumOf1 As String = gatheredRows.Compute("SUM(InterestIncome)", "").ToString
+                Dim sumOf2 As String = gatheredRows.Compute("SUM(EarlyWithdrawal)", "").ToString
+                Dim sumOf3 As String = gatheredRows.Compute("SUM(USSavingsAndTreas)", "").ToString
+                Dim sumOf4 As String = gatheredRows.Compute("SUM(FederalIncome)", "").ToString
+                Dim sumOf5 As String = gatheredRows.Compute("SUM(Investment)", "").ToString
+                Dim sumOf6 As String = gatheredRows.Compute("SUM(ForeignTax)", "").ToString
+                Dim sumOf7 As String = gatheredRows.Compute("SUM(TaxExempt)", "").ToString
+                Dim sumOf8 As String = gatheredRows.Compute("SUM(SpecifiedPrivate)", "").ToString
+                Dim sumOf9 As String = gatheredRows.Compute("SUM(MarketDiscount)", "").ToString
+                Dim sumOf10 As String = gatheredRows.Compute("SUM(BondPremium)", "").ToString
+                Dim sumOf11 As String = gatheredRows.Compute("SUM(BondPremiumOnTreasury)", "").ToString
+                Dim sumOf12 As String = gatheredRows.Compute("SUM(BondPremiumOnTaxExempt)", "").ToString
+                Dim sumOf13 As String = gatheredRows.Compute("SUM(StateTaxWithheld1)", "").ToString
+                Dim sumOf14 As String = gatheredRows.Compute("SUM(StateTaxWithheld2)", "").ToString
 
                 Dim newRow As DataRow
                 newRow = Dt.NewRow
@@ -412,7 +412,7 @@ Public Class PrintTax1099Int
                 ' Runs even when building the row fails, so the next payer's totals never include
                 ' these rows.
                 Dt2.Clear()
-                dtPrintOneRecipient.Clear()
+                gatheredRows.Clear()
             End Try
         End If
     End Sub
