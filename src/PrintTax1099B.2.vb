@@ -370,25 +370,25 @@ finished:
             Exit Sub
         End If
 
-        Dim dummy As DataTable = Dt2.Copy
+        Dim gatheredRows As DataTable = Dt2.Copy
         Try
-            Dim PAYERS_name1 As String = dummy.Rows(0)("P_NAME").ToString + " " + dummy.Rows(0)("P_NAME2").ToString
+            Dim PAYERS_name1 As String = gatheredRows.Rows(0)("P_NAME").ToString + " " + gatheredRows.Rows(0)("P_NAME2").ToString
 
-            Dim recipientCount As String = dummy.Rows.Count.ToString
+            Dim recipientCount As String = gatheredRows.Rows.Count.ToString
             ' Compute returns DBNull when every value in the column is null, and ToString
             ' turns that into an empty string. Those totals are left null and print blank.
-            Dim proceed As String = dummy.Compute("SUM(Proceeds)", "").ToString
-            Dim cost As String = dummy.Compute("SUM(Costs)", "").ToString
-            Dim mark As String = dummy.Compute("SUM(Market)", "").ToString
-            Dim wash As String = dummy.Compute("SUM(WashSales)", "").ToString
-            Dim fed As String = dummy.Compute("SUM(FedTax)", "").ToString
-            Dim current As String = dummy.Compute("SUM(CurrentClosedContract)", "").ToString
-            Dim prior As String = dummy.Compute("SUM(PriorOpenContract)", "").ToString
-            Dim openCon As String = dummy.Compute("SUM(CurrentOpenContract)", "").ToString
-            Dim agg As String = dummy.Compute("SUM(AggregateProfit)", "").ToString
-            Dim barter As String = dummy.Compute("SUM(Bartering)", "").ToString
-            Dim stax1 As String = dummy.Compute("SUM(StateTax1)", "").ToString
-            Dim stax2 As String = dummy.Compute("SUM(StateTax2)", "").ToString
+            Dim proceed As String = gatheredRows.Compute("SUM(Proceeds)", "").ToString
+            Dim cost As String = gatheredRows.Compute("SUM(Costs)", "").ToString
+            Dim mark As String = gatheredRows.Compute("SUM(Market)", "").ToString
+            Dim wash As String = gatheredRows.Compute("SUM(WashSales)", "").ToString
+            Dim fed As String = gatheredRows.Compute("SUM(FedTax)", "").ToString
+            Dim current As String = gatheredRows.Compute("SUM(CurrentClosedContract)", "").ToString
+            Dim prior As String = gatheredRows.Compute("SUM(PriorOpenContract)", "").ToString
+            Dim openCon As String = gatheredRows.Compute("SUM(CurrentOpenContract)", "").ToString
+            Dim agg As String = gatheredRows.Compute("SUM(AggregateProfit)", "").ToString
+            Dim barter As String = gatheredRows.Compute("SUM(Bartering)", "").ToString
+            Dim stax1 As String = gatheredRows.Compute("SUM(StateTax1)", "").ToString
+            Dim stax2 As String = gatheredRows.Compute("SUM(StateTax2)", "").ToString
 
             ' NewRow needs Dt to already have its columns. With no columns the first
             ' assignment throws, and the Catch only shows the message.
@@ -464,7 +464,7 @@ finished:
         Finally
             ' Cleared even on failure, so the next batch's totals start from no rows.
             Dt2.Clear()
-            dummy.Clear()
+            gatheredRows.Clear()
         End Try
 
     End Sub
@@ -527,9 +527,9 @@ finished:
             ' Rows are copied out before the shared Dt is cleared below, and GetTaxData reads
             ' only this copy. Clear keeps the columns, so later merges and NewRow calls still
             ' see the schema.
-            Dim dummy As DataTable = Dt.Copy
+            Dim dtCopy As DataTable = Dt.Copy
 
-            _dataset1.Tables.Add(dummy)
+            _dataset1.Tables.Add(dtCopy)
             ' Non-numeric offsets throw here, and the Catch then sets BPrintError and clears
             ' Dt.
             Dim iLeftRight As Integer = CType(leftright, Integer)
