@@ -386,20 +386,18 @@ Public Class PrintTax1099Div : Inherits BaseVM
 
     Public Sub PrintOnSecondForm(ByRef addPrint As String)
         Try
-            Dim isVoid1098 As Boolean = True
-            Dim isVoid1099 As Boolean = False
             Dim addPrintPayer As Integer = 0
             Dim newrowToAdd As DataRow = Dt.NewRow()
             ' AddPrint must match TwoUpKeepPrint (not void) or TwoUpVoidPrint (void). Any other
             ' value leaves IsVoid null, and CBool("") in GetTaxData then throws during printing.
             If addPrint = PrintTaxForms.TwoUpKeepPrint Then
-                newrowToAdd("IsVoid") = isVoid1099
+                newrowToAdd("IsVoid") = False
             ElseIf addPrint = PrintTaxForms.TwoUpVoidPrint Then
-                newrowToAdd("IsVoid") = isVoid1098
+                newrowToAdd("IsVoid") = True
             End If
-            newrowToAdd("FATCA") = isVoid1099
-            newrowToAdd("TIN_2") = isVoid1099
-            newrowToAdd("IsCorrected") = isVoid1099
+            newrowToAdd("FATCA") = False
+            newrowToAdd("TIN_2") = False
+            newrowToAdd("IsCorrected") = False
             ' The blank companion form goes in at index 0 and PrintIndex becomes 1. Print1099Div
             ' then fills only the second index field with the year.
             Dt.Rows.InsertAt(newrowToAdd, addPrintPayer)
