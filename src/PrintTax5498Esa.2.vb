@@ -143,25 +143,25 @@ Public Class PrintTax5498Esa
         Try
             Dim table As String
             Dim sql As String
-            Dim bes As String = String.Empty
+            Dim orderBy As String = String.Empty
             ' The 100 spaces put ClientId far to the right of the name in the display text,
             ' but it stays part of the text the search filter matches.
             Dim spaces As New String(" ", 100)
-            ' A sorting value matching none of these leaves bes empty and the query unordered.
+            ' A sorting value matching none of these leaves orderBy empty and the query unordered.
             If sorting = "Select Sort Option" Then
-                bes = " ORDER BY bus.TaxId"
+                orderBy = " ORDER BY bus.TaxId"
             End If
             If sorting = "TIN" Then
-                bes = " ORDER BY bus.TaxId"
+                orderBy = " ORDER BY bus.TaxId"
             End If
             If sorting = "First Name" Then
-                bes = " ORDER BY bus.PersNameFirst"
+                orderBy = " ORDER BY bus.PersNameFirst"
             End If
             If sorting = "Last Name" Then
-                bes = " ORDER BY bus.PersNameLast"
+                orderBy = " ORDER BY bus.PersNameLast"
             End If
             If sorting = "Company Name" Then
-                bes = " ORDER BY bus.EntityName2"
+                orderBy = " ORDER BY bus.EntityName2"
             End If
 
             table = "IrsFormData5498Esa"
@@ -184,12 +184,12 @@ Public Class PrintTax5498Esa
                 sql &= " And " & table & ".IsCorrected = 0 "
             End If
             ' An isEfiled of 2 drops the e-file condition; any other value is compared with
-            ' IsEfile. The ORDER BY in bes must stay last, so new conditions go before these
+            ' IsEfile. The orderBy clause must stay last, so new conditions go before these
             ' lines.
             If isEfiled <> 2 Then
-                sql &= " And " & table & ".IsEfile = " & isEfiled & " " & bes
+                sql &= " And " & table & ".IsEfile = " & isEfiled & " " & orderBy
             Else
-                sql &= bes
+                sql &= orderBy
             End If
 
             DtNotPrintRecipients = _currMdiHostVm.GetDetails(sql)
@@ -248,9 +248,9 @@ Public Class PrintTax5498Esa
                 sql &= " And " & table & ".IsCorrected = 0 "
             End If
             If isEfiled <> 2 Then
-                sql &= " And " & table & ".IsEfile = " & isEfiled & " " & bes
+                sql &= " And " & table & ".IsEfile = " & isEfiled & " " & orderBy
             Else
-                sql &= bes
+                sql &= orderBy
             End If
 
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sql)
