@@ -613,10 +613,10 @@ Public Class PrintTax1099Ltc
 
 	Public Sub Print1099Ltc(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef bottomposition As String, ByRef printOption As String)
 
-		Dim resultA As New FireFormPDF.Forms2022.Print_5190_LLTCA_1099LTC_2022_OUTPUT
-		Dim resultB As New FireFormPDF.Forms2022.Print_5191_LLTCB_1099LTC_2022_OUTPUT
-		Dim resultC As New FireFormPDF.Forms2022.Print_5192_LLTCC_1099LTC_2022_OUTPUT
-		Dim resultD As New FireFormPDF.Forms2022.Print_5193_LLTCD_1099LTC_2022_OUTPUT
+		Dim copyAForm As New FireFormPDF.Forms2022.Print_5190_LLTCA_1099LTC_2022_OUTPUT
+		Dim copyBForm As New FireFormPDF.Forms2022.Print_5191_LLTCB_1099LTC_2022_OUTPUT
+		Dim copyCForm As New FireFormPDF.Forms2022.Print_5192_LLTCC_1099LTC_2022_OUTPUT
+		Dim copyDForm As New FireFormPDF.Forms2022.Print_5193_LLTCD_1099LTC_2022_OUTPUT
 
 		Try
 
@@ -670,7 +670,7 @@ Public Class PrintTax1099Ltc
 
 
 						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
-						Dim pdf As Stream = resultA.PrintToPDF(orderedFormsData, printParams)
+						Dim pdf As Stream = copyAForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
 						' Rewinds in case PrintToPDF left the stream positioned at its end,
@@ -689,7 +689,7 @@ Public Class PrintTax1099Ltc
 
 
 						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
-						Dim pdf As Stream = resultB.PrintToPDF(orderedFormsData, printParams)
+						Dim pdf As Stream = copyBForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
 						pdf.Seek(0, SeekOrigin.Begin)
@@ -706,7 +706,7 @@ Public Class PrintTax1099Ltc
 
 
 						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
-						Dim pdf As Stream = resultC.PrintToPDF(orderedFormsData, printParams)
+						Dim pdf As Stream = copyCForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
 						pdf.Seek(0, SeekOrigin.Begin)
@@ -723,7 +723,7 @@ Public Class PrintTax1099Ltc
 
 
 						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
-						Dim pdf As Stream = resultD.PrintToPDF(orderedFormsData, printParams)
+						Dim pdf As Stream = copyDForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
 						pdf.Seek(0, SeekOrigin.Begin)
@@ -738,16 +738,16 @@ Public Class PrintTax1099Ltc
 				End If
 			Else
 				If copy = "A" Then
-					resultA.Print(orderedFormsData, printParams)
+					copyAForm.Print(orderedFormsData, printParams)
 				End If
 				If copy = "B" Then
-					resultB.Print(orderedFormsData, printParams)
+					copyBForm.Print(orderedFormsData, printParams)
 				End If
 				If copy = "C" Then
-					resultC.Print(orderedFormsData, printParams)
+					copyCForm.Print(orderedFormsData, printParams)
 				End If
 				If copy = "D" Then
-					resultD.Print(orderedFormsData, printParams)
+					copyDForm.Print(orderedFormsData, printParams)
 				End If
 			End If
 			MyMsg.FlushMemory()

@@ -652,9 +652,9 @@ Public Class PrintTax5498Sa
 
     Public Sub Print5498Sa(ByRef output As String, ByRef copy As String, ByRef topmargin As String, ByRef leftright As String, ByRef bottomposition As String, ByRef printOption As String)
         Dim strPdfFileName As String
-        Dim coming5a As New Print_5133_L58SAA_5498SA_2022_OUTPUT
-        Dim coming5b As New Print_5134_L58SAB_5498SA_2022_OUTPUT
-        Dim coming5c As New Print_5135_L58SAC_5498SA_2022_OUTPUT
+        Dim copyAForm As New Print_5133_L58SAA_5498SA_2022_OUTPUT
+        Dim copyBForm As New Print_5134_L58SAB_5498SA_2022_OUTPUT
+        Dim copyCForm As New Print_5135_L58SAC_5498SA_2022_OUTPUT
 
         Try
             ' After a failed print this call is used up by resetting the flag and clearing the
@@ -703,7 +703,7 @@ Public Class PrintTax5498Sa
                     Try
                         strPdfFileName = "5498Sa_Copy_A.PDF"
                         Dim NewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdfFileName))
-                        Using AStream As Stream = coming5a.PrintToPDF(forms, prtParam)
+                        Using AStream As Stream = copyAForm.PrintToPDF(forms, prtParam)
 
                             Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
                                 Threading.Thread.Sleep(500)
@@ -722,7 +722,7 @@ Public Class PrintTax5498Sa
                     Try
                         strPdfFileName = "5498Sa_Copy_B.PDF"
                         Dim NewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdfFileName))
-                        Using AStream As Stream = coming5b.PrintToPDF(forms, prtParam)
+                        Using AStream As Stream = copyBForm.PrintToPDF(forms, prtParam)
 
                             Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
 
@@ -743,7 +743,7 @@ Public Class PrintTax5498Sa
                     Try
                         strPdfFileName = "5498Sa_Copy_C.PDF"
                         Dim NewFileName = PrintTaxForms.FileExistIncrementer(Path.Combine(TempFolderPath, strPdfFileName))
-                        Using AStream As Stream = coming5c.PrintToPDF(forms, prtParam)
+                        Using AStream As Stream = copyCForm.PrintToPDF(forms, prtParam)
 
                             Using fileStream As FileStream = System.IO.File.Create(Path.Combine(TempFolderPath, NewFileName))
 
@@ -761,13 +761,13 @@ Public Class PrintTax5498Sa
                 End If
             Else
                 If copy = "A" Then
-                    coming5a.Print(forms, prtParam)
+                    copyAForm.Print(forms, prtParam)
                 End If
                 If copy = "B" Then
-                    coming5b.Print(forms, prtParam)
+                    copyBForm.Print(forms, prtParam)
                 End If
                 If copy = "C" Then
-                    coming5c.Print(forms, prtParam)
+                    copyCForm.Print(forms, prtParam)
                 End If
             End If
             MyMsg.FlushMemory()
