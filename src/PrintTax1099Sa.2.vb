@@ -109,11 +109,11 @@ Public Class PrintTax1099Sa
 
         Try
 
-            Dim s1 = (From form In Context.lkupCountries
+            Dim countryName = (From form In Context.lkupCountries
                       Where form.Code = countryCode
                       Select form.Name).FirstOrDefault()
 
-            If s1.ToString <> Nothing Then
+            If countryName.ToString <> Nothing Then
                 If countryCode = "UK" Then
                 End If
 
@@ -136,12 +136,12 @@ Public Class PrintTax1099Sa
     Public Function GetProvince(ByVal provindeCode As String) As String
 
         Try
-            Dim s1 = (From form In Context.lkupStateOrProvinces
+            Dim provinceName = (From form In Context.lkupStateOrProvinces
                     Where form.StateOrProvinceCode = provindeCode
                     Select form.Name).FirstOrDefault().ToString()
 
-            If s1 IsNot Nothing Then
-                Return s1
+            If provinceName IsNot Nothing Then
+                Return provinceName
             End If
 
             Return provindeCode
@@ -527,7 +527,7 @@ Public Class PrintTax1099Sa
         Try
 
             ' The payer name for the totals row comes from the first accumulated row only.
-            Dim strPlayerName As String = dtTmp.Rows(0)("P_NAME").ToString & " " & dtTmp.Rows(0)("P_NAME2").ToString
+            Dim payerName As String = dtTmp.Rows(0)("P_NAME").ToString & " " & dtTmp.Rows(0)("P_NAME2").ToString
 
             Dim recipientCount As String = dtTmp.Rows.Count.ToString
 
@@ -539,7 +539,7 @@ Public Class PrintTax1099Sa
 
             Dim drPayer As DataRow = Dt.NewRow
 
-            drPayer("P_NAME") = strPlayerName.Trim
+            drPayer("P_NAME") = payerName.Trim
             drPayer("P_NAME2") = String.Empty
             ' The address line carries the recipient count. With 3 rows in Dt2 it reads
             ' NumberOfRecipients followed by " 3".
