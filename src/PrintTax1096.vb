@@ -294,43 +294,43 @@ Public Class PrintTax1096
 
             Dim sqlParameterAll As SqlParameter() = New SqlParameter(3) {}
             Dim sqlParameterFiedBy As SqlParameter() = New SqlParameter(4) {}
-            Dim si As Integer
-            Dim yes As Integer
+            Dim isEfiled As Integer
+            Dim isCorrected As Integer
 
             If isCorrect = False Then
-                yes = 0
+                isCorrected = 0
 
             Else
-                yes = 1
+                isCorrected = 1
             End If
 
             If notEfileFiling = 1 Then
-                si = 1
+                isEfiled = 1
             End If
             If notEfileFiling = 0 Then
-                si = 0
+                isEfiled = 0
             End If
             If notEfileFiling = 2 Then
-                si = 2
+                isEfiled = 2
             End If
             sqlParameterAll(0) = New SqlParameter("@FilerId", filerId)
             sqlParameterAll(1) = New SqlParameter("@FormType", taxform)
-            sqlParameterAll(2) = New SqlParameter("@Corrected", yes)
+            sqlParameterAll(2) = New SqlParameter("@Corrected", isCorrected)
 
             sqlParameterFiedBy(0) = New SqlParameter("@FilerId", filerId)
             sqlParameterFiedBy(1) = New SqlParameter("@FormType", taxform)
-            sqlParameterFiedBy(2) = New SqlParameter("@GetFormType", si)
-            sqlParameterFiedBy(3) = New SqlParameter("@Corrected", yes)
+            sqlParameterFiedBy(2) = New SqlParameter("@GetFormType", isEfiled)
+            sqlParameterFiedBy(3) = New SqlParameter("@Corrected", isCorrected)
 
-            Dim x As DataSet
+            Dim ds As DataSet
             If notEfileFiling <> 2 Then
-                x = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "Get1096DataByMethod", sqlParameterFiedBy)
+                ds = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "Get1096DataByMethod", sqlParameterFiedBy)
 
             Else
-                x = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "Get1096DataForAll", sqlParameterAll)
+                ds = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "Get1096DataForAll", sqlParameterAll)
             End If
 
-            DtTax = x.Tables(0)
+            DtTax = ds.Tables(0)
 
             Return DtTax
 
