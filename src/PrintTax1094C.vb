@@ -123,18 +123,18 @@ Public Class PrintTax1094C
             For i As Integer = 0 To DtNotPrintRecipients.Rows.Count - 1
                 ' The first 24 characters are taken as the encrypted TaxId. A shorter display
                 ' string throws here, and the Catch below reports it.
-                Dim strSSN As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
-                Dim out = LanraNix.Utilities.DataEncryption.Decrypt(strSSN)
+                Dim encryptedTaxId As String = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
+                Dim decryptedTaxId = LanraNix.Utilities.DataEncryption.Decrypt(encryptedTaxId)
                 ' Replace swaps every occurrence of the cipher text, not only the leading one.
-                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(strSSN, out)
+                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId)
             Next i
 
-            Dim borefiledata As DataSet = New DataSet
-            borefiledata.Tables.Add(DtNotPrintRecipients)
+            Dim ds As DataSet = New DataSet
+            ds.Tables.Add(DtNotPrintRecipients)
 
             Dim bsourceNotPrintRecipients As BindingSource = New BindingSource()
 
-            bsourceNotPrintRecipients.DataSource = borefiledata.Tables(0)
+            bsourceNotPrintRecipients.DataSource = ds.Tables(0)
 
             lstTop.ValueMember = "Id"
             lstTop.DisplayMember = "TaxIdAndEntityName"
@@ -161,15 +161,15 @@ Public Class PrintTax1094C
             DtPrintedRecipients = Me._currMdiHostVm.GetDetails(sqlCommand)
 
             For i As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
-                Dim strSSN As String = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
-                Dim out = LanraNix.Utilities.DataEncryption.Decrypt(strSSN)
-                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(strSSN, out)
+                Dim encryptedTaxId As String = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Substring(0, 24)
+                Dim decryptedTaxId = LanraNix.Utilities.DataEncryption.Decrypt(encryptedTaxId)
+                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString().Replace(encryptedTaxId, decryptedTaxId)
             Next i
 
 
-            borefiledata.Tables.Add(DtPrintedRecipients)
+            ds.Tables.Add(DtPrintedRecipients)
             Dim bsourcePrintedRecipients As BindingSource = New BindingSource()
-            bsourcePrintedRecipients.DataSource = borefiledata.Tables(1)
+            bsourcePrintedRecipients.DataSource = ds.Tables(1)
 
             lstbottom.ValueMember = "Id"
             lstbottom.DisplayMember = "TaxIdAndEntityName"
