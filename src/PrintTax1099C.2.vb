@@ -160,11 +160,11 @@ Public Class PrintTax1099C
                 ' The first 24 characters are taken as the encrypted TaxId, which the query puts
                 ' at the start of the display text. A shorter text throws, and the outer catch
                 ' shows the message with the lists left unbound.
-                Dim old = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim cur = DataEncryption.Decrypt(old)
+                Dim encryptedTaxId = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
                 ' Replace swaps the ciphertext for the plain TaxId. One pass then turns the double
                 ' spaces left by empty name parts into single ones.
-                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(old, cur).Replace("  ", " ")
+                DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName") = DtNotPrintRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(encryptedTaxId, decryptedTaxId).Replace("  ", " ")
             Next
 
             ds = New DataSet
@@ -222,9 +222,9 @@ Public Class PrintTax1099C
             DtPrintedRecipients = _currMdiHostVm.GetDetails(sqlState)
 
             For i As Integer = 0 To DtPrintedRecipients.Rows.Count - 1
-                Dim old = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
-                Dim cur = DataEncryption.Decrypt(old)
-                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(old, cur).Replace("  ", " ")
+                Dim encryptedTaxId = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Substring(0, 24)
+                Dim decryptedTaxId = DataEncryption.Decrypt(encryptedTaxId)
+                DtPrintedRecipients.Rows(i)("TaxIdAndEntityName") = DtPrintedRecipients.Rows(i)("TaxIdAndEntityName").ToString.Replace(encryptedTaxId, decryptedTaxId).Replace("  ", " ")
             Next
 
             ds.Tables.Add(DtPrintedRecipients)
@@ -350,19 +350,19 @@ Public Class PrintTax1099C
     Public Sub PrintLast4Ssn()
         Try
             Dim rSsn As String
-            Dim theRest As String = String.Empty
+            Dim maskedSsn As String = String.Empty
 
             For i As Integer = 0 To Dt.Rows.Count - 1
                 rSsn = Dt.Rows(i).Item("R_SSN").ToString()
-                theRest = String.Empty
+                maskedSsn = String.Empty
 
                 If (Len(rSsn) = 11) AndAlso (rSsn.Substring(0, 3) <> "000") Then
-                    theRest = "***-**-" & StringUtil.GetRight(rSsn, 4)
+                    maskedSsn = "***-**-" & StringUtil.GetRight(rSsn, 4)
                 ElseIf (Len(rSsn) = 10) AndAlso (rSsn.Substring(0, 2) <> "00") Then
-                    theRest = "**-***" & StringUtil.GetRight(rSsn, 4)
+                    maskedSsn = "**-***" & StringUtil.GetRight(rSsn, 4)
                 End If
 
-                Dt.Rows(i).Item("R_SSN") = theRest
+                Dt.Rows(i).Item("R_SSN") = maskedSsn
             Next
 
 
