@@ -492,42 +492,42 @@ Outahere:
             _bVoid = True
             Dim payerName As String
             Dim recipientCount As String
-            Dim _1Ws As String, _2WS As String, _3WS As String, _4WS As String, _5WS As String, _6WS As String
+            Dim sumFedTax As String, sumNonEmpComp As String, sumStateTax1 As String, sumStateTax2 As String, sumStateIncome1 As String, sumStateIncome2 As String
             payerName = dtTotal.Rows(0).Item("P_NAME").ToString + " " + dtTotal.Rows(0).Item("P_NAME2").ToString
             recipientCount = dtTotal.Rows.Count.ToString
 
             ' Compute returns DBNull when a column has no non-null values, and its ToString is
             ' empty, so those totals are left unset below. Example: Non_Emp values 1200 and 800
             ' give "2000", and recipientCount is "2".
-            _1Ws = dtTotal.Compute("SUM(FEDTX_WH)", "").ToString  ' SUM Federal Tax Withheld
-            _2WS = dtTotal.Compute("SUM(Non_Emp)", "").ToString  '  SUM Totl Non_Employee Comp.
-            _3WS = dtTotal.Compute("SUM(STATETX1)", "").ToString ' SUM State Tax Withheld for Box A
-            _4WS = dtTotal.Compute("SUM(STATETX2)", "").ToString ' SUM State Tax Withheld for Box B
-            _5WS = dtTotal.Compute("SUM(STATEINC1)", "").ToString ' SUM State Income for Box A
-            _6WS = dtTotal.Compute("SUM(STATEINC2)", "").ToString ' SUM State Income for Box B
+            sumFedTax = dtTotal.Compute("SUM(FEDTX_WH)", "").ToString  ' SUM Federal Tax Withheld
+            sumNonEmpComp = dtTotal.Compute("SUM(Non_Emp)", "").ToString  '  SUM Totl Non_Employee Comp.
+            sumStateTax1 = dtTotal.Compute("SUM(STATETX1)", "").ToString ' SUM State Tax Withheld for Box A
+            sumStateTax2 = dtTotal.Compute("SUM(STATETX2)", "").ToString ' SUM State Tax Withheld for Box B
+            sumStateIncome1 = dtTotal.Compute("SUM(STATEINC1)", "").ToString ' SUM State Income for Box A
+            sumStateIncome2 = dtTotal.Compute("SUM(STATEINC2)", "").ToString ' SUM State Income for Box B
             Dim tdr As DataRow = Dt.NewRow()
             tdr("P_NAME") = payerName.Trim
             tdr("P_NAME2") = String.Empty
             ' The first address line carries the recipient count, as the label followed by " 2"
             ' for two recipients.
             tdr("P_ADDRLN1") = PrintTaxForms.NumberOfRecipients + " " + recipientCount
-            If _1Ws <> "" Then
-                tdr("FEDTX_WH") = _1Ws
+            If sumFedTax <> "" Then
+                tdr("FEDTX_WH") = sumFedTax
             End If
-            If _2WS <> "" Then
-                tdr("Non_Emp") = _2WS
+            If sumNonEmpComp <> "" Then
+                tdr("Non_Emp") = sumNonEmpComp
             End If
-            If _3WS <> "" Then
-                tdr("STATETX1") = _3WS
+            If sumStateTax1 <> "" Then
+                tdr("STATETX1") = sumStateTax1
             End If
-            If _4WS <> "" Then
-                tdr("STATETX2") = _4WS
+            If sumStateTax2 <> "" Then
+                tdr("STATETX2") = sumStateTax2
             End If
-            If _5WS <> "" Then
-                tdr("STATEINC1") = _5WS
+            If sumStateIncome1 <> "" Then
+                tdr("STATEINC1") = sumStateIncome1
             End If
-            If _6WS <> "" Then
-                tdr("STATEINC2") = _6WS
+            If sumStateIncome2 <> "" Then
+                tdr("STATEINC2") = sumStateIncome2
             End If
 
 
