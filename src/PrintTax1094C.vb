@@ -65,7 +65,7 @@ Public Class PrintTax1094C
 
     Public Function PopulateRecipientsForPrinting(ByRef id As Integer, ByRef lstTop As ListBox, ByRef lstbottom As ListBox, ByRef taxform As String, ByRef sorting As String, ByRef searchtext As String, ByRef isCorrected As Boolean, ByRef methodFiling As String, ByRef searchtop As Boolean) As String
         Try
-            Dim formnames As String = String.Empty
+            Dim formTable As String = String.Empty
             Dim sqlOrderClause As String = String.Empty
             Dim sqlCommand As String
             Dim strspace As String
@@ -93,17 +93,17 @@ Public Class PrintTax1094C
                 sqlOrderClause = "ORDER BY bus.EntityName2"
             End If
 
-            formnames = "IrsFormData1095C"
+            formTable = "IrsFormData1095C"
 
-            If formnames = String.Empty Then
+            If formTable = String.Empty Then
                 Exit Function
             End If
 
             ' Rows still to print are those with TaxYear SoftwareTaxYear; SetNotPrinted1094C writes that
             ' value back. The 100 spaces push ClientId past the visible width of the list
             ' text.
-            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formnames & ".ClientId as TaxIdAndEntityName " _
-                   & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = " & SoftwareTaxYear & " And " & formnames & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = " & -isCorrected & " "
+            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
+                   & " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And " & formTable & ".RecipientId = recip.Id  And " & formTable & ".TaxYear = " & SoftwareTaxYear & " And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formTable & ".IsCorrected = " & -isCorrected & " "
 
 
 
@@ -147,8 +147,8 @@ Public Class PrintTax1094C
             ' Printed rows are those whose TaxYear was set to 94 by SetPrinted1094C. Apart
             ' from that, this query matches the one above, so each row appears in only one
             ' list.
-            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formnames & ".ClientId as TaxIdAndEntityName " _
-                & " From BusinessEntity bus, Recipient recip, " & formnames & " where recip.RecipientEntityId = bus.Id And  " & formnames & ".RecipientId = recip.Id  And " & formnames & ".TaxYear = 94 And " & formnames & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formnames & ".IsCorrected = " & -isCorrected & " "
+            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
+                & " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And  " & formTable & ".RecipientId = recip.Id  And " & formTable & ".TaxYear = 94 And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formTable & ".IsCorrected = " & -isCorrected & " "
 
             If methodFiling = "Paper" Then
                 sqlCommand = sqlCommand + " AND IsEfile = 0"

@@ -92,7 +92,7 @@ Public Class PrintTax1099C
 
         Try
             Dim sqlState As String
-            Dim tableId As String
+            Dim formTable As String
             Dim orderby As String = String.Empty
             Dim extraSpaces As String
             Dim ds As DataSet
@@ -123,32 +123,32 @@ Public Class PrintTax1099C
                 orderby = " ORDER BY bus.EntityName2"
             End If
 
-            tableId = "IrsFormData1099c"
+            formTable = "IrsFormData1099c"
 
-            If tableId = String.Empty Then
+            If formTable = String.Empty Then
                 Return retStr
             End If
 
             sqlState = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' || " _
-                        & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & tableId & ".ClientId as TaxIdAndEntityName " _
+                        & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
                         & " From BusinessEntity bus, Recipient recip, " _
-                        & tableId _
+                        & formTable _
                         & " where recip.RecipientEntityId = bus.Id And " _
-                        & tableId & ".RecipientId = recip.Id " _
-                        & " And " & tableId & ".IsPrinted = 0" _
+                        & formTable & ".RecipientId = recip.Id " _
+                        & " And " & formTable & ".IsPrinted = 0" _
                         & " and recip.FilerId = " & id
 
             ' Corrected and original forms are listed separately, never together.
             If isCorrected Then
-                sqlState = sqlState + " And " & tableId & ".IsCorrected = 1 "
+                sqlState = sqlState + " And " & formTable & ".IsCorrected = 1 "
             Else
-                sqlState = sqlState + " And " & tableId & ".IsCorrected = 0 "
+                sqlState = sqlState + " And " & formTable & ".IsCorrected = 0 "
             End If
 
             ' An isEfiled of 2 drops the e-file filter. Any other value must match IsEfile
             ' exactly.
             If isEfiled <> 2 Then
-                sqlState = sqlState & " And " & tableId & ".IsEfile = " & isEfiled & " " & orderby
+                sqlState = sqlState & " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
             Else
                 sqlState = sqlState & orderby
             End If
@@ -198,22 +198,22 @@ Public Class PrintTax1099C
 
             'selected form is already printed
             sqlState = "Select recip.Id as Id, bus.TaxId || ' - ' || IfNull(bus.PersNameLast, '') || ' ' || IfNull(bus.PersNameFirst, '') || ' ' || " _
-                     & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & tableId & ".ClientId as TaxIdAndEntityName " _
+                     & " IfNull(bus.PersNameMiddle, '') || '  ' || IfNull(bus.EntityName2, '') || '" & extraSpaces & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
                      & " From BusinessEntity bus, Recipient recip, " _
-                     & tableId _
+                     & formTable _
                      & " where recip.RecipientEntityId = bus.Id And  " _
-                     & tableId & ".RecipientId = recip.Id " _
-                     & " And " & tableId & ".IsPrinted = 1" _
+                     & formTable & ".RecipientId = recip.Id " _
+                     & " And " & formTable & ".IsPrinted = 1" _
                      & " and recip.FilerId = " & id
 
             If isCorrected Then
-                sqlState = sqlState + " And " & tableId & ".IsCorrected = 1 "
+                sqlState = sqlState + " And " & formTable & ".IsCorrected = 1 "
             Else
-                sqlState = sqlState + " And " & tableId & ".IsCorrected = 0 "
+                sqlState = sqlState + " And " & formTable & ".IsCorrected = 0 "
             End If
 
             If isEfiled <> 2 Then
-                sqlState = sqlState & " And " & tableId & ".IsEfile = " & isEfiled & " " & orderby
+                sqlState = sqlState & " And " & formTable & ".IsEfile = " & isEfiled & " " & orderby
             Else
                 sqlState = sqlState & orderby
             End If
