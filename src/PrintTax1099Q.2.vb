@@ -82,10 +82,10 @@ Public Class PrintTax1099Q
 
     Public Function GetCountry(ByVal countryCode As String) As String
         Try
-            Dim provinceText = (From form In context.lkupCountries
+            Dim countryName = (From form In context.lkupCountries
                                 Where (form.Code = countryCode)
                                 Select form.Name).FirstOrDefault
-            If provinceText.ToString() IsNot Nothing Then
+            If countryName.ToString() IsNot Nothing Then
                 If countryCode = "UK" Then
                     countryCode = countryCode
                     Return countryCode
