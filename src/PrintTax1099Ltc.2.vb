@@ -659,17 +659,17 @@ Public Class PrintTax1099Ltc
 			.PrePrintedSizeOffset = New Drawing.Point(0, 0)}
 
 
-			Dim trantype As String
+			Dim strPdfFileName As String
 
 			' Any output other than "View" sends the form to the printer. A copy other than
 			' A–D produces nothing.
 			If output = "View" Then
 				If copy = "A" Then
 					Try
-						trantype = "1099Ltc_Copy_A.PDF"
+						strPdfFileName = "1099Ltc_Copy_A.PDF"
 
 
-						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
+						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, strPdfFileName))
 						Dim pdf As Stream = copyAForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
@@ -685,10 +685,10 @@ Public Class PrintTax1099Ltc
 				End If
 				If copy = "B" Then
 					Try
-						trantype = "1099Ltc_Copy_B.PDF"
+						strPdfFileName = "1099Ltc_Copy_B.PDF"
 
 
-						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
+						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, strPdfFileName))
 						Dim pdf As Stream = copyBForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
@@ -702,10 +702,10 @@ Public Class PrintTax1099Ltc
 				End If
 				If copy = "C" Then
 					Try
-						trantype = "1099Ltc_Copy_C.PDF"
+						strPdfFileName = "1099Ltc_Copy_C.PDF"
 
 
-						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
+						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, strPdfFileName))
 						Dim pdf As Stream = copyCForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
@@ -719,10 +719,10 @@ Public Class PrintTax1099Ltc
 				End If
 				If copy = "D" Then
 					Try
-						trantype = "1099Ltc_Copy_D.PDF"
+						strPdfFileName = "1099Ltc_Copy_D.PDF"
 
 
-						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
+						Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, strPdfFileName))
 						Dim pdf As Stream = copyDForm.PrintToPDF(orderedFormsData, printParams)
 						Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 						Thread.Sleep(500)
@@ -1048,13 +1048,13 @@ Public Class PrintTax1099Ltc
 	''' </summary>
 	Public Sub Print1099LtcInstructions(ByRef output As String, ByRef copy As String)
 
-		Dim trantype As String
+		Dim strPdfFileName As String
 		Dim orderedFormsData = GetInstructions(1)
 		Dim printParams As New PrintParameters With {.PrintType = GetPrintType("Laser Generated"), .FormKind = GetFormKind()}
 
 		If copy = "B" Then
-			trantype = "f1099LtcInstruction_B.PDF"
-			Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
+			strPdfFileName = "f1099LtcInstruction_B.PDF"
+			Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, strPdfFileName))
 			Dim pdf As Stream = New FireFormPDF.Forms2022.Print_5191_LLTCB_1099LTC_2022_Backer().PrintToPDF(orderedFormsData, printParams)
 			Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 			pdf.Seek(0, SeekOrigin.Begin)
@@ -1064,8 +1064,8 @@ Public Class PrintTax1099Ltc
 		End If
 
 		If copy = "C" Then
-			trantype = "f1099LtcInstruction_C.PDF"
-			Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, trantype))
+			strPdfFileName = "f1099LtcInstruction_C.PDF"
+			Dim fileName As String = PrintTaxForms.FileExistIncrementer(Path.Combine(BaseVm.TempFolderPath, strPdfFileName))
 			Dim pdf As Stream = New FireFormPDF.Forms2022.Print_5192_LLTCC_1099LTC_2022_Backer().PrintToPDF(orderedFormsData, printParams)
 			Dim fs As FileStream = File.Create(Path.Combine(BaseVm.TempFolderPath, fileName))
 			pdf.Seek(0, SeekOrigin.Begin)
