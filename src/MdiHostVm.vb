@@ -183,7 +183,7 @@ Public Class MdiHostVm
          QuickHelp = "Instructions\TRquickHelp.pdf"
       Else
          SoftwareVersion = ApplicationPermissionEnum.SoftwareVersionAcaOnly
-			' US108380 - ACA help file updates and corrections
+			' ACA help file updates and corrections
 			Helpfile = HelpFileAca
          QuickHelp = "Instructions\ACAquickHelp.pdf"
       End If
@@ -199,7 +199,6 @@ Public Class MdiHostVm
              "If you have further questions please contact customer support."
    End Function
 
-   ' #81623
    ' update the database before the application launch
    Public Sub UpdateDatabaseBeforeLaunch(ByVal currentVersion As String)
       Dim str As String
@@ -407,7 +406,7 @@ Public Class MdiHostVm
       Return Filers.Count
    End Function
 
-   ' Jira 22460: Check the Excel version
+   ' Check the Excel version
    Public Function CheckXLversion() As Boolean
       Dim bRes As Boolean = False
 

@@ -820,7 +820,6 @@ AddStateIdErr2:
             End If
         End If
 
-        ' #168
         If formVm.IsStateFiling1 Then
             If (String.IsNullOrWhiteSpace(formVm.StateCode1) OrElse
                 String.IsNullOrWhiteSpace(formVm.StateId1) OrElse
