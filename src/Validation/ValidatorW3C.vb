@@ -128,7 +128,7 @@ Public Class ValidatorW3C
 
         If (Not String.IsNullOrWhiteSpace(formVm.KindOfPayer)) Then
             ' The payer kind is compared with the enum's description text, not its value.
-            If (formVm.KindOfPayer.Equals(EnumUtil.GetEnumDescription(KindOfPayerEnum._941))) Then
+            If (formVm.KindOfPayer.Equals(EnumUtil.GetEnumDescription(KindOfPayerEnum.CT1))) Then
                 ' Only the previously reported side of Boxes 3 to 7 is checked. The corrected
                 ' amounts are not looked at.
                 If (Not String.IsNullOrWhiteSpace(formVm.SSwagesReported) Or

@@ -40,7 +40,7 @@ Public Class W3Validator
         formVm.IncomeBySickPay = CheckAmtField(formVm.IncomeBySickPay, "f14", False, "")
 
         If (Not String.IsNullOrWhiteSpace(formVm.KindOfPayer)) Then
-            If (formVm.KindOfPayer.Equals(EnumUtil.GetEnumDescription(KindOfPayerEnum._941))) Then
+            If (formVm.KindOfPayer.Equals(EnumUtil.GetEnumDescription(KindOfPayerEnum.CT1))) Then
                 ' Any of Boxes 3 to 7 filled in raises the payer-kind error.
                 If (Not String.IsNullOrWhiteSpace(formVm.SsWages) Or
                    Not String.IsNullOrWhiteSpace(formVm.SsTax) Or

@@ -285,6 +285,15 @@ Public Class ValidationTests
         Assert.NotNull(Check(validatorName, "Valid", vm))
     End Sub
 
+    ''' <summary>Boxes 3 to 7 filled in are reported for a CT-1 payer, not for a 941 payer.</summary>
+    <Theory>
+    <InlineData("W-3", "Validation.W3Validator", "SsWages=40000.00")>
+    <InlineData("W-3C", "Validation.ValidatorW3C", "SSwagesReported=40000.00")>
+    Public Sub SocialSecurityBoxesAreReportedForCt1PayerOnly(form As String, validatorName As String, boxes As String)
+        Assert.DoesNotContain("Validation KindEmploye|KindEmploye", Check(validatorName, "Valid", NewForm(form, boxes & ";KindOfPayer=941 (Regular)")).Keys)
+        Assert.Contains("Validation KindEmploye|KindEmploye", Check(validatorName, "Valid", NewForm(form, boxes & ";KindOfPayer=Railroad (CT-1)")).Keys)
+    End Sub
+
     ''' <summary>A W-2c employee SSN with a digit more than the dashed 3-2-4 form is reported as invalid.</summary>
     <Theory>
     <InlineData("W2CValidator")>
