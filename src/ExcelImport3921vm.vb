@@ -702,8 +702,8 @@ Public Class ExcelImport3921vm
                         .EntityAddress.City = StringUtil.GetLeft(Col("CITY"), 41)
                         .EntityAddress.CountryCode = StringUtil.GetLeft(Col("COUNTRYCODE"), 2)
                         ' After ValidateExcelData, COUNTRYCODE holds "US" for a blank cell,
-                        ' otherwise a country name or an empty string. Only its first two
-                        ' characters are compared here.
+                        ' otherwise the code found in lkupCountries or an empty string. Only its
+                        ' first two characters are compared here.
                         If StringUtil.GetLeft(Col("COUNTRYCODE"), 2).ToLower = "us" Then
                             .EntityAddress.StateOrProvince = StringUtil.GetLeft(Col("STATE"), 2)
                             .EntityAddress.PostalCode = StringUtil.GetLeft(Col("ZIP"), 10)
