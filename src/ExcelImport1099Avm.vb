@@ -924,8 +924,8 @@ Public Class ExcelImport1099Avm
 
     ''' <summary>
     ''' Turns an Excel cell value into a date string. A number is read as an Excel serial date
-    ''' through FromOADate, and Fix drops its time fraction. Text that does not parse yields the
-    ''' fixed date below instead of an error, and an empty or blank cell gives an empty string.
+    ''' through FromOADate, and Fix drops its time fraction. Text that does not parse is returned
+    ''' unchanged, so the validator reports it, and an empty or blank cell gives an empty string.
     ''' </summary>
     Private Function GetDateTimeStr(ByRef dtStr As String) As String
         If Not String.IsNullOrWhiteSpace(dtStr) Then
@@ -936,7 +936,7 @@ Public Class ExcelImport1099Avm
                 If DateTime.TryParse(dtStr, dtDate) Then
                     Return dtDate.ToString("d")
                 Else
-                    Return DateTime.Parse("2020-1-1")
+                    Return dtStr
                 End If
             End If
         Else
@@ -974,7 +974,7 @@ Public Class ExcelImport1099Avm
         End If
 
         ' The date passes through GetDateTimeStr, so unparseable text reaches the validator as
-        ' a date.
+        ' typed.
         Dim iForm = New IrsForm1099AVM(iRecipient) With {
           .AcquisitionDate = GetDateTimeStr(drImportedExcel("BOX1").ToString()),
           .AmtBalance = StringUtil.GetLeft(drImportedExcel("BOX2"), 14),

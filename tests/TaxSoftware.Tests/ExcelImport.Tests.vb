@@ -241,6 +241,18 @@ Public Class ExcelImportTests
         Assert.Equal("Please get the template and try again.", import.GetExcelData(lastYear, 3, table))
     End Sub
 
+    ''' <summary>A 1099-A row whose Box 1 holds text that is no date is kept as an import error, not saved under another date.</summary>
+    <Fact>
+    Public Sub OlderImportKeepsA1099AWhoseBox1IsNoDateAsAnError()
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        ImportRows(GetType(ExcelImport1099Avm), host, payer, "BOX1=not a date;BOX2=1000.00;BOX4=1000.00;BOX6_1=House", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX4 BOX5 BOX6_1 BOX6_2 BOX6_3")
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Empty(Imported("IrsFormData1099A", payer.Id))
+        Assert.Contains("Invalid date format for Box 1.", CStr(_data.Query("select ValidationError from ErrorExcel order by Id").Rows(0)(0)))
+    End Sub
+
     ''' <summary>Runs a workbook of this tax year through the steps of an import, as its screen does.</summary>
     Private Sub ImportWorkbook(importType As Type, host As MdiHostVm, payer As FilerVm, sheet As String, instructionRows As Integer, rows As DataTable)
         Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
