@@ -831,9 +831,9 @@ Public Class ExcelImport3922vm
                 If (DateTime.TryParse(dtStr, dt)) Then
                     str = dt.ToString("d")
                 Else
-                    ' Text that is neither numeric nor parsable as a date yields the fixed date
-                    ' 2020-1-1 instead of failing. Blank input gives an empty string.
-                    str = DateTime.Parse("2020-1-1")
+                    ' Text that is neither numeric nor parsable as a date is returned unchanged,
+                    ' so the validator reports it. Blank input gives an empty string.
+                    str = dtStr
                 End If
             End If
         Else
