@@ -1039,9 +1039,9 @@ Public Class ExcelImport3921vm
             If DateTime.TryParse(dtStr, dtParse) Then
                 Return dtParse.ToString("d")
             End If
-            ' Non-empty text that is neither a number nor a parseable date yields this fixed
-            ' value instead of an empty string.
-            Return CType(DateTime.Parse("2020-1-1"), String)
+            ' Non-empty text that is neither a number nor a parseable date is returned unchanged,
+            ' so the validator reports it.
+            Return dtStr
         Else
             Return String.Empty
         End If
