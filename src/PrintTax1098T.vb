@@ -107,7 +107,7 @@ Public Class PrintTax1098T
             ' Corrected mode lists only corrected forms. Otherwise corrected and uncorrected forms
             ' are listed together.
             If isCorrected = True Then
-                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" +
                              strSpace +
                              "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
@@ -115,7 +115,7 @@ Public Class PrintTax1098T
                              tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 0 and recip.FilerId = " +
                              CStr(id) + " And " + tablename + ".IsCorrected = 1 "
             Else
-                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" +
                              strSpace +
                              "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
@@ -175,7 +175,7 @@ Public Class PrintTax1098T
             End If
 
             If isCorrected = True Then
-                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" +
                              strSpace +
                              "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +
@@ -183,7 +183,7 @@ Public Class PrintTax1098T
                              tablename + ".RecipientId = recip.Id  And " + tablename + ".IsPrinted = 1 and recip.FilerId = " +
                              CStr(id) + " And " + tablename + ".IsCorrected = 1 "
             Else
-                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" +
+                sqlstr = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" +
                              strSpace +
                              "' || " + tablename + ".ClientId as TaxIdAndEntityName " +
                              " From " +

@@ -171,7 +171,7 @@ Public Class PrintTax1099Ltc
 
 
 			strSQL = "Select recip.Id as Id, " & _
-					 "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " & _
+					 "bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  " & _
 					 "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & strSpaces & "' || " + _
 					 strFormTable + ".ClientId " & _
 					 "as TaxIdAndEntityName  " & _
@@ -229,7 +229,7 @@ Public Class PrintTax1099Ltc
 			End If
 
 			strSQL = "Select recip.Id as Id, " & _
-					 "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " & _
+					 "bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  " & _
 					 "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & strSpaces & "' || " + _
 					 strFormTable + ".ClientId " & _
 					 "as TaxIdAndEntityName  " & _

@@ -119,7 +119,7 @@ Public Class PrintTax1099S
             '===============================================================================================================================================================
             'NOT PRINTED
             '===============================================================================================================================================================
-            SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
+            SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  " _
                       & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + formTable + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id And " _
                        & formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 0 and recip.FilerId = " + CStr(Id)
@@ -164,7 +164,7 @@ Public Class PrintTax1099S
             '========================================================================================================================================================
             'PRINTED
             '========================================================================================================================================================
-            SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " _
+            SQLStr = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  " _
                       & "IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + spaces + "' || " + formTable + ".ClientId as TaxIdAndEntityName " _
                       & " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id And  " _
                        & formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 1 and recip.FilerId = " + CStr(Id)

@@ -106,8 +106,8 @@ Public Class PrintTax3921
             End If
             strTable = "IrsFormData3921"
             If strTable = String.Empty Then Exit Function
-            SQL = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
-                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blanks & "' || " & strTable & ".ClientId" & _
+            SQL = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " & _
+                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & blanks & "' || " & strTable & ".ClientId" & _
                 " as TaxIdAndEntityName " & _
                       " From BusinessEntity bus, Recipient recip, " & strTable & _
                       " where recip.RecipientEntityId = bus.Id And " & strTable & ".RecipientId = recip.Id " & _
@@ -166,8 +166,8 @@ Public Class PrintTax3921
             End If
 
             'populate already printed recipients
-            SQL = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
-                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blanks & "' || " & strTable & ".ClientId" & _
+            SQL = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " & _
+                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & blanks & "' || " & strTable & ".ClientId" & _
                     " as TaxIdAndEntityName " & _
                       " From BusinessEntity bus, Recipient recip, " & strTable & _
                       " where recip.RecipientEntityId = bus.Id And " & _

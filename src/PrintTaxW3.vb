@@ -92,7 +92,7 @@ Public Class PrintTaxW3
 
                 ' The 100 spaces put ClientId well past the name text inside the same display
                 ' string.
-                strsql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & spacer & "' || " & strFormDataTable & ".ClientId as TaxIdAndEntityName " & " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And " &
+                strsql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & spacer & "' || " & strFormDataTable & ".ClientId as TaxIdAndEntityName " & " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And " &
                     strFormDataTable & ".RecipientId = recip.Id  And " & strFormDataTable & ".IsPrinted = 0 and recip.FilerId = " &
                     id
 
@@ -138,7 +138,7 @@ Public Class PrintTaxW3
                 lstTop.DataSource = yourBindingSource
                 lstTop.SelectedIndex = -1
 
-                strsql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & spacer & "' || " & strFormDataTable & ".ClientId as TaxIdAndEntityName " &
+                strsql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & spacer & "' || " & strFormDataTable & ".ClientId as TaxIdAndEntityName " &
                          " From BusinessEntity bus, Recipient recip, " & strFormDataTable & " where recip.RecipientEntityId = bus.Id And  " & strFormDataTable & ".RecipientId = recip.Id  And " & strFormDataTable & ".IsPrinted = 1 and recip.FilerId = " &
                          id
                 If statecode <> String.Empty Then
