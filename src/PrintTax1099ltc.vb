@@ -127,7 +127,7 @@ Public Class PrintTax1099ltc
 
             ' The 100 spaces push the ClientId far to the right of the name inside the display
             ' text.
-            StrSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & Space100 & "' + " & TableName & ".ClientId as TaxIdAndEntityName  " &
+            StrSql = "Select recip.Id as Id, bus.TaxId + ' - ' + ISNULL(bus.PersNameLast, '') + ' ' + ISNULL(bus.PersNameFirst, '') + ' ' +  ISNULL(bus.PersNameMiddle, '') + '  ' + ISNULL(bus.EntityName2, '') + '" & Space100 & "' + " & TableName & ".ClientId as TaxIdAndEntityName  " &
                               "From BusinessEntity bus, Recipient recip, " & TableName & " " &
                               "where recip.RecipientEntityId = bus.Id And " &
                               "" & TableName & ".RecipientId = recip.Id  And " &
@@ -189,7 +189,7 @@ Public Class PrintTax1099ltc
             If sorting = "TIN" Then bind.Sort = "TaxIdAndEntityName ASC"
 
             'Populate recipients that were printed
-            StrSql = "Select recip.Id as Id, bus.TaxId + ' - ' + bus.PersNameLast + ' ' + bus.PersNameFirst + ' ' +  bus.PersNameMiddle + '  ' + bus.EntityName2 + '" & Space100 & "' + " & TableName & ".ClientId as TaxIdAndEntityName  " &
+            StrSql = "Select recip.Id as Id, bus.TaxId + ' - ' + ISNULL(bus.PersNameLast, '') + ' ' + ISNULL(bus.PersNameFirst, '') + ' ' +  ISNULL(bus.PersNameMiddle, '') + '  ' + ISNULL(bus.EntityName2, '') + '" & Space100 & "' + " & TableName & ".ClientId as TaxIdAndEntityName  " &
                               "From BusinessEntity bus, Recipient recip, " & TableName & " " &
                               "where recip.RecipientEntityId = bus.Id And  " &
                               "" & TableName & ".RecipientId = recip.Id  And " &
