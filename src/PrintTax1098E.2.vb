@@ -701,9 +701,9 @@ Public Class PrintTax1098E
                 form1098E.LENDERS_TIN_ = FederalIdPayer
             End If
             ' A formatted SSN is 11 characters ("123-45-6789") and a formatted EIN is 10
-            ' ("12-3456789"). EIN-length TINs and rows with no TIN take P_NAME2; SSN-length TINs
-            ' take P_NAME.
-            If FederalIdPayer.Length < 11 Then
+            ' ("12-3456789"). EIN-length TINs take P_NAME2; SSN-length TINs and rows with no TIN,
+            ' such as the total row that PrintTotal names in P_NAME, take P_NAME.
+            If FederalIdPayer.Length = 10 Then
                 form1098E.LENDERS_name1_ = P_NAME2
             Else
                 form1098E.LENDERS_name1_ = P_NAME

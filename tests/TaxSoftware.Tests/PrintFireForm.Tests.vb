@@ -131,6 +131,19 @@ Public Class PrintFireFormTests
         Assert.Single({"Dana", "Lee"}.Where(Function(n) pdf.Contains(n)))
     End Sub
 
+    ' The totals row of a run carries no payer TIN; it names the lender as PrintTotal made it.
+    <Fact>
+    Public Sub TotalsRowOf1098ENamesTheLender()
+        AddRecipientWithForm("Dana", "Reyes", "345-67-8912", GetType(IrsForm1098Evm), "AmtLoanInterest", Amounts(0))
+        Dim printer As New PrintTax1098E(_host)
+        Dim form = Listed(printer, True).Single()
+        printer.Prepare1098E(_payer.Id.ToString(), form(0), form(1))
+        printer.Combined1098E(_payer.Id.ToString(), form(0), form(1))
+        printer.PrintTotal(_payer.Id.ToString(), "99")
+        Dim pdf = PrintCopyB(printer, {}, "View", BaseVm.TempFolderPath)
+        Assert.Contains("LENDERS_name1_: Acme Supply Acme Supply Inc", pdf)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("TAXSOFTWARE_PRINTER_DIR", Nothing)
         _boxes.Dispose()
