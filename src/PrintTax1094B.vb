@@ -101,7 +101,7 @@ Public Class PrintTax1094B
 
             ' isCorrected is concatenated as 1 or 0 for the bit comparison. A methodFiling other
             ' than Paper or E-File adds no IsEfile filter.
-            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = " & SoftwareTaxYear & " And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
+            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = " & SoftwareTaxYear & " And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
             If methodFiling = "Paper" Then
                 strQuery &= " AND IsEfile = 0"
             ElseIf methodFiling = "E-File" Then
@@ -137,7 +137,7 @@ Public Class PrintTax1094B
             ' Clears the selection so no recipient is preselected after rebinding.
             lstTop.SelectedIndex = -1
 
-            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And  " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 94 And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
+            strQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & strChar & "' || " & sTable & ".ClientId as TaxIdAndEntityName  " & "From BusinessEntity bus, Recipient recip, " & sTable & " where recip.RecipientEntityId = bus.Id And  " & sTable & ".RecipientId = recip.Id  And " & sTable & ".TaxYear = 94 And " & sTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & sTable & ".IsCorrected = " & -isCorrected & " "
 
             If methodFiling = "Paper" Then
                 strQuery &= " AND IsEfile = 0"

@@ -102,7 +102,7 @@ Public Class PrintTax1094C
             ' Rows still to print are those with TaxYear SoftwareTaxYear; SetNotPrinted1094C writes that
             ' value back. The 100 spaces push ClientId past the visible width of the list
             ' text.
-            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
+            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & strspace & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
                    & " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And " & formTable & ".RecipientId = recip.Id  And " & formTable & ".TaxYear = " & SoftwareTaxYear & " And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formTable & ".IsCorrected = " & -isCorrected & " "
 
 
@@ -147,7 +147,7 @@ Public Class PrintTax1094C
             ' Printed rows are those whose TaxYear was set to 94 by SetPrinted1094C. Apart
             ' from that, this query matches the one above, so each row appears in only one
             ' list.
-            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & strspace & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
+            sqlCommand = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & strspace & "' || " & formTable & ".ClientId as TaxIdAndEntityName " _
                 & " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id And  " & formTable & ".RecipientId = recip.Id  And " & formTable & ".TaxYear = 94 And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id & " And " & formTable & ".IsCorrected = " & -isCorrected & " "
 
             If methodFiling = "Paper" Then

@@ -125,7 +125,7 @@ Public Class PrintTax1095B
             ' The display text is TaxId, names, 100 spaces, then ClientId. ClientId stays part
             ' of the text the search filter matches, and the padding keeps it apart from the
             ' name.
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 0" & " and recip.FilerId = " & id
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 0" & " and recip.FilerId = " & id
 
             ' Only an isCorrected of True narrows the list to corrected records. False shows
             ' corrected and uncorrected records alike.
@@ -189,7 +189,7 @@ Public Class PrintTax1095B
 
             '======================== Printed Records =========================================================
 
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 1" & " and recip.FilerId = " & id
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & spaces & "' || " & strIrsFormData & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strIrsFormData & " where recip.RecipientEntityId = bus.Id And  " & strIrsFormData & ".RecipientId = recip.Id  And " & strIrsFormData & ".IsPrinted = 1" & " and recip.FilerId = " & id
 
             If isCorrected = True Then strSql = strSql & " And " & strIrsFormData & ".IsCorrected = 1 "
             If isEfiled <> 2 Then

@@ -102,9 +102,9 @@ Public Class PrintTax1095C
 
             'Display all recipients for the filer who's not yet printed
             sqlRead = "Select recip.Id as Id," &
-                      " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
-                      "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
-                      " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" &
+                      " bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '')" & " " & "||" & " " & "' '" & " " & "||" & " " & "IFNULL(bus.PersNameFirst, '')" & " " &
+                      "||" & " " & "' '" & " " & "||" & "  " & "IFNULL(bus.PersNameMiddle, '')" &
+                      " " & "||" & " " & "'  '" & " " & "||" & " " & "IFNULL(bus.EntityName2, '')" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" &
                       " " & "as TaxIdAndEntityName " &
                       " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id" & " " & "And" & " " & strTaxForm & ".RecipientId = recip.Id  " &
                       "And" &
@@ -171,9 +171,9 @@ Public Class PrintTax1095C
 
             'Display all recipients for the filer who's already printed
             sqlRead = "Select recip.Id as Id," &
-                     " bus.TaxId || ' - ' || bus.PersNameLast" & " " & "||" & " " & "' '" & " " & "||" & " " & "bus.PersNameFirst" & " " &
-                     "||" & " " & "' '" & " " & "||" & "  " & "bus.PersNameMiddle" &
-                     " " & "||" & " " & "'  '" & " " & "||" & " " & "bus.EntityName2" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
+                     " bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '')" & " " & "||" & " " & "' '" & " " & "||" & " " & "IFNULL(bus.PersNameFirst, '')" & " " &
+                     "||" & " " & "' '" & " " & "||" & "  " & "IFNULL(bus.PersNameMiddle, '')" &
+                     " " & "||" & " " & "'  '" & " " & "||" & " " & "IFNULL(bus.EntityName2, '')" & " " & "||" & " " & "'" & spcName & "'" & " " & "||" & " " & strTaxForm & ".ClientId" & " " & "as TaxIdAndEntityName " &
                      " From BusinessEntity bus, Recipient recip, " & strTaxForm & " where recip.RecipientEntityId = bus.Id And " & " " & strTaxForm & ".RecipientId = recip.Id  " &
                      "And" &
                      " " & strTaxForm & ".IsPrinted = 1" & " " & "and recip.FilerId = " & id

@@ -109,7 +109,7 @@ Public Class PrintTax1096
             ' Between the name parts and ClientId the query inserts a literal of 100 spaces,
             ' giving display text such as "<TaxId> - Doe John A" followed by 100 spaces and
             ' then the ClientId.
-            strSql1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + spaces + "' ||" +
+            strSql1 = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" + spaces + "' ||" +
                    " " & strTaxform & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strTaxform & " where recip.RecipientEntityId = bus.Id And " & strTaxform & ".RecipientId = " +
                    "recip.Id " & " And " & strTaxform & ".IsPrinted = 0 and recip.FilerId = " & id
 
@@ -160,7 +160,7 @@ Public Class PrintTax1096
             lstTop.SelectedIndex = -1
 
             Dim strSqlx As String
-            strSqlx = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + spaces + "' ||" +
+            strSqlx = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" + spaces + "' ||" +
                       " " & strTaxform & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strTaxform & " where recip.RecipientEntityId = bus.Id And  " & strTaxform & ".RecipientId = " +
                       "recip.Id " & " And " & strTaxform & ".IsPrinted = 1 and recip.FilerId = " & id
 

@@ -82,7 +82,7 @@ Public Class PrintTax1098
             If formTable = String.Empty Then Exit Function
 
             Sql = "Select recip.Id as Id, " & _
-                    "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & tempstr & "' || " & _
+                    "bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & tempstr & "' || " & _
                     formTable & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " & _
                     "And " & formTable & ".RecipientId = recip.Id  " & _
                     "And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & id
@@ -139,7 +139,7 @@ Public Class PrintTax1098
             'printed
 
             Sql = "Select recip.Id as Id, " & _
-                   "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & tempstr & "' || " & _
+                   "bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & tempstr & "' || " & _
                    formTable & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " & _
                    "And  " & formTable & ".RecipientId = recip.Id  " & _
                    "And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & id

@@ -156,8 +156,8 @@ Public Class PrintTax1099Cap : Inherits BaseVm
             End If
 
             strSql = "Select recip.Id as Id, " &
-                     "bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || " &
-                        "bus.EntityName2 || '" & strMultispaces & "' || " & tableName & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
+                     "bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || " &
+                        "IFNULL(bus.EntityName2, '') || '" & strMultispaces & "' || " & tableName & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
                                "Recipient recip, " & tableName & " where recip.RecipientEntityId = bus.Id And " &
                                tableName & ".RecipientId = recip.Id  And " & tableName & ".IsPrinted = 0 and recip.FilerId = " & id
 
@@ -225,8 +225,8 @@ Public Class PrintTax1099Cap : Inherits BaseVm
                 LBSource.Sort = "TaxIdAndEntityName ASC"
             End If
 
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || " &
-                        "bus.EntityName2 || '" & strMultispaces & "' || " & tableName & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || " &
+                        "IFNULL(bus.EntityName2, '') || '" & strMultispaces & "' || " & tableName & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
                                "Recipient recip, " & tableName & " where recip.RecipientEntityId = bus.Id And  " &
                                tableName & ".RecipientId = recip.Id  And " & tableName & ".IsPrinted = 1 and recip.FilerId = " & id
 

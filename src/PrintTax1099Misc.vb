@@ -80,7 +80,7 @@ Public Class PrintTax1099Misc
             'Unprinted recipients
             If strFrom = String.Empty Then Return Nothing
 
-            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & lineAdd & "' || " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
+            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & lineAdd & "' || " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " &
                   "Recipient recip, " & strFrom & " where recip.RecipientEntityId = bus.Id And " & strFrom & ".RecipientId = recip.Id  And " & strFrom & ".IsPrinted = 0 and recip.FilerId = " & id
             If isCorrected Then
                 sql = sql & " And " & strFrom & ".IsCorrected = 1 "
@@ -131,7 +131,7 @@ Public Class PrintTax1099Misc
                 bs.Sort = "TaxIdAndEntityName ASC"
             End If
 
-            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & lineAdd & "' || " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " & _
+            sql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & lineAdd & "' || " & strFrom & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, " & _
                  "Recipient recip, " & strFrom & " where recip.RecipientEntityId = bus.Id And  " & strFrom & ".RecipientId = recip.Id  And " & strFrom & ".IsPrinted = 1 and recip.FilerId = " & id
 
             If isCorrected Then

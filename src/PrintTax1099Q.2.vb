@@ -177,7 +177,7 @@ Public Class PrintTax1099Q
             Dim formTable As String = "IrsFormData1099Q"
 
             If formTable <> String.Empty Then
-                whereClause = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
+                whereClause = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " & _
                 " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + formTable + ".ClientId as TaxIdAndEntityName " + _
                     " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id " + _
                     "And " + formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 0 and recip.FilerId = " & id
@@ -243,7 +243,7 @@ Public Class PrintTax1099Q
                     DataSource.Sort = "TaxIdAndEntityName ASC"
                 End If
 
-                sqlprocesstable = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " & _
+                sqlprocesstable = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " & _
              " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + Paddin + "' || " + formTable + ".ClientId as TaxIdAndEntityName " + _
                  " From BusinessEntity bus, Recipient recip, " + formTable + " where recip.RecipientEntityId = bus.Id " + _
                  "And  " + formTable + ".RecipientId = recip.Id  And " + formTable + ".IsPrinted = 1 and recip.FilerId = " & id

@@ -203,7 +203,7 @@ Public Class PrintTax1099Sa
             ' SQLite's || yields NULL when any part is NULL. IFNULL turns a missing middle name or
             ' company name into empty text.
             strPayeeQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || " _
-                                  & "bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " _
+                                  & "IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " _
                                   & " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & space & "' || " _
                                   & "" & IrsFormName & ".ClientId as TaxIdAndEntityName" _
                                   & "  From BusinessEntity bus, Recipient recip, " _
@@ -267,7 +267,7 @@ Public Class PrintTax1099Sa
             End If
             ' print recipients ---------------------
             strPayeeQuery =   "Select recip.Id as Id, bus.TaxId || ' - ' || " _
-                                                & "bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " _
+                                                & "IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " _
                                                 & " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & space & "' || " _
                                                 & "" & IrsFormName & ".ClientId as TaxIdAndEntityName" _
                                                 & "  From BusinessEntity bus, Recipient recip, " _

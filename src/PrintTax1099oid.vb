@@ -60,7 +60,7 @@ Public Class PrintTax1099Oid
             If sform = String.Empty Then Exit Function
 
             ' not printed
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + space + "' || " + sform + ".ClientId as TaxIdAndEntityName " +
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + space + "' || " + sform + ".ClientId as TaxIdAndEntityName " +
                          " From BusinessEntity bus, Recipient recip, " + sform + " where recip.RecipientEntityId = bus.Id And " +
                          sform + ".RecipientId = recip.Id " +
                          " And " + sform + ".IsPrinted = 0 and recip.FilerId = " & id
@@ -111,7 +111,7 @@ Public Class PrintTax1099Oid
             ' sorted again on the decrypted display text.
             If sorting = "TIN" Then bs.Sort = "TaxIdAndEntityName ASC"
             ' This is printed need to trim off data
-            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 || '" + space + "' || " + sform + ".ClientId as TaxIdAndEntityName " +
+            strSql = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" + space + "' || " + sform + ".ClientId as TaxIdAndEntityName " +
                          " From BusinessEntity bus, Recipient recip, " + sform + " where recip.RecipientEntityId = bus.Id And  " +
                          sform + ".RecipientId = recip.Id " +
                          " And " + sform + ".IsPrinted = 1 and recip.FilerId = " & id

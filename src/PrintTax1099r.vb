@@ -154,7 +154,7 @@ Public Class PrintTax1099R
 
             ' The 100 spaces separate the name from ClientId. ClientId stays part of the display
             ' text, so the search filter also matches it.
-            sSQL2 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & sSpaces & "' || " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
+            sSQL2 = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & sSpaces & "' || " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
                        & "where recip.RecipientEntityId = bus.Id And " & strsource & ".RecipientId = recip.Id  And " & strsource & ".IsPrinted = 0 and recip.FilerId = " & Id & ""
 
             If isCorrected Then
@@ -201,7 +201,7 @@ Public Class PrintTax1099R
                 BsTop.Sort = "TaxIdAndEntityName ASC"
             End If
             'Printed recipients (bottom list)
-            sSQL2 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & sSpaces & "' || " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
+            sSQL2 = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & sSpaces & "' || " & strsource & ".ClientId as TaxIdAndEntityName  From BusinessEntity bus, Recipient recip, " & strsource & " " _
                  & "where recip.RecipientEntityId = bus.Id And  " & strsource & ".RecipientId = recip.Id  And " & strsource & ".IsPrinted = 1 and recip.FilerId = " & Id & ""
 
             If isCorrected Then

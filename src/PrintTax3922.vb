@@ -107,10 +107,10 @@ ByRef lstbottom As ListBox, ByRef taxform As String, ByRef sorting As String, By
 "Select " &
 "recip.Id as Id, " &
 "bus.TaxId || ' - ' || " &
-"bus.PersNameLast || ' ' || " &
-"bus.PersNameFirst || ' ' || " &
-" bus.PersNameMiddle || '  ' || " &
-"bus.EntityName2 || '" & s & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+"IFNULL(bus.PersNameLast, '') || ' ' || " &
+"IFNULL(bus.PersNameFirst, '') || ' ' || " &
+" IFNULL(bus.PersNameMiddle, '') || '  ' || " &
+"IFNULL(bus.EntityName2, '') || '" & s & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
 " From BusinessEntity bus, Recipient recip, " & formTable &
 " where recip.RecipientEntityId = bus.Id And " &
 formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 0 and recip.FilerId = " & Id
@@ -174,10 +174,10 @@ formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 0 and re
 			"Select " &
 			"recip.Id as Id, " &
 			"bus.TaxId || ' - ' || " &
-			"bus.PersNameLast || ' ' || " &
-			"bus.PersNameFirst || ' ' || " &
-			" bus.PersNameMiddle || '  ' || " &
-			"bus.EntityName2 || '" & s & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
+			"IFNULL(bus.PersNameLast, '') || ' ' || " &
+			"IFNULL(bus.PersNameFirst, '') || ' ' || " &
+			" IFNULL(bus.PersNameMiddle, '') || '  ' || " &
+			"IFNULL(bus.EntityName2, '') || '" & s & "' || " & formTable & ".ClientId as TaxIdAndEntityName " &
 			" From BusinessEntity bus, Recipient recip, " &
 			formTable & " where recip.RecipientEntityId = bus.Id And " &
 			" " & formTable & ".RecipientId = recip.Id  And " & formTable & ".IsPrinted = 1 and recip.FilerId = " & Id

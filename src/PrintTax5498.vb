@@ -106,8 +106,8 @@ Public Class PrintTax5498
             ' The 100 spaces put the ClientId at the end of the display text, where the Like
             ' filter below still matches it.
             str = _
-                "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " &
-                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blankspace & "' || " & _
+                "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " &
+                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & blankspace & "' || " & _
                 formTable & ".ClientId as TaxIdAndEntityName  " &
                 "From BusinessEntity bus, Recipient recip, " & formTable & " " &
                 "where recip.RecipientEntityId = bus.Id And " & _
@@ -175,8 +175,8 @@ Public Class PrintTax5498
             End If
 
             str = _
-                "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' || " &
-                " bus.PersNameMiddle || '  ' || bus.EntityName2 || '" & blankspace & "' || " & _
+                "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " &
+                " IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') || '" & blankspace & "' || " & _
                 formTable & ".ClientId as TaxIdAndEntityName  " &
                 "From BusinessEntity bus, Recipient recip, " & formTable & " " &
                 "where recip.RecipientEntityId = bus.Id And " & _

@@ -172,8 +172,8 @@ Public Class PrintTax5498Esa
 
             ' Populate unPrinted recipient listbox
             sql = "Select recip.Id as Id, bus.TaxId" &
-                " || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle" &
-                " || '  ' || bus.EntityName2" &
+                " || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '')" &
+                " || '  ' || IFNULL(bus.EntityName2, '')" &
                 " || '" & spaces & "' || " & table & ".ClientId as TaxIdAndEntityName " &
                 " From BusinessEntity bus, Recipient recip, " + (table) +
                 " where recip.RecipientEntityId = bus.Id And " + (table) +
@@ -236,8 +236,8 @@ Public Class PrintTax5498Esa
 
             ' Populate Printed recipient listbox
             sql = "Select recip.Id as Id, bus.TaxId" &
-                " || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle" &
-                " || '  ' || bus.EntityName2" &
+                " || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '')" &
+                " || '  ' || IFNULL(bus.EntityName2, '')" &
                 " || '" & spaces & "' || " & table & ".ClientId as TaxIdAndEntityName " &
                 " From BusinessEntity bus, Recipient recip, " + (table) +
                 " where recip.RecipientEntityId = bus.Id And  " + (table) +

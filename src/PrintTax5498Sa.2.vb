@@ -175,8 +175,8 @@ Public Class PrintTax5498Sa
             If strTableIRS = String.Empty Then Exit Try
 
             'set up for the not printed recipients
-            strSelect = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || " _
-                        & "bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 " _
+            strSelect = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || " _
+                        & "IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') " _
                         & "|| '" & strLen100 & "' || " & strTableIRS & ".ClientId as TaxIdAndEntityName  " _
                         & "From BusinessEntity bus, Recipient recip, " & strTableIRS &
                         " where recip.RecipientEntityId = bus.Id " _
@@ -246,8 +246,8 @@ Public Class PrintTax5498Sa
             End If
 
             'set up for the printed recipients
-            strSelect = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || " _
-                               & "bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '  ' || bus.EntityName2 " _
+            strSelect = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || " _
+                               & "IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '  ' || IFNULL(bus.EntityName2, '') " _
                                & "|| '" & strLen100 & "' || " & strTableIRS & ".ClientId as TaxIdAndEntityName  " _
                                & "From BusinessEntity bus, Recipient recip, " & strTableIRS &
                                " where recip.RecipientEntityId = bus.Id " _

@@ -98,7 +98,7 @@ Public Class PrintTaxW2
             If taxformTable = String.Empty Then GoTo thisExit
 
             'Not Printed Recipients
-            sqlQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & maxChars & "' || " &
+            sqlQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & maxChars & "' || " &
                 taxformTable & ".ClientId as TaxIdAndEntityName  " & _
                             "From BusinessEntity bus, Recipient recip, " & taxformTable & " " & _
                             "where recip.RecipientEntityId = bus.Id " & _
@@ -154,7 +154,7 @@ Public Class PrintTaxW2
             End If
 
             'Already Printed Recipients
-            sqlQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" & maxChars & "' || " &
+            sqlQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" & maxChars & "' || " &
                 taxformTable & ".ClientId as TaxIdAndEntityName  " & _
                 "From BusinessEntity bus, Recipient recip, " & taxformTable & " where " & _
                 "recip.RecipientEntityId = bus.Id " & _

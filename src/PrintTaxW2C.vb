@@ -117,8 +117,8 @@ Public Class PrintTaxW2C
             If formTable = String.Empty Then Exit Function
             ' In SQL, '||' with a NULL gives NULL, and only Corr_MI is wrapped in ifnull. A
             ' missing corrected SSN or name makes RecipientTaxIdAndEntityName NULL.
-            searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
-                    "bus.PersNameMiddle || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName , " &
+            searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  " &
+                    "IFNULL(bus.PersNameMiddle, '') || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName , " &
                     formTable & ".Corr_SSN  || ' - ' || " & formTable & ".Corr_LastName  || ' ' ||" & formTable & ".Corr_FirstName  || ' ' || " &
                     "ifnull(" & formTable & ".Corr_MI,'') || '" & space & "' || " & formTable & ".ClientId as RecipientTaxIdAndEntityName  " &
                     " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " &
@@ -166,8 +166,8 @@ Public Class PrintTaxW2C
             lstTop.SelectedIndex = -1
 
             ' Same query as above, except that it selects rows with IsPrinted = 1.
-            searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  " &
-                     "bus.PersNameMiddle || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName , " &
+            searchRec = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  " &
+                     "IFNULL(bus.PersNameMiddle, '') || '" & space & "' || " & formTable & ".ClientId as TaxIdAndEntityName , " &
                      formTable & ".Corr_SSN  || ' - ' || " & formTable & ".Corr_LastName  || ' ' ||" & formTable & ".Corr_FirstName  || ' ' || " &
                      "ifnull(" & formTable & ".Corr_MI,'') || '" & space & "' || " & formTable & ".ClientId as RecipientTaxIdAndEntityName  " &
                      " From BusinessEntity bus, Recipient recip, " & formTable & " where recip.RecipientEntityId = bus.Id " &

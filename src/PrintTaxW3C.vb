@@ -133,7 +133,7 @@ Public Class PrintTaxW3C
 
             ' The top list holds corrections with IsPrinted = 0. The second query below
             ' fills the bottom list with 1.
-            query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
+            query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
                      + " From BusinessEntity bus, Recipient recip, " + TblNm + " where recip.RecipientEntityId = bus.Id " _
                      + "And " + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 0 and recip.FilerId = " & id
             If yearCorrected <> String.Empty Then
@@ -180,7 +180,7 @@ Public Class PrintTaxW3C
             lstTop.SelectedIndex = -1
 
             'printed recpts 
-            query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || bus.PersNameLast || ' ' || bus.PersNameFirst || ' ' ||  bus.PersNameMiddle || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
+            query1 = "Select recip.Id as Id, bus.TaxId || ' - ' || IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' ||  IFNULL(bus.PersNameMiddle, '') || '" + SpaceStr + "' || " + TblNm + ".ClientId as TaxIdAndEntityName " _
                      + " From BusinessEntity bus, Recipient recip, " + TblNm + " where recip.RecipientEntityId = bus.Id And  " _
                      + TblNm + ".RecipientId = recip.Id  And " + TblNm + ".IsPrinted = 1 and recip.FilerId = " & id
             If yearCorrected <> String.Empty Then

@@ -78,9 +78,8 @@ Public Class PrintCrystalTests
         Dim host As New MdiHostVm()
         Dim payer = LaunchTests.AddPayer(host, "Acme Supply", "12-3456780")
         Dim ann = AddRecipient(payer, "Ann", "231-54-7896"), bob = AddRecipient(payer, "Bob", "412-68-3579")
-        If {"1098T", "1099S", "3921", "W3"}.Contains(name) Then ' recipients with no last, middle or company name stored (NULL) are listed too
-            _data.Query("UPDATE BusinessEntity SET PersNameLast = NULL, PersNameMiddle = NULL, EntityName2 = NULL WHERE Id IN (SELECT RecipientEntityId FROM Recipient)")
-        End If
+        ' recipients with no last, middle or company name stored (NULL) are listed too
+        _data.Query("UPDATE BusinessEntity SET PersNameLast = NULL, PersNameMiddle = NULL, EntityName2 = NULL WHERE Id IN (SELECT RecipientEntityId FROM Recipient)")
         SaveForm(If(base = "", form, base), ann, "1200.50")
         SaveForm(If(base = "", form, base), bob, "345.25")
         If form.StartsWith("1094") Then ' the payer's 1094 form, over its 1095s printed already

@@ -96,6 +96,7 @@ Public Class PrintFireFormTests
     Public Sub CopyBIsViewedAndPrintedAndFlaggedPrinted(printClass As Type, vmType As Type, boxes As String)
         AddRecipientWithForm("Dana", "Reyes", "345-67-8912", vmType, boxes, Amounts(0))
         AddRecipientWithForm("Lee", "Park", "234-56-7891", vmType, boxes, Amounts(1))
+        _data.Query("UPDATE BusinessEntity SET PersNameMiddle = NULL, EntityName2 = NULL WHERE Id IN (SELECT RecipientEntityId FROM Recipient)") ' no middle or company name stored (NULL)
         Dim printer As Object = Activator.CreateInstance(printClass, _host)
         Dim forms = Listed(printer, True)
         Assert.Equal(2, forms.Length)
