@@ -442,6 +442,10 @@ Partial Public Class EfileFormsVM
 
 
             Dim excelBase64 As String = ConvertFileToBase64(FileExcelName)
+            ' The CSV file and the workbook hold the decrypted tax IDs. Only excelBase64 is sent,
+            ' so they are deleted here.
+            File.Delete(CsvFilePath)
+            File.Delete(FileExcelName)
             Dim eFileService As TaxSoftware.EfileService.EfileServiceClient
             Dim csConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TaxSoftwareConnection").ToString()
             Dim userDT As System.Data.DataSet = DBUtils.ExecuteDataset(csConnString, CommandType.StoredProcedure, "GetPreparer")
@@ -698,6 +702,9 @@ Partial Public Class EfileFormsVM
 
 
             Dim excelBase64 As String = ConvertFileToBase64(FileExcelName)
+            File.Delete(CsvFilePath)
+            File.Delete(CsvFilePath1)
+            File.Delete(FileExcelName)
             Dim eFileService As TaxSoftware.EfileService.EfileServiceClient
             Dim csConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TaxSoftwareConnection").ToString()
             Dim userDT As System.Data.DataSet = DBUtils.ExecuteDataset(csConnString, CommandType.StoredProcedure, "GetPreparer")

@@ -580,6 +580,12 @@ Partial Public Class EfileFormsVm
                 EfileResult = StartUploadDataProcess(BaseUrl, PartnerSite, DataFileName, formType)
             Catch ex As Exception
             End Try
+            ' The spreadsheet and its copy in the e-file folder hold the decrypted tax IDs. The
+            ' upload was their last use, so they are deleted here.
+            File.Delete(DataFileName)
+            For Each file As String In Directory.GetFiles(BaseVm.EfileFolderPath, "*.xlsx")
+                IO.File.Delete(file)
+            Next
 
 
             Wait(2000)
@@ -697,6 +703,10 @@ Partial Public Class EfileFormsVm
                 EfileResult = StartUploadDataProcess(BaseUrl, PartnerSite, DataFileName1094, formType)
             Catch ex As Exception
             End Try
+            File.Delete(DataFileName1094)
+            For Each file As String In Directory.GetFiles(BaseVm.EfileFolderPath, "*.xlsx")
+                IO.File.Delete(file)
+            Next
 
             ' This path waits longer than Export before checking the result, three seconds here
             ' and five before the preview.

@@ -130,6 +130,9 @@ Public Class EfileTests
 
         Assert.Equal("Completed", vm.EfileResult)
         Assert.Equal(0, NotEfiled(formType, payer))
+        ' The uploaded spreadsheet and its copy in the e-file folder (plain tax IDs) are gone.
+        Assert.False(File.Exists(vm.DataFileName))
+        Assert.Empty(Directory.GetFiles(BaseVm.EfileFolderPath, "*.xlsx"))
         Assert.Empty(New EfileFormsVm().GetFilerByFormType(formType, 0).Rows)
         Dim page = Preview()
         For Each value In {"Reyes1", "Reyes2", "1234.56", "2345.67"}
@@ -168,6 +171,8 @@ Public Class EfileTests
 
         Assert.Equal("Completed", vm.EfileResult)
         Assert.Equal(0, NotEfiled("1095-C", payer))
+        Assert.False(File.Exists(Path.Combine(BaseVm.UserTempPath, "1095C-" & BaseVm.EfileSpreadsheet)))
+        Assert.Empty(Directory.GetFiles(BaseVm.EfileFolderPath, "*.xlsx"))
         Dim page = Preview()
         For Each value In {"<h2>_1095_C</h2>", "<h2>_1094_C</h2>", "Reyes1", "Reyes2", "1234.56", "2345.67", "Acme Health Plan"}
             Assert.Contains(value, page)
@@ -212,6 +217,7 @@ Public Class EfileTests
         Assert.Equal("Error", vm.EfileResult)
         Assert.True(vm.SessionExpired)
         Assert.Equal(2, NotEfiled("1099-NEC", payer))
+        Assert.Empty(Directory.GetFiles(BaseVm.EfileFolderPath, "*.xlsx"))
         Assert.Equal({"Error"}, _boxes.Texts)
         Assert.Contains("Email: " & User & vbLf & "Site: " & _site & vbLf & "Form: 1099-NEC", File.ReadAllText(BaseVm.EfileFolderPath & "efile.log"))
         Assert.False(File.Exists(Path.Combine(_data.Folder, "opened.txt")))
