@@ -615,18 +615,19 @@ Partial Public Class EfileFormsVm
                     MsgBox(EfileResult, MsgBoxStyle.Critical, "E-File")
                 End If
             Else
+                Dim uploadError As String = EfileResult
                 EfileResult = "Error"
                 Reset(tables, formType, filterId)
-                MsgBox(EfileResult, MsgBoxStyle.Critical, "E-File")
+                MsgBox(uploadError, MsgBoxStyle.Critical, "E-File")
 
-                If Not EfileResult.Contains("Bad Request") Then
+                If Not uploadError.Contains("Bad Request") Then
                     Using w As StreamWriter = File.AppendText(BaseVm.EfileFolderPath & "efile.log")
                         w.WriteLine("==========  DATA UPLOAD  ============")
                         w.WriteLine("Date: " & Now())
                         w.WriteLine("Email: " & WebApiCall.AutoEmail)
                         w.WriteLine("Site: " & WebApiCall.AutoClientUrl)
                         w.WriteLine("Form: " & formType)
-                        w.WriteLine("Error: " & EfileResult)
+                        w.WriteLine("Error: " & uploadError)
                         w.WriteLine("=============  END  =================")
                         w.WriteLine("")
                     End Using
@@ -733,18 +734,19 @@ Partial Public Class EfileFormsVm
                     MsgBox(EfileResult, MsgBoxStyle.Critical, "E-File")
                 End If
             Else
+                Dim uploadError As String = EfileResult
                 EfileResult = "Error"
                 Reset(tables1, formType, filterId)
-                MsgBox(EfileResult, MsgBoxStyle.Critical, "E-File")
+                MsgBox(uploadError, MsgBoxStyle.Critical, "E-File")
 
-                If Not EfileResult.Contains("Bad Request") Then
+                If Not uploadError.Contains("Bad Request") Then
                     Using w As StreamWriter = File.AppendText(BaseVm.EfileFolderPath & "efile.log")
                         w.WriteLine("==========  DATA UPLOAD  ============")
                         w.WriteLine("Date: " & Now())
                         w.WriteLine("Email: " & WebApiCall.AutoEmail)
                         w.WriteLine("Site: " & WebApiCall.AutoClientUrl)
                         w.WriteLine("Form: " & formType)
-                        w.WriteLine("Error: " & EfileResult)
+                        w.WriteLine("Error: " & uploadError)
                         w.WriteLine("=============  END  =================")
                     End Using
 

@@ -200,10 +200,11 @@ Public Class EfileTests
     End Sub
 
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub FailedUploadLeavesFormsNotEfiledAndIsLogged(serverDown As Boolean)
-        Dim payer = AddForms("IrsForm1099NecVm", "NonEmployeeCompensation=#")
+    <InlineData(False, "1099-NEC", "IrsForm1099NecVm", "NonEmployeeCompensation=#")>
+    <InlineData(True, "1099-NEC", "IrsForm1099NecVm", "NonEmployeeCompensation=#")>
+    <InlineData(False, "1095-C", "IrsForm1095Cvm", "CoverageAllMonths=1E;CurrentAge=41;ContributionAllMonths=#")>
+    Public Sub FailedUploadLeavesFormsNotEfiledAndIsLogged(serverDown As Boolean, formType As String, vmType As String, sets As String)
+        Dim payer = AddForms(vmType, sets)
         _boxes.Texts.Clear()
         If serverDown Then
             _server.StandardInput.Close()
@@ -212,14 +213,15 @@ Public Class EfileTests
             WebApiCall.AutoPassword = "Wrong#22"
         End If
 
-        Dim vm = Efile("1099-NEC", payer)
+        Dim vm = Efile(formType, payer)
 
         Assert.Equal("Error", vm.EfileResult)
         Assert.True(vm.SessionExpired)
-        Assert.Equal(2, NotEfiled("1099-NEC", payer))
+        Assert.Equal(2, NotEfiled(formType, payer))
         Assert.Empty(Directory.GetFiles(BaseVm.EfileFolderPath, "*.xlsx"))
-        Assert.Equal({"Error"}, _boxes.Texts)
-        Assert.Contains("Email: " & User & vbLf & "Site: " & _site & vbLf & "Form: 1099-NEC", File.ReadAllText(BaseVm.EfileFolderPath & "efile.log"))
+        ' The dialog and the log give the upload's own answer.
+        Assert.StartsWith(If(serverDown, "Error: ", "Data Upload: Not signed in"), _boxes.Texts.Single())
+        Assert.Contains("Email: " & User & vbLf & "Site: " & _site & vbLf & "Form: " & formType & vbLf & "Error: " & _boxes.Texts.Single(), File.ReadAllText(BaseVm.EfileFolderPath & "efile.log"))
         Assert.False(File.Exists(Path.Combine(_data.Folder, "opened.txt")))
     End Sub
 
