@@ -96,7 +96,7 @@ Public Class Form1099RValidator
             End If
         End If
         ' Val reads only the leading number and gives 0 for empty, so an empty Box 2a never
-        ' exceeds Box 1. A comma stops parsing: "1,250.00" reads as 1.
+        ' exceeds Box 1. CheckAmtField above has taken out the commas, so "1,250.00" reads as 1250.
         If (CDec(Val(formVm.AmtTaxable)) > CDec(Val(formVm.AmtGrossDistribution))) Then
             RetErrors.Add("Validation Box 2a|f2a", "Box 2a cannot be greater than box 1.")
         End If
