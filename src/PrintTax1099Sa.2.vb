@@ -200,7 +200,7 @@ Public Class PrintTax1099Sa
                 Exit Try
             End If
 
-            ' SQLite's || yields NULL when any part is NULL. IFNULL turns a missing middle name or
+            ' SQLite's || yields NULL when any part is NULL. IFNULL turns a missing name part or
             ' company name into empty text.
             strPayeeQuery = "Select recip.Id as Id, bus.TaxId || ' - ' || " _
                                   & "IFNULL(bus.PersNameLast, '') || ' ' || IFNULL(bus.PersNameFirst, '') || ' ' || " _
