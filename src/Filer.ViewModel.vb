@@ -392,9 +392,8 @@ Public Class FilerVm
         If Me.DtFiler.Rows.Count > 0 Then
 
             vmPayer.IsTaxIdSsn = Me.DtFiler.Rows(0)("IsTaxIdSSN").ToString()
-            ' The TaxId column is copied as stored. There is no Decrypt call here, unlike in
-            ' GetData.
-            vmPayer.TaxId = Me.DtFiler.Rows(0)("TaxId").ToString()
+            ' The TaxId column is stored encrypted, so it is decrypted as in GetData.
+            vmPayer.TaxId = DataEncryption.Decrypt(Me.DtFiler.Rows(0)("TaxId").ToString())
             vmPayer.EntityName1 = Me.DtFiler.Rows(0)("EntityName1").ToString()
             vmPayer.EntityName2 = Me.DtFiler.Rows(0)("EntityName2").ToString()
             If vmPayer.EntityAddress Is Nothing Then

@@ -61,7 +61,7 @@ Public Class PayersTests
         Dim reread As New FilerVm(host, payer.Id)
         Assert.Equal({"Acme Supply West", "El Paso", "12-3456780"}, {reread.EntityName1, reread.EntityAddress.City, reread.TaxId})
         Dim viaProcedure = reread.GetPayerData(payer.Id)
-        Assert.Equal({"Acme Supply West", "El Paso"}, {viaProcedure.EntityName1, viaProcedure.EntityAddress.City})
+        Assert.Equal({"Acme Supply West", "El Paso", "12-3456780"}, {viaProcedure.EntityName1, viaProcedure.EntityAddress.City, viaProcedure.TaxId})
     End Sub
 
     <Fact>
