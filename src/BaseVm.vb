@@ -46,14 +46,13 @@ Public Class DataAccess
     End Function
     ''' <summary>
     ''' Copies each column into the public property with exactly the same name. Columns with no
-    ''' matching property, and properties with no matching column, are left alone. Any exception
-    ''' ends in returning the default of T.
+    ''' matching property, and properties with no matching column, are left alone. An exception, such
+    ''' as a value that cannot be assigned to its property, goes on to the caller.
     ''' </summary>
     Private Shared Function GetItem(Of T)(ByVal dr As DataRow) As T
         Try
             Dim temp As Type = GetType(T)
-            ' T needs a public parameterless constructor; without one, this throws and the row
-            ' maps to the default of T.
+            ' T needs a public parameterless constructor; without one, this throws.
             Dim obj As T = Activator.CreateInstance(Of T)()
 
             For Each column As DataColumn In dr.Table.Columns
@@ -65,7 +64,7 @@ Public Class DataAccess
             Next
             Return obj
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function

@@ -30,6 +30,10 @@ Public Class LaunchTests
         Assert.Contains(host.ListOfStatesOrProvinces, Function(s) s.StateOrProvinceCode = "TX")
         Assert.Equal(2, host.GetFilers())
         Assert.Equal({"01 | Acme Supply", "01 | Blue Harbor"}, host.Filers.Select(Function(f) f.LocationAndName).ToArray())
+
+        ' A look-up row that cannot be read is reported, not listed as an empty entry.
+        _data.Query("UPDATE lkupCountry SET Name = NULL WHERE Code = 'US'")
+        Assert.ThrowsAny(Of ArgumentException)(Sub() host.GetData())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
