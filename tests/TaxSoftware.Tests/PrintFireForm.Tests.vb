@@ -118,6 +118,8 @@ Public Class PrintFireFormTests
 
     ' After a print fails on a non-numeric margin the next request is skipped; its rows are dropped, not printed with the one after.
     <Theory>
+    <InlineData(GetType(PrintTax1098E), GetType(IrsForm1098Evm), "AmtLoanInterest")>
+    <InlineData(GetType(PrintTax1099C), GetType(IrsForm1099CVm), "AmtDebt;EventDate=01/15/2026;EventCode=A")>
     <InlineData(GetType(PrintTax1099Nec), GetType(IrsForm1099NecVm), "NonEmployeeCompensation")>
     <InlineData(GetType(PrintTax1099Q), GetType(IrsForm1099Qvm), "AmtGrossDistribution;IsPrivate=True;IsTrustee=False;IsState=False;IsCoverdell=False;IsBeneficiary=False")>
     Public Sub RequestSkippedAfterFailedPrintIsNotPrintedLater(printClass As Type, vmType As Type, boxes As String)
