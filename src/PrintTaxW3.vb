@@ -205,11 +205,11 @@ Public Class PrintTaxW3
 
         Try
             ' Without a WHERE clause this marks every W2 row of every filer as unfinished. Any
-            ' exception is discarded, and the caller gets no result.
+            ' exception is shown, and the caller gets no result.
             Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'False'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -220,13 +220,13 @@ Public Class PrintTaxW3
     Public Sub ConvertListOfFinishedW2(ByRef recipientId As String, ByRef transId As String)
 
         Try
-            ' A non-numeric recipientId makes CLng throw. That exception is discarded like any
+            ' A non-numeric recipientId makes CLng throw. That exception is shown like any
             ' other, and no row changes.
             Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'True' " &
                                       "WHERE RecipientId = " & CLng(recipientId) & " AND ClientId = '" & Replace(transId, "'", "''") & "'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -238,7 +238,7 @@ Public Class PrintTaxW3
             Dim qrystring As String = "Update IrsFormDataW2 SET IsFinished = 'True'"
             DBUtils.ExecuteLongQuery(DBConnString, qrystring)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub

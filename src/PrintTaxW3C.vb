@@ -243,7 +243,7 @@ Public Class PrintTaxW3C
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Sub ConvertListOfFinishedW2C(ByRef recipientId As String, ByRef transId As String)
@@ -260,7 +260,7 @@ Public Class PrintTaxW3C
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Sub ConvertAllW2CToFinished()
@@ -274,7 +274,7 @@ Public Class PrintTaxW3C
             DBUtils.ExecuteLongQuery(DBConnString, query1)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Sub PrepareW3CByFilerByState(ByRef payerId As String, ByRef StateCodeCorrect As String, ByRef StateIdCorrect As String, ByRef StateCodeReported As String, ByRef StateIdReported As String, ByRef YearCorrected As String)
