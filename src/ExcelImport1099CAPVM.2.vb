@@ -859,7 +859,7 @@ Public Class ExcelImport1099CAPVM
                 ' BOX1 goes through the same date conversion used in validation. The other boxes
                 ' and the account number use the lengths passed to GetLeft.
                 param(2) = New SQLiteParameter("@ExchangeDate", GetDateTimeStr(dr("BOX1").ToString))
-                param(3) = New SQLiteParameter("@AmtAggregate", GetLeft(dr("BOX2"), 13))
+                param(3) = New SQLiteParameter("@AmtAggregate", GetLeft(dr("BOX2"), 14))
                 param(4) = New SQLiteParameter("@NumberOfShares", GetLeft(dr("BOX3"), 8))
                 param(5) = New SQLiteParameter("@StockClass", GetLeft(dr("BOX4"), 15))
                 param(6) = New SQLiteParameter("@Desc1", GetLeft(dr("BOX5_1"), 30))

@@ -829,7 +829,7 @@ Public Class ExcelImport1099CAPvm
 				params(0) = New SqlParameter("@IsEFIle", "False")
 				params(1) = New SqlParameter("@RecipientId", Trim((row("Error").ToString)))
 				params(2) = New SqlParameter("@ExchangeDate", (GetDateTimeStr(row("BOX1").ToString())))
-				params(3) = New SqlParameter("@AmtAggregate", StringUtil.GetLeft(row("BOX2"), 13))
+				params(3) = New SqlParameter("@AmtAggregate", StringUtil.GetLeft(row("BOX2"), 14))
 				params(4) = New SqlParameter("@NumberOfShares", StringUtil.GetLeft(row("BOX3"), 39))
 				params(5) = New SqlParameter("@StockClass", StringUtil.GetLeft(row("BOX4"), 15))
 				params(6) = New SqlParameter("@Desc1", StringUtil.GetLeft(row("BOX5_1"), 39))

@@ -775,10 +775,10 @@ ByRef excelDataTable As DataTable
                 cmdParams(0) = New SQLiteParameter("@IsEFIle", 0)
                 cmdParams(1) = New SQLiteParameter("@RecipientId", CInt(Trim(value("Error").ToString)))
                 cmdParams(2) = New SQLiteParameter("@ExchangeDate", GetDateTimeStr(value("BOX1").ToString))
-                ' BOX2 is cut to 13 characters before CheckImportAmt, BOX3 to 8, and BOX4 is
-                ' upper-cased and cut to 10.
-                cmdParams(3) = New SQLiteParameter("@AmtAggregate", CheckImportAmt(StringUtil.GetLeft(value("BOX2"), 13)))
-                cmdParams(4) = New SQLiteParameter("@NumberOfShares", StringUtil.GetLeft(value("BOX3"), 8).Trim())
+                ' BOX2 is cut to 16 characters before CheckImportAmt and BOX3 to 10, as
+                ' ValidateFields cuts them, and BOX4 is upper-cased and cut to 10.
+                cmdParams(3) = New SQLiteParameter("@AmtAggregate", CheckImportAmt(StringUtil.GetLeft(value("BOX2"), 16)))
+                cmdParams(4) = New SQLiteParameter("@NumberOfShares", StringUtil.GetLeft(value("BOX3"), 10).Trim())
                 cmdParams(5) = New SQLiteParameter("@StockClass", StringUtil.GetLeft(value("BOX4"), 10).ToUpper().Trim())
                 cmdParams(6) = New SQLiteParameter("@Desc1", StringUtil.GetLeft(value("BOX5_1"), 35).Trim())
                 cmdParams(7) = New SQLiteParameter("@Desc2", StringUtil.GetLeft(value("BOX5_2"), 30).Trim())

@@ -632,12 +632,12 @@ Public Class ExcelImport1099MiscVm
                     paramSqLite(2) = New SQLiteParameter("@IsSecondTaxIdNoted", isSecondTaxIdNoted)
 
 
-                    paramSqLite(3) = New SQLiteParameter("@AmtRent", CheckImportAmt(StringUtil.GetLeft(dataExcel("f1"), 14)))
-                    paramSqLite(4) = New SQLiteParameter("@AmtRoyalties", CheckImportAmt(StringUtil.GetLeft(dataExcel("f2"), 14)))
-                    paramSqLite(5) = New SQLiteParameter("@AmtOtherIncome", CheckImportAmt(StringUtil.GetLeft(dataExcel("f3"), 14)))
-                    paramSqLite(6) = New SQLiteParameter("@AmtFederalIncomeTaxWithheld", CheckImportAmt(StringUtil.GetLeft(dataExcel("f4"), 14)))
-                    paramSqLite(7) = New SQLiteParameter("@AmtFishingBoatProceeds", CheckImportAmt(StringUtil.GetLeft(dataExcel("f5"), 14)))
-                    paramSqLite(8) = New SQLiteParameter("@AmtMedicalPayments", CheckImportAmt(StringUtil.GetLeft(dataExcel("f6"), 14)))
+                    paramSqLite(3) = New SQLiteParameter("@AmtRent", CheckImportAmt(StringUtil.GetLeft(dataExcel("f1"), 16)))
+                    paramSqLite(4) = New SQLiteParameter("@AmtRoyalties", CheckImportAmt(StringUtil.GetLeft(dataExcel("f2"), 16)))
+                    paramSqLite(5) = New SQLiteParameter("@AmtOtherIncome", CheckImportAmt(StringUtil.GetLeft(dataExcel("f3"), 16)))
+                    paramSqLite(6) = New SQLiteParameter("@AmtFederalIncomeTaxWithheld", CheckImportAmt(StringUtil.GetLeft(dataExcel("f4"), 16)))
+                    paramSqLite(7) = New SQLiteParameter("@AmtFishingBoatProceeds", CheckImportAmt(StringUtil.GetLeft(dataExcel("f5"), 16)))
+                    paramSqLite(8) = New SQLiteParameter("@AmtMedicalPayments", CheckImportAmt(StringUtil.GetLeft(dataExcel("f6"), 16)))
 
                     'f7
                     Dim isSoldResaleProducts5000Plus As String = String.Empty
@@ -649,17 +649,17 @@ Public Class ExcelImport1099MiscVm
                     End If
                     paramSqLite(9) = New SQLiteParameter("@IsSoldResaleProducts5000Plus", isSoldResaleProducts5000Plus)
 
-                    paramSqLite(10) = New SQLiteParameter("@AmtSubstitutePayInLieuDivOrInt", CheckImportAmt(StringUtil.GetLeft(dataExcel("f8"), 14)))
-                    paramSqLite(11) = New SQLiteParameter("@AmtCropInsuranceProceeds", CheckImportAmt(StringUtil.GetLeft(dataExcel("f9"), 14)))
-                    paramSqLite(12) = New SQLiteParameter("@AmtGrossProceedsPaidAttorney", CheckImportAmt(StringUtil.GetLeft(dataExcel("f10"), 14)))
-                    paramSqLite(13) = New SQLiteParameter("@AmtSection409ADeferrals", CheckImportAmt(StringUtil.GetLeft(dataExcel("f12"), 14)))
-                    paramSqLite(14) = New SQLiteParameter("@AmtCashTips", CheckImportAmt(StringUtil.GetLeft(dataExcel("f13a"), 14)))
+                    paramSqLite(10) = New SQLiteParameter("@AmtSubstitutePayInLieuDivOrInt", CheckImportAmt(StringUtil.GetLeft(dataExcel("f8"), 16)))
+                    paramSqLite(11) = New SQLiteParameter("@AmtCropInsuranceProceeds", CheckImportAmt(StringUtil.GetLeft(dataExcel("f9"), 16)))
+                    paramSqLite(12) = New SQLiteParameter("@AmtGrossProceedsPaidAttorney", CheckImportAmt(StringUtil.GetLeft(dataExcel("f10"), 16)))
+                    paramSqLite(13) = New SQLiteParameter("@AmtSection409ADeferrals", CheckImportAmt(StringUtil.GetLeft(dataExcel("f12"), 16)))
+                    paramSqLite(14) = New SQLiteParameter("@AmtCashTips", CheckImportAmt(StringUtil.GetLeft(dataExcel("f13a"), 16)))
 
                     paramSqLite(15) = New SQLiteParameter("@TTOC1", StringUtil.GetLeft(dataExcel("f13b_1"), 3))
                     paramSqLite(16) = New SQLiteParameter("@TTOC2", StringUtil.GetLeft(dataExcel("f13b_2"), 3))
-                    paramSqLite(17) = New SQLiteParameter("@AmtOverTime", CheckImportAmt(StringUtil.GetLeft(dataExcel("f14"), 14)))
-                    paramSqLite(18) = New SQLiteParameter("@AmtSection409AIncome", CheckImportAmt(StringUtil.GetLeft(dataExcel("f15"), 14)))
-                    paramSqLite(19) = New SQLiteParameter("@AmtTaxWithheldState01", CheckImportAmt(StringUtil.GetLeft(dataExcel("f16a"), 14)))
+                    paramSqLite(17) = New SQLiteParameter("@AmtOverTime", CheckImportAmt(StringUtil.GetLeft(dataExcel("f14"), 16)))
+                    paramSqLite(18) = New SQLiteParameter("@AmtSection409AIncome", CheckImportAmt(StringUtil.GetLeft(dataExcel("f15"), 16)))
+                    paramSqLite(19) = New SQLiteParameter("@AmtTaxWithheldState01", CheckImportAmt(StringUtil.GetLeft(dataExcel("f16a"), 16)))
                     paramSqLite(20) = New SQLiteParameter("@StateCode01", UCase(StringUtil.GetLeft(dataExcel("f17a"), 2)).Trim())
                     paramSqLite(21) = New SQLiteParameter("@PayerStateCode01", UCase(StringUtil.GetLeft(dataExcel("f17aNum"), 20)).Trim())
 
@@ -673,8 +673,8 @@ Public Class ExcelImport1099MiscVm
                     End If
                     paramSqLite(22) = New SQLiteParameter("@IsStateFiling1", isStateFiling1)
 
-                    paramSqLite(23) = New SQLiteParameter("@AmtIncomeState01", CheckImportAmt(StringUtil.GetLeft(dataExcel("f18a"), 14)))
-                    paramSqLite(24) = New SQLiteParameter("@AmtTaxWithheldState02", CheckImportAmt(StringUtil.GetLeft(dataExcel("f16b"), 14)))
+                    paramSqLite(23) = New SQLiteParameter("@AmtIncomeState01", CheckImportAmt(StringUtil.GetLeft(dataExcel("f18a"), 16)))
+                    paramSqLite(24) = New SQLiteParameter("@AmtTaxWithheldState02", CheckImportAmt(StringUtil.GetLeft(dataExcel("f16b"), 16)))
                     paramSqLite(25) = New SQLiteParameter("@StateCode02", UCase(StringUtil.GetLeft(dataExcel("f17b"), 2)).Trim())
                     paramSqLite(26) = New SQLiteParameter("@PayerStateCode02", UCase(StringUtil.GetLeft(dataExcel("f17bNum"), 20)).Trim())
 
@@ -688,7 +688,7 @@ Public Class ExcelImport1099MiscVm
                     End If
                     paramSqLite(27) = New SQLiteParameter("@IsStateFiling2", isStateFiling2)
 
-                    paramSqLite(28) = New SQLiteParameter("@AmtIncomeState02", CheckImportAmt(StringUtil.GetLeft(dataExcel("f18b"), 14)))
+                    paramSqLite(28) = New SQLiteParameter("@AmtIncomeState02", CheckImportAmt(StringUtil.GetLeft(dataExcel("f18b"), 16)))
 
                     paramSqLite(29) = New SQLiteParameter("@IsCorrected", 0)
                     paramSqLite(30) = New SQLiteParameter("@TaxYear", SoftwareTaxYear)
@@ -699,7 +699,7 @@ Public Class ExcelImport1099MiscVm
                     paramSqLite(35) = New SQLiteParameter("@IsPrinted", 0)
                     paramSqLite(36) = New SQLiteParameter("@IsEFile", 0)
                     paramSqLite(37) = New SQLiteParameter("@FilerId", FilerId)
-                    paramSqLite(38) = New SQLiteParameter("@AmtFishPurchased", CheckImportAmt(StringUtil.GetLeft(dataExcel("f11"), 14)))
+                    paramSqLite(38) = New SQLiteParameter("@AmtFishPurchased", CheckImportAmt(StringUtil.GetLeft(dataExcel("f11"), 16)))
                     DbUtils.ExecuteSqLiteNonQuery(DataConnString, QueryBuilder.CreateForm1099Misc, paramSqLite)
                     MyMsg.FlushMemory()
                 End If

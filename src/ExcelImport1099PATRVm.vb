@@ -771,25 +771,25 @@ Public Class ExcelImport1099PATRvm
                 ' "TRUE" after uppercasing.
                 sarrParam(2) = New SqlClient.SqlParameter("@IsSecondTaxIdNoticed", StringUtil.GetLeft(If(UCase(row("TIN_2").ToString) = "", "False", UCase(row("TIN_2").ToString)), 5))    ' FALSE if empty
                 'Decimal (10, 2) = NULL
-                sarrParam(3) = New SqlClient.SqlParameter("@AmtPatronage", StringUtil.GetLeft(row("BOX1"), 13))
+                sarrParam(3) = New SqlClient.SqlParameter("@AmtPatronage", StringUtil.GetLeft(row("BOX1"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(4) = New SqlClient.SqlParameter("@AmtNonPatronage", StringUtil.GetLeft(row("BOX2"), 13))
+                sarrParam(4) = New SqlClient.SqlParameter("@AmtNonPatronage", StringUtil.GetLeft(row("BOX2"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(5) = New SqlClient.SqlParameter("@AmtPerUnit", StringUtil.GetLeft(row("BOX3"), 13))
+                sarrParam(5) = New SqlClient.SqlParameter("@AmtPerUnit", StringUtil.GetLeft(row("BOX3"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(6) = New SqlClient.SqlParameter("@AmtFederalTax", StringUtil.GetLeft(row("BOX4"), 13))
+                sarrParam(6) = New SqlClient.SqlParameter("@AmtFederalTax", StringUtil.GetLeft(row("BOX4"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(7) = New SqlClient.SqlParameter("@AmtRedemption", StringUtil.GetLeft(row("BOX5"), 13))
+                sarrParam(7) = New SqlClient.SqlParameter("@AmtRedemption", StringUtil.GetLeft(row("BOX5"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(8) = New SqlClient.SqlParameter("@AmtDomestic", StringUtil.GetLeft(row("BOX6"), 13))
+                sarrParam(8) = New SqlClient.SqlParameter("@AmtDomestic", StringUtil.GetLeft(row("BOX6"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(9) = New SqlClient.SqlParameter("@AmtInvestment", StringUtil.GetLeft(row("BOX7"), 13))
+                sarrParam(9) = New SqlClient.SqlParameter("@AmtInvestment", StringUtil.GetLeft(row("BOX7"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(10) = New SqlClient.SqlParameter("@AmtWorkCredit", StringUtil.GetLeft(row("BOX8"), 13))
+                sarrParam(10) = New SqlClient.SqlParameter("@AmtWorkCredit", StringUtil.GetLeft(row("BOX8"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(11) = New SqlClient.SqlParameter("@AmtAdjustment", StringUtil.GetLeft(row("BOX9"), 13))
+                sarrParam(11) = New SqlClient.SqlParameter("@AmtAdjustment", StringUtil.GetLeft(row("BOX9"), 14))
                 'Decimal (10, 2) = NULL
-                sarrParam(12) = New SqlClient.SqlParameter("@AmtOtherCredits", StringUtil.GetLeft(row("BOX10"), 13))
+                sarrParam(12) = New SqlClient.SqlParameter("@AmtOtherCredits", StringUtil.GetLeft(row("BOX10"), 14))
 
 
                 'OtherCredits' Char (15) NULL 

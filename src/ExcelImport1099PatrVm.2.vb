@@ -547,17 +547,17 @@ Public Class ExcelImport1099PatrVm
                         IsSecondTaxIdNoticed1 = "1"
                     End If
                     parmOneTwoFourTax(2) = New SQLiteParameter("@IsSecondTaxIdNoticed", IsSecondTaxIdNoticed1)
-                    parmOneTwoFourTax(3) = New SQLiteParameter("@AmtPatronage", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX1"), 13)))
-                    parmOneTwoFourTax(4) = New SQLiteParameter("@AmtNonPatronage", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX2"), 13)))
-                    parmOneTwoFourTax(5) = New SQLiteParameter("@AmtPerUnit", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX3"), 13)))
-                    parmOneTwoFourTax(6) = New SQLiteParameter("@AmtFederalTax", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX4"), 13)))
-                    parmOneTwoFourTax(7) = New SQLiteParameter("@AmtRedemption", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX6"), 13)))
-                    parmOneTwoFourTax(8) = New SQLiteParameter("@AmtDomestic", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX7"), 13)))
-                    parmOneTwoFourTax(9) = New SQLiteParameter("@AmtQualifiedPayment", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX8"), 13)))
-                    parmOneTwoFourTax(10) = New SQLiteParameter("@AmtAdjustment", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX9"), 13)))
-                    parmOneTwoFourTax(11) = New SQLiteParameter("@AmtInvestment", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX10"), 13)))
-                    parmOneTwoFourTax(12) = New SQLiteParameter("@AmtWorkCredit", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX11"), 13)))
-                    parmOneTwoFourTax(13) = New SQLiteParameter("@AmtOtherCredits", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX12"), 13)))
+                    parmOneTwoFourTax(3) = New SQLiteParameter("@AmtPatronage", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX1"), 16)))
+                    parmOneTwoFourTax(4) = New SQLiteParameter("@AmtNonPatronage", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX2"), 16)))
+                    parmOneTwoFourTax(5) = New SQLiteParameter("@AmtPerUnit", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX3"), 16)))
+                    parmOneTwoFourTax(6) = New SQLiteParameter("@AmtFederalTax", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX4"), 16)))
+                    parmOneTwoFourTax(7) = New SQLiteParameter("@AmtRedemption", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX6"), 16)))
+                    parmOneTwoFourTax(8) = New SQLiteParameter("@AmtDomestic", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX7"), 16)))
+                    parmOneTwoFourTax(9) = New SQLiteParameter("@AmtQualifiedPayment", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX8"), 16)))
+                    parmOneTwoFourTax(10) = New SQLiteParameter("@AmtAdjustment", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX9"), 16)))
+                    parmOneTwoFourTax(11) = New SQLiteParameter("@AmtInvestment", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX10"), 16)))
+                    parmOneTwoFourTax(12) = New SQLiteParameter("@AmtWorkCredit", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX11"), 16)))
+                    parmOneTwoFourTax(13) = New SQLiteParameter("@AmtOtherCredits", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX12"), 16)))
                     parmOneTwoFourTax(14) = New SQLiteParameter("@OtherCredits", StringUtil.GetLeft(drImportedExcel("BOX12_Notes"), 10).Trim())
                     parmOneTwoFourTax(15) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)
                     parmOneTwoFourTax(16) = New SQLiteParameter("@IsFinished", 1)
@@ -577,7 +577,7 @@ Public Class ExcelImport1099PatrVm
                         IsCoop1 = "1"
                     End If
                     parmOneTwoFourTax(23) = New SQLiteParameter("@IsCoop", IsCoop1)
-                    parmOneTwoFourTax(24) = New SQLiteParameter("@AmtNonqualified", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX5"), 13)))
+                    parmOneTwoFourTax(24) = New SQLiteParameter("@AmtNonqualified", CheckImportAmt(StringUtil.GetLeft(drImportedExcel("BOX5"), 16)))
                     DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099Patr, parmOneTwoFourTax)
                     Utilities.MyMsg.FlushMemory()
                 End If

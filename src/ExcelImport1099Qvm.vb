@@ -786,9 +786,9 @@ Public Class ExcelImport1099Qvm
                 params(0) = New SqlParameter("@IsEFIle", "False")
 
                 params(1) = New SqlParameter("@RecipientId", Trim(rw("Error").ToString))
-                params(2) = New SqlParameter("@AmtGrossDistribution", StringUtil.GetLeft(rw("BOX1"), 13))
-                params(3) = New SqlParameter("@AmtEarnings", StringUtil.GetLeft(rw("BOX2"), 13))
-                params(4) = New SqlParameter("@AmtBasis", StringUtil.GetLeft(rw("BOX3"), 13))
+                params(2) = New SqlParameter("@AmtGrossDistribution", StringUtil.GetLeft(rw("BOX1"), 14))
+                params(3) = New SqlParameter("@AmtEarnings", StringUtil.GetLeft(rw("BOX2"), 14))
+                params(4) = New SqlParameter("@AmtBasis", StringUtil.GetLeft(rw("BOX3"), 14))
 
                 ' A blank box becomes "False". Otherwise the upper-cased value is cut to 5
                 ' characters, which is the length of "FALSE".
@@ -799,7 +799,7 @@ Public Class ExcelImport1099Qvm
                 params(8) = New SqlParameter("@IsCoverdell", StringUtil.GetLeft(If(UCase(rw("BOX5_COVERDELL").ToString()) = "", "False", UCase(rw("BOX5_COVERDELL").ToString())), 5))
 
                 params(9) = New SqlParameter("@IsBeneficiary", StringUtil.GetLeft(If(UCase(rw("BOX6").ToString()) = "", "False", UCase(rw("BOX6").ToString())), 5))
-                params(10) = New SqlParameter("@AmtFair", StringUtil.GetLeft(rw("FMV"), 13))
+                params(10) = New SqlParameter("@AmtFair", StringUtil.GetLeft(rw("FMV"), 14))
                 params(11) = New SqlParameter("@DistributionCode", StringUtil.GetLeft(rw("DISTRIBUTION_CODE"), 2))
 
 

@@ -651,10 +651,10 @@ Public Class ExcelImport1099Rvm
                 End If
                 args(2) = New SQLiteParameter("@IsFATCA", IsFatca)
 
-                ' Amounts keep the first 14 characters of the cell text before CheckImportAmt,
-                ' while validation saw up to 16.
-                args(3) = New SQLiteParameter("@AmtGrossDistribution", CheckImportAmt(StringUtil.GetLeft(drImport("f1"), 14)))
-                args(4) = New SQLiteParameter("@AmtTaxable", CheckImportAmt(StringUtil.GetLeft(drImport("f2a"), 14)))
+                ' Amounts keep the first 16 characters of the cell text before CheckImportAmt,
+                ' as many as validation saw.
+                args(3) = New SQLiteParameter("@AmtGrossDistribution", CheckImportAmt(StringUtil.GetLeft(drImport("f1"), 16)))
+                args(4) = New SQLiteParameter("@AmtTaxable", CheckImportAmt(StringUtil.GetLeft(drImport("f2a"), 16)))
 
                 Dim IsNotDetermined = String.Empty
                 Dim IsNotDeterminedFlag = StringUtil.GetLeft(UCase(drImport("f2b1_bit").ToString()), 5)
@@ -675,10 +675,10 @@ Public Class ExcelImport1099Rvm
                 End If
                 args(6) = New SQLiteParameter("@IsTotalDistribution", IsTotalDistribution)
 
-                args(7) = New SQLiteParameter("@AmtCapitalGain", CheckImportAmt(StringUtil.GetLeft(drImport("f3"), 14)))
-                args(8) = New SQLiteParameter("@AmtFederalTax", CheckImportAmt(StringUtil.GetLeft(drImport("f4"), 14)))
-                args(9) = New SQLiteParameter("@AmtInsurance", CheckImportAmt(StringUtil.GetLeft(drImport("f5"), 14)))
-                args(10) = New SQLiteParameter("@AmtSecurities", CheckImportAmt(StringUtil.GetLeft(drImport("f6"), 14)))
+                args(7) = New SQLiteParameter("@AmtCapitalGain", CheckImportAmt(StringUtil.GetLeft(drImport("f3"), 16)))
+                args(8) = New SQLiteParameter("@AmtFederalTax", CheckImportAmt(StringUtil.GetLeft(drImport("f4"), 16)))
+                args(9) = New SQLiteParameter("@AmtInsurance", CheckImportAmt(StringUtil.GetLeft(drImport("f5"), 16)))
+                args(10) = New SQLiteParameter("@AmtSecurities", CheckImportAmt(StringUtil.GetLeft(drImport("f6"), 16)))
                 args(11) = New SQLiteParameter("@DistributionCode", UCase(StringUtil.GetLeft(drImport("f7a"), 14)))
 
                 Dim IsIRASEPSIMPLE = String.Empty
@@ -689,28 +689,28 @@ Public Class ExcelImport1099Rvm
                     IsIRASEPSIMPLE = "1"
                 End If
                 args(12) = New SQLiteParameter("@IsIRASEPSIMPLE", IsIRASEPSIMPLE)
-                args(13) = New SQLiteParameter("@AmtOther", CheckImportAmt(StringUtil.GetLeft(drImport("f8a"), 14)))
+                args(13) = New SQLiteParameter("@AmtOther", CheckImportAmt(StringUtil.GetLeft(drImport("f8a"), 16)))
                 ' Percentages (2 characters) and the first Roth year (4 characters) are
                 ' truncated and stored without the amount check.
                 args(14) = New SQLiteParameter("@PercentOther", StringUtil.GetLeft(drImport("f8b"), 2))
                 args(15) = New SQLiteParameter("@YourPercentage", StringUtil.GetLeft(drImport("f9a"), 2))
-                args(16) = New SQLiteParameter("@AmtTotalContribution", CheckImportAmt(StringUtil.GetLeft(drImport("f9b"), 14)))
-                args(17) = New SQLiteParameter("@AmtToIRR", CheckImportAmt(StringUtil.GetLeft(drImport("f10"), 14)))
+                args(16) = New SQLiteParameter("@AmtTotalContribution", CheckImportAmt(StringUtil.GetLeft(drImport("f9b"), 16)))
+                args(17) = New SQLiteParameter("@AmtToIRR", CheckImportAmt(StringUtil.GetLeft(drImport("f10"), 16)))
                 args(18) = New SQLiteParameter("@FirstYearOfRoth", StringUtil.GetLeft(drImport("f11"), 4))
 
-                args(19) = New SQLiteParameter("@StateTaxWithheld1", CheckImportAmt(StringUtil.GetLeft(drImport("f14a"), 14)))
-                args(20) = New SQLiteParameter("@StateTaxWithheld2", CheckImportAmt(StringUtil.GetLeft(drImport("f14b"), 14)))
+                args(19) = New SQLiteParameter("@StateTaxWithheld1", CheckImportAmt(StringUtil.GetLeft(drImport("f14a"), 16)))
+                args(20) = New SQLiteParameter("@StateTaxWithheld2", CheckImportAmt(StringUtil.GetLeft(drImport("f14b"), 16)))
 
                 args(21) = New SQLiteParameter("@StateIdNo1", StringUtil.GetLeft(drImport("f15aNum"), 20).ToUpper().Trim())
                 args(22) = New SQLiteParameter("@StateIdNo2", StringUtil.GetLeft(drImport("f15bNum"), 20).ToUpper().Trim())
 
-                args(23) = New SQLiteParameter("@StateDistribution1", CheckImportAmt(StringUtil.GetLeft(drImport("f16a"), 14)))
-                args(24) = New SQLiteParameter("@StateDistribution2", CheckImportAmt(StringUtil.GetLeft(drImport("f16b"), 14)))
+                args(23) = New SQLiteParameter("@StateDistribution1", CheckImportAmt(StringUtil.GetLeft(drImport("f16a"), 16)))
+                args(24) = New SQLiteParameter("@StateDistribution2", CheckImportAmt(StringUtil.GetLeft(drImport("f16b"), 16)))
 
-                args(25) = New SQLiteParameter("@LocalTaxWithheld1", CheckImportAmt(StringUtil.GetLeft(drImport("f17a"), 14)))
-                args(26) = New SQLiteParameter("@LocalTaxWithheld2", CheckImportAmt(StringUtil.GetLeft(drImport("f17b"), 14)))
-                args(27) = New SQLiteParameter("@LocalDistribution1", CheckImportAmt(StringUtil.GetLeft(drImport("f19a"), 14)))
-                args(28) = New SQLiteParameter("@LocalDistribution2", CheckImportAmt(StringUtil.GetLeft(drImport("f19b"), 14)))
+                args(25) = New SQLiteParameter("@LocalTaxWithheld1", CheckImportAmt(StringUtil.GetLeft(drImport("f17a"), 16)))
+                args(26) = New SQLiteParameter("@LocalTaxWithheld2", CheckImportAmt(StringUtil.GetLeft(drImport("f17b"), 16)))
+                args(27) = New SQLiteParameter("@LocalDistribution1", CheckImportAmt(StringUtil.GetLeft(drImport("f19a"), 16)))
+                args(28) = New SQLiteParameter("@LocalDistribution2", CheckImportAmt(StringUtil.GetLeft(drImport("f19b"), 16)))
                 args(29) = New SQLiteParameter("@Local1", UCase(StringUtil.GetLeft(drImport("f18a"), 15)).Trim())
                 args(30) = New SQLiteParameter("@Local2", UCase(StringUtil.GetLeft(drImport("f18b"), 15)).Trim())
                 args(31) = New SQLiteParameter("@State1", UCase(StringUtil.GetLeft(drImport("f15a"), 2)).ToUpper().Trim())
@@ -742,7 +742,7 @@ Public Class ExcelImport1099Rvm
                 End If
                 args(45) = New SQLiteParameter("@IsTrumpAccount", IsTrumpAccount)
 
-                args(46) = New SQLiteParameter("@AmtEarningsExcess", CheckImportAmt(StringUtil.GetLeft(drImport("f7d"), 14)))
+                args(46) = New SQLiteParameter("@AmtEarningsExcess", CheckImportAmt(StringUtil.GetLeft(drImport("f7d"), 16)))
                 DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099R, args)
 
                 MyMsg.FlushMemory()

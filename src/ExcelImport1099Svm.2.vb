@@ -685,7 +685,7 @@ Public Class ExcelImport1099Svm
                     Dim args(25) As SQLiteParameter
                     args(1) = New SQLiteParameter("@AccountNumber", StringUtil.GetLeft(dr("raccountno"), 20).Trim.ToUpper)
                     args(2) = New SQLiteParameter("@ClosingDate", GetDateTimeStr(dr("f1_date").ToString()))
-                    args(3) = New SQLiteParameter("@AmtGrossProceeds", CheckImportAmt(StringUtil.GetLeft(dr("f2a"), 14)))
+                    args(3) = New SQLiteParameter("@AmtGrossProceeds", CheckImportAmt(StringUtil.GetLeft(dr("f2a"), 16)))
                     args(4) = New SQLiteParameter("@Description1", StringUtil.GetLeft(dr("f3_Line1"), 36).Trim())
                     args(5) = New SQLiteParameter("@Description2", StringUtil.GetLeft(dr("f3_Line2"), 36).Trim())
                     args(6) = New SQLiteParameter("@Description3", StringUtil.GetLeft(dr("f3_Line3"), 36).Trim())
@@ -693,7 +693,7 @@ Public Class ExcelImport1099Svm
                     ' both "TRUE" and "FALSE".
                     args(7) = New SQLiteParameter("@IsServices", StringUtil.GetLeft(If(UCase(dr("f6_bit").ToString) = "", "False", UCase(dr("f6_bit").ToString)), 5))
                     args(8) = New SQLiteParameter("@IsForeigner", StringUtil.GetLeft(If(UCase(dr("f7_bit").ToString) = "", "False", UCase(dr("f7_bit").ToString)), 5))
-                    args(9) = New SQLiteParameter("@AmtRealEstateTax", CheckImportAmt(StringUtil.GetLeft(dr("f4"), 14)))
+                    args(9) = New SQLiteParameter("@AmtRealEstateTax", CheckImportAmt(StringUtil.GetLeft(dr("f4"), 16)))
                     args(10) = New SQLiteParameter("@IsEFile", 0)
                     args(11) = New SQLiteParameter("@IsCorrected", 0)
                     args(12) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)
@@ -703,8 +703,8 @@ Public Class ExcelImport1099Svm
                     args(16) = New SQLiteParameter("@IsVoid", 0)
                     args(17) = New SQLiteParameter("@IsPrinted", 0)
                     args(18) = New SQLiteParameter("@FilerId", FilerId)
-                    args(19) = New SQLiteParameter("@AmtCashProceeds", CheckImportAmt(StringUtil.GetLeft(dr("f2b"), 14)))
-                    args(20) = New SQLiteParameter("@AmtDigitalProceeds", CheckImportAmt(StringUtil.GetLeft(dr("f2c"), 14)))
+                    args(19) = New SQLiteParameter("@AmtCashProceeds", CheckImportAmt(StringUtil.GetLeft(dr("f2b"), 16)))
+                    args(20) = New SQLiteParameter("@AmtDigitalProceeds", CheckImportAmt(StringUtil.GetLeft(dr("f2c"), 16)))
                     args(21) = New SQLiteParameter("@DigitalAssetCode", StringUtil.GetLeft(dr("f8a"), 9))
                     args(22) = New SQLiteParameter("@DigitalAssetName", StringUtil.GetLeft(dr("f8b"), 36).Trim())
                     args(23) = New SQLiteParameter("@DigitalAssetNumber", CheckImportAmt(StringUtil.GetLeft(dr("f8c"), 34)))

@@ -317,6 +317,24 @@ Public Class ExcelImportTests
         Assert.Equal({"Ann", "Ben"}, Imported("IrsFormData1099Sa", second.Id))
     End Sub
 
+    ''' <summary>An amount with thousands separators, or a share count after a space, is saved as the whole value that validation took.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1099CapVm), "1099CAP", 2, "IrsFormData1099Cap", "AmtAggregate", "BOX1=03/01/2026;BOX2=1,234,567,890.12;BOX3=10;BOX4=A", "1234567890.12", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5_1 BOX5_2")>
+    <InlineData(GetType(ExcelImport1099CapVm), "1099CAP", 2, "IrsFormData1099Cap", "NumberOfShares", "BOX1=03/01/2026;BOX2=1000.00;BOX3= 12345678;BOX4=A", "12345678", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5_1 BOX5_2")>
+    <InlineData(GetType(ExcelImport1099MiscVm), "1099MISC", 9, "IrsFormData1099Misc", "AmtRent", "f1=1,234,567,890.12", "1234567890.12", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice rfatca f1 f2 f3 f4 f5 f6 f7_bit f8 f9 f10 f11 f12 f13a f13b_1 f13b_2 f14 f15 f16a f16b f17a f17aNum f17a_bit f17b f17bNum f17b_bit f18a f18b")>
+    <InlineData(GetType(ExcelImport1099PatrVm), "1099PATR", 2, "IrsFormData1099Patr", "AmtPatronage", "BOX1=1,234,567,890.12", "1234567890.12", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone ACCOUNT_NO TIN_2 BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8 BOX9 BOX10 BOX11 BOX12 BOX12_Notes BOX13")>
+    <InlineData(GetType(ExcelImport1099Rvm), "1099R", 9, "IrsFormData1099R", "AmtGrossDistribution", "f1=1,234,567,890.12;f2a=100.00;f7a=7", "1234567890.12", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno rfatca rpaymentdate f1 f2a f2b1_bit f2b2_bit f3 f4 f5 f6 f7a f7b_bit f7c_bit f7d f8a f8b f9a f9b f10 f11 f14a f14b f15a f15aNum f15a_bit f15b f15bNum f15b_bit f16a f16b f17a f17b f18a f18b f19a f19b")>
+    <InlineData(GetType(ExcelImport1099Svm), "1099S", 9, "IrsFormData1099S", "AmtGrossProceeds", "f1_date=03/01/2026;f2a=1,234,567,890.12;f2b=1,234,567,890.12;f3_Line1=1 Oak St", "1234567890.12", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno f1_date f2a f2b f2c f3_Line1 f3_Line2 f3_Line3 f4 f6_bit f7_bit f8a f8b f8c f8d_date")>
+    Public Sub SavesTheWholeValueThatValidationTook(importType As Type, sheet As String, instructionRows As Integer, formTable As String, field As String, values As String, saved As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        ImportWorkbook(importType, host, payer, sheet, instructionRows, Sample(columns.Split(" "c), values))
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({saved, saved}, _data.Query("select " & field & " from " & formTable).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _boxes.Dispose()
         _data.Dispose()
