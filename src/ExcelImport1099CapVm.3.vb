@@ -235,6 +235,7 @@ ByRef excelDataTable As DataTable
     ''' </summary>
     ''' <returns>Status Message</returns>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim currRowCtr As Integer = 0
         Try
             Dim addressValue As String
             Dim zipvalue As String
@@ -242,7 +243,7 @@ ByRef excelDataTable As DataTable
             ' rowCount is the index of the last row, so an empty table skips the loop.
             rowCount = DtImportedExcel.Rows.Count - 1
 
-            For currRowCtr As Integer = 0 To rowCount
+            For currRowCtr = 0 To rowCount
                 StrErrorResult.Clear()
 
                 ' Every row's error text starts with "Error |". GetImportErrorData picks out
@@ -302,13 +303,13 @@ ByRef excelDataTable As DataTable
 
             ' The loop counts down so that RemoveAt does not shift the indexes of rows not yet
             ' checked.
-            For currRowCtr As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For currRowCtr = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(currRowCtr)("Error").ToString = "Blank" Then DtImportedExcel.Rows.RemoveAt(currRowCtr)
             Next
 
             ' These defaults are needed later: Modify and Update only process rows whose
             ' ClientId is "1". FileType reuses the worksheet name.
-            For currRowCtr As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For currRowCtr = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(currRowCtr)("IsVoid") = 0
                 DtImportedExcel.Rows(currRowCtr)("IsCorrected") = 0
                 DtImportedExcel.Rows(currRowCtr)("TaxYear") = BaseVm.SoftwareTaxYear
@@ -325,6 +326,12 @@ ByRef excelDataTable As DataTable
             LanraNix.Utilities.MyMsg.FlushMemory()
         Catch eX As Exception
             MsgBox(eX.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = currRowCtr To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & eX.Message & "|"
+                End If
+            Next
             Return eX.Message
         End Try
 

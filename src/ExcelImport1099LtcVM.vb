@@ -255,10 +255,10 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
     End Sub
     'Validating here
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim RowIndex As Integer = 0
         Try
 
             Dim LastRowIndex As Integer = DtImportedExcel.Rows.Count - 1
-            Dim RowIndex As Integer = 0
 
             While (RowIndex <= LastRowIndex)
                 ' Reset for each row. The "Error |" prefix is what GetImportErrorData uses to
@@ -359,6 +359,12 @@ Public Class ExcelImport1099LtcVM : Inherits _BaseExcelImport
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = RowIndex To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
 

@@ -213,6 +213,7 @@ Public Class ExcelImport1099LtcVm
     End Sub
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim rowIndex As Integer
         Try
             Dim state As String
             Dim accNum As String
@@ -221,7 +222,6 @@ Public Class ExcelImport1099LtcVm
             Dim fieldNames() As String
             Dim fieldName As String
 
-            Dim rowIndex As Integer
             ' For each row, this loop normalises the country, state, account number and yes/no
             ' boxes, then runs validation. It runs before the rows are stamped with defaults.
             ' The checks therefore see the normalised values.
@@ -332,6 +332,12 @@ Public Class ExcelImport1099LtcVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = rowIndex To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

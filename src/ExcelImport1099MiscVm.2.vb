@@ -191,10 +191,11 @@ Public Class ExcelImport1099MiscVm
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
+        Dim i As Integer = 0
         Try
             ' An exception on any row ends validation for all rows. The message box is the
             ' only report, and the function still returns an empty string.
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
 
@@ -266,11 +267,11 @@ Public Class ExcelImport1099MiscVm
 
             ' The loop goes backwards so that RemoveAt does not skip the row after each
             ' removed one.
-            For i As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For i = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(i)("Error").ToString = "Blank" Then DtImportedExcel.Rows.RemoveAt(i)
             Next
 
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 ' The column was created as "isVoid". DataTable finds it here through its
                 ' case-insensitive fallback when no exact name matches.
                 DtImportedExcel.Rows(i)("IsVoid") = 0
@@ -291,6 +292,12 @@ Public Class ExcelImport1099MiscVm
 
         Catch excError As Exception
             MsgBox(excError.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For row As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(row)("Error") = "Error |" & excError.Message & "|"
+                End If
+            Next
             Return excError.Message
         End Try
 

@@ -213,8 +213,9 @@ Public Class ExcelImport1099OidVM
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Dim strResult As String
+        Dim i As Integer = 0
         Try
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 StrErrorResult.Clear()
                 ' The "Error" prefix is what GetImportErrorData tests with Substring(0, 5) to
                 ' pick rows for the error report.
@@ -263,7 +264,7 @@ Public Class ExcelImport1099OidVM
 
             ' The loop runs backwards so RemoveAt does not shift rows that have not been
             ' visited yet.
-            For i As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For i = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(i).Item("Error").ToString() = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(i)
                 End If
@@ -271,7 +272,7 @@ Public Class ExcelImport1099OidVM
 
 
             'Setting some default values/fields which are not present in Excel
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 ' DataTable column lookup ignores case when the name is unique, so "IsVoid"
                 ' here reaches the "isVoid" column.
                 DtImportedExcel.Rows(i).Item("IsVoid") = "False"
@@ -294,6 +295,12 @@ Public Class ExcelImport1099OidVM
             Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.CriticalMessage, MyMsg.DefaultButton.Button3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For row As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(row)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
 

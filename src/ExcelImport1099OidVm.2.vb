@@ -225,9 +225,9 @@ Public Class ExcelImport1099OidVm
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
+        Dim rowIndex As Integer = 0
         Try
             Dim rowsCount = DtImportedExcel.Rows.Count - 1
-            Dim rowIndex As Integer = 0
             Dim fieldValue As String
             Dim lowerString As String
             Dim resultError As Dictionary(Of String, String)
@@ -335,6 +335,12 @@ Public Class ExcelImport1099OidVm
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = rowIndex To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
 

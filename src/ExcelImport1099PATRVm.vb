@@ -246,9 +246,10 @@ Public Class ExcelImport1099PATRvm
     ''' so far changed and returns its message.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim counter As Integer = 0
         Try
             Dim formErrorType As String
-            For counter As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For counter = 0 To DtImportedExcel.Rows.Count - 1
 
                 ' The prefix is reset for every row. Error is written only when a validator
                 ' message names an existing column, so a row that passes keeps an empty Error.
@@ -324,6 +325,12 @@ Public Class ExcelImport1099PATRvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = counter To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
     End Function

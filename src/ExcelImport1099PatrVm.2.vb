@@ -190,11 +190,12 @@ Public Class ExcelImport1099PatrVm
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim row As Integer = 0
         Try
             Dim flagText As String
             Dim stateCode As String
             Dim accountNo As String
-            For row As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For row = 0 To DtImportedExcel.Rows.Count - 1
                 'Set the empty error to 
                 Me.StrErrorResult.Clear()
                 Me.StrErrorResult.Append("Error |")
@@ -246,7 +247,7 @@ Public Class ExcelImport1099PatrVm
                 Utilities.MyMsg.FlushMemory()
             Next
             'Delete the empty lines
-            For row As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For row = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(row)("Error").ToString() = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(row)
                 End If
@@ -255,7 +256,7 @@ Public Class ExcelImport1099PatrVm
             ' Defaults are stamped only on the rows that survive. ClientId "1" here is not the
             ' value saved with the form, because UpdateTaxForm writes its own transaction
             ' number.
-            For row As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For row = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(row)("IsVoid") = 0
                 DtImportedExcel.Rows(row)("IsCorrected") = 0
                 DtImportedExcel.Rows(row)("TaxYear") = BaseVm.SoftwareTaxYear
@@ -272,6 +273,12 @@ Public Class ExcelImport1099PatrVm
             Utilities.MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = row To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         ' Returns an empty string on success. A failure returns its message text.

@@ -264,11 +264,11 @@ Public Class ExcelImport1099Qvm
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
+        Dim rowIndex As Integer = 0
         Try
             Dim RowCount As Integer = DtImportedExcel.Rows.Count - 1
 
             'loop data from data table
-            Dim rowIndex As Integer = 0
             Dim strCOuntryCode As String
 
             While rowIndex <= RowCount
@@ -394,6 +394,12 @@ Public Class ExcelImport1099Qvm
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = rowIndex To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
 

@@ -253,9 +253,9 @@ Public Class ExcelImport1099RVM
     Public Overrides Function ValidateExcelData(ByRef ExcelDataTable As DataTable) As String
 
 
+        Dim j As Integer = 0
         Try
             Dim i As Integer = DtImportedExcel.Rows.Count - 1
-            Dim j As Integer = 0
             Dim Fields As Dictionary(Of String, String)
             Dim strCellValue As String
 
@@ -353,6 +353,12 @@ Public Class ExcelImport1099RVM
         Catch ex As Exception
             Dim message = ex.Message()
             StringUtil.RetVar = MyMsg.xMsgBox(message, "Excel Data Validation", MyMsg.FlagType.vbOKOnly Or MyMsg.FlagType.vbInformation, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For row As Integer = j To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(row)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return message
         End Try
 

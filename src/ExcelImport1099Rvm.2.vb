@@ -212,12 +212,13 @@ Public Class ExcelImport1099Rvm
     ''' box and its message is returned.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim currentRow As Integer = 0
         Try
 
             Dim accountNo As String
             Dim CheckCode As String
             Dim StateCode As String
-            For currentRow As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For currentRow = 0 To DtImportedExcel.Rows.Count - 1
 
                 StrErrorResult.Clear()
 
@@ -293,7 +294,7 @@ Public Class ExcelImport1099Rvm
                 MyMsg.FlushMemory()
             Next
 
-            For currentRow As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For currentRow = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(currentRow)("Error").ToString() = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(currentRow)
                 End If
@@ -302,7 +303,7 @@ Public Class ExcelImport1099Rvm
             ' Every kept row becomes a new form for this filer and tax year: finished, and not
             ' printed, e-filed, corrected or void. ClientId "1" is set here, but UpdateTaxForm
             ' computes its own.
-            For currentRow As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For currentRow = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(currentRow)("IsVoid") = 0
                 DtImportedExcel.Rows(currentRow)("IsCorrected") = 0
                 DtImportedExcel.Rows(currentRow)("TaxYear") = SoftwareTaxYear
@@ -320,6 +321,12 @@ Public Class ExcelImport1099Rvm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = currentRow To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
 

@@ -273,6 +273,7 @@ Public Class ExcelImport1099SVM
     ''' remaining rows get the fixed import defaults.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef ExcelDataTable As DataTable) As String
+        Dim i As Integer = 0
         Try
 
 
@@ -371,6 +372,12 @@ Public Class ExcelImport1099SVM
         Catch ex As Exception
             Dim sMsg As String = ex.Message
             StringUtil.RetVar = MyMsg.xMsgBox(sMsg, "Excel Data Validation", MyMsg.FlagType.vbOKOnlyDefaultButton, MyMsg.DefaultButton.vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For row As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(row)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return sMsg
         End Try
     End Function

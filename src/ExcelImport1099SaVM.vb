@@ -257,6 +257,7 @@ Public Class ExcelImport1099SaVM
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
+        Dim i As Integer = 0
         Try
 
             For i = 0 To DtImportedExcel.Rows.Count - 1
@@ -351,6 +352,12 @@ Public Class ExcelImport1099SaVM
             Threading.Thread.Sleep(100)
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", 64, 512, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For row As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(row)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
     End Function

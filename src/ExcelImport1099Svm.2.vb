@@ -276,6 +276,7 @@ Public Class ExcelImport1099Svm
     ''' </summary>
     ''' <returns></returns>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim intCount As Integer = 0
         Try
             Dim strAccountnumber As String
             Dim strState As String
@@ -368,6 +369,12 @@ Public Class ExcelImport1099Svm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For i As Integer = intCount To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(i)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(i)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

@@ -247,9 +247,10 @@ Public Class ExcelImport1099miscVM
         Dim dictionary As Dictionary(Of String, String)
         Dim count As Integer
 
+        Dim i As Integer = 0
         Try
             count = DtImportedExcel.Rows.Count - 1
-            For i As Integer = 0 To count
+            For i = 0 To count
                 ' StrErrorResult is shared by all rows and reset for each one. "Error" is
                 ' written only when a message matched a column, so a row without errors keeps
                 ' an empty "Error".
@@ -336,6 +337,12 @@ Public Class ExcelImport1099miscVM
         Catch ex As System.Exception
             'Display Error Message
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.Information, MyMsg.DefaultButton.DefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For row As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(row)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(row)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
     End Function

@@ -335,6 +335,38 @@ Public Class ExcelImportTests
         Assert.Equal({saved, saved}, _data.Query("select " & field & " from " & formTable).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
     End Sub
 
+    ''' <summary>A sheet without the middle-name column stops validation at its first row: every row left is listed as an error, not imported unchecked.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1099CapVm), "1099CAP", 2, "MIDNAME", "BOX1=03/01/2026;BOX2=1000.00;BOX3=10;BOX4=A", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5_1 BOX5_2")>
+    <InlineData(GetType(ExcelImport1099LtcVm), "1099LTC", 2, "MIDNAME", "BOX1=100.00;INSURED_TIN=123-45-6784;INSURED_NAME=Pat Lee;INSURED_ADDRESS=1 Oak St;INSURED_CITY=Austin;INSURED_PROVINCE=TX;INSURED_POSTAL=78701;INSURED_COUNTRYCODE=US", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3_PERDIEM BOX3_REIMBURSED BOX4 BOX5_CHRONICALLY BOX5_TERMINALLY DATE_CERTIFIED INSURED_NAME INSURED_TIN INSURED_ADDRESS INSURED_CITY INSURED_PROVINCE INSURED_POSTAL INSURED_COUNTRYCODE")>
+    <InlineData(GetType(ExcelImport1099MiscVm), "1099MISC", 9, "MiddleName", "f1=100.00", "rfin rname1 LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice rfatca f1 f2 f3 f4 f5 f6 f7_bit f8 f9 f10 f11 f12 f13a f13b_1 f13b_2 f14 f15 f16a f16b f17a f17aNum f17a_bit f17b f17bNum f17b_bit f18a f18b")>
+    <InlineData(GetType(ExcelImport1099OidVm), "1099OID", 2, "MIDNAME", "BOX1=100.00;BOX7_1=City bond", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO TIN_2 FATCA BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7_1 BOX7_2 BOX8 BOX9 BOX10 BOX11 BOX12_1 BOX12_2 BOX13_1 BOX13_2 BOX14_1 BOX14_2")>
+    <InlineData(GetType(ExcelImport1099PatrVm), "1099PATR", 2, "MiddleName", "BOX1=100.00", "rfin rname1 LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone ACCOUNT_NO TIN_2 BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8 BOX9 BOX10 BOX11 BOX12 BOX12_Notes BOX13")>
+    <InlineData(GetType(ExcelImport1099Rvm), "1099R", 9, "MiddleName", "f1=100.00;f2a=100.00;f7a=7", "rfin rname1 LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno rfatca rpaymentdate f1 f2a f2b1_bit f2b2_bit f3 f4 f5 f6 f7a f7b_bit f7c_bit f7d f8a f8b f9a f9b f10 f11 f14a f14b f15a f15aNum f15a_bit f15b f15bNum f15b_bit f16a f16b f17a f17b f18a f18b f19a f19b")>
+    <InlineData(GetType(ExcelImport1099Svm), "1099S", 9, "MiddleName", "f1_date=03/01/2026;f2a=100000.00;f2b=100000.00;f3_Line1=1 Oak St", "rfin rname1 LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno f1_date f2a f2b f2c f3_Line1 f3_Line2 f3_Line3 f4 f6_bit f7_bit f8a f8b f8c f8d_date")>
+    <InlineData(GetType(ExcelImport1099Qvm), Nothing, 0, "MIDNAME", "BOX1=100.00;BOX2=10.00;BOX3=90.00", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5_PRIVATE BOX5_STATE BOX5_COVERDELL BOX6 DISTRIBUTION_CODE FMV")>
+    <InlineData(GetType(ExcelImport1099SaVM), Nothing, 0, "MIDNAME", "BOX1=100.00;BOX3=1", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 Archer_MSA MA_MSA H#S#A#")>
+    Public Sub AnImportWhoseValidationStopsListsTheRowsLeftAsErrors(importType As Type, sheet As String, instructionRows As Integer, missing As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Dim import As Object = Activator.CreateInstance(importType, payer)
+        importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
+        Dim table As DataTable = Nothing, errors As DataTable = Nothing
+        If sheet Is Nothing Then
+            Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+            GetType(_BaseExcelImport).GetField("DtImportedExcel", flags).SetValue(import, Sample(columns.Split(" "c), values))
+            GetType(_BaseExcelImport).GetMethod("CreateImportDataTableFields", flags).Invoke(import, Nothing)
+            GetType(_BaseExcelImport).GetMethod("CreateImportDataErrors", flags).Invoke(import, Nothing)
+        Else
+            Directory.CreateDirectory(BaseVm.TempFolderPath)
+            Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, instructionRows, Sample(columns.Split(" "c), values)), 3, table))
+        End If
+
+        Assert.Contains(missing, CStr(import.ValidateExcelData(table)))
+        import.GetImportErrorData(errors)
+        Assert.Equal(3, errors.Rows.Count)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _boxes.Dispose()
         _data.Dispose()
