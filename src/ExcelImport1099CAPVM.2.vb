@@ -413,6 +413,7 @@ Public Class ExcelImport1099CAPVM
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim errMsg As String
             Dim dr As DataRow
             dr = Me.DtError.NewRow

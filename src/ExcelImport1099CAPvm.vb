@@ -421,6 +421,7 @@ Public Class ExcelImport1099CAPvm
 
 	Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 		Try
+			DtError.Clear()
 
 
 			Dim ValidationResult As String

@@ -339,6 +339,7 @@ ByRef excelDataTable As DataTable
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim ErrorString As String
             Dim currDataRow As DataRow
 

@@ -336,6 +336,7 @@ Public Class ExcelImport1099PATRvm
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim strError As String
             Dim drError As DataRow = DtError.NewRow()
 

@@ -287,6 +287,7 @@ Public Class ExcelImport1099PatrVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim error1 As String
             Dim dr As DataRow
             For row As Integer = 0 To DtImportedExcel.Rows.Count - 1

@@ -406,6 +406,7 @@ Public Class ExcelImport1099Qvm
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             Dim varError As String
             Dim drErrorInfo As DataRow

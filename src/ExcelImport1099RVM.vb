@@ -376,6 +376,7 @@ Public Class ExcelImport1099RVM
     ''' </remarks>
     Public Overrides Function GetImportErrorData(ByRef ExcelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim drError As DataRow = DtError.NewRow
             Dim message As String
             For j As Integer = 0 To DtImportedExcel.Rows.Count - 1

@@ -335,6 +335,7 @@ Public Class ExcelImport1099Rvm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim KeyValue As String
             Dim row As DataRow
             Dim rowCount As Integer = DtImportedExcel.Rows.Count - 1

@@ -389,6 +389,7 @@ Public Class ExcelImport1099SVM
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef ExcelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             Dim drError As DataRow
             Dim StrErrorValue As String

@@ -368,6 +368,7 @@ Public Class ExcelImport1099SaVM
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim rowData As String = String.Empty
             Dim dr As DataRow = DtError.NewRow
 

@@ -386,6 +386,7 @@ Public Class ExcelImport1099Svm
     ''' <returns></returns>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             Dim strErrorType As String
             For intCount = 0 To DtImportedExcel.Rows.Count - 1

@@ -350,9 +350,9 @@ Public Class ExcelImport1099miscVM
     Public Overrides Function GetImportErrorData(ByRef ExcelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim rowEr As DataRow = DtError.NewRow
-            ' DtError is not cleared here, so calling this again appends the same error rows a
-            ' second time.
+            ' DtError is cleared first, so calling this again lists the error rows only once.
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim strError As String = String.Empty
                 strError = DtImportedExcel.Rows(i)("Error").ToString()

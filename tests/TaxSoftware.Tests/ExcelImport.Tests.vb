@@ -335,7 +335,7 @@ Public Class ExcelImportTests
         Assert.Equal({saved, saved}, _data.Query("select " & field & " from " & formTable).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
     End Sub
 
-    ''' <summary>A sheet without the middle-name column stops validation at its first row: every row left is listed as an error, not imported unchecked.</summary>
+    ''' <summary>A sheet without the middle-name column stops validation at its first row: every row left is listed as an error, not imported unchecked, and listed once however often the errors are read.</summary>
     <Theory>
     <InlineData(GetType(ExcelImport1099CapVm), "1099CAP", 2, "MIDNAME", "BOX1=03/01/2026;BOX2=1000.00;BOX3=10;BOX4=A", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5_1 BOX5_2")>
     <InlineData(GetType(ExcelImport1099LtcVm), "1099LTC", 2, "MIDNAME", "BOX1=100.00;INSURED_TIN=123-45-6784;INSURED_NAME=Pat Lee;INSURED_ADDRESS=1 Oak St;INSURED_CITY=Austin;INSURED_PROVINCE=TX;INSURED_POSTAL=78701;INSURED_COUNTRYCODE=US", "TIN FIRSTNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3_PERDIEM BOX3_REIMBURSED BOX4 BOX5_CHRONICALLY BOX5_TERMINALLY DATE_CERTIFIED INSURED_NAME INSURED_TIN INSURED_ADDRESS INSURED_CITY INSURED_PROVINCE INSURED_POSTAL INSURED_COUNTRYCODE")>
@@ -363,7 +363,9 @@ Public Class ExcelImportTests
         End If
 
         Assert.Contains(missing, CStr(import.ValidateExcelData(table)))
-        import.GetImportErrorData(errors)
+        For Each check In {1, 2}
+            import.GetImportErrorData(errors)
+        Next
         Assert.Equal(3, errors.Rows.Count)
     End Sub
 
