@@ -296,7 +296,7 @@ Public Class ExcelImport1099LtcVm
                 If DtImportedExcel.Rows(rowIndex)("FIRSTNAME").ToString = String.Empty AndAlso
                     DtImportedExcel.Rows(rowIndex)("LASTNAME").ToString = String.Empty AndAlso
                     DtImportedExcel.Rows(rowIndex)("NAME2").ToString = String.Empty AndAlso
-                    DtImportedExcel.Rows(rowIndex)("Error") = String.Empty Then
+                    DtImportedExcel.Rows(rowIndex)("Error").ToString = String.Empty Then
                     DtImportedExcel.Rows(rowIndex)("Error") = "Blank"
                     DtImportedExcel.Rows(rowIndex)("TIN") = "Blank"
                     DtImportedExcel.Rows(rowIndex)("FIRSTNAME") = "Name_Missing"

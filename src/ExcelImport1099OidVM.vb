@@ -250,7 +250,7 @@ Public Class ExcelImport1099OidVM
                 If DtImportedExcel.Rows(i).Item("FIRSTNAME").ToString() = String.Empty AndAlso
                      DtImportedExcel.Rows(i).Item("LASTNAME").ToString() = String.Empty AndAlso
                      DtImportedExcel.Rows(i).Item("NAME2").ToString() = String.Empty AndAlso
-                     DtImportedExcel.Rows(i).Item("Error") = String.Empty Then
+                     DtImportedExcel.Rows(i).Item("Error").ToString() = String.Empty Then
                     DtImportedExcel.Rows(i).Item("Error") = "Blank"
                     DtImportedExcel.Rows(i).Item("TIN") = "Blank"
                     DtImportedExcel.Rows(i).Item("FIRSTNAME") = "Name_Missing"
