@@ -574,7 +574,8 @@ ByRef excelDataTable As DataTable
                             recipientDS = DbUtils.ExecuteSqLiteDataset(DbConnString, QueryBuilder.GetRecipientEntityIdByTaxIdWithName2, cmdParams)
                         End If
                         ' If no entity matches, currRecipientVM keeps the Id it was
-                        ' constructed with, and Error keeps "1".
+                        ' constructed with, and Error keeps "1", or "0" if the recipient
+                        ' cannot be saved, which UpdateTaxForm skips.
                         If recipientDS.Tables(0).Rows.Count > 0 Then
                             Dim currParam(2) As SQLiteParameter
                             currParam(0) = New SQLiteParameter("@RecipientEntityId", recipientDS.Tables(0).Rows(0)(0))
@@ -593,6 +594,7 @@ ByRef excelDataTable As DataTable
                         ' returnValue is replaced on every row, so the value returned reflects
                         ' only the last row processed.
                         returnValue = currRecipientVM.Update
+                        If returnValue.Count > 0 AndAlso currRecipientVM.Id = 0 Then currExcelDataRow("Error") = "0"
 
                     End If
 
@@ -703,6 +705,7 @@ ByRef excelDataTable As DataTable
                             ds.Tables(0).Dispose()
                         End If
                         returnValue = currRecipientVM.Update
+                        If returnValue.Count > 0 AndAlso currRecipientVM.Id = 0 Then currExcelDataRow("Error") = "0"
                     End If
 
                     LanraNix.Utilities.MyMsg.FlushMemory()
@@ -759,9 +762,11 @@ ByRef excelDataTable As DataTable
         Try
             For Each value In DtImportedExcel.Rows
                 ' By this point the Error column no longer holds error text: it holds the
-                ' recipient Id written by Modify, Update or PrepareData. CInt throws on
+                ' recipient Id written by Modify, Update or PrepareData, or "0" for a row
+                ' whose recipient could not be saved, which is skipped. CInt throws on
                 ' anything non-numeric, and the catch below then skips every remaining row.
                 Dim recipientId As Integer = CInt(Trim(value("Error").ToString))
+                If recipientId = 0 Then Continue For
 
                 ' retrieve the client id of the recipient's latest form
                 Dim clientId As String

@@ -584,6 +584,7 @@ Public Class ExcelImport1099LtcVm
                         ' When neither lookup matched, Id stays 0 from the constructor and
                         ' Update runs with that value.
                         result = recipient.Update()
+                        If result.Count > 0 AndAlso recipient.Id = 0 Then excelRow("Error") = "0"
                     End If
                     inx += 1
                     MyMsg.FlushMemory()
@@ -674,6 +675,7 @@ Public Class ExcelImport1099LtcVm
                             dsSaveRecipient.Tables(0).Dispose()
                         End If
                         result = recipient.Update()
+                        If result.Count > 0 AndAlso recipient.Id = 0 Then excelRow("Error") = "0"
                     End If
                     inx += 1
                     MyMsg.FlushMemory()
@@ -735,7 +737,8 @@ Public Class ExcelImport1099LtcVm
     End Sub
 
     ''' <summary>
-    ''' Inserts one long-term care form per row, using the recipient id held in "Error". A value
+    ''' Inserts one long-term care form per row, using the recipient id held in "Error"; a row
+    ''' whose recipient could not be saved holds "0" and is skipped. A value
     ''' that CInt cannot parse throws. The Catch then ends the loop, so rows before it stay
     ''' saved and later rows are skipped.
     ''' </summary>
@@ -745,6 +748,7 @@ Public Class ExcelImport1099LtcVm
             For Each excelRow As DataRow In DtImportedExcel.Rows
 
                 Dim recipientId As Integer = CInt(Trim(excelRow("Error").ToString()))
+                If recipientId = 0 Then Continue For
                 Dim query = Context.IrsFormData1099Ltc.
                     Where(Function(form) form.RecipientId = recipientId).
                     OrderByDescending(Function(form) form.Id).Take(1).Select(Of String)(Function(form) form.ClientId).FirstOrDefault

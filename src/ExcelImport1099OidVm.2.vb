@@ -623,6 +623,7 @@ Public Class ExcelImport1099OidVm
                         End If
 
                         result = recipient.Update()
+                        If result.Count > 0 AndAlso recipient.Id = 0 Then drImportedExcel("Error") = "0"
 
                     End If
                     i += 1
@@ -742,6 +743,7 @@ Public Class ExcelImport1099OidVm
                         End If
 
                         result = recipient.Update()
+                        If result.Count > 0 AndAlso recipient.Id = 0 Then drImportedExcel("Error") = "0"
 
                     End If
                     i += 1
@@ -809,10 +811,12 @@ Public Class ExcelImport1099OidVm
 
                 With drImportedExcel
                     ' Error must hold a recipient id at this point, written by Modify, Update
-                    ' or PrepareData. A value that does not convert to an integer throws, the
+                    ' or PrepareData, or "0" for a row whose recipient could not be saved,
+                    ' which is skipped. A value that does not convert to an integer throws, the
                     ' Catch shows it, and the remaining rows are skipped while rows already
                     ' inserted stay in the database.
                     Dim i = CInt(Trim(.Item("Error").ToString))
+                    If i = 0 Then Continue For
 
                     ' This takes the ClientId of the recipient's most recently inserted form
                     ' (highest Id), not the largest ClientId. If that form has ClientId "3",

@@ -369,6 +369,22 @@ Public Class ExcelImportTests
         Assert.Equal(3, errors.Rows.Count)
     End Sub
 
+    ''' <summary>A row whose recipient was not saved (its TIN typed after a space is cut on save and refused) files no form, instead of one under the payer's first recipient.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1099CapVm), "1099CAP", "IrsFormData1099Cap", "BOX1=03/01/2026;BOX2=1000.00;BOX3=10;BOX4=A", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5_1 BOX5_2")>
+    <InlineData(GetType(ExcelImport1099LtcVm), "1099LTC", "IrsFormData1099Ltc", "BOX1=100.00;INSURED_TIN=123-45-6784;INSURED_NAME=Pat Lee;INSURED_ADDRESS=1 Oak St;INSURED_CITY=Austin;INSURED_PROVINCE=TX;INSURED_POSTAL=78701;INSURED_COUNTRYCODE=US", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3_PERDIEM BOX3_REIMBURSED BOX4 BOX5_CHRONICALLY BOX5_TERMINALLY DATE_CERTIFIED INSURED_NAME INSURED_TIN INSURED_ADDRESS INSURED_CITY INSURED_PROVINCE INSURED_POSTAL INSURED_COUNTRYCODE")>
+    <InlineData(GetType(ExcelImport1099OidVm), "1099OID", "IrsFormData1099Oid", "BOX1=100.00;BOX7_1=City bond", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO TIN_2 FATCA BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7_1 BOX7_2 BOX8 BOX9 BOX10 BOX11 BOX12_1 BOX12_2 BOX13_1 BOX13_2 BOX14_1 BOX14_2")>
+    Public Sub ARowWhoseRecipientWasNotSavedFilesNoFormUnderAnother(importType As Type, sheet As String, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim rows = Sample(columns.Split(" "c), values)
+        rows.Rows(0)("TIN") = " 123-45-6781"
+        ImportWorkbook(importType, host, payer, sheet, 2, rows)
+
+        Assert.Equal({"Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _boxes.Dispose()
         _data.Dispose()
