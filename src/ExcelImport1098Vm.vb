@@ -338,14 +338,15 @@ Public Class ExcelImport1098Vm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim ErrorString As String
             Dim myDataRow As DataRow = DtError.NewRow()
             For row As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 ErrorString = String.Empty
                 ErrorString = DtImportedExcel.Rows(row)("Error").ToString
                 ' Only rows whose Error starts with "Error", which are the rows with
-                ' validation messages, are copied. DtError is not cleared first, so each call
-                ' appends to it.
+                ' validation messages, are copied. DtError is cleared first, so a second call
+                ' lists them once.
                 If ErrorString.Length > 0 AndAlso ErrorString.Substring(0, 5) = "Error" Then
                     myDataRow = DtError.NewRow()
                     myDataRow("FilerId") = DtImportedExcel.Rows(row)("FilerId")

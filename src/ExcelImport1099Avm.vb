@@ -250,8 +250,7 @@ Public Class ExcelImport1099Avm
             Return String.Format("Error in {0}: The Excel import datatable object is not set", "CreateImportDataErrors")
         End If
 
-        ' Adds the error-list columns once. DtError is not cleared in this class, so rows from
-        ' earlier calls of GetImportErrorData remain.
+        ' Adds the error-list columns once. GetImportErrorData clears the rows of earlier calls.
         If DtError.Columns.Contains("Error") = False Then
             Dim filerID As New DataColumn()
             filerID.ColumnName = "FilerId"
@@ -443,6 +442,7 @@ Public Class ExcelImport1099Avm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim sMsg As String
             Dim row As DataRow
             row = DtError.NewRow

@@ -430,6 +430,7 @@ Public Class ExcelImport1099CVm
         Dim arrLength As Integer
         Dim intErrorMsg As String
         Try
+            DtError.Clear()
 
             For rowIndx = 0 To DtImportedExcel.Rows.Count - 1
                 'validate record fields
@@ -462,8 +463,7 @@ Public Class ExcelImport1099CVm
                         End If
                         dr("FileType") = DtImportedExcel.Rows(rowIndx)("FileType").ToString()
                         dr("Error") = DtImportedExcel.Rows(rowIndx)("Error").ToString()
-                        ' Rows are appended to DtError. The table isn't cleared here, so a second
-                        ' call adds them again.
+                        ' Rows are appended to DtError, which was cleared at the start.
                         DtError.Rows.Add(dr)
                     End If
 

@@ -395,6 +395,7 @@ Public Class ExcelImport1099DivVm
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim drNew As DataRow = DtError.NewRow
             For RowCounter = 0 To DtImportedExcel.Rows.Count - 1
 

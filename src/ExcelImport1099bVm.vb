@@ -480,6 +480,7 @@ Public Class ExcelImport1099bVm
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim drInvalidData As DataRow = DtError.NewRow
             Dim strError As String
             For CntImported As Integer = 0 To DtImportedExcel.Rows.Count - 1

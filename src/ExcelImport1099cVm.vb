@@ -422,6 +422,7 @@ Public Class ExcelImport1099cVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            Me.DtError.Clear()
             Dim drError As DataRow = Me.DtError.NewRow()
             Dim strError As String
             For row = 0 To Me.DtImportedExcel.Rows.Count - 1

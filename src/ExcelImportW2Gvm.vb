@@ -336,6 +336,7 @@ Public Class ExcelImportW2Gvm
     Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim row1 As DataRow
             row1 = DtError.NewRow()
             For rw As Integer = 0 To DtImportedExcel.Rows.Count - 1

@@ -373,6 +373,7 @@ Public Class ExcelImportw2cvm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim ErrorImportWarning As String
             Dim drError As DataRow = DtError.NewRow()
 
