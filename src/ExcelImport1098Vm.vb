@@ -655,7 +655,7 @@ Public Class ExcelImport1098Vm
     ''' <summary>
     ''' Replaces Error with the recipient id found for each row's trimmed key. UpdateTaxForm
     ''' reads Error as the recipient id, so this must run after the recipients exist. A row with
-    ''' no match keeps whatever Error held before.
+    ''' no match gets 0, which UpdateTaxForm skips.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -677,6 +677,8 @@ Public Class ExcelImport1098Vm
                 Dim _dt As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", sqlParams).Tables(0)
                 If _dt.Rows.Count > 0 Then
                     DtImportedExcel.Rows(row)("Error") = _dt.Rows(0)(0)
+                Else
+                    DtImportedExcel.Rows(row)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -691,6 +693,7 @@ Public Class ExcelImport1098Vm
                 ' Error holds the recipient id set by PrepareData. Text that CInt cannot
                 ' convert throws and stops the save at this row, and earlier rows stay stored.
                 Dim entryNo As Integer = CInt(Trim(row("Error").ToString))
+                If entryNo = 0 Then Continue For
                 ' The next ClientId for the recipient is one more than the highest stored on
                 ' its 1098 forms, or 1 when it has none. For example, stored values 1 and 2
                 ' give 3.

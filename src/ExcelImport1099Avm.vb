@@ -827,8 +827,8 @@ Public Class ExcelImport1099Avm
             Dim Description As String
 
             ' Resolves the recipient Id for each remaining row by the key the recipient is
-            ' stored under (encrypted TIN and names). Rows whose key is not found keep their
-            ' previous Error value.
+            ' stored under (encrypted TIN and names). Rows whose key is not found get 0, which
+            ' UpdateTaxForm skips.
             For rowVariable = 0 To DtImportedExcel.Rows.Count - 1
                 TaxId = DataEncryption.Encrypt(DtImportedExcel.Rows(rowVariable)("TIN").ToString)
                 firstName = DtImportedExcel.Rows(rowVariable)("FIRSTNAME").ToString
@@ -853,6 +853,8 @@ Public Class ExcelImport1099Avm
                     DtImportedExcel.Rows(rowVariable)("Error") = dtRecipient.Rows(0)(0)
 
 
+                Else
+                    DtImportedExcel.Rows(rowVariable)("Error") = "0"
                 End If
 
 
@@ -866,10 +868,11 @@ Public Class ExcelImport1099Avm
             Dim count As Integer = 0
             For Each row In DtImportedExcel.Rows
                 ' Error must hold the recipient Id by now. Modify writes it for the rows it
-                ' processes, and PrepareData for every row whose key is already stored. A
-                ' non-numeric value throws, and the catch stops the remaining rows, while
-                ' forms saved before stay saved.
+                ' processes, and PrepareData for every row whose key is already stored, or 0,
+                ' which is skipped, for a row whose key is not. A non-numeric value throws, and
+                ' the catch stops the remaining rows, while forms saved before stay saved.
                 Dim sequenceId As Integer = Integer.Parse(Trim(row("Error").ToString))
+                If sequenceId = 0 Then Continue For
                 Dim ClientId = (From form In _Context.IrsFormData1099A
                                 Where form.RecipientId = sequenceId
                                 Order By form.ClientId.Length Descending, form.ClientId Descending

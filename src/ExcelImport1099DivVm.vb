@@ -739,6 +739,9 @@ Public Class ExcelImport1099DivVm
                 Dim dsRecipient As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", spParamsRecipient).Tables(0)
                 If dsRecipient.Rows.Count > 0 Then
                     DtImportedExcel(RowCounter)("Error") = dsRecipient.Rows(0)(0)
+                Else
+                    ' A row whose recipient is not found gets 0, which UpdateTaxForm skips.
+                    DtImportedExcel(RowCounter)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -755,6 +758,7 @@ Public Class ExcelImport1099DivVm
                 ' At this point "Error" must hold an integer recipient id. A non-numeric value
                 ' throws, and the Catch below skips all remaining rows.
                 Dim RecipientId As Integer = Trim(rowExcel("Error").ToString)
+                If RecipientId = 0 Then Continue For
 
                 ' The new ClientId is one more than the first ClientId in descending order for
                 ' this recipient: "3" gives 4. A recipient without forms gets 1.

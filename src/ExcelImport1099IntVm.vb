@@ -792,7 +792,7 @@ Public Class ExcelImport1099IntVm
     End Function
     ''' <summary>
     ''' Stores the matching recipient id in Error for each row whose key exists, for
-    ''' UpdateTaxForm to read. Rows with no match keep their current Error value.
+    ''' UpdateTaxForm to read. Rows with no match get 0, which UpdateTaxForm skips.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -817,6 +817,8 @@ Public Class ExcelImport1099IntVm
                 If dtRecipient.Rows.Count > 0 Then
                     Me.DtImportedExcel(x)("Error") = dtRecipient.Rows(0)(0)
 
+                Else
+                    Me.DtImportedExcel(x)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -833,6 +835,7 @@ Public Class ExcelImport1099IntVm
         Try
             For Each drImportedExcel As Object In DtImportedExcel.Rows
                 Dim _RecipientId As Integer = Trim(drImportedExcel("Error").ToString)
+                If _RecipientId = 0 Then Continue For
 
                 Dim strMaxCount As String
                 ' Takes the first ClientId in descending order for this recipient and adds 1,

@@ -848,7 +848,7 @@ Public Class ExcelImport1099bVm
 
     ''' <summary>
     ''' For each row whose key matches an existing recipient, Error is replaced with that
-    ''' recipient's id. Other rows keep their value.
+    ''' recipient's id. Other rows get 0, which UpdateTaxForm skips.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -875,6 +875,8 @@ Public Class ExcelImport1099bVm
                 If hasRecipient.Rows.Count > 0 Then
 
                     DtImportedExcel.Rows(i)("Error") = hasRecipient.Rows(0)(0)
+                Else
+                    DtImportedExcel.Rows(i)("Error") = "0"
                 End If
             Next
 
@@ -897,6 +899,7 @@ Public Class ExcelImport1099bVm
                 ' Error must hold a recipient id by now. A non-numeric value makes CInt throw, and
                 ' the handler below ends the loop while the rows before it stay saved.
                 RecipientId = CInt(Trim((dr("Error")).ToString()))
+                If RecipientId = 0 Then Continue For
 
                 ClientId = (From form In _Context.IrsFormData1099b
                           Where form.RecipientId = RecipientId

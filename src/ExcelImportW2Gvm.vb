@@ -648,7 +648,7 @@ Public Class ExcelImportW2Gvm
 
     ''' <summary>
     ''' Replaces "Error" with the recipient id for every row whose encrypted SSN-first-last key matches an
-    ''' existing recipient of this filer. Rows with no match keep their earlier value.
+    ''' existing recipient of this filer. Rows with no match get 0, which UpdateTaxForm skips.
     ''' </summary>
     Overrides Sub PrepareData()
         Dim First As String
@@ -670,6 +670,8 @@ Public Class ExcelImportW2Gvm
                 dt = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", objParamList).Tables(0)
                 If dt.Rows.Count > 0 Then
                     DtImportedExcel.Rows(i).Item("Error") = dt.Rows(0)(0)
+                Else
+                    DtImportedExcel.Rows(i).Item("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -689,6 +691,7 @@ Public Class ExcelImportW2Gvm
                 Dim ClientId As String
                 Dim val As Integer
                 val = CInt(Trim(row("Error").ToString))
+                If val = 0 Then Continue For
                 ' The new form takes the next ClientId after the one of the recipient's newest form.
                 ' For example, "3" gives 4, and a recipient with no forms starts at 1.
                 ClientId = _Context.IrsFormDataW2g.Where(Function(form) form.RecipientId = val).OrderByDescending(Function(form) form.Id).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()

@@ -718,7 +718,7 @@ Public Class ExcelImportw2cvm
 
     ''' <summary>
     ''' For each row whose "encrypted taxid first last" matches an existing recipient of this filer,
-    ''' stores the recipient id in Error. Rows without a match keep their earlier Error value.
+    ''' stores the recipient id in Error. Rows without a match get 0, which UpdateTaxForm skips.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -741,6 +741,8 @@ Public Class ExcelImportw2cvm
                 If dtFilers.Rows.Count > 0 Then
                     DtImportedExcel(i)("Error") = dtFilers.Rows(0)(0)
 
+                Else
+                    DtImportedExcel(i)("Error") = "0"
                 End If
             Next
 
@@ -767,6 +769,7 @@ Public Class ExcelImportw2cvm
                 ' Forms already created for earlier rows stay in the database.
                 Dim recipientIdText = Trim(drExcelTable("Error").ToString())
                 Dim recId As Integer = Integer.Parse(recipientIdText)
+                If recId = 0 Then Continue For
 
                 ' Forms are numbered per recipient. With no form yet the new ClientId is 1;
                 ' otherwise it is the ClientId of the recipient's newest form plus 1.

@@ -281,6 +281,31 @@ Public Class ExcelImportTests
         Assert.Equal(1L, _data.Query("select count(*) from ErrorExcel").Rows(0)(0))
     End Sub
 
+    ''' <summary>A row whose recipient the import cannot look up when it saves the forms (here the payer's recipient is keyed by the row's plain TIN and name) is not saved under the recipient whose id is its marker "2".</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1098Vm), "IrsFormData1098", "f1=100.00;f2=50000.00;f3=01/15/2015;f7_bit=TRUE", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno f1 f2 f3 f4 f5 f6 f7_bit f8_address_1 f8_address_2 f8_address_3 f9_1 f9_2 f9_3 f9_4 f10 f11a f11b")>
+    <InlineData(GetType(ExcelImport1099Avm), "IrsFormData1099A", "BOX1=03/01/2026;BOX2=1000.00;BOX4=1000.00;BOX6_1=House", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX NAME2 ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX4 BOX5 BOX6_1 BOX6_2 BOX6_3")>
+    <InlineData(GetType(ExcelImport1099bVm), "IrsFormData1099B", "f1a=10 sh XYZ;f1b_date=01/02/2025;f1c_date=03/01/2026;f1d=1000.00;f1e=800.00", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice rfatca cusip f1a f1b_date f1c_date f1d f1e f1f f1g f2a_bit f2b_bit f2c_bit f3_bit f4 f5_bit f6a_bit f6b_bit f7_bit f8 f8949 f9 f10 f11 f12_bit f13 f14a f14b f15a f15b f16a f16b")>
+    <InlineData(GetType(ExcelImport1099DivVm), "IrsFormData1099Div", "f1a=100.00", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice rfatca f1a f1b f2a f2b f2c f2d f3 f4 f5 f6 f7 f8 f9 f10 f11 f12a f12b f13a f13b f14a f14b")>
+    <InlineData(GetType(ExcelImport1099IntVm), "IrsFormData1099Int", "f1=100.00", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice rfatca prtn f1 f2 f3 f4 f5 f6 f7 f8 f9 f10 f11 f12 f13 f14 f15a f15b f16a f16b f17a f17b")>
+    <InlineData(GetType(ExcelImportW2Gvm), "IrsFormDataW2G", "BOX1=1000.00;BOX3=1", "BOX9_SSN FIRSTNAME MIDNAME LASTNAME ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8 BOX10 BOX11 BOX12 BOX14 BOX15 BOX16 BOX17 BOX18 STATE_ID STATE_NAME")>
+    <InlineData(GetType(ExcelImportw2cvm), "IrsFormDataW2C", "CORR_BOX1=1000.00;PRE_BOX1=900.00", "CORR_SSN INCORR_SSN FIRSTNAME MI LASTNAME INCORR_NAME CORR_NAME ADDRESS1 ADDRESS2 CITY STATE ZIP PROVINCE POSTALCODE " &
+        "PRE_BOX1 CORR_BOX1 PRE_BOX2 CORR_BOX2 PRE_BOX3 CORR_BOX3 PRE_BOX4 CORR_BOX4 PRE_BOX5 CORR_BOX5 PRE_BOX6 CORR_BOX6 PRE_BOX7 CORR_BOX7 PRE_BOX8 CORR_BOX8 PRE_BOX10 CORR_BOX10 PRE_BOX11 CORR_BOX11 " &
+        "PRE_CODE12A CORR_CODE12A PRE_AMT12A CORR_AMT12A PRE_CODE12B CORR_CODE12B PRE_AMT12B CORR_AMT12B PRE_CODE12C CORR_CODE12C PRE_AMT12C CORR_AMT12C PRE_CODE12D CORR_CODE12D PRE_AMT12D CORR_AMT12D " &
+        "PRE_STAT_EMP CORR_STAT_EMP PRE_RET_PLAN CORR_RET_PLAN PRE_SICKPAY CORR_SICKPAY PRE_BOX14_1 CORR_BOX14_1 PRE_BOX14_2 CORR_BOX14_2 PRE_BOX14_3 CORR_BOX14_3 " &
+        "PRE_STATE1 CORR_STATE1 PRE_ST_ID1 CORR_ST_ID1 PRE_ST_WAGE1 CORR_ST_WAGE1 PRE_ST_TAX1 CORR_ST_TAX1 PRE_LC_WAGE1 CORR_LC_WAGE1 PRE_LC_TAX1 CORR_LC_TAX1 PRE_LC_NAME1 CORR_LC_NAME1 " &
+        "PRE_STATE2 CORR_STATE2 PRE_ST_ID2 CORR_ST_ID2 PRE_ST_WAGE2 CORR_ST_WAGE2 PRE_ST_TAX2 CORR_ST_TAX2 PRE_LC_WAGE2 CORR_LC_WAGE2 PRE_LC_TAX2 CORR_LC_TAX2 PRE_LC_NAME2 CORR_LC_NAME2")>
+    Public Sub OlderImportSavesNoFormUnderItsRowMarker(importType As Type, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        _data.Query("update Recipient set FilerRecipientNumber = '123-45-6781 Ann Lee' where FilerId = " & payer.Id)
+
+        ImportRows(importType, host, payer, values, columns)
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({"Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
     ''' <summary>A 1099-A row whose Box 1 holds text that is no date is kept as an import error, not saved under another date.</summary>
     <Fact>
     Public Sub OlderImportKeepsA1099AWhoseBox1IsNoDateAsAnError()
