@@ -892,8 +892,8 @@ Public Class ExcelImport1099Avm
                 prms(1) = New SqlClient.SqlParameter("@RecipientId", Integer.Parse(Trim(row("Error").ToString)))
 
                 prms(2) = New SqlClient.SqlParameter("@AcquisitionDate", GetDateTimeStr(row("BOX1").ToString))
-                prms(3) = New SqlClient.SqlParameter("@AmtBalance", StringUtil.GetLeft(row("BOX2"), 13))
-                prms(4) = New SqlClient.SqlParameter("@AmtFairMarket", StringUtil.GetLeft(row("BOX4"), 13))
+                prms(3) = New SqlClient.SqlParameter("@AmtBalance", StringUtil.GetLeft(row("BOX2"), 14))
+                prms(4) = New SqlClient.SqlParameter("@AmtFairMarket", StringUtil.GetLeft(row("BOX4"), 14))
                 ' An empty BOX5 is sent as "False". Otherwise the value normalized by
                 ' ExcelUtil.BooleanCheck in ValidateExcelData is used.
                 prms(5) = New SqlClient.SqlParameter("@IsLiabilities", StringUtil.GetLeft(If(UCase(row("BOX5").ToString) = "", "False", UCase(row("BOX5").ToString)), 5))

@@ -761,9 +761,9 @@ Public Class ExcelImport1099CVm
                     parameters(1) = New SQLiteParameter("@AccountNumber", StringUtil.GetLeft(drImportedExcel("raccountno"), 20).Trim().ToUpper())
                     parameters(2) = New SQLiteParameter("@EventDate", GetDateTimeStr(drImportedExcel("f1_date").ToString()))
 
-                    ' Amounts are cut to 14 characters before CheckImportAmt.
-                    parameters(3) = New SQLiteParameter("@AmtDebt", CheckImportAmt(StringUtil.GetLeft((drImportedExcel("f2")), 14)))
-                    parameters(4) = New SQLiteParameter("@AmtInterest", CheckImportAmt(StringUtil.GetLeft((drImportedExcel("f3")), 14)))
+                    ' Amounts are cut to 16 characters, as validated, before CheckImportAmt.
+                    parameters(3) = New SQLiteParameter("@AmtDebt", CheckImportAmt(StringUtil.GetLeft((drImportedExcel("f2")), 16)))
+                    parameters(4) = New SQLiteParameter("@AmtInterest", CheckImportAmt(StringUtil.GetLeft((drImportedExcel("f3")), 16)))
 
                     parameters(5) = New SQLiteParameter("@Description1", StringUtil.GetLeft((drImportedExcel("f4a")), 39).Trim())
                     parameters(6) = New SQLiteParameter("@Description2", StringUtil.GetLeft((drImportedExcel("f4b")), 39).Trim())
@@ -771,7 +771,7 @@ Public Class ExcelImport1099CVm
                     ' 5 characters, which holds "FALSE".
                     parameters(7) = New SQLiteParameter("@IsLiable", StringUtil.GetLeft(If(UCase(drImportedExcel("f5_bit").ToString()) = "", "False", UCase(drImportedExcel("f5_bit").ToString())), 5))
                     parameters(8) = New SQLiteParameter("@EventCode", StringUtil.GetLeft((drImportedExcel("f6")), 1).ToUpper())
-                    parameters(9) = New SQLiteParameter("@AmtFairMarket", CheckImportAmt(StringUtil.GetLeft((drImportedExcel("f7")), 14)))
+                    parameters(9) = New SQLiteParameter("@AmtFairMarket", CheckImportAmt(StringUtil.GetLeft((drImportedExcel("f7")), 16)))
                     parameters(10) = New SQLiteParameter("@IsEFile", 0)
                     parameters(11) = New SQLiteParameter("@IsCorrected", 0)
                     parameters(12) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)

@@ -944,15 +944,14 @@ Public Class ExcelImport1099GVM
                 Dim SqlParams1099G(0 To 26) As SQLiteParameter
                 SqlParams1099G(0) = New SQLiteParameter("@IsEFIle", 0)
                 SqlParams1099G(1) = New SQLiteParameter("@RecipientId", CInt(Trim(dr("Error").ToString())))
-                ' Stored amounts keep at most 13 characters, while ValidateFields checks up to
-                ' 14.
-                SqlParams1099G(2) = New SQLiteParameter("@AmtUnemployment", StringUtil.GetLeft(dr("BOX1"), 13))
-                SqlParams1099G(3) = New SQLiteParameter("@AmtStateRefunds", StringUtil.GetLeft(dr("BOX2"), 13))
+                ' Boxes 1 to 9 are stored at the 14 characters ValidateFields checks.
+                SqlParams1099G(2) = New SQLiteParameter("@AmtUnemployment", StringUtil.GetLeft(dr("BOX1"), 14))
+                SqlParams1099G(3) = New SQLiteParameter("@AmtStateRefunds", StringUtil.GetLeft(dr("BOX2"), 14))
                 SqlParams1099G(4) = New SQLiteParameter("@Box2TaxYear", StringUtil.GetLeft(dr("BOX3"), 4))
-                SqlParams1099G(5) = New SQLiteParameter("@AmtFederalTax", StringUtil.GetLeft(dr("BOX4"), 13))
-                SqlParams1099G(6) = New SQLiteParameter("@AmtRTAA", StringUtil.GetLeft(dr("BOX5"), 13))
-                SqlParams1099G(7) = New SQLiteParameter("@AmtGrants", StringUtil.GetLeft(dr("BOX6"), 13))
-                SqlParams1099G(8) = New SQLiteParameter("@AmtAgriculture", StringUtil.GetLeft(dr("BOX7"), 13))
+                SqlParams1099G(5) = New SQLiteParameter("@AmtFederalTax", StringUtil.GetLeft(dr("BOX4"), 14))
+                SqlParams1099G(6) = New SQLiteParameter("@AmtRTAA", StringUtil.GetLeft(dr("BOX5"), 14))
+                SqlParams1099G(7) = New SQLiteParameter("@AmtGrants", StringUtil.GetLeft(dr("BOX6"), 14))
+                SqlParams1099G(8) = New SQLiteParameter("@AmtAgriculture", StringUtil.GetLeft(dr("BOX7"), 14))
                 Dim StrValue As String = ""
                 ' After upper-casing and cutting to 5 characters, "", "0" and "FALSE" store
                 ' "0", and "1" and "TRUE" store "1". Any other value stores an empty string.
@@ -963,7 +962,7 @@ Public Class ExcelImport1099GVM
                     StrValue = "1"
                 End If
                 SqlParams1099G(9) = New SQLiteParameter("@IsTradeIncome", StrValue)
-                SqlParams1099G(10) = New SQLiteParameter("@AmtMarketGain", StringUtil.GetLeft(dr("BOX9"), 13))
+                SqlParams1099G(10) = New SQLiteParameter("@AmtMarketGain", StringUtil.GetLeft(dr("BOX9"), 14))
                 SqlParams1099G(11) = New SQLiteParameter("@State1", StringUtil.GetLeft(dr("BOX10A_1"), 2))
                 SqlParams1099G(12) = New SQLiteParameter("@State2", StringUtil.GetLeft(dr("BOX10A_2"), 2))
                 SqlParams1099G(13) = New SQLiteParameter("@StateIDNo1", StringUtil.GetLeft(dr("BOX10B_1"), 20))

@@ -574,13 +574,13 @@ Public Class ExcelImport1099GVm
                 Dim parameters(30) As SQLiteParameter
                 parameters(0) = New SQLiteParameter("@IsEFile", 0)
                 parameters(1) = New SQLiteParameter("@RecipientId", CInt(Trim(dr("Error").ToString())))
-                parameters(2) = New SQLiteParameter("@AmtUnemployment", CheckImportAmt(StringUtil.GetLeft(dr("BOX1"), 13)))
-                parameters(3) = New SQLiteParameter("@AmtStateRefunds", CheckImportAmt(StringUtil.GetLeft(dr("BOX2"), 13)))
+                parameters(2) = New SQLiteParameter("@AmtUnemployment", CheckImportAmt(StringUtil.GetLeft(dr("BOX1"), 16)))
+                parameters(3) = New SQLiteParameter("@AmtStateRefunds", CheckImportAmt(StringUtil.GetLeft(dr("BOX2"), 16)))
                 parameters(4) = New SQLiteParameter("@Box2TaxYear", StringUtil.GetLeft(dr("BOX3"), 4).Trim())
-                parameters(5) = New SQLiteParameter("@AmtFederalTax", CheckImportAmt(StringUtil.GetLeft(dr("BOX4"), 13)))
-                parameters(6) = New SQLiteParameter("@AmtRTAA", CheckImportAmt(StringUtil.GetLeft(dr("BOX5"), 13)))
-                parameters(7) = New SQLiteParameter("@AmtGrants", CheckImportAmt(StringUtil.GetLeft(dr("BOX6"), 13)))
-                parameters(8) = New SQLiteParameter("@AmtAgriculture", CheckImportAmt(StringUtil.GetLeft(dr("BOX7"), 13)))
+                parameters(5) = New SQLiteParameter("@AmtFederalTax", CheckImportAmt(StringUtil.GetLeft(dr("BOX4"), 16)))
+                parameters(6) = New SQLiteParameter("@AmtRTAA", CheckImportAmt(StringUtil.GetLeft(dr("BOX5"), 16)))
+                parameters(7) = New SQLiteParameter("@AmtGrants", CheckImportAmt(StringUtil.GetLeft(dr("BOX6"), 16)))
+                parameters(8) = New SQLiteParameter("@AmtAgriculture", CheckImportAmt(StringUtil.GetLeft(dr("BOX7"), 16)))
 
                 Dim boxText As String
                 boxText = String.Empty
@@ -595,14 +595,14 @@ Public Class ExcelImport1099GVm
                 End If
                 parameters(9) = New SQLiteParameter("@IsTradeIncome", boxText)
 
-                parameters(10) = New SQLiteParameter("@AmtMarketGain", CheckImportAmt(StringUtil.GetLeft(dr("BOX9"), 13)))
-                parameters(11) = New SQLiteParameter("@AmtFamilyLeave", CheckImportAmt(StringUtil.GetLeft(dr("BOX10"), 13)))
+                parameters(10) = New SQLiteParameter("@AmtMarketGain", CheckImportAmt(StringUtil.GetLeft(dr("BOX9"), 16)))
+                parameters(11) = New SQLiteParameter("@AmtFamilyLeave", CheckImportAmt(StringUtil.GetLeft(dr("BOX10"), 16)))
                 parameters(12) = New SQLiteParameter("@State1", StringUtil.GetLeft(dr("BOX11A_1"), 2).ToUpper().Trim())
                 parameters(13) = New SQLiteParameter("@State2", StringUtil.GetLeft(dr("BOX11A_2"), 2).ToUpper().Trim())
                 parameters(14) = New SQLiteParameter("@StateIDNo1", StringUtil.GetLeft(dr("BOX11B_1"), 20).ToUpper().Trim())
                 parameters(15) = New SQLiteParameter("@StateIDNo2", StringUtil.GetLeft(dr("BOX11B_2"), 20).ToUpper().Trim())
-                parameters(16) = New SQLiteParameter("@StateTaxWithheld1", CheckImportAmt(StringUtil.GetLeft(dr("BOX12_1"), 13)))
-                parameters(17) = New SQLiteParameter("@StateTaxWithheld2", CheckImportAmt(StringUtil.GetLeft(dr("BOX12_2"), 13)))
+                parameters(16) = New SQLiteParameter("@StateTaxWithheld1", CheckImportAmt(StringUtil.GetLeft(dr("BOX12_1"), 16)))
+                parameters(17) = New SQLiteParameter("@StateTaxWithheld2", CheckImportAmt(StringUtil.GetLeft(dr("BOX12_2"), 16)))
                 parameters(18) = New SQLiteParameter("@TaxYear", SoftwareTaxYear)
                 parameters(19) = New SQLiteParameter("@IsFinished", 1)
                 parameters(20) = New SQLiteParameter("@ClientId", maxTransaction)
@@ -670,7 +670,7 @@ Public Class ExcelImport1099GVm
     ''' <summary>
     ''' Builds a recipient and form view model from the raw row and returns Validator1099G's
     ''' results, whose keys list the affected columns after a "|". Amounts are cut to 16
-    ''' characters here, while UpdateTaxForm keeps 13.
+    ''' characters here, as UpdateTaxForm keeps them.
     ''' </summary>
     Private Function ValidateFields(ByVal drImportedExcel As DataRow) As Dictionary(Of String, String)
         Dim Recipient As New RecipientVm(_CurrMdiHostVm, CurrFilerVm, 0)

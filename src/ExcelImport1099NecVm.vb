@@ -771,12 +771,12 @@ Public Class ExcelImport1099NecVm
 
                     End If
                     sql_Parameters1099_NEC(2) = New SQLiteParameter("@IsSecondTaxIdNoted", isSecondTaxIdNoticed)
-                    ' Amounts are cut to 14 characters before CheckImportAmt, while
-                    ' ValidateFields checked up to 16.
-                    sql_Parameters1099_NEC(3) = New SQLiteParameter("@AmtNonECompensation", CheckImportAmt(StringUtil.GetLeft(rRow("f1a"), 14)))
-                    sql_Parameters1099_NEC(4) = New SQLiteParameter("@AmtExcessGoldParachutePmt", CheckImportAmt(StringUtil.GetLeft(rRow("f3"), 14)))
-                    sql_Parameters1099_NEC(5) = New SQLiteParameter("@AmtFederalIncomeTaxWithheld", CheckImportAmt(StringUtil.GetLeft(rRow("f4"), 14)))
-                    sql_Parameters1099_NEC(6) = New SQLiteParameter("@AmtTaxWithheldState01", CheckImportAmt(StringUtil.GetLeft(rRow("f5a"), 14)))
+                    ' Amounts are cut to the 16 characters ValidateFields checked before
+                    ' CheckImportAmt.
+                    sql_Parameters1099_NEC(3) = New SQLiteParameter("@AmtNonECompensation", CheckImportAmt(StringUtil.GetLeft(rRow("f1a"), 16)))
+                    sql_Parameters1099_NEC(4) = New SQLiteParameter("@AmtExcessGoldParachutePmt", CheckImportAmt(StringUtil.GetLeft(rRow("f3"), 16)))
+                    sql_Parameters1099_NEC(5) = New SQLiteParameter("@AmtFederalIncomeTaxWithheld", CheckImportAmt(StringUtil.GetLeft(rRow("f4"), 16)))
+                    sql_Parameters1099_NEC(6) = New SQLiteParameter("@AmtTaxWithheldState01", CheckImportAmt(StringUtil.GetLeft(rRow("f5a"), 16)))
                     sql_Parameters1099_NEC(7) = New SQLiteParameter("@StateCode01", UCase(StringUtil.GetLeft(rRow("f6a"), 2)).Trim)
                     sql_Parameters1099_NEC(8) = New SQLiteParameter("@PayerStateCode01", UCase(StringUtil.GetLeft(rRow("f6aNum"), 20)).Trim)
 
@@ -789,8 +789,8 @@ Public Class ExcelImport1099NecVm
                     End If
                     sql_Parameters1099_NEC(9) = New SQLiteParameter("@IsStateFiling1", isStateFiling01)
 
-                    sql_Parameters1099_NEC(10) = New SQLiteParameter("@AmtIncomeState01", CheckImportAmt(StringUtil.GetLeft(rRow("f7a"), 14)))
-                    sql_Parameters1099_NEC(11) = New SQLiteParameter("@AmtTaxWithheldState02", CheckImportAmt(StringUtil.GetLeft(rRow("f5b"), 14)))
+                    sql_Parameters1099_NEC(10) = New SQLiteParameter("@AmtIncomeState01", CheckImportAmt(StringUtil.GetLeft(rRow("f7a"), 16)))
+                    sql_Parameters1099_NEC(11) = New SQLiteParameter("@AmtTaxWithheldState02", CheckImportAmt(StringUtil.GetLeft(rRow("f5b"), 16)))
                     sql_Parameters1099_NEC(12) = New SQLiteParameter("@StateCode02", UCase(StringUtil.GetLeft(rRow("f6b"), 2)).Trim)
                     sql_Parameters1099_NEC(13) = New SQLiteParameter("@PayerStateCode02", UCase(StringUtil.GetLeft(rRow("f6bNum"), 20)).Trim)
 
@@ -803,7 +803,7 @@ Public Class ExcelImport1099NecVm
                     End If
                     sql_Parameters1099_NEC(14) = New SQLiteParameter("@IsStateFiling2", isStateFiling02)
 
-                    sql_Parameters1099_NEC(15) = New SQLiteParameter("@AmtIncomeState02", CheckImportAmt(StringUtil.GetLeft(rRow("f7b"), 14)))
+                    sql_Parameters1099_NEC(15) = New SQLiteParameter("@AmtIncomeState02", CheckImportAmt(StringUtil.GetLeft(rRow("f7b"), 16)))
                     sql_Parameters1099_NEC(16) = New SQLiteParameter("@IsCorrected", 0)
                     sql_Parameters1099_NEC(17) = New SQLiteParameter("@TaxYear", BaseVm.SoftwareTaxYear)
                     sql_Parameters1099_NEC(18) = New SQLiteParameter("@IsFinished", 1)
@@ -814,10 +814,10 @@ Public Class ExcelImport1099NecVm
                     sql_Parameters1099_NEC(23) = New SQLiteParameter("@IsEFile", 0)
                     sql_Parameters1099_NEC(24) = New SQLiteParameter("@FilerId", Me.FilerId)
                     sql_Parameters1099_NEC(25) = New SQLiteParameter("@IsFATCA", 0)
-                    sql_Parameters1099_NEC(26) = New SQLiteParameter("@AmtCashTips", CheckImportAmt(StringUtil.GetLeft(rRow("f1b"), 14)))
+                    sql_Parameters1099_NEC(26) = New SQLiteParameter("@AmtCashTips", CheckImportAmt(StringUtil.GetLeft(rRow("f1b"), 16)))
                     sql_Parameters1099_NEC(27) = New SQLiteParameter("@TTOC1", StringUtil.GetLeft(rRow("f1c_1"), 3))
                     sql_Parameters1099_NEC(28) = New SQLiteParameter("@TTOC2", StringUtil.GetLeft(rRow("f1c_2"), 3))
-                    sql_Parameters1099_NEC(29) = New SQLiteParameter("@AmtOverTime", CheckImportAmt(StringUtil.GetLeft(rRow("f1d"), 14)))
+                    sql_Parameters1099_NEC(29) = New SQLiteParameter("@AmtOverTime", CheckImportAmt(StringUtil.GetLeft(rRow("f1d"), 16)))
 
                     DbUtils.ExecuteSqLiteNonQuery(Base.DataConnString, QueryBuilder.CreateForm1099Nec, sql_Parameters1099_NEC)
                     MyMsg.FlushMemory()

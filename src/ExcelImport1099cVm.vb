@@ -789,15 +789,15 @@ Public Class ExcelImport1099cVm
                 Dim ParamArray1(18) As SqlParameter
                 ParamArray1(1) = New SqlParameter("@AccountNumber", StringUtil.GetLeft(dr.Item("raccountno"), 20))
                 ParamArray1(2) = New SqlParameter("@EventDate", GetDateTimeStr(dr.Item("f1_date").ToString()))
-                ParamArray1(3) = New SqlParameter("@AmtDebt", StringUtil.GetLeft(dr.Item("f2"), 13))
-                ParamArray1(4) = New SqlParameter("@AmtInterest", StringUtil.GetLeft(dr.Item("f3"), 13))
+                ParamArray1(3) = New SqlParameter("@AmtDebt", StringUtil.GetLeft(dr.Item("f2"), 14))
+                ParamArray1(4) = New SqlParameter("@AmtInterest", StringUtil.GetLeft(dr.Item("f3"), 14))
                 ParamArray1(5) = New SqlParameter("@Description1", StringUtil.GetLeft(dr.Item("f4a"), 39))
                 ParamArray1(6) = New SqlParameter("@Description2", StringUtil.GetLeft(dr.Item("f4b"), 39))
                 ' An empty f5_bit is sent as "False". Any other value is upper-cased and cut to 5
                 ' characters.
                 ParamArray1(7) = New SqlParameter("@IsLiable", StringUtil.GetLeft(If((UCase(dr.Item("f5_bit").ToString()) = ""), "False", UCase(dr.Item("f5_bit").ToString())), 5))
                 ParamArray1(8) = New SqlParameter("@EventCode", StringUtil.GetLeft(dr.Item("f6"), 2))
-                ParamArray1(9) = New SqlParameter("@AmtFairMarket", StringUtil.GetLeft(dr.Item("f7"), 13))
+                ParamArray1(9) = New SqlParameter("@AmtFairMarket", StringUtil.GetLeft(dr.Item("f7"), 14))
                 ParamArray1(10) = New SqlParameter("@IsEFIle", "False")
                 ParamArray1(11) = New SqlParameter("@IsCorrected", "False")
                 ParamArray1(12) = New SqlParameter("@TaxYear", SoftwareTaxYear)

@@ -306,6 +306,22 @@ Public Class ExcelImportTests
         Assert.Equal({"Ben"}, Imported(formTable, payer.Id))
     End Sub
 
+    ''' <summary>An amount typed with thousands separators is saved whole, as validated (up to 16 characters), not cut short.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1099CVm), "1099C", 9, "IrsFormData1099C", "AmtDebt", "f1_date=03/01/2026;f2=1,234,567,890.12;f4a=Card debt;f6=A", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno f1_date f2 f3 f4a f4b f5_bit f6 f7")>
+    <InlineData(GetType(ExcelImport1099GVm), "1099G", 2, "IrsFormData1099G", "AmtUnemployment", "BOX1=1,234,567,890.12", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone ACCOUNT_NO TIN_2 BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8 BOX9 BOX10 BOX11A_1 BOX11A_2 BOX11B_1 BOX11B_2 BOX12_1 BOX12_2 BOXD2S_1 BOXD2S_2")>
+    <InlineData(GetType(ExcelImport1099NecVm), "1099NEC", 9, "IrsFormData1099Nec", "AmtNonECompensation", "f1a=1,234,567,890.12", "rfin rname1 MiddleName LastName Suffix CompanyName raddress1 raddress2 rcity rstate rzip CountryCode Province PostalCode rphone raccountno r2notice f1a f1b f1c_1 f1c_2 f1d f2_bit f3 f4 f5a f5b f6a f6aNum f6a_bit f6b f6bNum f6b_bit f7a f7b")>
+    Public Sub ImportSavesAnAmountAsLongAsValidated(importType As Type, sheet As String, instructionRows As Integer, formTable As String, amountColumn As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        ImportWorkbook(importType, host, payer, sheet, instructionRows, Sample(columns.Split(" "c), values))
+
+        Assert.Empty(_boxes.Texts)
+        Dim typed = values.Split(";"c).Select(Function(v) v.Split("="c)(1)).Single(Function(v) v.Contains(","))
+        Assert.Equal(CDec(typed), CDec(_data.Query("select " & amountColumn & " from " & formTable & " order by Id").Rows(0)(0)))
+    End Sub
+
     ''' <summary>A 1099-A row whose Box 1 holds text that is no date is kept as an import error, not saved under another date.</summary>
     <Fact>
     Public Sub OlderImportKeepsA1099AWhoseBox1IsNoDateAsAnError()
