@@ -322,6 +322,25 @@ Public Class ExcelImportTests
         Assert.Equal(CDec(typed), CDec(_data.Query("select " & amountColumn & " from " & formTable & " order by Id").Rows(0)(0)))
     End Sub
 
+    ''' <summary>A workbook without a title is refused and closed again, so the next import of the same program run can copy over it.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1098Vm))>
+    <InlineData(GetType(ExcelImport1099Avm))>
+    <InlineData(GetType(ExcelImportW2Gvm))>
+    <InlineData(GetType(ExcelImportw2cvm))>
+    <InlineData(GetType(ExcelImport1099bVm))>
+    <InlineData(GetType(ExcelImport1099DivVm))>
+    <InlineData(GetType(ExcelImport1099IntVm))>
+    Public Sub OlderImportClosesAWorkbookWithoutATitle(importType As Type)
+        Dim payer = PayerWithRecipient(New MdiHostVm())
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim table As DataTable = Nothing
+        For Each run In {1, 2}
+            Dim import = CType(Activator.CreateInstance(importType, payer), _BaseExcelImport)
+            Assert.Equal("Please get the template and try again.", import.GetExcelData(Workbook(Nothing, "Sheet1", 2, Sample({"TIN"}, "")), 3, table))
+        Next
+    End Sub
+
     ''' <summary>A 1099-A row whose Box 1 holds text that is no date is kept as an import error, not saved under another date.</summary>
     <Fact>
     Public Sub OlderImportKeepsA1099AWhoseBox1IsNoDateAsAnError()
