@@ -870,8 +870,8 @@ Public Class ExcelImport1099GVM
 
     ''' <summary>
     ''' Replaces Error with the recipient id for every row whose key matches, including rows
-    ''' marked "2". Rows with no match get 0, which UpdateTaxForm skips. UpdateTaxForm needs a
-    ''' numeric id in every row, so PrepareData must run before it.
+    ''' marked "2". Rows with no match keep their old value. UpdateTaxForm needs a numeric id in
+    ''' every row, so PrepareData must run before it.
     ''' </summary>
     Public Overrides Sub PrepareData()
 
@@ -899,8 +899,6 @@ Public Class ExcelImport1099GVM
                 If (dt.Rows.Count > 0) Then
                     DtImportedExcel.Rows(i).Item("Error") = dt.Rows(0).Item(0)
                     dt.Dispose()
-                Else
-                    DtImportedExcel.Rows(i).Item("Error") = "0"
                 End If
             Next
             MyMsg.FlushMemory()
@@ -921,7 +919,6 @@ Public Class ExcelImport1099GVM
                 ' Error is converted implicitly to Integer here, so any text other than a
                 ' number throws.
                 RecipientId = Trim(dr("Error").ToString())
-                If RecipientId = 0 Then Continue For
 
                 'Client Form Id will be sequential number
                 Dim lngForm1099gId As String = (From form In _Context.IrsFormData1099G Where form.RecipientId = RecipientId Order By form.Id Descending Take 1 Select form.ClientId).FirstOrDefault()

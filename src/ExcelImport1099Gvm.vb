@@ -778,7 +778,7 @@ Public Class ExcelImport1099Gvm
 
     ''' <summary>
     ''' Run after recipients are saved. Each row whose key is found gets its recipient id in
-    ''' Error; unmatched rows get 0, which UpdateTaxForm skips.
+    ''' Error; unmatched rows keep their previous marker.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -814,8 +814,6 @@ Public Class ExcelImport1099Gvm
                 End If
                 If dt.Rows.Count > 0 Then
                     DtImportedExcel(x)("Error") = dt.Rows(0)(0)
-                Else
-                    DtImportedExcel(x)("Error") = "0"
                 End If
             Next
 
@@ -833,7 +831,6 @@ Public Class ExcelImport1099Gvm
                 ' Every row's Error must hold its recipient id, as PrepareData sets it.
                 ' Non-numeric text throws here, and the catch stops all remaining rows.
                 Dim RecipientId As Integer = Trim(rowArray("Error").ToString())
-                If RecipientId = 0 Then Continue For
                 ' Finds the recipient's highest stored ClientId. The new form gets that plus
                 ' one, or 1 when none exists; for example, a stored "3" gives 4.
                 Dim latestClientId = (From form In _Context.IrsFormData1099G

@@ -743,7 +743,7 @@ Public Class ExcelImport1099cVm
         Try
             For Each dr In DtImportedExcel.Rows
                 ' count advances with the For Each, so it indexes the same row as dr. Rows with no
-                ' match get 0, which UpdateTaxForm skips.
+                ' match keep their previous Error value.
                 Dim rfin As String = DtImportedExcel(count).Item("rfin").ToString()
                 Dim name As String = DtImportedExcel(count).Item("rname1").ToString()
                 Dim lastName As String = DtImportedExcel(count).Item("LastName").ToString()
@@ -756,8 +756,6 @@ Public Class ExcelImport1099cVm
                 Dim temp As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", parm).Tables(0)
                 If temp.Rows.Count > 0 Then
                     DtImportedExcel(count).Item("Error") = temp.Rows(0)(0)
-                Else
-                    DtImportedExcel(count).Item("Error") = "0"
                 End If
                 count = count + 1
             Next
@@ -776,7 +774,6 @@ Public Class ExcelImport1099cVm
                 ' row must hold a whole number here. Otherwise the conversion throws, and because
                 ' the catch is outside the loop, the remaining rows are not saved.
                 Dim RecipientId As Integer = Trim(dr.Item("Error").ToString())
-                If RecipientId = 0 Then Continue For
                 Dim ClientId As String = (From form In _Context.IrsFormData1099c
                                           Where form.RecipientId = RecipientId
                                           Order By form.ClientId.Length Descending, form.ClientId Descending
