@@ -12,7 +12,7 @@ Imports LanraNix.TaxSoftware.ViewModel.Validation
 ''' Imports the "1099INT" worksheet for one filer. The "Error" column carries each row's state
 ''' from step to step: "Error |..." for validation messages, "Blank" for rows with no name, "1"
 ''' for a valid row, "2" for a valid row whose recipient key already exists, and finally a
-''' recipient id that UpdateTaxForm parses as an integer.
+''' recipient id (0 when none is found) that UpdateTaxForm parses as an integer.
 ''' </summary>
 Public Class ExcelImport1099IntVm
     Inherits _BaseExcelImport
@@ -828,8 +828,9 @@ Public Class ExcelImport1099IntVm
     End Sub
 
     ''' <summary>
-    ''' Writes one 1099-INT form for each row, using the recipient id held in Error. Error text
-    ''' that is not numeric throws, which shows a message box and stops the remaining rows.
+    ''' Writes one 1099-INT form for each row, using the recipient id held in Error; a row with 0
+    ''' gets none. Error text that is not numeric throws, which shows a message box and stops the
+    ''' remaining rows.
     ''' </summary>
     Public Overrides Function UpdateTaxForm(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Try

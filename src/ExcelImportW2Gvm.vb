@@ -682,7 +682,8 @@ Public Class ExcelImportW2Gvm
 
     ''' <summary>
     ''' Saves one W-2G form per row through SaveFormW2G. Each row's "Error" must hold a recipient id
-    ''' by now. A value CInt cannot read throws, which shows a message and stops the remaining rows.
+    ''' by now, or 0 for a row that gets no form. A value CInt cannot read throws, which shows a
+    ''' message and stops the remaining rows.
     ''' </summary>
     Overrides Function UpdateTaxForm(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Dim rslt As Dictionary(Of String, String)
