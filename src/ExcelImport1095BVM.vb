@@ -677,7 +677,7 @@ Public Class ExcelImport1095BVM
     ''' <summary>
     ''' Writes the recipient id into Error for every row whose key already exists for this
     ''' filer, which UpdateTaxForm depends on. Run it after recipients are saved. A row with no
-    ''' match keeps its previous Error value.
+    ''' match gets 0, so its status value is not read as a recipient id.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -701,6 +701,8 @@ Public Class ExcelImport1095BVM
                 ' The first column of the result is the recipient id, as in Modify and Update.
                 If dt.Rows.Count > 0 Then
                     Me.DtImportedExcel(rowCounter)("Error") = dt.Rows(0).Item(0)
+                Else
+                    Me.DtImportedExcel(rowCounter)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -710,7 +712,8 @@ Public Class ExcelImport1095BVM
 
     ''' <summary>
     ''' Every row is processed, and Error is parsed as the recipient id, so PrepareData must
-    ''' have put a numeric id there first. A non-numeric Error makes CInt throw and the Catch
+    ''' have put a numeric id there first; a row it found no recipient for holds 0 and gets no
+    ''' form. A non-numeric Error makes CInt throw and the Catch
     ''' stops the loop. Forms already created for earlier rows stay stored, because each
     ''' CreateForm1095B call stands alone.
     ''' </summary>
@@ -718,6 +721,7 @@ Public Class ExcelImport1095BVM
         Try
             For Each dr In Me.DtImportedExcel.Rows
                 Dim RecipientId As Integer = CInt(Trim(dr("Error").ToString()))
+                If RecipientId = 0 Then Continue For
                 ' The new ClientId is one more than the highest ClientId already stored for
                 ' this recipient, or "1" when none exists. For example, stored "1" and "2"
                 ' give "3".

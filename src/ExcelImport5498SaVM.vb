@@ -384,7 +384,8 @@ Public Class ExcelImport5498SaVM
         For y As Integer = 0 To DtImportedExcel.Rows.Count - 1
             ' From here on the Error column is a status slot, not a message. It holds "1" for rows
             ' to import and "2" when the recipient lookup returns a row, and later the recipient
-            ' id written by PrepareData. Modify and Update only process rows that still hold "1".
+            ' id written by PrepareData, or 0 when it finds none. Modify and Update only process
+            ' rows that still hold "1".
             DtImportedExcel.Rows(y).Item("Error") = "1"
         Next
 
@@ -650,8 +651,10 @@ Public Class ExcelImport5498SaVM
                 If dt.Rows.Count > 0 Then
 
                     ' Error now holds the recipient id that UpdateTaxForm reads. Rows without a
-                    ' match keep their earlier status value.
+                    ' match get 0, so their status value is not read as a recipient id.
                     DtImportedExcel(j).Item("Error") = dt.Rows(0)(0)
+                Else
+                    DtImportedExcel(j).Item("Error") = "0"
                 End If
             Next
 
@@ -668,10 +671,12 @@ Public Class ExcelImport5498SaVM
                 Dim IsArcherHSA As Boolean = False
                 Dim IsMaHSA As Boolean = False
 
-                ' The Error column arrives here holding the recipient id written by PrepareData.
-                ' Any value that is not an integer makes CInt throw, which ends the loop. Rows
-                ' before it have already been saved by their own stored procedure calls.
+                ' The Error column arrives here holding the recipient id written by PrepareData,
+                ' or 0 for a row whose recipient it did not find, which gets no form. Any value
+                ' that is not an integer makes CInt throw, which ends the loop. Rows before it
+                ' have already been saved by their own stored procedure calls.
                 Dim RecipientId As Integer = CInt(Trim(row.Item("Error").ToString))
+                If RecipientId = 0 Then Continue For
 
                 Dim newClientId As String = _Context.IrsFormData5498Sa.Where(
                     Function(form) form.RecipientId = RecipientId).OrderByDescending(Function(form) form.Id).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()

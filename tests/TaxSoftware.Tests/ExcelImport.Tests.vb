@@ -130,6 +130,45 @@ Public Class ExcelImportTests
         Assert.Contains("template and try again.", CType(Activator.CreateInstance(importType, payer), BaseExcelImport).GetExcelData(lastYear, 3, table))
     End Sub
 
+    ''' <summary>The cases of the theory named for the given import types, to run them through more steps.</summary>
+    Private Shared Function CasesOf(theory As String, ParamArray types As Type()) As IEnumerable(Of Object())
+        Return GetType(ExcelImportTests).GetMethod(theory).GetCustomAttributes(Of InlineDataAttribute)().SelectMany(Function(a) a.GetData(Nothing)).Where(Function(c) types.Contains(CType(c(0), Type))).ToList()
+    End Function
+
+    Public Shared ReadOnly Property OlderImports As IEnumerable(Of Object()) = CasesOf(NameOf(OlderImportsSaveTheRowsOfATable), GetType(ExcelImport1095BVM), GetType(ExcelImport5498SaVM))
+
+    ''' <summary>Runs an older import's steps, as ImportRows does, on rows whose first is the payer's recipient on file (Zed); returns the error rows.</summary>
+    Private Shared Function ImportZedFirst(import As _BaseExcelImport, host As MdiHostVm, values As String, columns As String) As DataTable
+        Dim rows = Sample(columns.Split(" "c), values)
+        rows.Rows(0)(0) = "123-45-6780"
+        rows.Rows(0)(1) = "Zed"
+        import.GetType().GetProperty("CurrMdiHostVm")?.SetValue(import, host)
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        GetType(_BaseExcelImport).GetField("DtImportedExcel", flags).SetValue(import, rows)
+        GetType(_BaseExcelImport).GetMethod("CreateImportDataTableFields", flags).Invoke(import, Nothing)
+        GetType(_BaseExcelImport).GetMethod("CreateImportDataErrors", flags).Invoke(import, Nothing)
+        Dim table As DataTable = Nothing, errors As DataTable = Nothing
+        import.ValidateExcelData(table)
+        import.GetImportErrorData(errors)
+        import.DeleteExcelErrorData(table)
+        import.Modify(table)
+        import.Update(table)
+        import.PrepareData()
+        import.UpdateTaxForm(table)
+        Return errors
+    End Function
+
+    ''' <summary>An older import's row whose recipient PrepareData does not find (his number on file is the plain "TIN first last" key) gets no form, not one under the recipient whose id is the row's "2".</summary>
+    <Theory, MemberData(NameOf(OlderImports))>
+    Public Sub OlderImportSavesNoFormUnderTheRowStatus(importType As Type, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        _data.Query("update Recipient set FilerRecipientNumber = '123-45-6780 Zed Lee'")
+        ImportZedFirst(CType(Activator.CreateInstance(importType, payer), _BaseExcelImport), host, values, columns)
+
+        Assert.Equal({"Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
     ''' <summary>A workbook whose first row is a recipient on file (id 2, so not the "1" of a new row): Modify handles that row, and Update must still give each later row its own recipient.</summary>
     <Theory>
     <InlineData(GetType(ExcelImport3922Vm), "3922", "IrsFormData3922", "BOX1=01/15/2026;BOX2=02/15/2026;BOX3=10.00;BOX4=12.00;BOX5=9.00;BOX6=10;BOX7=03/01/2026", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8")>
