@@ -755,8 +755,9 @@ Public Class ExcelImport1095CVM
 
     ''' <summary>
     ''' For every row whose trimmed SSN/name key matches a recipient of this filer, Error is
-    ''' replaced with that recipient's id (first column). Rows with no match keep their earlier
-    ''' value. UpdateTaxForm reads this column as the recipient id.
+    ''' replaced with that recipient's id (first column). Rows with no match get 0, so their
+    ''' status value is not read as a recipient id. UpdateTaxForm reads this column as the
+    ''' recipient id.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -775,6 +776,8 @@ Public Class ExcelImport1095CVM
                 Dim tblRecipient As DataTable = dsRecipient.Tables(0)
                 If tblRecipient.Rows.Count > 0 Then
                     DtImportedExcel.Rows(RecCount)("Error") = tblRecipient.Rows(0)(0)
+                Else
+                    DtImportedExcel.Rows(RecCount)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -791,6 +794,7 @@ Public Class ExcelImport1095CVM
         Try
             For Each dr In DtImportedExcel.Rows
                 Dim RecipientId As Integer = CInt(Trim(dr("Error").ToString))
+                If RecipientId = 0 Then Continue For
                 ' The stored ClientId values are sorted descending and the first one is taken.
                 ' If it is missing or blank, the form gets "1"; otherwise it gets that value
                 ' plus one, so a latest value of 2 gives 3. A non-numeric value makes

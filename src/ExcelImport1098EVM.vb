@@ -824,7 +824,8 @@ Public Class ExcelImport1098EVM
 
     ''' <summary>
     ''' The recipient id found for each row replaces its Error value, and UpdateTaxForm reads that
-    ''' value as RecipientId. Rows with no match keep their earlier Error value.
+    ''' value as RecipientId. Rows with no match get 0, so their status value is not read as a
+    ''' recipient id.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Dim strSSN As String
@@ -852,6 +853,8 @@ Public Class ExcelImport1098EVM
                 dTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", param).Tables(0)
                 If dTable.Rows.Count > 0 Then
                     DtImportedExcel.Rows(irowR).Item("Error") = dTable.Rows(0)(0)
+                Else
+                    DtImportedExcel.Rows(irowR).Item("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -865,8 +868,10 @@ Public Class ExcelImport1098EVM
             For Each dr As Object In DtImportedExcel.Rows
 
                 ' Error must hold the recipient id as integer text by now; the same value is sent
-                ' as @RecipientId.
+                ' as @RecipientId. A row whose recipient PrepareData did not find holds 0 and gets
+                ' no form.
                 Dim irSec As Integer = CInt(Trim(dr("Error").ToString()))
+                If irSec = 0 Then Continue For
                 '  No real primary key for 1098E so check that one does not already exist before insert
                 Dim strClientId = (From form In _Context.IrsFormData1098E
                                    Where form.RecipientId = irSec

@@ -842,7 +842,7 @@ Public Class ExcelImport1098Tvm
         Try
 
             ' Error is replaced by the matching recipient id so that UpdateTaxForm can read it.
-            ' Rows without a match keep their earlier marker.
+            ' Rows without a match get 0, so their marker is not read as a recipient id.
             For i = 0 To DtImportedExcel.Rows.Count - 1
                 strFirstName = DtImportedExcel(i)("rfin").ToString()
                 strMiddleName = DtImportedExcel(i)("rname1").ToString()
@@ -859,6 +859,8 @@ Public Class ExcelImport1098Tvm
 
                 If newTbl.Rows.Count > 0 Then
                     DtImportedExcel(i)("Error") = newTbl.Rows(0).Item(0)
+                Else
+                    DtImportedExcel(i)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -879,8 +881,10 @@ Public Class ExcelImport1098Tvm
                 Dim formNew = row
                 ' Error must hold a numeric recipient id by this point, since CInt throws on text
                 ' such as "Error |...". PrepareData writes the id only for rows whose name key
-                ' matches a recipient, so recipients must be saved first.
+                ' matches a recipient, so recipients must be saved first; the others hold 0 and
+                ' get no form.
                 Dim RId = CInt(Trim(row("Error").ToString))
+                If RId = 0 Then Continue For
                 ' ClientId is one more than the value the descending sort puts first for this
                 ' recipient, or 1 when the recipient has no 1098-T yet. For example, a last
                 ' ClientId of "3" gives 4.

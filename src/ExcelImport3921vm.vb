@@ -921,7 +921,7 @@ Public Class ExcelImport3921vm
 
     ''' <summary>
     ''' Looks up each row's recipient by the "TIN FIRST LAST" key and writes the found id into
-    ''' Error. Rows with no match keep their previous Error value.
+    ''' Error. Rows with no match get 0, so their status value is not read as a recipient id.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -952,6 +952,8 @@ Public Class ExcelImport3921vm
 
                 If (dtResult.Rows.Count > 0) Then
                     DtImportedExcel(Index)("Error") = dtResult.Rows(0).Item(0)
+                Else
+                    DtImportedExcel(Index)("Error") = "0"
                 End If
             Next
 
@@ -969,10 +971,12 @@ Public Class ExcelImport3921vm
     Public Overrides Function UpdateTaxForm(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Try
             For Each Col As Object In DtImportedExcel.Rows
-                ' Error must hold the recipient id here. A non-numeric value throws on
+                ' Error must hold the recipient id here, or 0 for a row whose recipient
+                ' PrepareData did not find, which gets no form. A non-numeric value throws on
                 ' conversion, and the Catch ends the loop; forms already written for earlier
                 ' rows remain.
                 Dim RecipientId As Integer = Trim(Col("Error").ToString)
+                If RecipientId = 0 Then Continue For
 
                 Dim ClientId As String
 

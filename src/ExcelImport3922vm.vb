@@ -756,6 +756,8 @@ Public Class ExcelImport3922vm
                 dtReturn = dsReturn.Tables(0)
                 If (dtReturn.Rows.Count > 0) Then
                     DtImportedExcel(rowIndex).Item("Error") = dtReturn.Rows(0).Item(0)
+                Else
+                    DtImportedExcel(rowIndex).Item("Error") = "0"
                 End If
 
             Next
@@ -770,9 +772,12 @@ Public Class ExcelImport3922vm
         Try
             For Each row In DtImportedExcel.Rows
 
-                ' Error must hold a whole-number recipient id by now. A non-numeric value throws,
-                ' and the catch skips the rest of the rows, while forms already saved stay saved.
+                ' Error must hold a whole-number recipient id by now, or 0 for a row whose
+                ' recipient PrepareData did not find, which gets no form. A non-numeric value
+                ' throws, and the catch skips the rest of the rows, while forms already saved
+                ' stay saved.
                 Dim recipientId As Integer = CInt(Trim(row("Error").ToString()))
+                If recipientId = 0 Then Continue For
                 ' The new form's ClientId is the ClientId of the recipient's newest form plus one,
                 ' or 1 if the recipient has none. For example, an existing "3" gives "4".
                 Dim latestClientId As String = _Context.IrsFormData3922.Where(Function(form) form.RecipientId = recipientId).OrderByDescending(Function(form) form.Id).Take(1).Select(Function(form) form.ClientId).FirstOrDefault()

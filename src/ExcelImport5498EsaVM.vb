@@ -819,7 +819,7 @@ Public Class ExcelImport5498EsaVM
 
 	''' <summary>
 	''' Writes the recipient id found for each row's key into its Error column, which UpdateTaxForm
-	''' then parses.
+	''' then parses; a row with no match gets 0.
 	''' </summary>
 	Public Overrides Sub PrepareData()
 		Try
@@ -838,6 +838,8 @@ Public Class ExcelImport5498EsaVM
 				Dim returnValue As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", objParams).Tables(0)
 				If (returnValue.Rows.Count > 0) Then
 					DtImportedExcel(recordCount)("Error") = returnValue.Rows(0)(0)
+				Else
+					DtImportedExcel(recordCount)("Error") = "0"
 				End If
 			Next recordCount
 
@@ -857,10 +859,11 @@ Public Class ExcelImport5498EsaVM
 
 			Dim clientId As String
 			For Each excelDataRow In DtImportedExcel.Rows
-				' Error must hold a recipient id by now. A leftover "1" or "2" would be read as
-				' recipient id 1 or 2. Non-numeric text throws, and the catch ends the loop with
-				' earlier rows already saved.
+				' Error must hold a recipient id by now, or 0 for a row whose recipient
+				' PrepareData did not find, which gets no form. Non-numeric text throws, and the
+				' catch ends the loop with earlier rows already saved.
 				Dim recipientId As Integer = Trim(excelDataRow("Error").ToString())
+				If recipientId = 0 Then Continue For
 				clientId = (From form In _Context.IrsFormData5498Esa
 							Where form.RecipientId = recipientId
 							Order By form.ClientId.Length Descending, form.ClientId Descending

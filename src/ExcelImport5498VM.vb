@@ -808,6 +808,9 @@ Public Class ExcelImport5498VM
 
                 If dt.Rows.Count > 0 Then
                     DtImportedExcel.Rows(i)("Error") = dt.Rows(0)(0)
+                Else
+                    ' No recipient found: 0, so the row's status is not read as a recipient id.
+                    DtImportedExcel.Rows(i)("Error") = "0"
                 End If
 
             Next
@@ -823,6 +826,7 @@ Public Class ExcelImport5498VM
         Try
             For Each row In DtImportedExcel.Rows
                 Dim recipientId As Integer = Trim(row("Error").ToString())
+                If recipientId = 0 Then Continue For
                 Dim newclientid = (From form In _Context.IrsFormData5498
                                    Where form.RecipientId = recipientId
                                    Order By form.Id Descending
