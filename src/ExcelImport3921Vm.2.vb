@@ -779,6 +779,10 @@ Public Class ExcelImport3921Vm
         Try
             For Each row In DtImportedExcel.Rows
                 Dim RecipientId As Integer
+                ' A row whose validation did not finish has no ClientId "1", so Modify and
+                ' Update passed it by and its Error still holds the status "1" or "2", not a
+                ' recipient id: it gets no form.
+                If row("ClientId").ToString <> "1" Then Continue For
                 ' By now Error must hold a numeric recipient id. Any other value throws on
                 ' conversion, and the shared Catch then stops all remaining rows.
                 RecipientId = Trim(row("Error").ToString)

@@ -677,6 +677,10 @@ Public Class ExcelImport3922Vm
     Public Overrides Function UpdateTaxForm(ByRef excelDataTable As DataTable) As Dictionary(Of String, String)
         Try
             For Each row In DtImportedExcel.Rows
+                ' A row whose validation did not finish has no ClientId "1", so Modify and
+                ' Update passed it by and its Error still holds the status "1" or "2", not a
+                ' recipient id: it gets no form.
+                If row("ClientId").ToString <> "1" Then Continue For
                 ' By this point the Error column must hold a recipient id, because it is
                 ' parsed with CInt here. A non-numeric value throws, and the Catch ends the
                 ' loop, so later rows get no form.

@@ -705,6 +705,10 @@ Public Class ExcelImport5498EsaVm
         Try
             Dim drowImportedExcel As Object
             For Each drowImportedExcel In DtImportedExcel.Rows
+                ' A row whose validation did not finish has no ClientId "1", so Modify and
+                ' Update passed it by and its Error still holds the status "1" or "2", not a
+                ' recipient id: it gets no form.
+                If drowImportedExcel("ClientId").ToString <> "1" Then Continue For
 
                 ' By this point the Error column must hold a recipient Id for every row:
                 ' Modify or Update writes it for new recipients, PrepareData for existing

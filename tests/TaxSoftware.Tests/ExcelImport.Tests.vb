@@ -135,6 +135,8 @@ Public Class ExcelImportTests
         Return GetType(ExcelImportTests).GetMethod(theory).GetCustomAttributes(Of InlineDataAttribute)().SelectMany(Function(a) a.GetData(Nothing)).Where(Function(c) types.Contains(CType(c(0), Type))).ToList()
     End Function
 
+    Public Shared ReadOnly Property CurrentImports As IEnumerable(Of Object()) = CasesOf(NameOf(ImportsAWorkbookAndKeepsTheBadRowAsAnError), GetType(ExcelImport1095Cvm),
+        GetType(ExcelImport1098EVm), GetType(ExcelImport1098TVm), GetType(ExcelImport3921Vm), GetType(ExcelImport3922Vm), GetType(ExcelImport5498EsaVm), GetType(ExcelImport5498Vm))
     Public Shared ReadOnly Property OlderImports As IEnumerable(Of Object()) = CasesOf(NameOf(OlderImportsSaveTheRowsOfATable), GetType(ExcelImport1095BVM), GetType(ExcelImport5498SaVM))
 
     ''' <summary>Runs an older import's steps, as ImportRows does, on rows whose first is the payer's recipient on file (Zed); returns the error rows.</summary>
@@ -167,6 +169,26 @@ Public Class ExcelImportTests
         ImportZedFirst(CType(Activator.CreateInstance(importType, payer), _BaseExcelImport), host, values, columns)
 
         Assert.Equal({"Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
+    ''' <summary>
+    ''' A date cell holding a serial past the last date stops the validation at its row: no form goes under a recipient whose id is a row's
+    ''' status, and the rows the validation did not reach are kept as errors, not imported unchecked.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport3921Vm), "BOX1")>
+    <InlineData(GetType(ExcelImport3922Vm), "BOX1")>
+    Public Sub AValidationStoppedAtARowImportsNoUncheckedRow(importType As Type, dateBox As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim c = CurrentImports.Single(Function(x) x(0) Is importType)
+        Dim rows = Sample(CStr(c(5)).Split(" "c), CStr(c(4)))
+        rows.Rows(1)(dateBox) = "9999999"
+        ImportWorkbook(importType, host, payer, CStr(c(1)), CInt(c(2)), rows)
+
+        Assert.Empty(Imported(CStr(c(3)), payer.Id).Except({"Ann"}))
+        Assert.Equal(0L, _data.Query("select count(*) from BusinessEntity where PersNameFirst in ('Ben', 'Cal')").Rows(0)(0))
     End Sub
 
     ''' <summary>A workbook whose first row is a recipient on file (id 2, so not the "1" of a new row): Modify handles that row, and Update must still give each later row its own recipient.</summary>
