@@ -389,6 +389,7 @@ Public Class ExcelImport1095BVM
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim dr As DataRow = DtError.NewRow()
             Dim error1 As String
             Dim maxCount As Integer = Me.DtImportedExcel.Rows.Count - 1

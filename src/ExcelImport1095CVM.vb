@@ -449,6 +449,7 @@ Public Class ExcelImport1095CVM
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As System.Data.DataTable) As String
         Try
+            DtError.Clear()
             Dim drError As DataRow = DtError.NewRow()
             Dim strValue As String
 

@@ -379,6 +379,7 @@ Public Class ExcelImport1095Cvm
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim str As String
             Dim dr As DataRow
             For m As Integer = 0 To DtImportedExcel.Rows.Count - 1
@@ -408,7 +409,6 @@ Public Class ExcelImport1095Cvm
                     End If
                 End If
             Next
-            ' DtError is never cleared here, so each call appends another copy of the failed rows.
             excelErrorTable = DtError
 
             MyMsg.FlushMemory()

@@ -460,6 +460,7 @@ Public Class ExcelImport1098EVM
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim strError As String
 
             Dim row As DataRow = DtError.NewRow()

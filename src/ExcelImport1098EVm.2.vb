@@ -264,6 +264,7 @@ Public Class ExcelImport1098EVm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             'use to save error
             Dim i As Integer
             Dim strError As String

@@ -371,6 +371,7 @@ Public Class ExcelImport1098TVm
     End Function
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             Dim errorStr As String
 

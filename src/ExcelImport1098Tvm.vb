@@ -422,11 +422,10 @@ Public Class ExcelImport1098Tvm
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim rowCount As Integer = DtImportedExcel.Rows.Count - 1
             Dim rowIndex As Integer = 0
             Dim StrErrorVal As String
-            ' DtError is appended to and never cleared here, so repeated calls add the same rows
-            ' again.
             Dim NewErrorRow = DtError.NewRow()
 
 

@@ -395,6 +395,7 @@ Public Class ExcelImport3921Vm
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim errorRow As DataRow
             Dim strError As String
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1

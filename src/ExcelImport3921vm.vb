@@ -520,6 +520,7 @@ Public Class ExcelImport3921vm
         Dim strResult As String
 
         Try
+            DtError.Clear()
 
             Dim DRow As DataRow
             DRow = DtError.NewRow()

@@ -305,6 +305,7 @@ Public Class ExcelImport3922Vm
     ''' </summary>
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim errorContent As String
 
             Dim dataRow As DataRow

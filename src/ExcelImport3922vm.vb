@@ -389,6 +389,7 @@ Public Class ExcelImport3922vm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
 
             Dim strError As String

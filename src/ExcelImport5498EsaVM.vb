@@ -494,6 +494,7 @@ Public Class ExcelImport5498EsaVM
 	''' </summary>
 	Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 		Try
+			DtError.Clear()
 			Dim strErrorString As String
 			Dim drError As DataRow = DtError.NewRow
 			For j = 0 To DtImportedExcel.Rows.Count - 1

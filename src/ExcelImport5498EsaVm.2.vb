@@ -334,6 +334,7 @@ Public Class ExcelImport5498EsaVm
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
 
         Try
+            DtError.Clear()
             Dim count As Integer
             ''Check if record has an error
 

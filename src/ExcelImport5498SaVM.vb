@@ -337,6 +337,7 @@ Public Class ExcelImport5498SaVM
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
             Dim sTemp As String
             Dim newRow As DataRow = DtError.NewRow
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1

@@ -428,6 +428,7 @@ Public Class ExcelImport5498VM
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             Dim dr As DataRow
             Dim ErrorCount As Integer = DtImportedExcel.Rows.Count - 1

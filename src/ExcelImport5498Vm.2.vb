@@ -308,6 +308,7 @@ Public Class ExcelImport5498Vm
 
     Public Overrides Function GetImportErrorData(ByRef excelErrorTable As DataTable) As String
         Try
+            DtError.Clear()
 
             For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
                 Dim error1 As String = DtImportedExcel.Rows(i)("Error").ToString

@@ -191,6 +191,24 @@ Public Class ExcelImportTests
         Assert.Equal(0L, _data.Query("select count(*) from BusinessEntity where PersNameFirst in ('Ben', 'Cal')").Rows(0)(0))
     End Sub
 
+    ''' <summary>The same workbook imported twice on one view model lists its bad row once, not again with the first import's.</summary>
+    <Theory, MemberData(NameOf(CurrentImports))>
+    Public Sub ASecondImportOnOneViewModelListsOnlyItsOwnErrors(importType As Type, sheet As String, instructionRows As Integer, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim import = CType(Activator.CreateInstance(importType, payer), BaseExcelImport)
+        importType.GetProperty("CurrMdiHostVm")?.SetValue(import, host)
+        Dim table As DataTable = Nothing, errors As DataTable = Nothing
+        For Each run In {1, 2}
+            Assert.Equal("", import.GetExcelData(Workbook("Import template " & BaseVm.SoftwareTaxYear, sheet, instructionRows, Sample(columns.Split(" "c), values)), 3, table))
+            import.ValidateExcelData(table)
+            import.GetImportErrorData(errors)
+        Next
+
+        Assert.Single(errors.Rows)
+    End Sub
+
     ''' <summary>A workbook whose first row is a recipient on file (id 2, so not the "1" of a new row): Modify handles that row, and Update must still give each later row its own recipient.</summary>
     <Theory>
     <InlineData(GetType(ExcelImport3922Vm), "3922", "IrsFormData3922", "BOX1=01/15/2026;BOX2=02/15/2026;BOX3=10.00;BOX4=12.00;BOX5=9.00;BOX6=10;BOX7=03/01/2026", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8")>
