@@ -1086,8 +1086,9 @@ Public Class ExcelImport1095BVM
             Else
                 ' No recipient matched the key. This branch is not read-only: when
                 ' GetRecipientEntityIdByTaxId finds an entity by encrypted SSN and capped
-                ' names, UpdateRecipient is called with the key as FullName while validation
-                ' is still running.
+                ' names, UpdateRecipient is called, while validation is still running, with
+                ' the key PrepareData finds it by (encrypted SSN, first and last name) as
+                ' FullName.
                 Dim sqlParameters1(5) As SqlParameter
                 ' The SSN is encrypted first, so the procedure receives only the encrypted
                 ' value.
@@ -1100,11 +1101,11 @@ Public Class ExcelImport1095BVM
                 If dsEntityId.Tables(0).Rows.Count > 0 Then
                     Dim sqlParameters2(2) As SqlParameter
                     sqlParameters2(0) = New SqlParameter("@RecipientEntityId", dsEntityId.Tables(0).Rows(0)(0))
-                    sqlParameters2(1) = New SqlParameter("@FullName", dupName)
+                    sqlParameters2(1) = New SqlParameter("@FullName", LanraNix.Utilities.DataEncryption.Encrypt(drImportedExcel("SSN").ToString()) & " " & StringUtil.GetLeft(drImportedExcel("FIRST NAME").ToString(), 41) & " " & StringUtil.GetLeft(drImportedExcel("LAST NAME").ToString(), 41))
                     Dim dt As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", sqlParameters2).Tables(0)
                     If dt.Rows.Count > 0 Then
                         Dim sqlParameters3(2) As SqlParameter
-                        sqlParameters3(0) = New SqlParameter("@RecipientId", dsEntityId.Tables(0).Rows(0)(0))
+                        sqlParameters3(0) = New SqlParameter("@RecipientId", dt.Rows(0)(0))
                         sqlParameters3(1) = New SqlParameter("@FormType", "1095-B")
                         Dim dsFormtype As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetFormTypeByRecipient", sqlParameters3)
                         rowCount = dsFormtype.Tables(0).Rows.Count

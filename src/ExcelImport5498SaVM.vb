@@ -830,15 +830,16 @@ Public Class ExcelImport5498SaVM
             If dsRecipient.Tables(0).Rows.Count > 0 Then
                 Dim paramUpdateRecipient(2) As SqlClient.SqlParameter
                 paramUpdateRecipient(0) = New SqlClient.SqlParameter("@RecipientEntityId", dsRecipient.Tables(0).Rows(0).Item(0))
-                paramUpdateRecipient(1) = New SqlClient.SqlParameter("@FullName", Key)
+                paramUpdateRecipient(1) = New SqlClient.SqlParameter("@FullName", (DataEncryption.Encrypt(drImportedExcel("TIN").ToString) + " " + StringUtil.GetLeft(drImportedExcel("FIRSTNAME").ToString, 41) + " " + StringUtil.GetLeft(drImportedExcel("LASTNAME").ToString, 41)).Trim())
 
-                ' Validation writes to the database here: a matching recipient entity gets Key as
-                ' its full name before the import is confirmed.
+                ' Validation writes to the database here: a matching recipient entity gets, as
+                ' its full name, the key PrepareData finds it by (encrypted TIN, first and last
+                ' name) before the import is confirmed.
                 Dim dsUpdateRecipient As DataSet = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", paramUpdateRecipient)
 
                 If dsUpdateRecipient.Tables(0).Rows.Count > 0 Then
                     Dim paramRecipient5498SA(2) As SqlClient.SqlParameter
-                    paramRecipient5498SA(0) = New SqlClient.SqlParameter("@RecipientId", dsRecipient.Tables(0).Rows(0).Item(0))
+                    paramRecipient5498SA(0) = New SqlClient.SqlParameter("@RecipientId", dsUpdateRecipient.Tables(0).Rows(0).Item(0))
                     paramRecipient5498SA(1) = New SqlClient.SqlParameter("@FormType", "5498-Sa")
                     count = Utilities.DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetFormTypeByRecipient", paramRecipient5498SA).Tables(0).Rows.Count
                 End If

@@ -209,6 +209,22 @@ Public Class ExcelImportTests
         Assert.Single(errors.Rows)
     End Sub
 
+    ''' <summary>
+    ''' An older import finds the recipient on file by the key PrepareData reads, so his row's form is his. The sheet imported again on the same view model is
+    ''' refused for both recipients as on record, each checked by his own id, and lists only its own error rows.
+    ''' </summary>
+    <Theory, MemberData(NameOf(OlderImports))>
+    Public Sub OlderImportSavesTheFormOfTheRecipientOnFileOnce(importType As Type, formTable As String, values As String, columns As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Dim import = CType(Activator.CreateInstance(importType, payer), _BaseExcelImport)
+        Assert.Single(ImportZedFirst(import, host, values, columns).Rows)
+        Assert.Equal(3, ImportZedFirst(import, host, values, columns).Rows.Count)
+
+        Assert.Empty(_boxes.Texts)
+        Assert.Equal({"Zed", "Ben"}, Imported(formTable, payer.Id))
+    End Sub
+
     ''' <summary>A workbook whose first row is a recipient on file (id 2, so not the "1" of a new row): Modify handles that row, and Update must still give each later row its own recipient.</summary>
     <Theory>
     <InlineData(GetType(ExcelImport3922Vm), "3922", "IrsFormData3922", "BOX1=01/15/2026;BOX2=02/15/2026;BOX3=10.00;BOX4=12.00;BOX5=9.00;BOX6=10;BOX7=03/01/2026", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8")>
