@@ -1261,7 +1261,7 @@ Public Class ExcelImport1095CVM
                 ' keeps the 0 from the first lookup, so the validator sees no existing forms.
                 If dsDel.Tables(0).Rows.Count > 0 Then
                     Dim CheckFormparameterArray(2) As SqlClient.SqlParameter
-                    CheckFormparameterArray(0) = New SqlClient.SqlParameter("@RecipientId", dataSetRecipientEntity.Tables(0).Rows(0)(0))
+                    CheckFormparameterArray(0) = New SqlClient.SqlParameter("@RecipientId", dsDel.Tables(0).Rows(0)(0))
                     CheckFormparameterArray(1) = New SqlClient.SqlParameter("@FormType", "1095-C")
                     Dim dsCheckForm As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetFormTypeByRecipient", CheckFormparameterArray)
                     intCount = dsCheckForm.Tables(0).Rows.Count

@@ -1007,7 +1007,7 @@ Public Class ExcelImport5498EsaVM
 
 
 					Dim objParamsCheckData(2) As SqlClient.SqlParameter
-					objParamsCheckData(0) = New SqlClient.SqlParameter("@RecipientId", readerTIN.Tables(0).Rows(0)(0))
+					objParamsCheckData(0) = New SqlClient.SqlParameter("@RecipientId", updatevalues.Rows(0)(0))
 					objParamsCheckData(1) = New SqlClient.SqlParameter("@FormType", "5498-Esa")
 					isExist = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetFormTypeByRecipient", objParamsCheckData).Tables(0).Rows.Count
 				End If
