@@ -213,9 +213,10 @@ Public Class ExcelImport1095Cvm
     End Function
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim p As Integer
         Try
             Dim rState As String
-            For p As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For p = 0 To DtImportedExcel.Rows.Count - 1
 
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
@@ -371,6 +372,12 @@ Public Class ExcelImport1095Cvm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = p To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

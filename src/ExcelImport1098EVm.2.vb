@@ -180,8 +180,9 @@ Public Class ExcelImport1098EVm
         Dim rfin As String
         Dim rstate As String
         Dim cleaned1Box2 As String
+        Dim i As Integer
         Try
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 StrErrorResult.Clear()
                 ' GetImportErrorData finds failed rows by this "Error |" prefix with a
                 ' five-character check. Rows that pass validation keep an empty Error value.
@@ -229,13 +230,13 @@ Public Class ExcelImport1098EVm
             Next
 
             'delete blank data row
-            For i As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For i = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(i).Item("Error").ToString = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(i)
                 End If
             Next
             'set default data
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(i).Item("IsVoid") = 0
                 DtImportedExcel.Rows(i).Item("IsCorrected") = 0
                 DtImportedExcel.Rows(i).Item("TaxYear") = BaseVm.SoftwareTaxYear
@@ -256,6 +257,12 @@ Public Class ExcelImport1098EVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

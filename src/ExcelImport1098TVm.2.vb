@@ -267,13 +267,14 @@ Public Class ExcelImport1098TVm
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim i As Integer
         Try
 
             Dim recipState As String
             Dim recipRaccount As String
             Dim tempBoolean As String
 
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
 
                 ' Error is written only when at least one message applies. A valid row therefore
                 ' keeps an empty Error rather than the bare "Error |" prefix, which the later
@@ -337,7 +338,7 @@ Public Class ExcelImport1098TVm
             Next
 
             ' Walks backwards so RemoveAt does not shift rows that are not yet checked.
-            For i As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For i = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(i).Item("Error").ToString() = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(i)
                 End If
@@ -345,7 +346,7 @@ Public Class ExcelImport1098TVm
 
             ' These defaults are set on every remaining row, including rows that carry validation
             ' errors.
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(i).Item("IsVoid") = 0
                 DtImportedExcel.Rows(i).Item("IsCorrected") = 0
                 DtImportedExcel.Rows(i).Item("TaxYear") = BaseVm.SoftwareTaxYear
@@ -365,6 +366,12 @@ Public Class ExcelImport1098TVm
 
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

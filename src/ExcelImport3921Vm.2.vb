@@ -313,6 +313,7 @@ Public Class ExcelImport3921Vm
     ''' its message returned; success returns an empty string.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim i As Integer
         Try
             For i = 0 To DtImportedExcel.Rows.Count - 1
                 StrErrorResult.Clear()
@@ -385,6 +386,12 @@ Public Class ExcelImport3921Vm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

@@ -505,6 +505,12 @@ Public Class ExcelImport3921vm
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", MyMsg.FlagType.UserInformation, _
                                               MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
 

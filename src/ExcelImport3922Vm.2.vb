@@ -211,11 +211,12 @@ Public Class ExcelImport3922Vm
     ''' has added the Error and default columns.
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim index As Integer
         Try
             Dim strContent As String
             Dim strContentNoSpace As String
 
-            For index As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For index = 0 To DtImportedExcel.Rows.Count - 1
                 'Remember to use the ToString method to avoid error when a field is empty
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
@@ -269,13 +270,13 @@ Public Class ExcelImport3922Vm
 
             ' Rows are removed from the end so that removing one does not shift the indices
             ' still to be visited.
-            For index As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For index = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(index)("Error").ToString = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(index)
                 End If
             Next
 
-            For index As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For index = 0 To DtImportedExcel.Rows.Count - 1
                 ' Every imported row is saved as a new, unprinted, finished form for this tax
                 ' year and filer. ClientId "1" is the value Modify and Update look for.
                 DtImportedExcel.Rows(index)("IsVoid") = 0
@@ -296,6 +297,12 @@ Public Class ExcelImport3922Vm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, 48, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = index To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

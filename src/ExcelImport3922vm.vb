@@ -297,9 +297,9 @@ Public Class ExcelImport3922vm
     End Sub
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim intCounter As Integer
         Try
 
-            Dim intCounter As Integer
             For intCounter = 0 To DtImportedExcel.Rows.Count - 1
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
@@ -380,6 +380,12 @@ Public Class ExcelImport3922vm
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = intCounter To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         ' Returns Nothing on success. An exception is shown in a message box and returned.

@@ -368,9 +368,10 @@ Public Class ExcelImport5498EsaVM
 	''' </summary>
 	Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
+		Dim i As Integer
 		Try
 
-			Dim i, k As Integer
+			Dim k As Integer
 			Dim ColName As String
 			Dim ArrColName() As String
 
@@ -485,6 +486,12 @@ Public Class ExcelImport5498EsaVM
 		 "Excel Data Validation",
 		MyMsg.FlagType.ApplicationModal + MyMsg.FlagType.Exclamation,
 		MyMsg.DefaultButton.Button1, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+			' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+			For r As Integer = i To DtImportedExcel.Rows.Count - 1
+				If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+					DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+				End If
+			Next
 			Return sMsg
 		End Try
 	End Function

@@ -250,10 +250,10 @@ Public Class ExcelImport5498EsaVm
         End Try
     End Sub
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim count As Integer
         Try
             Dim strTin As String
             Dim strAccNo As String
-            Dim count As Integer
             For count = 0 To DtImportedExcel.Rows.Count - 1 Step 1
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
@@ -326,6 +326,12 @@ Public Class ExcelImport5498EsaVm
             MyMsg.FlushMemory()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = count To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
         Return String.Empty

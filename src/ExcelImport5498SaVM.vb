@@ -229,12 +229,12 @@ Public Class ExcelImport5498SaVM
     ''' </summary>
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
 
+        Dim dataRowCounter As Integer = 0
         Try
 
 
             ' Normalize the data.
             Dim endOfDatatable As Integer = DtImportedExcel.Rows.Count - 1
-            Dim dataRowCounter As Integer = 0
             Do While dataRowCounter <= endOfDatatable
                 ' Each row's message starts with "Error |", which GetImportErrorData uses to pick
                 ' the failed rows.
@@ -331,6 +331,14 @@ Public Class ExcelImport5498SaVM
 
         Catch ex As Exception
             StringUtil.RetVar = MyMsg.xMsgBox(ex.Message, "Excel Data Validation", vbOKOnly + vbInformation + vbDefaultButton1, vbDefaultButton3, 0, 0, Nothing, Nothing, "OK", Nothing, 0)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them. The
+            ' counter is -1 after the blank-row pass, so a failure while the fixed values are
+            ' set marks every row still without a message.
+            For r As Integer = Math.Max(dataRowCounter, 0) To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return ex.Message
         End Try
     End Function

@@ -340,11 +340,12 @@ Public Class ExcelImport5498VM
     End Sub
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
+        Dim i As Integer
         Try
             Dim RowsCount As Integer = DtImportedExcel.Rows.Count - 1
 
 
-            For i As Integer = 0 To RowsCount
+            For i = 0 To RowsCount
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
 
@@ -393,13 +394,13 @@ Public Class ExcelImport5498VM
             Thread.Sleep(100)
 
 
-            For i As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For i = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If (DtImportedExcel.Rows(i).Item("Error").ToString = "Blank") Then
                     DtImportedExcel.Rows.RemoveAt(i)
                 End If
             Next
 
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 DtImportedExcel.Rows(i).Item("IsVoid") = "False"
                 DtImportedExcel.Rows(i).Item("IsCorrected") = "False"
                 DtImportedExcel.Rows(i).Item("TaxYear") = "2017"
@@ -421,6 +422,12 @@ Public Class ExcelImport5498VM
             Dim Message$ = ex.Message
             Dim CompanyNm As String = "Excel Data Validation"
             StringUtil.RetVar = MyMsg.xMsgBox(Message, CompanyNm, MyMsg.FlagType.Critical, MyMsg.DefaultButton.None)
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & ex.Message & "|"
+                End If
+            Next
             Return Message
         End Try
     End Function 'ValidateExcelData

@@ -193,9 +193,10 @@ Public Class ExcelImport5498Vm
 
     Public Overrides Function ValidateExcelData(ByRef excelDataTable As DataTable) As String
         Dim rstate1 As String
+        Dim i As Integer
         Try
             Dim lastIndex As Integer = DtImportedExcel.Rows.Count - 1
-            For i As Integer = 0 To lastIndex
+            For i = 0 To lastIndex
                 StrErrorResult.Clear()
                 StrErrorResult.Append("Error |")
 
@@ -271,12 +272,12 @@ Public Class ExcelImport5498Vm
             ' Rows are removed from the end backwards so that RemoveAt does not shift rows not yet
             ' checked. Blank rows were only marked in the first loop because its upper bound was
             ' fixed before it started.
-            For i As Integer = DtImportedExcel.Rows.Count - 1 To 0 Step -1
+            For i = DtImportedExcel.Rows.Count - 1 To 0 Step -1
                 If DtImportedExcel.Rows(i)("Error").ToString = "Blank" Then
                     DtImportedExcel.Rows.RemoveAt(i)
                 End If
             Next
-            For i As Integer = 0 To DtImportedExcel.Rows.Count - 1
+            For i = 0 To DtImportedExcel.Rows.Count - 1
                 ' Every remaining row gets the same defaults: not void, not corrected, current
                 ' software tax year, not printed, not e-filed, finished, and this filer and form
                 ' type.
@@ -300,6 +301,12 @@ Public Class ExcelImport5498Vm
 
         Catch exp As Exception
             MsgBox(exp.Message, MsgBoxStyle.Exclamation, "Excel Data Validation")
+            ' Rows not yet validated get the message, so DeleteExcelErrorData drops them.
+            For r As Integer = i To DtImportedExcel.Rows.Count - 1
+                If DtImportedExcel.Rows(r)("Error").ToString = String.Empty Then
+                    DtImportedExcel.Rows(r)("Error") = "Error |" & exp.Message & "|"
+                End If
+            Next
             Return exp.Message
         End Try
 

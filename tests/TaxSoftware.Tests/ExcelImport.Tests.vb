@@ -178,6 +178,7 @@ Public Class ExcelImportTests
     <Theory>
     <InlineData(GetType(ExcelImport3921Vm), "BOX1")>
     <InlineData(GetType(ExcelImport3922Vm), "BOX1")>
+    <InlineData(GetType(ExcelImport5498Vm), "BOX12A")>
     Public Sub AValidationStoppedAtARowImportsNoUncheckedRow(importType As Type, dateBox As String)
         Dim host As New MdiHostVm()
         Dim payer = PayerWithRecipient(host)
