@@ -817,7 +817,8 @@ Public Class ExcelImport1095CVM
                 ' Create the SqlParameters and export the values
                 Dim params As SqlClient.SqlParameter() = New SqlClient.SqlParameter(392) {}
                 ' Limits applied before sending: the start month and the all-months code get
-                ' 14 characters, monthly codes 2, and contribution amounts 6.
+                ' 14 characters, monthly codes 2, and contribution amounts the 7 ValidateFields
+                ' checks.
                 params(1) = New SqlClient.SqlParameter("@StartMonth", StringUtil.GetLeft(dr("MONTH_START").ToString, 14).ToUpper)
                 params(2) = New SqlClient.SqlParameter("@CoverageAllMonths", StringUtil.GetLeft(dr("CODE_14_ALL").ToString, 14).ToUpper)
                 params(3) = New SqlClient.SqlParameter("@CoverageJan", StringUtil.GetLeft(dr("CODE_14_JAN").ToString, 2).ToUpper)
@@ -832,19 +833,19 @@ Public Class ExcelImport1095CVM
                 params(12) = New SqlClient.SqlParameter("@CoverageOct", StringUtil.GetLeft(dr("CODE_14_OCT").ToString, 2).ToUpper)
                 params(13) = New SqlClient.SqlParameter("@CoverageNov", StringUtil.GetLeft(dr("CODE_14_NOV").ToString, 2).ToUpper)
                 params(14) = New SqlClient.SqlParameter("@CoverageDec", StringUtil.GetLeft(dr("CODE_14_DEC").ToString, 2).ToUpper)
-                params(15) = New SqlClient.SqlParameter("@ContributionAllMonths", StringUtil.GetLeft(dr("AMT_15_ALL").ToString, 6))
-                params(16) = New SqlClient.SqlParameter("@ContributionJan", StringUtil.GetLeft(dr("AMT_15_JAN").ToString, 6))
-                params(17) = New SqlClient.SqlParameter("@ContributionFeb", StringUtil.GetLeft(dr("AMT_15_FEB").ToString, 6))
-                params(18) = New SqlClient.SqlParameter("@ContributionMar", StringUtil.GetLeft(dr("AMT_15_MAR").ToString, 6))
-                params(19) = New SqlClient.SqlParameter("@ContributionApril", StringUtil.GetLeft(dr("AMT_15_APR").ToString, 6))
-                params(20) = New SqlClient.SqlParameter("@ContributionMay", StringUtil.GetLeft(dr("AMT_15_MAY").ToString, 6))
-                params(21) = New SqlClient.SqlParameter("@ContributionJune", StringUtil.GetLeft(dr("AMT_15_JUNE").ToString, 6))
-                params(22) = New SqlClient.SqlParameter("@ContributionJuly", StringUtil.GetLeft(dr("AMT_15_JULY").ToString, 6))
-                params(23) = New SqlClient.SqlParameter("@ContributionAug", StringUtil.GetLeft(dr("AMT_15_AUG").ToString, 6))
-                params(24) = New SqlClient.SqlParameter("@ContributionSep", StringUtil.GetLeft(dr("AMT_15_SEPT").ToString, 6))
-                params(25) = New SqlClient.SqlParameter("@ContributionOct", StringUtil.GetLeft(dr("AMT_15_OCT").ToString, 6))
-                params(26) = New SqlClient.SqlParameter("@ContributionNov", StringUtil.GetLeft(dr("AMT_15_NOV").ToString, 6))
-                params(27) = New SqlClient.SqlParameter("@ContributionDec", StringUtil.GetLeft(dr("AMT_15_DEC").ToString, 6))
+                params(15) = New SqlClient.SqlParameter("@ContributionAllMonths", StringUtil.GetLeft(dr("AMT_15_ALL").ToString, 7))
+                params(16) = New SqlClient.SqlParameter("@ContributionJan", StringUtil.GetLeft(dr("AMT_15_JAN").ToString, 7))
+                params(17) = New SqlClient.SqlParameter("@ContributionFeb", StringUtil.GetLeft(dr("AMT_15_FEB").ToString, 7))
+                params(18) = New SqlClient.SqlParameter("@ContributionMar", StringUtil.GetLeft(dr("AMT_15_MAR").ToString, 7))
+                params(19) = New SqlClient.SqlParameter("@ContributionApril", StringUtil.GetLeft(dr("AMT_15_APR").ToString, 7))
+                params(20) = New SqlClient.SqlParameter("@ContributionMay", StringUtil.GetLeft(dr("AMT_15_MAY").ToString, 7))
+                params(21) = New SqlClient.SqlParameter("@ContributionJune", StringUtil.GetLeft(dr("AMT_15_JUNE").ToString, 7))
+                params(22) = New SqlClient.SqlParameter("@ContributionJuly", StringUtil.GetLeft(dr("AMT_15_JULY").ToString, 7))
+                params(23) = New SqlClient.SqlParameter("@ContributionAug", StringUtil.GetLeft(dr("AMT_15_AUG").ToString, 7))
+                params(24) = New SqlClient.SqlParameter("@ContributionSep", StringUtil.GetLeft(dr("AMT_15_SEPT").ToString, 7))
+                params(25) = New SqlClient.SqlParameter("@ContributionOct", StringUtil.GetLeft(dr("AMT_15_OCT").ToString, 7))
+                params(26) = New SqlClient.SqlParameter("@ContributionNov", StringUtil.GetLeft(dr("AMT_15_NOV").ToString, 7))
+                params(27) = New SqlClient.SqlParameter("@ContributionDec", StringUtil.GetLeft(dr("AMT_15_DEC").ToString, 7))
                 params(28) = New SqlClient.SqlParameter("@Section4980hAllMonths", StringUtil.GetLeft(dr("CODE_16_ALL").ToString, 2).ToUpper)
                 params(29) = New SqlClient.SqlParameter("@Section4980hJan", StringUtil.GetLeft(dr("CODE_16_JAN").ToString, 2).ToUpper)
                 params(30) = New SqlClient.SqlParameter("@Section4980hFeb", StringUtil.GetLeft(dr("CODE_16_FEB").ToString, 2).ToUpper)

@@ -563,7 +563,7 @@ Public Class ExcelImport1098EVm
                     parameters(0) = New SQLiteParameter("@AccountNumber", StringUtil.GetLeft(row("ACCOUNT_NO"), 20).Trim.ToUpper)
 
                     ' 1098
-                    parameters(1) = New SQLiteParameter("@AmtLoanInterest", CheckImportAmt(StringUtil.GetLeft(row("BOX1"), 13)))
+                    parameters(1) = New SQLiteParameter("@AmtLoanInterest", CheckImportAmt(StringUtil.GetLeft(row("BOX1"), 16)))
 
                     Dim AMT_INT_CODE As String = String.Empty
 
@@ -630,8 +630,8 @@ Public Class ExcelImport1098EVm
             recipient.PostalCode = drImportedExcel("PostalCode").ToString.Trim
         End If
 
-        ' Validation uses wider cuts than saving does: account number 22 here against 20 in
-        ' UpdateTaxForm, and BOX1 16 against 13.
+        ' Validation cuts the account number wider than saving does: 22 here against 20 in
+        ' UpdateTaxForm. BOX1 is cut to 16 in both.
         Dim irsForm1098Evm As New IrsForm1098Evm(recipient) With {
                 .CurrFilerId = FilerId,
                 .AccountNumber = StringUtil.GetLeft(drImportedExcel("ACCOUNT_NO").ToString, 22).ToUpper.Trim,

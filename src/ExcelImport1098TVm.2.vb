@@ -679,11 +679,11 @@ Public Class ExcelImport1098TVm
                     Dim args(22) As SQLiteParameter
                     args(0) = New SQLiteParameter("@IsEFile", 0)
                     args(1) = New SQLiteParameter("@RecipientId", CInt(Trim(drImportedExcel.Item("Error").ToString())))
-                    args(2) = New SQLiteParameter("@AmtTuition", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f1"), 14)))
-                    args(4) = New SQLiteParameter("@AmtAdjustments", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f4"), 14)))
-                    args(5) = New SQLiteParameter("@AmtGrants", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f5"), 14)))
-                    args(6) = New SQLiteParameter("@AmtAdjustPriorYear", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f6"), 14)))
-                    args(7) = New SQLiteParameter("@AmtRefund", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f10"), 14)))
+                    args(2) = New SQLiteParameter("@AmtTuition", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f1"), 16)))
+                    args(4) = New SQLiteParameter("@AmtAdjustments", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f4"), 16)))
+                    args(5) = New SQLiteParameter("@AmtGrants", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f5"), 16)))
+                    args(6) = New SQLiteParameter("@AmtAdjustPriorYear", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f6"), 16)))
+                    args(7) = New SQLiteParameter("@AmtRefund", CheckImportAmt(StringUtil.GetLeft(drImportedExcel.Item("f10"), 16)))
 
                     Dim f7val As String = String.Empty
                     Dim f7 = StringUtil.GetLeft(UCase(drImportedExcel.Item("f7_bit").ToString()), 5)

@@ -902,13 +902,13 @@ Public Class ExcelImport1098Tvm
                 Dim sqlParams(20) As SqlParameter
                 sqlParams(0) = New SqlParameter("@IsEFIle", "False")
                 sqlParams(1) = New SqlParameter("@RecipientId", CInt(Trim(row("Error").ToString)))
-                ' Amounts are cut to 13 characters here, while ValidateFields checks them at 14.
-                sqlParams(2) = New SqlParameter("@AmtTuition", StringUtil.GetLeft(row("f1"), 13))
-                sqlParams(3) = New SqlParameter("@AmtRelatedExpenses", StringUtil.GetLeft(row("f2"), 13))
-                sqlParams(4) = New SqlParameter("@AmtAdjustments", StringUtil.GetLeft(row("f4"), 13))
-                sqlParams(5) = New SqlParameter("@AmtGrants", StringUtil.GetLeft(row("f5"), 13))
-                sqlParams(6) = New SqlParameter("@AmtAdjustpriorYear", StringUtil.GetLeft(row("f6"), 13))
-                sqlParams(7) = New SqlParameter("@AmtRefund", StringUtil.GetLeft(row("f10"), 13))
+                ' Amounts are cut to the 14 characters ValidateFields checks.
+                sqlParams(2) = New SqlParameter("@AmtTuition", StringUtil.GetLeft(row("f1"), 14))
+                sqlParams(3) = New SqlParameter("@AmtRelatedExpenses", StringUtil.GetLeft(row("f2"), 14))
+                sqlParams(4) = New SqlParameter("@AmtAdjustments", StringUtil.GetLeft(row("f4"), 14))
+                sqlParams(5) = New SqlParameter("@AmtGrants", StringUtil.GetLeft(row("f5"), 14))
+                sqlParams(6) = New SqlParameter("@AmtAdjustpriorYear", StringUtil.GetLeft(row("f6"), 14))
+                sqlParams(7) = New SqlParameter("@AmtRefund", StringUtil.GetLeft(row("f10"), 14))
                 ' Each checkbox value is uppercased, defaults to "False" when empty, and is cut to
                 ' 5 characters, which is the length of "FALSE". For example, "" becomes "False"
                 ' and "TRUE" stays as it is.

@@ -226,6 +226,20 @@ Public Class ExcelImportTests
         Assert.Equal({"Zed", "Ben"}, Imported(formTable, payer.Id))
     End Sub
 
+    ''' <summary>An amount of 16 characters that validation passes is saved whole, not cut to its first 13 or 14.</summary>
+    <Theory>
+    <InlineData(GetType(ExcelImport1098EVm), "BOX1", "AmtLoanInterest")>
+    <InlineData(GetType(ExcelImport1098TVm), "f1", "AmtTuition")>
+    Public Sub SavesAnAmountOf16CharactersWhole(importType As Type, box As String, field As String)
+        Dim host As New MdiHostVm()
+        Dim payer = PayerWithRecipient(host)
+        Directory.CreateDirectory(BaseVm.TempFolderPath)
+        Dim c = CurrentImports.Single(Function(x) x(0) Is importType)
+        ImportWorkbook(importType, host, payer, CStr(c(1)), CInt(c(2)), Sample(CStr(c(5)).Split(" "c), box & "=1,234,567,890.55"))
+
+        Assert.Equal({1234567890.55, 1234567890.55}, _data.Query("select " & field & " from " & CStr(c(3))).Rows.Cast(Of DataRow).Select(Function(r) CDbl(r(0))).ToArray())
+    End Sub
+
     ''' <summary>A workbook whose first row is a recipient on file (id 2, so not the "1" of a new row): Modify handles that row, and Update must still give each later row its own recipient.</summary>
     <Theory>
     <InlineData(GetType(ExcelImport3922Vm), "3922", "IrsFormData3922", "BOX1=01/15/2026;BOX2=02/15/2026;BOX3=10.00;BOX4=12.00;BOX5=9.00;BOX6=10;BOX7=03/01/2026", "TIN FIRSTNAME MIDNAME LASTNAME SUFFIX ADDRESS1 ADDRESS2 CITY STATE ZIP COUNTRYCODE PROVINCE POSTALCODE PHONE ACCOUNT_NO BOX1 BOX2 BOX3 BOX4 BOX5 BOX6 BOX7 BOX8")>
