@@ -735,7 +735,7 @@ Public Class ExcelImport1099Qvm
             Dim taxId As String = String.Empty
             ' Writes the recipient id into the Error cell of every row whose key matches a stored
             ' recipient. UpdateTaxForm later reads that cell as the RecipientId. Rows with no
-            ' match keep their earlier Error value.
+            ' match get 0, which UpdateTaxForm skips.
             Dim fName As String = String.Empty
             Dim lName As String = String.Empty
             Dim coName As String = String.Empty
@@ -756,6 +756,8 @@ Public Class ExcelImport1099Qvm
                 Dim dtRecipientsResult As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientIdByFilerAndNo", param).Tables(0)
                 If dtRecipientsResult.Rows.Count > 0 Then
                     DtImportedExcel.Rows(rowIndex)("Error") = dtRecipientsResult.Rows(0).Item(0)
+                Else
+                    DtImportedExcel.Rows(rowIndex)("Error") = "0"
                 End If
 
             Next
@@ -770,9 +772,11 @@ Public Class ExcelImport1099Qvm
             For Each rw As Object In DtImportedExcel.Rows
 
                 ' The Error cell must hold a recipient id by now, which PrepareData or
-                ' Modify/Update write. Text that is not numeric throws, the Catch shows the
+                ' Modify/Update write, or 0 for a row whose recipient PrepareData did not find,
+                ' which gets no form. Text that is not numeric throws, the Catch shows the
                 ' message, and the remaining rows are not saved.
                 Dim RecipientId As Integer = Trim(rw("Error").ToString)
+                If RecipientId = 0 Then Continue For
 
 
 
@@ -935,17 +939,17 @@ Public Class ExcelImport1099Qvm
             Dim dtRecipientEntity As DataSet = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetRecipientEntityIdByTaxId", params2)
 
             ' This branch writes to the database during validation. When a recipient entity
-            ' matches the TIN and names, its full name is set to this row's key. The form count is
-            ' then taken for that entity.
+            ' matches the TIN and names, its full name is set to the key PrepareData finds it by
+            ' (encrypted TIN and names). The form count is then taken for that recipient.
             If (dtRecipientEntity.Tables(0).Rows.Count > 0) Then
                 'update reicipient 
                 Dim params3(2) As SqlParameter
                 params3(0) = New SqlParameter("@RecipientEntityId", dtRecipientEntity.Tables(0).Rows(0).Item(0))
-                params3(1) = New SqlParameter("@FullName", varNameAddress)
+                params3(1) = New SqlParameter("@FullName", (Utilities.DataEncryption.Encrypt(drImportedExcel("TIN").ToString()) & " " & StringUtil.GetLeft(drImportedExcel("FIRSTNAME").ToString(), 41) & " " & StringUtil.GetLeft(drImportedExcel("LASTNAME").ToString(), 41) & " " & StringUtil.GetLeft(drImportedExcel("NAME2").ToString(), 41)).Trim())
                 Dim dtRecipientsRecipient As DataTable = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "UpdateRecipient", params3).Tables(0)
                 If dtRecipientsRecipient.Rows.Count > 0 Then
                     Dim params1(2) As SqlParameter
-                    params1(0) = New SqlParameter("@RecipientId", dtRecipientEntity.Tables(0).Rows(0).Item(0))
+                    params1(0) = New SqlParameter("@RecipientId", dtRecipientsRecipient.Rows(0).Item(0))
                     params1(1) = New SqlParameter("@FormType", "1099-Q")
                     Count = DBUtils.ExecuteDataset(DBConnString, CommandType.StoredProcedure, "GetFormTypeByRecipient", params1).Tables(0).Rows.Count
                 End If

@@ -137,7 +137,7 @@ Public Class ExcelImportTests
 
     Public Shared ReadOnly Property CurrentImports As IEnumerable(Of Object()) = CasesOf(NameOf(ImportsAWorkbookAndKeepsTheBadRowAsAnError), GetType(ExcelImport1095Cvm),
         GetType(ExcelImport1098EVm), GetType(ExcelImport1098TVm), GetType(ExcelImport3921Vm), GetType(ExcelImport3922Vm), GetType(ExcelImport5498EsaVm), GetType(ExcelImport5498Vm))
-    Public Shared ReadOnly Property OlderImports As IEnumerable(Of Object()) = CasesOf(NameOf(OlderImportsSaveTheRowsOfATable), GetType(ExcelImport1095BVM), GetType(ExcelImport5498SaVM))
+    Public Shared ReadOnly Property OlderImports As IEnumerable(Of Object()) = CasesOf(NameOf(OlderImportsSaveTheRowsOfATable), GetType(ExcelImport1095BVM), GetType(ExcelImport5498SaVM), GetType(ExcelImport1099Qvm))
 
     ''' <summary>Runs an older import's steps, as ImportRows does, on rows whose first is the payer's recipient on file (Zed); returns the error rows.</summary>
     Private Shared Function ImportZedFirst(import As _BaseExcelImport, host As MdiHostVm, values As String, columns As String) As DataTable
