@@ -721,7 +721,7 @@ Public Class ExcelImport1099SaVM
 
     ''' <summary>
     ''' Writes into Error the recipient id of every row whose key matches a stored recipient;
-    ''' unmatched rows keep their current value.
+    ''' unmatched rows get 0, which UpdateTaxForm skips.
     ''' </summary>
     Public Overrides Sub PrepareData()
         Try
@@ -747,6 +747,8 @@ Public Class ExcelImport1099SaVM
                     'Update
                     DtImportedExcel.Rows(i)("Error") = RecipientIDDataTable.Rows(0)(0)
 
+                Else
+                    DtImportedExcel.Rows(i)("Error") = "0"
                 End If
             Next
         Catch ex As Exception
@@ -761,10 +763,12 @@ Public Class ExcelImport1099SaVM
         Try
 
             For Each drImportedExcel In DtImportedExcel.Rows
-                ' By now the Error cell must hold a recipient id. Text that cannot convert to
+                ' By now the Error cell must hold a recipient id, or 0 for a row whose recipient
+                ' PrepareData did not find, which gets no form. Text that cannot convert to
                 ' Integer throws, and the single Catch ends the whole loop, so later rows are not
                 ' saved.
                 Dim RecipientId As Integer = Trim(drImportedExcel("Error").ToString())
+                If RecipientId = 0 Then Continue For
                 Dim ClientID As String
                 Dim HSA As Boolean = False
                 Dim ArcherMSA As Boolean = False
